@@ -1,0 +1,4 @@
+namespace PWRevitIntegr
+{
+  public delegate void LinkButtonEventHandler();
+}

@@ -1,0 +1,10 @@
+using System;
+using System.Collections.Generic;
+
+namespace Bentley.Deliverables.WebUI.JSCommunicationData.CallbackFromJS
+{
+	public class SelectDocumentsByDocumentPathIdForInputParameters
+	{
+		public IEnumerable<String> DocumentPathIds { get; set; }
+	}
+}

@@ -1,0 +1,35 @@
+using System;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase2;
+using Bentley.CONNECT.Analytics.UploadClient;
+using Bentley.CONNECT.Analytics.UploadClient.Content.Common;
+
+
+    namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.Phase2 {
+    class DmsTransmittalDocumentEventProcessor : PhaseTwoEventProcessorAbc {
+
+        public DmsTransmittalDocumentEventProcessor (HookedTableEntry tableEntry, IPrivateDataLayer privateDataLayer) : base(tableEntry, privateDataLayer) {
+        }
+
+        public override void ProcessTriggerCapture (IScopedConnection connection, DistributionTask task, Guid uniqueContext, ObjectTypeCache objectTypeCache) {
+            var docGuid = new Guid((string)((IDictionary<string, object>)task.Object.Record.Content.Data)["o_docguid"]);
+            this.EventAssignmentDao.DeriveFromCurrentHierachy(connection, task.QueueEntryId, docGuid, HierarchyType.ProjectSpace, HierarchyType.Project);
+            if(task.EventOrigin!=RevisionRecordOrigin.Delete) {
+                this.CurrentHierarchyDao.RecordInCurrentHierarchy(connection, task.Object.ObjectId, HierarchyType.DocGuidDependants, docGuid, task.DistRecordId);
+            }
+            else {
+                this.CurrentHierarchyDao.RemoveFromCurrentHierarchy(connection, task.Object.ObjectId);
+            }
+
+
+            
+        }
+    }
+}

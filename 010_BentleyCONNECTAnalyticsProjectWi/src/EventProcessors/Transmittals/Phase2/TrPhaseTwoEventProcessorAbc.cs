@@ -1,0 +1,113 @@
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.SubscriptionFilter;
+using System;
+using System.Linq;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
+using Bentley.CONNECT.Analytics.UploadClient;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
+using System.Text.RegularExpressions;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Transmittals;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase2;
+
+namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Transmittals.Phase2
+{
+   internal abstract class TrPhaseTwoEventProcessorAbc : PhaseTwoEventProcessorAbc
+   {
+      public HierarchyType SubscriptionHierarchy { get; private set; }
+
+
+      protected TrPhaseTwoEventProcessorAbc(HookedTableEntry tableEntry, IPrivateDataLayer privateDataLayer, HierarchyType subscriptionHierarchy)
+         : base(tableEntry, privateDataLayer)
+      {
+         SubscriptionHierarchy = subscriptionHierarchy;
+      }
+
+      public static Guid UnclaimedProjects { get { return new Guid("281fc0f1-e3db-4070-a28a-c528eee208df");  } }
+      protected Guid GetProjectGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var projectRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var projectObjectType = HookedTableCollection.Tms["drs_projects"].ObjectType;
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, projectObjectType, projectRowId);
+         return guid;
+      }
+
+      protected Guid GetEbProjectGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var projectRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
+         return guid;
+      }
+
+      protected Guid GetEbProjectGuidFromUri(DistributionRecordEntry revRecord, Guid uniqueContext)
+      {
+         var ebProjectGuidStr = (string)revRecord.Record.Content.Data["project_uri"];
+         var ebProjectGuidRegex = new Regex(@"(?:^eb://0+/9/)(.*)(?:$)");
+         Match ebProjectGuidGroups = ebProjectGuidRegex.Match(ebProjectGuidStr);
+         if (!ebProjectGuidGroups.Success)
+            throw new Exception("Wrong eb project uri");
+
+         var projectRowId = int.Parse(ebProjectGuidGroups.Groups[1].Value);
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
+         return guid;
+      }
+
+      protected Guid GetPwProjectGuid(DistributionRecordEntry revRecord, Guid uniqueContext)
+      {
+         var pwProjectGuidStr = (string)revRecord.Record.Content.Data["pw_project_uri"];
+
+         var pwProjectGuidRegex = new Regex(@"(?:^pw://[^:/\\]+:[^/\\]+/Documents/P{)(.*)(?:}/$)");
+         Match pwProjectGuidGroups = pwProjectGuidRegex.Match(pwProjectGuidStr);
+         if (!pwProjectGuidGroups.Success)
+            throw new Exception("Invalid project guid identifier");
+
+         var pwProjectGuid = new Guid(string.Join("", pwProjectGuidGroups.Groups.Cast<Group>().Where((g, i2) => i2 != 0).Select(g => g.ToString())));
+         return pwProjectGuid;
+      }
+
+      protected internal static Guid GetProjectAdGuid(Guid pwProjGuid, Guid uniqueContext)
+      {
+         var projectAdGuid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectAd%"].ObjectType, pwProjGuid);
+         return projectAdGuid;
+      }
+      
+      protected internal static Guid GetProjectOwnerGuid(Guid pwProjGuid, Guid uniqueContext)
+      {
+         var projectOwnerGuid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectOwner%"].ObjectType, pwProjGuid);
+         return projectOwnerGuid;
+      }
+
+      protected Guid GetPackageGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var packageRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var packageObjectType = HookedTableCollection.Tms["drs_packages"].ObjectType;
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, packageObjectType, packageRowId);
+         return guid;
+      }
+
+      protected Guid GetResponseTypeGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var responseTypeRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var responseTypeObjectType = HookedTableCollection.Tms["drs_response_types"].ObjectType;
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseTypeObjectType, responseTypeRowId);
+         return guid;
+      }
+
+      protected Guid GetResponseGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var responseRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var responseObjectType = HookedTableCollection.Tms["drs_responses"].ObjectType;
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseObjectType, responseRowId);
+         return guid;
+      }
+
+      protected Guid GetAccountGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
+      {
+         var accountRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
+         var accountObjectType = HookedTableCollection.Tms["drs_accounts"].ObjectType;
+         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, accountObjectType, accountRowId);
+         return guid;
+      }
+   }
+}

@@ -1,0 +1,10 @@
+namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin
+{
+  using System;
+
+  internal interface IPwConnectionSet : IDisposable
+  {
+    IConnectionSet DmsConnectionSet { get; }
+    IConnectionSet TmsConnectionSet { get; }
+  }
+}

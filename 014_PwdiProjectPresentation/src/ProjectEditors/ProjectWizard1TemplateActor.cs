@@ -1,0 +1,64 @@
+using PwdiProject;
+using PwdiProjectPresentation.Controls;
+using PwdiProjectPresentation.NodeViewModels;
+
+namespace PwdiProjectPresentation.ProjectEditors
+{
+  public class ProjectWizard1TemplateActor : IWizPageActor
+  {
+    private ProjectTemplateInfoVm _vm;
+
+    public ProjectWizard1TemplateActor(ProjectTemplateInfoVm vm)
+    {
+      _vm = vm;
+    }
+
+    public string OnShow() {
+      return string.Empty;
+    }
+
+    public string OnBack()
+    {
+      return string.Empty;
+    }
+
+    public string OnFinish()
+    {
+      return "Not Supported";
+    }
+
+    public string OnNext()
+    {
+      var vm = _vm;
+      if (vm.IsNone)
+      {
+        vm.Template = null;
+        vm.ProjInfo.Template = null;
+        return string.Empty;
+      }
+
+      if ((vm.IsBrowsed && vm.Template == null) ||
+          (vm.IsRecent && vm.RecentTemplate == null))
+        return LocalizedStrings.ProjWizError_TemplateProjectIsNotSelected;
+
+      SolriLia.ProjectDocument template = null;
+      try
+      {
+        template = vm.IsBrowsed ? vm.Template
+                   : vm.ProjInfo.ProjBrowserVM.LoadProject(vm.RecentTemplate.Odmaid, vm.RecentTemplates);
+      }
+      catch (System.NotSupportedException x)
+      {
+        return x.Message;
+      }
+
+      if (template == null)
+        return LocalizedStrings.ProjWizError_TemplateProjectIsNotSelected;
+
+      vm.ProjInfo.Template = template;
+      if (vm.IsBrowsed)
+        vm.RecentTemplates.AddProjectDocument(vm.Template.Document);
+      return string.Empty;
+    }
+  }
+}

@@ -1,0 +1,102 @@
+using System;
+using System.Globalization;
+using System.Reflection;
+using System.Windows;
+
+namespace PwdiProjectPresentation.ProjectPresentation
+{
+    /// <summary>
+    /// Stores and loads window position to application settings
+    /// </summary>
+    public class WindowLocationHolder
+    {
+        private const char Delimiter = ';';
+
+        private readonly string _locationStorage;
+        private readonly Window _wnd;
+        private readonly bool _resetSizeToContent;
+
+        public WindowLocationHolder(Window wnd, string location, bool handleVisibilityChange = false)
+        {
+            _locationStorage = location;
+            _wnd = wnd;
+            if (handleVisibilityChange)
+            {
+                wnd.IsVisibleChanged += Wnd_IsVisibleChanged;
+            }
+            else
+            {
+                _resetSizeToContent = true;
+                wnd.Loaded += (s, e) => LoadPosition();
+                wnd.Closing += (s, e) => SavePosition();
+            }
+
+        }
+
+        void Wnd_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
+        {
+            if ((bool)e.NewValue)
+            {
+                LoadPosition();
+            }
+            else
+            {
+                SavePosition();
+            }
+        }
+
+        void SavePosition()
+        {
+            var loc = Properties.Settings.Default.GetType()
+                               .GetProperty(_locationStorage);
+
+            if (loc == null)
+                return;
+
+            var value = _wnd.Left.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        _wnd.Top.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        _wnd.ActualWidth.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        _wnd.ActualHeight.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        _wnd.WindowState;
+
+            loc.SetValue(Properties.Settings.Default, value);
+            Properties.Settings.Default.Save();
+        }
+
+        void LoadPosition()
+        {
+            var loc = Properties.Settings.Default.GetType()
+                                .GetProperty(_locationStorage);
+
+            if (loc == null)
+                return;
+            
+            var value = (loc.GetValue(Properties.Settings.Default) as string);
+
+            if (value == null)
+                return;
+
+            var parts = value.Split(Delimiter);
+
+            if (parts.Length < 5)
+                return;
+
+            try
+            {
+                _wnd.Left = Double.Parse(parts[0], CultureInfo.InvariantCulture);
+                _wnd.Top = Double.Parse(parts[1], CultureInfo.InvariantCulture);
+                _wnd.Width = Double.Parse(parts[2], CultureInfo.InvariantCulture);
+                _wnd.Height = Double.Parse(parts[3], CultureInfo.InvariantCulture);
+                _wnd.WindowState=(WindowState)Enum.Parse(typeof(WindowState), parts[4]);
+                if (_resetSizeToContent)
+                {
+                    _wnd.SizeToContent = SizeToContent.Manual;
+                }
+            }
+            catch
+            {
+
+            }
+        }
+    }
+}

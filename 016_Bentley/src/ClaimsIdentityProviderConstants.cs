@@ -1,0 +1,7 @@
+namespace Bentley
+{
+	public struct ClaimsIdentityProviderConstants
+	{
+		public const string BentleyImsClaimsIdentityProviderTypeName = @"Bentley IMS";
+	}
+}

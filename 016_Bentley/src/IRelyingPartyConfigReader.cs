@@ -1,0 +1,7 @@
+namespace Bentley
+{
+    public interface IRelyingPartyConfigReader
+    {
+
+    }
+}

@@ -1,0 +1,23 @@
+using Bentley.ProjectWise.Logging;
+using Bentley.ProjectWise.Utils.LogUtils;
+
+namespace LoggingUtils
+{
+    /// <summary>
+    /// Hybrid <see cref="ILoggingProvider"/> implementation.
+    /// <para>
+    /// .NET Hybrid ILoggingProvider implementation, that logs to ProjectWise DMS location.
+    /// </para>
+    /// </summary>
+    internal class LoggingProvider : ILoggingProvider
+    {
+        private static SEVERITY ConvertToSEVERITY(MessageSeverity severity)
+        {
+            return (SEVERITY)severity;
+        }
+
+        public LoggingProvider()
+        {
+        }
+    }
+}

@@ -1,0 +1,6 @@
+namespace Bentley
+{
+    public class RelyingPartyConfigReader
+    {
+    }
+}

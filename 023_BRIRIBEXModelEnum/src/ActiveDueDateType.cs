@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum ActiveDueDateType
+    {
+        ConcreteDate = 1,
+        DaysCountAfterIssue
+    }
+}

@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum AdvisoryAnswerStatus
+    {
+        Answered = 1,
+        Pending
+    }
+}

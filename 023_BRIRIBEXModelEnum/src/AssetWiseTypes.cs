@@ -1,0 +1,7 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public static class AssetWiseTypes
+    {
+        public const string AssetWiseStorage = "EB_STORAGE";
+    }
+}

@@ -1,0 +1,7 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public static class AttributeTypes
+    {
+        public const string FileSystemAttribute = "FileSystemAttribute";
+    }
+}

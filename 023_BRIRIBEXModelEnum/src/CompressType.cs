@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum CompressType
+    {
+        PackageDocumentsFile = 1,
+        PackageResponsesFile
+    }
+}

@@ -1,0 +1,11 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum DraftReviewState
+    {
+        None = 0,
+        SentForReview,
+        ReceivedForReview,
+        Rejected,
+        Accepted
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace BRIRIBEX.Model.Enum
+{
+    public class DxMatrixExtendedData
+    {
+        public ICollection<string> Attributes { get; set; }
+    }
+}

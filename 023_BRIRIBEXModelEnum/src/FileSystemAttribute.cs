@@ -1,0 +1,12 @@
+using System;
+
+namespace BRIRIBEX.Model.Enum
+{
+    public enum FileSystemAttribute
+    {
+        None,
+        FileName,
+        FileSize,
+        UploadTime
+    }
+}

@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum InvitationResponseType
+    {
+        Accept = 1,
+        Reject
+    }
+}

@@ -1,0 +1,43 @@
+namespace BRIRIBEX.Model.Enum
+{
+    /// <summary>
+    /// Состояния выдачи перевозки документов.
+    /// </summary>
+    public enum IssueStatus
+    {
+        /// <summary>
+        /// документы не выданы
+        /// </summary>
+        NotIssued = 1,
+
+        /// <summary>
+        /// документы уже выдаются
+        /// </summary>
+        BeingIssued,
+
+        /// <summary>
+        /// документы выданы
+        /// </summary>
+        Issued,
+
+        /// <summary>
+        /// документы отправлены на рассмотрение
+        /// </summary>
+        SentForReview,
+
+        /// <summary>
+        /// документы отозваны
+        /// </summary>
+        Recalled,
+
+        /// <summary>
+        /// документы выданы и получатель уже отреагировал
+        /// </summary>
+        IssuedAndReacted,
+
+        /// <summary>
+        /// входящий пакет получен для рассмотрения
+        /// </summary>
+        ReceivedForReview
+    }
+}

@@ -1,0 +1,17 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum LastAnswerStatus
+    {
+        Accepted = 1,
+
+        Rejected,
+
+        Sent,
+
+        PreliminaryAccepted,
+
+        PreliminaryRejected,
+
+        PreliminarySent
+    }
+}

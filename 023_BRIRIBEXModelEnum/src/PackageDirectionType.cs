@@ -1,0 +1,9 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum PackageDirectionType : int
+    {
+        None = 0,
+        Incoming = 1,
+        Outgoing = 2
+    }
+}

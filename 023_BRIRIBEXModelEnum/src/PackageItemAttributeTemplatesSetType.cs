@@ -1,0 +1,12 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum PackageItemAttributeTemplatesSetType : int
+    {
+        Unknown = 0,
+        TransmittalDocumentPropertyTemplateSet = 1,
+        RfiPropertyTemplateSet = 2,
+        RfiRecipientAnswerPropertyTemplateSet = 3,
+        CorrPackagePropertyTemplateSet = 4,
+        CorrResponsePropertyTemplateSet = 5
+    }
+}

@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum PackageQuestionAnswerReactionType : int
+    {
+        Accepted = 1,
+        Rejected = 2
+    }
+}

@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum PackageQuestionAnswerType : int
+    {
+        Preliminary = 1,
+        Normal = 2
+    }
+}

@@ -1,0 +1,9 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum ProjectParticipantRole : int
+    {
+        ProjectManager = 1,
+        DocumentController = 2,
+        TeamMember = 3
+    }
+}

@@ -1,0 +1,7 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public static class ProjectSolutionType
+    {
+        public const string ProjectWise365 = "ProjectWise365";
+    }
+}

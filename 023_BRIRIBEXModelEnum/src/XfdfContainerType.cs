@@ -1,0 +1,9 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum XfdfContainerType : int
+    {
+        NotSet = 0,
+        Transmittal = 1,
+        Submittal = 2
+    }
+}

@@ -1,0 +1,9 @@
+namespace BRIRIBEX.Model.Enum
+{
+    public enum XfdfItemType : int
+    {
+        NotSet = 0,
+        IncomingPackageItem = 1,
+        OutgoingPackageItem = 2
+    }
+}

@@ -1,0 +1,25 @@
+using System;
+using System.Windows;
+using System.Windows.Interop;
+using Window = System.Windows.Window;
+using Autodesk.Windows;
+using System.Windows.Controls;
+using System.Windows.Threading;
+using ProjectWise.Integrations.Common.Utils;
+using PwdiProjectPresentation;
+
+namespace ProjectPlugin.Utils
+{
+    interface IHook
+    {
+        void ProcessWindow(IntPtr hwnd);
+        WinHooks WinHook { get; set; }
+    }
+
+    interface IUnhookHandler
+    {
+        void OnUnhook();
+    }
+
+
+}

@@ -1,0 +1,48 @@
+namespace Bentley.CONNECT.Analytics.UploadClient
+{
+    using Newtonsoft.Json;
+    using System.IO;
+
+    internal class TextRequestStreamer : IRequestStreamer<string, string>
+    {
+        public void WriteBody(string body, Stream stream)
+        {
+            using (StreamWriter writer = new StreamWriter(stream))
+            {
+                writer.Write(body);
+            }
+        }
+
+        public string ReadResponse(Stream stream)
+        {
+            using (StreamReader reader = new StreamReader(stream))
+            {
+                string response = reader.ReadToEnd();
+                return response;
+            }
+        }
+    }
+
+    internal class BinaryRequestStreamer : IRequestStreamer<byte[], byte[]>
+    {
+        public void WriteBody(byte[] body, Stream stream)
+        {
+            using (BinaryWriter writer = new BinaryWriter(stream))
+            {
+                writer.Write(body);
+            }
+        }
+
+        public byte[] ReadResponse(Stream stream)
+        {
+            using (BinaryReader reader = new BinaryReader(stream))
+            {
+                int length = (int)stream.Length;
+                byte[] response = new byte[length];
+                reader.Read(response, 0, length);
+
+                return response;
+            }
+        }
+    }
+}

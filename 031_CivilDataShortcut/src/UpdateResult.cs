@@ -1,0 +1,9 @@
+namespace CivilDataShortcut
+{
+    public enum UpdateResult
+    {
+        NoUpdates,
+        LocalUpdates,
+        DmsUpdates
+    }
+}

@@ -1,0 +1,11 @@
+using Bentley.ECSystem.Extensibility;
+
+namespace Bentley.ECOM.ProjectWiseProvider
+    {
+    [ECExtension]
+    public class PWNavigationProviderOnDms : PWNavigationProvider
+        {
+        public PWNavigationProviderOnDms() : base(new DirectDmsNavigationProvider())
+            { }
+        }
+    }

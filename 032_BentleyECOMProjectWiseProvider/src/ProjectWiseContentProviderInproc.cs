@@ -1,0 +1,11 @@
+using Bentley.ECSystem.Extensibility;
+
+namespace Bentley.ECOM.ProjectWiseProvider
+    {
+    [ECExtension]
+    class ProjectWiseContentProviderInproc : ProjectWiseContentProvider
+        {
+        public ProjectWiseContentProviderInproc() : base()
+            { }
+        }
+    }

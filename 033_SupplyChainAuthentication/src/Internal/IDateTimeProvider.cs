@@ -1,0 +1,7 @@
+using System;
+
+namespace SupplyChain.Authentication.Internal {
+    public interface IDateTimeProvider {
+        DateTime UtcNow { get; }
+    }
+}

@@ -1,0 +1,7 @@
+using System;
+
+namespace SupplyChain.Authentication.Options {
+    public class CachingTokenProviderOptions {
+        public TimeSpan CachingBuffer { get; set; }
+    }
+}

@@ -1,0 +1,5 @@
+namespace SupplyChain.Authentication.SchemeProviders {
+    public interface ISchemeProvider {
+        string GetScheme(string scope);
+    }
+}

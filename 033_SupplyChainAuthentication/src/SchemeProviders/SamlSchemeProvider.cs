@@ -1,0 +1,5 @@
+namespace SupplyChain.Authentication.SchemeProviders {
+    public class SamlSchemeProvider : FixedSchemeProvider {
+        public SamlSchemeProvider() : base( AuthenticationSchemes.Saml ) { }
+    }
+}

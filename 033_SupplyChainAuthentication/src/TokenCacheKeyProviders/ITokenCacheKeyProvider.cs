@@ -1,0 +1,5 @@
+namespace SupplyChain.Authentication.TokenCacheKeyProviders {
+    public interface ITokenCacheKeyProvider {
+        string GetCacheKey(string scope);
+    }
+}

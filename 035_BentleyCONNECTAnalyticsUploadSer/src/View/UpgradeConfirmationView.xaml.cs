@@ -1,0 +1,32 @@
+using System;
+using System.Windows;
+using System.Windows.Controls;
+
+namespace Bentley.CONNECT.Analytics.UploadServiceConfig.View
+{
+    /// <summary>
+    /// Interaction logic for UpgradeConfirmationView.xaml
+    /// </summary>
+    public partial class UpgradeConfirmationView : UserControl
+    {
+        public UpgradeConfirmationView()
+        {
+            InitializeComponent();
+        }
+
+        private void OkClick(object sender, RoutedEventArgs e)
+        {
+            var button = sender as Button;
+
+            if (button == null)
+            {
+                throw new InvalidOperationException();
+            }
+            var window = Window.GetWindow(button);
+            if (window != null)
+            {
+                window.DialogResult = true;
+            }
+        }
+    }
+}

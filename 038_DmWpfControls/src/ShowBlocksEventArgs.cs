@@ -1,0 +1,9 @@
+using System;
+using System.Collections;
+namespace DmWpfControls
+{
+    public class ShowBlocksEventArgs : EventArgs
+    {
+        public ArrayList blockIds;
+    }
+}

@@ -1,0 +1,135 @@
+namespace PWRevitIntegr
+{
+  using System;
+  using Autodesk.Revit.Attributes;
+
+  using DS;
+  using System.Runtime.ExceptionServices;
+  using System.Runtime.InteropServices;
+
+  /// <summary>
+  /// The External Application interface implementation.
+  /// It is a user command to Update the server file.
+  /// </summary>
+  [Regeneration(RegenerationOption.Manual), Transaction(TransactionMode.Manual)]
+  public partial class UpdateServerCopy : Autodesk.Revit.UI.IExternalCommand, IDisposable
+  {
+    /// <summary>
+    /// The class constructor.
+    /// </summary>
+    public UpdateServerCopy(): base()
+    {
+      Logger.WriteTrace("CMD STARTED: " + this.GetType().Name);
+    }
+
+    /// <summary>
+    /// The Class destructor.
+    /// </summary>
+    ~UpdateServerCopy()
+    {
+      this.Dispose(false);
+    }
+
+    /// <summary>
+    /// Disposes the instance of the class.
+    /// </summary>
+    /// <param name="bDisposingManagedResources">
+    /// Specifies whether or not managed resources have to be disposed.
+    /// </param>
+    [HandleProcessCorruptedStateExceptions]
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool bDisposingManagedResources)
+    {
+      if ( !bDisposingManagedResources)
+      {
+        OnCommandEnded();
+      }
+    }
+
+    /// <summary>
+    /// A member function implementing IDisposable.Dispose().
+    /// </summary>
+    public void Dispose()
+    {
+      this.Dispose(true);
+      GC.SuppressFinalize(this);
+    }
+
+    /// <summary>
+    /// Implements what to do when command is finished.
+    /// </summary>
+    private void OnCommandEnded()
+    {
+      Logger.WriteTrace("CMD ENDED: " + this.GetType().Name);
+    }
+
+    /// <summary>
+    /// Implements what to do when command is started.
+    /// </summary>
+    private void OnCommandStarted()
+    {
+    }
+  };
+
+  /// <summary>
+  /// The External Application interface implementation.
+  /// It is a user command to Open the local file.
+  /// </summary>
+  [Regeneration(RegenerationOption.Manual), Transaction(TransactionMode.Manual)]
+  public partial class OpenLocalProject : Autodesk.Revit.UI.IExternalCommand, IDisposable
+  {
+    /// <summary>
+    /// The class constructor.
+    /// </summary>
+    public OpenLocalProject(): base()
+    {
+      Logger.WriteTrace("CMD STARTED: " + this.GetType().Name);
+    }
+
+    /// <summary>
+    /// The Class destructor.
+    /// </summary>
+    ~OpenLocalProject()
+    {
+      this.Dispose(false);
+    }
+
+    /// <summary>
+    /// Disposes the instance of the class.
+    /// </summary>
+    /// <param name="bDisposingManagedResources">
+    /// Specifies whether or not managed resources have to be disposed.
+    /// </param>
+    [HandleProcessCorruptedStateExceptions]
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool bDisposingManagedResources)
+    {
+      if ( !bDisposingManagedResources)
+      {
+        OnCommandEnded();
+      }
+    }
+
+    /// <summary>
+    /// A member function implementing IDisposable.Dispose().
+    /// </summary>
+    public void Dispose()
+    {
+      this.Dispose(true);
+      GC.SuppressFinalize(this);
+    }
+
+    /// <summary>
+    /// Implements what to do when command is finished.
+    /// </summary>
+    private void OnCommandEnded()
+    {
+      Logger.WriteTrace("CMD ENDED: " + this.GetType().Name);
+    }
+
+    /// <summary>
+    /// Implements what to do when command is started.
+    /// </summary>
+    private void OnCommandStarted()
+    {
+    }
+  }
+}

@@ -1,0 +1,6 @@
+namespace ProjectWise.Deliverables.Management.Client.Managed
+{
+    public partial class TransmittalLibrary
+    {
+    }
+}

@@ -1,0 +1,58 @@
+using System;
+using System.Text;
+using System.Security.Cryptography;
+using BTSTypes.Operations;
+
+namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
+{
+    public class EBStorageSettings
+    {
+        public Guid Id;
+        public string Name;
+        public string GatewayURL;
+        public string PortalURL;
+        public bool IsPortalClassic;
+        public bool IsEnabled;
+
+        public EBStorageSettings(Guid id, string name, string gatewayURL, string portalURL, bool isPortalClassic)
+        {
+            Id = id;
+            Name = name;
+            GatewayURL = gatewayURL;
+            PortalURL = portalURL;
+            IsPortalClassic = isPortalClassic;
+            IsEnabled = true;
+        }
+        internal EBStorageSettings(AssetWiseConfiguration config)
+        {
+            GatewayURL = config.GatewayURL;
+            PortalURL = config.PortalURL;
+            IsPortalClassic = config.IsPortalClassic;
+            IsEnabled = config.IsEnabled;
+            if (!String.IsNullOrEmpty(GatewayURL))
+            {
+                Name = new Uri(GatewayURL).Host;
+                Id = ToGuid(GatewayURL);
+            }
+        }
+        static Guid ToGuid(string src)
+        {
+            var stringbytes = Encoding.UTF8.GetBytes(src);
+            var hashedBytes = new SHA1CryptoServiceProvider()
+                                .ComputeHash(stringbytes);
+            Array.Resize(ref hashedBytes, 16);
+            return new Guid(hashedBytes);
+        }
+
+        internal AssetWiseConfiguration ToAssetWiseConfiguration()
+        {
+            return new AssetWiseConfiguration
+            {
+                GatewayURL = GatewayURL,
+                PortalURL = PortalURL,
+                IsPortalClassic = IsPortalClassic,
+                IsEnabled = IsEnabled
+            };
+        }
+    }
+}

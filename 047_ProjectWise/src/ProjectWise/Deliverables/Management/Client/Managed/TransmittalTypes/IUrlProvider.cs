@@ -1,0 +1,7 @@
+namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
+{
+    public interface IUrlProvider
+    {
+        string PortalUri { get; }
+    }
+}

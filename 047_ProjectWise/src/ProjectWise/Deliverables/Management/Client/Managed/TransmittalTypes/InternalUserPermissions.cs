@@ -1,0 +1,20 @@
+namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
+{
+    public class InternalUserPermissions
+    {
+        public void Intersect(ref InternalUserPermissions other)
+        {
+            other.IsAdmin &= IsAdmin;
+            other.IsRightPublishTransmittal &= IsRightPublishTransmittal;
+            other.IsRightReceiveSubmittal &= IsRightReceiveSubmittal;
+            other.IsRightViewPackage &= IsRightViewPackage;
+            other.IsRightReviewAnswer &= IsRightReviewAnswer;
+        }
+
+        public bool IsRightReceiveSubmittal;
+        public bool IsRightViewPackage;
+        public bool IsRightPublishTransmittal;
+        public bool IsAdmin;
+        public bool IsRightReviewAnswer;
+    }
+}

@@ -1,0 +1,7 @@
+namespace TransmittalLib {
+    public interface IUrlProvider {
+        string PortalUri {
+            get;
+        }
+    }
+}

@@ -1,0 +1,9 @@
+namespace TransmittalTypes
+{
+    public class PWTrRole : InternalUserPermissions
+    {
+        #region Variables
+        public int Id;
+        #endregion
+    }
+    }

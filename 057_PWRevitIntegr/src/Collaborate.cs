@@ -1,0 +1,14 @@
+namespace PWRevitIntegr
+{
+    #region Command Collaborate
+
+    public class Collaborate : CommandBase
+    {
+        public Collaborate()
+            : base(54057, "ID_COLLABORATE")
+        {
+        }
+    }
+
+    #endregion
+}

@@ -1,0 +1,64 @@
+using System;
+
+using Autodesk.Revit.UI;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.DB.Events;
+using Autodesk.Revit.ApplicationServices;
+using Autodesk.Revit.Attributes;
+
+
+using DS;
+using PwdiProject;
+
+
+namespace PWRevitIntegr
+{
+    #region Command DocProperties
+
+    [Regeneration(RegenerationOption.Manual)]
+    [Transaction(TransactionMode.Manual)]
+    public class DocProperties : IExternalCommand, IDisposable
+    {
+        #region Constructor
+
+        public DocProperties()
+        {
+            Logger.WriteTrace("CMD STARTED: " + this.GetType().Name);
+        }
+
+        #endregion
+
+        #region Methods ...
+
+        private void CommandBegin()
+        {
+        }
+
+        private void CommandEnds()
+        {
+            Logger.WriteTrace("CMD ENDED: " + this.GetType().Name);
+        }
+
+        #endregion
+
+        #region IDisposable Members
+
+        protected virtual void Dispose(bool disposing)
+        {
+            if (disposing == true)
+            {
+                CommandEnds();
+            }
+        }
+
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        #endregion
+    }
+
+    #endregion
+}

@@ -1,0 +1,14 @@
+namespace PWRevitIntegr
+{
+    #region Command EditSharedParameters
+
+    public class EditSharedParametersCmd : CommandBase
+    {
+        public EditSharedParametersCmd()
+            : base(33748, "ID_FILE_EXTERNAL_PARAMETERS")
+        {
+        }
+    }
+
+    #endregion
+}

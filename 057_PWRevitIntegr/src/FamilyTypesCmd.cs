@@ -1,0 +1,14 @@
+namespace PWRevitIntegr
+{
+    #region Command FamilyTypes
+
+    public class FamilyTypesCmd : CommandBase
+    {
+        public FamilyTypesCmd()
+            : base(33203, "ID_FAMILY_TYPE")
+        {
+        }
+    }
+
+    #endregion
+}

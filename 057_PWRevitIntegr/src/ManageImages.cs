@@ -1,0 +1,14 @@
+namespace PWRevitIntegr
+{
+    #region Command ManageImages
+
+    public class ManageImages : CommandBase
+    {
+        public ManageImages()
+            : base(33648, "ID_EDIT_RASTER_SYMBOLS")
+        {
+        }
+    }
+
+    #endregion
+}

@@ -1,0 +1,14 @@
+namespace PWRevitIntegr
+{
+    #region Command ProjectParameters
+
+    public class ProjectParametersCmd : CommandBase
+    {
+        public ProjectParametersCmd()
+            : base(33855, "ID_SETTINGS_PROJECT_PARAMETERS")
+        {
+        }
+    }
+
+    #endregion
+}

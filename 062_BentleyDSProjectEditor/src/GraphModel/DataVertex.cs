@@ -1,0 +1,181 @@
+using System.ComponentModel;
+using System.Windows.Media;
+using GraphX.Common.Models;
+
+namespace Bentley.DSProjectEditor.GraphModel
+{
+    public class DataVertex : VertexBase, INotifyPropertyChanged
+    {
+        bool _isSelected = false;
+
+        public event PropertyChangedEventHandler PropertyChanged;
+        internal virtual void OnPropertyChanged(string propertyName)
+        {
+            PropertyChangedEventHandler handler = PropertyChanged;
+            if (handler != null)
+            {
+                handler(this, new PropertyChangedEventArgs(propertyName));
+            }
+        }
+        public string Text { get; set; }
+        public string ToolTipHeader { get; set; }
+        public string ToolTipText { get; set; }
+
+        public override string ToString()
+        {
+            return Text;
+        }
+
+
+        public RelationViewItem RelationViewItem { get; set; }
+
+        public bool IsMasterDocument { get; set; }
+        public bool IsSourceDocument { get; set; }
+
+        public bool IsProject { get; set; }
+
+        public bool IsDataShortcut { get; set; }
+        public bool IsBroken { get; set; }
+
+        #region Brushes, colors, images
+
+
+        public Brush BackGroundBrush
+        {
+            get
+            {
+                if (IsMasterDocument)
+                    return GradientBrushes.MasterBrush;
+                else if (IsSourceDocument)
+                    return IsBroken? Brushes.White : GradientBrushes.SourceBrush;
+                else if (IsDataShortcut)
+                {
+                    switch (this.RelationViewItem.DsInfo.Type)
+                    {
+                        case CivilDataShortcut.DataShortcutType.Feature: return Brushes.White;
+                        case CivilDataShortcut.DataShortcutType.Surface: return Brushes.PaleTurquoise;
+                        case CivilDataShortcut.DataShortcutType.RoadwayCorridor: return Brushes.LightSteelBlue;
+
+                        case CivilDataShortcut.DataShortcutType.PressurePartsList: return GradientBrushes.PressureNetworkBrush;
+                        case CivilDataShortcut.DataShortcutType.Profile: return GradientBrushes.ProfileBrush;
+                        case CivilDataShortcut.DataShortcutType.Mass: return Brushes.LightYellow;
+                        case CivilDataShortcut.DataShortcutType.MaterialList: return Brushes.WhiteSmoke;
+                        case CivilDataShortcut.DataShortcutType.SuperElevationsList: return Brushes.Silver;
+                        case CivilDataShortcut.DataShortcutType.SubAssembly: return Brushes.Brown;
+                    }
+                    return Brushes.Yellow;
+                }
+                else if (IsProject)
+                    return GradientBrushes.ProjectBrush;
+                return Brushes.WhiteSmoke;
+            }
+        }
+
+        public Brush ForeGroundBrush
+        {
+            get
+            {
+                return IsBroken ? Brushes.Red : Brushes.Blue;
+            }
+        }
+
+
+        public double CornerRadius
+        {
+            get
+            {
+                if (IsMasterDocument)
+                    return 0;
+                else if (IsSourceDocument)
+                    return 0; 
+                else if (IsDataShortcut)
+                    return 6;
+                else if (IsProject)
+                    return 10;
+                return 0;
+            }
+        }
+
+        public double BorderThickness { get { return _isSelected ? 1 : 1; } }
+        public Brush BorderNonSelectedBrush
+        {
+            get
+            {
+                return Brushes.Black;
+            }
+        }
+
+        public Brush BorderBrush
+        {
+            get
+            {
+                if (IsMasterDocument)
+                    return _isSelected ? Brushes.Lime : BorderNonSelectedBrush;
+                else if (IsSourceDocument)
+                    return IsBroken?
+                            _isSelected? Brushes.OrangeRed: Brushes.Red: 
+                            _isSelected? Brushes.Gray: BorderNonSelectedBrush;
+
+                else if (IsDataShortcut)
+                {
+                    switch ( this.RelationViewItem.DsInfo.Type)
+                    {
+                        case CivilDataShortcut.DataShortcutType.Feature: return _isSelected ? Brushes.OrangeRed: Brushes.Red;
+                        case CivilDataShortcut.DataShortcutType.Surface: return _isSelected ? Brushes.DarkTurquoise: BorderNonSelectedBrush;
+                        case CivilDataShortcut.DataShortcutType.RoadwayCorridor: return _isSelected ? Brushes.Gray : BorderNonSelectedBrush; 
+
+                        case CivilDataShortcut.DataShortcutType.PressurePartsList: return _isSelected ? Brushes.MediumOrchid: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.Profile: return _isSelected ? Brushes.Green: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.Mass: return _isSelected ? Brushes.Gold: BorderNonSelectedBrush;  
+                        case CivilDataShortcut.DataShortcutType.MaterialList: return _isSelected ? Brushes.Gray: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.SuperElevationsList: return _isSelected ? Brushes.Silver: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.SubAssembly: return _isSelected ? Brushes.Brown : BorderNonSelectedBrush; 
+
+                    }
+                    return Brushes.Yellow;
+                }
+                else if (IsProject)
+                    return _isSelected ? Brushes.SkyBlue : BorderNonSelectedBrush;
+                return Brushes.WhiteSmoke;
+            }
+        }
+
+        public bool IsSelected 
+        { 
+            get 
+            {
+                return _isSelected; 
+            }
+            set 
+            {
+                _isSelected = value;
+                OnPropertyChanged(PropertySupport.ExtractPropertyName<double>(() => this.BorderThickness));
+                OnPropertyChanged(PropertySupport.ExtractPropertyName<Brush>(() => this.BorderBrush));
+            }
+        }
+
+        private static DataProjectEditor.DatashortcutTypeToImageConverter imgConv = new DataProjectEditor.DatashortcutTypeToImageConverter();
+        public string Image
+        {
+            get
+            {
+                if (IsMasterDocument)
+                    return @"Images\dwg.png";
+                else if (IsSourceDocument)
+                    return IsBroken ? @"Images\dwg_broken.png" : @"Images\dwg.png";
+                else if (IsDataShortcut)
+                {
+                    var uri = imgConv.Convert(this.RelationViewItem.DsInfo.Type, typeof(string), null, null) as string;
+                    return uri;
+                }
+                else if (IsProject)
+                    return @"Images\project.png";
+                return @"Images\error.png";
+            }
+        }
+
+#endregion
+    }
+
+
+}

@@ -1,0 +1,13 @@
+namespace Bentley.Deliverables.Storage
+{
+    /// <summary>
+    /// Utility class for ProjectWise folders.
+    /// </summary>
+    public sealed class ProjectWiseFolder
+    {
+        // not to be instantiated
+        private ProjectWiseFolder()
+        {
+        }
+    }
+}

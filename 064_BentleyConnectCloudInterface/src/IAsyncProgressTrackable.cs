@@ -1,0 +1,9 @@
+using System;
+
+namespace Bentley.Connect.Cloud.Interface
+{
+    public interface IAsyncProgressTrackable
+    {
+        Guid ProgresssTrackingId { get; set; }
+    }
+}

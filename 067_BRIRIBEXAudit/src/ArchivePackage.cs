@@ -1,0 +1,7 @@
+namespace BRIRIBEX.Audit
+{
+    public class ArchivePackage :  IBtsAuditEntity
+    {
+        public bool IsArchived { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace BRIRIBEX.Audit
+{
+    public class RecipientDelegated : ICalraLiaEntity
+    {
+        public Info.User DelegatedFrom { get; set; }
+        public Info.User DelegatedTo { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Bentley.CONNECT.Analytics.UploadService
+    {
+    interface IPluginJob
+        {
+        void Execute (object state);
+        }
+    }

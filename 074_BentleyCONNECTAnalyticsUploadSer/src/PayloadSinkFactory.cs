@@ -1,0 +1,35 @@
+using System;
+using Bentley.CONNECT.Analytics.ServiceConfigLib;
+using Bentley.CONNECT.Analytics.UploadPluginCommon;
+
+namespace Bentley.CONNECT.Analytics.UploadService
+    {
+    internal class PayloadSinkFactory : IPayloadSinkFactory
+        {
+        private readonly ConfiguredUploadService m_service;
+
+        private readonly ISecurityTokenProviderFactory m_securityTokenProviderFactory;
+
+        public PayloadSinkFactory(ConfiguredUploadService service, ISecurityTokenProviderFactory securityTokenProviderFactory)
+            {
+            if (null == service)
+                {
+                throw new ArgumentNullException("service");
+                }
+
+            if (securityTokenProviderFactory == null)
+                {
+                throw new ArgumentNullException("securityTokenProviderFactory");
+                }
+
+            m_service = service;
+            m_securityTokenProviderFactory = securityTokenProviderFactory;
+            }
+
+        public IPayloadSink CreateSink(int productId)
+            {
+            var result = new PayloadSink(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
+            return result;
+            }
+        }
+    }

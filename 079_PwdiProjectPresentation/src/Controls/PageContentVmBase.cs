@@ -1,0 +1,8 @@
+using ProjectWise.Integrations.Common.Utils;
+
+namespace PwdiProjectPresentation.Controls
+{
+    public class PageContentVmBase : PropertyObservable
+    {
+    }
+}

@@ -1,0 +1,10 @@
+namespace PwdiProjectPresentation.Editors
+{
+    public enum FileOperation
+    {
+        Cancel,
+        Overwrite,
+        CreateVersion,
+        Skip
+    }
+}

@@ -1,0 +1,9 @@
+using System;
+
+namespace PwdiProjectPresentation.ProjectPresentation
+{
+    public class HyperLinkEventArgs : EventArgs
+    {
+        public string text;
+    }
+}

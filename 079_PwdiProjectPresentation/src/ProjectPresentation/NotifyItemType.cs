@@ -1,0 +1,9 @@
+namespace PwdiProjectPresentation.ProjectPresentation
+{
+    public enum NotifyItemType
+    {
+        Info = 0,
+        Error,
+        Warning,
+    }
+}

@@ -1,0 +1,90 @@
+using System;
+using System.Globalization;
+using System.Reflection;
+using System.Windows;
+
+namespace PwdiProjectPresentation.ProjectPresentation
+{
+    public class WindowLocationHolder
+    {
+        readonly String _locationStorage;
+        readonly System.Windows.Window _wnd;
+        const char Delimiter = ';';
+        readonly bool _resetSizeToContent;
+
+        public WindowLocationHolder(System.Windows.Window wnd, String location, bool handleVisibilityChange = false)
+        {
+            _locationStorage = location;
+            _wnd = wnd;
+            if (handleVisibilityChange)
+            {
+                wnd.IsVisibleChanged += new DependencyPropertyChangedEventHandler(Wnd_IsVisibleChanged);
+            }
+            else
+            {
+                _resetSizeToContent = true;
+                wnd.Loaded += (s, e) => LoadPosition();
+                wnd.Closing += (s, e) => SavePosition();
+            }
+        }
+
+        void Wnd_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
+        {
+            if ((bool)e.NewValue)
+                LoadPosition();
+            else
+                SavePosition();
+        }
+
+        void SavePosition()
+        {
+            var prop = Properties.Settings.Default.GetType().GetProperty(_locationStorage);
+            if (prop == null)
+            {
+                return;
+            }
+            var sb = _wnd.Left.ToString(CultureInfo.InvariantCulture)
+                + Delimiter + _wnd.Top.ToString(CultureInfo.InvariantCulture)
+                + Delimiter + _wnd.ActualWidth.ToString(CultureInfo.InvariantCulture)
+                + Delimiter + _wnd.ActualHeight.ToString(CultureInfo.InvariantCulture)
+                + Delimiter + _wnd.WindowState;
+            prop.SetValue(Properties.Settings.Default, sb);
+
+            Properties.Settings.Default.Save();
+        }
+
+        void LoadPosition()
+        {
+            PropertyInfo prop = Properties.Settings.Default.GetType().GetProperty(_locationStorage);
+            if (prop == null)
+            {
+                return;
+            }
+            string str = prop.GetValue(Properties.Settings.Default) as string;
+            if (str == null)
+            {
+                return;
+            }
+            var params1 = str.Split(Delimiter);
+            if (params1.Length < 5)
+            {
+                return;
+            }
+            try
+            {
+                _wnd.Left = Double.Parse(params1[0], CultureInfo.InvariantCulture);
+                _wnd.Top = Double.Parse(params1[1], CultureInfo.InvariantCulture);
+                _wnd.Width = Double.Parse(params1[2], CultureInfo.InvariantCulture);
+                _wnd.Height = Double.Parse(params1[3], CultureInfo.InvariantCulture);
+                _wnd.WindowState = (WindowState)Enum.Parse(typeof(WindowState), params1[4]);
+                if (_resetSizeToContent)
+                {
+                    _wnd.SizeToContent = SizeToContent.Manual;
+                }
+            }
+            catch
+            {
+            }
+        }
+    }
+}

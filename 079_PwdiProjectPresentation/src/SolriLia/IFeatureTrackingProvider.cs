@@ -1,0 +1,7 @@
+namespace SolriLia
+{
+    public interface IFeatureTrackingProvider
+    {
+        void TrackFeatureUsage(string feature, string odmaid);
+    }
+}

@@ -1,0 +1,9 @@
+namespace Bentley.Deliverables.Common
+{
+    public enum DocumentLockedStatus
+    {
+        Unlocked,
+        FinalStatus,
+        OutForEditing
+    }
+}

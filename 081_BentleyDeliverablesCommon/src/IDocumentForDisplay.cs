@@ -1,0 +1,11 @@
+using System;
+
+namespace Bentley.Deliverables.Common
+{
+    interface IDocumentForDisplay
+    {
+        Guid Id { get; }
+
+        Guid ProjectId { get; }
+    }
+}

@@ -1,0 +1,78 @@
+using System.Runtime;
+
+namespace ProjectWise.Audit
+{
+	public enum AuditTrailActions
+	{
+		USER_LIST_REMOVE = 5004,
+		USER_LIST_ADD = 5003,
+		USER_LIST_MODIFY = 5002,
+		USER_LIST_CREATE = 5001,
+		GROUP_REMOVE = 4004,
+		GROUP_ADD = 4003,
+		GROUP_MODIFY = 4002,
+		GROUP_CREATE = 4001,
+		USER_CREATE = 3003,
+		USER_LOGOUT = 3002,
+		USER_LOGIN = 3001,
+		VLT_ACL_REMOVE = 8,
+		VLT_ACL_MODIFY = 7,
+		VLT_ACL_ASSIGN = 6,
+		VLT_STATE = 5,
+		VLT_DELETE = 4,
+		VLT_WFLOW = 3,
+		VLT_MODIFY = 2,
+		VLT_CREATE = 1,
+		DEFAULT = 0,
+		NONE = -1,
+		SET_REMOVE = 2003,
+		SET_ADD = 2002,
+		SET_CREATE = 2001,
+		DOC_UNPACK = 1033,
+		DOC_PACK = 1032,
+		DOC_REVIT = 1031,
+		DOC_ACL_REMOVE = 1030,
+		DOC_ACL_MODIFY = 1029,
+		DOC_ACL_ASSIGN = 1028,
+		DOC_IMPORT = 1027,
+		DOC_COMMENT = 1026,
+		DOC_SEND_TO = 1025,
+		DOC_DISTRIBUTE = 1024,
+		DOC_EXTRACT = 1023,
+		DOC_FREE = 1022,
+		DOC_EXPORT = 1021,
+		DOC_DELETE = 1020,
+		DOC_REDLINE = 1019,
+		DOC_SECUR = 1018,
+		DOC_COPY = 1017,
+		DOC_MOVE = 1016,
+		DOC_VERSION = 1015,
+		DOC_FINAL_R = 1014,
+		DOC_FINAL_S = 1013,
+		DOC_STATE = 1012,
+		DOC_GOUT = 1011,
+		DOC_CPOUT = 1010,
+		DOC_CHOUT = 1009,
+		DOC_VIEW = 1008,
+		DOC_CIN = 1007,
+		DOC_FILE_REP = 1006,
+		DOC_FILE_REM = 1005,
+		DOC_FILE_ADD = 1004,
+		DOC_ATTR = 1003,
+		DOC_MODIFY = 1002,
+		DOC_CREATE = 1001,
+		DOC_UNKNOWN = 1000
+	}
+
+	public enum AuditTrailType
+	{
+		UserList = 8,
+		State = 5,
+		Workflow = 4,
+		Document = 2,
+		Folder = 1,
+		Set = 3,
+		Group = 7,
+		User = 6
+	}
+}

@@ -1,0 +1,12 @@
+namespace ProjectWise
+{
+    public class FileExtension
+    {
+        private readonly Datasource ds;
+
+        internal FileExtension(Datasource datasource)
+        {
+            ds = datasource;
+        }
+    }
+} // namespace ProjectWise;

@@ -1,0 +1,11 @@
+using System;
+using System.Runtime;
+
+namespace ProjectWise.User
+{
+	public enum Type
+	{
+		Windows = 1,
+		Logical = 0
+	}
+}

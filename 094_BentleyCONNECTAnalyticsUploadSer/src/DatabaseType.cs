@@ -1,0 +1,12 @@
+namespace Bentley.CONNECT.Analytics.UploadServiceConfig.TransmittalsPlugin
+{
+    using Bentley.CONNECT.Analytics.UploadServiceConfigCommon;
+
+
+    public enum DatabaseType
+    {
+        None,
+        SqlServer,
+        Oracle
+    };
+}

@@ -1,0 +1,10 @@
+namespace CivilDataShortcut.Presentation
+{
+    
+    public enum PwDialogResult
+    {
+        OK,
+        Cancel,
+        FromDisk
+    };
+}

@@ -1,0 +1,8 @@
+namespace Bentley.REST.Yarc.Constants
+{
+	internal enum ChangeState
+	{
+		New,
+		Modified,
+	}
+}

@@ -1,0 +1,8 @@
+namespace Bentley.REST.Yarc.Interfaces.Builders
+{
+    public interface IUpdateBuilder<TRepoEntity> : IRepositoryOperationBuilder<TRepoEntity>
+		where TRepoEntity : IWsgRepositoryEntity, new()
+    {
+		IUpdateRelationshipBuilder<TRepoEntity> UpdateRelationships();
+	}
+}

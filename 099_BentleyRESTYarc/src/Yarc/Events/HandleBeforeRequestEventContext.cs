@@ -1,0 +1,9 @@
+using System.Net.Http;
+
+namespace Yarc.Events
+{
+    public class HandleBeforeRequestEventContext
+    {
+        public virtual HttpRequestMessage Request { get; set; }
+    }
+}

@@ -1,0 +1,11 @@
+using Bentley.Deliverables.Gateway;
+
+namespace Bentley.Deliverables.Gateway.Helpers
+{
+    public class EbDocumentModel : EbObjectModel
+    {
+        public string Revision { get; set; }
+        public string ApprovalStatus { get; set; }
+        public string State { get; set; }
+    }
+}

@@ -1,0 +1,6 @@
+namespace Bentley.Deliverables.Gateway.Helpers
+{
+    internal class HistoryStrings : Properties.Resources
+    {
+    }
+}

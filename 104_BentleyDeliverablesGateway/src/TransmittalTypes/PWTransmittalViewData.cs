@@ -1,0 +1,93 @@
+using System.Collections.Generic;
+using System.Linq;
+using BRIRIBEX.Model.Enum;
+using BTSTypes;
+using BTSTypes.Operation.GetIncomingPackage;
+using Bentley.Deliverables.Login;
+
+namespace Bentley.Deliverables.Gateway.TransmittalTypes {
+    public class PWTransmittalViewData {
+        public TransmittalPWAttribute[] Columns;
+
+        public static PWViewColumnDataType Convert(AttributeDataType dataType, out PWRFIAttributeRole role) {
+            role = PWRFIAttributeRole.Default;
+            switch (dataType) {
+                case AttributeDataType.BooleanType:
+                    return PWViewColumnDataType.Boolean;
+                case AttributeDataType.DateTimeType:
+                    return PWViewColumnDataType.DateTime;
+                case AttributeDataType.DecimalType:
+                    return PWViewColumnDataType.Decimal;
+                case AttributeDataType.IntegerType:
+                    return PWViewColumnDataType.Integer;
+                case AttributeDataType.StringType:
+                    return PWViewColumnDataType.String;
+                case AttributeDataType.BytesType:
+                    return PWViewColumnDataType.IntegerSizeInBytes;
+                case AttributeDataType.EbDocumentIdType:
+                    role = PWRFIAttributeRole.EBDocument;
+                    return PWViewColumnDataType.IdArray;
+                case AttributeDataType.EbLocationIdType:
+                    role = PWRFIAttributeRole.EBLocation;
+                    return PWViewColumnDataType.IdArray;
+                case AttributeDataType.EbProjectIdType:
+                    role = PWRFIAttributeRole.EBProject;
+                    return PWViewColumnDataType.IdArray;
+                case AttributeDataType.EbTagIdType:
+                    role = PWRFIAttributeRole.EBTag;
+                    return PWViewColumnDataType.IdArray;
+                default:
+                    return PWViewColumnDataType.String;
+            }
+        }
+
+        #region Collect View Data
+        public static PWTransmittalViewData CollectViewDataColumns(
+                IEnumerable<PackageItemAttributeTemplateInfo> attributeTemplates) {
+            return new PWTransmittalViewData {
+                    Columns = attributeTemplates
+                        .Select(TransmittalPWAttribute.CreateAttribute)
+                        .ToArray()
+                };
+        }
+        public static PWTransmittalViewData CollectViewDataColumns(
+                IEnumerable<BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo> attributeTemplates) {
+            return new PWTransmittalViewData {
+                    Columns = attributeTemplates
+                        .Select(TransmittalPWAttribute.CreateAttribute)
+                        .ToArray()
+                };
+        }
+        public static PWTransmittalViewData CollectViewDataColumns(
+                IEnumerable<OutgoingPackageItemAttributeTemplate> attributeTemplates) {
+            return new PWTransmittalViewData {
+                    Columns = attributeTemplates
+                        .Select(TransmittalPWAttribute.CreateAttribute)
+                        .ToArray()
+                };
+        }
+
+        #endregion
+    }
+
+    public class PWTrDocument : IGuidObject {
+        public System.Guid Id { get; set; }
+        public System.Guid PwItemId;
+        public System.Guid BindingId;
+        public string Name;
+        public System.Guid FileId;
+        public string FileName;
+        public string FileUri;
+        public long FileSize;
+        public int FolderId;
+        public PWTrDocType DocumentType;
+        public PWTrDocumentAttribute[] DisplayValues;
+        public bool IsMissing;
+        public bool IsRefMaster;
+        public bool IsForwarded;
+        public bool HasChanges;
+        public ChangedDocumentState ChangedState;
+
+        public int PwSequenceNo = -1;
+    }
+}

@@ -1,0 +1,9 @@
+using System;
+
+namespace BTSTypes
+{
+  public abstract class BtsEntity
+  {
+    public Guid Id { get; set; }
+  }
+}

@@ -1,0 +1,57 @@
+using System;
+using System.Linq.Expressions;
+using Newtonsoft.Json.Linq;
+using WSGSharp;
+
+namespace BTSTypes
+{
+    public abstract class CreateDeleteOwnedClass<T> where T : BtsEntity
+    {
+        protected readonly Client m_client;
+
+        protected CreateDeleteOwnedClass(Client client, string className)
+        {
+            m_client = client;
+            client.RegisterType(typeof(T), className);
+        }
+
+        protected T Create(string repositoryId, T input, Expression<Func<T, object>> propertyAccessExpression, string authenticationToken = null)
+        {
+            return m_client.Create(input, propertyAccessExpression, x => x, repositoryId, authenticationToken);
+        }
+
+        protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, string authenticationToken = null)
+        {
+            return m_client.Create(treeBuilder, x => x, repositoryId, authenticationToken);
+        }
+
+        protected T Create(string repositoryId, T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string authenticationToken = null)
+        {
+            return m_client.Create(input, inExpression, outExpression, repositoryId, authenticationToken);
+        }
+
+        protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, Expression<Func<T, object>> outExpression, string authenticationToken = null)
+        {
+            return m_client.Create(treeBuilder, outExpression, repositoryId, authenticationToken);
+        }
+
+        protected ICreateRequestMessage<T> CreateRequest(string repositoryId, IExpressionBuilder<T> treeBuilder)
+        {
+            return m_client.CreateRequest(treeBuilder, repositoryId);
+        }
+
+        protected ICreateRequestMessage<T> CreateRequest(string repositoryId, T input, Expression<Func<T, object>> inExpression)
+        {
+            return m_client.CreateRequest(input, inExpression, repositoryId);
+        }
+
+        protected ICreateRequestMessage<T> CreateRequest(string repositoryId, T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, bool ignoreNullValues = true)
+        {
+            return m_client.CreateRequest(input, inExpression, outExpression, repositoryId, ignoreNullValues);
+        }
+
+        public abstract void Delete(string repositoryId, Guid id, string authenticationToken = null);
+
+        public abstract IDeleteRequestMessage<T> DeleteRequest(string repositoryId, Guid id);
+    }
+}

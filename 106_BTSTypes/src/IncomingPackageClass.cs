@@ -1,0 +1,11 @@
+using WSGSharp;
+
+namespace BTSTypes
+{
+    public class IncomingPackageClass : GetUpdateClass<IncomingPackage>, IIncomingPackageClass
+    {
+        public IncomingPackageClass(Client client, string className) : base(client, className)
+        {
+        }
+    }
+}

@@ -1,0 +1,11 @@
+using WSGSharp;
+
+namespace BTSTypes
+{
+    public class IncomingPackageItemClass : GetClass<IncomingPackageItem>, IIncomingPackageItemClass
+    {
+        public IncomingPackageItemClass(Client client, string className) : base(client, className)
+        {
+        }
+    }
+}

@@ -1,0 +1,12 @@
+using WSGSharp;
+
+namespace BTSTypes
+{
+    public class IncomingPackageItemResponseAdditionalReviewFileClass : GetClass<IncomingPackageItemResponseAdditionalReviewFile>,
+        IIncomingPackageItemResponseAdditionalReviewFileClass
+    {
+        public IncomingPackageItemResponseAdditionalReviewFileClass(Client client, string className) : base(client, className)
+        {
+        }
+    }
+}

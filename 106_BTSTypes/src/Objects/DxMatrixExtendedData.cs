@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace BTSTypes.Objects
+{
+    public class DxMatrixExtendedData
+    {
+        public ICollection<string> Attributes { get; set; }
+    }
+}

@@ -1,0 +1,11 @@
+using BRIRIBEX.Model.Enum;
+
+namespace BTSTypes.Objects
+{
+    public class StorageFolder
+    {
+        public PackageType PackageType { get; set; }
+        public string Path { get; set; }
+        public StorageFolderNameMacro NameMacro { get; set; }
+    }
+}

@@ -1,0 +1,10 @@
+using WSGSharp;
+
+namespace BTSTypes
+{
+    public class ProjectPurposeResponse : PurposeResponse
+    {
+        [RelatedClass("PckgPrpTmpl_Resps", "PckgPurpTmpl", Direction.Backward)]
+        public ProjectPurpose? Purpose { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace Bentley.ProjectWise.ConnectIntegration {
+    /// <summary>
+    /// A view-related object (e.g. a view-model type).
+    /// </summary>
+    interface IViewModel
+    {
+    }
+}

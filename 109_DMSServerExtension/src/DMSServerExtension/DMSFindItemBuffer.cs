@@ -1,0 +1,183 @@
+using System;
+using Bentley.ECSystem.Extensibility;
+using System.Threading;
+
+namespace DMSServerExtension
+    {
+
+    [ECExtension]
+    public unsafe class DmsFindItemBuffer : IDmsBuffer, IDisposable
+        {
+        #region private data members
+
+        private ulong                  m_dmsH;
+        private _FINDDOC_RESULTS      *m_hResults;
+        private _ItemPropertyReference   *m_resultColumns;
+        private uint                       m_resultColumnCount;    
+        private WrappedFindItemsData     *m_findItemsData;
+        private ValueType[]                   m_propToColumn;
+        private uint                      m_propCount;
+        private bool                      m_disposed;
+        private bool                      m_initialized;
+
+
+        #endregion
+        #region Constructor/Destructor
+
+        public DmsFindItemBuffer ( ulong dmsH, WrappedFindItemsData* findItemsData)
+            {            
+            m_findItemsData = (WrappedFindItemsData *)null;
+            m_hResults = (_FINDDOC_RESULTS *)null;
+            m_resultColumns = (_ItemPropertyReference *)null;
+            m_resultColumnCount = 0u;
+
+            if (! ((WrappedFindItemsData *)null == findItemsData))
+                {                         
+                    m_findItemsData = findItemsData;
+                    Interlocked.Increment( ref *(int*)findItemsData );
+                    m_hResults = findItemsData->hResults;
+                    m_resultColumns = findItemsData->resultColumns;
+                    m_resultColumnCount = ( uint)findItemsData->uiResultColumnCount;                    
+
+                }
+
+            m_dmsH = dmsH;
+            m_disposed = false;
+            m_propToColumn = (ValueType[])null;
+            m_propCount = 0u;
+            }
+
+        public virtual _DMSBUFFER* GetBuffer()
+            {
+            return ( _DMSBUFFER*)null;
+            }
+
+
+        public virtual uint GetCount()
+            {
+            _FINDDOC_RESULTS *findResults = m_hResults;
+            if ( !( findResults == ( _FINDDOC_RESULTS *)null ) )
+                {
+                return findResults->ulCount;
+                }
+            return 0u;
+            }
+
+        public _FINDDOC_RESULTS* GetResultBuffer()
+            {
+            return m_hResults;
+            }
+
+        public _ItemPropertyReference* GetResultColumns()
+            {
+            return m_resultColumns;
+            }
+
+        public uint GetResultColumnCount()
+            {
+            return m_resultColumnCount;
+            }
+
+        protected void initialize()
+            {
+            if ( !m_initialized )
+                {
+                if ( !( m_hResults == ( _FINDDOC_RESULTS *)null ) )
+                    {
+                    _ItemPropertyReference *properties = m_resultColumns;
+                    if ( !( properties == ( _ItemPropertyReference *)null ) )
+                        {
+                        uint i = 0u;
+                        if ( 0u < m_resultColumnCount )
+                            {
+                            byte *propsPtr = ( byte *)properties + 8;
+                            do
+                                {
+                                uint property_1 = (uint)*(int*)propsPtr;
+                                if ( m_propCount <= property_1 )
+                                    {
+                                    m_propCount = property_1 + 1u;
+                                    }
+                                ++i;
+                                propsPtr += 16;
+                                }
+                            while ( i < m_resultColumnCount );
+                            }
+                        ValueType[] propToColumn = new ValueType[m_propCount];
+                        m_propToColumn = propToColumn;
+                        int property = 0;
+                        if ( 0 < propToColumn.Length )
+                            {
+                            do
+                                {
+                                m_propToColumn[property] = ((System.ValueType)( -1 ));
+                                ++property;
+                                }
+                            while ( property < m_propToColumn.Length );
+                            }
+                        uint column = 0u;
+                        if ( 0u < m_resultColumnCount )
+                            {
+                            byte *propsPtr = ( byte *)m_resultColumns + 8;
+                            do
+                                {
+                                m_propToColumn[*(int*)propsPtr] = ((System.ValueType)( System.Convert.ToInt32( column )));
+                                ++column;
+                                propsPtr += 16;
+                                }
+                            while ( column < m_resultColumnCount );
+                            }
+                        m_initialized = true;
+                        }
+                    }
+                }
+            }
+        #endregion
+
+        #region IDisposable Implementation
+
+        void DisposeObject ( )
+            {
+            if ( false==m_disposed )
+                {
+                WrappedFindItemsData* findItemsData = m_findItemsData;
+                if ( !( findItemsData == ( WrappedFindItemsData *)null ) )
+                    {
+                    WrappedFindItemsData* p = ( WrappedFindItemsData *)findItemsData;
+                    int result = 
+                    Interlocked.Decrement( ref *(int *)p );
+                    if ( 0 == result && !( p == ( WrappedFindItemsData *)null) )                         
+                        {
+                            WrappedFindItemsData.Destroy(p);
+                            new_delete.operator_delete(p);
+                        }
+                    m_findItemsData = ( WrappedFindItemsData *)null;
+                    }
+                m_hResults = ( _FINDDOC_RESULTS *)null;
+                m_resultColumns = ( _ItemPropertyReference *)null;
+                GC.SuppressFinalize( this );
+                m_disposed = true;
+                }
+
+            }
+
+
+        protected virtual void Dispose(bool disposing)
+            {
+            DisposeObject();
+            }
+
+        #region IDisposable Members
+
+        public void Dispose()
+            {
+             Dispose(true);
+            GC.SuppressFinalize( this );        
+            }
+
+        #endregion
+
+        #endregion
+        }
+
+    }

@@ -1,0 +1,34 @@
+using System;
+using Bentley.ECObjects.Instance;
+using Bentley.ECObjects.Xml;
+using Bentley.ECSystem;
+using Bentley.ECSystem.Configuration;
+using Bentley.ECOM.ProjectWiseProvider;
+using Bentley.EC.Persistence;
+using Bentley.EC.Persistence.SQL;
+using Bentley.EC.Persistence.Query;
+using Bentley.EC.Persistence.Exceptions;
+using Bentley.EC.Persistence.Operations;
+using DmsUtility;
+using Bentley.PW.PWOperationContext;
+
+
+namespace DMSServerExtension
+{
+  /// <summary>
+  /// Provides operation executor instances for specific class handler objects
+  /// </summary>
+  public class OperationExecutorFactory<HandlerClass>
+    : IOperationsExecutorClassFactory
+     where HandlerClass : IOperationsExecutor
+  {
+    #region IOperationsExecutorClassFactory Members
+
+    public virtual IOperationsExecutor Create ( ExecutionData executionData )
+    {
+      return (IOperationsExecutor) Activator.CreateInstance ( typeof ( HandlerClass ), executionData );
+    }
+
+    #endregion
+  }  
+}

@@ -1,0 +1,10 @@
+namespace ODMAManagedArx.MgdUtils
+{
+    public static class ExtensionMethods
+    {
+        public static int LOWORD(this int number)
+        {
+            return number & 0xFFFF; // Return first 16 bits
+        }
+    }
+}

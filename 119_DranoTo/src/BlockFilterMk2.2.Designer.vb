@@ -1,0 +1,50 @@
+Partial Class BlockFilterMk2
+    Inherits System.Windows.Forms.UserControl
+
+    Friend WithEvents ExplorerBarMain As DevComponents.DotNetBar.ExplorerBar
+    Friend WithEvents ExplorerBarGroupItemFileNameFilter As DevComponents.DotNetBar.ExplorerBarGroupItem
+    Friend WithEvents ExplorerBarGroupItemAppFilter As DevComponents.DotNetBar.ExplorerBarGroupItem
+    Friend WithEvents ExplorerBarGroupItemNestingFilter As DevComponents.DotNetBar.ExplorerBarGroupItem
+    Friend WithEvents ExplorerBarGroupItemRelations As DevComponents.DotNetBar.ExplorerBarGroupItem
+    Friend WithEvents ExplorerBarGroupItemBlockFilter As DevComponents.DotNetBar.ExplorerBarGroupItem
+    Friend WithEvents NameFilter_ButtonsContainer As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents NameFilter_HideButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents NameFilter_ShowButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents AppFilter_ComboBox As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents AppFilter_ButtonsContainer As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents AppFilter_HideButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents AppFilter_ShowButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents DepthFilter_Container As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents Depth_ControlContainer As DevComponents.DotNetBar.ControlContainerItem
+    Friend WithEvents DepthFilter_ApplyButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents DepthFilter_ShowAllButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents DepthFilter_NumericUpDown As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Relations_Container As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents Relations_ApplyButton As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents Relations_ControlContainer As DevComponents.DotNetBar.ControlContainerItem
+    Friend WithEvents BlockFilter_TabControl As DevComponents.DotNetBar.TabControl
+    Friend WithEvents BlockFilter_BlocksTabControlPanel As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
+    Friend WithEvents BlockFilter_Blocks_ShowAllButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Blocks_HideAllButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Blocks_InvertVisibleButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents BlockFilter_Blocks_ShowHighlightedButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Blocks_HideHighlightedButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents BlockFilter_Blocks_AdvSearchButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_BlocksTabItem As DevComponents.DotNetBar.TabItem
+    Friend WithEvents BlockFilter_CircularTabControlPanel As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents ToolStrip3 As System.Windows.Forms.ToolStrip
+    Friend WithEvents BlockFilter_Circle_ShowAllButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Circle_HideAllButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Circle_ShowHighlightedButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_Circle_HideHighlightedButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents BlockFilter_CircularTabItem As DevComponents.DotNetBar.TabItem
+    Friend WithEvents BlockFilter_AssociatedTabControlPanel As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents BlockFilter_Associated_Panel As System.Windows.Forms.Panel
+    Friend WithEvents BlockFilter_Associated_DepthApplyButton As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents BlockFilter_Associated_DepthLabel As System.Windows.Forms.Label
+    Friend WithEvents BlockFilter_Associated_SelectAllCheckBox As System.Windows.Forms.CheckBox
+    Friend WithEvents BlockFilter_Associated_DepthUpDownControl As System.Windows.Forms.NumericUpDown
+End Class

@@ -1,0 +1,6 @@
+namespace ConnectIntegration.Ui.ProjectPropertiesPage
+    {
+    internal class AssociationDetailsViewModel
+        {
+        } 
+    }

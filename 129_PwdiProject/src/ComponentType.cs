@@ -1,0 +1,7 @@
+namespace PwdiProject {
+	public class ComponentType : NamedWithAttachments {
+		public ComponentType () {
+			Attachments = new global::System.Collections.Generic.List<Attachment> ();
+		}
+	}
+}

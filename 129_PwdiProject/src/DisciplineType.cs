@@ -1,0 +1,14 @@
+using System.ComponentModel.DataAnnotations;
+
+namespace PwdiProject
+{
+    public enum DisciplineType
+    {
+        Undefined,
+        Architecture,
+        Structure,
+        Mechanical,
+        Electrical,
+        Other,
+    }
+}

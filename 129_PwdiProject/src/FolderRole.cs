@@ -1,0 +1,17 @@
+using System.ComponentModel.DataAnnotations;
+
+namespace PwdiProject
+{
+    public enum FolderRole
+    {
+        Undefined,
+        WorkingFolder,
+        PublishFolder,
+        StandardsFolder,
+        BackupFolder,
+        ExternalContent,
+        ETransmitFolder,
+        FamilyPublishFolder,
+        FamilySourceFolder,
+    }
+}

@@ -1,0 +1,7 @@
+namespace PwdiProject
+{
+    public interface IAssetItem
+    {
+        Asset ParentAsset { get; set; }
+    }
+}

@@ -1,0 +1,9 @@
+namespace PwdiProject
+{
+    public interface ILinkedItem
+    {
+        string LinkedPath { get; }
+        bool IsPwMapped { get; }
+        bool IsProjectShareMapped { get; }
+    }
+}

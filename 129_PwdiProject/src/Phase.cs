@@ -1,0 +1,14 @@
+using System.ComponentModel.DataAnnotations;
+
+
+namespace PwdiProject
+{
+    public enum Phase
+    {
+        Undefined,
+        WorkInProgress,
+        Shared,
+        Published,
+        Archive,
+    }
+}

@@ -1,0 +1,10 @@
+using System.Collections.Generic;
+
+namespace ProjectPlugin.IntegratedCmdHandlers
+{
+    class ViewParameters : Dictionary<string, Dictionary<string, string>>
+    {
+
+    }
+
+}

@@ -1,0 +1,12 @@
+namespace ProjectPlugin.Utils
+{
+    public enum OpenResult
+    {
+        Undefined,
+        IntegrationIsDisabled,
+        CannotResolveDocument,
+        ConnectedToOtherDatasource,
+        Ok,
+        Fail,
+    }
+}
