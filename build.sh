@@ -1,0 +1,10 @@
+#!/bin/bash
+# Builds the native stand-ins and every project, then runs every test (under Xvfb, for the Windows Forms parts).
+set -eo pipefail
+cd "$(dirname "$0")"
+cmake -S stubs/native -B build/native >/dev/null && cmake --build build/native >/dev/null
+export LD_LIBRARY_PATH="$PWD/build/native${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" MONO_IOMAP=all
+dotnet build Enterprise.sln -v q -nologo -clp:ErrorsOnly
+xvfb-run -a dotnet test Enterprise.sln --no-build -nologo 2>&1 | tee build/test.log
+awk '/^(Passed|Failed)!/ { for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
+     END { printf "tests: %d passed, %d failed\n", p, f; exit (f > 0) }' build/test.log
