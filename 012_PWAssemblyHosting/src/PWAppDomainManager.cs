@@ -109,7 +109,7 @@ namespace PWAssemblyHosting
         }
 
 
-        public void Invoke(string domainId, string proxyId, string method, object[] parameters)
+        public void Invoke(string domainId, string proxyId, string method, params object[] parameters)
         {
             CallContext.LogicalSetData("proxyId", proxyId);
             CallContext.LogicalSetData("Parameters", parameters);
@@ -127,7 +127,7 @@ namespace PWAssemblyHosting
 
         }
 
-        public T Invoke<T>(string domainId, string proxyId, string method, object[] parameters)
+        public T Invoke<T>(string domainId, string proxyId, string method, params object[] parameters)
         {
             CallContext.LogicalSetData("proxyId", proxyId);
             CallContext.LogicalSetData("Parameters", parameters);

@@ -28,10 +28,10 @@ namespace WelriLia
                 {
                     try
                     {
-                        var location = Path.GetDirectoryName(_assembly.GetName().CodeBase);
+                        var location = Path.GetDirectoryName(new Uri(_assembly.GetName().CodeBase).LocalPath);
                         var name = _assembly.GetName().Name;
                         string fullName;
-                        fullName = string.Format(CultureInfo.InvariantCulture, "{0}\\{2}\\{1}.resources.dll", location, name, _cultureInfo.Name);
+                        fullName = Path.Combine(location, _cultureInfo.Name, name + ".resources.dll");
                         var uri = new Uri(fullName);
                         fullName = uri.LocalPath;
                         var fileInfo = new FileInfo(fullName);

@@ -13,7 +13,7 @@ namespace ProjectStorageAPI
 {
     public class ProjectStorageClient
     {
-        private const string baseUrl = "https://localhost:44303/";
+        private static string baseUrl => Environment.GetEnvironmentVariable("PROJECT_STORAGE_URL") ?? "https://localhost:44303/";
 
         private readonly ISession _session;
 
