@@ -46,7 +46,7 @@ namespace BRIRIBEX.Model.Enum
                 throw new ArgumentException(
                     "Format is not valid. Should be two parts splitted by '--'. Current value: " + value);
 
-            var containerType = (XfdfContainerType) Enum.Parse(typeof(XfdfContainerType), idParts[0]);
+            var containerType = (XfdfContainerType) System.Enum.Parse(typeof(XfdfContainerType), idParts[0]);
             if (!Guid.TryParse(idParts[1], out var containerId))
                 throw new ArgumentOutOfRangeException(nameof(value));
 

@@ -4,6 +4,8 @@ namespace BRIRIBEX.Model.Enum
     {
         NotSet = 0,
         Transmittal = 1,
-        Submittal = 2
+        Submittal = 2,
+        ProjectCorrespondence = 3,
+        PackagesList = 4
     }
 }

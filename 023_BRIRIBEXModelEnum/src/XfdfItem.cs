@@ -44,7 +44,7 @@ namespace BRIRIBEX.Model.Enum
                 throw new ArgumentException(
                     "Format is not valid. Should be two parts splitted by '--'. Current value: " + value);
 
-            var itemType = (XfdfItemType) Enum.Parse(typeof(XfdfItemType), idParts[0]);
+            var itemType = (XfdfItemType) System.Enum.Parse(typeof(XfdfItemType), idParts[0]);
             if (!Guid.TryParse(idParts[1], out var itemId))
                 throw new ArgumentOutOfRangeException(nameof(value));
 

@@ -4,6 +4,8 @@ namespace BRIRIBEX.Model.Enum
     {
         NotSet = 0,
         IncomingPackageItem = 1,
-        OutgoingPackageItem = 2
+        OutgoingPackageItem = 2,
+        Packages = 3,
+        Common = 4
     }
 }

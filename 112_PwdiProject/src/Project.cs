@@ -26,7 +26,7 @@ namespace PwdiProject
         internal List<ProjectFolder> _Folders;
         internal List<Component> _Components;
         internal List<ComponentType> _ComponentTypes;
-        internal List<Component.System> _Systems;
+        internal List<System> _Systems;
         internal List<ProjectItem> _ItemsFlat;
         string _loadedVersion;
 
@@ -51,7 +51,7 @@ namespace PwdiProject
             this._Folders = new List<ProjectFolder>();
             this._Components = new List<Component>();
             this._ComponentTypes = new List<ComponentType>();
-            this._Systems = new List<Component.System>();
+            this._Systems = new List<System>();
             this._Mappings = new List<Mapping>();
             this._ItemsFlat = new List<ProjectItem>();
             this._ProjectAttributesSources = new List<ProjectAttributesSource>();
@@ -80,7 +80,7 @@ namespace PwdiProject
         [Browsable(false)]
         public IEnumerable<ComponentType> ComponentTypes { get { return this._ComponentTypes; } }
         [Browsable(false)]
-        public IEnumerable<Component.System> Systems { get { return this._Systems; } }
+        public IEnumerable<System> Systems { get { return this._Systems; } }
         [Browsable(false)]
         public IEnumerable<ProjectItem> ItemsFlat { get { return this._ItemsFlat; } }
 
@@ -129,7 +129,7 @@ namespace PwdiProject
         public void Add(Level l) { _Levels.Add(l); }
         public void Add(Component c) { this._Components.Add(c); }
         public void Add(ComponentType c) { this._ComponentTypes.Add(c); }
-        public void Add(Component.System s) { this._Systems.Add(s); }
+        public void Add(System s) { this._Systems.Add(s); }
         public void Add(ProjectItem itm) { itm.ModelId = GetNextModelId(); _ItemsFlat.Add(itm); }
         public void Add(ProjectAttributesSource pas) { _ProjectAttributesSources.Add(pas); }
 
@@ -142,7 +142,7 @@ namespace PwdiProject
         public void Remove(Level l) { _Levels.Remove(l); }
         public void Remove(Component c) { this._Components.Remove(c); }
         public void Remove(ComponentType c) { this._ComponentTypes.Remove(c); }
-        public void Remove(Component.System s) { this._Systems.Remove(s); }
+        public void Remove(System s) { this._Systems.Remove(s); }
         public void Remove(ProjectItem itm) { _ItemsFlat.Remove(itm); }
         public void Remove(ProjectAttributesSource pas) { this._ProjectAttributesSources.Remove(pas); }
 
@@ -381,7 +381,7 @@ namespace PwdiProject
                                 }
                             case "Systems":
                                 {
-                                    var s = SerialisationUtils.GetObject<Component.System>(stream);
+                                    var s = SerialisationUtils.GetObject<System>(stream);
                                     this._Systems.Add(s);
                                     objects.Add(s.Id, s);
                                     break;

@@ -229,13 +229,13 @@ namespace PwdiProject
             base.FromXmlElement(element);
             ItemTags = element.Attributes["Tags"].Value.Split(TagSeparator).ToList();
             var categoryAttr = element.Attributes["Category"];
-            Discipline = (DisciplineType)(categoryAttr != null ? Int32.Parse(categoryAttr.Value) : (int)DisciplineType.UNKNOWN);
+            Discipline = (DisciplineType)(categoryAttr != null ? Int32.Parse(categoryAttr.Value) : (int)DisciplineType.Undefined);
             var stageAttr = element.Attributes["Phase"];
-            Phase = (Phase)(stageAttr != null ? Int32.Parse(stageAttr.Value) : (int)Phase.PHASE_UNKNOWN);
+            Phase = (Phase)(stageAttr != null ? Int32.Parse(stageAttr.Value) : (int)Phase.Undefined);
             var typeAttr = element.Attributes["InformationType"];
-            Type = (InformationType)(typeAttr != null ? Int32.Parse(typeAttr.Value) : (int)InformationType.UNKNOWN);
+            Type = (InformationType)(typeAttr != null ? Int32.Parse(typeAttr.Value) : (int)InformationType.Undefined);
             var suitabilityAttr = element.Attributes["Suitability"];
-            Suitability = (Suitability)(suitabilityAttr != null ? Int32.Parse(suitabilityAttr.Value) : (int)Suitability.UNKNOWN);
+            Suitability = (Suitability)(suitabilityAttr != null ? Int32.Parse(suitabilityAttr.Value) : (int)Suitability.Undefined);
             var modelIdAttr = element.Attributes["ModelId"];
             ModelId = modelIdAttr != null ? Int32.Parse(modelIdAttr.Value) : 0;
             Document = SerialisationUtils.GetObject<RepositoryObjectRef>(element, "ItemDocument");

@@ -5,7 +5,6 @@ using System.IO;
 using System.IO.Packaging;
 using System.Linq;
 using System.ComponentModel.DataAnnotations;
-using BriroNo.Resources;
 
 namespace PwdiProject
 {

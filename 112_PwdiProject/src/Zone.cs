@@ -3,7 +3,6 @@ using System.Xml;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.ComponentModel.DataAnnotations;
-using BriroNo.Resources;
 
 namespace PwdiProject
 {

@@ -63,6 +63,9 @@ namespace IssuesProvider
 			}
 		}
 
+		// The service-discovery address; the setting IRS_BUDDI_URL (environment) points it elsewhere.
+		private static string BuddiUrl => Environment.GetEnvironmentVariable("IRS_BUDDI_URL") ?? "https://buddi.example";
+
 		private static Task<Uri> GetUriByBuddi(string buddiRequest)
 		{
 			return Task.Factory.StartNew<Uri>(() =>
@@ -112,8 +115,8 @@ namespace IssuesProvider
 		/// <param name="provider">Host impliment inteface of session provider</param>
 		public static void Initialise(int? buddyCode, IClientServices provider)
 		{
-			ServiceUrl = GetUriByBuddi($"https://buddi.example/WebService/GetUrl?url=Forms.WSGService&region={(buddyCode.HasValue ? buddyCode.ToString() : "")}");
-			ImsUrl = GetUriByBuddi($"https://buddi.example/webservice/getUrl?url=1351&region={(buddyCode.HasValue ? buddyCode.ToString() : "")}");
+			ServiceUrl = GetUriByBuddi($"{BuddiUrl}/WebService/GetUrl?url=Forms.WSGService&region={(buddyCode.HasValue ? buddyCode.ToString() : "")}");
+			ImsUrl = GetUriByBuddi($"{BuddiUrl}/webservice/getUrl?url=1351&region={(buddyCode.HasValue ? buddyCode.ToString() : "")}");
 			_sessionProvider = provider;
 			_sessionProvider.SignInStatusChanged += (o, e) => _token = null;
 		}

@@ -1,0 +1,14 @@
+// Stand-in for WPF's PresentationFramework (added for 114 IssuesProvider's tests): System.Windows.Application, which
+// the issue service client keeps as its UI application (Current, or a new one that becomes Current).
+namespace System.Windows
+{
+    public class Application
+    {
+        public Application()
+        {
+            Current = this;
+        }
+
+        public static Application Current { get; private set; }
+    }
+}
