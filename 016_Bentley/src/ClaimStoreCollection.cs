@@ -1,3 +1,4 @@
+using Bentley.ProjectWise.IdentityProviderRelyingParty.ClObjWrappers;
 using Bentley.ProjectWise.IdentityProviderRelyingParty.Core;
 
 namespace Bentley
@@ -5,7 +6,7 @@ namespace Bentley
     /// <summary>
     /// The ClaimStoreCollection class.
     /// </summary>
-    public class ClaimStoreCollection : IClaimStoreCollection
+    public partial class ClaimStoreCollection : IClaimStoreCollection
     {
         /// <summary>
         /// The claimsIdentityList.

@@ -1,3 +1,4 @@
+using Bentley.ProjectWise.IdentityProviderRelyingParty.ClObjWrappers;
 using Bentley.ProjectWise.IdentityProviderRelyingParty.Core;
 using System.Security.Claims;
 
@@ -6,7 +7,7 @@ namespace Bentley
     /// <summary>
     /// ClaimsIdentityBuilder class file.
     /// </summary>
-    public class ClaimsIdentityBuilder : IClaimsIdentityBuilder
+    public partial class ClaimsIdentityBuilder : IClaimsIdentityBuilder
     {
         /// <summary>
         /// The claimsIdentityFactory.

@@ -1,6 +1,7 @@
 using System.Net.NetworkInformation;
 using System.Security.Claims;
 using System.Security.Principal;
+using Bentley.ProjectWise.IdentityProviderRelyingParty.ClObjWrappers;
 
 namespace Bentley
 {
@@ -12,6 +13,6 @@ namespace Bentley
         /// <param name="securityToken">ProjectWise Security token</param>
         /// <param name="claimsIdentity">Where the claims will be stored.</param>
         /// <returns>Whether the validation succeeded or not.</returns>
-        bool ValidateSecurityToken(string securityToken, IClaimsIdentity claimsIdentity);
+        unsafe bool ValidateSecurityToken(string securityToken, IClaimsIdentity* claimsIdentity);
     }
 }

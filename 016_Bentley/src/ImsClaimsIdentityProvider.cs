@@ -1,11 +1,12 @@
 using System.Security.Claims;
+using Bentley.ProjectWise.IdentityProviderRelyingParty.ClObjWrappers;
 using Bentley.ProjectWise.IdentityProviderRelyingParty.Core;
 
 namespace Bentley
 {
-    public class ImsClaimsIdentityProvider : IClaimsIdentityProvider
+    public class ImsClaimsIdentityProvider : IClaimsIdentityProvider, IClaimsIdentityProviderType
     {
-        public bool ValidateSecurityToken(string securityToken, IClaimsIdentity claimsIdentity)
+        public unsafe bool ValidateSecurityToken(string securityToken, IClaimsIdentity* claimsIdentity)
         {
             return new ImsBasedClaimsIdentityProvider().ValidateSecurityToken(securityToken, new ClaimStore(claimsIdentity, false));
         }

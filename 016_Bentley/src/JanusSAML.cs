@@ -166,7 +166,7 @@ namespace Bentley
                         {
                             continue;
                         }
-                        if (!Module1.sq(cached.m_alternativeEndpoints, alterantiveEndpoints))
+                        if (!Module1.AreEndpointsEqual(cached.m_alternativeEndpoints, alterantiveEndpoints))
                         {
                             continue;
                         }
@@ -329,6 +329,11 @@ namespace Bentley
     {
         public IMSSearchUrl()
         {
+        }
+
+        protected override string Fetch()
+        {
+            return Global.BuddiClient.GetUrl("IMS.SearchService.URL", Module1.GetBuddiRegionCode());
         }
     }
     #endregion

@@ -66,4 +66,20 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
         [DataMember(Name = "url")]
         public string Url { get; set; }
     }
+
+    [DataContract]
+    public class BuddiApiInput
+    {
+        /// <summary>
+        /// Gets or sets the name of the input (a query parameter of the request).
+        /// </summary>
+        [DataMember(Name = "name")]
+        public string Name { get; set; }
+
+        /// <summary>
+        /// Gets or sets the value of the input.
+        /// </summary>
+        [DataMember(Name = "value")]
+        public string Value { get; set; }
+    }
 }

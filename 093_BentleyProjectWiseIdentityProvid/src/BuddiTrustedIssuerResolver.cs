@@ -11,7 +11,6 @@ using System.Security.Cryptography.X509Certificates;
 using System.Security.Policy;
 using System.ServiceModel.Security;
 using Bentley.ProjectWise.Logging.Managed;
-using Bentley.ProjectWise.Logging.Managed.Utils;
 
 namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 {

@@ -1,4 +1,3 @@
-using System.IdentityModel.Claims;
 
 namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 {

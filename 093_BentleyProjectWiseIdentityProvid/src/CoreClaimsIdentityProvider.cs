@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IdentityModel;
 using System.IdentityModel.Configuration;
 using System.IdentityModel.Tokens;
 using System.IO;

@@ -1,5 +1,4 @@
 using System.IdentityModel.Tokens;
-using Bentley.ProjectWise.IdentityProvider.Core;
 
 namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 {

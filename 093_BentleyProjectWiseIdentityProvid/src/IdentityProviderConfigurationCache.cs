@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Linq;
 using Bentley.ProjectWise.Logging.Managed;
-using Bentley.ProjectWise.Logging.Managed.Utils;
 using System.Security.Cryptography;
 
 namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core

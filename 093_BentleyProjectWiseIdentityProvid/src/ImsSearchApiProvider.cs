@@ -177,7 +177,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
             List<UserGroup> groups = new List<UserGroup>();
             try
             {
-                string imsSearchApiWithTokenUrl = string.Format("{0}token/IMS/User/select?wt=json&indent=true", imsSearchApiUrl);
+                string imsSearchApiWithTokenUrl = string.Format("{0}token/IMS/User/select?wt=json&indent=true", imsSearchApiUrl.EndsWith("/") ? imsSearchApiUrl : imsSearchApiUrl + "/");
                 SearchApiJsonResponse searchApiResponse = DeserializeResponse(GetResponseStream(imsSearchApiWithTokenUrl, authenticationToken, timeout));
                 if (searchApiResponse == null)
                 {

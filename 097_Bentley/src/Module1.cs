@@ -6,68 +6,68 @@ using System.Runtime.CompilerServices;
 
 internal unsafe class Module1
 {
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "CreateLogger2", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern Bentley.ProjectWise.Logging.ILogger* CreateLogger2(char* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "GetLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern Bentley.ProjectWise.Logging.ILogger* GetLogger(char* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "DestroyUncachedLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int ReleaseLogger(Bentley.ProjectWise.Logging.ILogger* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ReleaseLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int ReferenceLogger(Bentley.ProjectWise.Logging.ILogger* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ActivateCustomProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int ProviderRefCount(Bentley.ProjectWise.Logging.ILogProvider* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ActivateProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int ConfigureProvider(Bentley.ProjectWise.Logging.LoggingProviderType A_0, uint A_1);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "LoggerExists", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int LoggerExists(char* A_0);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "DeactivateProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int GetLastStatus();
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "IsInitialized", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   [return: MarshalAs(UnmanagedType.U1)]
   internal static extern bool IsInitialized();
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "CompareNames", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int CompareNames(char* A_0, char* A_1);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "CopyNameBounded", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int CopyNameBounded(char* A_0, char* A_1, uint A_2);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "SetLoggerSeverity", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern int SetLoggerSeverity(char* A_0, Bentley.ProjectWise.Logging.SEVERITY A_1);
 
-  [DllImport("", EntryPoint = "", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+  [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "SetMaxMessageSize", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
   internal static extern uint ConvertWin32Error(uint A_0);

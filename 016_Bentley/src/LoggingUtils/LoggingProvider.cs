@@ -1,5 +1,5 @@
 using Bentley.ProjectWise.Logging;
-using Bentley.ProjectWise.Utils.LogUtils;
+using static Bentley.ProjectWise.Utils.LogUtils;
 
 namespace LoggingUtils
 {
@@ -9,7 +9,7 @@ namespace LoggingUtils
     /// .NET Hybrid ILoggingProvider implementation, that logs to ProjectWise DMS location.
     /// </para>
     /// </summary>
-    internal class LoggingProvider : ILoggingProvider
+    internal partial class LoggingProvider : ILoggingProvider
     {
         private static SEVERITY ConvertToSEVERITY(MessageSeverity severity)
         {

@@ -22,7 +22,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Fatal, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_FATAL, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -37,7 +37,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Fatal, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_FATAL, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -53,7 +53,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Error, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_ERROR, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -68,7 +68,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Error, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_ERROR, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -84,7 +84,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Warning, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_WARNING, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -99,7 +99,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Warning, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_WARNING, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -115,7 +115,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Info, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_INFO, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -130,7 +130,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Info, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_INFO, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -146,7 +146,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Debug, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_DEBUG, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -161,7 +161,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Debug, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_DEBUG, MakeContextMessage(callerType, callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -177,7 +177,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Trace, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_TRACE, MakeContextMessage(typeof(TCaller), callerMemberName, callerLineNumber, message));
         }
 
         /// <summary>
@@ -192,7 +192,7 @@ namespace Bentley.ProjectWise.Logging.Managed
             [System.Runtime.CompilerServices.CallerMemberName] string callerMemberName = null,
             [System.Runtime.CompilerServices.CallerLineNumber] int callerLineNumber = 0)
         {
-            Message(loggerName, SEVERITY.SEVERITY_Trace, MakeContextMessage(callerType,callerMemberName, callerLineNumber, message));
+            Message(loggerName, SEVERITY.LOG_TRACE, MakeContextMessage(callerType,callerMemberName, callerLineNumber, message));
         }
     }
 }

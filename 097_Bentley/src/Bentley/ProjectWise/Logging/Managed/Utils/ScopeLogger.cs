@@ -127,6 +127,14 @@ namespace Bentley.ProjectWise.Logging.Managed.Utils
             Log.Message(LoggerName, SEVERITY.LOG_TRACE, message);
         }
 
+        /// <summary>
+        /// Class constructor for a caller given by its type and member name.
+        /// </summary>
+        public ScopeLoggerBase(Type callerType, string callerMemberName, int callerLineNumber)
+            : this(callerType + "." + (callerMemberName ?? "<unspecified>"), callerLineNumber)
+        {
+        }
+
         protected virtual void Dispose(bool disposing)
         {
             if (disposing)

@@ -1,0 +1,72 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Bentley.ProjectWise.Logging.Managed;
+using Bentley.ProjectWise.IdentityProviderRelyingParty.Core;
+using Xunit;
+
+namespace Bentley.ProjectWise.IdentityProviderRP.Core.Tests
+{
+    [Collection("configuration")]
+    public class CoreClaimsIdentityProviderTests
+    {
+        const string ClaimsNs = "http://schemas.xmlsoap.org/ws/2005/05/identity/claims";
+        static readonly TestSts TrustedSts = new TestSts("https://sts.test/");
+
+        public CoreClaimsIdentityProviderTests()
+        {
+            RelyingPartyConfig.Write(
+                "<add key=\"DisableBuddiResolve\" value=\"true\"/>",
+                "<issuerNameRegistry type=\"Bentley.ProjectWise.IdentityProviderRelyingParty.Core.BentleyIssuerNameRegistry, Bentley.ProjectWise.IdentityProviderRP.Core\">"
+                + "<trustedIssuers><trustedIssuer name=\"https://sts.test/\" thumbprint=\"" + TrustedSts.Certificate.Thumbprint + "\">"
+                + "<ClaimMappings><add key=\"Email\" uri=\"" + ClaimsNs + "/emailaddress\"/><add key=\"NameId\" uri=\"" + ClaimsNs + "/nameidentifier\"/></ClaimMappings>"
+                + "</trustedIssuer></trustedIssuers></issuerNameRegistry>");
+        }
+
+        [Fact]
+        public void ATokenOfTheTrustedIssuerGivesTheMappedClaims()
+        {
+            var store = new ClaimList();
+            string token = TrustedSts.Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org", ClaimsNs + "/country|NL");
+
+            Assert.True(new CoreClaimsIdentityProvider().ValidateSecurityToken(token, store));
+
+            Assert.Equal(new[]
+            {
+                new KeyValuePair<string, string>("Issuer", "https://sts.test/"),
+                new KeyValuePair<string, string>("NameId", "user-1"),
+                new KeyValuePair<string, string>("Email", "ann@example.org"),
+            }, store.Claims);
+        }
+
+        [Fact]
+        public void ATokenOfAnUntrustedIssuerIsRefused()
+        {
+            var store = new ClaimList();
+            string token = new TestSts("https://sts.test/").Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org");
+
+            Assert.Contains("not recognized by the IssuerNameRegistry", Refusal(token, store));
+            Assert.DoesNotContain(store.Claims, c => c.Key == "Email");
+        }
+
+        [Fact]
+        public void AnAlteredTokenIsRefused()
+        {
+            var store = new ClaimList();
+            string token = TrustedSts.Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org").Replace("ann@", "eve@");
+
+            Assert.Contains("SignatureVerificationFailedException occurred", Refusal(token, store));
+            Assert.DoesNotContain(store.Claims, c => c.Key == "Email");
+        }
+
+        // Validates a token that must be refused; returns what the provider logged of the refusal.
+        static string Refusal(string token, ClaimList store)
+        {
+            using (var log = new AutoMockLogProvider())
+            {
+                Assert.False(new CoreClaimsIdentityProvider().ValidateSecurityToken(token, store));
+                return string.Join("\n", log.Log.Where(e => e.Namespace == Bentley.ProjectWise.IdentityProviderRelyingParty.Core.Logging.Namespace).Select(e => e.Message));
+            }
+        }
+    }
+}
