@@ -179,7 +179,7 @@ namespace rendsvcmon
                         string nodeValue = subKey.GetValue(RegValueName) as string;
                         if (!String.IsNullOrEmpty(nodeValue))
                         {
-                            XDocument doc = XDocument.Parse(nodeValue);
+                            XDocument doc = XDocument.Parse(nodeValue.TrimStart('\uFEFF')); // Write stores the UTF-8 byte order mark
                             XElement CRoot = doc.Root;
                             foreach (XElement CColumn in CRoot.Elements())
                             {

@@ -81,6 +81,7 @@ namespace Bentley.ProjectWise.LogManagementTool.Tests
                 "2021-05-06 07:08:10,001 WARN 12 Client.Net - slow answer\n" +
                 "2021-05-06 07:08:11,500 ERROR 7 Client.Net - failed\n   at Client.Net.Send()\n");
             string xlsx = Path.Combine(dir, "client.xlsx");
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory; // where the program finds its template
 
             ExcelUtils.SaveLogAsXLSXOpenXML(log, xlsx);
 
@@ -101,7 +102,7 @@ namespace Bentley.ProjectWise.LogManagementTool.Tests
         {
             string presets = Path.Combine(dir, "presets", "Debug");
             Directory.CreateDirectory(presets);
-            foreach (string file in Directory.GetFiles(Path.Combine(startDir, "presets", "Debug")))
+            foreach (string file in Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "presets", "Debug")))
                 File.Copy(file, Path.Combine(presets, Path.GetFileName(file)));
             string logging = write(Path.Combine("config", "logging.xml"), loggingXml("error"));
             string other = write(Path.Combine("config", "other.xml"), loggingXml("warn"));
