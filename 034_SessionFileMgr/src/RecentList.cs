@@ -8,6 +8,7 @@ using System.Drawing;
 using System.Security.Permissions;
 using System.Xml.Serialization;
 using System.Runtime.Serialization.Formatters.Soap;
+using aaCmdTarget;
 
 namespace SessionFileMgr
 {
@@ -62,14 +63,14 @@ namespace SessionFileMgr
 
         public void addCommand(ISFMCommand cmd)
         {
-      if (cmd.getCmdID() == (uint)StdCommandsIds.SFM_CMD_DEFAULT ||
-          cmd.getCmdID() == (uint)StdCommandsIds.SFM_CMD_COPY ||
-          cmd.getCmdID() == (uint)StdCommandsIds.SFM_CMD_OPEN)
+      if (cmd.getCmdID() == (uint)StdCommandsIds.ActivateDoc ||
+          cmd.getCmdID() == (uint)StdCommandsIds.CopyOut ||
+          cmd.getCmdID() == (uint)StdCommandsIds.Open)
       {
         m_aCommandsBase.Add(cmd);
 
         // determine the default execute command
-        if (cmd.getCmdID() == (uint)StdCommandsIds.SFM_CMD_DEFAULT && m_ClickCmd == null)
+        if (cmd.getCmdID() == (uint)StdCommandsIds.ActivateDoc && m_ClickCmd == null)
           m_ClickCmd = cmd;
 
                 ToolStripItem item = new ToolStripMenuItem();

@@ -7,6 +7,7 @@ using System.Windows.Forms;
 using SessionFileMgr;
 using System.Threading;
 using System.Globalization;
+using aaCmdTarget;
 
 namespace SessionFileMgr
 {
@@ -167,7 +168,7 @@ namespace SessionFileMgr
                 System.AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(CurrentDomain_AssemblyResolve);
 
                 // Create Recent documents view, if needed
-                if ((int)InitialiseFlags.EnableRecentView == ((int)flags & (int)InitialiseFlags.EnableRecentView))
+                if ((int)InitialiseFlags.ShowRecentList == ((int)flags & (int)InitialiseFlags.ShowRecentList))
                 {
                     sView = (ISFMCustomViewNet)new RecentList();
                     m_recent = (IRecentList)sView;
@@ -175,14 +176,14 @@ namespace SessionFileMgr
                 }
 
                 // Create Doc-Ref view, if needed
-                if ((int)InitialiseFlags.EnableSplitView == ((int)flags & (int)InitialiseFlags.EnableSplitView))
+                if ((int)InitialiseFlags.ShowReferenceView == ((int)flags & (int)InitialiseFlags.ShowReferenceView))
                 {
                     sView = new DocumentReferencesView();
                     AddView(sView);
                 }
 
                 // Create Flat-Doc view, if needed
-                if ((int)InitialiseFlags.EnableFlatView == ((int)flags & (int)InitialiseFlags.EnableFlatView))
+                if ((int)InitialiseFlags.ShowFlatView == ((int)flags & (int)InitialiseFlags.ShowFlatView))
                 {
                     sView = new DocumentFlatView();
                     AddView(sView);
@@ -191,18 +192,18 @@ namespace SessionFileMgr
                 // Select active primary view
                 SelectView(sView.getName());
 
-                if (!((int)InitialiseFlags.ShowToolbar == ((int)flags & (int)InitialiseFlags.ShowToolbar)))
+                if (!((int)InitialiseFlags.ShowToolBar == ((int)flags & (int)InitialiseFlags.ShowToolBar)))
                 {
                     toolStrip1.Visible = false;
                 }
 
-                if (!((int)InitialiseFlags.EnableFiltering == ((int)flags & (int)InitialiseFlags.EnableFiltering)))
+                if (!((int)InitialiseFlags.ShowFilterBar == ((int)flags & (int)InitialiseFlags.ShowFilterBar)))
                 {
                     toolStripLabel1.Visible = false;
                     toolStripTextBox1.Visible = false;
                 }
 
-                if ((int)InitialiseFlags.EnablePreviewView == ((int)flags & (int)InitialiseFlags.EnablePreviewView))
+                if ((int)InitialiseFlags.ShowPreview == ((int)flags & (int)InitialiseFlags.ShowPreview))
                 {
                     m_preview = new PreviewPane();
                     m_preview.getControl().Dock = System.Windows.Forms.DockStyle.Fill;

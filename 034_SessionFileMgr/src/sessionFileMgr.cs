@@ -8,6 +8,7 @@ using System.Collections;
 using Microsoft.Win32;
 using System.Collections.Generic;
 using System.Runtime.Serialization.Formatters.Soap;
+using aaCmdTarget;
 
 namespace SessionFileMgr
 {
