@@ -47,7 +47,7 @@ namespace SessionFileMgr.Tests
             Environment.SetEnvironmentVariable("DMS_WORKDIR", WorkDir);
             Environment.SetEnvironmentVariable("DMS_USER", "alice");
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(dir, "config"));
-            Directory.CreateDirectory(Path.Combine(dir, "config"));
+            Directory.CreateDirectory(Path.Combine(dir, "config", "Bentley", "ProjectWise"));   // the DMS client's settings folder
         }
 
         public Guid DocumentGuid(int documentId)
