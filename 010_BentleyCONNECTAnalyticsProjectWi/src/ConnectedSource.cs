@@ -9,7 +9,6 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin
     using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
     using Bentley.CONNECT.Analytics.UploadClient;
     using Bentley.CONNECT.Analytics.UploadPluginCommon;
-    using Bentley.logging;
 
     /// <summary>
     /// This is the main plugin interfce used by the Upload Client.

@@ -4,7 +4,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin
     /// A connection set is a pair of data layer and one or two connections
     /// <see cref="IConnectionScope"/>.
     /// </summary>
-    public interface IConnectionSet : System.IDisposable
+    internal interface IConnectionSet : System.IDisposable
     {
         /// <summary>
         /// Gets the data layer instance for this connection set.

@@ -1,6 +1,5 @@
 namespace Bentley.CONNECT.Analytics.UploadClient
 {
-    extern alias BCL;
 
     using System;
     using System.Net;

@@ -1,4 +1,3 @@
-extern alias BCL;
 
 namespace Bentley.CONNECT.Analytics.UploadClient
 {
@@ -87,9 +86,9 @@ namespace Bentley.CONNECT.Analytics.UploadClient
             StringBuilder builder = new StringBuilder();
             using (XmlWriter writer = XmlWriter.Create(new StringWriter(builder), new XmlWriterSettings { OmitXmlDeclaration = true }))
             {
-                Microsoft.IdentityModel.Tokens.SecurityTokenHandlerCollection handlers =
-                    Microsoft.IdentityModel.Tokens.SecurityTokenHandlerCollection.CreateDefaultSecurityTokenHandlerCollection();
-                Microsoft.IdentityModel.Tokens.SecurityTokenHandler handler = handlers[token];
+                System.IdentityModel.Tokens.SecurityTokenHandlerCollection handlers =
+                    System.IdentityModel.Tokens.SecurityTokenHandlerCollection.CreateDefaultSecurityTokenHandlerCollection();
+                System.IdentityModel.Tokens.SecurityTokenHandler handler = handlers[token];
                 handler.WriteToken(writer, token);
                 writer.Flush();
             }
@@ -124,8 +123,8 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         private System.IdentityModel.Tokens.SecurityToken DeserializeSamlToken(string tokenString)
         {
             System.IdentityModel.Tokens.SecurityToken token = null;
-            Microsoft.IdentityModel.Tokens.SecurityTokenHandlerCollection handlers =
-                Microsoft.IdentityModel.Tokens.SecurityTokenHandlerCollection.CreateDefaultSecurityTokenHandlerCollection();
+            System.IdentityModel.Tokens.SecurityTokenHandlerCollection handlers =
+                System.IdentityModel.Tokens.SecurityTokenHandlerCollection.CreateDefaultSecurityTokenHandlerCollection();
             using (XmlReader reader = XmlReader.Create(new StringReader(tokenString)))
             {
                 if (handlers.CanReadToken(reader))

@@ -19,7 +19,7 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         {
             LoggingExtensions.GetLogger<BlockBlobUploadHelper>(null, MethodBase.GetCurrentMethod()).info("Uploading file {0}", filePath);
             CloudBlockBlob blob = new CloudBlockBlob(blobUrl);
-            blob.UploadFromFile(filePath, FileMode.Open, (AccessCondition)null, (BlobRequestOptions)null, (OperationContext)null);
+            blob.UploadFromFile(filePath, (AccessCondition)null, (BlobRequestOptions)null, (OperationContext)null);
         }
 
         /// <summary>

@@ -20,11 +20,13 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         /// <summary>
         /// Metadata header of the revision sequence.
         /// </summary>
+        [DataMember(Order = 1)]
         public RevisionRecordHeader Header { get; private set; }
 
         /// <summary>
         /// Revision data record.
         /// </summary>
+        [DataMember(Order = 2)]
         public RevisionRecordContent Content { get; private set; }
     }
 }

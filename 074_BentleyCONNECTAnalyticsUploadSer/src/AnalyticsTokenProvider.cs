@@ -71,7 +71,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
             Uri serviceRealmUri = new Uri(serviceRealm);
             Uri stsuri = new Uri(String.Format("{0}/{1}", serviceRealmUri.GetLeftPart(UriPartial.Authority).TrimEnd('/'), "oauth2/token"));
-            return WebRequestHelper.IssueSyncRequest(this, stsuri, RequestMethod.POST,
+            return WebRequestHelper.IssueSyncRequest(this, stsuri, RequestMethod.Post,
                 () => FormGetServiceSecurityTokenRequestBody(m_refreshUri),
                 ParseGetServiceSecurityTokenResponse);
             }

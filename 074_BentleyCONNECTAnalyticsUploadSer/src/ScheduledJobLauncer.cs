@@ -47,7 +47,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
                 if ((timeSpanSinceMidnight.TotalMinutes >= schedule.BeginMinute.Amount) &&
                     (timeSpanSinceMidnight.TotalMinutes <= schedule.EndMinute.Amount))
                     {
-                    var todaysWeeklyMask = (1 << weekdayIndex);
+                    var todaysWeeklyMask = (1 << ((weekdayIndex + 6) % 7 + 1)); // Monday = 2 ... Sunday = 128, as in WeekdayFlags
                     if (0 != ((int)schedule.WeekdayFlags & todaysWeeklyMask))
                         {
                         if (lastEnd.HasValue && wasIdle)

@@ -115,7 +115,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
         private void OnWakeup (object state)
             {
-            if (m_paused)
+            if (m_paused || !m_licenseOk)
                 return;
 
             this.GetLogger (MethodBase.GetCurrentMethod ()).trace ("Woken up to nudge plugin source servicing jobs");
@@ -142,7 +142,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
             this.GetLogger (MethodBase.GetCurrentMethod ()).trace ("Reading configuration");
             
             var file = ServiceConfigManager.OpenFile ();
-            var uploadServices = ServiceConfigManager.LoadCloudServices (file, ServiceConfigManager.LoadFlags.ActiveServices | ServiceConfigManager.LoadFlags.ActiveSources);
+            var uploadServices = ServiceConfigManager.LoadCloudServices (file, ServiceConfigManager.LoadFlags.IgnorePluginLess | ServiceConfigManager.LoadFlags.IgnoreSourceLess);
             var servicing = uploadServices.SelectMany (service => service.PluginSources.Select (source => new {service, source}));
             var sources = servicing.ToDictionary (
                 e => Tuple.Create (e.service.ServiceId, e.source.SourceId, e.source.PluginInstance.GetType ()),

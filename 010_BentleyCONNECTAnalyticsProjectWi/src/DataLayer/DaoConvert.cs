@@ -11,7 +11,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer
         {
             var dto = DaoConvert.DistributionRecordDaoEntryToDto(entry.RecordRow);
             var rh = new RevisionRecordHeader(dto.Record.Header.ObjectType, dto.ObjectId, entry.RecordRow.ObjectRevisionNumber, entry.EventRow.SourceRevision, entry.EventRow.EventTimestampUtc.Value, entry.EventRow.EventOrigin);
-            var rr = new UploadClient.RevisionRecord(rh, dto.Record.Content);
+            var rr = new RevisionRecord(rh, dto.Record.Content);
             var rrSerialized = SerializeRevisionRecord(rr);
 
             return new QueuedRevisionRecord(

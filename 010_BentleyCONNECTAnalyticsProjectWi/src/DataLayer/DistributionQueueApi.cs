@@ -25,7 +25,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer
                 m_distributionQueueDao.EnqueueTask(connection, DistributionQueueTaskType.TriggerCaptureProcessing,
                     distRecordId.Value,
                     capture.Record.Header.RevisionRecordOrigin, capture.ObjectRevisionNumber,
-                    new UtcDateTime(capture.Record.Header.RevTimestampUtc), capture.OrdinalNumber);
+                    new UtcDateTime(capture.Record.Header.RevTimestampUtc), capture.OrdinalNumber, null, 0);
             }
             return distRecordId;
         }

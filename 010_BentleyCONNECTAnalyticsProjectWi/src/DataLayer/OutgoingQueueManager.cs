@@ -7,6 +7,7 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
 using Bentley.CONNECT.Analytics.UploadClient;
+using Bentley.CONNECT.Analytics.UploadClient.Spi;
 using Newtonsoft.Json;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer

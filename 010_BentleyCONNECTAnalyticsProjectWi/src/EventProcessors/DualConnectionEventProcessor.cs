@@ -34,7 +34,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors {
                                                 okTms= true;
                                             }
                                             if(runDms) {
-                                                var optionals2 = DmsOptionalFeatures.BaseFeatures | (runDmsAudutTrail ? DmsOptionalFeatures.AuditTrail : 0);
+                                                var optionals2 = DmsOptionalFeatures.None | (runDmsAudutTrail ? DmsOptionalFeatures.AuditTrailTables : 0);
                                                 var proc2 = new Dms.EventProcessor (this.PwConnectionSet.DmsConnectionSet, BatchSize, optionals2, MultiPhaseEventProcessorBase.ScopeFlags.IncludeEverything,
                                                     this.GetBridgeTableCollection, this.ExtraPhaseTwoTableSource);
                                                 proc2.Execute(out okDms);
@@ -49,7 +49,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors {
                             if(!runDms) {
                                 return true;
                             }
-                            var optionals = runDmsAudutTrail ? DmsOptionalFeatures.AuditTrail : DmsOptionalFeatures.None;
+                            var optionals = runDmsAudutTrail ? DmsOptionalFeatures.AuditTrailTables : DmsOptionalFeatures.None;
 
                             var proc1 = new Dms.EventProcessor(this.PwConnectionSet.DmsConnectionSet, BatchSize, optionals, MultiPhaseEventProcessorBase.ScopeFlags.IncludeEverything);
                             proc1.Execute(out okDms);

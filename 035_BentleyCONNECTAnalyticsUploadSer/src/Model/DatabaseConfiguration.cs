@@ -71,7 +71,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Model
             using (new ApplicationMainWindowDialogContentViewModel.WaitCursor())
             {
                 // Try to make sure all we could go away.
-                var dbDeployer = new DbSchemaDeployerDms(dbType, DmsOptionalFeatures.AzureStorage | DmsOptionalFeatures.AzureSql);
+                var dbDeployer = new DbSchemaDeployerDms(dbType, DmsOptionalFeatures.All);
                 dbDeployer.DropRevTables(sqlConnectionString, true);
                 return DatabaseSchemaStatus.Valid;
             }

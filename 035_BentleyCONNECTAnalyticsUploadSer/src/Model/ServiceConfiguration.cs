@@ -29,7 +29,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Model
         public IList<ConfiguredUploadService> Read()
         {
             var configFile = ServiceConfigManager.OpenFile();
-            var list = ServiceConfigManager.LoadCloudServices(configFile);
+            var list = ServiceConfigManager.LoadCloudServices(configFile, ServiceConfigManager.LoadFlags.None);
             return list;
         }
 
@@ -84,7 +84,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Model
                  BeginMinute = new Minutes(0),
                 EndMinute = new Minutes(1440),
                 DbUtilization = 100, // 100 percent
-                SleepOnIdle = new Minutes(0.2), WeekdayFlags = WeekdayFlags.All
+                SleepOnIdle = new Minutes(0.2), WeekdayFlags = WeekdayFlags.AnyDay
                 
             };
         }
@@ -100,7 +100,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Model
                 var sourceConfig = new XmlDocument();
                 sourceConfig.LoadXml("<pluginConfiguration/>");
              
-                newSources.Add(new ConfiguredUploadSource(Guid.NewGuid(), plugin,1000, sourceConfig.DocumentElement,new[] { CreateNewRun() }.ToList(), schedules.ToDictionary(e => e.Name, e => new[] { e.Schedule }.ToList())));
+                newSources.Add(new ConfiguredUploadSource(Guid.NewGuid(), plugin,1000, sourceConfig.DocumentElement,new[] { CreateNewRun() }.ToList(), schedules.ToDictionary(e => e.Name, e => (IList<ScheduledRuns>)new[] { e.Schedule }.ToList())));
             }
             return newSources.ToArray();
         }

@@ -10,7 +10,6 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
 using Bentley.CONNECT.Analytics.ServiceConfigLib;
-using Bentley.CONNECT.Analytics.UploadClient.UploadDataToCluster;
 using Bentley.CONNECT.Analytics.UploadPluginCommon;
 using Bentley.CONNECT.Analytics.UploadServiceConfig.Model;
 using Bentley.CONNECT.Analytics.UploadServiceConfig.Resources;
@@ -72,7 +71,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 		{
 			get
 			{
-				const DatabaseType ftpType = DatabaseType.FTP;
+				const DatabaseType ftpType = DatabaseType.None;
 
 				if (DbType.Value == ftpType)
 					return DatabaseServerName.Value;
@@ -85,7 +84,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 		{
 			get
 			{
-				const DatabaseType ftpType = DatabaseType.FTP;
+				const DatabaseType ftpType = DatabaseType.None;
 
 				if (DbType.Value == ftpType)
 					return Visibility.Hidden;
@@ -192,7 +191,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 		{
 			string dbTypeString = GetPluginConfigText(node, "dbtype");
 			DatabaseType dbTypeDb;
-			dbType.Value = Enum.TryParse(dbTypeString, out dbTypeDb) ? dbTypeDb : DatabaseType.DgnDb;
+			dbType.Value = Enum.TryParse(dbTypeString, out dbTypeDb) ? dbTypeDb : DatabaseType.None;
 
 			server.Value = GetPluginConfigText(node, "server");
 			user.Value = GetPluginConfigText(node, "user");
@@ -200,7 +199,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 			catalog.Value = GetPluginConfigText(node, "catalog");
 
 			string sendAuditText = GetPluginConfigText(node, "sendAuditTrail");
-			if ((sendAuditText == "") && (dbType.Value == DatabaseType.DgnDb))
+			if ((sendAuditText == "") && (dbType.Value == DatabaseType.None))
 			{
 				sendAuditText = "Y";
 			}
@@ -295,9 +294,9 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 
 			var optionalFeatures = DmsOptionalFeatures.None;
 			if (IsTrDatabaseEnabled.Value)
-				optionalFeatures = optionalFeatures | DmsOptionalFeatures.TransmittalsSupport;
+				optionalFeatures = optionalFeatures | DmsOptionalFeatures.TransmittalsTables;
 			if (IsAuditTrailEnabled.Value)
-				optionalFeatures = optionalFeatures | DmsOptionalFeatures.AuditTrailSupport;
+				optionalFeatures = optionalFeatures | DmsOptionalFeatures.AuditTrailTables;
 
 			var dispatcher = Dispatcher.CurrentDispatcher;
 
@@ -324,9 +323,9 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 		{
 			var optionalFeatures = DmsOptionalFeatures.None;
 			if (IsTrDatabaseEnabled.Value)
-				optionalFeatures = optionalFeatures | DmsOptionalFeatures.TransmittalsSupport;
+				optionalFeatures = optionalFeatures | DmsOptionalFeatures.TransmittalsTables;
 			if (IsAuditTrailEnabled.Value)
-				optionalFeatures = optionalFeatures | DmsOptionalFeatures.AuditTrailSupport;
+				optionalFeatures = optionalFeatures | DmsOptionalFeatures.AuditTrailTables;
 
 			DatabaseSchemaStatus status;
 			try

@@ -55,7 +55,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
                     {
                     Action doReductions;
 
-                    WebRequestHelper.IssueAsyncRequest (this, m_servicePushUri, RequestMethod.HttpPost,
+                    WebRequestHelper.IssueAsyncRequest (this, m_servicePushUri, RequestMethod.Post,
                         () => load,
                         onError,
                         strResp => onResult (JObject.Parse (strResp)), out doReductions);

@@ -100,7 +100,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
                     return Strings.DatabaseType_Oracle;
                 case DatabaseType.SqlServer:
                     return Strings.DatabaseType_SqlServer;
-                case DatabaseType.NotDefined:
+                case DatabaseType.None:
                     return "";
                 default:
                     throw new KeyNotFoundException();

@@ -147,6 +147,22 @@ namespace Bentley.CONNECT.Analytics.ServiceConfigLib.Sections
             return true;
             }
 
+        // Writes the element itself too: a runtime that writes only elements with configuration properties
+        // set (Mono) would otherwise leave the plug-in configuration out of the file.
+        protected override bool SerializeToXmlElement(XmlWriter writer, string elementName)
+            {
+            if (null == Value)
+                {
+                return false;
+                }
+
+            if (null == writer) return true;
+            writer.WriteStartElement(elementName);
+            SerializeElement(writer, false);
+            writer.WriteEndElement();
+            return true;
+            }
+
         protected override void Unmerge(ConfigurationElement sourceElement, ConfigurationElement parentElement,
             ConfigurationSaveMode saveMode)
             {

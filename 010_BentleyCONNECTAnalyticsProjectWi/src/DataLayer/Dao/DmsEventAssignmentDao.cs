@@ -1,6 +1,5 @@
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Transformation;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;

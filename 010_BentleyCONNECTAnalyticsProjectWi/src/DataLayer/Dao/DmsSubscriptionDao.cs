@@ -119,6 +119,11 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao
 
     class DmsSubscriptionDao : SubscriptionDao
     {
+        public DmsSubscriptionDao(DatabaseType databaseType)
+            : base(databaseType == DatabaseType.Oracle ? (ISubscriptionDao)new Oracle.DmsSubscriptionDaoImpl() : new SqlServer.DmsSubscriptionDaoImpl())
+        {
+        }
+
         // GUID and Attribute Id of the Project Space Object
         public static Guid ProjectSpaceDataGuid => new Guid("{dd2c0aef-4df8-4a4a-a576-8cca385ad3e0}");
         public static int ProjectSpaceDataPropId => 4;

@@ -5,7 +5,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao {
 
     using Connection;
 
-    public interface IDistributionRecordDao {
+    internal interface IDistributionRecordDao {
         ulong? InsertRecord(IScopedConnection connection, ulong typeid, Guid objGuid, ulong revisionId, ulong ordinalNo, string json); // returns null if the entries are already there
 
         DistributionRecordDaoEntry LoadEntryById(IScopedConnection connection, ulong id); // null if not found

@@ -3,7 +3,6 @@ using System.Reflection;
 
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.ResourceTokenInjection;
 using Bentley.CONNECT.Analytics.UploadClient;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao

@@ -4,7 +4,6 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlServer;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Tracing;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao
 {

@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Dgn2;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.TriggerGenerator;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
 {
@@ -36,7 +34,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
             IsIdColGuid = isIdColGuid ?? IdCols.Select(c => isIdByGuid).ToArray();
             IsIdByGuid = isIdByGuid;
             IdColsForInventory = idColsForInventory ?? IdCols.Select(
-                c => new SortingColumn(c, isIdByGuid ? (IsBaseOriginal ? IdType.Base : IdType.Class) : IdType.Id, OrderingDirection.Ascending)).ToArray();
+                c => new SortingColumn(c, isIdByGuid ? (IsBaseOriginal ? IdType.Guid : IdType.NativeGuid) : IdType.Int32, OrderingDirection.Ascending)).ToArray();
             IsPseudoTable = isPseudoTable;
             IsDynamic = isDynamic;
             NeededTriggers = neededTriggers;

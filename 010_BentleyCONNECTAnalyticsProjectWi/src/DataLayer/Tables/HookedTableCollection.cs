@@ -8,6 +8,7 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.Phas
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.Phase2;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase0;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase2;
+using Bentley.CONNECT.Analytics.UploadClient.Spi;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
 {
@@ -93,6 +94,12 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
         }
 
         //---------------------------------------------------------
+
+        // The table lists of the collections made by the parameterless constructors are not in this code: they start empty.
+        protected HookedTableCollection()
+            : this(new HookedTableEntry[0])
+        {
+        }
 
         public HookedTableCollection(IEnumerable<HookedTableEntry> tables)
         {

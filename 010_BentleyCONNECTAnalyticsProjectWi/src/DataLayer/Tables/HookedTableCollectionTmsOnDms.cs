@@ -10,6 +10,10 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
     /// </summary>
     class HookedTableCollectionTmsOnDms : HookedTableCollection
     {
+        public HookedTableCollectionTmsOnDms(System.Func<System.Guid> getUniqueContextFn)
+        {
+        }
+
         private static IPhaseTwoEventProcessor CreatePhaseTwoProcessorForAccountP2(
             HookedTableEntry tabInfo, IPrivateDataLayer api)
         {
@@ -61,7 +65,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
         private static IPhaseTwoEventProcessor CreatePhaseTwoProcessorForProjectP2(
             HookedTableEntry tabInfo, IPrivateDataLayer api)
         {
-            return new TrProjectEventProcessor(tabInfo, api, HierarchyType.ProjectSpace);
+            return new EventProcessors.TmsOnDms.Phase2.TrProjectEventProcessor(tabInfo, api, HierarchyType.ProjectSpace);
         }
 
         private static IPhaseTwoEventProcessor CreatePhaseTwoProcessorForResponseFileP2(

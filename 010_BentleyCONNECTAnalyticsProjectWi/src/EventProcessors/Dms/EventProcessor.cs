@@ -10,7 +10,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms
     {
         public static bool HasFlag(this MultiPhaseEventProcessorBase.ScopeFlags variable, MultiPhaseEventProcessorBase.ScopeFlags value)
         {
-            return (variable & value) == value && value != MultiPhaseEventProcessorBase.ScopeFlags.None;
+            return (variable & value) == value && value != 0;
         }
     }
 

@@ -2,11 +2,7 @@ using System;
 using System.Collections.Generic;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Exceptions;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Enums;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Wcf;
 using Bentley.CONNECT.Analytics.UploadClient;
-using Bentley.Log;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase0
 {

@@ -10,7 +10,7 @@ using Bentley.CONNECT.Analytics.UploadClient;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase0
 {
-    public interface IObjectInventoryProcessor
+    internal interface IObjectInventoryProcessor
     {
         /*
          * Runs the Object Inventory Processor on the given connection

@@ -3,14 +3,10 @@ using System.Collections.Generic;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
 using Bentley.CONNECT.Analytics.UploadClient;
-using Bentley.Log;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Exceptions;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventsConsumer;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Enums;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1
 {
-    public interface IPhaseOneEventProcessor
+    partial interface IPhaseOneEventProcessor
     {
         // Public to enable unit tests
         List<RevisionCapture> SelectCaptures(IScopedConnection connection,

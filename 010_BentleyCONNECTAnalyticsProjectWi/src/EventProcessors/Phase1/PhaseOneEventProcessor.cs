@@ -11,7 +11,7 @@ using Bentley.CONNECT.Analytics.UploadClient;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1
 {
-    public interface IPhaseOneEventProcessor
+    internal partial interface IPhaseOneEventProcessor
     {
         HookedTableEntry TableEntry { get; }
     }

@@ -1,7 +1,6 @@
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventsConsumer;
 using System;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase2

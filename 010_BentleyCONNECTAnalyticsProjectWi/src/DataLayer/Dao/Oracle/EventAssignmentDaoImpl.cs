@@ -1,4 +1,3 @@
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Core.Modules.DistrQueue.Dto;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.SchemaUtils;
 using Bentley.CONNECT.Analytics.UploadClient;
@@ -125,7 +124,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 });
             }
 
-        public List<Dto.EventAssignmentDaoEntry> SelectAssignments (IScopedConnection connection, UInt64 distRecordId)
+        public List<EventAssignmentDaoEntry> SelectAssignments (IScopedConnection connection, UInt64 distRecordId)
             {
             return ScopedCommand.Process (connection, cmd =>
                 {
@@ -982,7 +981,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 });
             }
 
-        public List<Dto.EventAssignmentDaoEntry> SelectUnpublishedAssignments (IScopedConnection connection, ulong subscriptionId, uint maxRecords)
+        public List<EventAssignmentDaoEntry> SelectUnpublishedAssignments (IScopedConnection connection, ulong subscriptionId, uint maxRecords)
             {
             return ScopedCommand.Process (connection, cmd =>
                 {
@@ -1162,15 +1161,15 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 });
             }
 
-        private List<Dto.EventAssignmentDaoEntry> SelectViaCursor (DbCommand cmd)
+        private List<EventAssignmentDaoEntry> SelectViaCursor (DbCommand cmd)
             {
             m_schemaWisdom.AddCursorParam(cmd);
             return Select(cmd);
             }
 
-        private List<Dto.EventAssignmentDaoEntry> Select (DbCommand cmd)
+        private List<EventAssignmentDaoEntry> Select (DbCommand cmd)
             {
-            var result = new List<Dto.EventAssignmentDaoEntry>();
+            var result = new List<EventAssignmentDaoEntry>();
             using (var reader = cmd.ExecuteReader())
                 {
                 var factory = new EventAssignmentDaoEntryFactory (reader);

@@ -30,7 +30,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
 
         public ulong EnqueueTask(IScopedConnection connection, Guid objGuid, ulong distRecordId)
         {
-            ulong? res = ScopedCommand.Process(connection, cmd =>
+            ulong? res = ScopedCommand.Process<ulong?>(connection, cmd =>
             {
                 string qry =
         @"SELECT o_entryid

@@ -4,7 +4,6 @@ using System.Data.Common;
 
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.ResourceTokenInjection;
 using Bentley.CONNECT.Analytics.UploadClient;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle

@@ -114,7 +114,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                                         break;
                                 }
 
-                                uint paramNo;
+                                int paramNo;
 
                                 if (hashMaker.TryGetIndex(nm, out paramNo))
                                     mappedOrdinals.Add(Tuple.Create(n, (int) paramNo));

@@ -1,8 +1,6 @@
 using System;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Enums;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Extensions;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.SchemaUtils;
 using Bentley.CONNECT.Analytics.UploadClient;
 using Oracle.ManagedDataAccess.Client;

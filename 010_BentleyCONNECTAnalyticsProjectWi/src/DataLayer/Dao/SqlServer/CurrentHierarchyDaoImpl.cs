@@ -208,14 +208,14 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                     {
                         if (reader.IsDBNull(0))
                         {
-                            return new HierarchyUpdateResult(ParentChanged: false, Inserted: true, ParentUnchanged: false, PreviousParentGuid: null);
+                            return new HierarchyUpdateResult(wasUpdated: false, wasInserted: true, wasSame: false, previousValue: null);
                         }
                         var parentGuidPrev = reader.GetGuid(0);
                         var parentUnchanged = parentGuidPrev.Equals(parentGuid);
-                        var update = new HierarchyUpdateResult(ParentChanged: !parentUnchanged, 
-                                                               Inserted: false,
-                                                               ParentUnchanged: parentUnchanged,
-                                                               PreviousParentGuid: parentGuidPrev);
+                        var update = new HierarchyUpdateResult(wasUpdated: !parentUnchanged, 
+                                                               wasInserted: false,
+                                                               wasSame: parentUnchanged,
+                                                               previousValue: parentGuidPrev);
                         return update;
                     }
                     throw new System.IO.InvalidDataException();

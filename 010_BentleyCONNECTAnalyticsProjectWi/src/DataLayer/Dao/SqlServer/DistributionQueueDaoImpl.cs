@@ -113,7 +113,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                                                   DistributionQueueTaskType distributionQueueTaskType, RevisionRecordOrigin eventOrigin,
                                                   HookedTable table, ulong recordRowId)
         {
-            return ScopedCommand.Process(connection, cmd =>
+            return ScopedCommand.Process<ulong?>(connection, cmd =>
             {
                 cmd.CommandText = m_schemaWisdom.GetCaptureEnqueueProcedureName(table.Name);
                 cmd.CommandType = CommandType.StoredProcedure;

@@ -5,7 +5,6 @@ using System.Data.Common;
 using System.Linq;
 
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.ResourceTokenInjection;
 using Bentley.CONNECT.Analytics.UploadClient;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
 

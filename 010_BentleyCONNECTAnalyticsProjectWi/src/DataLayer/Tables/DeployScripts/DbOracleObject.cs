@@ -15,7 +15,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject Define(string name, string[] createScripts)
+        public static DbObject Define(string name, params string[] createScripts)
         {
             return new DbOracleObject (DbObjectType.Table, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -23,7 +23,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance; created object will remain permanently (even after undeploy operation)
         /// </summary>
-        public static DbObject DefinePermanent(string name, string[] createScripts)
+        public static DbObject DefinePermanent(string name, params string[] createScripts)
         {
             return new DbOracleObject (DbObjectType.Table, name, createScripts, DbObjectDeployFlags.StaysAfterUndeploy);
         }
@@ -31,7 +31,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefinePackace (string name, string[] createScripts)
+        public static DbObject DefinePackace (string name, params string[] createScripts)
         {
             return new DbOracleObject(DbObjectType.Package, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -39,7 +39,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefinePrcedure(string name, string[] createScripts)
+        public static DbObject DefinePrcedure(string name, params string[] createScripts)
         {
             return new DbOracleObject(DbObjectType.Procedure, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -47,7 +47,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefineTrigger(string name, string[] createScripts)
+        public static DbObject DefineTrigger(string name, params string[] createScripts)
         {
             return new DbOracleObject(DbObjectType.Trigger, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -55,7 +55,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefineSequence(string name, string[] createScripts)
+        public static DbObject DefineSequence(string name, params string[] createScripts)
         {
             return new DbOracleObject (DbObjectType.Sequence, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -63,7 +63,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance; object will stay around (even after undeploy).
         /// </summary>
-        public static DbObject DefinePermanentSequence (string name, string[] createScripts)
+        public static DbObject DefinePermanentSequence (string name, params string[] createScripts)
         {
             return new DbOracleObject (DbObjectType.Sequence, name, createScripts, DbObjectDeployFlags.StaysAfterUndeploy);
         }
@@ -71,7 +71,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefineType (string name, string [] createScripts)
+        public static DbObject DefineType (string name, params string[] createScripts)
         {
             return new DbOracleObject (DbObjectType.Type, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -80,7 +80,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// Factory method to create an object instance; Its from-scratch script that doesn't precede anything, and should
         /// thus be kicked off after undeploy.
         /// </summary>
-        public static DbObject DefineUndeployCleanupCmd(string name, string[] createScripts)
+        public static DbObject DefineUndeployCleanupCmd(string name, params string[] createScripts)
         {
             return new DbOracleObject(DbObjectType.TableCleanupOnUndeployCmd, name, createScripts, DbObjectDeployFlags.Regular);
         }

@@ -15,7 +15,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject Define(string name, string[] createScripts)
+        public static DbObject Define(string name, params string[] createScripts)
         {
             return new DbSqlServerObject (DbObjectType.Table, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -23,7 +23,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance; Object will stay around, even after undeploy operation.
         /// </summary>
-        public static DbObject DefinePermanent (string name, string[] createScripts)
+        public static DbObject DefinePermanent (string name, params string[] createScripts)
         {
             return new DbSqlServerObject (DbObjectType.Table, name, createScripts, DbObjectDeployFlags.StaysAfterUndeploy);
         }
@@ -32,7 +32,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// Factory method to create an object instance; Its from-scratch script that doesn't precede anything, and should
         /// thus be kicked off after undeploy.
         /// </summary>
-        public static DbObject DefineUndeployCleanupCmd(string name, string[] createScripts)
+        public static DbObject DefineUndeployCleanupCmd(string name, params string[] createScripts)
         {
             return new DbSqlServerObject(DbObjectType.TableCleanupOnUndeployCmd, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -40,7 +40,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefinePrcedure(string name, string[] createScripts)
+        public static DbObject DefinePrcedure(string name, params string[] createScripts)
         {
             return new DbSqlServerObject(DbObjectType.Procedure, name, createScripts, DbObjectDeployFlags.Regular);
         }
@@ -48,7 +48,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         /// <summary>
         /// Factory method to create an object instance;
         /// </summary>
-        public static DbObject DefineTrigger(string name, string[] createScripts)
+        public static DbObject DefineTrigger(string name, params string[] createScripts)
         {
             return new DbSqlServerObject(DbObjectType.Trigger, name, createScripts, DbObjectDeployFlags.Regular);
         }

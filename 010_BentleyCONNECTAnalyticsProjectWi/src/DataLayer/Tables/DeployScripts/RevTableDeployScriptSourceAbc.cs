@@ -101,7 +101,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         public IList<string> GetBaseTableVerificationScripts(IScopedConnection connection, string parameterName)
         {
             List<string> retVal = GetTables(connection, true).Where(t => !t.TableInfo.MissingTable)
-                .Select(t => m_schemaWisdom.GetObjectVerificationScript( DbObjectType.Table, t.TableInfo.Name, parameterName))
+                .Select(t => m_schemaWisdom.GetObjectVerificationScript( DbObjectType.Table, t.TableInfo.Name, parameterName, CheckType.Exists))
                 .ToList()
                 ;
 

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
 using System.Text;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Bnf.Objects;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.DeployScripts;
 
@@ -76,7 +75,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
 
             deployScripts.Add(GetSatelliteRevTable(table, columns));
 
-            if (table.NeededTriggers != TriggerType.None)
+            if (table.NeededTriggers != RequiredTriggers.None)
             {
                 var triggers = GetSatelliteTriggers(table, columns);
                 deployScripts.AddRange(triggers);

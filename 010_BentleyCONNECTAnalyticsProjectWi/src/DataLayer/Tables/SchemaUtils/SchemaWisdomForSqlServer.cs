@@ -444,21 +444,21 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
         {
             return string.Format(@"set {1} = '{2}';
                                           if exists (select null from sys.tables where object_id = object_id(N'[dbo].[{0}]'))
-                                            set {1} = '{3}';", tableName, parameterName, checkType == CheckType.NotExist ? "N" : "Y", checkType == CheckType.NotExist ? "Y" : "N");
+                                            set {1} = '{3}';", tableName, parameterName, checkType == CheckType.NotExists ? "N" : "Y", checkType == CheckType.NotExists ? "Y" : "N");
         }
 
         public string GetSingleTriggerVerificationScript(string triggerName, string parameterName, CheckType checkType)
         {
             return string.Format(@"set {1} = '{2}';
                                           if exists (select null from sys.triggers where object_id = object_id(N'[dbo].[{0}]'))
-                                            set {1} = '{3}';", triggerName, parameterName, checkType == CheckType.NotExist ? "N" : "Y", checkType == CheckType.NotExist ? "Y" : "N");
+                                            set {1} = '{3}';", triggerName, parameterName, checkType == CheckType.NotExists ? "N" : "Y", checkType == CheckType.NotExists ? "Y" : "N");
         }
 
         public string GetSingleProcedureVerificationScript(string procName, string parameterName, CheckType checkType)
         {
             return string.Format(@"set {1} = '{2}';
                                           if exists (select null from sys.procedures where object_id = object_id(N'[dbo].[{0}]'))
-                                            set {1} = '{3}';", procName, parameterName, checkType == CheckType.NotExist ? "N" : "Y", checkType == CheckType.NotExist ? "Y" : "N");
+                                            set {1} = '{3}';", procName, parameterName, checkType == CheckType.NotExists ? "N" : "Y", checkType == CheckType.NotExists ? "Y" : "N");
         }
     }
 }

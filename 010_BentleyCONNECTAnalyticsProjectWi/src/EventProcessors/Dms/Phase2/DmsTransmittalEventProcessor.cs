@@ -9,7 +9,6 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase2;
 using Bentley.CONNECT.Analytics.UploadClient;
-using Bentley.CONNECT.Analytics.UploadClient.Content.Common;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.Phase2 {
     class DmsTransmittalEventProcessor : PhaseTwoEventProcessorAbc {

@@ -1,5 +1,4 @@
 using Bentley.CONNECT.Analytics.UploadClient;
-using Bentley.CONNECT.Analytics.UploadClient.Transmittals;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
@@ -8,7 +7,6 @@ using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phase1;
 using Bentley.Logging;
 using System;
-using Bentley.CONNECT.Analytics.UploadClient.Errors;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Transmittals.Phase2
 {

@@ -1,6 +1,5 @@
 using System;
 using Bentley.CONNECT.Analytics.UploadClient;
-using Bentley.CONNECT.Analytics.UploadClient.Transmittals;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;

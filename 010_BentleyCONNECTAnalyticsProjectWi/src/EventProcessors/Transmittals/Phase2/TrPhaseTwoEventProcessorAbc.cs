@@ -1,5 +1,4 @@
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
-using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.SubscriptionFilter;
 using System;
 using System.Linq;
 using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
