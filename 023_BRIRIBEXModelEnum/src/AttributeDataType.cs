@@ -24,6 +24,19 @@ namespace BRIRIBEX.Model.Enum
 
         ValueWithJustification,
 
-        Version
+        Version,
+
+        // names that the transmittal service client (BTSTypes) uses
+        None = 0,
+        Unknown = None,
+        Number = Integer,
+        Real = Double,
+        Numeric = Double,
+        Decimal = Double,
+        Bool = Boolean,
+        Date = DateTime,
+        SingleLineText = String,
+        File = 13,
+        PickList = 14
     }
 }

@@ -7,6 +7,11 @@ namespace BRIRIBEX.Model.Enum
         InProgress = 2,
         Done = 4,
         Success = 8,
-        Canceled = 16
+        Canceled = 16,
+
+        // names that the transmittal service client (BTSTypes) uses
+        NotProcessed = Initial,
+        FinishedWithResult = Done,
+        ResultSuccessfully = Success
     }
 }

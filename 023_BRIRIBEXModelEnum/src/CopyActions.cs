@@ -4,12 +4,16 @@ namespace BRIRIBEX.Model.Enum
     {
         None = 0,
 
+        NoOp = None,
+
         Overwrite = 1
     }
 
     public enum CopyActionMergeable
     {
         None = 0,
+
+        NoOp = None,
 
         Overwrite = 1,
 

@@ -5,6 +5,10 @@ namespace BRIRIBEX.Model.Enum
         None = 0,
         FileName = 1,
         FileSize = 2,
-        UploadTime = 3
+        UploadTime = 3,
+
+        // names that the transmittal service client (BTSTypes) uses
+        NA = None,
+        CreationDate = UploadTime
     }
 }

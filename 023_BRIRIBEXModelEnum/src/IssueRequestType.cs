@@ -23,6 +23,12 @@ namespace BRIRIBEX.Model.Enum
         /// <summary>
         /// ответ (тело задачи) на запрос покрывного письма
         /// </summary>
-        TaskResponse
+        TaskResponse,
+
+        // names that the transmittal service client (BTSTypes) uses
+        Issue = StartIssue,
+        Status = CheckStatus,
+        Cancel = CancelIssuing,
+        Respond = TaskResponse
     }
 }

@@ -13,6 +13,14 @@ namespace BRIRIBEX.Model.Enum
         /// <summary>
         /// Result will contain only not archived packages
         /// </summary>
-        NotArchived = 2
+        NotArchived = 2,
+        /// <summary>
+        /// Result will contain only current (not archived) packages
+        /// </summary>
+        Current = NotArchived,
+        /// <summary>
+        /// Result will contain archived and not archived packages
+        /// </summary>
+        NoFilter = Archived | NotArchived
     }
 }

@@ -5,6 +5,12 @@ namespace BRIRIBEX.Model.Enum
         AllExceptArchived = 1,
         AssignedToMe = 2,
         AllWithArchived = 3,
-        Completed = 4
+        Completed = 4,
+
+        // names that the transmittal service client (BTSTypes) uses
+        ShowAll = AllExceptArchived,
+        ShowAssignedToMe = AssignedToMe,
+        ShowAllAll = AllWithArchived,
+        ShowCompleted = Completed
     }
 }

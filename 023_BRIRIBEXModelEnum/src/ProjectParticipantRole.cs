@@ -4,6 +4,9 @@ namespace BRIRIBEX.Model.Enum
     {
         ProjectManager = 1,
         DocumentController = 2,
-        TeamMember = 3
+        TeamMember = 3,
+
+        // names that the transmittal service client (BTSTypes) uses
+        NotSet = 0
     }
 }

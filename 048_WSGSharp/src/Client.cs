@@ -584,7 +584,7 @@ namespace WSGSharp
             return ExecuteSingleItemRequest(req, authenticationToken);
         }
 
-        public T Create<T>(T input, string repositoryId, string authenticationToken, bool ignoreNullValues = true)
+        public T Create<T>(T input, string repositoryId = null, string authenticationToken = null, bool ignoreNullValues = true)
         {
             return Create(input, null, null, repositoryId, authenticationToken, ignoreNullValues);
 
@@ -594,7 +594,7 @@ namespace WSGSharp
             return Create(input, inExpression, null, repositoryId, authenticationToken, ignoreNullValues);
         }
 
-        public T Create<T>(T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string repositoryId, string authenticationToken, bool ignoreNullValues = true)
+        public T Create<T>(T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string repositoryId = null, string authenticationToken = null, bool ignoreNullValues = true)
         {
             var req = CreateRequestInternal(input, inExpression, outExpression, repositoryId, ignoreNullValues);
             return ExecuteSingleItemRequest(req, authenticationToken);
@@ -603,6 +603,16 @@ namespace WSGSharp
         #endregion
 
         #region Async
+
+        public async Task<T> CreateAsync<T>(T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string repositoryId = null, string authenticationToken = null, bool ignoreNullValues = true, CancellationToken cancellationToken = default(CancellationToken))
+        {
+            var req = CreateRequestInternal(input, inExpression, outExpression, repositoryId, ignoreNullValues);
+            req.RequestMessage.Headers.Add("Authorization", authenticationToken ?? GetAuthTokenFromProvider()?.TokenValue ?? Token.Base64);
+            req.RequestMessage.Headers.Add("Accept-Language", System.Globalization.CultureInfo.CurrentUICulture.Name);
+
+            var response = await SendAsync(req.RequestMessage, cancellationToken).ConfigureAwait(false);
+            return (T)await req.ParseResponseAsync(response.Content).ConfigureAwait(false);
+        }
 
         public ICreateRequestMessage<T> CreateRequest<T>(IExpressionBuilder<T> treeBuilder, Expression<Func<T, object>> outExpression, string repositoryId, bool ignoreNullValues = true)
         {

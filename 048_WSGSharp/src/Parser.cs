@@ -192,7 +192,7 @@ namespace WSGSharp
                 type = prop.GetCustomAttribute<Newtonsoft.Json.JsonPropertyAttribute>()?.PropertyName ?? prop.Name;
             }
 
-            return (attr == null) ? type : $"{attr.RelationName}{c_relatedClassSeparator}{attr.Direction.ToString().ToLowerInvariant()}{c_relatedClassSeparator}{type}";
+            return (attr == null) ? type : $"{attr.RelationName}{c_relatedClassSeparator}{(attr.Direction == Direction.Forward ? "forward" : "backward")}{c_relatedClassSeparator}{type}";
         }
 
         public string GetTypeName(Type t)
@@ -241,7 +241,7 @@ namespace WSGSharp
                     }
                     else if (childObjNode.IsRelation && childObjNode.RelationInfo != null)
                     {
-                        childJToken = jToken.SelectToken($"{childObjNode.RelationInfo.RelationName}{c_relatedClassSeparator}{childObjNode.RelationInfo.Direction.ToString().ToLower()}{c_relatedClassSeparator}{childObjNode.RelationInfo.ClassName}");
+                        childJToken = jToken.SelectToken($"{childObjNode.RelationInfo.RelationName}{c_relatedClassSeparator}{(childObjNode.RelationInfo.Direction == Direction.Forward ? "forward" : "backward")}{c_relatedClassSeparator}{childObjNode.RelationInfo.ClassName}");
                         if (childJToken.IsNull())
                         {
                             continue;

@@ -5,7 +5,7 @@ namespace WSGSharp
     [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field)]
     public class RelatedClassAttribute : Attribute
     {
-        public RelatedClassAttribute(string relationName, string className, Direction direction, bool includeProperties = false, string schemaName = null)
+        public RelatedClassAttribute(string relationName, string className, Direction direction = Direction.Forward, bool includeProperties = false, string schemaName = null)
         {
             RelationName = relationName;
             SchemaName = schemaName;

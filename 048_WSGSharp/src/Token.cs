@@ -37,6 +37,7 @@ namespace WSGSharp
         }
 
         public static DelegatedToken TokenDelegate { set => s_tokenDelegate = value; }
+        internal static string CurrentUserToken(bool addSchema) => s_tokenDelegate?.Invoke(addSchema);
         public string Base64 => "Token " + PlainBase64;
         public string PlainBase64
         {
@@ -47,6 +48,11 @@ namespace WSGSharp
                     : AsyncBridge.Await(GetTokenBase64Async);
             }
         }
+
+        /// <summary>
+        /// Reads a SAML token from its XML.
+        /// </summary>
+        public static System.IdentityModel.Tokens.SecurityToken DeserializeSamlToken(string tokenXml) => SecurityTokenSerializer.Deserialize(tokenXml);
 
         public async Task<string> GetTokenBase64Async()
         {

@@ -1,6 +1,8 @@
+using Bentley.REST.Yarc.Interfaces;
+
 namespace Bentley.ConnectCoreLibs.Providers.Abstractions
 {
-    public interface IConnectedContext
+    public interface IConnectedContext : IWsgRepositoryEntity
     {
         int? ContextTypeId { get; set; }
 

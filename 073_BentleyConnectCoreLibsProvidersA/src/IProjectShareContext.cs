@@ -1,9 +1,11 @@
+using Bentley.REST.Yarc.Interfaces;
+
 namespace Bentley.ConnectCoreLibs.Providers.Abstractions
 {
     /// <summary>
     /// Represent the required methods to contain properties of interest, for providers interacting with projectshare API and entities.
     /// </summary>
-    public interface IProjectShareContext
+    public interface IProjectShareContext : IWsgRepositoryEntity
     {
         string Description { get; set; }
         string Path { get; set; }

@@ -49,8 +49,7 @@ namespace BTSTypes
                 new AccountAttribute { Account = new Account { Id = Guid.Empty } },
                 x => x.Account.Id,
                 repositoryId,
-                authenticationToken,
-                forceChangeExecution: true);
+                authenticationToken);
         }
 
         public override IDeleteRequestMessage<AccountAttribute> DeleteRequest(string repositoryId, Guid id)
@@ -59,8 +58,7 @@ namespace BTSTypes
                 id.ToString(),
                 new AccountAttribute { Account = new Account { Id = Guid.Empty } },
                 x => x.Account.Id,
-                repositoryId,
-                forceChangeExecution: true);
+                repositoryId);
         }
 
         protected override void AddOwnerUpdateExpression(Guid id, IExpressionBuilder<AccountAttribute> exprBuilder)

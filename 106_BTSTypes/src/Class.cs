@@ -23,7 +23,7 @@ namespace BTSTypes
 
         protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, string authenticationToken = null)
         {
-            return m_client.Create(treeBuilder, x => x, repositoryId, authenticationToken);
+            return m_client.Create<T>(treeBuilder, x => x, repositoryId, authenticationToken);
         }
 
         protected T Create(string repositoryId, T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string authenticationToken = null)
@@ -33,7 +33,7 @@ namespace BTSTypes
 
         protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, Expression<Func<T, object>> outExpression, string authenticationToken = null)
         {
-            return m_client.Create(treeBuilder, outExpression, repositoryId, authenticationToken);
+            return m_client.Create<T>(treeBuilder, outExpression, repositoryId, authenticationToken);
         }
         /*
          * CreateRequest

@@ -18,13 +18,13 @@ namespace BTSTypes
             => m_client.Create(input, propertyAccessExpression, x => x, repositoryId, authenticationToken);
 
         protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, string authenticationToken = null)
-            => m_client.Create(treeBuilder, x => x, repositoryId, authenticationToken);
+            => m_client.Create<T>(treeBuilder, x => x, repositoryId, authenticationToken);
 
         protected T Create(string repositoryId, T input, Expression<Func<T, object>> inExpression, Expression<Func<T, object>> outExpression, string authenticationToken = null)
             => m_client.Create(input, inExpression, outExpression, repositoryId, authenticationToken);
 
         protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, Expression<Func<T, object>> outExpression, string authenticationToken = null)
-            => m_client.Create(treeBuilder, outExpression, repositoryId, authenticationToken);
+            => m_client.Create<T>(treeBuilder, outExpression, repositoryId, authenticationToken);
 
         protected ICreateRequestMessage<T> CreateRequest(string repositoryId, IExpressionBuilder<T> treeBuilder)
             => m_client.CreateRequest(treeBuilder, repositoryId);

@@ -43,7 +43,7 @@ namespace BTSTypes
         Revision = revision
       },
       x => new { x.Name, x.Url, x.Type, x.Size, x.Revision, x.SourceType },
-        repositoryId, isFirstLevelType: true);
+        repositoryId);
     }
 
   }

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Linq.Expressions;
 using WSGSharp;
-using WSGSharp.Extensions;
 
 namespace BTSTypes
 {

@@ -2,25 +2,16 @@ namespace BTSTypes
 {
     using System;
     using System.Linq;
-    using Bentley.Bts.Authentication;
-    using Bentley.Bts.Authentication.Common;
-    using BTS.Infrastructure;
-    using BTS.Infrastructure.Support;
     using Newtonsoft.Json;
-    using OperationResults;
-    using OperationResults.Extensions;
     using System.Threading;
     using System.Threading.Tasks;
     using Newtonsoft.Json.Linq;
     using WSGSharp;
-    using Infrastructure.Azure;
     using Microsoft.WindowsAzure.Storage.Blob;
     using Bentley.Bts.Exceptions;
 
-    using Bss = BtsSettings.BtsSettings;
     using System.Collections.Generic;
     using System.IO;
-    using BtsSettings;
     using BRIRIBEX.Model.Enum;
 
     /// <summary>
@@ -28,7 +19,7 @@ namespace BTSTypes
     /// Supply Chain system. Instance is produced by any of suitable
     /// constructors.
     /// </summary>
-    public interface IOperations
+    public interface IOperations : IDraftPackageOperations, ICorrespondenceQuestionOperations, IProjectDashboardOperations
     {
         /// <summary>
         /// Operation, that allows for acknowledgment of incoming

@@ -1,10 +1,7 @@
 namespace BTSTypes
 {
     using System;
-    using Mapping;
-    using Bts.Extended;
     using Newtonsoft.Json.Linq;
-    using Bentley.Bts.Authentication.Common;
     using Newtonsoft.Json;
     using WSGSharp;
     using Bm = BRIRIBEX.Model.Enum;

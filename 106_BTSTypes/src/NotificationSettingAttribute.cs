@@ -60,8 +60,7 @@ namespace BTSTypes
                     new NotificationSettingAttribute { NotificationSetting = new NotificationSetting { Id = Guid.Empty } },
                     x => x.NotificationSetting.Id,
                     repositoryId,
-                    authenticationToken,
-                    forceChangeExecution: true);
+                    authenticationToken);
             }
 
             public override IDeleteRequestMessage<NotificationSettingAttribute> DeleteRequest(string repositoryId, Guid id)
@@ -70,8 +69,7 @@ namespace BTSTypes
                     id.ToString(),
                     new NotificationSettingAttribute { NotificationSetting = new NotificationSetting { Id = Guid.Empty } },
                     x => x.NotificationSetting.Id,
-                    repositoryId,
-                    forceChangeExecution: true);
+                    repositoryId);
             }
 
             protected override void AddOwnerUpdateExpression(Guid id, IExpressionBuilder<NotificationSettingAttribute> exprBuilder)

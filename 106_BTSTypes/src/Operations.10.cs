@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Threading.Tasks;
-using BtsAudit;
 using BTSTypes.Utilities;
 using Newtonsoft.Json;
 using WSGSharp;
@@ -343,7 +342,7 @@ namespace BTSTypes
 
         public class GetOutgoingPackageResponse
         {
-            public Operation.GetOutgoingPackage.OutgoingProjectInfo Project { get; set; }
+            public Objects.OutgoingProjectInfo Project { get; set; }
             public Operation.GetOutgoingPackage.OutgoingPackageInfo Package { get; set; }
         }
 

@@ -3,11 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
-using BTS.Services.Common.BTSTypes.BtsMetadata;
-using BTS.Services.Common.BTSTypes.query;
 using BTSTypes;
 using WSGSharp;
-using WSGSharp.Model.WSGOperation;
 
 namespace BTSTypes
 {

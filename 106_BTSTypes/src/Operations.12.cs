@@ -9,39 +9,6 @@ namespace BTSTypes
 {
     public partial class Operations
     {
-        public sealed partial class GetPossibleIncomingPackageRecipientsDelegatesOperationClass
-            : IGetPossibleIncomingPackageRecipientsDelegatesOperationClass
-        {
-            public async System.Threading.Tasks.Task<GetPossibleIncomingPackageRecipientsDelegatesResponse>
-                ExecuteAsync(
-                    string repositoryId,
-                    string authenticationToken,
-                    System.Threading.CancellationToken cancellationToken
-                )
-            {
-                var response = await m_client.AsyncOperationExecuteAsync(
-                    repositoryId,
-                    request,
-                    x => new
-                    {
-                        IncomingPackageRecipient = new { x.IncomingPackageRecipient.Id }
-                    },
-                    x => new
-                    {
-                        x.Response,
-                        x.Response.Participants
-                    },
-                    authenticationToken,
-                    cancellationToken: cancellationToken
-                ).ConfigureAwait(false);
-
-                return response.Response;
-            }
-        }
-    }
-
-    public partial class Operations
-    {
         public class PersonInfo
         {
             private Guid? m_projectLink;

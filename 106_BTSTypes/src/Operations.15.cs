@@ -1,3 +1,4 @@
+using WSGSharp;
 using Newtonsoft.Json;
 using System;
 using System.CodeDom.Compiler;

@@ -72,7 +72,7 @@ namespace BTSTypes {
                     x => x.Uploads,
                     x => x.Response,
                     authenticationToken,
-                    polingIntervalCalc: timeSpanCalc).ConfigureAwait(false);
+                    getPollingIntervalFunc: timeSpanCalc).ConfigureAwait(false);
 
                 return response.NewFiles.Select(x => new UploadEndOut { File = x.File, UploadTransactionId = x.TransactionId }).ToArray();
             }
@@ -84,7 +84,7 @@ namespace BTSTypes {
             public string UploadTransactionId { get; set; }
             public string UploadUri { get; set; }
         }
-        private class UploadStartRequest : IOperationRequest
+        private class UploadStartRequest : WSGSharp.IOperationRequest
         {
             [WSGSharp.RelatedClass("UploadStart_Resp", "UploadStartResp", WSGSharp.Direction.Forward, false, null)]
             public UploadStartResponse Response { get; set; }

@@ -65,7 +65,7 @@ namespace BTSTypes
     {
       var request = new GetLinkedProjectsInfoRequest();
 
-      return m_client.Create(request, null, x => x.Response, projectBentleyConnectKey: repositoryId, authenticationToken: authenticationToken).Response.LinkedProjectsInfo;
+      return m_client.Create(request, null, x => x.Response, repositoryId: repositoryId, authenticationToken: authenticationToken).Response.LinkedProjectsInfo;
     }
     // CALL Operation: Operations/GetOrCreateProjectByBcKey (GetOrCreateProjectByBcKeyOperation)
     public Project GetOrCreateProjectByBcKey(Guid key, Guid? hostProjectKey = null, string authenticationToken = null)
@@ -113,7 +113,7 @@ namespace BTSTypes
         PackageId = packageId,
       };
 
-      return m_client.Create(request, x => x.PackageId, x => x.Response.Records, projectBentleyConnectKey: repositoryId, authenticationToken: authenticationToken).Response.Records;
+      return m_client.Create(request, x => x.PackageId, x => x.Response.Records, repositoryId: repositoryId, authenticationToken: authenticationToken).Response.Records;
     }
     // CALL Operation: Operations/GetPackageContentsFile (GetPackageContentsFileOperation)
     public File GetPackageContentsFile(string repositoryId, Guid packageId, bool isIncoming, string authenticationToken = null)
@@ -126,7 +126,7 @@ namespace BTSTypes
           },
           x => new { x.PackageId, x.IsIncoming },
           x => x.Response.ContentsFile,
-          projectBentleyConnectKey: repositoryId,
+          repositoryId: repositoryId,
           authenticationToken: authenticationToken);
 
       if (request.Response != null)
@@ -147,7 +147,7 @@ namespace BTSTypes
               request,
               x => new { x.ContainerId, Id = x.ItemId },
               x => new { x.Response.PackagePdfDocuments },
-              projectBentleyConnectKey: repositoryId,
+              repositoryId: repositoryId,
               authenticationToken: authenticationToken)
           .Response.PackagePdfDocuments;
     }
@@ -161,7 +161,7 @@ namespace BTSTypes
 
       return m_client.Create(request, x => x.PackageId,
           x => new { x.Response.DownloadUrl, x.Response.ResponsesFile },
-          projectBentleyConnectKey: repositoryId,
+          repositoryId: repositoryId,
           authenticationToken: authenticationToken).Response;
     }
     // CALL Operation: Operations/GetParticipants (GetParticipantsOperation)
@@ -203,7 +203,7 @@ namespace BTSTypes
               request,
               x => new { x.ContainerId, Id = x.ItemId },
               x => new { x.Response.PdfUri, x.Response.XfdfUri, x.Response.IsXfdfEmpty, x.Response.CanWriteXfdf, x.Response.InitializationOptions, x.Response.InitializationOptions.FormOptions, x.Response.InitializationOptions.IssueOptions, x.Response.InitializationOptions.ToolOptions, x.Response.InitializationOptions.UserPermissions },
-              projectBentleyConnectKey: repositoryId,
+              repositoryId: repositoryId,
               authenticationToken: authenticationToken)
           .Response;
     }
@@ -251,7 +251,7 @@ namespace BTSTypes
           x => new { x.Response.Project, x.Response.ManagerEmail },
           authenticationToken: authenticationToken).Response;
       if (response != null)
-        return new GetProjectByBcKeyOut(project: response.Project, projectOwnerEmail: response.ManagerEmail);
+        return new GetProjectByBcKeyOut(project: response.Project, managerEmail: response.ManagerEmail);
       return null;
     }
     // CALL Operation: Operations/GetProjectLinkInviteData (GetProjectLinkInviteDataOperation)
@@ -290,7 +290,7 @@ namespace BTSTypes
 
       var response = m_client.Create(request, x => x.ProjectId,
               x => x.Response,
-              projectBentleyConnectKey: projectId.ToString(),
+              repositoryId: projectId.ToString(),
               authenticationToken: authenticationToken)
           .Response;
 
@@ -334,7 +334,7 @@ namespace BTSTypes
               request,
               x => new { x.ContainerId, Id = x.ItemId },
               x => new { x.Response.RelatedVersionedDocuments },
-              projectBentleyConnectKey: repositoryId,
+              repositoryId: repositoryId,
               authenticationToken: authenticationToken)
           .Response.RelatedVersionedDocuments;
     }
@@ -348,7 +348,7 @@ namespace BTSTypes
           },
           x => new { x.FileId },
           x => x.Response.File,
-          projectBentleyConnectKey: repositoryId,
+          repositoryId: repositoryId,
           authenticationToken: authenticationToken);
 
       if (request.Response != null)
@@ -366,7 +366,7 @@ namespace BTSTypes
           },
           x => new { x.FileId },
           x => x.Response.File,
-          projectBentleyConnectKey: repositoryId,
+          repositoryId: repositoryId,
           authenticationToken: authenticationToken);
 
       if (request.Response != null)

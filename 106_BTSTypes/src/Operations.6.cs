@@ -212,7 +212,7 @@ namespace BTSTypes
 		public bool SaveDraftTryComplete(System.Guid processId, out System.Nullable<System.Guid> response, string authenticationToken = null)
 		{
 			response = default(System.Nullable<System.Guid>);
-			var result = m_client.GetAsyncOperationResponse(processId, x => x.Response.PackageId, authenticationToken);
+			var result = m_client.GetAsyncOperationResponse<SaveDraftRequest>(processId, x => x.Response.PackageId, authenticationToken);
 			if (!result.Completed)
 				return false;
 
@@ -264,7 +264,7 @@ namespace BTSTypes
 		/// <returns>true if the operation has been completd, false otherwise</returns>
 		public bool SaveProjectParticipantsTryEnd(string repositoryId, System.Guid processId, out SaveProjectParticipantsResponse response, string authenticationToken = null)
 		{
-			var result = m_client.GetAsyncOperationResponse(repositoryId, processId, rqst => rqst.Response, authenticationToken);
+			var result = m_client.GetAsyncOperationResponse<SaveProjectParticipantsRequest>(repositoryId, processId, rqst => rqst.Response, authenticationToken);
 			response = result.Completed ? result.OperationRequest.Response : default;
 			return result.Completed;
 		}
@@ -385,7 +385,7 @@ namespace BTSTypes
 		/// <returns>bool</returns>
 		public bool SaveResponsesEnd(System.Guid processId, string authenticationToken = null)
 		{
-			var asyncResponse = m_client.GetAsyncOperationResponse(processId, x => x, authenticationToken);
+			var asyncResponse = m_client.GetAsyncOperationResponse<SaveResponsesOperationRequest>(processId, x => x, authenticationToken);
 
 			if (!asyncResponse.Completed)
 				return false;

@@ -12,7 +12,7 @@ namespace BTSTypes
 {
     public partial class Operations : IOperations
     {
-        public class ReferencedPackages
+        public partial class ReferencedPackages
         {
             public ICollection<Objects.DraftPackageListItem> DraftPackages { get; set; }
             public Guid ProjectId { get; set; }
@@ -576,6 +576,8 @@ namespace BTSTypes
         {
             public Guid DraftId { get; set; }
 
+            public Guid ProjectId { get; set; }
+
             [RelatedClass("GetDraft_Resp", "GetDraftResp")]
             public GetDraftResponse Response { get; set; }
 
@@ -585,7 +587,7 @@ namespace BTSTypes
             }
         }
 
-        public sealed class DraftDraftPackageOperationClass : IDraftDraftPackageOperationClass
+        public sealed partial class DraftDraftPackageOperationClass : IDraftDraftPackageOperationClass
         {
             public DraftDraftPackageOperationClass(Client client)
             {

@@ -26,7 +26,7 @@ namespace BTSTypes
 
         protected T Create(string repositoryId, IExpressionBuilder<T> treeBuilder, string authenticationToken = null)
         {
-            return m_client.Create(treeBuilder, x => x, repositoryId, authenticationToken);
+            return m_client.Create<T>(treeBuilder, x => x, repositoryId, authenticationToken);
         }
 
         protected T Create(string repositoryId, T input, System.Linq.Expressions.Expression<Func<T, object>> inExpression, System.Linq.Expressions.Expression<Func<T, object>> outExpression, string authenticationToken = null)

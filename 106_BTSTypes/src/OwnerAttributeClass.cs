@@ -49,8 +49,7 @@ namespace BTSTypes
                 new OwnerAttribute { Owner = new Owner { Id = Guid.Empty } },
                 x => x.Owner.Id,
                 repositoryId,
-                authenticationToken,
-                forceChangeExecution: true);
+                authenticationToken);
         }
 
         public override IDeleteRequestMessage<OwnerAttribute> DeleteRequest(string repositoryId, Guid id)
@@ -59,8 +58,7 @@ namespace BTSTypes
                 id.ToString(),
                 new OwnerAttribute { Owner = new Owner { Id = Guid.Empty } },
                 x => x.Owner.Id,
-                repositoryId,
-                forceChangeExecution: true);
+                repositoryId);
         }
 
         protected override void AddOwnerUpdateExpression(Guid id, IExpressionBuilder<OwnerAttribute> exprBuilder)

@@ -22,12 +22,12 @@ namespace BTSTypes
 		
 		public override void Delete(string repositoryId, Guid id, string authenticationToken = null)
 		{
-			m_client.Delete<PackageSubtypeTemplatesSet>(id.ToString(), new PackageSubtypeTemplatesSet() { PackageSubtype = new PackageSubtype() { Id = Guid.Empty } }, x => x.PackageSubtype.Id, repositoryId, authenticationToken, safeCopy: true);
+			m_client.Delete<PackageSubtypeTemplatesSet>(id.ToString(), new PackageSubtypeTemplatesSet() { PackageSubtype = new PackageSubtype() { Id = Guid.Empty } }, x => x.PackageSubtype.Id, repositoryId, authenticationToken);
 		}
 
 		public override IDeleteRequestMessage<PackageSubtypeTemplatesSet> DeleteRequest(string repositoryId, Guid id)
 		{
-			return m_client.DeleteRequest<PackageSubtypeTemplatesSet, Guid>(id.ToString(), new PackageSubtypeTemplatesSet() { PackageSubtype = new PackageSubtype() { Id = Guid.Empty } }, x => x.PackageSubtype.Id, repositoryId, safeCopy: true);
+			return m_client.DeleteRequest<PackageSubtypeTemplatesSet, Guid>(id.ToString(), new PackageSubtypeTemplatesSet() { PackageSubtype = new PackageSubtype() { Id = Guid.Empty } }, x => x.PackageSubtype.Id, repositoryId);
 		}
 		protected override void AddOwnerUpdateExpression(Guid id, IExpressionBuilder<PackageSubtypeTemplatesSet> exprBuilder)
 		{

@@ -71,7 +71,7 @@ namespace BTSTypes
                 x.Value,
             });
 
-            return m_client.CreateRequest(newAttribute, expr, repositoryId, returnInstance: true);
+            return m_client.CreateRequest(newAttribute, expr, repositoryId);
         }
 
         /// <summary>
@@ -107,7 +107,7 @@ namespace BTSTypes
             var key = new ProjectAttribute { Project = new Project { Id = Guid.Empty } };
             Expression<Func<ProjectAttribute, object>> owningModelProperties = x => x.Project.Id;
 
-            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken, returnInstance: true);
+            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken);
         }
 
         /// <summary>
@@ -118,7 +118,7 @@ namespace BTSTypes
             var key = new ProjectAttribute { Project = new Project { Id = Guid.Empty } };
             Expression<Func<ProjectAttribute, Guid>> owningModelProperties = x => x.Project.Id;
 
-            return m_client.DeleteRequest(id.ToString(), key, owningModelProperties, repositoryId, returnInstance: true);
+            return m_client.DeleteRequest(id.ToString(), key, owningModelProperties, repositoryId);
         }
 
         /// <summary>

@@ -84,7 +84,7 @@ namespace BTSTypes
                 x.File,
             });
 
-            return m_client.CreateRequest(newInstance, propertyAccessExpression, repositoryId, returnInstance: true);
+            return m_client.CreateRequest(newInstance, propertyAccessExpression, repositoryId);
         }
     }
 }

@@ -5,9 +5,6 @@ using System.Linq.Expressions;
 using Newtonsoft.Json.Converters;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using BRIRIBEX.Model.Extensions;
-using BRIRIBEX.Model.Utility;
-using BTSTypes.Converters;
 
 namespace BTSTypes
 {
@@ -28,7 +25,7 @@ namespace BTSTypes
 
 		public ICreateRequestMessage<ProjectPackageItemAttributeTemplateAttribute> CreateRequest(string repositoryId, string name, AttributeDataType dataType, string value, Guid templateId, Guid setId, Guid projectId)
 		{
-			return m_client.CreateRequest(new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = templateId, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = setId, Project = new Project() { Id = projectId } } }, Name = name, DataType = dataType, Value = value }, x => new { Name = x.Name, DataType = x.DataType, Value = x.Value, TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId, safeCopy: true);
+			return m_client.CreateRequest(new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = templateId, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = setId, Project = new Project() { Id = projectId } } }, Name = name, DataType = dataType, Value = value }, x => new { Name = x.Name, DataType = x.DataType, Value = x.Value, TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId);
 		}
 
 		public ProjectPackageItemAttributeTemplateAttribute Create<T>(string repositoryId, string name, T value, Guid templateId, Guid setId, Guid projectId, string authenticationToken = null)
@@ -39,12 +36,12 @@ namespace BTSTypes
 		}
 		public override void Delete(string repositoryId, Guid id, string authenticationToken = null)
 		{
-			m_client.Delete(id.ToString(), new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = Guid.Empty, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = Guid.Empty, Project = new Project() { Id = Guid.Empty } } } }, x => new { TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId, authenticationToken, safeCopy: true);
+			m_client.Delete(id.ToString(), new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = Guid.Empty, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = Guid.Empty, Project = new Project() { Id = Guid.Empty } } } }, x => new { TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId, authenticationToken);
 		}
 
 		public override IDeleteRequestMessage<ProjectPackageItemAttributeTemplateAttribute> DeleteRequest(string repositoryId, Guid id)
 		{
-			return m_client.DeleteRequest(id.ToString(), new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = Guid.Empty, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = Guid.Empty, Project = new Project() { Id = Guid.Empty } } } }, x => new { TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId, safeCopy: true);
+			return m_client.DeleteRequest(id.ToString(), new ProjectPackageItemAttributeTemplateAttribute() { ProjectSetItemAttributeTemplate = new ProjectSetItemAttributeTemplate() { Id = Guid.Empty, PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet() { Id = Guid.Empty, Project = new Project() { Id = Guid.Empty } } } }, x => new { TemplateId = x.ProjectSetItemAttributeTemplate.Id, SetId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Id, ProjectId = x.ProjectSetItemAttributeTemplate.PackageItemAttributeTemplatesSet.Project.Id }, repositoryId);
 		}
 
 		protected override void AddOwnerUpdateExpression(Guid id, IExpressionBuilder<ProjectPackageItemAttributeTemplateAttribute> exprBuilder)

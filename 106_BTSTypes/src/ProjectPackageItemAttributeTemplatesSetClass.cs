@@ -53,7 +53,7 @@ namespace BTSTypes
                 Project = new Project { Id = Guid.Empty },
             };
             Expression<Func<ProjectPackageItemAttributeTemplatesSet, object>> owningModelProperties = x => x.Project.Id;
-            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken, returnInstance: true);
+            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken);
         }
 
         /// <summary>
@@ -68,7 +68,7 @@ namespace BTSTypes
                 Project = new Project { Id = Guid.Empty },
             };
             Expression<Func<ProjectPackageItemAttributeTemplatesSet, Guid>> owningModelProperties = x => x.Project.Id;
-            return m_client.DeleteRequest(id.ToString(), key, owningModelProperties, repositoryId, returnInstance: true);
+            return m_client.DeleteRequest(id.ToString(), key, owningModelProperties, repositoryId);
         }
 
         /// <summary>

@@ -154,8 +154,7 @@ namespace BTSTypes
             return m_client.CreateRequest(request,
                                           propertyAccessExpression,
                                           responseAccessExpression,
-                                          repositoryId: repositoryId,
-                                          returnInstance: true);
+                                          repositoryId: repositoryId);
         }
     }
 }

@@ -107,8 +107,7 @@ namespace BTSTypes
 
             return m_client.CreateRequest(newInstance,
                                           propertyAccessExpression,
-                                          repositoryId,
-                                          returnInstance: true);
+                                          repositoryId);
         }
     }
 }

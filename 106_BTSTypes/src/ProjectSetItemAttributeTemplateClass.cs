@@ -104,7 +104,7 @@ namespace BTSTypes
                     ProjectId = x.PackageItemAttributeTemplatesSet.Project.Id,
                 });
 
-            return m_client.CreateRequest(newInstance, propertyAccessExpression, repositoryId, returnInstance: true);
+            return m_client.CreateRequest(newInstance, propertyAccessExpression, repositoryId);
         }
 
         /// <summary>
@@ -128,7 +128,7 @@ namespace BTSTypes
                     ProjectId = x.PackageItemAttributeTemplatesSet.Project.Id,
                 };
 
-            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken, returnInstance: true);
+            m_client.Delete(id.ToString(), key, owningModelProperties, repositoryId, authenticationToken);
         }
 
         /// <summary>
@@ -150,7 +150,7 @@ namespace BTSTypes
                 {
                     SetId = x.PackageItemAttributeTemplatesSet.Id,
                     ProjectId = x.PackageItemAttributeTemplatesSet.Project.Id,
-                }, repositoryId, returnInstance: true);
+                }, repositoryId);
         }
 
         /// <summary>

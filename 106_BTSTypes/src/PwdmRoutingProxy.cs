@@ -6,7 +6,6 @@ namespace BTSTypes
     using System.Net.Http;
     using System.Threading;
     using System.Threading.Tasks;
-    using BTSTypes.Enums;
     using BTSTypes.Utilities;
     using WSGSharp;
     using SupplyChain.Authentication.TokenProviders;

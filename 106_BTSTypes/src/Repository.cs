@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using WSGSharp;
 using BTSTypes.Utilities;
 using BTSTypes.Objects;
-using BTSTypes.Enums;
 
 namespace BTSTypes
 {

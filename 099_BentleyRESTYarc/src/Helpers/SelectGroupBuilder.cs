@@ -84,7 +84,7 @@ namespace Bentley.REST.Yarc.Helpers
         private string GenerateSelectGroupOData(WsgRelationshipAttribute relationship)
         {
             var set = string.Empty;
-            var direction = ((relationship.RelationshipDirection == RelationshipDirection.Forward) ? "forward" : "backward");
+            var direction = ((relationship.RelationshipDirection == WsgRelationshipAttribute.Direction.Forward) ? "forward" : "backward");
 
             if (_doSelectAll)
             {

@@ -61,7 +61,7 @@ namespace Bentley.ConnectCoreLibs.Providers.Abstractions.Models.ConnectedContext
         [ReadOnly]
         public bool? IsRbacEnabled { get; set; }
 
-        [WsgRelationship("AssetHasProject", WsgRelationshipAttribute.Direction.RelatedInstance)]
+        [WsgRelationship("AssetHasProject", WsgRelationshipAttribute.Direction.Backward)]
         public IEnumerable<Asset> Assets { get; set; }
     }
 }

@@ -3,7 +3,6 @@ using Bentley.REST.Yarc.Converters;
 using Bentley.REST.Yarc.Helpers;
 using Bentley.REST.Yarc.Interfaces;
 using Bentley.REST.Yarc.Interfaces.Builders;
-using Bentley.REST.Yarc.Properties;
 
 namespace Bentley.REST.Yarc.Builders.WsgBuilders
 {

@@ -8,7 +8,6 @@ using Bentley.REST.Yarc.Helpers;
 using Bentley.REST.Yarc.Interfaces;
 using Bentley.REST.Yarc.Interfaces.Builders;
 using Bentley.REST.Yarc.Interfaces.Contracts;
-using Bentley.REST.Yarc.Properties;
 using Newtonsoft.Json;
 
 namespace Bentley.REST.Yarc.Builders.WsgBuilders

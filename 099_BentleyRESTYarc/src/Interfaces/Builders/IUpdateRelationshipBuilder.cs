@@ -1,7 +1,6 @@
 namespace Bentley.REST.Yarc.Interfaces.Builders
 {
     using System.Collections.Generic;
-    using Bentley.ConnectCoreLibs.REST.Yarc;
 
     /// <summary>
     /// For updating a relationship.

@@ -1,7 +1,6 @@
 namespace Bentley.REST.Yarc.Interfaces.Contracts
 {
     using System.Collections.Generic;
-    using Bentley.ConnectCoreLibs.REST.Yarc;
     using Bentley.REST.Yarc.Constants;
     using Newtonsoft.Json;
 

@@ -1,6 +1,6 @@
 using System;
 using System.Collections.Generic;
-using Operations;
+using static BTSTypes.Operations;
 using BRIRIBEX.Model.Enum;
 
 namespace BTSTypes.Operation.GetDraftPackageV2

@@ -1,0 +1,6 @@
+namespace WSGSharp
+{
+    public enum SortByEnum
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace Bentley.REST.Yarc.Interfaces
+{
+	public interface IRepositoryEntity
+	{
+	}
+}

@@ -1,0 +1,6 @@
+namespace BTSTypes
+{
+    public interface IDxMatrixClass : IGetClass<DxMatrix>
+    {
+    }
+}

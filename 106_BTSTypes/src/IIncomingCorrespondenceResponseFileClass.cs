@@ -1,0 +1,6 @@
+namespace BTSTypes
+{
+    public interface IIncomingCorrespondenceResponseFileClass : IGetClass<IncomingCorrespondenceResponseFile>
+    {
+    }
+}

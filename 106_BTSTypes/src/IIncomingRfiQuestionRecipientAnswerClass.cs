@@ -1,0 +1,6 @@
+namespace BTSTypes
+{
+    public interface IIncomingRfiQuestionRecipientAnswerClass : IGetUpdateClass<IncomingRfiQuestionRecipientAnswer>
+    {
+    }
+}

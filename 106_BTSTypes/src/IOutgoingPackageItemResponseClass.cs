@@ -1,0 +1,6 @@
+namespace BTSTypes
+{
+    public interface IOutgoingPackageItemResponseClass : IGetClass<OutgoingPackageItemResponse>
+    {
+    }
+}

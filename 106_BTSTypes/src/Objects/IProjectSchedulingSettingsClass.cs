@@ -1,0 +1,6 @@
+namespace BTSTypes.Objects
+{
+    public interface IProjectSchedulingSettingsClass : IGetUpdateClass<ProjectSchedulingSettings>
+    {
+    }
+}
