@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using WixInstallBA;
+using LayoutUtil = WixInstallBA.LayoutUtil;
 
 namespace ProjectWiseBundleUI
 {

@@ -60,35 +60,35 @@ namespace ProjectWiseBundleUI {
 
             switch (WixInstallBA.WixInstallBA.SetupModel.PlannedAction) {
                 case LaunchAction.Install: {
-                        tooltip = Resources.NextButton_Title;
-                        name = Resources.NextButton_NextPageToolTip;
+                        tooltip = SetupPagesLib.Properties.Resources.NextButton_Title;
+                        name = SetupPagesLib.Properties.Resources.NextButton_NextPageToolTip;
                         Grid.SetColumn(UserControl.FeaturePageBackButtom, 3);
                         UserControl.FeaturePageCancelButton.Visibility = Visibility.Hidden;
                     }
                     break;
                 case LaunchAction.Layout: {
-                        tooltip = Resources.ActionButtonName_Layout;
-                        name = Resources.ActionButtonToolTip_Layout;
+                        tooltip = SetupPagesLib.Properties.Resources.ActionButtonName_Layout;
+                        name = SetupPagesLib.Properties.Resources.ActionButtonToolTip_Layout;
                         Grid.SetColumn(UserControl.FeaturePageBackButtom, 1);
                     }
                     break;
                 case LaunchAction.Modify: {
-                        tooltip = Resources.NextButton_Title;
-                        name = Resources.ActionButtonToolTip_Modify;
+                        tooltip = SetupPagesLib.Properties.Resources.NextButton_Title;
+                        name = SetupPagesLib.Properties.Resources.ActionButtonToolTip_Modify;
                         Grid.SetColumn(UserControl.FeaturePageBackButtom, 3);
                         UserControl.FeaturePageCancelButton.Visibility = Visibility.Hidden;
                     }
                     break;
                 case LaunchAction.Repair: {
-                        tooltip = Resources.ActionButtonName_Repair;
-                        name = Resources.ActionButtonToolTip_Repair;
+                        tooltip = SetupPagesLib.Properties.Resources.ActionButtonName_Repair;
+                        name = SetupPagesLib.Properties.Resources.ActionButtonToolTip_Repair;
                         Grid.SetColumn(UserControl.FeaturePageBackButtom, 3);
                         UserControl.FeaturePageCancelButton.Visibility = Visibility.Hidden;
                     }
                     break;
                 case LaunchAction.Uninstall: {
-                        tooltip = Resources.ActionButtonName_Uninstall;
-                        name = Resources.ActionButtonToolTip_Uninstall;
+                        tooltip = SetupPagesLib.Properties.Resources.ActionButtonName_Uninstall;
+                        name = SetupPagesLib.Properties.Resources.ActionButtonToolTip_Uninstall;
                         Grid.SetColumn(UserControl.FeaturePageBackButtom, 3);
                         UserControl.FeaturePageCancelButton.Visibility = Visibility.Hidden;
                     }
@@ -127,15 +127,15 @@ namespace ProjectWiseBundleUI {
 
             // SIZE & DOWNLOAD SIZE
             if (featureViewModel.Size > 0) {
-                lines.Add(string.Format(Resources.FeatureDescription_Size, WixInstallBA.WixInstallBA.SizeSuffix(featureViewModel.Size)));
+                lines.Add(string.Format(SetupPagesLib.Properties.Resources.FeatureDescription_Size, WixInstallBA.WixInstallBA.SizeSuffix(featureViewModel.Size)));
             }
             if (featureViewModel.DownloadSize > 0) {
-                lines.Add(string.Format(Resources.FeatureDescription_DownloadSize, WixInstallBA.WixInstallBA.SizeSuffix(featureViewModel.DownloadSize)));
+                lines.Add(string.Format(SetupPagesLib.Properties.Resources.FeatureDescription_DownloadSize, WixInstallBA.WixInstallBA.SizeSuffix(featureViewModel.DownloadSize)));
             }
 
             // Feature comments
             if (ShouldShowCommentsForFeature(featureViewModel))
-                lines.Add(string.Format(Resources.FeatureDescription_State, featureViewModel.Comments));
+                lines.Add(string.Format(SetupPagesLib.Properties.Resources.FeatureDescription_State, featureViewModel.Comments));
 
             // Missing prereq string
             if (!featureViewModel.IsSelectionEnabled) {

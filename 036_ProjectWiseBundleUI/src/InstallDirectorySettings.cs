@@ -51,7 +51,7 @@ namespace ProjectWiseBundleUI {
                 InstallProgramFilesDirectoryTooltip = value;
 
                 var validation = Utilities.ValidatePath(value);
-                if (validation == PathValidation.Success) {
+                if (validation == PathValidation.Valid) {
                     InvalidInstallProgramFilesDirectoryText = string.Empty;
                     WixInstallBA.WixInstallBA.SetupModel.SetStringVariable("InstallDirectory", value);
                 } else {
@@ -78,7 +78,7 @@ namespace ProjectWiseBundleUI {
                 InstallProgramFilesDirectoryTooltip2 = value;
 
                 var validation = Utilities.ValidatePath(value);
-                if (validation == PathValidation.Success) {
+                if (validation == PathValidation.Valid) {
                     InvalidInstallProgramFilesDirectoryText2 = string.Empty;
                     WixInstallBA.WixInstallBA.SetupModel.SetStringVariable("InstallDirectory2", value);
                 } else {

@@ -8,6 +8,7 @@ namespace ProjectWiseBundleUI
     using System.Windows.Input;
     using System.Windows.Media;
     using WixInstallBA;
+    using WixInstallBA = global::WixInstallBA;
 
     public partial class OrchestrationFrameworkConfigUserControl : UserControlBase
     {

@@ -14,7 +14,7 @@ namespace ProjectWiseBundleUI {
         }
         private bool HandlePageLeave() {
             var resultFromValidation = Utilities.ValidatePath(GetFullPathFromTextBox(TextInstallDirectory));
-            if (resultFromValidation != Utilities.ValidatePathResult.Valid)
+            if (resultFromValidation != PathValidation.Valid)
             {
                 return false;
             }

@@ -86,7 +86,7 @@ namespace ProjectWiseBundleUI
                 PathValidation validation = Utilities.ValidatePath(value);
                 switch (validation)
                 {
-                    case PathValidation.Success:
+                    case PathValidation.Valid:
                         InvalidLocationText = string.Empty;
                         WixInstallBA.WixInstallBA.SetupModel.SetStringVariable(STORAGE_LOCATION_VARIABLE, value);
                         WixInstallBA.WixInstallBA.SetupModel.SetStringVariable(PageName + "_CONFIGURED", "yes");

@@ -98,6 +98,29 @@ namespace ProjectWiseBundleUI
             }
         }
 
+        private void LaunchLicenseAgreementDocument(object sender)
+        {
+            var localDocumentFilePath = System.IO.Path.Combine(WixInstallBA.WixInstallBA.SetupModel.SafeStringVariable("WixExtractedTempFolder"), LicenseAgreementDocument);
+            if (!File.Exists(localDocumentFilePath))
+                return;
+
+            try
+            {
+                Process.Start(localDocumentFilePath);
+            }
+            catch
+            {
+            }
+        }
+
+        public string LicenseAgreementDocument
+        {
+            get
+            {
+                return WixInstallBA.WixInstallBA.SetupModel.SafeStringVariable("BundleLicenseAgreementDoc");
+            }
+        }
+
         public string ImplementationGuideDocument
         {
             get

@@ -175,7 +175,7 @@ namespace Bentley.ProjectWise.Bundle.Extensions
                     {
                         using (var key = view.OpenSubKey(item.Key, REGOPTIONS.KEY_READ))
                         {
-                            string value = key.GetValue(item.Name) as string;
+                            string value = key?.GetValue(item.Name) as string;
                             if (!string.IsNullOrEmpty(value))
                             {
                                 m_engine.Log(LogLevel.Standard, $"Detected Revit {pair.Key}");

@@ -37,6 +37,7 @@ namespace Bentley.ProjectWise.Bundle.Extensions
 
             Engine.Log(LogLevel.Standard, "Registered ProjectWise Client Bundle Extension");
 
+            baApplication.DetectRelatedBundle += DetectPhaseExtensions.OnDetectRelatedBundle;
             baApplication.DetectRelatedMsiPackage += DetectPhaseExtensions.DetectRelatedMsiPackage;
             // Order of registrations decides the order of execution for the same event
             // This custom logic must be after the one inside WixInstallBA.:48

@@ -66,6 +66,7 @@ namespace Bentley.ProjectWise.Bundle.Extensions
             this.m_engine.Log(LogLevel.Standard, "Register Office Addin Extension");
             baApplication.DetectBegin += new EventHandler<DetectBeginEventArgs>(baApplication_DetectBegin);
             baApplication.DetectRelatedMsiPackage += new EventHandler<DetectRelatedMsiPackageEventArgs>(baApplication_DetectRelatedMsiPackage);
+            baApplication.DetectComplete += new EventHandler<DetectCompleteEventArgs>(baApplication_DetectComplete);
             this.m_baApplication.ApplyComplete += new EventHandler<ApplyCompleteEventArgs>(baApplication_ApplyComplete);
         }
 
