@@ -28,6 +28,9 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Tests
                 }
                 catch (IOException) when (i < 300)
                 {
+                    // a lock left by a run that was killed is taken over
+                    if (File.GetLastWriteTimeUtc(m_lock) < DateTime.UtcNow.AddMinutes(-2))
+                        File.Delete(m_lock);
                     Thread.Sleep(100);
                 }
             }
