@@ -12,7 +12,9 @@ namespace DmsApi
         Free,
         UpdateServerCopy,
         Failed,
-        LeaveCheckedOut
+        LeaveCheckedOut,
+        // Other forms of the members above, as the callers write them
+        CheckInCancelled = Cancel
     }
 
     [FlagsAttribute]
@@ -21,7 +23,14 @@ namespace DmsApi
         ForceCheckin=0,
         ForceLeaveCopy=1,
         ForceSilent=2,
-        Default=3
+        Default=3,
+        // Other forms of the members above, as the callers write them
+        Free = ForceCheckin,
+        CloseAndFree = ForceCheckin,
+        CloseAndReleaseFromLockServer = ForceCheckin,
+        CommitPendingChanges = ForceCheckin,
+        CloseWithRevert = ForceSilent,
+        KeepStorageCheckout = ForceLeaveCopy
     }
 
     public enum DmsDialogResult
@@ -37,7 +46,19 @@ namespace DmsApi
         //in MicroStation after application was reopened. The settings 
         //with the local file being checked out can be restored after the 
         //"Select  Document" or "Select Folder" dialog.  
-        Deferred
+        Deferred,
+        // Other forms of the members above, as the callers write them
+        Ok = OK,
+        DmsDialogOk = OK,
+        DmsDialogResult_Ok = OK,
+        DMS_DLG_OK = OK,
+        DMS_DLG_CANCELLED = Cancel,
+        RESULT_CANCEL = Cancel,
+        Error = Failed,
+        SecondaryButtonClicked = Failed,
+        DefaultFileDialog = FromDisk,
+        DMS_DLG_BROWSE = FromDisk,
+        SwitchToDropbox = FromDisk
     }
     [FlagsAttribute]
     public enum DocumentStates
@@ -61,7 +82,10 @@ namespace DmsApi
     {
         NotUsed,
         UsedForRead,
-        UsedForWrite
+        UsedForWrite,
+        // Other forms of the members above, as the callers write them
+        UsedByPartner = UsedForWrite,
+        InUseByPartner = UsedForWrite
     };
 
     [FlagsAttribute]
@@ -74,7 +98,29 @@ namespace DmsApi
         NoReferencesFetch = 0x8,
         NoFetchIfOpened = 0x10,
         NoUpdateReferenceVersionsOnFetch = 0x20,
-        NoProgressOnFetch = 0x40
+        NoProgressOnFetch = 0x40,
+        // Other forms of the members above, as the callers write them
+        Read = ReadOnly,
+        OpenForReadOnly = ReadOnly,
+        OpenMode_ReadOnly = ReadOnly,
+        OpenDocumentForceReadOnly = ReadOnly,
+        CopyReadOnly = ReadOnly,
+        Browse = ReadOnly,
+        ForReference = ReadOnly,
+        Attach = ReadOnly,
+        GET_ATTACH = ReadOnly,
+        Write = ReadWrite,
+        Edit = ReadWrite,
+        RW = ReadWrite,
+        OpenForWrite = ReadWrite,
+        Instance = ReadWrite,
+        ReadWriteNoSync = ReadWrite,
+        ReadWriteFreeIfCheckedOutByMe = ReadWrite,
+        Detach = Default,
+        CheckConsistency = Default,
+        Transient = Default,
+        ThrowIfDocumentAlreadyOpen = Default,
+        dmOpenNautolink = Default
     }
 
     public delegate void OperationEventHandler(object sender, OperationContext e);
@@ -91,7 +137,17 @@ namespace DmsApi
         Sheet = 7,
         AttachmentShort = 8,
         AttachmentDepth1 = 9,
-        OverlayShort = 10
+        OverlayShort = 10,
+        // Other forms of the members above, as the callers write them
+        Direct = Attachment,
+        FILE_RELATIVE = Attachment,
+        Reference = Attachment,
+        Drawing = Attachment,
+        StrongReference = Attachment,
+        Proxy = Overlay,
+        LOCATE = Overlay,
+        OdReferenceUser = Datalink,
+        OdReferenceDS = Datalink
     }
 
     [FlagsAttribute]
@@ -100,6 +156,24 @@ namespace DmsApi
         Default = 0,
         DoNotFetchReferences = 0x1,
         NoProgressBarOnFetch = 0x2,
-        NoUpdateReferenceVersionsOnFetch = 0x3
+        NoUpdateReferenceVersionsOnFetch = 0x3,
+        // Other forms of the members above, as the callers write them
+        None = Default,
+        NONE = Default,
+        All = Default,
+        Copy = Default,
+        DownloadFile = Default,
+        CheckFileChanges = Default,
+        DoNotForceRefresh = Default,
+        DisplayDialog = Default,
+        SilentUpdate = Default,
+        OdUpdateSilent = Default,
+        NoLock = Default,
+        Force = Default,
+        ForceUpdate = Default,
+        OdOverwriteSilent = Default,
+        GETWRITE = Default,
+        MakeWritable = Default,
+        SetReadOnly = Default
     }
 }

@@ -19,7 +19,7 @@ namespace DmsApi.Interfaces
         bool Lock(string documenOdmaid);
 
         // UnLock releases an editing lock on the document which has been taken earlier with Lock. If silent is True, this method will remove any lock-dialogs and leave the document read-only.
-        bool UnLock(string documenOdmaid, bool silent);
+        bool UnLock(string documenOdmaid, bool silent = true);
 
         // Free selects a document as checked-in, so that Open will not update the local copy. If an older version had been selected before, LocalCopy will still deliver this version.
         bool Free(string documenOdmaid);

@@ -318,7 +318,7 @@ namespace DmsApi.Interfaces
         /// <param name="copyRight">Product copyright in the window</param>
         /// <param name="portionCopyRight">Portion copyright in the window</param>
         /// <returns>Result of the operation.</returns>
-        DmsDialogResult AboutDialog(string productName, string productVersion, string productVersionComment, string copyRight, string portionCopyRight);
+        DmsDialogResult AboutDialog(string productName, string productVersion = null, string productVersionComment = null, string copyRight = null, string portionCopyRight = null);
 
         /// <summary>
         /// Displays help
