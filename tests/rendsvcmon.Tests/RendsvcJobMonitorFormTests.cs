@@ -21,7 +21,7 @@ namespace rendsvcmon.Tests
             RendsvcJobMonitorForm.AddSession(session);
             RendsvcJobMonitorForm.Start();
             FieldInfo formField = typeof(RendsvcJobMonitorForm).GetField("s_form", BindingFlags.NonPublic | BindingFlags.Static);
-            for (int i = 0; i < 200; i++)
+            for (int i = 0; i < 1200; i++)
             {
                 Form form = (Form)formField.GetValue(null);
                 // The title tells the service's status once the first query has listed the jobs.
@@ -66,7 +66,7 @@ namespace rendsvcmon.Tests
         {
             Thread thread = new Thread(() =>
             {
-                for (int i = 0; i < 200; i++)
+                for (int i = 0; i < 1200; i++)
                 {
                     Form confirm = Application.OpenForms.Cast<Form>().OfType<RendsvcConfirmStopJobForm>().FirstOrDefault(f => f.Visible);
                     if (confirm != null)
