@@ -90,6 +90,8 @@ namespace Bentley.Deliverables.Login
         #endregion
 
 
+        internal OidcClient Client => m_oidcClient;
+
         public SavedToken SavedToken
         {
             get { return m_savedToken; }
@@ -220,7 +222,7 @@ namespace Bentley.Deliverables.Login
             }).ConfigureAwait(false);
         }
 
-        public async Task<bool> TryLoginWindow(IntPtr? hWndParent)
+        public async Task<bool> TryLoginWindow(IntPtr? hWndParent = null)
         {
             m_logger.LogTrace("{Method}()", nameof(TryLoginWindow));
 #pragma warning disable CA1031 // Do not catch general exception types

@@ -24,6 +24,12 @@ namespace Bentley.Logging
         SEVERITY_QInfo = INFO,
         SEVERITY_QDebug = DEBUG,
         SEVERITY_QTR_Always = TRACE,
+
+        // The names that Bentley.ProjectWise.WCF.PWTransport uses (added by H13).
+        SEV_Error = ERROR,
+        SEV_Warning = WARNING,
+        SEV_Debug = DEBUG,
+        SEV_Diagnostic = TRACE,
     }
 
     /// <summary>A named logger.</summary>

@@ -19,13 +19,14 @@
 #include <sys/stat.h>
 #include <time.h>
 
+#include "datasource.h"
+
 typedef int BOOL;
 typedef uint16_t WCHAR;
 #define TRUE 1
 #define FALSE 0
 #define MAXP 4096
 
-typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 typedef struct { int lProjectId; int lDocumentId; } AADOC_ITEM;
 
 /* property ids of aaApi_GetDocument*Property (DOC_PROP) */
@@ -38,7 +39,7 @@ enum { P_IS_OUT_TO_ME = 19, P_NAME = 20, P_FILENAME = 21, P_DESC = 22, P_UPDATE_
 
 /* ---------- strings ---------- */
 
-static int utf16_to_utf8(const WCHAR *in, char *out, int size)
+int utf16_to_utf8(const WCHAR *in, char *out, int size)
 {
     int n = 0;
     if (!in) { out[0] = 0; return 0; }
@@ -55,7 +56,7 @@ static int utf16_to_utf8(const WCHAR *in, char *out, int size)
 }
 
 /* converts to UTF-16 into out (size in WCHARs); returns the length, or -1 where it does not fit */
-static int utf8_to_utf16(const char *in, WCHAR *out, int size)
+int utf8_to_utf16(const char *in, WCHAR *out, int size)
 {
     const unsigned char *s = (const unsigned char *)in;
     int n = 0;
@@ -95,9 +96,8 @@ static int user_id(const char *name)
     return (int)(h % 2000000000u) + 1;
 }
 
-typedef struct { int n; char key[64][128]; char val[64][1024]; } props_t;
 
-static void props_read(const char *path, props_t *p)
+void props_read(const char *path, props_t *p)
 {
     char line[1200];
     FILE *f = fopen(path, "r");
@@ -115,14 +115,14 @@ static void props_read(const char *path, props_t *p)
     fclose(f);
 }
 
-static const char *props_get(const props_t *p, const char *key)
+const char *props_get(const props_t *p, const char *key)
 {
     for (int i = 0; i < p->n; ++i)
         if (!strcmp(p->key[i], key)) return p->val[i];
     return "";
 }
 
-static void props_set(props_t *p, const char *key, const char *val)
+void props_set(props_t *p, const char *key, const char *val)
 {
     int i = 0;
     while (i < p->n && strcmp(p->key[i], key)) ++i;
@@ -130,7 +130,7 @@ static void props_set(props_t *p, const char *key, const char *val)
     snprintf(p->val[i], sizeof p->val[0], "%s", val);
 }
 
-static BOOL props_write(const char *path, const props_t *p)
+BOOL props_write(const char *path, const props_t *p)
 {
     FILE *f = fopen(path, "w");
     if (!f) return FALSE;
@@ -279,7 +279,7 @@ static void make_dirs(const char *file)
         if (*p == '/') { *p = 0; mkdir(dir, 0777); *p = '/'; }
 }
 
-static BOOL copy_file(const char *from, const char *to)
+BOOL copy_file(const char *from, const char *to)
 {
     char buf[65536];
     size_t n;
@@ -527,8 +527,6 @@ BOOL aaApi_GUIDFreeDocument(const GUID *docGuid, uint32_t userId)
 
 /* ---------- monikers ---------- */
 
-typedef struct { int is_project; GUID guid; char folder[MAXP]; char file[MAXP]; } moniker_t;
-
 static BOOL monikers_by_guids(int is_project, int count, const GUID *guids, moniker_t **out)
 {
     moniker_t *m = calloc(count > 0 ? count : 1, sizeof(moniker_t));
@@ -555,7 +553,7 @@ BOOL aaApi_GetProjectMonikersByGuids(int count, const GUID *guids, moniker_t **m
 }
 
 /* one block: count string pointers, then the strings; freed by aaApi_Free */
-BOOL aaApi_MonikersToStrings(int count, moniker_t *const *monikers, WCHAR ***strings, uint32_t flags)
+BOOL aaApi_MonikersToStrings(int count, const intptr_t *monikers, WCHAR ***strings, uint32_t flags)
 {
     char text[2 * MAXP];
     size_t total = sizeof(WCHAR *) * count, used;
@@ -564,7 +562,7 @@ BOOL aaApi_MonikersToStrings(int count, moniker_t *const *monikers, WCHAR ***str
     for (int pass = 0; pass < 2; ++pass) {
         used = sizeof(WCHAR *) * count;
         for (int i = 0; i < count; ++i) {
-            const moniker_t *m = monikers[i];
+            const moniker_t *m = moniker_resolve(monikers[i]);
             if (!m) return FALSE;
             if ((flags & MONIKER_LOCATION) && !(flags & MONIKER_NAME)) snprintf(text, sizeof text, "%s", m->folder);
             else if ((flags & MONIKER_NAME) && !(flags & MONIKER_LOCATION) && !m->is_project) snprintf(text, sizeof text, "%s", m->file);
@@ -618,11 +616,19 @@ BOOL aaApi_StringsToMonikers(int count, int32_t *monikers, const WCHAR **strings
     return TRUE;
 }
 
-static const GUID *parsed_guid(int moniker, int is_project)
+/* a number up to the count of parsed monikers is one of them; else the handle is a moniker's address */
+const moniker_t *moniker_resolve(intptr_t handle)
 {
-    if (moniker < 1 || moniker > g_parsed_count || g_parsed[moniker - 1]->is_project != is_project) return NULL;
-    return &g_parsed[moniker - 1]->guid;
+    uint32_t number = (uint32_t)handle;
+    if (number >= 1 && number <= (uint32_t)g_parsed_count) return g_parsed[number - 1];
+    return (uintptr_t)handle < 4096 ? NULL : (const moniker_t *)handle;
 }
 
-const GUID *aaApi_GetDocumentGuidFromMoniker(int moniker) { return parsed_guid(moniker, 0); }
-const GUID *aaApi_GetProjectGuidFromMoniker(int moniker) { return parsed_guid(moniker, 1); }
+static const GUID *moniker_guid(intptr_t moniker, int is_project)
+{
+    const moniker_t *m = moniker_resolve(moniker);
+    return m && m->is_project == is_project ? &m->guid : NULL;
+}
+
+const GUID *aaApi_GetDocumentGuidFromMoniker(intptr_t moniker) { return moniker_guid(moniker, 0); }
+const GUID *aaApi_GetProjectGuidFromMoniker(intptr_t moniker) { return moniker_guid(moniker, 1); }

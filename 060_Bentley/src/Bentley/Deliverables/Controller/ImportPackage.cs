@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using Bentley.Deliverables.Common;
-using std;
 
 namespace Bentley.Deliverables.Controller
 {
@@ -29,8 +28,7 @@ namespace Bentley.Deliverables.Controller
             return m_importSource.RejectPackage();
         }
         unsafe static void ImportFile(IImportSource importSource, IDocumentStorage documentStorage, List<MergedImportInfo> docs,
-            ft* 
-            fileUrlToPath,
+            Dictionary<string, string> fileUrlToPath,
             FailedAttributeState attributeErrors,
             Dictionary<Guid, Guid> fileIdToPWGuid,
             bool*
@@ -223,13 +221,13 @@ namespace Bentley.Deliverables.Controller
             }
 
             DocumentLockedStatus lockStatus = versionTipInfo.LockedStatus;
-            if (lockStatus == DocumentLockedStatus.CheckedOut)
+            if (lockStatus == DocumentLockedStatus.FinalStatus)
             {
                 info.action = ImportAction.Skip;
                 FinalFilesToSkip_Names.Add(info.GetFileName());
                 return info;
             }
-            if (lockStatus == DocumentLockedStatus.Locked)
+            if (lockStatus == DocumentLockedStatus.OutForEditing)
             {
                 info.action = ImportAction.Skip;
                 lockedFilesToSkip_Names.Add(info.GetFileName());
@@ -486,12 +484,12 @@ namespace Bentley.Deliverables.Controller
                             if (originalDocId == extenalId)
                             {
                                 DocumentLockedStatus status = versionDocuments.GetLockedStatus(otherDocumentVersionId);
-                                if (status == DocumentLockedStatus.CheckedOut)
+                                if (status == DocumentLockedStatus.FinalStatus)
                                 {
                                     document.action = ImportAction.Skip;
                                     FinalFilesToSkip_Names.Add(document.GetFileName());
                                 }
-                                else if (status == DocumentLockedStatus.Locked)
+                                else if (status == DocumentLockedStatus.OutForEditing)
                                 {
                                     document.action = ImportAction.Skip;
                                     lockedFilesToSkip_Names.Add(document.GetFileName());

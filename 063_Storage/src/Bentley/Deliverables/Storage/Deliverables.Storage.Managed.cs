@@ -74,7 +74,7 @@ namespace Bentley.Deliverables.Storage
 		public bool IsDocumentCodePart;
 	}
 
-	public class ProjectWiseDocumentStorage
+	public partial class ProjectWiseDocumentStorage
 		: ExceptionHandlerImpl
 		, Common.IDocumentStorage
 	{

@@ -6,7 +6,7 @@ namespace Bentley.Deliverables.Storage
     /// Implements the IExceptionHandler.
     /// Refer to the Common documentation/docs for the actual method descriptions.
     /// </summary>
-    public class ExceptionHandlerImpl : IExceptionHandler
+    public partial class ExceptionHandlerImpl : IExceptionHandler
     {
     }
 }

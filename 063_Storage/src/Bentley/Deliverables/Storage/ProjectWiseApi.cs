@@ -6,7 +6,7 @@ using Bentley.Deliverables.Common.Exceptions;
 
 namespace Bentley.Deliverables.Storage
 {
-    class ProjectWiseApi : IProjectWiseStorage
+    partial class ProjectWiseApi : IProjectWiseStorage
     {
         private Dictionary<int, int> m_environmentByProjectId =
             new Dictionary<int, int>();
@@ -46,7 +46,7 @@ namespace Bentley.Deliverables.Storage
             return ProjectWiseErrorCategory.Unspecified;
         }
         
-        private class ProjectWiseDocumentList : IProjectWiseDocumentList
+        private partial class ProjectWiseDocumentList : IProjectWiseDocumentList
         {
             private IntPtr m_documentList;
 
@@ -56,7 +56,7 @@ namespace Bentley.Deliverables.Storage
             }
         }
         
-        private class DocumentPrimaryRevisionImplementation : DocumentPrimaryRevision
+        private partial class DocumentPrimaryRevisionImplementation : DocumentPrimaryRevision
         {
             private int m_projectId;
             private int m_documentId;

@@ -3,7 +3,7 @@ namespace Bentley.Deliverables.Storage
     /// <summary>
     /// Utility class for ProjectWise folders.
     /// </summary>
-    public sealed class ProjectWiseFolder
+    public sealed partial class ProjectWiseFolder
     {
         // not to be instantiated
         private ProjectWiseFolder()

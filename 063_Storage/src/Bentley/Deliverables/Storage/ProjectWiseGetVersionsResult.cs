@@ -92,7 +92,7 @@ namespace Bentley.Deliverables.Storage
     /// This class stores an array of ResultRow and wraps the AAPI_DocumentQuery native type.
     /// This class is meant to be subclassed, must NOT be sealed. The methods should be overridden correctly.
     /// </summary>
-    public class ProjectWiseGetVersionsResult : IStorageDocuments
+    public partial class ProjectWiseGetVersionsResult : IStorageDocuments
     {
         private List<ResultRow> m_rows;
 

@@ -17,7 +17,7 @@ namespace Bentley.Deliverables.Storage
 	/// This object's individual callbacks might also be invoked in 2 different threads,
 	/// so protect appropriately.
 	/// </summary>
-	public class ProjectWiseProgressControl
+	public partial class ProjectWiseProgressControl
 	:
 	Common.IProgressControl
 	,

@@ -3,6 +3,7 @@ using System.Security.Permissions;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Storage;
 using Bentley.Deliverables.Common.Support;
+using DataType = Bentley.Deliverables.Common.Support.DataType;
 
 namespace Bentley.Deliverables.Storage
 {
