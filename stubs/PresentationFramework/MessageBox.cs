@@ -12,7 +12,7 @@ namespace System.Windows
         OK = 1
     }
 
-    public static class MessageBox
+    public static partial class MessageBox
     {
         public static MessageBoxResult Show(string messageBoxText)
         {
