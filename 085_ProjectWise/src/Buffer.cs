@@ -82,7 +82,7 @@ namespace ProjectWise
 
     }
 
-    public class Buffer : BufferHandle
+    public partial class Buffer : BufferHandle
     {
         private protected enum SelectType
         {

@@ -5,7 +5,7 @@ using static ProjectWise.NativeMethods;
 
 namespace ProjectWise
 {
-    public class Datasource : IDisposable
+    public partial class Datasource : IDisposable
     {
 
         private unsafe void* _Handle;

@@ -21,7 +21,10 @@ namespace ProjectWise
 			CopyAttrs = 1, // vldc_CopyAttrs
 
 			/// Indicates to add uncondionally. */
-			None = 0
+			None = 0,
+
+			/// Only the document's own version, without relations or attributes.
+			SingleVersion = 0
 		}
 
 		[Flags]
@@ -40,6 +43,8 @@ namespace ProjectWise
 			UseRefinfoFromFile = 0x0080, // vcdc_UseRefinfoFromFile
 
 			Default = 0,
+
+			None = 0,
 		}
 	}
 }

@@ -98,6 +98,26 @@ namespace ProjectWise
 
 			/// perform a checkout operation. */
 			Checkout = 0x00000000,
+
+			/// fetch the document alone, without its references
+			NoChildren = 0x00000100,
+
+			/// hand back the check-out locations of the document
+			ReturnCheckoutLocation = 0x00000200,
+
+			/* The names that the Deliverables parts (047, 104, 007) use: copies to a folder are exports (never a check-out);
+			   a copy for viewing is read-only; a copy always overwrites the file it finds. */
+			FetchFile = Export,
+			FetchFileGuid = Export,
+			NoReadOnly = Export,
+			TransmittalAttachment = Export,
+			ReadOnly = View,
+			HandleElementSelection = Export | 0x00000080,
+			HandleDocumentBookmarks = Export | 0x00000400,
+			ConfirmDocumentFileLocation = 0x00000800,
+			IgnoreEFCheckOut = 0x04000000,
+			IncludeReferences = 0x01000000,
+			ForceOverwrite = 0,
 		}
 	}
 }

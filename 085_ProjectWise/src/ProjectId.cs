@@ -102,7 +102,7 @@ namespace ProjectWise
 	/// <summary>
 	/// Datasource projects utilities and accessors.
 	/// </summary>
-	public class Projects
+	public partial class Projects
 	{
 		internal readonly Datasource ds;
 		

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using _GUID = System.Guid;
 
 namespace ProjectWise
 {
@@ -644,7 +645,11 @@ namespace ProjectWise
 			Default = 0,
 			DontValidate = 8,
 			Visual = 16,
-			UseExistingLogin = 32
+			UseExistingLogin = 32,
+			HandleElementSelection = 64,
+			HandleDocumentBookmarks = 128,
+			SkipLocalPath = 256,
+			SkipDatasource = 512
 		};
 
 		public enum ResourceType
@@ -652,7 +657,12 @@ namespace ProjectWise
 			UserSetting = 0,
 			Location = 1,
 			Name = 2,
-			Description = 4
+			Description = 4,
+			Document = Location | Name,
+			FullDocument = Location | Name | Description,
+			Standard = UserSetting,
+			URL_TO_WINDOWS = 0x1000,
+			WIPASiteReadOnly = 0x2000
 		};
 
 		private unsafe void* Handle

@@ -7,7 +7,7 @@ using static ProjectWise.NativeMethods;
 
 namespace ProjectWise
 {
-    public static class Error
+    public static partial class Error
     {
         public static ErrorCode GetLast()
         { 
@@ -69,7 +69,9 @@ namespace ProjectWise
             Viewer = (1 << 5),
             Microstation = (1 << 6),
             IDesktop = (1 << 7),
-            Tools = (1 << 8)
+            Tools = (1 << 8),
+            NoUi = (1 << 9),
+            eWithLocalProvider = (1 << 10)
         }
 
         private static object initLock = new object();

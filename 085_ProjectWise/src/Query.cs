@@ -22,7 +22,7 @@ namespace ProjectWise
             return FindItems(searchContext, null);
         }
 
-        public class ItemReference
+        public partial class ItemReference
         {
             internal static readonly Guid TypeSystemDBTableGeneric;
             private static readonly Guid TypeSystemDms;
@@ -107,7 +107,7 @@ namespace ProjectWise
             }
         }
 
-        public static class AuxParameter
+        public static partial class AuxParameter
         {
             public static readonly Guid PurposeFindProjGuids;
             public static readonly Guid PurposeFindDocGuids;
@@ -117,13 +117,13 @@ namespace ProjectWise
             public static IAuxParameter Make(IEnumerable<DocumentId> documents)
             {
                 return new AuxParameterArrayInternal<Guid>(PurposeFindDocGuids,
-                    from d in documents select d.GetPersistentId());
+                    from d in documents select DocumentId.GetPersistentId(d));
             }
 
             public static IAuxParameter Make(IEnumerable<ProjectId> projects)
             {
                 return new AuxParameterArrayInternal<Guid>(PurposeFindProjGuids,
-                    from p in projects select p.GetPersistentId());
+                    from p in projects select ProjectId.GetPersistentId(p));
             }
             public static IAuxParameter Make(System.Guid purpose, IEnumerable<UInt32> values)
             {
@@ -297,6 +297,10 @@ namespace ProjectWise
                 this.callback = callback;
                 return OnNewRow;
             }
+        }
+
+        public interface IAuxParameter
+        {
         }
 
         internal interface IAuxParameterInternal : IAuxParameter

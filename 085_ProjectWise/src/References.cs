@@ -1,6 +1,6 @@
 namespace ProjectWise
 {
-    public class References
+    public partial class References
     {
         private readonly Datasource ds;
 

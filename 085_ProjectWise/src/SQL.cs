@@ -1,6 +1,6 @@
 namespace ProjectWise
 {
-    public class SQL
+    public partial class SQL
     {
         private readonly Datasource ds;
 

@@ -217,6 +217,15 @@ namespace ProjectWise.Document
 			LocationID = 55,
 			MimeType = 56,
 			LocationSource = 58,
+
+			/* The names that the Deliverables parts (047, 104) use. */
+			DocumentGuid = DocGuid,
+			Flags = ItemFlags,
+			Modified = UpdateTime,
+			FileModified = FileUpdateTime,
+			OriginalGuid = OrigGuid,
+			OriginalGUID = OrigGuid,
+			VersionSequence = VersionNumber,
 		}
 	} // class Buffer
 }

@@ -20,6 +20,7 @@ namespace ProjectWise.Document
 		Overlay = 16,
 		Abstract = 15,
 		Redline = 13,
-		Unknown = 0
+		Unknown = 0,
+		Document = 1
 	}
 }

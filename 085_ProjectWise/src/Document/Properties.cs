@@ -6,7 +6,7 @@ namespace ProjectWise.Document
 	/// Utility class to query document properties values., that is
 	/// returned by Select function call.
 	/// </summary>
-	public class Properties
+	public partial class Properties
 	{
 		private readonly Buffer Buff;
 		private readonly UInt32 Idx;

@@ -32,9 +32,9 @@ namespace ProjectWise.LinkTableCol
             return GetNumericProperty(5, ulIdx);
         }
 
-        public Type GetType(uint ulIdx)
+        public LinkTableCol.Type GetType(uint ulIdx)
         {
-            return (Type)GetNumericProperty(6, ulIdx);
+            return (LinkTableCol.Type)GetNumericProperty(6, ulIdx);
         }
 
         public int GetLength(uint ulIdx)

@@ -3,7 +3,7 @@ using static ProjectWise.NativeMethods;
 
 namespace ProjectWise.Project
 {
-    public sealed class Buffer : ProjectWise.Buffer
+    public sealed partial class Buffer : ProjectWise.Buffer
     {
         internal unsafe Buffer() : base(Select(SelectType.Project))
         {
@@ -90,7 +90,7 @@ namespace ProjectWise.Project
         }
     }
 
-    public class Properties
+    public partial class Properties
     {
         internal readonly Buffer Buff;
         internal readonly uint Idx;

@@ -2,7 +2,7 @@ using System;
 
 namespace ProjectWise.SqlQuery
 {
-    internal class Buffer : ProjectWise.Buffer
+    internal partial class Buffer : ProjectWise.Buffer
     {
         private readonly Datasource ds;
 

@@ -1,6 +1,6 @@
 namespace ProjectWise.SqlQuery
 {
-    public class Value
+    public partial class Value
     {
         private readonly Buffer Buff;
         private readonly uint RowIdx;

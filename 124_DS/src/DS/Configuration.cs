@@ -5,7 +5,6 @@ using System.Windows.Forms;
 using System.Drawing;
 
 using PWIntegratorNet;
-using DS.ProjectWise;
 
 namespace DS
 {

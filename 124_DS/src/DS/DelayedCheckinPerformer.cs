@@ -104,7 +104,7 @@ namespace DS
                             {
                                 this.Stop();
 
-                                if (m_oDoc.CheckIn(m_bSilent, m_bLeaveCopy, true, false) != RetVal.OK)
+                                if (m_oDoc.CheckIn(m_bSilent, m_bLeaveCopy, true, false) != ErrStatus.OK)
                                 {
                                     MessageBox.Show(DocStorage.Instance.AppWindow, string.Format(LocalizedStrings.CheckinError, m_oDoc.AppFilePath),
                                                     LocalizedStrings.GeneralDlgTitle,

@@ -1,15 +1,16 @@
 /*
  * Stand-in for more of dmscli, the DMS client's document API: the functions the managed API (085, assembly DMS)
- * calls for sign-in, data buffers of data sources, projects and documents, ids and GUIDs, and for fetching,
- * creating, changing, moving and deleting documents and creating and changing projects, and the server's version
- * that the WCF transport (069) asks for; beside dmscli.c and datasource.c, over the same folder-tree data source
+ * calls for sign-in, data buffers of data sources, projects and documents, ids and GUIDs, fetching, creating,
+ * changing, moving and deleting documents, creating and changing projects, monikers, documents' attributes (their
+ * "attr.<name>=" properties, as records of one attribute table), users, and the server's version that the WCF
+ * transport (069) asks for; beside dmscli.c and datasource.c, over the same folder-tree data source
  * (root $DMS_DATASOURCE; every folder with a ".project" file holding id= is a project; every other file in a project
  * is a document, its properties in <folder>/.docs/<file name>.props). GUIDs as in dmscli.c: a document's Data1 = its
  * id, Data2:Data3 = its project's id, Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
  * deliverables.c: a version is a document of its own whose props hold original=<id> and versionno=. The data
  * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c to its
- * functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError. Only the functions that
- * built code calls.
+ * functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
+ * the error log on, add a line to the file $DMS_ERROR_LOG names. Only the functions that built code calls.
  */
 #include <ctype.h>
 #include <dirent.h>
@@ -65,11 +66,33 @@ static const WCHAR *text_result(const char *s)
     return r;
 }
 
+/* the client's error log: the file $DMS_ERROR_LOG names, written where the thread turned writing on */
+static __thread int g_write_error_log = 0;
+
+const WCHAR *aaApi_GetErrorLogFile(void)
+{
+    const char *file = getenv("DMS_ERROR_LOG");
+    return file && *file ? text_result(file) : NULL;
+}
+
+int aaApi_GetWriteErrorLogMode(void) { return g_write_error_log; }
+
+BOOL aaApi_SetWriteErrorLogMode(int mode)
+{
+    g_write_error_log = mode != 0;
+    return 1;
+}
+
 static BOOL fail(int id, const char *message)
 {
     WCHAR *m = to_utf16(message);
+    const char *file = getenv("DMS_ERROR_LOG");
     aaApi_SetLastError(id, m, NULL);
     free(m);
+    if (g_write_error_log && file && *file) {
+        FILE *log = fopen(file, "a");
+        if (log) { fprintf(log, "%d %s\n", id, message); fclose(log); }
+    }
     return 0;
 }
 
@@ -84,6 +107,8 @@ static int like(const char *text, const char *pattern)
     if (*pattern != '_' && tolower((unsigned char)*pattern) != tolower((unsigned char)*text)) return 0;
     return like(text + 1, pattern + 1);
 }
+
+static int by_name(const void *a, const void *b) { return strcmp((const char *)a, (const char *)b); }
 
 /* ---------- the data source ---------- */
 
@@ -274,11 +299,11 @@ void *aaApi_ActivateDatasourceByHandle(void *handle) { return handle; }
 
 /* ---------- data buffers ---------- */
 
-enum { BUF_DATASOURCE = 8, BUF_PROJECT = 18, BUF_DOCUMENT = 7 };
+enum { BUF_DATASOURCE = 8, BUF_PROJECT = 18, BUF_DOCUMENT = 7, BUF_COLUMN = 5, BUF_LINKDATA = 34, BUF_USER = 27 };
 
 #define BUFFER_MAGIC 0x42534D44u   /* "DMSB": a buffer made here */
 
-typedef struct { uint32_t magic; int type; list_t rows; GUID original; } buffer_t;
+typedef struct { uint32_t magic; int type; list_t rows; GUID original; int ncols; char (*cols)[128]; int table; } buffer_t;
 
 static buffer_t *new_buffer(int type)
 {
@@ -289,6 +314,10 @@ static buffer_t *new_buffer(int type)
 }
 
 static int mine(void *buffer) { return buffer && ((buffer_t *)buffer)->magic == BUFFER_MAGIC; }
+
+static const WCHAR *user_string(buffer_t *b, int propertyId, int index);
+static int user_number_property(buffer_t *b, int propertyId, int index);
+static void select_users(buffer_t *b, int userId);
 
 /* the data source buffer (one row: the root), or an empty buffer of a kind the data source does not hold */
 void *aaApi_DmsDataBufferSelect(int type)
@@ -304,19 +333,33 @@ void *aaApi_DmsDataBufferSelect(int type)
         for (int i = 0; i < l.n; ++i)
             if (l.items[i].is_project) add(&b->rows, &l.items[i]);
         free(l.items);
+    } else if (type == BUF_USER) {
+        select_users(b, 0);
     }
+    return b;
+}
+
+/* the users of a user buffer: by id (0: all) */
+void *aaApi_SelectUserDataBufferById(int userId)
+{
+    buffer_t *b = new_buffer(BUF_USER);
+    select_users(b, userId);
+    if (!b->ncols) fail(E_NOT_FOUND, "No such user.");
     return b;
 }
 
 int aaApi_DmsDataBufferGetCount(void *buffer)
 {
+    int type;
     if (!mine(buffer)) return deliverables_DmsDataBufferGetCount(buffer);
-    return ((buffer_t *)buffer)->rows.n;
+    type = ((buffer_t *)buffer)->type;
+    return type == BUF_COLUMN || type == BUF_USER ? ((buffer_t *)buffer)->ncols : ((buffer_t *)buffer)->rows.n;
 }
 
 void aaApi_DmsDataBufferFree(void *buffer)
 {
     if (!mine(buffer)) { deliverables_DmsDataBufferFree(buffer); return; }
+    free(((buffer_t *)buffer)->cols);
     free(((buffer_t *)buffer)->rows.items);
     free(buffer);
 }
@@ -326,6 +369,27 @@ static item_t *row(void *buffer, int index)
     buffer_t *b = buffer;
     if (!b || index < 0 || index >= b->rows.n) { fail(E_INVALID_ARG, "No such row."); return NULL; }
     return &b->rows.items[index];
+}
+
+/* a column of the attribute table (ProjectWise.LinkTableCol.Buffer: 1 id, 2 table, 3 SQL type, 6 type, 7 length,
+   9 name, 10 description, 11 format) */
+static const WCHAR *column_string(buffer_t *b, int propertyId, int index)
+{
+    if (index < 0 || index >= b->ncols) { fail(E_INVALID_ARG, "No such column."); return NULL; }
+    return text_result(propertyId == 9 ? b->cols[index] : "");
+}
+
+static int column_number(buffer_t *b, int propertyId, int index)
+{
+    if (index < 0 || index >= b->ncols) { fail(E_INVALID_ARG, "No such column."); return 0; }
+    switch (propertyId) {
+    case 1: return index + 1;
+    case 2: return b->table;
+    case 3: return 13;      /* NativeSQLDataType.VarWChar */
+    case 6: return 12;      /* LinkTableCol.Type.Wchar */
+    case 7: return 1024;
+    }
+    return 0;
 }
 
 static const char *mime(const char *file)
@@ -352,6 +416,8 @@ static void file_time(const item_t *it, char *out, int size)
 const WCHAR *aaApi_DmsDataBufferGetStringProperty(void *buffer, int propertyId, int index)
 {
     if (!mine(buffer)) return deliverables_DmsDataBufferGetStringProperty(buffer, propertyId, index);
+    if (((buffer_t *)buffer)->type == BUF_COLUMN) return column_string(buffer, propertyId, index);
+    if (((buffer_t *)buffer)->type == BUF_USER) return user_string(buffer, propertyId, index);
     item_t *it = row(buffer, index);
     char value[MAXP] = "";
     if (!it) return NULL;
@@ -382,6 +448,7 @@ const WCHAR *aaApi_DmsDataBufferGetStringProperty(void *buffer, int propertyId, 
     return text_result(value);
 }
 
+/* a user's id: a stable number made from the user name, as dmscli.c makes it (never 0) */
 static int user_number(const char *name)
 {
     uint32_t h = 5381;
@@ -390,9 +457,45 @@ static int user_number(const char *name)
     return (int)(h % 2000000000u) + 1;
 }
 
+/* the data source's users: the one signed in and each who has a document out, in order of name (ProjectWise.User.Buffer:
+   1 id, 2 name; no description, password, e-mail or security provider; type "" (enabled)) */
+static void select_users(buffer_t *b, int userId)
+{
+    list_t l = load();
+    const char *names[1024];
+    int n = 0;
+    names[n++] = user();
+    for (int i = 0; i < l.n && n < 1024; ++i)
+        if (!l.items[i].is_project && !strcmp(props_get(&l.items[i].props, "state"), "out") && *props_get(&l.items[i].props, "outuser"))
+            names[n++] = props_get(&l.items[i].props, "outuser");
+    for (int i = 0; i < n; ++i) {
+        int known = 0;
+        for (int c = 0; c < b->ncols && !known; ++c) known = !strcmp(b->cols[c], names[i]);
+        if (known || (userId && user_number(names[i]) != userId)) continue;
+        b->cols = realloc(b->cols, sizeof *b->cols * (b->ncols + 1));
+        snprintf(b->cols[b->ncols++], sizeof *b->cols, "%s", names[i]);
+    }
+    qsort(b->cols, b->ncols, sizeof *b->cols, by_name);
+    free(l.items);
+}
+
+static const WCHAR *user_string(buffer_t *b, int propertyId, int index)
+{
+    if (index < 0 || index >= b->ncols) { fail(E_INVALID_ARG, "No such user."); return NULL; }
+    return text_result(propertyId == 2 ? b->cols[index] : "");
+}
+
+static int user_number_property(buffer_t *b, int propertyId, int index)
+{
+    if (index < 0 || index >= b->ncols) { fail(E_INVALID_ARG, "No such user."); return 0; }
+    return propertyId == 1 ? user_number(b->cols[index]) : 0;
+}
+
 int aaApi_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, int index)
 {
     if (!mine(buffer)) return deliverables_DmsDataBufferGetNumericProperty(buffer, propertyId, index);
+    if (((buffer_t *)buffer)->type == BUF_COLUMN) return column_number(buffer, propertyId, index);
+    if (((buffer_t *)buffer)->type == BUF_USER) return user_number_property(buffer, propertyId, index);
     item_t *it = row(buffer, index);
     char path[MAXP];
     struct stat st;
@@ -954,4 +1057,146 @@ BOOL aaApi_ExpandMoniker(void *handle, WCHAR ***strings, uint32_t *count, uint32
     free(l.items);
     *strings = (WCHAR **)block;
     return 1;
+}
+
+/* ---------- attributes: a document's "attr.<name>=<value>" properties, as the rows of one attribute table ---------- */
+
+/* the table's columns: every attribute name that a document of the data source has, in order of name */
+static void attribute_columns(buffer_t *b, const list_t *l, int table)
+{
+    b->table = table;
+    for (int i = 0; i < l->n; ++i) {
+        const props_t *p = &l->items[i].props;
+        for (int k = 0; !l->items[i].is_project && k < p->n; ++k) {
+            const char *name = p->key[k] + 5;
+            int known = 0;
+            if (strncmp(p->key[k], "attr.", 5) || !*name) continue;
+            for (int c = 0; c < b->ncols && !known; ++c) known = !strcmp(b->cols[c], name);
+            if (known) continue;
+            b->cols = realloc(b->cols, sizeof *b->cols * (b->ncols + 1));
+            snprintf(b->cols[b->ncols++], sizeof *b->cols, "%s", name);
+        }
+    }
+    qsort(b->cols, b->ncols, sizeof *b->cols, by_name);
+}
+
+/* the columns of attribute table tableId (ProjectWise.LinkTableCol.Buffer properties) */
+void *aaApi_SelectColumnsByTableDataBuffer(int tableId)
+{
+    buffer_t *b = new_buffer(BUF_COLUMN);
+    list_t l = load();
+    attribute_columns(b, &l, tableId);
+    free(l.items);
+    return b;
+}
+
+/* the attribute record (one row) of a document; none where it has no attributes */
+void *aaApi_GUIDSelectLinkDataDataBuffer(int tableId, int connection, const GUID *objectGuid, int infoType, int category,
+                                        const WCHAR *criteria, const int *columns, int columnCount, uint32_t headers)
+{
+    (void)connection; (void)infoType; (void)category; (void)criteria; (void)columns; (void)columnCount; (void)headers;
+    buffer_t *b = new_buffer(BUF_LINKDATA);
+    list_t l = load();
+    item_t *doc = by_guid(&l, 0, objectGuid);
+    attribute_columns(b, &l, tableId);
+    if (!doc) fail(E_NOT_FOUND, "No such document.");
+    else
+        for (int k = 0; k < doc->props.n; ++k)
+            if (!strncmp(doc->props.key[k], "attr.", 5)) { add(&b->rows, doc); break; }
+    free(l.items);
+    return b;
+}
+
+int aaApi_GetLinkDataDataBufferColumnCount(void *buffer)
+{
+    return mine(buffer) ? ((buffer_t *)buffer)->ncols : 0;
+}
+
+static buffer_t *link_data(void *buffer)
+{
+    buffer_t *b = buffer;
+    return mine(buffer) && b->type == BUF_LINKDATA ? b : NULL;
+}
+
+/* a column's value in a row; the negative ids are the record's own times (CreateTime -6, UpdateTime -8) */
+const WCHAR *aaApi_GetLinkDataDataBufferColumnValue(void *buffer, int index, int column)
+{
+    buffer_t *b = link_data(buffer);
+    char key[160], value[MAXP] = "";
+    item_t *it = b ? row(buffer, index) : NULL;
+    if (!it) return NULL;
+    if (column == -6 || column == -8) file_time(it, value, sizeof value);
+    else if (column >= 0 && column < b->ncols) {
+        snprintf(key, sizeof key, "attr.%s", b->cols[column]);
+        snprintf(value, sizeof value, "%s", props_get(&it->props, key));
+    }
+    return text_result(value);
+}
+
+/* a row's numbers: ProjectId -2, DocumentId -3, AttributeId -4 (each document has one record), CreatorId -5 and
+   UpdaterId -7 (the user who has the document out, else none) */
+int aaApi_GetLinkDataDataBufferNumericColumnValue(void *buffer, int index, int propertyId)
+{
+    item_t *it = link_data(buffer) ? row(buffer, index) : NULL;
+    if (!it) return 0;
+    switch (propertyId) {
+    case -2: return it->project_id;
+    case -3: return it->id;
+    case -4: return 1;
+    case -5: case -7: return !strcmp(props_get(&it->props, "state"), "out") ? user_number(props_get(&it->props, "outuser")) : 0;
+    }
+    return 0;
+}
+
+/* column properties of the link data buffer (EnvAttr.Buffer) and of the column buffer (LinkTableCol.Buffer) */
+const WCHAR *aaApi_GetLinkDataDataBufferStringProperty(void *buffer, int propertyId, int column)
+{
+    buffer_t *b = buffer;
+    if (!mine(buffer) || column < 0 || column >= b->ncols) return NULL;
+    return text_result(propertyId == 5 ? b->cols[column] : "");
+}
+
+int aaApi_GetLinkDataDataBufferNumericProperty(void *buffer, int propertyId, int column)
+{
+    buffer_t *b = buffer;
+    if (!mine(buffer) || column < 0 || column >= b->ncols) return 0;
+    switch (propertyId) {
+    case 1: return b->table;
+    case 2: return column + 1;
+    case 3: return 12;      /* SQLDataType.WChar */
+    case 4: return 1024;
+    case 8: return 13;      /* NativeSQLDataType.VarWChar */
+    }
+    return 0;
+}
+
+/* ---------- audit trail ---------- */
+
+static void guid_text(const GUID *g, char *out, int size)
+{
+    if (!g) { snprintf(out, size, "-"); return; }
+    snprintf(out, size, "%08x-%04x-%04x-%02x%02x-%02x%02x%02x%02x%02x%02x", g->d1, g->d2, g->d3, g->d4[0], g->d4[1],
+             g->d4[2], g->d4[3], g->d4[4], g->d4[5], g->d4[6], g->d4[7]);
+}
+
+/* a record of the data source's audit trail: a line of "<root>/.audittrail", tab-separated: time, user, object type,
+   object GUID, action, comment, two numbers, a text and a GUID (- where none) */
+BOOL aaApi_CreateAuditTrailRecordByGUID(int objectType, const GUID *object, int action, const WCHAR *comment, int param1,
+                                        int param2, const WCHAR *text, const GUID *additional)
+{
+    char path[MAXP], c[1024], t[1024], g1[40], g2[40], when[32];
+    time_t now = time(NULL);
+    FILE *f;
+    if (!root()) return fail(E_NO_ACTIVE_DATASOURCE, "No data source.");
+    if (!object) return fail(E_INVALID_ARG, "An audit record names its object.");
+    to_utf8(comment, c, sizeof c);
+    to_utf8(text, t, sizeof t);
+    guid_text(object, g1, sizeof g1);
+    guid_text(additional, g2, sizeof g2);
+    strftime(when, sizeof when, "%Y-%m-%d %H:%M:%S", localtime(&now));
+    snprintf(path, sizeof path, "%s/.audittrail", root());
+    f = fopen(path, "a");
+    if (!f) return fail(E_FILE, "The audit trail could not be written.");
+    fprintf(f, "%s\t%s\t%d\t%s\t%d\t%s\t%d\t%d\t%s\t%s\n", when, user(), objectType, g1, action, c, param1, param2, t, g2);
+    return fclose(f) == 0 ? 1 : fail(E_FILE, "The audit trail could not be written.");
 }

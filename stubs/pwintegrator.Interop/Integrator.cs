@@ -1,0 +1,363 @@
+// Stand-in for pwintegrator.Interop, the interop assembly of the DMS client's integrator COM server (a host program
+// that cannot be had here): the members that DS (124) calls, beside the Office add-in's in OfficeIntegrator.cs (the
+// other part of the same partial types, whose data-source helpers these use). Over the same folder-tree data source:
+// locking checks a document out to $DMS_USER, unlocking frees it (copying the local file back where changes are kept);
+// data source settings of components come from "<root>/.attributes". The client's dialogs answer as cancelled;
+// references and polling have nothing to report.
+using System;
+using System.Linq;
+
+namespace pwintegrator.Interop
+{
+    using PWIntegratorNet;
+
+    [Flags]
+    public enum OdmaFileModes : uint
+    {
+        odmaREAD = 1,
+        odmaWRITE = 2
+    }
+
+    public enum PW_API_ERROR
+    {
+        PW_API_USER_CANCELLED = unchecked((int)0x80040001)
+    }
+
+    public interface _DDEServerEvents2 : IwpsWOdm_DDEServerEvents2
+    {
+    }
+
+    /// <summary>A reference of a master document as the integrator lists it.</summary>
+    public interface IReferenceInfo
+    {
+        ulong ElementID { get; }
+        Guid DocumentGuid { get; }
+        int Type { get; }
+    }
+
+    public interface IPollingSetCallback
+    {
+        void DocumentsChanged(Guid docGuid);
+    }
+
+    public interface PollingSet
+    {
+        void SetCallback(IPollingSetCallback callback);
+        void AddDocument(string localPath);
+        void RemoveDocument(string localPath);
+        void Start();
+        void Stop();
+        void SetTimeToWait(uint milliseconds);
+        void Clear();
+    }
+
+    /// <summary>A set of documents watched for changes on the server: nothing changes while no one is signed in.</summary>
+    public class PollingSetClass : PollingSet
+    {
+        private IPollingSetCallback callback;
+        private readonly System.Collections.Generic.List<string> documents = new System.Collections.Generic.List<string>();
+
+        public void SetCallback(IPollingSetCallback callback) { this.callback = callback; }
+        public void AddDocument(string localPath) { documents.Add(localPath); }
+        public void RemoveDocument(string localPath) { documents.Remove(localPath); }
+        public void Start() { }
+        public void Stop() { }
+        public void SetTimeToWait(uint milliseconds) { }
+        public void Clear() { documents.Clear(); }
+    }
+
+    public partial interface IPWIntegrator2
+    {
+        string ProjectWiseRegistryKeyPath { get; }
+        string ProjectWiseInstallPath { get; }
+        void InitializeEx(string applicationName, IwpsWOdm_DDEServerEvents events, long hwnd);
+        void Login(long hwnd);
+        void LogoutEx(string message);
+        void DisableDSSwitchOnRelogin(bool value);
+        void DisableProgressBar();
+        void StopDDEServer();
+        void FinishClosing();
+        bool IsUseCaptive();
+        string GetCurrentUserName();
+        string GetWorkingDirectory();
+        int GetMaxFileName();
+        string GetDataSourceStringAttribute(Guid componentGuid, int settingId);
+        void WriteOdmaLogMessage(int severity, string message);
+
+        string GetODMAIDbyLocalPath(string localFilePath);
+        string GetODMAIdByGUID(Guid docGuid);
+        string GetDocumentMoniker(string odmaId);
+        string GetDocumentOwner(string odmaId);
+        string GetFolderMoniker(string folderOdmaId);
+        string GetFolderOdmaidFromPath(string localFolderPath);
+        string GetFolderPath(string folderOdmaId);
+        bool IsDocumentExists(string filePath);
+        bool IsDocumentOutToMe(string odmaId);
+        bool IsDocumentReadOnly(string odmaId);
+        void IsDocumentModifiedLocally(string odmaId, out bool modified);
+        void IsDocumentUpToDate(string odmaId, out bool upToDate);
+        void GetDocumentPermissions(string odmaId, out uint mode);
+        void GetDocumentStatus(string odmaId, out string status);
+        void GetDocumentReferences(string masterOdmaId, ref object[] references);
+        void GetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, bool findInRichProject, out string value);
+        void SetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, string value, bool setForRichProject);
+
+        void OpenDocumentEx2(string odmaId, out string path, ref bool readOnly, bool silent, bool forceWriteOpen);
+        void CreateDocumentEx(string localFilePath, out string odmaId, out string folderOdmaId, int applicationId);
+        void CloseDocumentAndCheckIn(string odmaId);
+        void PurgeDocumentCopy(string odmaId);
+        void UpdateLocalCopyEx(string odmaId, ref string documentPath, bool updateReferences);
+        void AddAuditRecord(string odmaId, string record);
+        void AddSatellitesToDocument(string masterOdmaId, string satelliteOdmaId);
+        void ImportLocalFolderToPW(string folderPath, string localFolderPath);
+        FileDialogResult LockDocument(string odmaId);
+        FileDialogResult UnlockDocument(string odmaId, bool acceptChanges);
+        FileDialogResult LockSatellites(string masterOdmaId);
+        FileDialogResult UnlockSatellites(string masterOdmaId, bool acceptChanges);
+
+        void ReferenceAttach(string masterDocumentPath, string refOdmaId, ulong refElementId, int referenceType);
+        void ReferenceAttachSelected(string masterOdmaId, string refPath, ulong refElementId, int referenceType);
+        void DetachReference(string masterOdmaId, string refOdmaId, ulong refElementId);
+        void DoReloadReferences(string masterDocumentPath, ref string[] finalReferences, bool silent);
+        void OpenReference(string linkOdmaId, out string path);
+        void OpenReferenceAsNewDocument(string masterPath, string linkPath, ulong linkId, ref bool readOnly);
+        void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch);
+        void SetReferenceType(string masterPath, ulong linkId, int referenceType);
+        void UpdateReferenceCache(string masterOdmaId);
+        void StartReferencePolling(string masterDocumentPath, IwpsWOdm_ReferencePollingSinkModified listener, int minutesBetweenPolling);
+        void StopReferencePolling(string masterDocumentPath);
+
+        FileDialogResult SelectFolderEx(string extraButtonText, out string folderOdmaId);
+        FileDialogResult ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId);
+        void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags);
+        void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter);
+        void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple);
+        void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter);
+        void SaveDocumentAsDlg(string name, ref uint filterIndex, ref string extension, ref string description, uint flags, ref string relativePath, out bool oked);
+    }
+
+    public partial class PWIntegratorClass
+    {
+        private static Exception Failed(string what)
+        {
+            return new System.Runtime.InteropServices.COMException(what, unchecked((int)0x80004005));
+        }
+
+        private static string OutUser(Doc doc)
+        {
+            string state, user;
+            return doc != null && doc.Values.TryGetValue("state", out state) && state == "out" && doc.Values.TryGetValue("outuser", out user) ? user : "";
+        }
+
+        // ---- session and settings ----
+
+        public string ProjectWiseRegistryKeyPath { get { return @"SOFTWARE\DMS"; } }
+        public string ProjectWiseInstallPath { get { return AppDomain.CurrentDomain.BaseDirectory; } }
+
+        public void InitializeEx(string applicationName, IwpsWOdm_DDEServerEvents events, long hwnd)
+        {
+            ApplicationId = applicationName;
+            m_events = events as IwpsWOdm_DDEServerEvents2;
+        }
+
+        public void Login(long hwnd) { }
+        public void LogoutEx(string message) { }
+        public void DisableDSSwitchOnRelogin(bool value) { }
+        public void DisableProgressBar() { }
+        public void StopDDEServer() { }
+        public void FinishClosing() { }
+        public bool IsUseCaptive() { return false; }
+        public string GetCurrentUserName() { return User; }
+        public string GetWorkingDirectory() { return WorkDir; }
+        public int GetMaxFileName() { return 260; }
+        /// <summary>A component's data source setting: "&lt;root&gt;/.attributes", lines "&lt;component GUID&gt;/&lt;setting id&gt;=value" ("" where none).</summary>
+        public string GetDataSourceStringAttribute(Guid componentGuid, int settingId)
+        {
+            string value;
+            return Read(System.IO.Path.Combine(Root, ".attributes")).TryGetValue(componentGuid.ToString("D").ToUpperInvariant() + "/" + settingId, out value) ? value : "";
+        }
+        public void WriteOdmaLogMessage(int severity, string message) { System.Diagnostics.Trace.WriteLine(message); }
+
+        // ---- documents ----
+
+        public string GetODMAIDbyLocalPath(string localFilePath) { return GetDocumentODMAId(localFilePath); }
+
+        /// <summary>The document of a GUID of the native stand-in's form (Data1: document id; last bytes "DMSDOC").</summary>
+        public string GetODMAIdByGUID(Guid docGuid)
+        {
+            byte[] bytes = docGuid.ToByteArray();
+            if (System.Text.Encoding.ASCII.GetString(bytes, 8, 6) != "DMSDOC")
+                return "";
+            Doc doc = ById(OdmaPrefix + BitConverter.ToInt32(bytes, 0));
+            return doc == null ? "" : OdmaPrefix + doc.Id;
+        }
+
+        public string GetDocumentMoniker(string odmaId) { Doc doc = ById(odmaId); return doc == null ? "" : doc.Path; }
+        public string GetDocumentOwner(string odmaId) { return OutUser(ById(odmaId)); }
+        public string GetFolderMoniker(string folderOdmaId) { return folderOdmaId ?? ""; }
+        public string GetFolderOdmaidFromPath(string localFolderPath) { return ""; }
+        public string GetFolderPath(string folderOdmaId) { return ""; }
+        public bool IsDocumentExists(string filePath) { return IsProjectWiseDocument(filePath); }
+        public bool IsDocumentOutToMe(string odmaId) { return OutUser(ById(odmaId)) == User; }
+        public bool IsDocumentReadOnly(string odmaId) { return !IsDocumentWriteable(odmaId); }
+
+        public void IsDocumentModifiedLocally(string odmaId, out bool modified)
+        {
+            Doc doc = ById(odmaId);
+            string local = GetDocumentPathByODMAId(odmaId);
+            modified = doc != null && local != null && System.IO.File.Exists(local)
+                       && !System.IO.File.ReadAllBytes(local).SequenceEqual(System.IO.File.ReadAllBytes(doc.Path));
+        }
+
+        public void IsDocumentUpToDate(string odmaId, out bool upToDate)
+        {
+            Doc doc = ById(odmaId);
+            string local = GetDocumentPathByODMAId(odmaId);
+            upToDate = doc == null || local == null || !System.IO.File.Exists(local)
+                       || System.IO.File.GetLastWriteTimeUtc(local) >= System.IO.File.GetLastWriteTimeUtc(doc.Path);
+        }
+
+        /// <summary>The ODMA file modes the user has: read, and write where no one else has the document out.</summary>
+        public void GetDocumentPermissions(string odmaId, out uint mode)
+        {
+            mode = ById(odmaId) == null ? 0 : (uint)OdmaFileModes.odmaREAD | (IsDocumentWriteable(odmaId) ? (uint)OdmaFileModes.odmaWRITE : 0);
+        }
+
+        public void GetDocumentStatus(string odmaId, out string status)
+        {
+            string state;
+            Doc doc = ById(odmaId);
+            status = doc != null && doc.Values.TryGetValue("state", out state) && state == "out" ? "CO" : "CI";
+        }
+
+        public void GetDocumentReferences(string masterOdmaId, ref object[] references) { references = new object[0]; }
+        public void GetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, bool findInRichProject, out string value) { value = ""; }
+        public void SetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, string value, bool setForRichProject) { throw Failed("The data source holds no project properties."); }
+
+        public void OpenDocumentEx2(string odmaId, out string path, ref bool readOnly, bool silent, bool forceWriteOpen)
+        {
+            OpenDocument(odmaId, out path, ref readOnly);
+        }
+
+        public void CreateDocumentEx(string localFilePath, out string odmaId, out string folderOdmaId, int applicationId)
+        {
+            throw Failed("Documents are made in the client's dialogs, which can't be had here.");
+        }
+
+        public void CloseDocumentAndCheckIn(string odmaId) { CloseAndCheckInDocument(GetDocumentPathByODMAId(odmaId)); }
+        public void PurgeDocumentCopy(string odmaId) { CloseDocument(GetDocumentPathByODMAId(odmaId), 0); }
+
+        public void UpdateLocalCopyEx(string odmaId, ref string documentPath, bool updateReferences)
+        {
+            Doc doc = ById(odmaId);
+            if (doc == null)
+                throw Failed("No such document: " + odmaId);
+            documentPath = GetDocumentPathByODMAId(odmaId) ?? LocalPath(doc);
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(documentPath));
+            System.IO.File.Copy(doc.Path, documentPath, true);
+        }
+
+        public void AddAuditRecord(string odmaId, string record) { }
+        public void AddSatellitesToDocument(string masterOdmaId, string satelliteOdmaId) { }
+        public void ImportLocalFolderToPW(string folderPath, string localFolderPath) { throw Failed("Folders are made in the client, which can't be had here."); }
+
+        /// <summary>Checks the document out to the user (the lock); fails where another user has it out.</summary>
+        public FileDialogResult LockDocument(string odmaId)
+        {
+            Doc doc = ById(odmaId);
+            if (doc == null)
+                return FileDialogResult.Fail;
+            if (!IsDocumentWriteable(odmaId))
+                return FileDialogResult.Fail;
+            doc.Values["state"] = "out";
+            doc.Values["outuser"] = User;
+            Write(doc);
+            return FileDialogResult.OK;
+        }
+
+        /// <summary>Frees the user's lock, copying the local file back first where the changes are kept.</summary>
+        public FileDialogResult UnlockDocument(string odmaId, bool acceptChanges)
+        {
+            Doc doc = ById(odmaId);
+            if (doc == null || OutUser(doc) != User)
+                return FileDialogResult.Fail;
+            string local = GetDocumentPathByODMAId(odmaId);
+            if (acceptChanges && local != null)
+                SaveDocument(local);
+            doc.Values["state"] = "in";
+            doc.Values.Remove("outuser");
+            Write(doc);
+            return FileDialogResult.OK;
+        }
+
+        public FileDialogResult LockSatellites(string masterOdmaId) { return FileDialogResult.OK; }
+        public FileDialogResult UnlockSatellites(string masterOdmaId, bool acceptChanges) { return FileDialogResult.OK; }
+
+        // ---- references: the data source holds none ----
+
+        public void ReferenceAttach(string masterDocumentPath, string refOdmaId, ulong refElementId, int referenceType) { throw Failed("The data source holds no references."); }
+        public void ReferenceAttachSelected(string masterOdmaId, string refPath, ulong refElementId, int referenceType) { throw Failed("The data source holds no references."); }
+        public void DetachReference(string masterOdmaId, string refOdmaId, ulong refElementId) { }
+        public void DoReloadReferences(string masterDocumentPath, ref string[] finalReferences, bool silent) { finalReferences = new string[0]; }
+        public void OpenReference(string linkOdmaId, out string path) { bool readOnly = true; OpenDocument(linkOdmaId, out path, ref readOnly); }
+        public void OpenReferenceAsNewDocument(string masterPath, string linkPath, ulong linkId, ref bool readOnly) { throw Failed("The data source holds no references."); }
+        public void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch) { }
+        public void SetReferenceType(string masterPath, ulong linkId, int referenceType) { throw Failed("The data source holds no references."); }
+        public void UpdateReferenceCache(string masterOdmaId) { }
+        public void StartReferencePolling(string masterDocumentPath, IwpsWOdm_ReferencePollingSinkModified listener, int minutesBetweenPolling) { }
+        public void StopReferencePolling(string masterDocumentPath) { }
+
+        // ---- the client's dialogs: cancelled ----
+
+        public FileDialogResult SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return FileDialogResult.Cancel; }
+        public FileDialogResult ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId) { path = odmaId = ""; return FileDialogResult.Cancel; }
+        public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
+        public void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter) { localPath = ""; openLocal = false; }
+        public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple) { localPath = ""; openLocal = false; }
+        public void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter) { paths = ""; localOpen = false; }
+        public void SaveDocumentAsDlg(string name, ref uint filterIndex, ref string extension, ref string description, uint flags, ref string relativePath, out bool oked) { oked = false; }
+    }
+}
+
+// The integrator's enums and polling sink that DS reaches in its own namespace PWIntegratorNet (116 and 118 declared
+// them in their own sources; 124, built against the newer interop assembly, takes them from there).
+namespace PWIntegratorNet
+{
+    public enum FileDialogResult
+    {
+        OK = 0,
+        Cancel = 1,
+        ProcessInApplication = 2,
+        Fail = 3,
+        NotConnected = 4
+    }
+
+    public enum LOGGER_SEVERITY : int
+    {
+        LOG_FATAL = 0,
+        LOG_ERROR = -1,
+        LOG_WARNING = -2,
+        LOG_INFO = -3,
+        LOG_DEBUG = -4,
+        LOG_TRACE = -5
+    }
+
+    public enum ReferenceType
+    {
+        None = -1,
+        Attachment = 0,
+        Overlay = 1,
+        Image = 2,
+        DWF_Underlay = 3,
+        DGN_Underlay = 4,
+        Datalink = 5,
+        Sheet = 6
+    }
+
+    /// <summary>Receives the integrator's notice that referenced documents changed on the server.</summary>
+    public interface IwpsWOdm_ReferencePollingSinkModified
+    {
+        void Changed(IntPtr referenceODMAIDs, int referenceCount);
+        void IgnoreChanges(int IgnoreChanges);
+    }
+}

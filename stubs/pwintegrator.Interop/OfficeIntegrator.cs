@@ -1,0 +1,415 @@
+// Stand-in for the DMS client's Office integrator (COM library pwintegrator), the part that the Office add-in (045)
+// calls (124's members are in Integrator.cs, the other part of the same partial types): IPWIntegrator2 and its class
+// PWIntegratorClass, the DDE-server events interface that an add-in implements, and the document info types.
+// Works over the folder-tree data source of the DMS client stand-ins (root $DMS_DATASOURCE; documents' properties in
+// <folder>/.docs/<file>.props; local copies in $DMS_WORKDIR, default ~/dms_work, below the folder path relative to the
+// root). A document's ODMA id is "::ODMA\PWise\<document id>". The client's own dialogs (open, save as, insert,
+// select, properties) are its user interface, which can't be had here: they answer as if cancelled.
+namespace pwintegrator.Interop
+{
+    using System;
+    using System.Collections.Generic;
+    using System.IO;
+    using System.Linq;
+
+    public enum OdmaDocumentInfoTypes
+    {
+        odmTitle = 5,
+        odmaDocumentInfo3 = 6,
+        ODM_DOCINFO_OPERATIONS = 7,
+        ODM_PW_VAULT = 1000,
+        ODM_PW_DOCNAME = 1001,
+        ODM_PW_ATTRIBVALUES = 1002,
+        ODM_PW_SAVEAS_TITLE = 1003,
+    }
+
+    public interface IwpsWOdm_DDEServerEvents
+    {
+        void OnDDEOpenDocument(string odmaId);
+    }
+
+    /// <summary>What the integrator calls back in the add-in: documents opened through DDE.</summary>
+    public interface IwpsWOdm_DDEServerEvents2 : IwpsWOdm_DDEServerEvents
+    {
+        void OnDDEOpenDocument2(string odmaId, int isReadOnly);
+    }
+
+    public partial interface IPWIntegrator2
+    {
+        void Initialize(string applicationId, IwpsWOdm_DDEServerEvents2 events);
+        void Uninitialize();
+        string ApplicationKey { get; set; }
+        string CurrentWinCultureCode { get; }
+        bool GeneralDMSOFF { get; }
+        bool DMSOFF { get; set; }
+
+        bool IsProjectWiseDocument(string filePath);
+        bool IsDocumentWriteable(string odmaId);
+        string GetDocumentODMAId(string filePath);
+        string GetDocumentPathByODMAId(string odmaId);
+        void OpenDocument(string odmaId, out string filePath, ref bool readOnly);
+        void DocumentOpened(string filePath, bool readOnly, out string odmaId);
+        void SaveDocument(string filePath);
+        void UpdateServerCopy(string filePath, bool showCommentDialog);
+        void DocumentSavedAs(string filePath);
+        void CloseDocument(string filePath, int flags);
+        void CloseDocumentAndFree(string filePath);
+        void CloseAndCheckInDocument(string filePath);
+        void SilentCheckin(string filePath, string comment);
+        void DeleteDocument(string filePath);
+        string NewDocument(uint flags, string format, string name);
+        string OdmaSaveAs(string odmaId, int flags);
+        void GetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, ref string value);
+        void SetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, string value);
+        void EnableCurrThreadWindows(bool enable);
+        void RecordFeatureCommandUsage(string featureId);
+        void RecordFeatureCommandUsageByDocPath(string featureId, string filePath);
+
+        void OpenDocumentDlg(ref string odmaId, ref bool readOnly, ref bool cancel);
+        void SaveDocumentAsDlg2(string documentName, ref uint formatIndex, ref string[] extensions, ref string[] descriptions, ref string filePath, out bool cancel);
+        void InsertFileDlgEx(ref string odmaId, ref bool readOnly, string title, uint flags);
+        void SelectDocumentDlg(ref string odmaId, string title, uint flags);
+        void PropertiesDlg(string filePath, out bool cancel);
+    }
+
+    public partial class PWIntegratorClass : IPWIntegrator2
+    {
+        public const string OdmaPrefix = "::ODMA\\PWise\\";
+
+        private IwpsWOdm_DDEServerEvents2 m_events;
+        private readonly Dictionary<string, Dictionary<OdmaDocumentInfoTypes, string>> m_info = new Dictionary<string, Dictionary<OdmaDocumentInfoTypes, string>>();
+        private readonly List<string> m_newDocuments = new List<string>();
+
+        public string ApplicationId { get; private set; }
+        public string ApplicationKey { get; set; }
+        public bool DMSOFF { get; set; }
+
+        /// <summary>Integration switched off by the administrator: $DMS_INTEGRATION_OFF=1.</summary>
+        public bool GeneralDMSOFF
+        {
+            get { return Environment.GetEnvironmentVariable("DMS_INTEGRATION_OFF") == "1"; }
+        }
+
+        public string CurrentWinCultureCode
+        {
+            get { return System.Globalization.CultureInfo.CurrentUICulture.Name.Length > 0 ? System.Globalization.CultureInfo.CurrentUICulture.Name : "en"; }
+        }
+
+        /// <summary>The features recorded as used (feature tracking), in order.</summary>
+        public List<string> RecordedFeatures { get; } = new List<string>();
+
+        public void Initialize(string applicationId, IwpsWOdm_DDEServerEvents2 events)
+        {
+            ApplicationId = applicationId;
+            m_events = events;
+        }
+
+        public void Uninitialize()
+        {
+            m_events = null;
+        }
+
+        /// <summary>Hands a document to the add-in as the DMS client does when a user opens it there (through DDE).</summary>
+        public void OpenThroughDde(string odmaId, bool readOnly)
+        {
+            m_events.OnDDEOpenDocument2(odmaId, readOnly ? 1 : 0);
+        }
+
+        // ---- the data source ----
+
+        private sealed class Doc
+        {
+            public string Folder, File, Props;
+            public Dictionary<string, string> Values;
+            public int Id { get { return int.Parse(Values["id"]); } }
+            public string Path { get { return System.IO.Path.Combine(Folder, File); } }
+        }
+
+        private static string Root
+        {
+            get { return Environment.GetEnvironmentVariable("DMS_DATASOURCE") ?? ""; }
+        }
+
+        private static string WorkDir
+        {
+            get
+            {
+                string dir = Environment.GetEnvironmentVariable("DMS_WORKDIR");
+                return string.IsNullOrEmpty(dir) ? Path.Combine(Environment.GetEnvironmentVariable("HOME") ?? "/tmp", "dms_work") : dir;
+            }
+        }
+
+        private static string User
+        {
+            get { return Environment.GetEnvironmentVariable("DMS_USER") ?? "user"; }
+        }
+
+        private static Dictionary<string, string> Read(string file)
+        {
+            var values = new Dictionary<string, string>();
+            if (System.IO.File.Exists(file))
+                foreach (string line in System.IO.File.ReadAllLines(file))
+                {
+                    int eq = line.IndexOf('=');
+                    if (eq > 0)
+                        values[line.Substring(0, eq)] = line.Substring(eq + 1);
+                }
+            return values;
+        }
+
+        private static void Write(Doc doc)
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(doc.Props));
+            System.IO.File.WriteAllLines(doc.Props, doc.Values.Select(v => v.Key + "=" + v.Value));
+        }
+
+        private static IEnumerable<Doc> Documents()
+        {
+            if (!Directory.Exists(Root))
+                yield break;
+            foreach (string folder in new[] { Root }.Concat(Directory.GetDirectories(Root, "*", SearchOption.AllDirectories)))
+            {
+                if (Path.GetFileName(folder) == ".docs")
+                    continue;
+                foreach (string file in Directory.GetFiles(folder))
+                {
+                    string fileName = Path.GetFileName(file);
+                    if (fileName == ".project")
+                        continue;
+                    string props = Path.Combine(folder, ".docs", fileName + ".props");
+                    var values = Read(props);
+                    if (values.ContainsKey("id"))
+                        yield return new Doc { Folder = folder, File = fileName, Props = props, Values = values };
+                }
+            }
+        }
+
+        private static Doc ById(string odmaId)
+        {
+            if (odmaId == null || !odmaId.StartsWith(OdmaPrefix, StringComparison.OrdinalIgnoreCase))
+                return null;
+            return Documents().FirstOrDefault(d => d.Values["id"] == odmaId.Substring(OdmaPrefix.Length));
+        }
+
+        private static bool SamePath(string a, string b)
+        {
+            return !string.IsNullOrEmpty(a) && !string.IsNullOrEmpty(b) && string.Equals(Path.GetFullPath(a), Path.GetFullPath(b), StringComparison.Ordinal);
+        }
+
+        private static Doc ByLocalPath(string filePath)
+        {
+            string value;
+            return Documents().FirstOrDefault(d => d.Values.TryGetValue("outpath", out value) && SamePath(value, filePath));
+        }
+
+        private static string LocalPath(Doc doc)
+        {
+            string relative = doc.Folder.Length > Root.Length ? doc.Folder.Substring(Root.Length).TrimStart('/', '\\') : "";
+            return Path.Combine(WorkDir, relative, doc.File);
+        }
+
+        // ---- documents ----
+
+        public bool IsProjectWiseDocument(string filePath)
+        {
+            return ByLocalPath(filePath) != null;
+        }
+
+        public bool IsDocumentWriteable(string odmaId)
+        {
+            Doc doc = ById(odmaId);
+            string state, user;
+            return doc != null && (!doc.Values.TryGetValue("state", out state) || state != "out"
+                                   || (doc.Values.TryGetValue("outuser", out user) && user == User));
+        }
+
+        public string GetDocumentODMAId(string filePath)
+        {
+            Doc doc = ByLocalPath(filePath);
+            return doc == null ? null : OdmaPrefix + doc.Id;
+        }
+
+        public string GetDocumentPathByODMAId(string odmaId)
+        {
+            Doc doc = ById(odmaId);
+            string path;
+            return doc != null && doc.Values.TryGetValue("outpath", out path) ? path : null;
+        }
+
+        /// <summary>Copies the document out to the working directory; checked out to the user unless read-only.</summary>
+        public void OpenDocument(string odmaId, out string filePath, ref bool readOnly)
+        {
+            Doc doc = ById(odmaId);
+            if (doc == null)
+                throw new System.Runtime.InteropServices.COMException("No such document: " + odmaId, unchecked((int)0x80004005));
+            if (!readOnly && !IsDocumentWriteable(odmaId))
+                readOnly = true;
+            filePath = LocalPath(doc);
+            Directory.CreateDirectory(Path.GetDirectoryName(filePath));
+            System.IO.File.Copy(doc.Path, filePath, true);
+            doc.Values["outpath"] = filePath;
+            if (!readOnly)
+            {
+                doc.Values["state"] = "out";
+                doc.Values["outuser"] = User;
+            }
+            Write(doc);
+        }
+
+        public void DocumentOpened(string filePath, bool readOnly, out string odmaId)
+        {
+            odmaId = GetDocumentODMAId(filePath);
+        }
+
+        /// <summary>Copies the local file back to the data source: a copy checked out to the user only.</summary>
+        public void SaveDocument(string filePath)
+        {
+            Doc doc = ByLocalPath(filePath);
+            string state, user;
+            if (doc != null && doc.Values.TryGetValue("state", out state) && state == "out"
+                && doc.Values.TryGetValue("outuser", out user) && user == User
+                && System.IO.File.Exists(filePath) && !SamePath(doc.Path, filePath))
+                System.IO.File.Copy(filePath, doc.Path, true);
+        }
+
+        public void UpdateServerCopy(string filePath, bool showCommentDialog)
+        {
+            SaveDocument(filePath);
+        }
+
+        public void DocumentSavedAs(string filePath)
+        {
+        }
+
+        /// <summary>Closing a checked-out document leaves it checked out; a read-only copy is forgotten.</summary>
+        public void CloseDocument(string filePath, int flags)
+        {
+            Doc doc = ByLocalPath(filePath);
+            string state;
+            if (doc != null && (!doc.Values.TryGetValue("state", out state) || state != "out"))
+            {
+                doc.Values.Remove("outpath");
+                Write(doc);
+            }
+        }
+
+        public void CloseDocumentAndFree(string filePath)
+        {
+            Free(ByLocalPath(filePath));
+        }
+
+        public void CloseAndCheckInDocument(string filePath)
+        {
+            SaveDocument(filePath);
+            Free(ByLocalPath(filePath));
+        }
+
+        public void SilentCheckin(string filePath, string comment)
+        {
+            CloseAndCheckInDocument(filePath);
+        }
+
+        private static void Free(Doc doc)
+        {
+            if (doc == null)
+                return;
+            doc.Values["state"] = "in";
+            doc.Values.Remove("outuser");
+            doc.Values.Remove("outpath");
+            Write(doc);
+        }
+
+        /// <summary>Removes a document that was made for a save that did not happen.</summary>
+        public void DeleteDocument(string filePath)
+        {
+            Doc doc = ByLocalPath(filePath);
+            if (doc != null && m_newDocuments.Remove(OdmaPrefix + doc.Id))
+            {
+                System.IO.File.Delete(doc.Props);
+                System.IO.File.Delete(doc.Path);
+            }
+        }
+
+        /// <summary>A new document in the data source's root folder, checked out to the user; its ODMA id.</summary>
+        public string NewDocument(uint flags, string format, string name)
+        {
+            string file = string.IsNullOrEmpty(name) ? "Document" : string.Concat(name.Split(Path.GetInvalidFileNameChars()));
+            int id = Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1;
+            Directory.CreateDirectory(Root);
+            while (System.IO.File.Exists(Path.Combine(Root, file)))
+                file = "_" + file;
+            System.IO.File.WriteAllBytes(Path.Combine(Root, file), new byte[0]);
+            var doc = new Doc { Folder = Root, File = file, Props = Path.Combine(Root, ".docs", file + ".props"),
+                                Values = new Dictionary<string, string> { ["id"] = id.ToString(), ["state"] = "out", ["outuser"] = User } };
+            doc.Values["outpath"] = LocalPath(doc);
+            Write(doc);
+            m_newDocuments.Add(OdmaPrefix + id);
+            return OdmaPrefix + id;
+        }
+
+        /// <summary>The local path under which a new document is saved.</summary>
+        public string OdmaSaveAs(string odmaId, int flags)
+        {
+            return GetDocumentPathByODMAId(odmaId);
+        }
+
+        public void GetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, ref string value)
+        {
+            Dictionary<OdmaDocumentInfoTypes, string> info;
+            string stored;
+            if (odmaId != null && m_info.TryGetValue(odmaId, out info) && info.TryGetValue(item, out stored))
+                value = stored;
+        }
+
+        public void SetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, string value)
+        {
+            Dictionary<OdmaDocumentInfoTypes, string> info;
+            if (!m_info.TryGetValue(odmaId ?? "", out info))
+                m_info[odmaId ?? ""] = info = new Dictionary<OdmaDocumentInfoTypes, string>();
+            info[item] = value;
+        }
+
+        public void EnableCurrThreadWindows(bool enable)
+        {
+        }
+
+        public void RecordFeatureCommandUsage(string featureId)
+        {
+            RecordedFeatures.Add(featureId);
+        }
+
+        public void RecordFeatureCommandUsageByDocPath(string featureId, string filePath)
+        {
+            RecordedFeatures.Add(featureId);
+        }
+
+        // ---- the client's dialogs: cancelled ----
+
+        public void OpenDocumentDlg(ref string odmaId, ref bool readOnly, ref bool cancel)
+        {
+            odmaId = null;
+            cancel = true;
+        }
+
+        public void SaveDocumentAsDlg2(string documentName, ref uint formatIndex, ref string[] extensions, ref string[] descriptions, ref string filePath, out bool cancel)
+        {
+            filePath = null;
+            cancel = true;
+        }
+
+        public void InsertFileDlgEx(ref string odmaId, ref bool readOnly, string title, uint flags)
+        {
+            odmaId = "";
+        }
+
+        public void SelectDocumentDlg(ref string odmaId, string title, uint flags)
+        {
+            odmaId = "";
+        }
+
+        public void PropertiesDlg(string filePath, out bool cancel)
+        {
+            cancel = true;
+        }
+    }
+}
