@@ -58,7 +58,7 @@ namespace AttributeExchangeOffice
                 try
                 {
                     if (null != m_document)
-                        m_document.Close();
+                        m_document.Dispose();
                 }
                 catch (Exception)
                 {
@@ -94,7 +94,7 @@ namespace AttributeExchangeOffice
                 try
                 {
                     if (null != m_document)
-                        m_document.Close();
+                        m_document.Dispose();
                 }
                 catch (Exception e)
                 {

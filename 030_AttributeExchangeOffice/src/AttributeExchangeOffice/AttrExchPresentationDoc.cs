@@ -46,7 +46,7 @@ namespace AttributeExchangeOffice
                 try
                 {
                     if (null != m_document)
-                        m_document.Close();
+                        m_document.Dispose();
                 }
                 catch (Exception)
                 {
@@ -72,7 +72,7 @@ namespace AttributeExchangeOffice
             try
             {
                 if (null != m_document)
-                    m_document.Close();
+                    m_document.Dispose();
             }
             catch (Exception e)
             {
@@ -143,7 +143,7 @@ namespace AttributeExchangeOffice
             if (null == m_document.CustomFilePropertiesPart)
             {
                 m_document.AddCustomFilePropertiesPart();
-                m_document.CustomFilePropertiesPart.Properties = new Properties();
+                m_document.CustomFilePropertiesPart.Properties = new DocumentFormat.OpenXml.CustomProperties.Properties();
             }
 
             if (null != m_document.CustomFilePropertiesPart.Properties)

@@ -48,7 +48,7 @@ namespace AttributeExchangeOffice
                 try
                 {
                     if (null != m_document)
-                        m_document.Close();
+                        m_document.Dispose();
                 }
                 catch (Exception ) { }
                 try
@@ -69,7 +69,7 @@ namespace AttributeExchangeOffice
             try
             {                
                 if (null != m_document)
-                    m_document.Close();                 
+                    m_document.Dispose();                 
             }
             catch (Exception error)
             {

@@ -50,7 +50,7 @@ namespace AttributeExchangeOffice
             _document.TryGetWorksheet(PW_ATTRIBUTES_SHEET_NAME, out sheet);
             if (sheet != null)
                 sheet.Delete();
-            foreach (IXLNamedRange r in _document.NamedRanges.ToList())
+            foreach (IXLDefinedName r in _document.NamedRanges.ToList())
             {
                 if (r.Name.StartsWith(PW_NAMEDRANGE_PREFIX))
                     _document.NamedRanges.Delete(r.Name);
@@ -252,7 +252,7 @@ namespace AttributeExchangeOffice
             List<DocumentAttributeValue> attributes = new List<DocumentAttributeValue>(0);
             if (AttributesSheet == null)
                 return attributes;
-            foreach (IXLNamedRange nr in _document.NamedRanges)
+            foreach (IXLDefinedName nr in _document.NamedRanges)
             {
                 if ( nr.Name.StartsWith(PW_NAMEDRANGE_PREFIX) && nr.RefersTo.StartsWith("\'" + PW_ATTRIBUTES_SHEET_NAME) )
                 {

@@ -3,7 +3,6 @@ using System.Collections.Generic; //for the List
 using System.Reflection;
 using System.Text;
 using System.Windows.Forms;
-using ElvaTor.Integrator;
 
 using Extensibility;
 using System.Runtime.InteropServices;
@@ -13,18 +12,14 @@ using pwintegrator.Interop; //we must refer to it by unmanaged name
 using System.IO;
 using System.Runtime.InteropServices.ComTypes;
 
-using AutomationUIDs;
 using System.Threading;
 
-using Virtuosity.Ipc;
 using System.Linq;
 
 
 using Office = Microsoft.Office.Core;
 using PW = pwintegrator.Interop;
 
-using PWTools;
-using Res = ResourcesNamespace;
 
 namespace PWOfficeAddInImpl
 {
@@ -104,6 +99,9 @@ namespace PWOfficeAddInImpl
     protected static readonly int S_OK = 0;
     protected static readonly string MRU_MENU_ITEM_NAME = "MRUItem_";
     protected static readonly int TIMER_PERIOD = 100; //ms
+
+    // flags of the integrator's CloseDocument
+    protected enum CloseFlags { NONE = 0, HIDE_FRAME_WINDOW = 1 }
 
     protected System.Timers.Timer m_timer = null;
     protected OfficeConnectorBase m_parent = null;
@@ -780,6 +778,11 @@ namespace PWOfficeAddInImpl
         protected virtual void EnableEvents(bool state) {
         }
 
+        // Processing of the Windows messages that the application's message filter lets through (Visio: documents saved
+        // outside the add-in's events are reported to the DMS).
+        protected virtual void WindowsMessageFilterProcessing() {
+        }
+
         public virtual void ExecuteSaveAs() {
         }
 
@@ -827,6 +830,18 @@ namespace PWOfficeAddInImpl
         protected abstract void OnDocumentProperties(Office.IRibbonControl control, ref bool cancelDefault);
 
         public abstract void Open(string odmaId, bool readOnly, bool byDDE = false);
+
+        protected delegate void RibbonCommand(Office.IRibbonControl control, ref bool cancelDefault);
+
+        // a keyboard shortcut runs the ribbon's command; true when the add-in took it over (Office's own is cancelled)
+        protected bool Shortcut(RibbonCommand command)
+        {
+            using (new ScopesLogger()) {
+                bool cancelDefault = false;
+                command(null, ref cancelDefault);
+                return cancelDefault;
+            }
+        }
         public abstract bool IsAnyPWDocumentOpened();
 
         public void DenyOpenFromDiskButtonForNextOpen()

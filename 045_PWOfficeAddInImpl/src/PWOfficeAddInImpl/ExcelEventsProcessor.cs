@@ -11,7 +11,7 @@ using System.Threading;
  namespace PWOfficeAddInImpl
 {
     [System.Runtime.InteropServices.ComVisible(false)]
-    class ExcelEventsProcessor : EventsProcessor
+    partial class ExcelEventsProcessor : EventsProcessor
     {
         private static readonly int[] EXCEL_SAVE_FORMATS = new int[]
         { 

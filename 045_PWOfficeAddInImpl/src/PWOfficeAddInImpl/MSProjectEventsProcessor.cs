@@ -15,7 +15,7 @@ namespace PWOfficeAddInImpl
     /// <summary>
     /// Class MSProjectEventsProcessor represents the MS Project document events processor object
     /// </summary>
-    internal class MSProjectEventsProcessor : EventsProcessor
+    internal partial class MSProjectEventsProcessor : EventsProcessor
     {
         #region Declarations
 

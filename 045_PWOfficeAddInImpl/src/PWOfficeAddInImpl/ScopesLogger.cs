@@ -6,7 +6,6 @@ using Extensibility;
 
 using Microsoft.Office.Core;
 using Microsoft.Win32;
-using IPWIntegratorCLR;
 
 using System.Reflection;
 using Microsoft.Office.Interop.Excel;

@@ -10,7 +10,7 @@ using System.Windows.Forms;
 
 namespace PWOfficeAddInImpl
 {
-    class VisioEventsProcessor : EventsProcessor
+    partial class VisioEventsProcessor : EventsProcessor
     {
         #region Fields
 

@@ -10,7 +10,7 @@ namespace PWOfficeAddInImpl
     using Microsoft.Office.Core;
     using Microsoft.Office.Interop.Word;
 
-    class WordEventsProcessor : EventsProcessor
+    partial class WordEventsProcessor : EventsProcessor
     {
         private static readonly int[] WORD_SAVE_FORMATS =
         {
