@@ -25,7 +25,7 @@ namespace PwdiProjectPresentation
 
 		public void Dispose()
 		{
-			_proj.EndUpdate(NeedUpdate, _needUnlock);
+			_proj.EndUpdate(NeedUpdate, false, _needUnlock);
 		}
 
 		private readonly ProjectDocument _proj;

@@ -100,6 +100,15 @@ Public Enum EnumMenu
 
 
     seperater = 18000
+
+    ' Names the menu handlers use for the entries above.
+    showPropertiesDlg = ShowProperty
+    ImpacAnalysis_All = impactAnalysis
+    CreateNewGroup = NewGroup
+    deleteBlock = delete
+    pasteBlock = paste
+    showLinkedDocumentsInViewer = showSelectionInNewWindow
+    endTestMode = 14005
 End Enum
 ''' <summary>
 ''' None is 0, so an unset variable of this type starts as None.
@@ -133,4 +142,7 @@ Public Enum EnumGraphMode
     ViewOnlyMode
     OutlineMode
 
+    ' The ordinary design view (GraphMode 0), under the names some callers use.
+    DefaultView = DesignMode
+    Normal = DesignMode
 End Enum

@@ -1581,6 +1581,8 @@ Public Class KNGNode
         InsideCollapseGroup = 4
         InUngroupedGroup = 5
         UngroupedGroup = 6
+        ' Not inside any group, as Normal.
+        Free = Normal
     End Enum
     Public Overrides Property Location() As System.Drawing.PointF
         Get

@@ -662,7 +662,7 @@ Partial Public Class ObteNix
             Dim gSize As SizeF = GetGraphSize(True, False)
             ' The graph is drawn into a bitmap at the overview's zoom and used as a fixed
             ' background. A 2000 by 1000 graph at zoom 0.1 gives a 200 by 100 image.
-            Dim graphImage As Bitmap = New Bitmap(gSize.Width * aflBirdView.Zoom.X, gSize.Height * aflBirdView.Zoom.Y)
+            Dim graphImage As Bitmap = New Bitmap(CInt(gSize.Width * aflBirdView.Zoom.X), CInt(gSize.Height * aflBirdView.Zoom.Y))
             Dim graphicsObj As Graphics = Graphics.FromImage(graphImage)
             AddFlow1.DrawContour(graphicsObj, aflBirdView.Zoom)
             graphicsObj.Dispose()

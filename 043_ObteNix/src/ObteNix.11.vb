@@ -21,8 +21,6 @@ Partial Public Class ObteNix
 
 #Region "Public Properties"
 
-    Private Const BIRD_VIEW_SIZE As Single = 200.0F
-    Private Const BIRD_VIEW_MIN_SIZE As Single = 50.0F
 
 #End Region
 

@@ -402,7 +402,7 @@ Partial Public Class ObteNix
                 If AddFlow1.Size.Height > l_size.Height And AddFlow1.Size.Width > l_size.Width Then
                     Zoom(1)
                 Else
-                    Zoom(0.75)
+                    Zoom(0.75F)
 
                 End If
             Else

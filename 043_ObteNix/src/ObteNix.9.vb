@@ -9,44 +9,6 @@ Imports DevComponents.DotNetBar
 Partial Public Class ObteNix
     Inherits System.Windows.Forms.UserControl
 
-    '----------data defination -----  
-    Friend m_Document As DranoTo.KNDocument
-    Friend m_MenuItems As KNGMenuItems
-
-    Private m_GraphMode As EnumGraphMode
-
-    Private m_DefBackColor As System.Drawing.Color
-
-    Friend m_Root As KNGNode
-
-    Private m_DesignMapChanged As Boolean
-    Friend m_KNGItems As KNGItems
-    Private m_Orientation As DranoTo.KNDesignMapView.enumOrientation
-    Private m_Filter As KNDesignMapFilter
-    Private m_Settings As KNSettings
-    Private m_LayOut As KNGLayOut
-    Private m_ManualEdit As Boolean
-    Private m_MouseLocation As PointF
-
-    Private ltm As Long
-    Private m_ProgageStarted As Boolean
-    Private m_closure As KNCustomziedFilter
-    Private m_EnforceInVisibleBlocks As ArrayList
-    Private m_working As Boolean
-
-    Private m_CompactMode As Boolean
-
-    Public Event SelectionChange As SelectionChangeEventHandler
-    Public Event HiddenBlocksChange As HiddenBlocksChangeEventHandler
-    Public Event BeforeContextMenuShown As BeforeContextMenuShownEventHandler
-
-    Public UseLinkerMenuForBlocks As Boolean
-
-    Friend WithEvents AddFlow1 As Lassalle.Flow.AddFlow
-    Friend WithEvents mnuObteNixContext As System.Windows.Forms.ContextMenuStrip
-    Friend WithEvents m_designMap As DranoTo.KNDesignMap
-    Friend WithEvents m_NodeCache As DranoTo.KNNodeCache
-    Friend WithEvents m_Selection As KNGSelection
 
 
     Friend Function Remove(ByVal in_DeleteSet As ArrayList) As Boolean

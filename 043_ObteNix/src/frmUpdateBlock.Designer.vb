@@ -107,7 +107,7 @@ Partial Class frmUpdateBlock
         Me.DralaToControl1.BackColor = System.Drawing.SystemColors.Control
         Me.DralaToControl1.BorderSpace = 0
         Me.DralaToControl1.ControlSpace = 0
-        Me.DralaToControl1.FileTypeSelect = DralaTo.DralaToControl.fileType.Flowchart
+        Me.DralaToControl1.FileTypeSelect = DralaTo.DralaToControl.fileType.Ini
         Me.DralaToControl1.FromText = vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & _
             vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & _
             vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & vbCrLf & _

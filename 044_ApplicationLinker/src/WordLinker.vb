@@ -42,6 +42,57 @@ Partial Public Class WordLinker
         Return Me.BreakLinkImpl(in_object, True)
     End Function
 
+    ' Breaks the link of the object in its document: the bookmark of its reference and the
+    ' comment that marks it are removed, and the document is saved. With in_forOpenOnly only a
+    ' document already open is used. False when the document cannot be had or is read-only.
+    Private Function BreakLinkImpl(ByVal in_object As DranoTo.KNLegacyObject, ByVal in_forOpenOnly As Boolean) As Boolean
+        Dim doc As Microsoft.Office.Interop.Word.Document
+        Dim newOpen As Boolean
+        Dim newDoc As Boolean
+
+        If in_forOpenOnly Then
+            doc = FindOpenRelatedDocument(in_object)
+        Else
+            doc = OpenRelatedDocument(in_object, newOpen, newDoc)
+        End If
+        If doc Is Nothing Then Return False
+        If doc.ReadOnly Then Return False
+
+        Dim bookmarkName As String = GetBookmark(in_object.Reference)
+        If doc.Bookmarks.Exists(bookmarkName) Then
+            Dim bm As Microsoft.Office.Interop.Word.Bookmark = doc.Bookmarks.Item(bookmarkName)
+            RemoveComments(bm.Range, "[" & in_object.Reference & "]")
+            bm.Delete()
+        End If
+        doc.Save()
+        Return True
+    End Function
+
+    ' True when the selection overlaps the bookmark of one of the document's linked objects; the
+    ' nodes linked to those objects are put in out_affectedNodes.
+    Private Function AlreadyInEvsaTor(ByVal wordApp As Microsoft.Office.Interop.Word.Application, ByVal out_affectedNodes As ArrayList, ByVal legacyObjects() As KNLegacyObject) As Boolean
+        If out_affectedNodes Is Nothing Then
+            out_affectedNodes = New ArrayList
+        Else
+            out_affectedNodes.Clear()
+        End If
+        If legacyObjects Is Nothing Then Return False
+
+        Dim doc As Microsoft.Office.Interop.Word.Document = wordApp.ActiveDocument
+        Dim selRange As Microsoft.Office.Interop.Word.Range = wordApp.ActiveWindow.Selection.Range
+        For Each obj As KNLegacyObject In legacyObjects
+            Dim bookmarkName As String = GetBookmark(obj.Reference)
+            If Not doc.Bookmarks.Exists(bookmarkName) Then Continue For
+            Dim bmRange As Microsoft.Office.Interop.Word.Range = doc.Bookmarks.Item(bookmarkName).Range
+            If selRange.Start < bmRange.End AndAlso bmRange.Start < selRange.End Then
+                For Each node As Object In obj.GetLinkedNodes
+                    If Not out_affectedNodes.Contains(node) Then out_affectedNodes.Add(node)
+                Next
+            End If
+        Next
+        Return out_affectedNodes.Count > 0
+    End Function
+
     ' Remove comments in the nominated range which have a 
     ' specific bookmark text.
     Private Sub RemoveComments(ByVal in_range As [Microsoft].Office.Interop.Word.Range, ByVal in_bookmartTxt As String)

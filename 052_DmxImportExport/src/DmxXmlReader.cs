@@ -303,7 +303,7 @@ namespace DmxImportExport
                             else
                             {
                                 int index = addedBlock.Parameters.Add(parm);
-                                parmIDs[parmID] = addedBlock.Parameters[index].ID;
+                                parmIDs[parmID] = addedBlock.Parameters.get_Item(index).ID;
                             }
 						}//end if
 						this.ReadStartElement();	

@@ -141,7 +141,7 @@ namespace DmxImportExport
 
                 KNDesignMap currentMap = new KNDesignMap();
                 m_knSystem.Repository.GetLatestVersion(doc, true);
-                if (currentMap.LoadAntTestStatus(doc) != KNDesignMapLoadStatus.OK)
+                if (currentMap.LoadAntTestStatus(doc) != KNDesignMapLoadStatus.Valid)
                 {
                     SetLastErrorMsg(m_parentForm.LocalizedResourceManager.GetLocalizedString("InvalidMap"));
                     SendMessage(m_hwndBuddy, MSG_OPERATION_DATA, (int)Result.DataAcquisitionFailure, 0);

@@ -946,7 +946,7 @@ namespace DmxImportExport
                 if (!parmIDs.ContainsKey(param.ID))
                     continue;
 
-                KNParameter parm = allMapParms[parmIDs[param.ID]];
+                KNParameter parm = allMapParms.get_Item(parmIDs[param.ID]);
                 if (parm == null)
                     continue;
 

@@ -6,7 +6,6 @@ using System.Windows.Forms;
 using System.Threading;
 
 using DranoTo;
-using DMDatabase;
 
 namespace DmxImportExport
 {

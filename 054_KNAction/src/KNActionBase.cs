@@ -309,7 +309,7 @@ namespace KNAction
             DralaToControl1.BackColor = SystemColors.Control;
             DralaToControl1.BorderSpace = 0;
             DralaToControl1.ControlSpace = 0;
-            DralaToControl1.FileTypeSelect = DralaTo.DralaToControl.fileType.Parameters;
+            DralaToControl1.FileTypeSelect = DralaTo.DralaToControl.fileType.Ini;
             DralaToControl1.FromText = "\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n\r\n";
             DralaToControl1.FromVisible = true;
             DralaToControl1.HighlightColor = Color.Yellow;

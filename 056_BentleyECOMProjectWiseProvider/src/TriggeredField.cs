@@ -72,7 +72,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
             QueryResults results = null;
             PersistenceService service = PersistenceServiceFactory.GetService();
             object schemaContext = service.GetSchemaContext(connection);
-            IECSchema schema = ECObjects.LocateSchema("Bentley_DMS", 1,
+            IECSchema schema = ECObjects.ECObjects.LocateSchema("Bentley_DMS", 1,
                 0, SchemaMatchType.LatestCompatible, null, schemaContext);
             if (schema == null)
                 return null;

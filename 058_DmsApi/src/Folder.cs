@@ -36,8 +36,13 @@ namespace DmsApi
         {
             get
             {
+                // the id ends the odmaid's path (its last part, a letter and digits), before the datasource (!C...)
                 int id;
-                string last = OdmaId == null ? null : OdmaId.Substring(OdmaId.LastIndexOfAny(new char[] { ':', '\\', '/' }) + 1);
+                string odmaid = OdmaId == null ? "" : OdmaId;
+                int datasource = odmaid.IndexOf("!C", System.StringComparison.Ordinal);
+                if (datasource >= 0) odmaid = odmaid.Substring(0, datasource);
+                string last = odmaid.Substring(odmaid.LastIndexOfAny(new char[] { ':', '\\', '/' }) + 1);
+                while (last.Length > 0 && !char.IsDigit(last[0])) last = last.Substring(1);
                 return int.TryParse(last, out id) ? id : 0;
             }
         }

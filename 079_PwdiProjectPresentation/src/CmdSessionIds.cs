@@ -1,5 +1,4 @@
 using ProjectWise.Integrations.Common;
-using PwdiProjectPresentation.Views;
 using PwdiProjectPresentation.Messages;
 
 namespace PwdiProjectPresentation

@@ -190,7 +190,7 @@ namespace PwdiProjectPresentation
                             return "";
 
                     var sync = true;
-                    if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.Browse, ref path, ref sync))
+                    if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.Browse, out path, out sync))
                         return path;
                 }
 
@@ -199,7 +199,7 @@ namespace PwdiProjectPresentation
                     if (!Dms.Provider.Document.UpdateLocalCopy(pi.Document.RepositoryId, UpdateDocumentFlags.DoNotForceRefresh, out path))
                     {
                         var sync = true;
-                        if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.Edit, ref path, ref sync)) return path;
+                        if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.Edit, out path, out sync)) return path;
                     }
                 }
                 else
@@ -765,7 +765,7 @@ namespace PwdiProjectPresentation
             return pi.Document != null && pi.Document.Repository.RepositoryType == RepositoryType.RevitServer;
         }
 
-        public static string GetNetworkPathFromMappedDrivePath(string mappedDrivePath)
+        public static string GetNetworkPathFromMappedDrivePath(this string mappedDrivePath)
         {
             try
             {

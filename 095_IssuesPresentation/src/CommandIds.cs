@@ -16,5 +16,11 @@ namespace IssuesPresentation
 		ReopenIssue,
 		TransitIssueState,
 		Save,
+		// Other forms of the members above, as the host plug-ins write them
+		ShowInViewer = LocateInApplication,
+		SwitchToNode = LocateInApplication,
+		IssuesOpenSelectedIssueActiveModelCmdId = LocateInApplication,
+		HighlightObjectsInModel = CreateIssue,
+		IssuesSubmitCmdId = CreateIssue,
 	}
 }

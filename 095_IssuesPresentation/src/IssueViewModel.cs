@@ -11,9 +11,9 @@ using IssuesPresentation.Controls;
 using IssuesPresentation.FormRender;
 using IssuesPresentation.Utils;
 using IssuesProvider;
-using IssuesProvider.IrsClient;
+using ProjectWise.Integrations.Common.Utils;
+using static IssuesProvider.IrsClient;
 using IssuesProvider.IrsModel;
-using IssuesPresentation.FormRender.Fields;
 
 namespace IssuesPresentation
 {

@@ -8,6 +8,7 @@ using IssuesPresentation.Controls;
 using IssuesPresentation.FormRender;
 using IssuesPresentation.Utils;
 using IssuesProvider;
+using ProjectWise.Integrations.Common.Utils;
 using IssuesProvider.IrsModel;
 using System.Collections.ObjectModel;
 using System.ComponentModel;

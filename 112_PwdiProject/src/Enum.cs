@@ -3,7 +3,12 @@ namespace PwdiProject
     public enum MappingType
     {
         DocumentToEnvironment = 1,
-        ProjectToDocument = 2
+        ProjectToDocument = 2,
+        DocumentToEnvironmentMapping = DocumentToEnvironment,
+        PW = DocumentToEnvironment,
+        ProjectToDocumentMapping = ProjectToDocument,
+        RevitFile = ProjectToDocument,
+        Submittal = ProjectToDocument
     }
 
     public enum RepositoryType
@@ -12,7 +17,28 @@ namespace PwdiProject
         PW = 2,
         RevitServer = 3,
         A360 = 4,
-        ProjectShare = 5
+        ProjectShare = 5,
+        LocalDrive = Local,
+        FileSystem = Local,
+        LocalFileSystem = Local,
+        WindowsFileSystem = Local,
+        LOCALDISK = Local,
+        Path = Local,
+        File = Local,
+        Folder = Local,
+        ProjectWise = PW,
+        Projectwise = PW,
+        BentleyProjectWise = PW,
+        Pw = PW,
+        PwWsg = PW,
+        Dms = PW,
+        RsDms = PW,
+        CW = PW,
+        SS4 = PW,
+        RealSite = PW,
+        A360Dms = A360,
+        ProjectShareWsg = ProjectShare,
+        ProjectShareCloud = ProjectShare
     }
 
     public enum Suitability
@@ -30,7 +56,21 @@ namespace PwdiProject
         A = 10,
         B = 11,
         C = 12,
-        AB = 13
+        AB = 13,
+        eUndefined = Undefined,
+        eS0 = SO,
+        eS1 = S1,
+        eS2 = S2,
+        eS3 = S3,
+        eS4 = S4,
+        eD1 = D1,
+        eD2 = D2,
+        eD3 = D3,
+        eD4 = D4,
+        eA = A,
+        eB = B,
+        eC = C,
+        eAB = AB
     }
 
     public enum Phase
@@ -39,7 +79,8 @@ namespace PwdiProject
         WorkInProgress = 1,
         Shared = 2,
         Published = 3,
-        Archive = 4
+        Archive = 4,
+        ConstructionDocumentation = WorkInProgress
     }
 
     public enum InformationType
@@ -54,6 +95,18 @@ namespace PwdiProject
         Specification,
         BillOfQuantity,
         StructurelCalculation,
+        eUndefined = Undefined,
+        eDrawing = Drawing,
+        eModel3D = Model3D,
+        eModel2D = Model2D,
+        eModelRender = ModelRender,
+        eVisualisation = Visualisation,
+        eScheduleOrTable = ScheduleOrTable,
+        eSpecification = Specification,
+        eBillOfQuantity = BillOfQuantity,
+        eStructureCalculation = StructurelCalculation,
+        Document = Model3D,
+        NativeContent = Model3D
     }
 
     public enum Role
@@ -77,7 +130,22 @@ namespace PwdiProject
         Contractor = 17,
         Subcontractor = 18,
         Specialist_Designer = 19,
-        General = 20
+        General = 20,
+        BuildingSurveyor = Building_Surveyor,
+        CivilEngineer = Civil_Engineer,
+        DrainageHighwaysEngineer = Drainage_Highways_Engineer,
+        ElectricalEngineer = Electrical_Engineer,
+        FacilitiesManager = Facilities_Manager,
+        GeographicalAndLandSurveyor = Geographical_and_Land_Surveyor,
+        HeatingAndVentilationDesigner = Heating_and_Ventilation_Designer,
+        InteriorDesigner = Interior_Designer,
+        LandscapeArchitect = Landscape_Architect,
+        MechanicalEngineer = Mechanical_Engineer,
+        PublicHealthEngineer = Public_Health_Engineer,
+        QuantitySurveyor = Quantity_Surveyor,
+        StructuralEngineer = Structural_Engineer,
+        TownAndCountryPlanner = Town_and_Country_Planner,
+        SpecialistDesigner = Specialist_Designer
     }
 
     public enum DisciplineType
@@ -87,7 +155,13 @@ namespace PwdiProject
         Structure = 2,
         Mechanical = 3,
         Electrical = 4,
-        Other = 5
+        Other = 5,
+        eUndefined = Undefined,
+        eARCHITECTURE = Architecture,
+        eSTRUCTURE = Structure,
+        eMECHANICAL = Mechanical,
+        eELECTRICAL = Electrical,
+        eOTHER = Other
     }
 
     public enum Presentation
@@ -110,6 +184,42 @@ namespace PwdiProject
         ExternalContent = 5,
         ETransmitFolder = 6,
         FamilyPublishFolder = 7,
-        FamilySourceFolder = 8
+        FamilySourceFolder = 8,
+        _Undefined = Undefined,
+        Unspecified = Undefined,
+        Folder = Undefined,
+        VirtualFolders = Undefined,
+        eLocationsSet = Undefined,
+        WorkInProgress = WorkingFolder,
+        eWorking = WorkingFolder,
+        Design = WorkingFolder,
+        DesignSubfolder = WorkingFolder,
+        Main = WorkingFolder,
+        MainFiles = WorkingFolder,
+        LocalCache = WorkingFolder,
+        Linked = WorkingFolder,
+        Mapped = WorkingFolder,
+        DocRoot = WorkingFolder,
+        Root = WorkingFolder,
+        ProjectWiseFolder = WorkingFolder,
+        StorageFolder = WorkingFolder,
+        Publish = PublishFolder,
+        ePublish = PublishFolder,
+        BIM360_Publish = PublishFolder,
+        BIM360_Sheets = PublishFolder,
+        BySheetsFolder = PublishFolder,
+        DmsIncoming = PublishFolder,
+        Standards = StandardsFolder,
+        eStandards = StandardsFolder,
+        eBackup = BackupFolder,
+        _Content = ExternalContent,
+        eXrefExternal = ExternalContent,
+        Exchange = ExternalContent,
+        ETransmit = ETransmitFolder,
+        eETransmit = ETransmitFolder,
+        FamilyPublish = FamilyPublishFolder,
+        eFamilyPublish = FamilyPublishFolder,
+        ByShotGridFolder = FamilyPublishFolder,
+        eFamilySource = FamilySourceFolder
     }
 }

@@ -1,4 +1,3 @@
-Imports DranoTo.NorteVo
 Public Class Actions
 
     Private m_actions As New ArrayList
@@ -89,7 +88,7 @@ Public Class Actions
         If in_legacyObjectType.Type <> "Action" Then
             in_legacyObjectType.Type = "Action"
         End If
-        in_legacyObjectType = CType(g_client().AddLegacyObjectType(in_legacyObjectType), NorteVo.KNLegacyObjectType)
+        in_legacyObjectType = CType(g_client().AddLegacyObjectType(in_legacyObjectType), KNLegacyObjectType)
         If Not in_legacyObjectType Is Nothing And in_setupData <> "" Then
             SetSetupData(in_legacyObjectType, in_setupData)
         End If

@@ -53,4 +53,6 @@ Public Interface ApplicationLinker
     Function GetLegacyObjectType() As KNLegacyObjectType
     Sub SetLegacyObjectType(ByVal in_type As KNLegacyObjectType)
     Function WriteAccessRequired() As Boolean
+    Function GetParameters() As KNParameters
+    Sub SetParameters(ByVal in_para As KNParameters)
 End Interface

@@ -24,7 +24,6 @@ Partial Public Class BlockFilterMk2
 #End Region
 
 #Region "Members"
-    Private Declare Function GetKeyState Lib "user32" Alias "GetKeyState" (ByVal vKey As Long) As Short
 #End Region
 
 #Region "Filter Change"

@@ -14,6 +14,7 @@ Public MustInherit Class CoreApplicationLinkerBase
     Protected m_bitmap As Bitmap            ' Bitmap containing linker icon.
     Protected sys As New KNSystem()
     Private m_images As New Hashtable()        ' maps iconname to image object 
+    Protected m_parameters As KNParameters
     Protected m_rtf As String
     Protected m_type As KNLegacyObjectType = Nothing
     Private m_resourceManager As VTolerantResourceManager = Nothing
@@ -173,7 +174,7 @@ Public MustInherit Class CoreApplicationLinkerBase
         Return ConcatIcons(stateIcon, icon)
     End Function
 
-    Public Overridable Function GetParameters() As KNParameters
+    Public Overridable Function GetParameters() As KNParameters Implements ApplicationLinker.GetParameters
         Return m_parameters
     End Function
 
@@ -211,7 +212,7 @@ Public MustInherit Class CoreApplicationLinkerBase
         m_document = Nothing
     End Sub
 
-    Public Overridable Sub SetParameters(ByVal in_para As KNParameters)
+    Public Overridable Sub SetParameters(ByVal in_para As KNParameters) Implements ApplicationLinker.SetParameters
         m_parameters = in_para
     End Sub
 

@@ -51,7 +51,7 @@ Friend Class KNBuiltInContainer
         Dim folderArray() As KNContainerTreeNode
 
         If (g_client.IsConnected) Then
-            Dim projID = m_project.ID()
+            Dim projID = m_project.ID
             ' A container named "Parts" is asked for as "/Parts".
             Dim containerName = "/" + m_containerName
             folderArray = g_client.GetContainerFolders(projID, containerName)
@@ -78,7 +78,7 @@ Friend Class KNBuiltInContainer
         Dim nodeArray() As KNContainerTreeNode
 
         If (g_client.IsConnected) Then
-            Dim projID = m_project.ID()
+            Dim projID = m_project.ID
             ' in_path is appended as is, so container "Parts" with in_path "/A" gives "/Parts/A".
             Dim containerName = "/" + m_containerName + in_path
             nodeArray = g_client.GetFolderContent(projID, containerName)

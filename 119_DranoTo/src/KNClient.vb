@@ -1660,7 +1660,7 @@ Public Class KNClient
             Dim lTypes As KNLinkTypes = g_linkTypes()
             If Not lTypes Is Nothing Then
                 Dim lType As KNLinkType = Nothing
-                For j As Integer = 0 To lTypes.Count
+                For j As Integer = 0 To lTypes.Count - 1
                     lType = lTypes.Item(j)
                     If lType.ID = CLink.linkType.ID Then
                         CLink.linkType = lType.Stub

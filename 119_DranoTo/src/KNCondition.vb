@@ -4,6 +4,7 @@ Partial Public Class KNCondition
     ''' "(operand op operand)" joined by And/Or.
     ''' </summary>
     Private m_condition As String                                'condition string
+    Private m_parameters As KNParameters
     ''' <summary>
     ''' Shared by every instance and created on first use in IsSatisfied.
     ''' EvalExpressionWithOutUnit resets it before defining variables, so code added for one

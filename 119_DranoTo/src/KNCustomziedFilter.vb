@@ -303,13 +303,13 @@ Imports System.Xml
         Dim l_result As Boolean = False
         Dim l_mayOverwrite As Boolean = True
 
-        If System.IO.File.Exists(MelreLia.GetEvsatorPath() + "\Filters\" + m_name) Then
+        If System.IO.File.Exists(KNSystem.GetEvsatorPath() + "\Filters\" + m_name) Then
             l_mayOverwrite = (Startup.KNMsgBox("FilterAlreadyExists", MsgBoxStyle.YesNo, m_name) = MsgBoxResult.Yes)
         End If
 
         If l_mayOverwrite Then
             Try
-                l_writer = System.IO.File.CreateText(MelreLia.GetEvsatorPath() + "\Filters\" + m_name)
+                l_writer = System.IO.File.CreateText(KNSystem.GetEvsatorPath() + "\Filters\" + m_name)
 
                 l_xmlWriter = New System.Xml.XmlTextWriter(l_writer)
 

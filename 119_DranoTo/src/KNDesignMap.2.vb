@@ -59,6 +59,13 @@
         Right = 2
         Up = 3
         Down = 4
+        ' Names ObteNix uses: horizontal runs to the right, vertical downwards.
+        Horizontal = Right
+        HorizonalMode = Right
+        Horizontal_Inversed = Left
+        Vertical = Down
+        Vertical_Inversed = Up
+        Bottom = Down
     End Enum
 
     Public Property Orientation() As enumOrientation

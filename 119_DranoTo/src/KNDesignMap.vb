@@ -47,6 +47,11 @@ Partial Public Class KNDesignMap
     Public Enum LocalStatus
         LocallyModified
         Committed
+        ' Names ObteNix uses: changed by editing or by an impact, and up to date or just registered.
+        Modified = LocallyModified
+        Impacted = LocallyModified
+        Latest = Committed
+        Registered = Committed
     End Enum
 
 #End Region
@@ -70,6 +75,7 @@ Partial Public Class KNDesignMap
 
     Private m_nodeTrees As ArrayList = New ArrayList
     Private m_defaultNodeTree As KNDesignMapNodeTree
+    Private m_analysedParameter As KNParameter
 
 #End Region
 #End Region

@@ -437,7 +437,7 @@ Imports System.IO
         NamingScheme = "[MKT][.][A^Z]"
     End Sub
 
-    Public Function CommitChange(ByVal in_comment As String) As Integer
+    Public Function CommitChange(Optional ByVal in_comment As String = "") As Integer
         Dim ret As Integer
         Dim repos As Repository = g_repositories.GetDefaultRepository
         ret = repos.CommitChange(Me, in_comment)

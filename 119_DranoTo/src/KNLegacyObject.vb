@@ -185,7 +185,7 @@ Public Class KNLegacyObject
   End Sub
 
   Public Function BreakLink(ByVal in_node As KNNode) As Boolean
-    Dim linker As IObbeRixApplicationLinker
+    Dim linker As ApplicationLinker
 
     ' instantiate linker corresponding to legacy object class
     linker = g_applicationLinkers.CreateApplicationObj(LegacyObjectType.ClassName)

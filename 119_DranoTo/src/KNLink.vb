@@ -6,6 +6,12 @@ Public Class KNLink
         SameDirection = 1
         ReverseDirection
         BiDirection
+        ' Names ObteNix uses for the same directions.
+        Org2Dst = SameDirection
+        RIGHT = SameDirection
+        Dst2Org = ReverseDirection
+        LEFT = ReverseDirection
+        Both = BiDirection
     End Enum
 
     Public FromNodeID As String

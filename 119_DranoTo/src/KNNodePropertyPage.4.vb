@@ -20,7 +20,6 @@ End Class
 #End Region
 
 #Region "Dirty property"
-    Public Property Dirty() As Boolean
 #End Region
 
 #Region "Helper functions"

@@ -30,6 +30,7 @@ Partial Public Class KNNodePropertyPage
     ''' </summary>
     Private m_revisions As ArrayList
     Private m_dirty As Boolean
+    Private m_sections As KNConditionSections
     ''' <summary>
     ''' Like m_revisions, this is an untyped ArrayList.
     ''' </summary>

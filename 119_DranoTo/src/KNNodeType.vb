@@ -922,3 +922,9 @@ Public Class KNNodeTypes
         Reload()
     End Sub
 End Class
+
+''' <summary>Feature values of a node type that the code names.</summary>
+Public Enum KNNodeTypeFeature
+    ''' <summary>No feature: a type that allows nothing (the placeholder for an unknown type).</summary>
+    NoAccess = 0
+End Enum

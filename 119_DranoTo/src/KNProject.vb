@@ -322,7 +322,7 @@ Public Class KNProject
         If l_fromNode Is Nothing Or l_toNode Is Nothing Then Return Nothing
 
         in_link.DesignMapID = GetSystemMapID()
-        Dim l_newKNLink As New ArrayList
+        Dim l_newKNLink As Boolean
         l_newKNLink = g_client.AddLinkToDB(in_link)
 
         Return Nothing

@@ -17,6 +17,7 @@ Public Class KNString
         Public unit As String
         Public value As String
         Public CountIndex As Integer
+        Public Para As KNParameter
     End Class
     Private Class SortByIndexClass
         Implements IComparer
@@ -533,6 +534,7 @@ Friend Class KNStringWord
     Public isNumber As Boolean
     Public isSeperator As Boolean
     Public combinded As Boolean = False
+    Public Parameter As KNParameter
     Private Shared m_units As New KNUnits
     Public Sub New(ByRef in_String As String, ByVal start_Offset As Integer, ByVal in_length As Integer)
         If start_Offset + in_length <= in_String.Length Then
@@ -617,7 +619,7 @@ Friend Class KNStringWord
     Public Shared Function isUnit(ByRef ckUnit As String) As String
         Dim CheckUp As String = UCase(ckUnit)
         For Each cat As KNNameValue In m_units.Catergories
-            For Each sub1 As KNNameValue In m_units.Item(cat.Name)
+            For Each sub1 As KNNameValue In m_units(cat.Name)
                 For Each sub2 As KNNameValue In m_units.Synonym(sub1.Name)
                     If UCase(sub2.Name) = CheckUp Then
                         Return sub2.Name

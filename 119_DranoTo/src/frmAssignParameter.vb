@@ -1,6 +1,8 @@
 Partial Friend Class frmAssignParameter
     Inherits System.Windows.Forms.Form
 	Dim m_matches As New ArrayList
+	Private m_available As KNParameters
+	Private m_empty As KNParameters
 	
 	Public Canceled As Boolean
 

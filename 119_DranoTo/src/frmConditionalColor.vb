@@ -1,6 +1,7 @@
 Friend Class frmConditionalColor
     Private m_look As KNBlockDynamicLook
     Private m_color As System.Drawing.Color
+    Private m_sections As KNConditionSections
 
     ''' <summary>
     ''' The getter writes the rebuilt condition into the stored look, so the setter must have run

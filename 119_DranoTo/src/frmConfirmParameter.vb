@@ -81,6 +81,9 @@ Partial Friend Class frmConfirmParameter
     Private m_ParametersMatchs As New ParameterMatchs
     Private m_currentWord As KNStringWord
     Private m_editIndex, m_matchIndex As Integer
+    Private m_editParameters As KNParameters
+    Private m_MatchParameters As KNParameters
+    Private m_retParas As KNParameters
 
     Public Sub New()
         MyBase.New()

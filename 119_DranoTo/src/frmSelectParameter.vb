@@ -19,6 +19,7 @@ End Class
 
 Friend Class frmSelectParameter
 	Inherits System.Windows.Forms.Form
+	Private m_parameters As KNParameters
 
 	Public Sub New()
 		MyBase.New()

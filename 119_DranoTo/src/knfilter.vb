@@ -489,15 +489,15 @@ Public Class KNFilters
     Public Sub Remove(ByVal in_filter As KNCustomziedFilter)
         m_types.Remove(in_filter)
         Try
-            System.IO.File.Delete(MelreLia.GetEvsatorPath() + "\Filters\" + in_filter.Name())
+            System.IO.File.Delete(KNSystem.GetEvsatorPath() + "\Filters\" + in_filter.Name())
         Catch l_exc As Exception
         End Try
     End Sub
 
     Public Sub New()
         ' The folder must exist before Refresh lists it, because GetFiles throws otherwise.
-        If Not System.IO.Directory.Exists(MelreLia.GetEvsatorPath() + "\Filters") Then
-            System.IO.Directory.CreateDirectory(MelreLia.GetEvsatorPath() + "\Filters")
+        If Not System.IO.Directory.Exists(KNSystem.GetEvsatorPath() + "\Filters") Then
+            System.IO.Directory.CreateDirectory(KNSystem.GetEvsatorPath() + "\Filters")
         End If
 
         Refresh()
@@ -512,7 +512,7 @@ Public Class KNFilters
         ' Every file in the folder is tried, and files that fail to load are skipped without
         ' notice. Only loaded filters remain, in GetFiles order.
         m_types.Clear()
-        l_files = System.IO.Directory.GetFiles(MelreLia.GetEvsatorPath() + "\Filters")
+        l_files = System.IO.Directory.GetFiles(KNSystem.GetEvsatorPath() + "\Filters")
         For Each l_file In l_files
             l_filter = KNCustomziedFilter.Load(l_file)
             If (l_filter IsNot Nothing) Then

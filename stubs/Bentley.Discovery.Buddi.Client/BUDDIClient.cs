@@ -6,7 +6,7 @@ using System.IO;
 
 namespace Bentley.Discovery.Buddi.Client
 {
-    public class BUDDIClient
+    public partial class BUDDIClient
     {
         public const string TableSetting = "BUDDI_URL_TABLE";
 

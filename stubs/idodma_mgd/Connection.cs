@@ -33,7 +33,7 @@ namespace PwIntegrationProvider
         public string Datasource { get { return m_provider.Data.Name; } }
         public string User { get { return m_provider.CurrentUserName; } }
         public bool IsLoggedIn { get { return m_provider.IsLoggedIn; } }
-        public Folder RootDatasourceFolder { get { return new Folder(DataSource.FolderPrefix + "0", m_provider); } }
+        public Folder RootDatasourceFolder { get { return new Folder(m_provider.Data.FolderOdmaid(0), m_provider); } }
         public List<string> Users { get { return new List<string>() { m_provider.CurrentUserName }; } }
 
         public List<Environment> Environments

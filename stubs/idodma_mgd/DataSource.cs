@@ -59,8 +59,8 @@ namespace PwIntegrationProvider
 
     internal class DataSource
     {
-        public const string FolderPrefix = "dms:folder:";
-        public const string DocumentPrefix = "dms:doc:";
+        public const string FolderPrefix = @"::ODMA\DMS\F";
+        public const string DocumentPrefix = @"::ODMA\DMS\D";
         const string ProjectFile = ".project";
         const string DocsFolder = ".docs";
 
@@ -107,14 +107,14 @@ namespace PwIntegrationProvider
 
         public string FolderOdmaid(string dir)
         {
-            if (IsRoot(dir)) return FolderPrefix + "0";
+            if (IsRoot(dir)) return FolderOdmaid(0);
             Props p = FolderProps(dir);
             if (p.Id == 0)
             {
                 p["id"] = NextFolderId().ToString();
                 p.Save();
             }
-            return FolderPrefix + p.Id;
+            return FolderOdmaid(p.Id);
         }
 
         public bool IsRoot(string dir)
@@ -140,7 +140,19 @@ namespace PwIntegrationProvider
 
         public string FolderDir(int id)
         {
-            return FolderDir(FolderPrefix + id);
+            return FolderDir(FolderOdmaid(id));
+        }
+
+        /// <summary>Odmaid of a folder: ::ODMA\DMS\F&lt;id&gt;!C&lt;datasource&gt;</summary>
+        public string FolderOdmaid(int id)
+        {
+            return FolderPrefix + id + "!C" + Name;
+        }
+
+        /// <summary>Odmaid of a document: ::ODMA\DMS\D&lt;id&gt;!C&lt;datasource&gt;</summary>
+        public string DocOdmaid(int id)
+        {
+            return DocumentPrefix + id + "!C" + Name;
         }
 
         public string CreateFolder(string parentDir, string name)
@@ -153,7 +165,7 @@ namespace PwIntegrationProvider
             p["id"] = id.ToString();
             p["name"] = name;
             p.Save();
-            return FolderPrefix + id;
+            return FolderOdmaid(id);
         }
 
         // ---- documents
@@ -184,7 +196,7 @@ namespace PwIntegrationProvider
                 if (p["state"] == null) p["state"] = "in";
                 p.Save();
             }
-            return DocumentPrefix + p.Id;
+            return DocOdmaid(p.Id);
         }
 
         public int NextDocumentId()
@@ -249,7 +261,10 @@ namespace PwIntegrationProvider
         {
             int id;
             if (odmaid == null || !odmaid.StartsWith(prefix, StringComparison.Ordinal)) return -1;
-            return int.TryParse(odmaid.Substring(prefix.Length), out id) ? id : -1;
+            string rest = odmaid.Substring(prefix.Length);
+            int datasource = rest.IndexOf("!C", StringComparison.Ordinal);
+            if (datasource >= 0) rest = rest.Substring(0, datasource);
+            return int.TryParse(rest, out id) ? id : -1;
         }
     }
 }

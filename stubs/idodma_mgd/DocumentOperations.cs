@@ -101,7 +101,7 @@ namespace PwIntegrationProvider
             if (!string.IsNullOrEmpty(description)) p["description"] = description;
             CheckOut(file, p);
             newfilename = Fetch(file);
-            return DataSource.DocumentPrefix + p.Id;
+            return Data.DocOdmaid(p.Id);
         }
 
         public bool Lock(string documenOdmaid)
@@ -115,13 +115,21 @@ namespace PwIntegrationProvider
             return true;
         }
 
+        /// <summary>
+        /// Releases the lock: the local copy, changed or not, goes back to the server (a check-in)
+        /// </summary>
         public bool UnLock(string documenOdmaid, bool silent)
         {
             string file = Data.DocFile(documenOdmaid);
             if (file == null) return false;
             Props p = DocProps(file);
             if (IsOutToOther(p)) return false;
-            if (IsOutToMe(p)) CheckIn(p);
+            if (IsOutToMe(p))
+            {
+                string local = Data.LocalPath(file);
+                if (File.Exists(local) && !FilesEqual(local, file)) File.Copy(local, file, true);
+                CheckIn(p);
+            }
             return true;
         }
 
@@ -197,7 +205,7 @@ namespace PwIntegrationProvider
             p["name"] = null;
             CheckOut(target, p);
             Fetch(target);
-            return DataSource.DocumentPrefix + p.Id;
+            return Data.DocOdmaid(p.Id);
         }
 
         public bool AddAuditRecord(string documenOdmaid, string auditRecord)

@@ -68,7 +68,7 @@ namespace PwIntegrationProvider
 
         public List<string> FindDocument(int folderId, string documentName)
         {
-            return FindDocument(DataSource.FolderPrefix + folderId, documentName);
+            return FindDocument(Data.FolderOdmaid(folderId), documentName);
         }
 
         public string GetParent(string folderOdmaid)

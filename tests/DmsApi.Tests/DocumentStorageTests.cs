@@ -35,6 +35,10 @@ namespace DmsApi.Tests
             Provider.Initiliase("DmsApi.Tests", IntPtr.Zero);
         }
 
+        public static string Doc(int id) { return @"::ODMA\DMS\D" + id + "!Cds"; }
+
+        public static string Folder(int id) { return @"::ODMA\DMS\F" + id + "!Cds"; }
+
         public static string ProviderModule { get { return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "idodma_mgd.dll"); } }
 
         public string Props(string file) { return File.ReadAllText(Path.Combine(ProjectDir, ".docs", file + ".props")); }
@@ -56,13 +60,13 @@ namespace DmsApi.Tests
             using (var ds = new DataSourceFixture())
             {
                 DocumentStorage storage = ds.Provider.Storage;
-                DmsDocument plan = storage.Open("dms:doc:5", OpenDocumentMode.ReadOnly);
+                DmsDocument plan = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadOnly);
                 Assert.Equal("server v1", File.ReadAllText(plan.WorkDirFilePath));
                 Assert.True(plan.IsReadOnly);
 
-                Folder project = new Folder("dms:folder:1", ds.Provider);
+                Folder project = new Folder(DataSourceFixture.Folder(1), ds.Provider);
                 DmsDocument created = storage.CreateDocument(project, "Notes", "notes.txt", "meeting notes");
-                Assert.Equal("dms:doc:6", created.OdmaId);
+                Assert.Equal(DataSourceFixture.Doc(6), created.OdmaId);
                 Assert.True(File.Exists(Path.Combine(ds.ProjectDir, "notes.txt")));
                 Assert.Equal("meeting notes", created.Description);
 
@@ -77,7 +81,7 @@ namespace DmsApi.Tests
         {
             using (var ds = new DataSourceFixture())
             {
-                DmsDocument plan = ds.Provider.Storage.Open("dms:doc:5", OpenDocumentMode.ReadOnly);
+                DmsDocument plan = ds.Provider.Storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadOnly);
                 Assert.True(plan.Lock());
                 Assert.False(plan.IsReadOnly);
                 Assert.Contains("state=out", ds.Props("plan.txt"));
@@ -100,7 +104,7 @@ namespace DmsApi.Tests
             using (var ds = new DataSourceFixture())
             {
                 File.WriteAllText(Path.Combine(ds.ProjectDir, ".docs", "plan.txt.props"), "id=5\nstate=out\noutuser=bob\n");
-                DmsDocument plan = ds.Provider.Storage.Open("dms:doc:5", OpenDocumentMode.ReadWrite);
+                DmsDocument plan = ds.Provider.Storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
                 Assert.True(plan.IsReadOnly);
                 Assert.False(plan.Lock());
                 Assert.True(plan.IsReadOnly);
@@ -115,16 +119,16 @@ namespace DmsApi.Tests
             using (var ds = new DataSourceFixture())
             {
                 DocumentStorage storage = ds.Provider.Storage;
-                DmsDocument first = storage.Open("dms:doc:5", OpenDocumentMode.ReadWrite);
+                DmsDocument first = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
                 File.WriteAllText(first.WorkDirFilePath, "edited");
 
-                DmsDocument second = storage.Open("dms:doc:5", OpenDocumentMode.ReadOnly | OpenDocumentMode.NoFetchIfOpened);
+                DmsDocument second = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadOnly | OpenDocumentMode.NoFetchIfOpened);
                 Assert.NotSame(first, second);
                 Assert.Equal(first.WorkDirFilePath, second.WorkDirFilePath);
                 Assert.Equal("edited", File.ReadAllText(second.WorkDirFilePath));
                 Assert.Single(storage.OpenedDocuments);
 
-                DmsDocument refreshed = storage.Open("dms:doc:5", OpenDocumentMode.ReadOnly | OpenDocumentMode.NoFetchIfOpened | OpenDocumentMode.RefreshCopy);
+                DmsDocument refreshed = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadOnly | OpenDocumentMode.NoFetchIfOpened | OpenDocumentMode.RefreshCopy);
                 Assert.Equal(2, storage.OpenedDocuments.Count);
                 Assert.Equal("server v1", File.ReadAllText(refreshed.WorkDirFilePath));
             }
@@ -136,13 +140,13 @@ namespace DmsApi.Tests
             using (var ds = new DataSourceFixture())
             {
                 DocumentStorage storage = ds.Provider.Storage;
-                DmsDocument plan = storage.Open("dms:doc:5", OpenDocumentMode.ReadWrite);
+                DmsDocument plan = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
                 File.WriteAllText(plan.WorkDirFilePath, "final");
-                Assert.True(storage.IsDocumentUsed("dms:doc:5"));
+                Assert.True(storage.IsDocumentUsed(DataSourceFixture.Doc(5)));
 
                 Assert.True(plan.Close(CloseDocumentMode.ForceCheckin));
-                Assert.False(storage.IsDocumentUsed("dms:doc:5"));
-                Assert.Null(storage.GetByOdmaid("dms:doc:5"));
+                Assert.False(storage.IsDocumentUsed(DataSourceFixture.Doc(5)));
+                Assert.Null(storage.GetByOdmaid(DataSourceFixture.Doc(5)));
                 Assert.Equal("final", File.ReadAllText(Path.Combine(ds.ProjectDir, "plan.txt")));
                 Assert.Contains("state=in", ds.Props("plan.txt"));
                 Assert.False(plan.Close());
@@ -156,9 +160,9 @@ namespace DmsApi.Tests
             {
                 Assert.Null(ds.Provider.Storage.OpenByPath(Path.Combine(Path.GetTempPath(), "elsewhere.txt"), OpenDocumentMode.ReadOnly));
                 DmsDocument plan = ds.Provider.Storage.OpenByPath(Path.Combine(ds.WorkDir, "Proj", "plan.txt"), OpenDocumentMode.ReadOnly);
-                Assert.Equal("dms:doc:5", plan.OdmaId);
+                Assert.Equal(DataSourceFixture.Doc(5), plan.OdmaId);
                 Assert.Equal("ds/Proj/plan.txt", plan.Moniker);
-                Assert.Equal("dms:folder:1", plan.Folder.OdmaId);
+                Assert.Equal(DataSourceFixture.Folder(1), plan.Folder.OdmaId);
                 Assert.Equal(1, plan.Folder.Id);
             }
         }

@@ -12,7 +12,7 @@ namespace DmsApi.Tests
             using (var ds = new DataSourceFixture())
             {
                 File.WriteAllText(Path.Combine(ds.ProjectDir, "xref.txt"), "xref");
-                DmsDocument master = ds.Provider.Storage.Open("dms:doc:5", OpenDocumentMode.ReadWrite);
+                DmsDocument master = ds.Provider.Storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
                 string xref = ds.Provider.OdmaIdFromPath(Path.Combine(ds.WorkDir, "Proj", "xref.txt"));
                 Assert.True(master.References.Add(new ReferenceInformation() { Odmaid = xref, ElementID = 42, Type = ReferenceTypes.Attachment }));
 

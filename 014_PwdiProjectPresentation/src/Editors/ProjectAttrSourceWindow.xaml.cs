@@ -97,44 +97,6 @@ namespace PwdiProjectPresentation.Editors
             Close();
         }
     }
-
-    public class AttributeWithValue
-    {
-        public AttributeWithValue(IAttribute attr)
-        {
-            _attr = attr;
-        }
-
-        IAttribute _attr;
-        public string Name
-        {
-            get
-            {
-                return _attr.Name;
-            }
-        }
-        public string Value
-        {
-            get
-            {
-                return _attr.Value;
-            }
-        }
-        public bool IsWorkAreaAttr
-        {
-            get
-            {
-                return _attr is ProjectAttribute;
-            }
-        }
-        public bool IsProjectWiseAttr
-        {
-            get
-            {
-                return _attr is ProjectAttribute;
-            }
-        }
-    }
     public class ProjectAttributesSourceVM : PropertyObservable, IAttributeSource
     {
         IAttributeSource MainSource { get; set; }

@@ -4,6 +4,7 @@ using System.Linq;
 using System.Collections.ObjectModel;
 using System.Windows;
 using PwdiProject;
+using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Editors;
 using PwdiProjectPresentation.FeatureTracking;
 using PwdiProjectPresentation.Messages;

@@ -40,12 +40,12 @@ namespace PwdiProjectPresentation.NodeViewModels
 			_contextMenuItems = new List<ContextMenuItem>
 				                    {new ContextMenuItem
 					                    {
-						                    Name = Messages.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Rename___,
+						                    Name = LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Rename___,
 						                    Parameter = Object,
 						                    ItemCommand = new ObservableCommand(RenameCmdCanExecute, RenameCmdExecute, Object, CommandId.Rename)
 					                    }, new ContextMenuItem
 						                       {
-							                       Name = PwdiProjectPresentation.Messages.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Delete,
+							                       Name = PwdiProjectPresentation.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Delete,
 							                       Parameter = Object,
 							                       ItemCommand =
 								                       new ObservableCommand(DeleteCmdCanExecute, DeleteCmdExecute, Object, CommandId.Delete)

@@ -27,7 +27,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 			{
 				return new ProjectPropertiesWindow
 					       {
-						       Title = String.Format(Messages.LocalizedStrings.ProjectAreasNodeViewModel_EditorDialog_Project___0___Properties, Project.Name),
+						       Title = String.Format(LocalizedStrings.ProjectAreasNodeViewModel_EditorDialog_Project___0___Properties, Project.Name),
 						       DataContext = Project
 					       };
 			}
@@ -55,7 +55,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 			_contextMenuItems = new List<ContextMenuItem>
 				                    {new ContextMenuItem
 					                    {
-						                    Name = Messages.LocalizedStrings.ProjectAreasNodeViewModel_UpdateContextMenu_Properties___,
+						                    Name = LocalizedStrings.ProjectAreasNodeViewModel_UpdateContextMenu_Properties___,
 						                    Parameter = Object,
 						                    ItemCommand = new ObservableCommand(RenameCmdCanExecute, RenameCmdExecute, Object, CommandId.Properties)
 					                    }};

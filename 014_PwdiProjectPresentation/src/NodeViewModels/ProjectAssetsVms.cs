@@ -6,6 +6,7 @@ using System.Linq.Expressions;
 using System.Windows;
 
 using PwdiProject;
+using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Editors;
 using PwdiProjectPresentation.FeatureTracking;
 using PwdiProjectPresentation.Messages;

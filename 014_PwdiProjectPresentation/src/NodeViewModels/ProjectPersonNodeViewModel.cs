@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using PwdiProject;
+using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Editors;
 using PwdiProjectPresentation.FeatureTracking;
 using PwdiProjectPresentation.ProjectPresentation;

@@ -4,6 +4,7 @@ using System.Collections.ObjectModel;
 using System.Linq;
 using System.Windows;
 using PwdiProject;
+using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Editors;
 using PwdiProjectPresentation.FeatureTracking;
 using PwdiProjectPresentation.Messages;
@@ -45,18 +46,18 @@ namespace PwdiProjectPresentation.NodeViewModels
 			_contextMenuItems = new List<ContextMenuItem>
 				                    {new ContextMenuItem
 					                    {
-						                    Name = Messages.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Rename___,
+						                    Name = LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Rename___,
 						                    Parameter = Object,
 						                    ItemCommand = new ObservableCommand(RenameCmdCanExecute, RenameCmdExecute, Object, CommandId.Rename)
 					                    }, new ContextMenuItem
 						                       {
-							                       Name = PwdiProjectPresentation.Messages.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Delete,
+							                       Name = PwdiProjectPresentation.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Delete,
 							                       Parameter = Object,
 							                       ItemCommand =
 								                       new ObservableCommand(DeleteCmdCanExecute, DeleteCmdExecute, Object, CommandId.Delete)
 						                       }, new ContextMenuItem
 							                          {
-								                          Name = Messages.LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Add_location___,
+								                          Name = LocalizedStrings.ZoneNodeViewModel_UpdateContextMenu_Add_location___,
 								                          Parameter = Object,
 								                          ItemCommand =
 									                          new ObservableCommand(CreateLocationCanExecute, CreateLocationCmdExecute, Object,

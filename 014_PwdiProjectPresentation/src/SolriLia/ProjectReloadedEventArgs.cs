@@ -1,4 +1,4 @@
-using GarlavelProject;
+using PwdiProject;
 using System;
 using System.Collections.Generic;
 

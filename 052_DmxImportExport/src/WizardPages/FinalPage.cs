@@ -8,8 +8,6 @@ using System.Windows.Forms;
 using System.Text;
 
 using DevComponents.DotNetBar;
-using DMResourceManager;
-using DmxImportExport.Utils;
 
 #endregion
 

@@ -9,8 +9,6 @@ using System.Text;
 
 
 using DevComponents.DotNetBar ;
-using DMResourceManager;
-using DmxImportExport.Utils;
 
 #endregion
 

@@ -633,7 +633,7 @@ namespace PwdiProjectPresentation.Editors
         }
 
 
-        public List<FolderRole> Roles => Enum.GetValues(typeof(FolderRole)).Cast<FolderRole>().ToList();
+        public List<FolderRole> Roles => Enum.GetValues(typeof(FolderRole)).Cast<FolderRole>().Distinct().ToList();
 
         public void ApplyChangesToObject()
         {
@@ -669,7 +669,7 @@ namespace PwdiProjectPresentation.Editors
 
             //Check if need to reinit mappings 
             if (Folder.FolderRole == FolderRole.LocalCache && MappedLocalFolderChanged)
-                ProjectDocument.ReinitialiseDocumentMapping(deleteDlls: true);
+                ProjectDocument.ReinitialiseDocumentMapping(true);
 
 
 

@@ -9,10 +9,10 @@ using System.Windows.Documents;
 using Microsoft.Win32;
 using PwdiProject;
 using PwdiProjectPresentation.ConnectClient;
-using PwdiProjectPresentation.Messages.Ump;
+using PwdiProjectPresentation.Messages;
 using PwdiProjectPresentation.ProjectShare;
 using PwdiProjectPresentation.Utils;
-using PwdiProjectPresentationDms.Dms;
+using PwdiProjectPresentationDms;
 using SolriLia;
 using ProjectWise.Integrations.Common.Utils;
 using File = PwdiProjectPresentation.ProjectShare.File;
@@ -141,7 +141,7 @@ namespace PwdiProjectPresentation.Editors
                 bool enabled = true;
                 string folderId = IsPWMapped ? Dms.Provider.DocumentInfo.GetParentFolder(Item.Document.RepositoryId) : null;
                 string id;
-                DmsApi.DmsDialogResult rslt = Dms.Provider.UI.SelectDocument(LocalizedStrings.ItemEditorViewModel_BrowsePwCmdExecute_Select_document_to_link, null, folderId, false, true, out enabled, out id);
+                DmsApi.DmsDialogResult rslt = Dms.Provider.UI.SelectDocument(LocalizedStrings.ItemEditorViewModel_BrowsePwCmdExecute_Select_document_to_link, null, folderId, false, true, ref enabled, out id);
                 if (rslt == DmsApi.DmsDialogResult.OK)
                 {
                     if (!ProjectExtenstions.CanSetRepositoryId(Item, id))
@@ -445,22 +445,22 @@ namespace PwdiProjectPresentation.Editors
 
         public List<DisciplineType> Disciplines
         {
-            get { return ((DisciplineType[])Enum.GetValues(typeof(DisciplineType))).ToList(); }
+            get { return ((DisciplineType[])Enum.GetValues(typeof(DisciplineType))).Distinct().ToList(); }
         }
 
         public List<Phase> Phases
         {
-            get { return ((Phase[])Enum.GetValues(typeof(Phase))).ToList(); }
+            get { return ((Phase[])Enum.GetValues(typeof(Phase))).Distinct().ToList(); }
         }
 
         public List<InformationType> Types
         {
-            get { return ((InformationType[])Enum.GetValues(typeof(InformationType))).ToList(); }
+            get { return ((InformationType[])Enum.GetValues(typeof(InformationType))).Distinct().ToList(); }
         }
 
         public List<Suitability> Suitabilities
         {
-            get { return ((Suitability[])Enum.GetValues(typeof(Suitability))).ToList(); }
+            get { return ((Suitability[])Enum.GetValues(typeof(Suitability))).Distinct().ToList(); }
         }
 
         public string Tags

@@ -111,7 +111,7 @@ namespace PwdiProjectPresentation.Editors
 			{
 				if (_folderRoles == null)
 				{
-					_folderRoles = Enum.GetValues(typeof (FolderRole)).Cast<FolderRole>().Select(r => new EnumVm<FolderRole>(r)).ToList();
+					_folderRoles = Enum.GetValues(typeof (FolderRole)).Cast<FolderRole>().Distinct().Select(r => new EnumVm<FolderRole>(r)).ToList();
 				}
 				return _folderRoles;
 			}
@@ -123,7 +123,7 @@ namespace PwdiProjectPresentation.Editors
 			{
 				if (_disciplines == null)
 				{
-					_disciplines = Enum.GetValues(typeof(DisciplineType)).Cast<DisciplineType>().Select(r => new EnumVm<DisciplineType>(r)).ToList();
+					_disciplines = Enum.GetValues(typeof(DisciplineType)).Cast<DisciplineType>().Distinct().Select(r => new EnumVm<DisciplineType>(r)).ToList();
 				}
 				return _disciplines;
 			}
@@ -135,7 +135,7 @@ namespace PwdiProjectPresentation.Editors
 			{
 				if (_phases == null)
 				{
-					_phases = Enum.GetValues(typeof (Phase)).Cast<Phase>().Select(r => new EnumVm<Phase>(r)).ToList();
+					_phases = Enum.GetValues(typeof (Phase)).Cast<Phase>().Distinct().Select(r => new EnumVm<Phase>(r)).ToList();
 				}
 				return _phases;
 			}
@@ -147,7 +147,7 @@ namespace PwdiProjectPresentation.Editors
 			{
 				if (_roles == null)
 				{
-					_roles = Enum.GetValues(typeof(PwdiProject.Role)).Cast<PwdiProject.Role>().Select(r => new EnumVm<PwdiProject.Role>(r)).ToList();
+					_roles = Enum.GetValues(typeof(PwdiProject.Role)).Cast<PwdiProject.Role>().Distinct().Select(r => new EnumVm<PwdiProject.Role>(r)).ToList();
 				}
 				return _roles;
 			}

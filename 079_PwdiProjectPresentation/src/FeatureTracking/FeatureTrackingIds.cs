@@ -1,6 +1,6 @@
 namespace PwdiProjectPresentation.FeatureTracking
 {
-    internal class FeatureTrackingIds
+    public class FeatureTrackingIds
     {
         public static string CreateProjectPW => @"CreateProjectPW";
         public static string LoadProjectPW => @"LoadProjectPW";
@@ -10,5 +10,8 @@ namespace PwdiProjectPresentation.FeatureTracking
         public static string CreateLocation => @"CreateLocation";
         public static string CreateItem => @"CreateItem";
         public static string CreateMapping => @"CreateMapping";
+        public static string CreateAsset => @"CreateAsset";
+        public static string CreateComponent => @"CreateComponent";
+        public static string CreatePerson => @"CreatePerson";
     }
 }

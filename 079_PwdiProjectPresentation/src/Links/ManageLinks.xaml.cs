@@ -1,6 +1,7 @@
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Input;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProject;
 

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using PwdiProject;
-using PwdiProjectPresentation.Messages.Ump;
+using PwdiProjectPresentation.Messages;
 using PwdiProjectPresentation.ProjectPresentation;
 using PwdiProjectPresentation.Utils;
 using ProjectWise.Integrations.Common.Utils;

@@ -277,7 +277,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                 {
                     // preview local version
                     var path = Attachment.ProjectItem.GetLocalPath(false);
-                    if (!string.IsNullOrEmpty(path) && File.Exists(path))
+                    if (!string.IsNullOrEmpty(path) && System.IO.File.Exists(path))
                     {
                         _preview = ThumbnailExtractor.GetThumbnail(path, 256, 256, ThumbnailOptions.ThumbnailOnly);
                         if (_preview != null)

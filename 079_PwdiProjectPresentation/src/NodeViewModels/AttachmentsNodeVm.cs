@@ -335,7 +335,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         /// </summary>
         /// <param name="sender">Project</param>
         /// <param name="e">Event arguments</param>
-        protected override void Project_ProjectReloaded(object sender, PwdiProjectPresentation.SolriLia.ProjectReloadedEventArgs e)
+        protected override void Project_ProjectReloaded(object sender, global::SolriLia.ProjectReloadedEventArgs e)
         {
             // Update attachments group reference
             NamedObject actual;

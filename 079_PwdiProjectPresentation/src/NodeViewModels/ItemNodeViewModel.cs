@@ -6,7 +6,7 @@ using PwdiProjectPresentation.ProjectEditors;
 using PwdiProjectPresentation.ProjectPresentation;
 using PwdiProjectPresentation.ProjectShare;
 using PwdiProjectPresentation.Utils;
-using PwdiProjectPresentationDms.Dms;
+using PwdiProjectPresentationDms;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -411,7 +411,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         }
         else if (Pitem.Document.Repository.RepositoryType == RepositoryType.Local)
         {
-          if (File.Exists(Pitem.Document.RepositoryId))
+          if (System.IO.File.Exists(Pitem.Document.RepositoryId))
           {
             Shell32.ShowFileProperties(Pitem.Document.RepositoryId);
             return;
@@ -605,7 +605,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         if (_preview == null && Pitem.Document != null)
         {
           var localPath = Pitem.GetLocalPath(false);
-          if (!string.IsNullOrEmpty(localPath) && File.Exists(localPath))
+          if (!string.IsNullOrEmpty(localPath) && System.IO.File.Exists(localPath))
           {
             _preview = ThumbnailExtractor.GetThumbnail(localPath, 256, 256, ThumbnailOptions.ThumbnailOnly);
             if (_preview != null)

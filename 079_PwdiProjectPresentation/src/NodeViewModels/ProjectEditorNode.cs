@@ -8,7 +8,6 @@ using ProjectWise.Integrations.Common.Utils;
 using PwdiProject;
 using PwdiProjectPresentation.Mappings;
 using PwdiProjectPresentation.Messages;
-using PwdiProjectPresentation.Mappings.EnvMappings;
 using PwdiProjectPresentation.Editors;
 using PwdiProjectPresentation.ProjectPresentation;
 

@@ -585,7 +585,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void AssignConnectedProjectCmdExecute(object parameter) {
-            System.Windows.Forms.Application.DoEvents();
+            global::System.Windows.Forms.Application.DoEvents();
 
             using (new ScopesLogger()) {
                 string id = Project.ConnectProjectId, name = Project.ConnectProjectName;
@@ -654,7 +654,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                     try {
                         var newDoc = new SolriLia.ProjectDocument(new PwProjectDocument(dlg.SavedDocument));
                         newDoc.Project.Load();
-                        newDoc.Project.Name = System.IO.Path.GetFileNameWithoutExtension(dlg.SavedDocument.ApplicationFilePath);
+                        newDoc.Project.Name = global::System.IO.Path.GetFileNameWithoutExtension(dlg.SavedDocument.ApplicationFilePath);
                         newDoc.EndUpdate(true, false, true);
 
                         _ph.ProjectDocManager.SelectProject(newDoc, _ph.ProjectBrowserViewModel.RecentListViewModel);
@@ -672,10 +672,10 @@ namespace PwdiProjectPresentation.NodeViewModels {
             return true;
         }
 
-        public override System.Collections.ObjectModel.ObservableCollection<BaseTreeNodeVm> Children {
+        public override global::System.Collections.ObjectModel.ObservableCollection<BaseTreeNodeVm> Children {
             get {
                 if (_children == null) {
-                    _children = new System.Collections.ObjectModel.ObservableCollection<BaseTreeNodeVm>();
+                    _children = new global::System.Collections.ObjectModel.ObservableCollection<BaseTreeNodeVm>();
                     foreach (var folder in Project.Folders) {
                         _children.Add(new FolderNodeViewModel(this, folder, _ph));
                     }

@@ -682,7 +682,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             using (var logSort = new ScopesLogger())
             {
                 var dlgResult = (SourceType?)parameter;
-                if (SourceType.None == dlgResult || dlgResult == null)
+                if (SourceType.NotSet == dlgResult || dlgResult == null)
                 {
                     dlgResult = SelectSource.SelectSourceDlg(this);
                     if (dlgResult == null)
@@ -895,7 +895,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
         {
             using (var logSort = new ScopesLogger())
             {
-                var cmd = SelectedProjectNode.ContextMenuItems.FirstOrDefault(mi => mi.ItemCommand != null && mi.ItemCommand.CommandId == ProjectPresentation.CommandId.Delete);
+                var cmd = SelectedProjectNode.ContextMenuItems.FirstOrDefault(mi => mi.ItemCommand != null && mi.ItemCommand.CommandId == CommandId.Delete);
                 if (cmd != null && cmd.ItemCommand.CanExecute(cmd.Parameter))
                 {
                     cmd.ItemCommand.Execute(cmd.Parameter);
@@ -908,7 +908,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
         /// </summary>
         public bool DeleteCmdCanExecute(object parameter)
         {
-            return SelectedProjectNode != null && SelectedProjectNode.ContextMenuItems.Any(mi => mi.ItemCommand != null && mi.ItemCommand.CommandId == ProjectPresentation.CommandId.Delete);
+            return SelectedProjectNode != null && SelectedProjectNode.ContextMenuItems.Any(mi => mi.ItemCommand != null && mi.ItemCommand.CommandId == CommandId.Delete);
         }
 
         /// <summary>
@@ -930,7 +930,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                     {
                         String copiedPath = null;
                         bool directCopy = true;
-                        PwdiProjectPresentationDms.Dms.Provider.Document.Open(item.Document.RepositoryId, OpenDocumentMode.CopyReadOnly, ref copiedPath, ref directCopy);
+                        PwdiProjectPresentationDms.Dms.Provider.Document.Open(item.Document.RepositoryId, OpenDocumentMode.CopyReadOnly, out copiedPath, out directCopy);
                         var conn1 = PwdiProjectPresentationDms.Dms.Provider.GetConnectionByDocument(item.Document.RepositoryId);
                         // to preven multiple message
                         if (conn1 != null && !conn1.IsLoggedIn && !offlineDatasets.ContainsKey(conn1.Datasource))

@@ -3,18 +3,13 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
-using PwdiCommon;
 using PwdiProject;
-using PwdiProjection;
 using System.Security.Permissions;
-using PwdiProject.Interface2;
-using PwdiProject.Interface3;
 using Path = System.IO.Path;
 using System.Windows.Input;
 using PwdiProjectPresentation.NodeViewModels;
 using System.Windows.Media.Media3D;
 using PwdiProjectPresentation.Editors;
-using PwdiProjectPresentation.Helpers;
 
 namespace PwdiProjectPresentation.ProjectPresentation
 {

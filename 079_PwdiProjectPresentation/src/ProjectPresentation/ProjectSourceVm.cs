@@ -3,7 +3,6 @@ using Ump = PwdiProjectPresentation.Messages.Ump;
 
 namespace PwdiProjectPresentation.ProjectPresentation
 {
-    using ProjectPropertyToEdit;
     using System;
 
     public class ProjectSourceVm:PropertyObservable

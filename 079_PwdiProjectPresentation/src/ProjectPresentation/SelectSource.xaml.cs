@@ -23,7 +23,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
 
         public static SourceType? SelectSourceDlg(IntPtr mainWindow, SourceType sourceTypes)
         {
-            if (sourceTypes == SourceType.None)
+            if (sourceTypes == SourceType.NotSet)
                 sourceTypes = SourceType.ProjectWise | SourceType.Connect | SourceType.Local;
 
             if (sourceTypes == SourceType.Local || sourceTypes == SourceType.Connect || sourceTypes == SourceType.ProjectWise)

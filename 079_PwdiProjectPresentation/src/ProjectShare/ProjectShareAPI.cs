@@ -1,7 +1,7 @@
 using Bentley.Connect.Client.API.V1;
 using PWAssemblyHosting;
 using PwdiProjectPresentation.ConnectClient;
-using PwdiProjectPresentation.Messages.Ump;
+using static PwdiProjectPresentation.Messages.Ump;
 using PwdiProjectPresentation.Utils;
 using System;
 using System.Collections.Generic;
@@ -24,9 +24,9 @@ namespace PwdiProjectPresentation.ProjectShare
         public static void Initialise(int? buddyCode)
         {
             ServiceUrl = ConnectServicesUtils.GetUriByBuddi(
-                $"https://buddi.bentley.com/WebService/GetUrl?url={"ProjectShare.Url"}&region={(buddyCode != null ? buddyCode.Value : 1)}");            
+                $"{ConnectServicesUtils.BuddiUrl}/WebService/GetUrl?url={"ProjectShare.Url"}&region={(buddyCode != null ? buddyCode.Value : 1)}");            
             SharePortalUrl = ConnectServicesUtils.GetUriByBuddi(
-                $"https://buddi.bentley.com/WebService/GetUrl?url={"ProjectSharedFederatedUI.URL"}&region={(buddyCode != null ? buddyCode.Value : 1)}");
+                $"{ConnectServicesUtils.BuddiUrl}/WebService/GetUrl?url={"ProjectSharedFederatedUI.URL"}&region={(buddyCode != null ? buddyCode.Value : 1)}");
         }
 
         public static string GetPortalFolderUrl(string projectId, string fodlerId)

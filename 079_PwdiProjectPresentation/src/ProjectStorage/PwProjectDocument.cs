@@ -67,7 +67,7 @@ namespace PwdiProjectPresentation.ProjectStorage
 
         public string ApplicationFilePath => _doc.ApplicationFilePath;
 
-        public bool Locked => (_doc.State & DocumentState.CheckedOut) == DocumentState.CheckedOut && Dms.Provider.DocumentInfo.GetIsOutToMe(_doc.OdmaId);
+        public bool Locked => (_doc.State & DocumentStates.CheckedOut) == DocumentStates.CheckedOut && Dms.Provider.DocumentInfo.GetIsOutToMe(_doc.OdmaId);
 
         public string ID => _doc.OdmaId;
 

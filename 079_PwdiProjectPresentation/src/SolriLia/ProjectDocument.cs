@@ -92,7 +92,7 @@ namespace SolriLia
                         if (!IsConnected)
                         {
                             var readOnlyRqustedIgnored = true;
-                            Dms.Provider.Document.Open(_odmaid, OpenDocumentMode.OpenForReadOnly, ref errorStr, ref readOnlyRqustedIgnored);
+                            Dms.Provider.Document.Open(_odmaid, OpenDocumentMode.OpenForReadOnly, out errorStr, out readOnlyRqustedIgnored);
                         }
                         _document = new PwProjectDocument(DmsDocument.FromOdmaid(Dms.Provider, _odmaid));
                     }

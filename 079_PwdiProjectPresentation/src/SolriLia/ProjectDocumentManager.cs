@@ -9,15 +9,11 @@ using PwdiProjectPresentation.ProjectStorage;
 using PwdiProjectPresentation.Utils;
 using DmsApi.Interfaces;
 using PwdiProjectPresentationDms;
-using ProjectWise.Int.Ums.For.Client.Dms.Util;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Messages;
 using DmsApi;
-using PwdiProject.Readers;
 using PwdiProjectPresentation.FeatureTracking;
 using System.Globalization;
-using PwdiProject.Model;
-using PwdiProject.Diagnostics;
 
 namespace SolriLia
 {
@@ -118,8 +114,8 @@ namespace SolriLia
           if (!Dms.Provider.Document.Open(
           odmaId,
           OpenDocumentMode.OpenMode_ReadOnly,
-          ref odmaPath,
-          ref isFamilyPackage))
+          out odmaPath,
+          out isFamilyPackage))
           {
             if (connection != null && !connection.IsLoggedIn)
               connection = Dms.Provider.GetConnectionByDocument(odmaId);

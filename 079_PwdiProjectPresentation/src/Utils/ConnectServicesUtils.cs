@@ -11,6 +11,11 @@ namespace PwdiProjectPresentation.Utils
 {
     class ConnectServicesUtils
     {
+        /// <summary>
+        /// Address of the service discovery (setting: environment variable CONNECT_BUDDI_URL)
+        /// </summary>
+        internal static string BuddiUrl => System.Environment.GetEnvironmentVariable("CONNECT_BUDDI_URL") ?? "https://buddi.bentley.com";
+
         public class BuddiServiceResponse
         {
             public Dictionary<string, object> request { get; set; }

@@ -65,6 +65,7 @@ namespace IssuesPresentation.FormRender
 
         public string BuildFormPage(FormDefinition definition, Issue issue, IssueClass issClass, bool redefineStates)
         {
+            Task.WaitAll(_updateRenderer);
             Dictionary<string, Task<bool>> _readyTasks = new Dictionary<string, Task<bool>>();
             foreach (XmlElement fileIdNode in definition.DefinitionXml.SelectNodes(".//Image/FileId"))
             {
@@ -137,7 +138,6 @@ namespace IssuesPresentation.FormRender
             string fileName = Path.Combine(_rendererPath, "issueForm.html");
             File.WriteAllText(fileName, res);
 
-            Task.WaitAll(_updateRenderer);
             // waiting for all the data files to be written
             Task.WaitAll(_readyTasks.Values.ToArray());
 

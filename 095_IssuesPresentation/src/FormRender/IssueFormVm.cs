@@ -14,7 +14,8 @@ using System.Windows.Media.Imaging;
 using IssuesPresentation.Controls;
 using IssuesPresentation.Utils;
 using IssuesProvider;
-using IssuesProvider.IrsClient;
+using ProjectWise.Integrations.Common.Utils;
+using static IssuesProvider.IrsClient;
 using IssuesProvider.IrsModel;
 
 namespace IssuesPresentation.FormRender {

@@ -1,6 +1,6 @@
 using System.Runtime.CompilerServices;
 using System.Windows;
-using IssuesProvider.IrsClient;
+using static IssuesProvider.IrsClient;
 using IrsException = IssuesProvider.IrsException;
 using LogSeverity = IssuesProvider.LogSeverity;
 

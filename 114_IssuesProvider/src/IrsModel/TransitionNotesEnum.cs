@@ -9,6 +9,7 @@ namespace IssuesProvider.IrsModel
 	{
 		None = 1,
 		Optional = 2,
-		Required = 3
+		Required = 3,
+		Off = None
 	}
 }

@@ -1232,6 +1232,9 @@ namespace ObbeRix
             set { conditionParamId = value; }
         }
 
+        /// <summary>Reference (name) of the parameter the condition is about, beside its ID.</summary>
+        public string ConditionParamRef { get; set; }
+
         public string Condition
         {
             get { return condition; }

@@ -10,7 +10,7 @@ Partial Public Class ZenteBex
     ''' Event-based form of getDocumentAttributeTypes. It returns at once, and the result arrives
     ''' through getDocumentAttributeTypesCompleted.
     ''' </summary>
-    Public Sub getDocumentAttributeTypesAsync(ByVal userState As Object)
+    Public Overloads Sub getDocumentAttributeTypesAsync(ByVal userState As Object)
         ' The completion delegate is created on first use and cached in the field. Every later
         ' event-based call of this operation reuses it, so concurrent calls can be told apart only
         ' by their userState.

@@ -5,10 +5,7 @@ using System.ComponentModel;
 using System.IO;
 using System.Windows.Forms;
 
-using DmxImportExport.Utils;
 
-using DMResourceManager;
-using DmxBaseIntrfLib;
 
 #endregion
 

@@ -313,7 +313,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 {
                     if ("ECSYSTEM_KEY" == curField.Name)
                     {
-                        row[col] = Utility.CreateECObjectsKey(instance);
+                        row[col] = Bentley.EC.Persistence.Utility.CreateECObjectsKey(instance);
                     }
                     else if ("ECSYSTEM_NODE" == curField.Name)
                     {
@@ -326,7 +326,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                         }
                         else
                         {
-                            ECTypedKey ecObjKey = Utility.CreateECObjectsKey(instance);
+                            ECTypedKey ecObjKey = Bentley.EC.Persistence.Utility.CreateECObjectsKey(instance);
                             NavigationService navigationService = NavigationServiceFactory.GetService();
                             node = navigationService.GetNodeFromKey(connection, parentNode, ecObjKey, null);
                         }
@@ -382,7 +382,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 string icon = null;
 
                 ECTypedKey key = row["ECSYSTEM_KEY"] as ECTypedKey;
-                if (key.TypeSystem != Utility.TYPESYSTEM_ECOBJECTS)
+                if (key.TypeSystem != Bentley.EC.Persistence.Utility.TYPESYSTEM_ECOBJECTS)
                 {
                     icon = null;
                 }

@@ -1,0 +1,233 @@
+// Stand-in for the CAD host's drawing database (Autodesk.AutoCAD.DatabaseServices, Runtime): a plain in-memory
+// drawing (block table, block table records, text and table entities) so that the plug-in's code can run; no
+// drawing file is read or written.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+
+namespace Autodesk.AutoCAD.Runtime
+{
+    public class RXObject : IDisposable
+    {
+        public virtual void Dispose() { }
+    }
+
+    public class RXClass : RXObject
+    {
+        public string Name { get; private set; }
+        public RXClass(string name) { Name = name; }
+        public static RXClass GetClass(Type type) { return new RXClass(type.Name); }
+    }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    using Autodesk.AutoCAD.Runtime;
+
+    public enum OpenMode { ForRead = 0, ForWrite = 1, ForNotify = 2 }
+
+    public struct Handle
+    {
+        public Handle(long value) { Value = value; }
+        public long Value { get; private set; }
+        public override string ToString() { return Value.ToString("X", CultureInfo.InvariantCulture); }
+    }
+
+    public struct ObjectId
+    {
+        internal DBObject Target;
+        internal ObjectId(DBObject target) { Target = target; }
+        public static ObjectId Null { get { return new ObjectId(); } }
+        public bool IsNull { get { return Target == null; } }
+        public Handle Handle { get { return Target == null ? new Handle() : Target.Handle; } }
+        public Database Database { get { return Target == null ? null : Target.Database; } }
+        public RXClass ObjectClass { get { return Target == null ? null : RXClass.GetClass(Target.GetType()); } }
+        public DBObject GetObject(OpenMode mode) { return Target; }
+        public static bool operator ==(ObjectId a, ObjectId b) { return ReferenceEquals(a.Target, b.Target); }
+        public static bool operator !=(ObjectId a, ObjectId b) { return !(a == b); }
+        public override bool Equals(object obj) { return obj is ObjectId && this == (ObjectId)obj; }
+        public override int GetHashCode() { return Target == null ? 0 : Target.GetHashCode(); }
+    }
+
+    public class DBObject : RXObject
+    {
+        public ObjectId ObjectId { get { return new ObjectId(this); } }
+        public Handle Handle { get; internal set; }
+        public Database Database { get; internal set; }
+        public void UpgradeOpen() { }
+    }
+
+    public class Entity : DBObject
+    {
+    }
+
+    /// <summary>Multi-line text: Contents holds the text with its escapes (\\ for a backslash), Text the plain text.</summary>
+    public class MText : Entity
+    {
+        public string Contents { get; set; }
+        public string Text { get { return Contents == null ? null : Contents.Replace(@"\\", @"\"); } }
+    }
+
+    public class Cell
+    {
+        public string TextString { get; set; }
+    }
+
+    public class CellRange
+    {
+        private readonly Table _table;
+        internal CellRange(Table table) { _table = table; }
+        public Cell this[int row, int column] { get { return _table.CellAt(row, column); } }
+    }
+
+    public class RowsCollection
+    {
+        internal int Size;
+        public int Count { get { return Size; } }
+    }
+
+    public class ColumnsCollection
+    {
+        internal int Size;
+        public int Count { get { return Size; } }
+    }
+
+    public class Table : Entity
+    {
+        private Cell[,] _cells = new Cell[0, 0];
+        public Table() { Rows = new RowsCollection(); Columns = new ColumnsCollection(); Cells = new CellRange(this); }
+        public string Name { get; set; }
+        public RowsCollection Rows { get; private set; }
+        public ColumnsCollection Columns { get; private set; }
+        public CellRange Cells { get; private set; }
+
+        public void SetSize(int rows, int columns)
+        {
+            _cells = new Cell[rows, columns];
+            for (int r = 0; r < rows; r++)
+                for (int c = 0; c < columns; c++)
+                    _cells[r, c] = new Cell { TextString = "" };
+            Rows.Size = rows;
+            Columns.Size = columns;
+        }
+
+        internal Cell CellAt(int row, int column) { return _cells[row, column]; }
+    }
+
+    public class BlockTableRecord : DBObject, IEnumerable
+    {
+        public const string ModelSpace = "*Model_Space";
+        public const string PaperSpace = "*Paper_Space";
+        private readonly List<ObjectId> _entities = new List<ObjectId>();
+
+        public string Name { get; set; }
+        public bool IsAnonymous { get { return Name != null && Name.StartsWith("*"); } }
+        public bool IsLayout { get { return Name != null && (Name.StartsWith(ModelSpace, StringComparison.OrdinalIgnoreCase) || Name.StartsWith(PaperSpace, StringComparison.OrdinalIgnoreCase)); } }
+        public bool IsDependent { get { return Name != null && Name.Contains("|"); } }
+        public bool IsDynamicBlock { get; set; }
+        public bool IsFromExternalReference { get; set; }
+        public bool IsFromOverlayReference { get; set; }
+
+        public ObjectId AppendEntity(Entity entity)
+        {
+            Database.Register(entity);
+            _entities.Add(entity.ObjectId);
+            return entity.ObjectId;
+        }
+
+        public IEnumerator GetEnumerator() { return _entities.GetEnumerator(); }
+    }
+
+    public class BlockTable : DBObject, IEnumerable
+    {
+        private readonly List<BlockTableRecord> _records = new List<BlockTableRecord>();
+
+        public ObjectId Add(BlockTableRecord record)
+        {
+            Database.Register(record);
+            _records.Add(record);
+            return record.ObjectId;
+        }
+
+        public bool Has(string name) { return _records.Any(r => string.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase)); }
+
+        public ObjectId this[string name]
+        {
+            get { return _records.First(r => string.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase)).ObjectId; }
+        }
+
+        public IEnumerator GetEnumerator() { return _records.Select(r => r.ObjectId).ToList().GetEnumerator(); }
+    }
+
+    public class Transaction : IDisposable
+    {
+        public DBObject GetObject(ObjectId id, OpenMode mode) { return id.Target; }
+        public T GetObject<T>(ObjectId id, OpenMode mode) where T : DBObject { return id.Target as T; }
+        public void AddNewlyCreatedDBObject(DBObject obj, bool add) { }
+        public void Commit() { }
+        public void Abort() { }
+        public void Dispose() { }
+    }
+
+    public class TransactionManager
+    {
+        public Transaction StartTransaction() { return new Transaction(); }
+    }
+
+    /// <summary>A drawing: a block table with model space and one paper space layout.</summary>
+    public class Database : IDisposable
+    {
+        private readonly Dictionary<long, DBObject> _objects = new Dictionary<long, DBObject>();
+        private long _nextHandle = 0x10;
+
+        public Database() : this(true, true) { }
+
+        public Database(bool buildDefaultDrawing, bool noDocument)
+        {
+            TransactionManager = new TransactionManager();
+            var blockTable = new BlockTable();
+            Register(blockTable);
+            BlockTableId = blockTable.ObjectId;
+            if (buildDefaultDrawing)
+            {
+                blockTable.Add(new BlockTableRecord { Name = BlockTableRecord.ModelSpace });
+                blockTable.Add(new BlockTableRecord { Name = BlockTableRecord.PaperSpace });
+            }
+        }
+
+        public string Filename { get; set; }
+        public ObjectId BlockTableId { get; private set; }
+        public TransactionManager TransactionManager { get; private set; }
+
+        internal void Register(DBObject obj)
+        {
+            if (obj.Database == this) return;
+            obj.Database = this;
+            obj.Handle = new Handle(_nextHandle++);
+            _objects[obj.Handle.Value] = obj;
+        }
+
+        public bool TryGetObjectId(Handle handle, out ObjectId id)
+        {
+            DBObject obj;
+            id = _objects.TryGetValue(handle.Value, out obj) ? obj.ObjectId : ObjectId.Null;
+            return obj != null;
+        }
+
+        public void Dispose() { }
+    }
+
+    /// <summary>The layouts of the current drawing.</summary>
+    public class LayoutManager
+    {
+        static readonly LayoutManager s_current = new LayoutManager { CurrentLayout = "Model" };
+        public static LayoutManager Current { get { return s_current; } }
+        public string CurrentLayout { get; set; }
+    }
+}
+
+namespace Autodesk.AutoCAD.Geometry { internal class NamespaceHolder { } }
+namespace Autodesk.AutoCAD.Colors { internal class NamespaceHolder { } }
+namespace Autodesk.AutoCAD.GraphicsInterface { internal class NamespaceHolder { } }

@@ -1,0 +1,165 @@
+// Stand-in for the CAD host's user interface (Autodesk.AutoCAD.ApplicationServices.Application, Windows, Ribbon,
+// Internal): a host with no screen; palettes, the ribbon and the loaded menu groups are held in memory.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using Autodesk.AutoCAD.ApplicationServices;
+
+namespace Autodesk.AutoCAD.ApplicationServices
+{
+    /// <summary>A loaded menu (customization) group, as the host's automation object shows it.</summary>
+    public class MenuGroup
+    {
+        public MenuGroup(string menuFilename) { MenuFilename = menuFilename; }
+        public string MenuFilename { get; private set; }
+        public bool IsLoaded { get; private set; } = true;
+        public void Unload() { IsLoaded = false; Application.LoadedMenuGroups.Remove(this); }
+    }
+
+    /// <summary>The loaded menu groups (late-bound automation collection: Count, Item(i)).</summary>
+    public class MenuGroups
+    {
+        public int Count { get { return Application.LoadedMenuGroups.Count; } }
+        public MenuGroup Item(int index) { return Application.LoadedMenuGroups[index]; }
+    }
+
+    public static class Application
+    {
+        internal static readonly List<MenuGroup> LoadedMenuGroups = new List<MenuGroup>();
+        static readonly MenuGroups s_menuGroups = new MenuGroups();
+
+        public static DocumentCollection DocumentManager { get { return Core.Application.DocumentManager; } }
+        public static object MenuGroups { get { return s_menuGroups; } }
+        public static object GetSystemVariable(string name) { return Core.Application.GetSystemVariable(name); }
+
+        /// <summary>Loads a menu group, as the host does from its settings.</summary>
+        public static MenuGroup LoadMenuGroup(string menuFilename)
+        {
+            var group = new MenuGroup(menuFilename);
+            LoadedMenuGroups.Add(group);
+            return group;
+        }
+    }
+
+    public static class DocumentCollectionExtension
+    {
+        /// <summary>Opens a drawing: the stand-in reads no file, it adds a document of that name.</summary>
+        public static Document Open(this DocumentCollection documents, string fileName, bool forReadOnly)
+        {
+            if (!File.Exists(fileName)) throw new FileNotFoundException("Drawing not found", fileName);
+            return documents.Add(new Document(fileName) { IsReadOnly = forReadOnly });
+        }
+    }
+}
+
+namespace Autodesk.AutoCAD.Windows
+{
+    [Flags]
+    public enum PaletteSetStyles
+    {
+        ShowPropertiesMenu = 2, ShowAutoHideButton = 4, ShowCloseButton = 8, Snappable = 32, ShowTabForSingle = 64,
+        UsePaletteNameAsTitleForSingle = 128, NameEditable = 16
+    }
+
+    public class PalettePersistEventArgs : EventArgs
+    {
+        public PalettePersistEventArgs(IConfigurationSection configurationSection) { ConfigurationSection = configurationSection; }
+        public IConfigurationSection ConfigurationSection { get; private set; }
+    }
+
+    public delegate void PalettePersistEventHandler(object sender, PalettePersistEventArgs e);
+
+    /// <summary>A dockable palette set: its palettes are kept, not shown.</summary>
+    public class PaletteSet
+    {
+        public PaletteSet(string name) { Name = name; Palettes = new List<KeyValuePair<string, object>>(); }
+        public PaletteSet(string name, Guid toolId) : this(name) { ToolId = toolId; }
+        public string Name { get; set; }
+        public Guid ToolId { get; private set; }
+        public bool Visible { get; set; }
+        public PaletteSetStyles Style { get; set; }
+        public System.Drawing.Size MinimumSize { get; set; }
+        public List<KeyValuePair<string, object>> Palettes { get; private set; }
+        public event PalettePersistEventHandler Load;
+        public event PalettePersistEventHandler Save;
+
+        public void Add(string name, System.Windows.Forms.Control control) { Palettes.Add(new KeyValuePair<string, object>(name, control)); }
+
+        /// <summary>The host saves its palettes' state (on exit).</summary>
+        public void RaiseSave(IConfigurationSection section) { if (Save != null) Save(this, new PalettePersistEventArgs(section)); }
+        public void RaiseLoad(IConfigurationSection section) { if (Load != null) Load(this, new PalettePersistEventArgs(section)); }
+    }
+}
+
+namespace Autodesk.AutoCAD.Ribbon
+{
+    using Autodesk.Windows;
+
+    /// <summary>A ribbon button that runs a menu macro.</summary>
+    public class RibbonCommandButton : RibbonButton
+    {
+        public string MenuMacroId { get; set; }
+    }
+
+    public class RibbonPaletteSet
+    {
+        public RibbonPaletteSet() { RibbonControl = new RibbonControl(); }
+        public RibbonControl RibbonControl { get; private set; }
+        public object DocumentSwitchControl { get; set; }
+    }
+
+    public static class RibbonServices
+    {
+        public static RibbonPaletteSet RibbonPaletteSet { get; private set; }
+        public static event EventHandler RibbonPaletteSetCreated;
+
+        /// <summary>The host creates its ribbon (at start-up, or when the ribbon is first shown).</summary>
+        public static RibbonPaletteSet CreateRibbonPaletteSet()
+        {
+            RibbonPaletteSet = new RibbonPaletteSet();
+            if (RibbonPaletteSetCreated != null) RibbonPaletteSetCreated(null, EventArgs.Empty);
+            return RibbonPaletteSet;
+        }
+    }
+}
+
+namespace Autodesk.AutoCAD.Internal
+{
+    public delegate void ColorThemeChangedEventHandler(object sender, EventArgs e);
+
+    public class ActiveThemeColor
+    {
+        static readonly ActiveThemeColor s_instance = new ActiveThemeColor();
+        public static ActiveThemeColor Instance() { return s_instance; }
+        public event ColorThemeChangedEventHandler ColorThemeChanged;
+        public void RaiseColorThemeChanged() { if (ColorThemeChanged != null) ColorThemeChanged(this, EventArgs.Empty); }
+    }
+
+    /// <summary>The host's Blocks palette.</summary>
+    public class BlocksPalette
+    {
+        static readonly BlocksPalette s_instance = new BlocksPalette();
+        public static BlocksPalette Instance { get { return s_instance; } }
+
+        /// <summary>Re-binds the palette's ribbon commands after the ribbon changed.</summary>
+        public void OverloadRibbonCommands() { }
+    }
+}
+
+namespace Autodesk.AutoCAD.Internal.Windows
+{
+    public class ToolTipData
+    {
+        public object BasicContent { get; set; }
+    }
+
+    public class RibbonMenuMacro
+    {
+        public RibbonMenuMacro() { ToolTipData = new ToolTipData(); }
+        public ToolTipData ToolTipData { get; private set; }
+    }
+}
+
+namespace Autodesk.AutoCAD.UserControls { internal class NamespaceHolder { } }
+namespace Autodesk.AutoCAD.Internal.MgdApplicationServices { internal class NamespaceHolder { } }
+namespace Autodesk.AutoCAD.Windows.Data { internal class NamespaceHolder { } }

@@ -1,0 +1,269 @@
+// Stand-in for the query model of the maker's Bentley.EC.Persistence library (not served): an ECQuery names the
+// classes searched, the properties selected, the where criteria and the order; QueryHelper builds them.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using Bentley.Collections;
+using Bentley.ECObjects.Instance;
+using Bentley.ECObjects.Schema;
+using Bentley.ECSystem;
+
+namespace Bentley.EC.Persistence
+{
+    using Bentley.EC.Persistence.Query;
+
+    /// <summary>A relationship class and the class at its other end.</summary>
+    public class RelatedClassSpecifier
+    {
+        public RelatedClassSpecifier(IECSchema schema, object schemaContext, string relationshipClassName,
+            RelatedInstanceDirection direction = RelatedInstanceDirection.Forward, string relatedClassName = null)
+        {
+            Schema = schema;
+            RelationshipClassName = relationshipClassName;
+            Direction = direction;
+            RelatedClassName = relatedClassName;
+        }
+
+        public IECSchema Schema { get; }
+        public string RelationshipClassName { get; }
+        public RelatedInstanceDirection Direction { get; }
+        public string RelatedClassName { get; }
+        public IECRelationshipClass RelationshipClass => Schema?[RelationshipClassName] as IECRelationshipClass;
+        public RelatedInstanceDirection RelatedDirection => Direction;
+        public IECClass RelatedClass => RelatedClassName == null ? null : Schema?[RelatedClassName];
+    }
+
+}
+
+namespace Bentley.EC.Persistence.Query
+{
+    public enum RelationalOperator { EQ, NE, LT, LE, GT, GE, LIKE, IN, ISNULL, ISNOTNULL }
+
+    public enum LogicalOperator { AND, OR, Or = OR }
+
+    /// <summary>A class searched by a query.</summary>
+    public class SearchClass
+    {
+        public SearchClass(IECClass ecClass, bool isPolymorphic = true)
+        {
+            Class = ecClass;
+            IsPolymorphic = isPolymorphic;
+        }
+
+        public IECClass Class { get; }
+        public string ClassName => Class?.Name;
+        public bool IsPolymorphic { get; set; }
+    }
+
+    /// <summary>One condition of a where clause.</summary>
+    public abstract class WhereCriterion
+    {
+    }
+
+    /// <summary>A condition on the instances themselves.</summary>
+    public abstract class ExpressionBase : WhereCriterion
+    {
+    }
+
+    /// <summary>The instance is one of the keys given.</summary>
+    public class ECKeyExpression : ExpressionBase
+    {
+        public ECKeyExpression(ECKey[] keys)
+        {
+            Keys = keys ?? new ECKey[0];
+        }
+
+        public ECKey[] Keys { get; }
+    }
+
+    /// <summary>The instance id is one of the ids given.</summary>
+    public class ECInstanceIdExpression : ExpressionBase
+    {
+        public ECInstanceIdExpression(params string[] instanceIds)
+        {
+            InstanceIds = instanceIds ?? new string[0];
+        }
+
+        public string[] InstanceIds { get; }
+    }
+
+    /// <summary>A property compared with a value.</summary>
+    public class Expression : ExpressionBase
+    {
+        public Expression(RelationalOperator op, string propertyName, object value)
+        {
+            Operator = op;
+            PropertyName = propertyName;
+            Value = value;
+        }
+
+        public RelationalOperator Operator { get; }
+        public string PropertyName { get; }
+        public object Value { get; }
+    }
+
+    /// <summary>Instances related through a relationship to instances that meet the criteria.</summary>
+    public class RelatedCriterion : WhereCriterion
+    {
+        public RelatedCriterion(RelatedClassSpecifier related, WhereCriteria criteria)
+        {
+            Related = related;
+            Criteria = criteria;
+        }
+
+        public RelatedClassSpecifier Related { get; }
+        public WhereCriteria Criteria { get; }
+        public WhereCriteria RelatedWhereCriteria => Criteria;
+    }
+
+    /// <summary>Criteria joined by logical operators.</summary>
+    public class WhereCriteria : WhereCriterion, IEnumerable<WhereCriterion>
+    {
+        private readonly List<WhereCriterion> m_criteria = new List<WhereCriterion>();
+        private readonly List<LogicalOperator> m_operators = new List<LogicalOperator>();
+
+        public int Count => m_criteria.Count;
+        public WhereCriterion this[int index] => m_criteria[index];
+
+        public void Add(WhereCriterion criterion)
+        {
+            Add(criterion, LogicalOperator.AND);
+        }
+
+        public void Add(WhereCriterion criterion, LogicalOperator logicalOperatorBefore)
+        {
+            m_criteria.Add(criterion);
+            m_operators.Add(logicalOperatorBefore);
+        }
+
+        public LogicalOperator GetLogicalOperatorBefore(int index) => m_operators[index];
+
+        /// <summary>Sets the operator between criterion index and the next one.</summary>
+        public void SetLogicalOperatorAfter(int index, LogicalOperator logicalOperator)
+        {
+            if (index + 1 < m_operators.Count)
+                m_operators[index + 1] = logicalOperator;
+        }
+
+        public IEnumerator<WhereCriterion> GetEnumerator() => m_criteria.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    /// <summary>What a query selects.</summary>
+    public class SelectCriteria
+    {
+        public bool SelectAllProperties { get; set; }
+        public List<string> SelectedProperties { get; } = new List<string>();
+        public List<RelatedClassSpecifier> SelectedRelatedClasses { get; } = new List<RelatedClassSpecifier>();
+    }
+
+    public class OrderByItem
+    {
+        public OrderByItem(string propertyName, bool ascending = true)
+        {
+            PropertyName = propertyName;
+            Ascending = ascending;
+        }
+
+        public string PropertyName { get; }
+        public bool Ascending { get; }
+    }
+
+    public class OrderByCollection : List<OrderByItem>
+    {
+        public void Add(string propertyName, bool ascending) => Add(new OrderByItem(propertyName, ascending));
+        public void Insert(int index, string propertyName, bool ascending) => Insert(index, new OrderByItem(propertyName, ascending));
+    }
+
+    public class ECQuery
+    {
+        private readonly ExtendedParameters m_extendedData = new ExtendedParameters();
+
+        public ECQuery(params IECClass[] searchClasses)
+        {
+            foreach (IECClass searchClass in searchClasses)
+                SearchClasses.Add(new SearchClass(searchClass));
+        }
+
+        public List<SearchClass> SearchClasses { get; } = new List<SearchClass>();
+        public SelectCriteria SelectClause { get; } = new SelectCriteria();
+        public WhereCriteria WhereClause { get; set; } = new WhereCriteria();
+        public OrderByCollection OrderBy { get; } = new OrderByCollection();
+        public IExtendedParameters ExtendedData => m_extendedData;
+        public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
+    }
+
+    /// <summary>Builds queries.</summary>
+    public static class QueryHelper
+    {
+        public static ECQuery CreateQuery(IECSchema schema, params string[] classNames)
+        {
+            return CreateQuery(schema, null, classNames);
+        }
+
+        public static ECQuery CreateQuery(IECSchema schema, object schemaContext, params string[] classNames)
+        {
+            ECQuery query = new ECQuery();
+            foreach (string className in classNames)
+            {
+                IECClass ecClass = schema[className];
+                if (ecClass == null)
+                    throw new ArgumentException(string.Format("Class {0} is not in schema {1}", className, schema.Name));
+                query.SearchClasses.Add(new SearchClass(ecClass));
+            }
+            return query;
+        }
+
+        /// <summary>Selects properties by name (a schema context may come first).</summary>
+        public static void SelectProperties(ECQuery query, params object[] propertyNames)
+        {
+            foreach (object name in propertyNames)
+            {
+                if (name is string)
+                    query.SelectClause.SelectedProperties.Add((string)name);
+                else if (name is IEnumerable<string>)
+                    query.SelectClause.SelectedProperties.AddRange((IEnumerable<string>)name);
+            }
+        }
+
+        public static void SelectRelatedProperties(ECQuery query, string relationshipClassName, RelatedInstanceDirection direction,
+            string relatedClassName, params string[] propertyNames)
+        {
+            IECSchema schema = query.SearchClasses.Count > 0 ? query.SearchClasses[0].Class.Schema : null;
+            query.SelectClause.SelectedRelatedClasses.Add(new RelatedClassSpecifier(schema, null, relationshipClassName, direction, relatedClassName));
+        }
+
+        public static void WherePropertyExpressions(ECQuery query, string propertyName, RelationalOperator op, object value)
+        {
+            query.WhereClause.Add(new Expression(op, propertyName, value));
+        }
+
+        public static void WherePropertyExpressions(ECQuery query, IEnumerable<WhereCriterion> expressions)
+        {
+            foreach (WhereCriterion expression in expressions)
+                query.WhereClause.Add(expression);
+        }
+
+        /// <summary>
+        /// Instances related to one whose properties meet the conditions: (property, operator, value) triples,
+        /// a logical operator between two of them.
+        /// </summary>
+        public static void WhereRelatedPropertyExpressions(ECQuery query, IECSchema schema, object schemaContext, string relationshipClassName,
+            RelatedInstanceDirection direction, string relatedClassName, params object[] conditions)
+        {
+            WhereCriteria related = new WhereCriteria();
+            LogicalOperator logicalOperator = LogicalOperator.AND;
+            for (int i = 0; i < conditions.Length; i++)
+            {
+                if (conditions[i] is LogicalOperator)
+                {
+                    logicalOperator = (LogicalOperator)conditions[i];
+                    continue;
+                }
+                related.Add(new Expression((RelationalOperator)conditions[i + 1], (string)conditions[i], conditions[i + 2]), logicalOperator);
+                i += 2;
+            }
+            query.WhereClause.Add(new RelatedCriterion(new RelatedClassSpecifier(schema, schemaContext, relationshipClassName, direction, relatedClassName), related));
+        }
+    }
+}

@@ -1,0 +1,237 @@
+// Stand-in for the schema model of the maker's Bentley.ECObjects library (not served): schemas, classes and
+// properties kept in memory, with custom attributes held as instances.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using Bentley.ECObjects.Instance;
+
+namespace Bentley.ECObjects.Schema
+{
+    public interface IECNamed
+    {
+        string Name { get; }
+    }
+
+    public interface IECSchema : IECNamed
+    {
+        string FullName { get; }
+        int VersionMajor { get; }
+        int VersionMinor { get; }
+        IECClass this[string className] { get; }
+        IECClass GetClass(string className);
+        IECClass[] GetClasses();
+        void AddClass(IECClass ecClass);
+    }
+
+    public interface IECProperty : IECNamed
+    {
+        IECType Type { get; }
+        IECClass ClassDefinition { get; set; }
+        IECInstance GetCustomAttributes(IECClass customAttributeClass);
+        void SetCustomAttribute(IECInstance customAttribute);
+    }
+
+    public interface IECClass : IECNamed, IEnumerable<IECProperty>
+    {
+        IECSchema Schema { get; set; }
+        IECProperty this[string propertyName] { get; }
+        IECInstance CreateInstance();
+        void Add(IECProperty property);
+        bool Is(IECClass ecClass);
+    }
+
+    /// <summary>A class whose instances relate instances of other classes.</summary>
+    public interface IECRelationshipClass : IECClass
+    {
+    }
+
+    /// <summary>Makes names valid EC names.</summary>
+    public static class ECNameValidation
+    {
+        /// <summary>Replaces each character that a name may not hold by __xHHHH__.</summary>
+        public static bool EncodeToValidName(ref string name)
+        {
+            if (string.IsNullOrEmpty(name))
+                return false;
+            System.Text.StringBuilder encoded = new System.Text.StringBuilder();
+            for (int i = 0; i < name.Length; i++)
+            {
+                char c = name[i];
+                bool valid = char.IsLetter(c) || c == '_' || (i > 0 && char.IsDigit(c));
+                if (valid && c < 128)
+                    encoded.Append(c);
+                else
+                    encoded.AppendFormat("__x{0:X4}__", (int)c);
+            }
+            bool changed = encoded.ToString() != name;
+            name = encoded.ToString();
+            return changed;
+        }
+    }
+
+    public enum SchemaMatchType { Identical, Exact, LatestCompatible, LatestReadCompatible, LatestWriteCompatible, Latest }
+
+    /// <summary>A source of schemas.</summary>
+    public interface IECSchemaLocater
+    {
+        IECSchema LocateSchema(string schemaName, int versionMajor, int versionMinor, SchemaMatchType matchType);
+    }
+
+    public interface IECType
+    {
+        string Name { get; }
+    }
+
+    /// <summary>A primitive type (string, long, ...).</summary>
+    public sealed class ECPrimitiveType : IECType
+    {
+        internal ECPrimitiveType(string name, Type clrType)
+        {
+            Name = name;
+            ClrType = clrType;
+        }
+
+        public string Name { get; }
+        internal Type ClrType { get; }
+        public override string ToString() => Name;
+    }
+
+    public class ECSchema : IECSchema
+    {
+        private readonly List<IECClass> m_classes = new List<IECClass>();
+
+        public ECSchema(string name, int versionMajor, int versionMinor)
+        {
+            Name = name;
+            VersionMajor = versionMajor;
+            VersionMinor = versionMinor;
+        }
+
+        public string Name { get; }
+        public int VersionMajor { get; }
+        public int VersionMinor { get; }
+        public string FullName => string.Format("{0}.{1:00}.{2:00}", Name, VersionMajor, VersionMinor);
+
+        public IECClass this[string className] => m_classes.Find(c => c.Name == className);
+        public IECClass GetClass(string className) => this[className];
+        public IECClass[] GetClasses() => m_classes.ToArray();
+
+        public void AddClass(IECClass ecClass)
+        {
+            ecClass.Schema = this;
+            m_classes.Add(ecClass);
+        }
+    }
+
+    public class ECClass : IECClass
+    {
+        private readonly List<IECProperty> m_properties = new List<IECProperty>();
+
+        public ECClass(string name)
+        {
+            Name = name;
+        }
+
+        public string Name { get; }
+        public IECSchema Schema { get; set; }
+        public IECProperty this[string propertyName] => m_properties.Find(p => p.Name == propertyName);
+
+        public void Add(IECProperty property)
+        {
+            property.ClassDefinition = this;
+            m_properties.Add(property);
+        }
+
+        public IECInstance CreateInstance() => new ECInstance(this);
+        public IECClass BaseClass { get; set; }
+
+        /// <summary>Whether this class is the class given or derives from it.</summary>
+        public bool Is(IECClass ecClass)
+        {
+            for (IECClass c = this; c != null; c = (c as ECClass)?.BaseClass)
+            {
+                if (c == ecClass || (ecClass != null && c.Name == ecClass.Name && c.Schema?.Name == ecClass.Schema?.Name))
+                    return true;
+            }
+            return false;
+        }
+        public IEnumerator<IECProperty> GetEnumerator() => m_properties.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class ECRelationshipClass : ECClass, IECRelationshipClass
+    {
+        public ECRelationshipClass(string name) : base(name)
+        {
+        }
+    }
+
+    public class ECProperty : IECProperty
+    {
+        private readonly Dictionary<string, IECInstance> m_customAttributes = new Dictionary<string, IECInstance>();
+
+        public ECProperty(string name, IECType type)
+        {
+            Name = name;
+            Type = type;
+        }
+
+        public string Name { get; }
+        public IECType Type { get; }
+        public IECClass ClassDefinition { get; set; }
+
+        public IECInstance GetCustomAttributes(IECClass customAttributeClass)
+        {
+            IECInstance instance;
+            return m_customAttributes.TryGetValue(customAttributeClass.Name, out instance) ? instance : null;
+        }
+
+        public void SetCustomAttribute(IECInstance customAttribute)
+        {
+            m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
+    }
+}
+
+namespace Bentley.ECObjects
+{
+    using Bentley.ECObjects.Schema;
+
+    /// <summary>The exceptions of the EC object model.</summary>
+    public class ECObjectsException : Exception
+    {
+        public ECObjectsException(string message) : base(message)
+        {
+        }
+
+        /// <summary>An argument that is wrong: the message id and the argument's name.</summary>
+        public class ArgumentError : ECObjectsException
+        {
+            public ArgumentError(string messageId, string argumentName)
+                : base(string.Format("{0}: {1}", messageId, argumentName))
+            {
+            }
+        }
+    }
+
+    /// <summary>The primitive types of the EC object model, and the lookup of schemas.</summary>
+    public static class ECObjects
+    {
+        /// <summary>
+        /// Finds a schema in a context (a source of schemas such as a repository connection's provider).
+        /// </summary>
+        public static IECSchema LocateSchema(string schemaName, int versionMajor, int versionMinor, SchemaMatchType matchType,
+            object referencingSchema, object schemaContext)
+        {
+            IECSchemaLocater locater = schemaContext as IECSchemaLocater;
+            return locater == null ? null : locater.LocateSchema(schemaName, versionMajor, versionMinor, matchType);
+        }
+
+        public static readonly IECType StringType = new ECPrimitiveType("string", typeof(string));
+        public static readonly IECType LongType = new ECPrimitiveType("long", typeof(long));
+        public static readonly IECType IntegerType = new ECPrimitiveType("int", typeof(int));
+        public static readonly IECType BooleanType = new ECPrimitiveType("boolean", typeof(bool));
+        public static readonly IECType DoubleType = new ECPrimitiveType("double", typeof(double));
+        public static readonly IECType DateTimeType = new ECPrimitiveType("dateTime", typeof(DateTime));
+    }
+}

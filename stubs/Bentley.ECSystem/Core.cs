@@ -1,0 +1,334 @@
+// Stand-in for the maker's Bentley.ECSystem library (not served): typed keys, plug-in identifiers, pageable result
+// containers and policies, as the EC plug-ins call them.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Bentley.Collections;
+
+namespace Bentley.ECSystem
+{
+    /// <summary>Identifies an instance by its id.</summary>
+    public abstract class ECKey
+    {
+        public abstract string ClassName { get; }
+        public abstract string InstanceId { get; }
+    }
+
+    /// <summary>Identifies an instance: type system, schema, class and instance id.</summary>
+    public class ECTypedKey : ECKey
+    {
+        public ECTypedKey(string typeSystem, string schemaName, string className, string instanceId)
+        {
+            TypeSystem = typeSystem;
+            SchemaName = schemaName;
+            ClassName = className;
+            InstanceId = instanceId;
+        }
+
+        /// <summary>A key of a type system without schemas (such as the GUI's own node types).</summary>
+        public ECTypedKey(string typeSystem, string className, string instanceId)
+            : this(typeSystem, null, className, instanceId)
+        {
+        }
+
+        public string TypeSystem { get; }
+        public string SchemaName { get; }
+        public override string ClassName { get; }
+        public override string InstanceId { get; }
+
+        public override bool Equals(object obj)
+        {
+            ECTypedKey other = obj as ECTypedKey;
+            return other != null && other.TypeSystem == TypeSystem && other.SchemaName == SchemaName
+                && other.ClassName == ClassName && other.InstanceId == InstanceId;
+        }
+
+        public override int GetHashCode() => ToString().GetHashCode();
+
+        public override string ToString() => string.Format("{0}:{1}:{2}:{3}", TypeSystem, SchemaName, ClassName, InstanceId);
+    }
+
+    /// <summary>Id and name of an EC plug-in.</summary>
+    public class ECPluginIdentifier
+    {
+        public ECPluginIdentifier(string ecPluginId, string name)
+        {
+            ECPluginID = ecPluginId;
+            Name = name;
+        }
+
+        public string ECPluginID { get; }
+        public string Name { get; }
+    }
+
+    /// <summary>Supplies the items of a pageable container.</summary>
+    public interface IPageableContainerDataSupplier<T>
+    {
+        IEnumerable<T> Items { get; }
+        Dictionary<string, bool> Flags { get; }
+    }
+
+    public static class PageableContainerDataSupplierExtensions
+    {
+        extension<T>(IPageableContainerDataSupplier<T> supplier)
+        {
+            /// <summary>The page size of a supplier: all its items in one page.</summary>
+            public int DefaultPageSize => Math.Max(1, supplier.Items.Count());
+        }
+    }
+
+    /// <summary>Hands on the items of an enumeration, in order.</summary>
+    public class ForwardCursorDataSupplier<T> : IPageableContainerDataSupplier<T>, IDisposable
+    {
+        private readonly IEnumerable<T> m_items;
+        private readonly IDisposable m_owner;
+        private Dictionary<string, bool> m_flags;
+
+        public ForwardCursorDataSupplier(IEnumerable<T> items)
+        {
+            m_items = items;
+        }
+
+        public ForwardCursorDataSupplier(IEnumerable<T> items, IDisposable owner)
+        {
+            m_items = items;
+            m_owner = owner;
+        }
+
+        public IEnumerable<T> Items => m_items;
+        public Dictionary<string, bool> Flags => m_flags ?? (m_flags = new Dictionary<string, bool>());
+
+        public void Dispose()
+        {
+            m_owner?.Dispose();
+        }
+    }
+
+    /// <summary>Items read page by page from a supplier.</summary>
+    public class PageableContainer<T> : IDisposable, IEnumerable<T>
+    {
+        private readonly List<T> m_items;
+        private readonly IPageableContainerDataSupplier<T> m_supplier;
+
+        public PageableContainer(object owner, int count, int pageSize, IPageableContainerDataSupplier<T> supplier)
+        {
+            Owner = owner;
+            PageSize = pageSize;
+            m_supplier = supplier;
+            m_items = supplier == null ? new List<T>() : new List<T>(supplier.Items);
+        }
+
+        public object Owner { get; }
+        public int PageSize { get; }
+        public int Count => m_items.Count;
+        public IEnumerable<T> ElementsInAllPages => m_items;
+        public T this[int index] => m_items[index];
+        public T GetElement(int index) => m_items[index];
+        public Dictionary<string, bool> Flags => m_supplier?.Flags ?? new Dictionary<string, bool>();
+
+        public IEnumerator<T> GetEnumerator() => m_items.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+
+        public void Dispose()
+        {
+            Dispose(true);
+        }
+
+        protected virtual void Dispose(bool disposing)
+        {
+            (m_supplier as IDisposable)?.Dispose();
+        }
+    }
+
+    public enum ECPolicyEnforcement
+    {
+        MergeWithLowerPolicyEnforcement,
+        OverrideLowerPolicyEnforcement,
+    }
+
+    /// <summary>Whether a feature is supported.</summary>
+    public class PolicyAssertion
+    {
+        public PolicyAssertion(bool supported)
+        {
+            Supported = supported;
+        }
+
+        public bool Supported { get; }
+    }
+
+    /// <summary>A set of named policy assertions.</summary>
+    public class ServicePolicy
+    {
+        private readonly Dictionary<string, PolicyAssertion> m_assertions = new Dictionary<string, PolicyAssertion>();
+
+        public ServicePolicy(ECPolicyEnforcement enforcement = ECPolicyEnforcement.MergeWithLowerPolicyEnforcement)
+        {
+            PolicyEnforcement = enforcement;
+        }
+
+        public ECPolicyEnforcement PolicyEnforcement { get; set; }
+        public bool ContainsAssertionValue(string name) => m_assertions.ContainsKey(name);
+
+        public PolicyAssertion GetAssertionValue(string name)
+        {
+            PolicyAssertion value;
+            return m_assertions.TryGetValue(name, out value) ? value : null;
+        }
+
+        public void SetAssertionValue(string name, PolicyAssertion value)
+        {
+            m_assertions[name] = value;
+        }
+
+        /// <summary>Takes the other policy's assertions that this one has not set.</summary>
+        public void AcquireOptInPolicyAssertions(ServicePolicy other)
+        {
+            if (other == null)
+                return;
+            foreach (KeyValuePair<string, PolicyAssertion> assertion in other.m_assertions)
+            {
+                if (!m_assertions.ContainsKey(assertion.Key))
+                    m_assertions[assertion.Key] = assertion.Value;
+            }
+        }
+    }
+}
+
+namespace Bentley.ECSystem.Session
+{
+    using System.Globalization;
+
+    /// <summary>A client's session: its culture and the named values that services keep for it.</summary>
+    public class ECSession : NamedValueContainer
+    {
+        public ECSession()
+        {
+            UICulture = CultureInfo.CurrentUICulture;
+            SessionID = Guid.NewGuid().ToString();
+        }
+
+        public string SessionID { get; }
+        public CultureInfo UICulture { get; set; }
+        public bool Expired { get; set; }
+    }
+
+    /// <summary>The events of a session's end: closed by its client, or expired.</summary>
+    public static class SessionEvent
+    {
+        public const string APPLICATION = "Bentley.ECSystem.Session.SessionEvent";
+        public const int SESSIONCLOSING = 0;
+        public const int SESSIONEXPIRED = 1;
+    }
+
+    /// <summary>The arguments of the SESSIONCLOSING event.</summary>
+    public class SessionClosingEvent
+    {
+        public SessionClosingEvent(ECSession session)
+        {
+            Session = session;
+        }
+
+        public ECSession Session { get; }
+    }
+
+    /// <summary>The arguments of the SESSIONEXPIRED event, raised before the session's values are dropped.</summary>
+    public class SessionExpiredPreEvent
+    {
+        public SessionExpiredPreEvent(ECSession session)
+        {
+            Session = session;
+        }
+
+        public ECSession Session { get; }
+    }
+}
+
+namespace Bentley.ECSystem.Extensibility
+{
+    /// <summary>Marks a class that the EC framework finds and loads as an extension.</summary>
+    [AttributeUsage(AttributeTargets.Class, Inherited = false)]
+    public class ECExtensionAttribute : Attribute
+    {
+    }
+
+    /// <summary>A class that the framework calls back on the events of the applications it names.</summary>
+    public interface IEventHookHandler
+    {
+        string[] ApplicationTypes { get; }
+        bool EventCallback(string application, int hookCode, object args, ref int returnCode);
+    }
+
+    /// <summary>An event that an extension raises to the others.</summary>
+    public abstract class ECEvent
+    {
+        public abstract string Application { get; }
+        public abstract int EventCode { get; }
+    }
+
+    /// <summary>The hook codes that every application's events share.</summary>
+    public enum EventHooks
+    {
+        Shutdown = -1,
+    }
+
+    /// <summary>The event of the extension directory: extensions are initialised and uninitialised.</summary>
+    public static class ExtensionDirectoryEvent
+    {
+        public const string APPLICATION = "Bentley.ECSystem.Extensibility.ExtensionDirectoryEvent";
+        public const int INITIALIZE = 0;
+        public const int UNINITIALIZE = 1;
+    }
+}
+
+namespace Bentley.ECSystem.Operations
+{
+    /// <summary>An operation that a persistence service executes on instances.</summary>
+    [Serializable]
+    public abstract class ECOperation
+    {
+    }
+
+    /// <summary>Controls a batch of operations: whether it stops at the first error.</summary>
+    public class BatchExecutionController<T>
+    {
+        public BatchExecutionController(bool stopOnError)
+        {
+            StopOnError = stopOnError;
+        }
+
+        public bool StopOnError { get; }
+
+        /// <summary>Raised with the result of each item of the batch.</summary>
+        public event EventHandler<ExecutionResultAvailableEventArgs<T>> ExecutionResultAvailable;
+
+        public void ReportResult(T item, Exception error)
+        {
+            ExecutionResultAvailable?.Invoke(this, new ExecutionResultAvailableEventArgs<T>(new ExecutionResult<T>(item, error)));
+        }
+    }
+
+    /// <summary>The outcome for one item of a batch: the error, if it failed.</summary>
+    public class ExecutionResult<T>
+    {
+        public ExecutionResult(T item, Exception error)
+        {
+            Item = item;
+            Error = error;
+        }
+
+        public T Item { get; }
+        public Exception Error { get; }
+    }
+
+    public class ExecutionResultAvailableEventArgs<T> : EventArgs
+    {
+        public ExecutionResultAvailableEventArgs(ExecutionResult<T> result)
+        {
+            Result = result;
+        }
+
+        public ExecutionResult<T> Result { get; }
+    }
+}

@@ -1,0 +1,233 @@
+// Stand-in classes of the sheet-set manager type library (Interop.ACSMCOMPONENTS24_1Lib): objects held in memory.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Interop.ACSMCOMPONENTS24_1Lib
+{
+    public class AcSmObjectId : IAcSmObjectId
+    {
+        private static int s_next;
+        private readonly string _handle = (++s_next).ToString("X");
+        public string GetHandle() { return _handle; }
+    }
+
+    public class AcSmComponentBase : IAcSmComponent
+    {
+        private readonly AcSmObjectId _id = new AcSmObjectId();
+        private IAcSmPersist _owner;
+        private string _name;
+        private string _desc;
+        private AcSmCustomPropertyBag _bag;
+
+        public virtual AcSmDatabase GetDatabase() { return _owner == null ? null : _owner.GetDatabase(); }
+        public IAcSmPersist GetOwner() { return _owner; }
+        public void InitNew(IAcSmPersist owner) { _owner = owner; }
+        public IAcSmObjectId GetObjectId() { return _id; }
+        public string GetName() { return _name; }
+        public void SetName(string name) { _name = name; }
+        public string GetDesc() { return _desc; }
+        public void SetDesc(string desc) { _desc = desc; }
+        public AcSmCustomPropertyBag GetCustomPropertyBag()
+        {
+            if (_bag == null) { _bag = new AcSmCustomPropertyBagClass(); _bag.InitNew(this); }
+            return _bag;
+        }
+    }
+
+    public class AcSmCustomPropertyValueClass : AcSmComponentBase, AcSmCustomPropertyValue
+    {
+        private object _value;
+        private PropertyFlags _flags;
+        public object GetValue() { return _value; }
+        public void SetValue(object value) { _value = value; }
+        public PropertyFlags GetFlags() { return _flags; }
+        public void SetFlags(PropertyFlags flags) { _flags = flags; }
+    }
+
+    public class AcSmCustomPropertyBagClass : AcSmComponentBase, AcSmCustomPropertyBag
+    {
+        private readonly Dictionary<string, AcSmCustomPropertyValue> _properties = new Dictionary<string, AcSmCustomPropertyValue>();
+
+        public AcSmCustomPropertyValue GetProperty(string name)
+        {
+            AcSmCustomPropertyValue value;
+            return _properties.TryGetValue(name, out value) ? value : null;
+        }
+
+        public void SetProperty(string name, AcSmCustomPropertyValue value) { _properties[name] = value; }
+
+        public IAcSmEnumProperty GetPropertyEnumerator() { return new PropertyEnumerator(_properties.ToList()); }
+
+        private class PropertyEnumerator : IAcSmEnumProperty
+        {
+            private readonly List<KeyValuePair<string, AcSmCustomPropertyValue>> _items;
+            private int _next;
+            public PropertyEnumerator(List<KeyValuePair<string, AcSmCustomPropertyValue>> items) { _items = items; }
+            public void Next(ref string propName, ref AcSmCustomPropertyValue ppValue)
+            {
+                if (_next < _items.Count) { propName = _items[_next].Key; ppValue = _items[_next].Value; _next++; }
+                else { propName = null; ppValue = null; }
+            }
+        }
+    }
+
+    public class AcSmFileReferenceClass : AcSmComponentBase, AcSmFileReference
+    {
+        private string _fileName;
+        public string GetFileName() { return _fileName; }
+        public void SetFileName(string fileName) { _fileName = fileName; }
+    }
+
+    public class AcSmAcDbLayoutReferenceClass : AcSmFileReferenceClass, AcSmAcDbLayoutReference
+    {
+    }
+
+    public class AcSmAcDbBlockRecordReferenceClass : AcSmFileReferenceClass, AcSmAcDbBlockRecordReference
+    {
+    }
+
+    public class AcSmSheetViewClass : AcSmComponentBase, AcSmSheetView
+    {
+        public IAcSmViewCategory GetCategory() { return null; }
+        public IAcSmAcDbViewReference GetNamedView() { return null; }
+    }
+
+    public class AcSmPublishOptionsClass : AcSmComponentBase, AcSmPublishOptions
+    {
+        private AcSmFileReference _outputDir;
+        public AcSmFileReference GetDefaultOutputdir() { return _outputDir; }
+        public void SetDefaultOutputdir(AcSmFileReference dir) { _outputDir = dir; }
+        public bool GetDwfType() { return false; }
+        public int GetEplotFormat() { return 0; }
+        public bool GetPromptForName() { return false; }
+    }
+
+    internal class Enumerator<T> where T : class
+    {
+        private readonly List<T> _items;
+        private int _next;
+        public Enumerator(IEnumerable<T> items) { _items = items.ToList(); }
+        public T Next() { return _next < _items.Count ? _items[_next++] : null; }
+    }
+
+    public class AcSmSheetSetClass : AcSmComponentBase, AcSmSheetSet
+    {
+        private readonly List<IAcSmComponent> _components = new List<IAcSmComponent>();
+        private readonly List<IAcSmFileReference> _resources = new List<IAcSmFileReference>();
+        private readonly Dictionary<int, IAcSmEvents> _handlers = new Dictionary<int, IAcSmEvents>();
+        private readonly AcSmPublishOptionsClass _publishOptions = new AcSmPublishOptionsClass();
+        private AcSmAcDbLayoutReference _defDwtLayout;
+        private IAcSmFileReference _newSheetLocation;
+        private IAcSmFileReference _altPageSetups;
+        private AcSmAcDbBlockRecordReference _defLabelBlk;
+        private int _nextCookie;
+
+        private class ComponentEnumerator : Enumerator<IAcSmComponent>, IAcSmEnumComponent
+        {
+            public ComponentEnumerator(IEnumerable<IAcSmComponent> items) : base(items) { }
+        }
+
+        private class FileReferenceEnumerator : Enumerator<IAcSmFileReference>, IAcSmEnumFileReference
+        {
+            public FileReferenceEnumerator(IEnumerable<IAcSmFileReference> items) : base(items) { }
+        }
+
+        private class Resources : AcSmComponentBase, IAcSmResources
+        {
+            private readonly List<IAcSmFileReference> _list;
+            public Resources(List<IAcSmFileReference> list) { _list = list; }
+            public IAcSmEnumFileReference GetEnumerator() { return new FileReferenceEnumerator(_list); }
+            public void Add(IAcSmFileReference resource) { _list.Add(resource); }
+        }
+
+        public IAcSmEnumComponent GetSheetEnumerator() { return new ComponentEnumerator(_components); }
+        public AcSmAcDbLayoutReference GetDefDwtLayout() { return _defDwtLayout; }
+        public void SetDefDwtLayout(AcSmAcDbLayoutReference layout) { _defDwtLayout = layout; }
+        public AcSmFileReference GetNewSheetLocation() { return _newSheetLocation as AcSmFileReference; }
+        public void SetNewSheetLocation(IAcSmFileReference location) { _newSheetLocation = location; }
+        public IAcSmFileReference GetAltPageSetups() { return _altPageSetups; }
+        public void SetAltPageSetups(IAcSmFileReference pageSetups) { _altPageSetups = pageSetups; }
+        public AcSmAcDbBlockRecordReference GetDefLabelBlk() { return _defLabelBlk; }
+        public void SetDefLabelBlk(AcSmAcDbBlockRecordReference block) { _defLabelBlk = block; }
+        public bool GetPromptForDwt() { return false; }
+        public void GetDirectlyOwnedObjects(out object[] objects) { objects = _components.Cast<object>().ToArray(); }
+        public IAcSmCalloutBlocks GetCalloutBlocks() { return null; }
+        public IAcSmResources GetResources() { return new Resources(_resources); }
+        public IAcSmPublishOptions GetPublishOptions() { return _publishOptions; }
+        public int Register(IAcSmEvents eventHandler) { _handlers[++_nextCookie] = eventHandler; return _nextCookie; }
+        public void Unregister(int cookie) { _handlers.Remove(cookie); }
+    }
+
+    public class AcSmDatabaseClass : AcSmComponentBase, AcSmDatabase
+    {
+        private readonly AcSmSheetSetClass _sheetSet = new AcSmSheetSetClass();
+        private readonly Dictionary<int, IAcSmEvents> _handlers = new Dictionary<int, IAcSmEvents>();
+        private string _fileName;
+        private int _locks;
+        private int _nextCookie;
+
+        public AcSmDatabaseClass() { _sheetSet.InitNew(this); }
+        internal AcSmDatabaseClass(string fileName) : this() { _fileName = fileName; }
+
+        public override AcSmDatabase GetDatabase() { return this; }
+        public string GetFileName() { return _fileName; }
+        public AcSmSheetSet GetSheetSet() { return _sheetSet; }
+        public AcSmLockStatus GetLockStatus() { return _locks > 0 ? AcSmLockStatus.AcSmLockStatus_Locked_Local : AcSmLockStatus.AcSmLockStatus_UnLocked; }
+        public void LockDb(object db) { _locks++; }
+        public void UnlockDb(object db, bool commit) { if (_locks > 0) _locks--; }
+        public string GetDbVersion() { return "1.0"; }
+        public int Register(IAcSmEvents eventHandler) { _handlers[++_nextCookie] = eventHandler; return _nextCookie; }
+        public void Unregister(int cookie) { _handlers.Remove(cookie); }
+    }
+
+    public class AcSmSheetSetMgrClass : AcSmSheetSetMgr
+    {
+        private readonly List<AcSmDatabase> _open = new List<AcSmDatabase>();
+        private readonly Dictionary<int, IAcSmEvents> _handlers = new Dictionary<int, IAcSmEvents>();
+        private int _nextCookie;
+
+        private class DatabaseEnumerator : Enumerator<AcSmDatabase>, IAcSmEnumDatabase
+        {
+            public DatabaseEnumerator(IEnumerable<AcSmDatabase> items) : base(items) { }
+        }
+
+        public AcSmDatabase OpenDatabase(string fileName, bool failIfAlreadyOpen)
+        {
+            AcSmDatabase db = FindOpenDatabase(fileName);
+            if (db != null)
+            {
+                if (failIfAlreadyOpen) throw new InvalidOperationException("The sheet set is already open: " + fileName);
+                return db;
+            }
+            db = new AcSmDatabaseClass(fileName);
+            _open.Add(db);
+            Raise(AcSmEvent.AC_SMEVENT_DATABASE_OPEN, db);
+            return db;
+        }
+
+        public AcSmDatabase FindOpenDatabase(string fileName)
+        {
+            return _open.FirstOrDefault(d => string.Equals(d.GetFileName(), fileName, StringComparison.OrdinalIgnoreCase));
+        }
+
+        public void Close(AcSmDatabase db)
+        {
+            if (_open.Remove(db)) Raise(AcSmEvent.AC_SMEVENT_DATABASE_CLOSE, db);
+        }
+
+        public void CloseAll()
+        {
+            foreach (AcSmDatabase db in _open.ToList()) Close(db);
+        }
+
+        public IAcSmEnumDatabase GetDatabaseEnumerator() { return new DatabaseEnumerator(_open); }
+        public int Register(IAcSmEvents eventHandler) { _handlers[++_nextCookie] = eventHandler; return _nextCookie; }
+        public void Unregister(int cookie) { _handlers.Remove(cookie); }
+
+        private void Raise(AcSmEvent ev, IAcSmPersist comp)
+        {
+            foreach (IAcSmEvents handler in _handlers.Values.ToList()) handler.OnChanged(ev, comp);
+        }
+    }
+}
