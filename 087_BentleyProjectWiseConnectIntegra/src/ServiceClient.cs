@@ -4,9 +4,6 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Runtime.InteropServices;
 using System.Web.Script.Serialization;
-using Bentley.Connect.Client.Service.Interface.v1;
-using Bentley.Connect.Client.API.Exceptions;
-using Bentley.Connect.Client.API.Model;
 using Bentley.ProjectWise.ConnectIntegration.RepositoryFederation.ServiceContract;
 using Bentley.Connect.Client.API.V1;
 

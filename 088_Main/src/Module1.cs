@@ -432,21 +432,6 @@ internal partial class Module1
     [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int aaApi_DeleteConnectedProjectAssociationByGUID(_GUID* projectGuid);
-
-    [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-    [MethodImpl(MethodImplOptions.Unmanaged)]
-    [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int aaApi_SetConnectedProjectAssociationByGUID(_GUID* projectGuid, _GUID* connectedProjectGuid);
-
-    [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-    [MethodImpl(MethodImplOptions.Unmanaged)]
-    [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int aaApi_GetConnectedProjectAssociationByGUID(_GUID* projectGuid, _GUID* connectedProjectGuid);
-
-    [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-    [MethodImpl(MethodImplOptions.Unmanaged)]
-    [SuppressUnmanagedCodeSecurity]
     internal static extern unsafe int aaApi_GetLicenseStatus(int* status, int* type, int* daysLeft, int* flags);
 
     [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
@@ -527,16 +512,6 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
     internal static extern unsafe int WndAttach(CWnd* window, HWND__* handle);
-
-    [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-    [MethodImpl(MethodImplOptions.Unmanaged)]
-    [SuppressUnmanagedCodeSecurity]
-    internal static extern short GetKeyState(int virtualKey);
-
-    [DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
-    [MethodImpl(MethodImplOptions.Unmanaged)]
-    [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int PostMessageW(HWND__* window, uint message, uint wParam, int lParam);
 
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
@@ -1479,47 +1454,6 @@ internal partial class Module1
             return 1;
         }
         return WndPreTranslateMessage((CWnd*)wrapper, pMsg);
-    }
-
-    internal static unsafe System.Windows.Interop.MSG ConvertNativeMessage(tagMSG* nativeMessage)
-    {
-        System.Windows.Interop.MSG result = default(System.Windows.Interop.MSG);
-        result.hwnd = new IntPtr(*(void**)nativeMessage);
-        result.lParam = new IntPtr(*(int*)((nint)nativeMessage + 12));
-        result.message = *(int*)((nint)nativeMessage + 4);
-        result.pt_x = *(int*)((nint)nativeMessage + 20);
-        result.pt_y = *(int*)((nint)nativeMessage + 24);
-        result.time = *(int*)((nint)nativeMessage + 16);
-        result.wParam = new IntPtr(*(int*)((nint)nativeMessage + 8));
-        return result;
-    }
-
-    internal static System.Windows.Input.ModifierKeys GetModifierKeys()
-    {
-        System.Windows.Input.ModifierKeys modifierKeys = System.Windows.Input.ModifierKeys.None;
-        System.Windows.Input.ModifierKeys modifierKeys2;
-        if (0 == (ushort)(GetKeyState(18) & 0x8000))
-        {
-            modifierKeys2 = modifierKeys;
-        }
-        else
-        {
-            modifierKeys2 = System.Windows.Input.ModifierKeys.Alt;
-        }
-        modifierKeys = modifierKeys2;
-        if (0 != (ushort)(GetKeyState(17) & 0x8000))
-        {
-            modifierKeys |= System.Windows.Input.ModifierKeys.Control;
-        }
-        if (0 != (ushort)(GetKeyState(16) & 0x8000))
-        {
-            modifierKeys |= System.Windows.Input.ModifierKeys.Shift;
-        }
-        if (0 != (ushort)(GetKeyState(91) & 0x8000) || 0 != (ushort)(GetKeyState(92) & 0x8000))
-        {
-            modifierKeys |= System.Windows.Input.ModifierKeys.Windows;
-        }
-        return modifierKeys;
     }
 
     internal static unsafe void SetHwndSourceWrapper(msclr.hw* holder, System.Windows.Interop.HwndSource newSource)

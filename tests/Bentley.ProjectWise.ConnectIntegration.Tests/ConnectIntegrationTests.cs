@@ -14,6 +14,9 @@ namespace Bentley.ProjectWise.ConnectIntegration.Tests
         [DllImport("dmscli", CharSet = CharSet.Unicode)]
         static extern int aaApi_SetLastError(int errorId, string message, string detail);
 
+        [DllImport("dmscli")]
+        static extern int aaApi_SetConnectedProjectAssociationByGUID(ref Guid projectGuid, ref Guid connectedProjectGuid);
+
         class Selection : ISelectedItem
         {
             public Guid Project;
@@ -74,6 +77,37 @@ namespace Bentley.ProjectWise.ConnectIntegration.Tests
             {
                 ConnectClientAPI.SignOut();
                 File.Delete(table);
+            }
+        }
+
+        [Fact]
+        public void SelectedItem_IsInTheConnectedProjectOfItsFoldersProject()
+        {
+            string datasource = Path.Combine(Path.GetTempPath(), "connectintegration-" + Guid.NewGuid());
+            Directory.CreateDirectory(Path.Combine(datasource, "Bridge"));
+            File.WriteAllText(Path.Combine(datasource, "Bridge", ".project"), "id=5\n");
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", datasource);
+            try
+            {
+                // the native half fills the selected item: a folder of the DMS project 5
+                var item = new PortalPreviewTab.SelectedItem();
+                typeof(PortalPreviewTab.SelectedItem).GetField("m_folderId", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(item, 5);
+                Assert.False(item.IsInConnectedProject());
+
+                // the DMS project's GUID as the DMS client makes it, associated with a CONNECT project
+                var bytes = new byte[16];
+                BitConverter.GetBytes(5).CopyTo(bytes, 0);
+                System.Text.Encoding.ASCII.GetBytes("DMSPROJ").CopyTo(bytes, 8);
+                Guid pwProject = new Guid(bytes), connectProject = Guid.NewGuid();
+                Assert.NotEqual(0, aaApi_SetConnectedProjectAssociationByGUID(ref pwProject, ref connectProject));
+
+                Assert.True(item.IsInConnectedProject());
+                Assert.Equal(connectProject, item.GetConnectedProjectId());
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
+                Directory.Delete(datasource, true);
             }
         }
     }

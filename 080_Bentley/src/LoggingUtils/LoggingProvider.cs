@@ -1,8 +1,8 @@
-using Bentley.ProjectWise.Utils.LogUtils;
+using static Bentley.ProjectWise.Utils.LogUtils;
 
 namespace LoggingUtils
 {
-    class LoggingProvider : ILoggingProvider
+    partial class LoggingProvider : ILoggingProvider
     {
         private static Bentley.ProjectWise.Logging.SEVERITY ConvertToSEVERITY(MessageSeverity severity)
         {

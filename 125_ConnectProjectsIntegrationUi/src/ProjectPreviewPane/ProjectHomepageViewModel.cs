@@ -208,7 +208,7 @@ namespace ConnectProjectsIntegration.Ui.ProjectPreviewPane
                                 if (myPortalLinkLoadId != this.m_lastQueuedPortalLinkLoadId)
                                     return;
 
-                                this.RaiseOnError (ErrorEventArgs.Create (UiStrings.CPI_UI_PREVIEWPANE_PHVM_ERR_PORTAL, errorMessage: null, exception: ex));
+                                this.RaiseOnError (ErrorEventArgs.Create (UiStrings.CPI_UI_PREVIEWPANE_PHVM_ERR_PORTAL, errorDetails: null, exception: ex));
                                 });
                         }
                     finally

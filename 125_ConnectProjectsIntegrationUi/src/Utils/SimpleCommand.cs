@@ -8,7 +8,7 @@ namespace ConnectProjectsIntegration.Ui.Utils
         private Action<object> m_action = null;
         private bool m_enabled;
 
-        public SimpleCommand(Action<object> action, bool enabled)
+        public SimpleCommand(Action<object> action, bool enabled = true)
         {
             if (null == action)
             {

@@ -1,7 +1,7 @@
-using ConnectIntegration.Ui.Resources;
+using ConnectProjectsIntegration.Ui.Resources;
 using System.Windows.Controls;
 
-namespace ConnectIntegration.Ui.ProjectPreviewPane
+namespace ConnectProjectsIntegration.Ui.ProjectPreviewPane
     {
     /// <summary>
     /// Interaction logic for ErrorView.xaml

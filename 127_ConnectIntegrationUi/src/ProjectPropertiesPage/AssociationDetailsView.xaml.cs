@@ -1,9 +1,9 @@
 using System.Windows;
 using System.Windows.Controls;
-using ConnectIntegration.Ui.Resources;
-using ConnectIntegration.Ui.Utils;
+using ConnectProjectsIntegration.Ui.Resources;
+using ConnectProjectsIntegration.Ui.Utils;
 
-namespace ConnectIntegration.Ui.ProjectPropertiesPage
+namespace ConnectProjectsIntegration.Ui.ProjectPropertiesPage
     {
     /// <summary>
     /// Interaction logic for AssociationDetailsView.xaml

@@ -3,7 +3,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Navigation;
 
-namespace ConnectIntegration.Ui.Utils
+namespace ConnectProjectsIntegration.Ui.Utils
     {
     internal class WebBrowserBehavior
         {

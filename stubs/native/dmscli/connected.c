@@ -2,7 +2,8 @@
  * Stand-in for dmscli's CONNECT project associations (added by H16, beside H7's files): a DMS project's association
  * with a CONNECT project, kept in the data source's file $DMS_DATASOURCE/.connected, one line a project:
  * "<project GUID> <CONNECT project GUID>", each GUID as 32 hex digits of its 16 bytes. Also the DMS client's culture
- * code: $DMS_CULTURE, default "en-US".
+ * code ($DMS_CULTURE, default "en-US") and the rich project of a folder: in this data source every folder is a
+ * project, so it is the folder itself (its GUID made as dmscli.c says: Data1 = id, Data4 = "DMSPROJ").
  */
 #include <stdint.h>
 #include <stdio.h>
@@ -111,6 +112,17 @@ int aaApi_DeleteConnectedProjectAssociationByGUID(const void *projectGuid)
         return 0;
     }
     return write_store(path, &rest, project, NULL);
+}
+
+void *aaApi_GUIDSelectProjectDataBuffer(const void *projectGuid);
+
+void *aaApi_SelectRichProjectOfFolder(int folderId)
+{
+    struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } guid;
+    memset(&guid, 0, sizeof guid);
+    guid.d1 = (uint32_t)folderId;
+    memcpy(guid.d4, "DMSPROJ", 7);
+    return aaApi_GUIDSelectProjectDataBuffer(&guid);
 }
 
 const uint16_t *aaApi_GetWinCultureCode(void)

@@ -8,7 +8,7 @@ using System.Windows.Interop;
 using Bentley;
 using Bentley.NativeLogging;
 using ConnectProjectsIntegration.Ui;
-using ConnectProjectsIntegration.Ui.Utils.Logging;
+using static ConnectProjectsIntegration.Ui.Utils.Logging;
 namespace ConnectProjectsIntegration.Main
 {
 	#region PwProjectModel

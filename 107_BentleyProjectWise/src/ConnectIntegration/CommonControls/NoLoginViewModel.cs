@@ -39,7 +39,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.CommonControls
             }
             catch (Exception e)
             {
-                Logging.Managed.Log.Error(LogCategory, this, $"Failed to initialize CONNECTION client API.\nException: {e}");
+                Bentley.ProjectWise.Logging.Managed.Log.Error(LogCategory, this, $"Failed to initialize CONNECTION client API.\nException: {e}");
                 BeginRaiseOnError(ErrorEventArgs.Create(Resources.UiStrings.COMMON_NLVM_ERR_SIGNIN, Resources.UiStrings.COMMON_NLVM_ERR_SIGNIN_INITCLIENT, e));
                 return;
             }
@@ -57,7 +57,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.CommonControls
                     }
                     catch (Exception e)
                     {
-                        Logging.Managed.Log.Error(LogCategory, this, $"Failed to check CONNECTION client user session.\nException: {e}");
+                        Bentley.ProjectWise.Logging.Managed.Log.Error(LogCategory, this, $"Failed to check CONNECTION client user session.\nException: {e}");
                         BeginRaiseOnError(ErrorEventArgs.Create(Resources.UiStrings.COMMON_NLVM_ERR_SIGNIN, Resources.UiStrings.COMMON_NLVM_ERR_SIGNIN_CHECKCLIENT, e));
                         break;
                     }

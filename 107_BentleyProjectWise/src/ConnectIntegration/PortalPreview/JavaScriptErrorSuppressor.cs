@@ -34,7 +34,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.PortalPreview
 
             if (null == webBrowser)
             {
-                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(PortalBrowser)), "Failed to set the ScriptErrorsSuppressed property. The specified browser is invalid.");
+                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(JavaScriptErrorSuppressor)), "Failed to set the ScriptErrorsSuppressed property. The specified browser is invalid.");
                 return;
             }
 
@@ -55,7 +55,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.PortalPreview
 
             if (null == document)
             {
-                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(PortalBrowser)), "Failed to set the window.onerror handler. The specified document is invalid.");
+                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(JavaScriptErrorSuppressor)), "Failed to set the window.onerror handler. The specified document is invalid.");
                 return;
             }
 
@@ -75,7 +75,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.PortalPreview
             }
             catch(Exception ex)
             {
-                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(PortalBrowser)), "Failed to set the window.onerror handler. Exception: {0}", ex);
+                LogUtils.LogError(LogUtils.GetMyNameSpace(typeof(JavaScriptErrorSuppressor)), "Failed to set the window.onerror handler. Exception: {0}", ex);
             }
         }
 

@@ -8,7 +8,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.WizardProjectAssociationControl
     /// <summary>
     /// Interface defining properties for linking an Connect project into ProjectWise.
     /// </summary>
-    internal interface IAssociationChoice : INotifyPropertyChanged
+    public interface IAssociationChoice : INotifyPropertyChanged
     {
         IProjectInfo ChosenProject { get; set; }
     }

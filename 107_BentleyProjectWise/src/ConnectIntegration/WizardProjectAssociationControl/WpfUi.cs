@@ -3,6 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Interop;
 
 using Bentley.ProjectWise.ConnectIntegration.CommonControls;
+using Bentley.ProjectWise.ConnectIntegration.Properties;
 using Bentley.ProjectWise.Logging.Managed;
 
 namespace Bentley.ProjectWise.ConnectIntegration.WizardProjectAssociationControl

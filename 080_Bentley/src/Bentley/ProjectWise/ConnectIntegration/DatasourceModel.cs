@@ -35,7 +35,7 @@ namespace Bentley.ProjectWise.ConnectIntegration
         {
             get {
                 string fullname = this.FullName;
-                return fullname.Substring(fullname.IndexOf(':'));
+                return fullname.Substring(fullname.IndexOf(':') + 1);
             }
         }
     }

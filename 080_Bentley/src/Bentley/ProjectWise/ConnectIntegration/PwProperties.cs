@@ -3,7 +3,7 @@ using msclr;
 
 namespace Bentley.ProjectWise.ConnectIntegration
 {
-    class PwProperties : IPwProperties
+    partial class PwProperties : IPwProperties
     {
         public virtual int GprProductId
         {

@@ -3,7 +3,7 @@ using Bentley.ProjectWise.ConnectIntegration.PortalPreview.API;
 
 namespace Bentley.ProjectWise.ConnectIntegration.FormsIntegration
 {
-    internal class FormsPortalPreviewCore : IPortalPreviewCore
+    internal partial class FormsPortalPreviewCore : IPortalPreviewCore
     {
         public string GetTypeName()
         {

@@ -1,5 +1,4 @@
 using msclr;
-using dmawin.ConnectIntegration.Ui;
 
 namespace Bentley.ProjectWise.ConnectIntegration.PortalPreview.API
 {
