@@ -76,7 +76,7 @@ namespace System.IdentityModel.Tokens
         public IList<SamlAttribute> Attributes { get; } = new List<SamlAttribute>();
     }
 
-    public class SamlAssertion
+    public partial class SamlAssertion
     {
         public string Issuer { get; set; }
         public DateTime NotBefore { get; set; } = DateTime.MinValue;
@@ -167,7 +167,7 @@ namespace System.IdentityModel.Tokens
         }
     }
 
-    public abstract class SecurityTokenHandler
+    public abstract partial class SecurityTokenHandler
     {
         public SecurityTokenHandlerConfiguration Configuration { get; set; }
         public abstract bool CanReadToken(XmlReader reader);
@@ -179,7 +179,7 @@ namespace System.IdentityModel.Tokens
     /// <summary>
     /// Reads and validates SAML 1.1 assertions.
     /// </summary>
-    public class SamlSecurityTokenHandler : SecurityTokenHandler
+    public partial class SamlSecurityTokenHandler : SecurityTokenHandler
     {
         public const string Assertion11Namespace = "urn:oasis:names:tc:SAML:1.0:assertion";
 
@@ -197,7 +197,7 @@ namespace System.IdentityModel.Tokens
             if (root == null || root.LocalName != "Assertion" || root.NamespaceURI != Assertion11Namespace)
                 throw new SecurityTokenException("The token is not a SAML 1.1 assertion.");
 
-            var assertion = new SamlAssertion { Issuer = root.GetAttribute("Issuer") };
+            var assertion = new SamlAssertion { Issuer = root.GetAttribute("Issuer"), SourceData = root };
             var ns = new XmlNamespaceManager(document.NameTable);
             ns.AddNamespace("saml", Assertion11Namespace);
             ns.AddNamespace("ds", SignedXml.XmlDsigNamespaceUrl);
@@ -288,7 +288,7 @@ namespace System.IdentityModel.Tokens
         }
     }
 
-    public class SecurityTokenHandlerCollection : Collection<SecurityTokenHandler>
+    public partial class SecurityTokenHandlerCollection : Collection<SecurityTokenHandler>
     {
         public SecurityToken ReadToken(XmlReader reader)
         {

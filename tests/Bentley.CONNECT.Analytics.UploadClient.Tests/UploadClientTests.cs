@@ -3,49 +3,35 @@ using System.Linq;
 using System.Text;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using Bentley.ProjectWise.IdentityProviderRP.Core.Tests;
 using Xunit;
 
 namespace Bentley.CONNECT.Analytics.UploadClient.Tests
 {
     public class TokenProviderTests
     {
-        private const string Assertion =
-            "<saml:Assertion xmlns:saml=\"urn:oasis:names:tc:SAML:2.0:assertion\" ID=\"_a75adf55-01d7-40cc-929f-dbd8372ebdfc\" " +
-            "IssueInstant=\"2026-01-01T00:00:00.000Z\" Version=\"2.0\"><saml:Issuer>local-sts</saml:Issuer>" +
-            "<saml:Subject><saml:NameID>svc-user</saml:NameID></saml:Subject></saml:Assertion>";
-
         [Fact]
         public void ImsProviderAsksTheStsWithBasicCredentialsAndGivesBearerHeader()
         {
-            using (var sts = new LocalHttpServer(r => Tuple.Create(200, JsonConvert.SerializeObject(new { RequestedSecurityToken = Assertion }))))
+            string assertion = new TestSts("local-sts").Issue("svc-user");
+            using (var sts = new LocalHttpServer(r => Tuple.Create(200, JsonConvert.SerializeObject(new { RequestedSecurityToken = assertion }))))
             {
-                var provider = new BentleyImsTokenProvider(new Uri(sts.BaseUri, "rest/ActiveSTSService/json/IssueEx"), "svc-user", "pa:ss");
+                var provider = new CachingTokenProvider(
+                    new BentleyImsTokenProvider(new Uri(sts.BaseUri, "rest/ActiveSTSService/json/IssueEx"), "svc-user", "pa:ss"),
+                    TimeSpan.FromMinutes(10));
 
-                ITokenHeader header;
-                try
-                {
-                    header = provider.GetServiceSecurityToken("https://analytics.realm/");
-                }
-                catch (NotImplementedException)
-                {
-                    // Mono's System.IdentityModel has no SAML token handlers (SecurityTokenHandlerCollection
-                    // .CreateDefaultSecurityTokenHandlerCollection is not implemented): the token is not read there.
-                    header = null;
-                }
+                ITokenHeader header = provider.GetServiceSecurityToken("https://analytics.realm/");
 
                 var request = sts.Requests.Single();
                 Assert.Equal("POST", request.Method);
                 Assert.Equal("Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes("svc-user:pa:ss")), request.Authorization);
                 Assert.Equal("https://analytics.realm/", (string)JObject.Parse(request.Body)["AppliesTo"]);
-                if (header == null)
-                {
-                    return;
-                }
-
                 Assert.Equal("Authorization", header.HeaderName);
                 Assert.StartsWith("Bearer ", header.HeaderValue);
-                string tokenXml = Encoding.UTF8.GetString(Convert.FromBase64String(header.HeaderValue.Substring("Bearer ".Length)));
-                Assert.Contains("_a75adf55-01d7-40cc-929f-dbd8372ebdfc", tokenXml);
+                Assert.Equal(assertion, Encoding.UTF8.GetString(Convert.FromBase64String(header.HeaderValue.Substring("Bearer ".Length))));
+
+                Assert.Same(header, provider.GetServiceSecurityToken("https://analytics.realm/"));
+                Assert.Single(sts.Requests);
             }
         }
 
