@@ -382,7 +382,7 @@ namespace CivilDataShortcut.Presentation
               }
 
               string object_id = null;
-              string dmsPathWithMoniker = WDManager.Dms.GetDmsLocationByFolderPath(pw_path, ref object_id);
+              string dmsPathWithMoniker = WDManager.Dms.GetDmsLocationByFolderPath(pw_path, out object_id);
 
               if (!string.IsNullOrEmpty(dmsPathWithMoniker))
               {

@@ -48,19 +48,20 @@ namespace ODMAManagedArx
 
         private System.EventHandler<System.EventArgs> m_pMenuOpeningHandler = null;
         private MenuCommandHandler m_MenuHandler = null;
+        private WinHooks m_MenuHook = null;
 
         private System.EventHandler<Autodesk.Internal.Windows.RibbonItemExecutedEventArgs> m_ItemExecutedHandler = null;
         private System.EventHandler m_PreviewExecuteHandler = null;
 
         private void AppMenuOpening(Object sender, EventArgs e)
         {
-            if (null != m_MenuHandler && ComponentManager.ApplicationMenu.CommandHandler is MenuCommandHandler)
+            if (null != m_MenuHook)
             {
                 return;
             }
 
-            m_MenuHandler = new MenuCommandHandler(ComponentManager.ApplicationMenu.CommandHandler);
-            ComponentManager.ApplicationMenu.CommandHandler = m_MenuHandler;
+            m_MenuHandler = new MenuCommandHandler();
+            m_MenuHook = new WinHooks(m_MenuHandler);
 
             if (null == m_ItemExecutedHandler)
             {
@@ -127,7 +128,7 @@ namespace ODMAManagedArx
                         !iMenufile.ToLower().StartsWith(sLocalesMenu.ToLower()))
                     {
                         cuiFile.GetType().InvokeMember("Unload", BindingFlags.InvokeMethod, null, cuiFile, null);
-                        odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Unloading " + iMenufile);
+                        odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Unloading " + iMenufile);
 
                         // try also to remove the cui file from the workspace.
                         CustomizationSection customSection = new CustomizationSection(AcCoreApp.GetSystemVariable("MENUNAME").ToString() + ".cuix");
@@ -149,7 +150,7 @@ namespace ODMAManagedArx
             }
             catch ( System.Exception i_Exception )
             {
-                odmaClient.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "UnloadMenuIfWrong exception:" + i_Exception.Message );        
+                odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "UnloadMenuIfWrong exception:" + i_Exception.Message );        
             }
         }
         protected static void AddAssemblyResolveHandler ()
@@ -177,7 +178,7 @@ namespace ODMAManagedArx
                 if (ourAssemblyName.StartsWith (SessionFileManagerModuleName))
                 {
                     StringBuilder sbAcadDir = new StringBuilder (255);
-                    odmaClient.getInstallPath (sbAcadDir);
+                    odmaClient.NativeMethods.getInstallPath (sbAcadDir);
                     if (ourAssemblyName.Contains (ResourcesFileID))
                     {
                         if ("en" != cultureName)
@@ -211,18 +212,18 @@ namespace ODMAManagedArx
                 {
                     try
                     {
-                        odmaClient.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Resolving assembly, loading from " + pathToDll);
+                        odmaClient.NativeMethods.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Resolving assembly, loading from " + pathToDll);
                         result = Assembly.LoadFrom (pathToDll);
                     }
                     catch (System.Exception e)
                     {
-                        odmaClient.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG,
+                        odmaClient.NativeMethods.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG,
                             "Failed resolving managed part module because of " + e.ToString ());
                     }
                 }
                 else
                 {
-                    odmaClient.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG,
+                    odmaClient.NativeMethods.writeLogMessage (odmaClient.LOGGER_SEVERITY.LOG_DEBUG,
                         "Failed resolving managed part module because file " + pathToDll + " is not found");
                 }
             }
@@ -242,13 +243,13 @@ namespace ODMAManagedArx
 
                 UnloadMenuIfWrong();
 
-                odmaClient.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ODMA Managed Arx is loaded" );
+                odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ODMA Managed Arx is loaded" );
 
                 AcCoreApp.UserConfigurationManager.OpenGlobalSection();
             }
             catch ( System.Exception e )
             {
-                odmaClient.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ARX initialisation exception:" + e.Message );        
+                odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ARX initialisation exception:" + e.Message );        
             }
         }
 
@@ -260,21 +261,21 @@ namespace ODMAManagedArx
         {
             try
             {
-                odmaClient.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ODMA Managed Arx is terminating" );     
+                odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ODMA Managed Arx is terminating" );     
 
                 if ( null != m_pMenuOpeningHandler )
                 {
                     ComponentManager.ApplicationMenu.Opening -= m_pMenuOpeningHandler;
                 }
 
-                if ( null != m_MenuHandler )
+                if ( null != m_MenuHook )
                 {
-                    m_MenuHandler.ReturnInitialHandler ();
+                    m_MenuHook.UnHook ();
                 }
 
                 if ( null != SheetSetMgr.Instance )
                 {
-                    odmaClient.RemoveWM_Quit();
+                    odmaClient.NativeMethods.RemoveWM_Quit();
                     SheetSetMgr.Instance.CloseAllDatabases(true);
                     SheetSetMgr.Instance.Dispose();
                 }
@@ -283,7 +284,7 @@ namespace ODMAManagedArx
             }
             catch ( System.Exception e )
             {
-                odmaClient.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ARX terminating exception:" + e.Message );        
+                odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ARX terminating exception:" + e.Message );        
             }
         }
 
@@ -318,7 +319,7 @@ namespace ODMAManagedArx
             {
                 // handle it forcefully if someone forgot to make a default menu when packing
                 s_sLocale = NeutralLanguage;
-                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_WARNING, "Failed to load menu/ribbon localized resources, loading default locale resources");
+                odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_WARNING, "Failed to load menu/ribbon localized resources, loading default locale resources");
                 // not returning false anywhere since we want to fail silently and preserve the current behaviour on incorrect locale settings
             }
             return s_sLocale;

@@ -14,7 +14,7 @@ namespace CivilDataShortcut
         string GetFilePathByOdmaid(string odmaid);
 
         // Register master-slave relation between documents , registers either relational or comp child ref
-        bool RegisterReference(string masterOdmaid, IList<DataShortcutRefInfo> referneces);
+        bool RegisterDataShortcutReference(string masterOdmaid, IList<DataShortcutRefInfo> referneces);
 
         // Copy-out document from DMS.
         // Returns false if unsuccessful.
@@ -27,6 +27,10 @@ namespace CivilDataShortcut
         string GetOdmaidByFilename(string filename);
 
         string GetDmsLocationByFolderPath(string filename, out string actualPath);
+
+        // Returns the DMS moniker of the folder / the document with the given odmaid, empty if there is none.
+        string GetFolderMoniker(string odmaid);
+        string GetFileMoniker(string odmaid);
 
         // Returns odmaid by relational reference element.
         string GetOdmaidByReferenceId(string masterOdmaid, ulong refelmId);

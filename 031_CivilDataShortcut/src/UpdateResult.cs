@@ -4,6 +4,7 @@ namespace CivilDataShortcut
     {
         NoUpdates,
         LocalUpdates,
-        DmsUpdates
+        DmsUpdates,
+        CriticalUpdates
     }
 }

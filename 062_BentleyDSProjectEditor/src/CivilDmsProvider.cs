@@ -9,7 +9,7 @@ using System.Linq;
 
 namespace Bentley.DSProjectEditor
 {
-    public class CivilDmsProvider : DmsInterface
+    public partial class CivilDmsProvider : DmsInterface
     {
         //Project reference marker
         public const long Project_RefElmID = long.MaxValue;
@@ -102,7 +102,7 @@ namespace Bentley.DSProjectEditor
 
             if (!forceSilent && String.IsNullOrEmpty(odmaId))
             {
-                if (Dms.Provider.UI.SaveAsDocument("", odmaId, null, SaveFormat.FromExtension(System.IO.Path.GetExtension(localPath)), proposedName, folder, ref odmaId, true, true, false, false, false, null) != DmsDialogResult.Ok)
+                if (Dms.Provider.UI.SaveAsDocument("", odmaId, null, SaveFormat.FromExtension(System.IO.Path.GetExtension(localPath)), proposedName, folder, out odmaId, true, true, false, false, false, null) != DmsDialogResult.OK)
                 {
                     return String.Empty;
                 }
@@ -128,7 +128,7 @@ namespace Bentley.DSProjectEditor
             dlg.AllowDSSwitch = false;
 
             var result = dlg.ShowDialog();
-            if (result == DmsDialogResult.Ok)
+            if (result == DmsDialogResult.OK)
             {
                 File.Copy(localPath, Dms.Provider.PathFromOdmaId(dlg.NewDocumentOdmaid), true);
                 return dlg.NewDocumentOdmaid;

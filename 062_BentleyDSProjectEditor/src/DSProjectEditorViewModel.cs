@@ -6,7 +6,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
 using CivilDataShortcut;
-using Dms;
 using DmsApi;
 
 namespace Bentley.DSProjectEditor
@@ -201,21 +200,21 @@ namespace Bentley.DSProjectEditor
 			{
 				switch ((DataShortcutType)value)
 				{
-					case DataShortcutType.Alignment:
+					case DataShortcutType.Alignments:
 						return Localisation.Alignments;
-					case DataShortcutType.TinSurface:
+					case DataShortcutType.Surfaces:
 						return Localisation.Surfaces;
-					case DataShortcutType.PipeNetwork:
+					case DataShortcutType.PipeNetworks:
 						return Localisation.Pipe_Networks;
-					case DataShortcutType.PressureNetwork:
+					case DataShortcutType.PressurePipeNetworks:
 						return Localisation.Pressure_Networks;
-					case DataShortcutType.ViewFrameGroup:
+					case DataShortcutType.ViewframeGroups:
 						return Localisation.View_Frame_Groups;
-					case DataShortcutType.Profile:
+					case DataShortcutType.Profiles:
 						return Localisation.Profiles;
-					case DataShortcutType.Corridor:
+					case DataShortcutType.Corridors:
 						return Localisation.Corridors;
-					case DataShortcutType.SampleLineGroup:
+					case DataShortcutType.SampleLineGroups:
 						return Localisation.SampleLineGroups;
 				}
 			}
@@ -223,11 +222,11 @@ namespace Bentley.DSProjectEditor
 			{
 				switch ((AlignmentType)value)
 				{
-					case AlignmentType.CenterLine:
+					case AlignmentType.Centerline:
 						return Localisation.DatashortcutTypeToStringConverter_Convert_Centerline_Alignments;
 					case AlignmentType.CurbReturn:
 						return Localisation.DatashortcutTypeToStringConverter_Convert_Curb_Return_Alignments;
-					case AlignmentType.Miscellaneous:
+					case AlignmentType.Misc:
 						return Localisation.DatashortcutTypeToStringConverter_Convert_Miscellaneous_Alignments;
 					case AlignmentType.Offset:
 						return Localisation.DatashortcutTypeToStringConverter_Convert_Offset_Alignments;
@@ -258,21 +257,21 @@ namespace Bentley.DSProjectEditor
 				{
 					case DataShortcutType.Undefined:
 						return "Images\\types\\undefined.png";
-					case DataShortcutType.Alignment:
+					case DataShortcutType.Alignments:
 						return "Images\\types\\alignment.png";
-					case DataShortcutType.TinSurface:
+					case DataShortcutType.Surfaces:
 						return "Images\\types\\surface.png";
-					case DataShortcutType.PipeNetwork:
+					case DataShortcutType.PipeNetworks:
 						return "Images\\types\\pipeNetwork.png";
-					case DataShortcutType.PressureNetwork:
+					case DataShortcutType.PressurePipeNetworks:
 						return "Images\\types\\pressureNetwork.png";
-					case DataShortcutType.ViewFrameGroup:
+					case DataShortcutType.ViewframeGroups:
 						return "Images\\types\\viewframe.png";
-					case DataShortcutType.Profile:
+					case DataShortcutType.Profiles:
 						return "Images\\types\\profile.png";
-					case DataShortcutType.Corridor:
+					case DataShortcutType.Corridors:
 						return "Images\\types\\corridor.png";
-					case DataShortcutType.SampleLineGroup:
+					case DataShortcutType.SampleLineGroups:
 						return "Images\\types\\samplelinegroup.png";
 				}
 			}

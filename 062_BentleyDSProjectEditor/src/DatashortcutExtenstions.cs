@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
 using CivilDataShortcut;
-using Dms = DmsApi.Dms;
 
 namespace Bentley.DSProjectEditor
 {
@@ -104,7 +103,7 @@ namespace Bentley.DSProjectEditor
         public static List<DataShortcut> GetChildrenDatashortcut(this DataShortcut ds)
         {
             var children = new List<DataShortcut>();
-            if(ds.Type!=DataShortcutType.Alignment) return children;
+            if(ds.Type!=DataShortcutType.Alignments) return children;
             children = ds.Project.Items.Where(d=>(ds.IsPathToSameSource(d.ParentAlignmentGeometryFileName)||ds.IsPathToSameSource(d.ParentAlignmentPath)) && 
                 (d.ParentHandleLow == ds.HandleLow && d.ParentHandleHigh == ds.HandleHigh || d.ParentAlignmentName == ds.Name))
                 .ToList();
@@ -152,7 +151,7 @@ namespace Bentley.DSProjectEditor
             if (string.IsNullOrEmpty(fn)) return null;
             foreach (var ds in d.Project.Items)
             {
-                if (ds.Type != DataShortcutType.Alignment) continue;
+                if (ds.Type != DataShortcutType.Alignments) continue;
                 if (!(d.ParentHandleLow == ds.HandleLow && d.ParentHandleHigh == ds.HandleHigh || d.ParentAlignmentName == ds.Name))
                 {
                     continue;
@@ -201,8 +200,8 @@ namespace Bentley.DSProjectEditor
                 rexRef = new DmsApi.ReferenceInformation
                 {
                     Odmaid = sourceOdma, ElementID = refInfo.RefElmID,
-                    ModelId = (long) refInfo.ModelID,
-                    MasterModelId = (long) refInfo.MasterModelID
+                    ModelId = refInfo.ModelID,
+                    MasterModelId = refInfo.MasterModelID
                 };
             }
             ds.SetSourceFileName(((DmsApi.Interfaces.IPathOperations)Dms.Provider).PathFromOdmaId(sourceOdma));
@@ -220,8 +219,8 @@ namespace Bentley.DSProjectEditor
             DmsApi.ReferenceInformation rexRef = new DmsApi.ReferenceInformation
                 {
                     Odmaid = refInfo.ReferenceODMAID, ElementID = refInfo.RefElmID,
-                    ModelId = (long) refInfo.ModelID,
-                    MasterModelId = (long) refInfo.MasterModelID
+                    ModelId = refInfo.ModelID,
+                    MasterModelId = refInfo.MasterModelID
                 };
             return doc.References.Add(rexRef);
         }

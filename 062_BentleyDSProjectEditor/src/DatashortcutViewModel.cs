@@ -7,7 +7,6 @@ using System.Text;
 using System.Windows.Media.Animation;
 using CivilDataShortcut;
 using System.Windows;
-using Dms.Provider;
 using System.IO;
 
 namespace Bentley.DSProjectEditor
@@ -19,7 +18,7 @@ namespace Bentley.DSProjectEditor
 		{
 			_useToMatchValues = new List<UseToMatchViev>()
 			{
-				new UseToMatchViev {Name = Localisation.Handle_or_Name, Value = UseToMatch.Default},
+				new UseToMatchViev {Name = Localisation.Handle_or_Name, Value = UseToMatch.HandleOrName},
 				new UseToMatchViev {Name = Localisation.Name_Only, Value = UseToMatch.NameOnly},
 				new UseToMatchViev {Name = Localisation.Handle_Only, Value = UseToMatch.HandleOnly},
 			};

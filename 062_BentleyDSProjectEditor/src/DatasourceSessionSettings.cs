@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using System.Collections.Specialized;
-using DmsInterfaces;
 
 namespace Bentley.DSProjectEditor
 {

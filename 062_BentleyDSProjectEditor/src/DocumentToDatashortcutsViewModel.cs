@@ -1,5 +1,4 @@
 using CivilDataShortcut;
-using Dms.Provider;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -16,7 +15,7 @@ namespace Bentley.DSProjectEditor
 			{
 				if (_moniker == null)
 				{
-					_moniker = DocumentInfo.GetMoniker(Odmaid);
+					_moniker = Dms.Provider.DocumentInfo.GetMoniker(Odmaid);
 				}
 				return _moniker;
 			}

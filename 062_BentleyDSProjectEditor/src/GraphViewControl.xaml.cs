@@ -8,7 +8,7 @@ using Bentley.DSProjectEditor.GraphModel;
 using GraphX.Common.Enums;
 using GraphX.Controls;
 using GraphX.Controls.Models;
-using QuickGraph;
+using QuikGraph;
 using Button = System.Windows.Controls.Button;
 using ContextMenu = System.Windows.Controls.ContextMenu;
 using MenuItem = System.Windows.Controls.MenuItem;
@@ -230,7 +230,7 @@ namespace Bentley.DSProjectEditor
                             ToolTipText =
                         "'" + relInfo.DataShortcutName + "' - " + DatashortcutTypeToStringConverter.Convert(relInfo.DsInfo.Type) + DatashortcutExtenstions.FolderUISuffix(relInfo),
                             IsDataShortcut = true,
-                            IsBroken = relInfo.DsInfo.Type == CivilDataShortcut.DataShortcutType.None,
+                            IsBroken = relInfo.DsInfo.Type == CivilDataShortcut.DataShortcutType.Undefined,
                             RelationViewItem = relInfo
                         };
                         shortcutsAdded.Add(relInfo.GetIdString(), v);

@@ -1,4 +1,3 @@
-using DataShortcutProject.Core;
 using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows;

@@ -5,7 +5,6 @@ using System.Linq;
 using System.Collections.Generic;
 using System.IO;
 using System.Windows;
-using Bentley.Result;
 
 namespace Bentley.DSProjectEditor
 {

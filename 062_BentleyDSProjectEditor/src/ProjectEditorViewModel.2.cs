@@ -1,8 +1,6 @@
-using Bentley.Dms.WPF;
 using CivilDataShortcut;
 using DmsApi;
 using DmsApi.Storage;
-using DsProjectEditor;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -80,7 +78,7 @@ namespace Bentley.DSProjectEditor
                 if (Dms.Provider.UI.SelectFolder(
                         Localisation.Select_Destination_Folder,
                         true,
-                        false, ref projectDir) == DmsDialogResult.Ok)
+                        false, ref projectDir) == DmsDialogResult.OK)
                 {
                     Folder currentFolder = new Folder(projectDir, Dms.Provider);
                     if (Dms.Provider.Folder.FindDocument(currentFolder.OdmaId, System.IO.Path.GetFileName(project.PackageFileName)).Any())
@@ -110,7 +108,7 @@ namespace Bentley.DSProjectEditor
                         }) == System.Windows.MessageBoxResult.Yes)
                         {
                             DmsDocument doc = Dms.Provider.Storage.OpenDetached(importedProject.ODMAID, OpenDocumentMode.ReadOnly);
-                            OpenProject(doc);
+                            OpenProject(doc, true);
                         }
                         else
                         {
@@ -298,7 +296,7 @@ namespace Bentley.DSProjectEditor
 
                     var proposeDsNode = OpenedForExploration.OfType<DataShortcutTreeNodeView>().FirstOrDefault(node =>
                         node.DataShortcut.Project == project.ProjectModel.Project &&
-                        node.DataShortcut.IsMatching(dsNode.DataShortcut, UseToMatch.Handles));
+                        node.DataShortcut.IsMatching(dsNode.DataShortcut, UseToMatch.HandleOnly));
 
                     if (proposeDsNode != null)
                     {
@@ -492,7 +490,7 @@ namespace Bentley.DSProjectEditor
             var sourcesDir = DatasourceSessionSettings.LastUsedSourceDrawingFolder;
             if (Dms.Provider.UI.SelectFolder(
                     Localisation.ProjectEditorViewModel_FindSourcesInFolderCmdExecute_Select_Folder_to_search_for_source_documents, false, false, ref sourcesDir) !=
-                DmsDialogResult.Ok) return;
+                DmsDialogResult.OK) return;
 
             Folder sourceFolder = new Folder(sourcesDir, Dms.Provider);
             foreach (var dsvm in selectedDatashortcuts)
@@ -561,7 +559,7 @@ namespace Bentley.DSProjectEditor
 
                 if (ParentAlignRule.IsShortcutBroken(dsvm))
                 {
-                    var parentAlignments = dsvm.DataShortcut.Project.Items.Where(ds => ds.Name == dsvm.DataShortcut.ParentAlignmentName && ds.Type == DataShortcutType.Alignment).ToList();
+                    var parentAlignments = dsvm.DataShortcut.Project.Items.Where(ds => ds.Name == dsvm.DataShortcut.ParentAlignmentName && ds.Type == DataShortcutType.Alignments).ToList();
                     if (parentAlignments.Count == 1)
                     {
                         var parentAlignment = parentAlignments.First();

@@ -1,5 +1,4 @@
 using CivilDataShortcut;
-using DataShortcutProject.Core.Models.Inclusion;
 using DmsApi;
 using DmsApi.Dialogs;
 using DmsApi.Interfaces;
@@ -8,7 +7,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
-using Bentley.DSProjectEditor.Dms;
 
 namespace Bentley.DSProjectEditor
 {
@@ -79,8 +77,8 @@ namespace Bentley.DSProjectEditor
                             {
                                 groupDocs.Add(odmaid);
                             }
-                            else if (Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, ref localPath, ref openedReadOnly) ||
-                                     Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, ref localPath, ref openedReadOnly))
+                            else if (Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, out localPath, out openedReadOnly) ||
+                                     Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, out localPath, out openedReadOnly))
                             {
                                 if (Dms.Provider.DocumentInfo.GetIsOutToMe(odmaid))
                                 {
@@ -358,7 +356,7 @@ namespace Bentley.DSProjectEditor
             if (messageResult == MessageBoxResult.Yes)
             {
                 var parentShortcutsWithChildren = refetencingDatashortcuts
-                    .Where(ads => ads.Type == DataShortcutType.Alignment).Distinct()
+                    .Where(ads => ads.Type == DataShortcutType.Alignments).Distinct()
                     .ToDictionary(shortcut => shortcut, shortcut => shortcut.GetChildrenDatashortcut());
 
                 refetencingDatashortcuts.SetSourceBy(ds.ProjectViewModel.Document, ds.DataShortcut);

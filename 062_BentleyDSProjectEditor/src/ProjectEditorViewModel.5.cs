@@ -4,15 +4,8 @@ using System.IO;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
-using Bentley.DocumentServices.Notifications;
-using Bentley.MicroStation.WPF.Core;
-using Bentley.Windows.Utilities;
 using CivilDataShortcut;
-using Dms.Provider;
 using Microsoft.Win32;
-using Civil.Exchange.DataShortcuts;
-using DataShortcutProject.Core;
-using OpenXmlToExcel;
 using MessageBox = System.Windows.MessageBox;
 
 namespace Bentley.DSProjectEditor
@@ -407,7 +400,7 @@ namespace Bentley.DSProjectEditor
 
             var foundParent = firstDs.Project.Items.FirstOrDefault(ds =>
                                                 ds.Name == firstDs.ParentAlignmentName
-                                                && ds.Type == DataShortcutType.Alignment);
+                                                && ds.Type == DataShortcutType.Alignments);
 
             var showSelectDialog = true;
             if (foundParent != null)
@@ -435,7 +428,7 @@ namespace Bentley.DSProjectEditor
                 {
                     AvailableAlignments = firstDs.Project.Items.Where(ds =>
                                                                           ds.Type ==
-                                                                          DataShortcutType.Alignment &&
+                                                                          DataShortcutType.Alignments &&
                                                                           (Path.GetFileName(ds.Filename) == Path.GetFileName(firstDs.Filename)
                                                                            || ds.Name == firstDs.ParentAlignmentName)
                                          ).ToList(),

@@ -232,7 +232,7 @@ namespace Bentley.DSProjectEditor
                     foreach (DatashortcutViewModel ds in DatashortcutList)
                     {
                         if (ds.Errors != null)
-                            _errorsList.AddRange(ds.Errors.Where(e => e.ErrorSeverity > ValidateSeverity.Information));
+                            _errorsList.AddRange(ds.Errors.Where(e => e.ErrorSeverity > ErrorSeverity.Information));
                     }
                 }
                 return _errorsList;
@@ -264,7 +264,7 @@ namespace Bentley.DSProjectEditor
                 if (!_issuesCount.HasValue)
                 {
                     if (DatashortcutList != null)
-                        _issuesCount = DatashortcutList.Where(d => d.Errors != null).Sum(d => (d.Errors.Count(e => e.ErrorSeverity > ValidateSeverity.Information)));
+                        _issuesCount = DatashortcutList.Where(d => d.Errors != null).Sum(d => (d.Errors.Count(e => e.ErrorSeverity > ErrorSeverity.Information)));
                 }
                 return _issuesCount;
             }
@@ -384,7 +384,7 @@ namespace Bentley.DSProjectEditor
         {
             if (SelectedNode == null) return; // Update only displayed list
 
-            foreach (DatashortcutViewModel vm in SelectedNode.ProjectModel.DataShortcutViewModels.Where(dsvm => dsvm.DataShortcut.Project.Files.Any(f => affectedShortcuts.Contains(f))))
+            foreach (DatashortcutViewModel vm in SelectedNode.ProjectModel.DataShortcutViewModels.Where(dsvm => dsvm.DataShortcut.Project.Items.Any(f => affectedShortcuts.Contains(f))))
                 vm.UpdateModel(true);
         }
 

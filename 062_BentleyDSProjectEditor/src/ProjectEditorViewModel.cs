@@ -7,20 +7,10 @@ using System.Security.Policy;
 using System.Threading;
 using System.Windows;
 using System.Windows.Input;
-using Bentley.Civil;
-using Bentley.Civil.CivilDS.Projects;
 using CivilDataShortcut;
-using CivilDataShortcut.Model;
-using CommonUtils;
 using DmsApi;
 using DmsApi.Dialogs;
-using DmsApi.Referencing.ReferenceHandling;
-using DmsApi.Settings;
 using DmsApi.Storage;
-using DsDmsApi;
-using DSProjectEditor.Properties;
-using Torlenia.Data;
-using Torlenia.Ex.Api;
 
 namespace Bentley.DSProjectEditor {
     public partial class ProjectEditorViewModel : PropertyObservable, IDisposable {
@@ -123,7 +113,7 @@ namespace Bentley.DSProjectEditor {
                     ProjectModel = projectModel,
                     Name = project.Name + project.ODMAID.GetVersionSuffix(),
                     ToolTip = doc.Moniker,
-                    NodeType = DataShortcutType.Project,
+                    NodeType = DataShortcutType.CivilProject,
                     ProjectEditorViewModel = this
                 };
                 OpenedProjects.Add(node);

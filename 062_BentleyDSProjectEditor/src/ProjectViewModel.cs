@@ -4,14 +4,12 @@ namespace Bentley.DSProjectEditor
   using System.Collections.Generic;
   using System.Linq;
 
-  using DataShortcutProject.Core;
 
   using CivilDataShortcut;
 
   using DmsApi;
   using DmsApi.Storage;
 
-  using Modifiers;
 
   public class ProjectViewModel : PropertyObservable
   {
@@ -42,12 +40,12 @@ namespace Bentley.DSProjectEditor
     {
       if(_errors == null)
       {
-        _errors = Validatior.Validate(this, this);
+        _errors = Validatior.Validate(this, DataShortcutViewModels);
         OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Errors));
       }
     }
 
-    public void UpdateDataShortcutViewModels(bool reCreate, bool reValidate)
+    public void UpdateDataShortcutViewModels(bool reCreate = true, bool reValidate = true)
     {
       if(reCreate)
       {

@@ -1,4 +1,6 @@
+using System;
 using System.ComponentModel;
+using System.Linq.Expressions;
 
 namespace Bentley.DSProjectEditor
 {
@@ -10,6 +12,11 @@ namespace Bentley.DSProjectEditor
             var handler = PropertyChanged;
             if (handler != null)
                 handler(this, new PropertyChangedEventArgs(propertyName));
+        }
+
+        internal void OnPropertyChanged<T>(Expression<Func<T>> propertyExpression)
+        {
+            OnPropertyChanged(PropertySupport.ExtractPropertyName(propertyExpression));
         }
     }
 }

@@ -1,5 +1,4 @@
 using CivilDataShortcut;
-using DataShortcutProject.Core;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -374,7 +373,7 @@ namespace Bentley.DSProjectEditor
 				IncludeNotUsedShortcuts = true,
 			};
 			this.DatashortcutRelationsViewModel = new DatashortcutRelationsViewModel(collector) { Grouping = Bentley.DSProjectEditor.Grouping.ByDataShortcut };
-			Image = imgConv.Convert(ds != null ? ds.Type : DataShortcutType.None, typeof(string), null, null) as string;
+			Image = imgConv.Convert(ds != null ? ds.Type : DataShortcutType.Undefined, typeof(string), null, null) as string;
 		}
 
 		public override List<RelTreeNodeViewBase> Children

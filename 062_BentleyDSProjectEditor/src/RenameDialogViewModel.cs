@@ -6,8 +6,6 @@ using System.Linq;
 using System.Linq.Expressions;
 using System.Windows;
 using CivilDataShortcut;
-using Structania;
-using WpfUtilities.Forms;
 
 public class RenameDialogViewModel : PropertyObservable, IDisposable
 {

@@ -1,7 +1,6 @@
 using CivilDataShortcut;
 using System.Collections.Generic;
 using System.Linq;
-using Bentley.Result;
 
 namespace Bentley.DSProjectEditor
 {

@@ -194,7 +194,7 @@ namespace Bentley.DSProjectEditor
                         FolderNodeView csr = null;
                         foreach (var folder in ProjectModel.Project.Folders)
                         {
-                            if (folder.RootFolderAlignmentType == AlignmentType.Unused)
+                            if (folder.RootFolderAlignmentType == AlignmentType.Undefined)
                             {
                                 if (folder.RootFolderType != DataShortcutType.CivilProject)
                                     _children.Add(new FolderNodeView
@@ -236,8 +236,8 @@ namespace Bentley.DSProjectEditor
                         _children.Add(new FolderNodeView
                         {
                             ProjectModel = ProjectModel,
-                            NodeType = CivilDataShortcut.DataShortcutType.Alignment,
-                            Name = DatashortcutTypeToStringConverter.Convert(CivilDataShortcut.DataShortcutType.Alignment),
+                            NodeType = CivilDataShortcut.DataShortcutType.Alignments,
+                            Name = DatashortcutTypeToStringConverter.Convert(CivilDataShortcut.DataShortcutType.Alignments),
                             ProjectEditorViewModel = ProjectEditorViewModel,
                         });
                         _children.Add(new FolderNodeView

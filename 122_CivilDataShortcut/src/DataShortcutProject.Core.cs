@@ -663,7 +663,7 @@ namespace CivilDataShortcut
 
         private void AddFileToZip(Package zip, string path, string fileToAdd)
         {
-            Uri partUri = PackUriHelper.CreatePartUri(new Uri(@".\" + Path.Combine(path, Path.GetFileName(fileToAdd).Replace("#", "_")), UriKind.Relative));
+            Uri partUri = PackUriHelper.CreatePartUri(new Uri("./" + Path.Combine(path, Path.GetFileName(fileToAdd).Replace("#", "_")), UriKind.Relative));
 
             if (zip.PartExists(partUri))
                 zip.DeletePart(partUri);

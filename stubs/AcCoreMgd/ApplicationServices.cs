@@ -71,6 +71,9 @@ namespace Autodesk.AutoCAD.EditorInput
         }
 
         public void SetImpliedSelection(ObjectId[] selectedObjects) { _implied = (ObjectId[])selectedObjects.Clone(); }
+
+        /// <summary>The user's selection: with no user here, the pick-first selection.</summary>
+        public PromptSelectionResult GetSelection() { return SelectImplied(); }
     }
 }
 
@@ -96,6 +99,18 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public Editor Editor { get; private set; }
         public Window Window { get; private set; }
         public bool IsReadOnly { get; set; }
+        public bool IsActive { get { return Core.Application.DocumentManager.MdiActiveDocument == this; } }
+        public int LockCount { get; private set; }
+
+        /// <summary>Locks the document for changes from outside a command, until the lock is disposed.</summary>
+        public IDisposable LockDocument() { LockCount++; return new DocumentLock(this); }
+
+        private class DocumentLock : IDisposable
+        {
+            private Document _doc;
+            public DocumentLock(Document doc) { _doc = doc; }
+            public void Dispose() { if (_doc != null) { _doc.LockCount--; _doc = null; } }
+        }
         public bool IsNamedDrawing { get { return !string.IsNullOrEmpty(System.IO.Path.GetDirectoryName(Name ?? "")); } }
 
         /// <summary>Commands sent to the document, in order, for the host to run.</summary>
@@ -119,6 +134,7 @@ namespace Autodesk.AutoCAD.ApplicationServices
     {
         private readonly List<Document> _documents = new List<Document>();
         public Document MdiActiveDocument { get; set; }
+        public Document CurrentDocument { get { return MdiActiveDocument; } set { MdiActiveDocument = value; } }
         public int Count { get { return _documents.Count; } }
 
         /// <summary>Adds a document, as the host does when it opens one, and makes it the active one.</summary>

@@ -161,6 +161,15 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public IEnumerator GetEnumerator() { return _records.Select(r => r.ObjectId).ToList().GetEnumerator(); }
     }
 
+    /// <summary>A named-object dictionary (the layouts of a drawing).</summary>
+    public class DBDictionary : DBObject
+    {
+        private readonly Dictionary<string, ObjectId> _entries = new Dictionary<string, ObjectId>(StringComparer.OrdinalIgnoreCase);
+        public bool Contains(string name) { return _entries.ContainsKey(name); }
+        public ObjectId GetAt(string name) { ObjectId id; return _entries.TryGetValue(name, out id) ? id : ObjectId.Null; }
+        public ObjectId SetAt(string name, DBObject value) { Database.Register(value); _entries[name] = value.ObjectId; return value.ObjectId; }
+    }
+
     public class Transaction : IDisposable
     {
         public DBObject GetObject(ObjectId id, OpenMode mode) { return id.Target; }
@@ -190,15 +199,21 @@ namespace Autodesk.AutoCAD.DatabaseServices
             var blockTable = new BlockTable();
             Register(blockTable);
             BlockTableId = blockTable.ObjectId;
+            var layouts = new DBDictionary();
+            Register(layouts);
+            LayoutDictionaryId = layouts.ObjectId;
             if (buildDefaultDrawing)
             {
                 blockTable.Add(new BlockTableRecord { Name = BlockTableRecord.ModelSpace });
                 blockTable.Add(new BlockTableRecord { Name = BlockTableRecord.PaperSpace });
+                layouts.SetAt("Model", new DBObject());
+                layouts.SetAt("Layout1", new DBObject());
             }
         }
 
         public string Filename { get; set; }
         public ObjectId BlockTableId { get; private set; }
+        public ObjectId LayoutDictionaryId { get; private set; }
         public TransactionManager TransactionManager { get; private set; }
 
         internal void Register(DBObject obj)
@@ -207,6 +222,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
             obj.Database = this;
             obj.Handle = new Handle(_nextHandle++);
             _objects[obj.Handle.Value] = obj;
+        }
+
+        public ObjectId GetObjectId(bool createIfNotFound, Handle objHandle, int identifier)
+        {
+            ObjectId id;
+            if (!TryGetObjectId(objHandle, out id)) throw new ArgumentException("No object with the handle " + objHandle);
+            return id;
         }
 
         public bool TryGetObjectId(Handle handle, out ObjectId id)
@@ -219,12 +241,23 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void Dispose() { }
     }
 
-    /// <summary>The layouts of the current drawing.</summary>
+    /// <summary>The layouts of the current drawing: the current one by name and by id.</summary>
     public class LayoutManager
     {
         static readonly LayoutManager s_current = new LayoutManager { CurrentLayout = "Model" };
+        private readonly Dictionary<string, ObjectId> _ids = new Dictionary<string, ObjectId>(StringComparer.OrdinalIgnoreCase);
         public static LayoutManager Current { get { return s_current; } }
         public string CurrentLayout { get; set; }
+
+        /// <summary>Id of a layout the manager has switched to; Null for the others.</summary>
+        public ObjectId GetLayoutId(string name) { ObjectId id; return _ids.TryGetValue(name, out id) ? id : ObjectId.Null; }
+
+        public void SetCurrentLayoutId(ObjectId layoutId)
+        {
+            foreach (var entry in _ids) if (entry.Value == layoutId) { CurrentLayout = entry.Key; return; }
+            CurrentLayout = layoutId.Handle.ToString();
+            _ids[CurrentLayout] = layoutId;
+        }
     }
 }
 

@@ -55,6 +55,9 @@ namespace Autodesk.AutoCAD.ApplicationServices
 namespace Autodesk.AutoCAD.Windows
 {
     [Flags]
+    public enum DockSides { None = 0, Left = 0x1000, Right = 0x2000, Top = 0x4000, Bottom = 0x8000 }
+
+    [Flags]
     public enum PaletteSetStyles
     {
         ShowPropertiesMenu = 2, ShowAutoHideButton = 4, ShowCloseButton = 8, Snappable = 32, ShowTabForSingle = 64,
@@ -79,6 +82,8 @@ namespace Autodesk.AutoCAD.Windows
         public bool Visible { get; set; }
         public PaletteSetStyles Style { get; set; }
         public System.Drawing.Size MinimumSize { get; set; }
+        public DockSides DockEnabled { get; set; }
+        public System.Drawing.Icon Icon { get; set; }
         public List<KeyValuePair<string, object>> Palettes { get; private set; }
         public event PalettePersistEventHandler Load;
         public event PalettePersistEventHandler Save;
@@ -125,6 +130,19 @@ namespace Autodesk.AutoCAD.Ribbon
 
 namespace Autodesk.AutoCAD.Internal
 {
+    public static class Utils
+    {
+        /// <summary>Activates the document whose window has the handle.</summary>
+        public static void ActivateDocument(IntPtr hwnd)
+        {
+            foreach (Document doc in Application.DocumentManager)
+                if (doc.Window.Handle == hwnd) { Application.DocumentManager.MdiActiveDocument = doc; return; }
+        }
+
+        /// <summary>Zooms the view to the selected objects: the stand-in draws nothing.</summary>
+        public static void ZoomObjects(bool selectedOnly) { }
+    }
+
     public delegate void ColorThemeChangedEventHandler(object sender, EventArgs e);
 
     public class ActiveThemeColor

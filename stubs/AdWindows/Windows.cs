@@ -6,7 +6,7 @@ using System.Windows.Input;
 
 namespace Autodesk.Windows
 {
-    public class RibbonItem
+    public partial class RibbonItem
     {
         public string Id { get; set; }
         public string Name { get; set; }
@@ -35,13 +35,13 @@ namespace Autodesk.Windows
     {
     }
 
-    public class QuickAccessToolBarSource
+    public partial class QuickAccessToolBarSource
     {
         public QuickAccessToolBarSource() { Items = new RibbonItemCollection(); }
         public RibbonItemCollection Items { get; private set; }
     }
 
-    public class ApplicationMenu
+    public partial class ApplicationMenu
     {
         public event EventHandler<EventArgs> Opening;
         public ICommand CommandHandler { get; set; }
@@ -105,7 +105,7 @@ namespace Autodesk.Windows
     {
     }
 
-    public class RibbonButton : RibbonItem
+    public class RibbonButton : RibbonCommandItem
     {
         public object Orientation { get; set; }
         public object CommandParameter { get; set; }
@@ -155,7 +155,7 @@ namespace Autodesk.Windows
 
     public class RibbonTab
     {
-        public RibbonTab() { Panels = new System.Collections.ObjectModel.ObservableCollection<RibbonPanel>(); IsVisible = true; }
+        public RibbonTab() { Panels = new RibbonPanelCollection(); IsVisible = true; }
         public string Id { get; set; }
         public string Name { get; set; }
         public string Title { get; set; }
@@ -163,13 +163,13 @@ namespace Autodesk.Windows
         public bool IsActive { get; set; }
         public object Tag { get; set; }
         public event EventHandler Activated;
-        public System.Collections.ObjectModel.ObservableCollection<RibbonPanel> Panels { get; private set; }
+        public RibbonPanelCollection Panels { get; private set; }
         public void Activate() { IsActive = true; if (Activated != null) Activated(this, EventArgs.Empty); }
     }
 
     public class RibbonControl
     {
-        public RibbonControl() { Tabs = new System.Collections.ObjectModel.ObservableCollection<RibbonTab>(); }
-        public System.Collections.ObjectModel.ObservableCollection<RibbonTab> Tabs { get; private set; }
+        public RibbonControl() { Tabs = new RibbonTabCollection(); }
+        public RibbonTabCollection Tabs { get; private set; }
     }
 }

@@ -281,7 +281,7 @@ namespace DevComponents.DotNetBar
     }
 
     /// <summary>A bar of items (toolbar, docked window bar or context menu bar).</summary>
-    public class Bar : Control
+    public partial class Bar : Control
     {
         public Bar() { Items = new SubItemsCollection(null); }
         public Bar(string text) : this() { Text = text; }

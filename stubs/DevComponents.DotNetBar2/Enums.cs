@@ -6,7 +6,7 @@ namespace DevComponents.DotNetBar
     public enum eColorSchemePart
     {
         None, BarBackground, BarBackground2, BarDockedBorder, ItemText, ItemPressedBackground, PanelBackground,
-        PanelBackground2, PanelBorder, PanelText
+        PanelBackground2, PanelBorder, PanelText, ItemPressedBackground2
     }
     public enum eDotNetBarStyle { Office, OfficeXP, Office2003, VS2005, Office2007 }
     public enum eBorderType { None, SingleLine, Etched, Raised, Sunken, DoubleLine }

@@ -53,14 +53,14 @@ namespace Bentley.DSProjectEditor.GraphModel
                     switch (this.RelationViewItem.DsInfo.Type)
                     {
                         case CivilDataShortcut.DataShortcutType.Feature: return Brushes.White;
-                        case CivilDataShortcut.DataShortcutType.Surface: return Brushes.PaleTurquoise;
-                        case CivilDataShortcut.DataShortcutType.RoadwayCorridor: return Brushes.LightSteelBlue;
+                        case CivilDataShortcut.DataShortcutType.Surfaces: return Brushes.PaleTurquoise;
+                        case CivilDataShortcut.DataShortcutType.Corridors: return Brushes.LightSteelBlue;
 
-                        case CivilDataShortcut.DataShortcutType.PressurePartsList: return GradientBrushes.PressureNetworkBrush;
-                        case CivilDataShortcut.DataShortcutType.Profile: return GradientBrushes.ProfileBrush;
+                        case CivilDataShortcut.DataShortcutType.PressurePipeNetworks: return GradientBrushes.PressureNetworkBrush;
+                        case CivilDataShortcut.DataShortcutType.Profiles: return GradientBrushes.ProfileBrush;
                         case CivilDataShortcut.DataShortcutType.Mass: return Brushes.LightYellow;
                         case CivilDataShortcut.DataShortcutType.MaterialList: return Brushes.WhiteSmoke;
-                        case CivilDataShortcut.DataShortcutType.SuperElevationsList: return Brushes.Silver;
+                        case CivilDataShortcut.DataShortcutType.SuperElevation: return Brushes.Silver;
                         case CivilDataShortcut.DataShortcutType.SubAssembly: return Brushes.Brown;
                     }
                     return Brushes.Yellow;
@@ -121,14 +121,14 @@ namespace Bentley.DSProjectEditor.GraphModel
                     switch ( this.RelationViewItem.DsInfo.Type)
                     {
                         case CivilDataShortcut.DataShortcutType.Feature: return _isSelected ? Brushes.OrangeRed: Brushes.Red;
-                        case CivilDataShortcut.DataShortcutType.Surface: return _isSelected ? Brushes.DarkTurquoise: BorderNonSelectedBrush;
-                        case CivilDataShortcut.DataShortcutType.RoadwayCorridor: return _isSelected ? Brushes.Gray : BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.Surfaces: return _isSelected ? Brushes.DarkTurquoise: BorderNonSelectedBrush;
+                        case CivilDataShortcut.DataShortcutType.Corridors: return _isSelected ? Brushes.Gray : BorderNonSelectedBrush; 
 
-                        case CivilDataShortcut.DataShortcutType.PressurePartsList: return _isSelected ? Brushes.MediumOrchid: BorderNonSelectedBrush; 
-                        case CivilDataShortcut.DataShortcutType.Profile: return _isSelected ? Brushes.Green: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.PressurePipeNetworks: return _isSelected ? Brushes.MediumOrchid: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.Profiles: return _isSelected ? Brushes.Green: BorderNonSelectedBrush; 
                         case CivilDataShortcut.DataShortcutType.Mass: return _isSelected ? Brushes.Gold: BorderNonSelectedBrush;  
                         case CivilDataShortcut.DataShortcutType.MaterialList: return _isSelected ? Brushes.Gray: BorderNonSelectedBrush; 
-                        case CivilDataShortcut.DataShortcutType.SuperElevationsList: return _isSelected ? Brushes.Silver: BorderNonSelectedBrush; 
+                        case CivilDataShortcut.DataShortcutType.SuperElevation: return _isSelected ? Brushes.Silver: BorderNonSelectedBrush; 
                         case CivilDataShortcut.DataShortcutType.SubAssembly: return _isSelected ? Brushes.Brown : BorderNonSelectedBrush; 
 
                     }
@@ -154,7 +154,7 @@ namespace Bentley.DSProjectEditor.GraphModel
             }
         }
 
-        private static DataProjectEditor.DatashortcutTypeToImageConverter imgConv = new DataProjectEditor.DatashortcutTypeToImageConverter();
+        private static DatashortcutTypeToImageConverter imgConv = new DatashortcutTypeToImageConverter();
         public string Image
         {
             get

@@ -1,11 +1,7 @@
-using QuickGraph;
+using QuikGraph;
 using GraphX.Controls;
 using GraphX.Logic.Models;
 using System.Windows;
-using DataProjectEditor;
-using Bentley.DataShortcutObjects.Facade;
-using Bentley.DSProjectEditor.ViewModels.ProjectEditor;
-using Bentley.DSProjectEditor.ViewModels;
 
 namespace Bentley.DSProjectEditor.GraphModel
 {
@@ -14,8 +10,8 @@ namespace Bentley.DSProjectEditor.GraphModel
 
 #region Graph and Logic
 
-    public class RelationsGraphArea : GraphArea<DataVertex, DataEdge, QuickGraph.BidirectionalGraph<DataVertex, DataEdge>> { }
+    public class RelationsGraphArea : GraphArea<DataVertex, DataEdge, QuikGraph.BidirectionalGraph<DataVertex, DataEdge>> { }
 
-    public class RelationsLogicCore : GXLogicCore<DataVertex, DataEdge, QuickGraph.BidirectionalGraph<DataVertex, DataEdge>> { }
+    public class RelationsLogicCore : GXLogicCore<DataVertex, DataEdge, QuikGraph.BidirectionalGraph<DataVertex, DataEdge>> { }
     #endregion
 }

@@ -1,4 +1,3 @@
-using Bentley.DSProjectEditor.Models;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
@@ -12,8 +11,6 @@ using System.Text;
 
 using CivilDataShortcut;
 using System.Windows.Controls;
-using Bentley.DSProjectEditor.ViewModels.ProjectEditor;
-using Bentley.DSProjectEditor.Converters;
 
 namespace Bentley.DSProjectEditor.Reports
 {

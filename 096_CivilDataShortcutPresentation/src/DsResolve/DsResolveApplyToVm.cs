@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using CivilDataShortcut.Presentation.DsResolve;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace CivilDataShortcut.Presentation.DsResolve
 {

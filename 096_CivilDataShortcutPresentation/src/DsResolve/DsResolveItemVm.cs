@@ -4,6 +4,8 @@ using System.IO;
 using System.Linq;
 using System.Windows;
 using CivilDataShortcut.Presentation;
+using ProjectWise.Integrations.Common.IRS;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace CivilDataShortcut.Presentation.DsResolve
 {

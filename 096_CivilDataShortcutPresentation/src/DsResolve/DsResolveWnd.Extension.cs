@@ -5,6 +5,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Forms;
 using CivilDataShortcut.Presentation;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace CivilDataShortcut.Presentation.DsResolve
 {

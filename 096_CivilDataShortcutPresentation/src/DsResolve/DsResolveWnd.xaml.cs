@@ -3,6 +3,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using CivilDataShortcut.Presentation;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace CivilDataShortcut.Presentation.DsResolve
 {

@@ -4,6 +4,7 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.Windows;
 using System;
 using IssuesProvider.IrsModel;
+using IssueIndicatorBase = ProjectWise.Integrations.Common.IRS.IssueIndicatorBase;
 using IssuesPresentation.Utils;
 using IssuesPresentation;
 using System.Windows;

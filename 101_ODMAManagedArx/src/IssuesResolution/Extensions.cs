@@ -8,7 +8,7 @@ using ODMAManagedArx;
 using Autodesk.AutoCAD.ApplicationServices.Core;
 using Autodesk.AutoCAD.EditorInput;
 using IssuesProvider.IrsModel;
-using IssueService;
+using IssueIndicatorBase = ProjectWise.Integrations.Common.IRS.IssueIndicatorBase;
 using Autodesk.AutoCAD;
 using Autodesk.AutoCAD.Internal;
 using System.Windows;
@@ -66,7 +66,7 @@ namespace IssuesResolution
             var indicator = new ACADIssueIndicator();
             indicator.FileName = doc.Name;
             var idVar = new StringBuilder(255);
-            if (odmaClient.GetOdmaIdByLocalPath(doc.Name, idVar))
+            if (odmaClient.NativeMethods.GetOdmaIdByLocalPath(doc.Name, idVar))
             {
                 indicator.Location = idVar.ToString();
             }
@@ -95,7 +95,7 @@ namespace IssuesResolution
                 return;
             }
             var pathVar = new StringBuilder(255);
-            if (odmaClient.getDocumentPathByOdmaId(indicator.Location, pathVar, 255) != 0)
+            if (odmaClient.NativeMethods.getDocumentPathByOdmaId(indicator.Location, pathVar, 255) != 0)
             {
                 MessageBox.Show(string.Format(ODMAManagedArx.LocalizedStrings.DocumentNotFoundError, Path.GetFileName(indicator.FileName))
                     , ODMAManagedArx.LocalizedStrings.Error
@@ -175,7 +175,7 @@ namespace IssuesResolution
                 }
                 catch (Exception)
                 {
-                    odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_ERROR, "Entity with ID " + selObjHandleStr + " not found");
+                    odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_ERROR, "Entity with ID " + selObjHandleStr + " not found");
                 }
             }
             if (objIDsToSelect.Count != 0)

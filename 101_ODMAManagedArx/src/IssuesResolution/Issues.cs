@@ -59,7 +59,7 @@ namespace IssuesResolution
             _irsControl.IssuesListViewModel = new IssuesListViewModel()
             {
                 SelectFileProvider = new DmsSelectFileProvider(),
-                ImageProvider = new IRSImageProvider(),
+                ImageProvider = new AcadImageProvider(),
                 IssuesWorkflowDescription = ODMAManagedArx.LocalizedStrings.IssuesWorkflowDescription
              };
             _irsControl.IssuesListViewModel.Project = null;

@@ -1,7 +1,6 @@
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.ApplicationServices;
-using ODMAManagedArx.odmaClient;
-using sessionFileMgr;
+using static ODMAManagedArx.odmaClient;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Windows;

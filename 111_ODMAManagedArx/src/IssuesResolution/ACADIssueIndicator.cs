@@ -6,7 +6,7 @@ using ProjectWise.Integrations.Common.IRS;
 using ProjectWise.Integrations.Common;
 using System.Windows.Controls;
 using ProjectWise.Integrations.Common.Utils;
-using ODMAManagedArx.odmaClient;
+using static ODMAManagedArx.odmaClient;
 using ODMAManagedArx;
 
 

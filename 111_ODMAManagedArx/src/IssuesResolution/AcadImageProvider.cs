@@ -8,7 +8,7 @@ using Application = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 
 namespace IssuesResolution
 {
-    public class AcadImageProvider
+    public class AcadImageProvider : IssuesPresentation.ImageProvider
     {
         public bool CanProvideImage
         {

@@ -1,12 +1,13 @@
 using FeatureTracking;
 using IssuesResolution;
 using ODMAManagedArx;
-using ODMAManagedArx.odmaClient;
+using static ODMAManagedArx.odmaClient;
 using PWAssemblyHosting;
 using ProjectWise.Integrations.Common;
 using ProjectWise.Integrations.Common.IRS;
 using ProjectWise.Integrations.Common.UI;
 using ProjectWise.Integrations.Common.Utils;
+using IssuesPresentation.Controls;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
@@ -135,7 +136,7 @@ namespace IssuesResolution
                             return;
                         }
 
-                        var base64File = pngBytes.ToBase64(false);
+                        var base64File = ImageConvertUtils.ToBase64(pngBytes, false);
                         var item = new BasicItemVm()
                         {
                             Name = captureImageProvider.ImageName

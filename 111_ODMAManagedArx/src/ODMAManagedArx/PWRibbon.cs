@@ -2,7 +2,6 @@ using System;
 using System.Windows.Media;
 using Autodesk.AutoCAD.Ribbon;
 using Autodesk.Windows;
-using Bentley.ProjectWise.Client.Interop.Internal;
 using System.Collections.Generic;
 using System.Xml;
 using System.IO;
@@ -12,7 +11,7 @@ using System.Windows.Interop;
 using System.Windows;
 using Autodesk.AutoCAD.Customization;
 using Autodesk.AutoCAD.Internal;
-using odmaClient;
+using static ODMAManagedArx.odmaClient;
 
 namespace ODMAManagedArx
 {

@@ -1,5 +1,5 @@
 using System.Text;
-using odmaClient;
+using static ODMAManagedArx.odmaClient;
 using Autodesk.AutoCAD.PlottingServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using System;

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using odmaClient;
+using static ODMAManagedArx.odmaClient;
 using System.IO;
 using Interop.ACSMCOMPONENTS24_1Lib;
 

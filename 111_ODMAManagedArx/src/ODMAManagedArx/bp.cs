@@ -7,7 +7,6 @@ using System.Resources;
 
 namespace ODMAManagedArx
 {
-    using ProjectWise.Integration;
 
     public class ManagedServices
     {

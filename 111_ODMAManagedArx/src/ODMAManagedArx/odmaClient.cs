@@ -185,12 +185,23 @@ namespace ODMAManagedArx
             ODMACL_BadParameter         = -1,
             ODMACL_Fail                 = -2,
             ODMACL_Success              = 0,
+            ODMACL_OK                   = ODMACL_Success,
+            ODM_SUCCESS                 = ODMACL_Success,
             ODMACL_Cancel               = 2,
             ODMACL_ProcessInApp         = 3,
             ODMACL_DocumentSave         = 4,
             ODMACL_DocumentDiscard      = 5,
             ODMACL_DocumentUnchanged    = 6,
             ODMACL_RefsDoNotReload      = 7,
+        }
+        /// <summary>
+        /// DMS-specific items of odmaDocumentGetInfo/odmaFolderGetInfo/odmaDocumentSetInfo (ODMGetDocInfo item codes).
+        /// </summary>
+        public enum ODMFUNCTIONODMGETINFO
+        {
+            ODM_PW_NAME                 = 0x10,
+            ODM_PW_DESCRIPTION_REVISION = 0x11,
+            ODM_PW_MONIKER              = 0x12,
         }
         /// <summary>
         /// Document save options for documentSaveAs.

@@ -7,7 +7,6 @@ using System.Windows.Interop;
 using System.Windows.Media;
 using ODMAManagedArx.Utils;
 using System.Linq;
-using Bentley.Connect.Client.PWIntegration.Common;
 using System.Text;
 
 namespace ODMAManagedArx.MgdUtils

@@ -1,4 +1,5 @@
 using System;
+using ProjectWise.Integrations.Common.Utils;
 using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
@@ -71,7 +72,7 @@ namespace ODMAManagedArx.MgdUtils
             {
                 StringBuilder moniker = new StringBuilder(255);
                 moniker.Append("ODM_PW_MONIKER");
-                if (RETURN_CODE.ODM_RET_VAL_OK == odmaClient.NativeMethods.odmaFolderGetInfo(pwNodeId.ToString(), 5, moniker, 255))
+                if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaFolderGetInfo(pwNodeId.ToString(), 5, moniker, 255))
                 {
                     return moniker.ToString();
                 }
@@ -135,14 +136,14 @@ namespace ODMAManagedArx.MgdUtils
             obj.GetType().GetProperty(propertyName).SetValue(obj, value, null);
         }
 
-        internal static object CallPrivateMethod(this object obj, string methodName, object[] parameters)
+        internal static object CallPrivateMethod(this object obj, string methodName, params object[] parameters)
         {
             return obj.GetType().InvokeMember(methodName,
                    BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.InvokeMethod, null,
                    obj, parameters);
         }
 
-        internal static object CallStaticMethod(this object obj, string methodName, object[] parameters)
+        internal static object CallStaticMethod(this object obj, string methodName, params object[] parameters)
         {
             return obj.GetType().InvokeMember(methodName,
                    BindingFlags.Public | BindingFlags.Static | BindingFlags.InvokeMethod, null,

@@ -7,7 +7,7 @@ using Autodesk.AutoCAD.Colors;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.EditorInput;
 using System.Collections;
-using odmaClient;
+using static ODMAManagedArx.odmaClient;
 using System.IO.Ports;
 using Autodesk.Internal.Windows;
 using System.ComponentModel.Design;

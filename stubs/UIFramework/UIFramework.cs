@@ -1,0 +1,64 @@
+// Stand-in for the CAD host's internal ribbon glue (UIFramework): the host's ribbon, application menu and contextual
+// tabs (AdWindows objects held in memory), the command ids the host attaches to its items, and the generic handler
+// that runs a host command by id (queued in CommandHandlerService, run by the host's stand-in).
+using System;
+using System.Windows.Input;
+using Autodesk.Windows;
+
+namespace UIFramework
+{
+    /// <summary>Tag of a host ribbon item: the host command it runs.</summary>
+    public class ControlHelperExtension
+    {
+        public string CommandId { get; set; }
+    }
+
+    public static class ControlHelper
+    {
+        public static string GetCommandId(RibbonItem item) =>
+            (item?.Tag as ControlHelperExtension)?.CommandId ?? item?.Id;
+    }
+
+    /// <summary>The host's own handler of its ribbon items: runs the item's command id.</summary>
+    public class RibbonGenericHandler : ICommand
+    {
+        public event EventHandler CanExecuteChanged { add { } remove { } }
+        public bool CanExecute(object parameter) => UIFrameworkServices.CommandHandlerService.canExecute(Id(parameter));
+        public void Execute(object parameter) => UIFrameworkServices.CommandHandlerService.invokeCommandHandler(Id(parameter));
+        static string Id(object parameter) => parameter is RibbonItem item ? ControlHelper.GetCommandId(item) : parameter as string;
+    }
+
+    /// <summary>Handler the host gives add-in ribbon items.</summary>
+    public class CustomRibbonItemHandler : RibbonGenericHandler
+    {
+    }
+
+    public class RvtRibbonTab : RibbonTab
+    {
+    }
+
+    public class RvtRibbonPanel : RibbonPanel
+    {
+    }
+
+    public static class RevitRibbonControl
+    {
+        public static RibbonControl RibbonControl { get; } = new RibbonControl();
+    }
+
+    public static class ContextualTabs
+    {
+        public static RibbonTabCollection TabSets { get; } = new RibbonTabCollection();
+    }
+
+    public static class RevitApplicationMenu
+    {
+        public static ApplicationMenuContent AppMenuContent { get; } = new ApplicationMenuContent();
+    }
+
+    public static class MainWindow
+    {
+        /// <summary>The host's main WPF window; none here.</summary>
+        public static System.Windows.Window getMainWnd() => null;
+    }
+}

@@ -1,0 +1,96 @@
+using System;
+using System.IO;
+using Xunit;
+
+namespace DMPWClient.Tests
+{
+    /// <summary>
+    /// The DMS repository of the dependency tools over the folder-tree data source of the native DMS client stand-in
+    /// (run with LD_LIBRARY_PATH=build/native).
+    /// </summary>
+    public class PWRepositoryTests : IDisposable
+    {
+        private readonly string m_root = Path.Combine(Path.GetTempPath(), "dmpw-" + Guid.NewGuid().ToString("N"));
+
+        public PWRepositoryTests()
+        {
+            Directory.CreateDirectory(Path.Combine(m_root, "ds", "Plant"));
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", ".project"), "id=1\nname=Plant\n");
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "pump.txt"), "rev A");
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
+            Environment.SetEnvironmentVariable("DMS_USER", "anna");
+        }
+
+        public void Dispose()
+        {
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", null);
+            Environment.SetEnvironmentVariable("DMS_USER", null);
+            Directory.Delete(m_root, true);
+        }
+
+        private static DranoTo.KNDocument OnlyDocument(PWUtil.PWRepository repository)
+        {
+            DranoTo.KNProject project = repository.GetProjectByID("1");
+            Assert.NotNull(project);
+            return repository.FindProjectDocumentByName(project, "pump.txt");
+        }
+
+        [Fact]
+        public void ADocumentIsCheckedOutChangedCommittedAndCheckedIn()
+        {
+            PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());
+            Assert.Equal("anna", repository.GetCurrentUser().Name);
+
+            DranoTo.KNDocument doc = OnlyDocument(repository);
+            Assert.NotNull(doc);
+            Assert.Equal("Plant", repository.GetDocumentProject(doc).Name);
+            Assert.Equal("", repository.GetEditOwner(doc));
+
+            Assert.Equal(0, repository.CheckOut(doc));
+            Assert.True(repository.IsDocCheckedOutToMe(doc));
+            Assert.Equal("anna", repository.GetEditOwner(doc));
+            string local = repository.GetDocumentLocalPath(doc);
+            Assert.True(repository.ExistLocally(doc));
+
+            File.WriteAllText(local, "rev B");
+            Assert.Equal(0, repository.CommitChange(doc, "pump resized"));
+            Assert.Equal("rev B", File.ReadAllText(Path.Combine(m_root, "ds", "Plant", "pump.txt")));
+            Assert.True(repository.IsDocCheckedOutToMe(doc));
+
+            Assert.Equal(0, repository.CheckIn(doc, "done", ""));
+            Assert.False(repository.IsDocCheckedOutToMe(doc));
+            Assert.Equal("", repository.GetEditOwner(doc));
+        }
+
+        [Fact]
+        public void ADocumentOutToAnotherUserCannotBeCheckedOutOrCommitted()
+        {
+            PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());
+            DranoTo.KNDocument doc = OnlyDocument(repository);
+            Environment.SetEnvironmentVariable("DMS_USER", "ben");
+            Assert.Equal(0, repository.CheckOut(doc));
+            Environment.SetEnvironmentVariable("DMS_USER", "anna");
+
+            Assert.NotEqual(0, repository.CheckOut(doc));
+            Assert.Equal("ben", repository.GetEditOwner(doc));
+            Assert.NotEqual(0, repository.CommitChange(doc, ""));
+            Assert.NotEqual(0, repository.UndoCheckOut(doc));
+        }
+
+        [Fact]
+        public void TheDocumentOfALocalCopyIsFoundThroughTheWorkingDirectory()
+        {
+            PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());
+            DranoTo.KNDocument doc = OnlyDocument(repository);
+            Assert.Equal(0, repository.GetLatestVersion(doc, true));
+            string local = repository.GetDocumentLocalPath(doc);
+
+            DranoTo.KNDocument found = repository.FindLocalDocument(Path.GetDirectoryName(local), Path.GetFileName(local));
+            Assert.NotNull(found);
+            Assert.Equal(doc.ID, found.ID);
+            Assert.Null(repository.FindLocalDocument2(Path.GetDirectoryName(local), Path.GetFileName(local), true));
+        }
+    }
+}
