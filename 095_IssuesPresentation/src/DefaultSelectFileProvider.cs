@@ -15,13 +15,13 @@ namespace IssuesPresentation
             return new OpenFileDialog { Title = dialogTitle, Filter = fileTypeName + "|" + patterns, Multiselect = multiselect };
         }
 
-        public string SelectFile(string dialogTitle, string fileTypeName, List<string> allowedExtenstions)
+        public virtual string SelectFile(string dialogTitle, string fileTypeName, List<string> allowedExtenstions)
         {
             var dialog = CreateDialog(dialogTitle, fileTypeName, allowedExtenstions, false);
             return dialog.ShowDialog() == true ? dialog.FileName : null;
         }
 
-        public List<string> SelectFiles(string dialogTitle, string fileTypeName, List<string> allowedExtenstions)
+        public virtual List<string> SelectFiles(string dialogTitle, string fileTypeName, List<string> allowedExtenstions)
         {
             var dialog = CreateDialog(dialogTitle, fileTypeName, allowedExtenstions, true);
             return dialog.ShowDialog() == true ? dialog.FileNames.ToList() : new List<string>();
