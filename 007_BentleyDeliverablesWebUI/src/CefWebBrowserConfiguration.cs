@@ -114,7 +114,7 @@ namespace Bentley.Deliverables.WebUI
 
             var codes2Letters = new List<string>();
 
-            var cultures = new[] { Lang.UserLanguage.UICulture, CultureInfo.InstalledUICulture };
+            var cultures = new[] { Common.Lang.UserLanguage.UICulture, CultureInfo.InstalledUICulture };
             foreach(var culture in cultures)
             {
                 var c = culture;
@@ -136,7 +136,7 @@ namespace Bentley.Deliverables.WebUI
         private static string GetSuggestedUserLocale()
         {
             // en_us instead of en-us due to https://github.com/cefsharp/CefSharp/issues/3539#issuecomment-571224954
-            return Lang.UserLanguage.UICulture.Name.Replace('-', '_');
+            return Common.Lang.UserLanguage.UICulture.Name.Replace('-', '_');
         }
 
         public static void UninitializeCef() => Cef.Shutdown();

@@ -74,10 +74,10 @@ namespace Bentley.Deliverables.WebUI
                 pwProjectId, 
                 hWndParent, 
                 sessionManager, 
-                isModal: hiddenWindow);
+                hidden: hiddenWindow);
 
             WindowLocationDeterminer.RestoreSize(window);
-            WindowLocationDeterminer.DetermineLocation(window, Screen.FromHandle(hWndParent), isPortal: true);
+            WindowLocationDeterminer.DetermineLocation(window, Screen.FromHandle(hWndParent), center: true);
 
             m_activeWindows.Add(learnType, window);
         }

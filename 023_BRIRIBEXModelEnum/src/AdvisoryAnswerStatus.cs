@@ -3,6 +3,9 @@ namespace BRIRIBEX.Model.Enum
     public enum AdvisoryAnswerStatus
     {
         Answered = 1,
-        Pending
+        Pending,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        PendingAdvisory = Pending,
     }
 }

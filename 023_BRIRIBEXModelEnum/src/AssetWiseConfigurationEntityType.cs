@@ -5,6 +5,10 @@ namespace BRIRIBEX.Model.Enum
         Unknown = 0,
         Project = 1,
         IncomingRfi = 2,
-        OutgoingRfi = 3
+        OutgoingRfi = 3,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        IncomingPackage = IncomingRfi,
+        OutgoingPackage = OutgoingRfi,
     }
 }

@@ -4,6 +4,10 @@ namespace BRIRIBEX.Model.Enum
     {
         NotConfidential = 0,
         ConfidentialAccessible,
-        ConfidentialNotAccessible
+        ConfidentialNotAccessible,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Others = ConfidentialNotAccessible,
+        WithoutDocumentsAccess = ConfidentialNotAccessible,
     }
 }

@@ -6,6 +6,9 @@ namespace BRIRIBEX.Model.Enum
         SentForReview,
         ReceivedForReview,
         Rejected,
-        Accepted
+        Accepted,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Closed = 5,
     }
 }

@@ -9,6 +9,9 @@ namespace BRIRIBEX.Model.Enum
 
         // names that the transmittal service client (BTSTypes) uses
         NA = None,
-        CreationDate = UploadTime
+        CreationDate = UploadTime,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Filename = FileName,
     }
 }

@@ -38,6 +38,25 @@ namespace BRIRIBEX.Model.Enum
         /// <summary>
         /// входящий пакет получен для рассмотрения
         /// </summary>
-        ReceivedForReview
+        ReceivedForReview,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12, H19).
+        Issuing = BeingIssued,
+        PackingIssuingInProgress = BeingIssued,
+        InProgress = BeingIssued,
+        Prepared = NotIssued,
+        Rejected = NotIssued,
+        Sent = SentForReview,
+        ReviewInProgress = SentForReview,
+        Received = ReceivedForReview,
+        ReviewIsBeingSent = ReceivedForReview,
+        RecalledFromReview = Recalled,
+        IssuedAndResponded = IssuedAndReacted,
+        Cancelled = 31,
+        CLOSED = 32,
+        Closed = CLOSED,
+        CODED = 33,
+        Answered = 34,
+        Superseded = 35,
     }
 }

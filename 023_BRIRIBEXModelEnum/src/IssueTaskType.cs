@@ -44,5 +44,8 @@ namespace BRIRIBEX.Model.Enum
         /// нет доступных получателей
         /// </summary>
         RecipientsValidation,
+
+	    // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+	    ConfirmFiles = WaitingForConfirmation,
 	}
 }

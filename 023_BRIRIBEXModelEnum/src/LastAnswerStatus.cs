@@ -12,6 +12,10 @@ namespace BRIRIBEX.Model.Enum
 
         PreliminaryRejected,
 
-        PreliminarySent
+        PreliminarySent,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        FinalResponse = 7,
+        PreliminaryResponse = 8,
     }
 }

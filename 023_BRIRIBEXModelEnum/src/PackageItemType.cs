@@ -4,6 +4,12 @@ namespace BRIRIBEX.Model.Enum
     {
         Document = 1,
         Reference = 2,
-        CoverLeter = 3
+        CoverLeter = 3,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        File = Document,
+        FILESET = Document,
+        FILEREFERENCE = Reference,
+        OBSOLETE = 4,
     }
 }

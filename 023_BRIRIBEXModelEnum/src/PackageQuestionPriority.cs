@@ -4,6 +4,9 @@ namespace BRIRIBEX.Model.Enum
     {
         High = 1,
         Medium = 2,
-        Low = 3
+        Low = 3,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Normal = Medium,
     }
 }

@@ -5,6 +5,10 @@ namespace BRIRIBEX.Model.Enum
         Accepted = 1,
         Overdue = 2,
         Rejected = 3,
-        Cancelled = 4
+        Cancelled = 4,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Expired = Overdue,
+        Deleted = 5,
     }
 }

@@ -7,6 +7,9 @@ namespace BRIRIBEX.Model.Enum
         Overdue = 2,
         Rejected = 3,
         Deleted = 4,
-        AcceptedJoined = 5
+        AcceptedJoined = 5,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        PendingAccept = Pending,
     }
 }

@@ -6,6 +6,11 @@ namespace BRIRIBEX.Model.Enum
         Observer = 2,
 
         // names that the transmittal service client (BTSTypes) uses
-        Internal = Responder
+        Internal = Responder,
+
+        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        Main = Responder,
+        Primary = Responder,
+        CC = Observer,
     }
 }

@@ -110,6 +110,12 @@ namespace BRIRIBEX.Audit
             CopyIncoming,
             CopyOutgoing,
             NewVersion,
+
+            // Names that 104 (Bentley.Deliverables.Gateway) uses.
+            Forwarded = ForwardIncoming,
+            Versioned = NewVersion,
+            UserTemplate,
+            SystemDefaultTemplate,
         }
 
         public enum VersionedItemAction
@@ -117,13 +123,22 @@ namespace BRIRIBEX.Audit
             None = 0,
             NewVersion = 1,
             Remove = 2,
-            Restore = 3
+            Restore = 3,
+
+            // Names that 104 (Bentley.Deliverables.Gateway) uses.
+            VersionAdded = NewVersion,
+            Removed = Remove,
+            Added = 4
         }
         public enum VersionedItemPackageLocation
         {
             None = 0,
             Current = 1,
-            Previous = 2
+            Previous = 2,
+
+            // Names that 104 (Bentley.Deliverables.Gateway) uses.
+            Transmittal = 3,
+            Package = 4
         }
     }
 }

@@ -71,7 +71,8 @@ namespace ProjectWise
             IDesktop = (1 << 7),
             Tools = (1 << 8),
             NoUi = (1 << 9),
-            eWithLocalProvider = (1 << 10)
+            eWithLocalProvider = (1 << 10),
+            Application = All
         }
 
         private static object initLock = new object();

@@ -5,17 +5,13 @@ using System.Runtime.InteropServices;
 using System.Web;
 using Bentley.Deliverables.Common.DependencyInjection;
 using Bentley.Deliverables.Common.Exceptions;
-using Bentley.Deliverables.Common.Tracing;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
 using Bentley.Deliverables.Gateway.Connection;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
-using Bentley.Deliverables.Gateway.Tracing;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Login;
-using ProjectWise.Managed.API;
-using Bentley.Deliverables.Common.Configuration;
 
 namespace Bentley.Deliverables.Gateway
 {

@@ -1,10 +1,7 @@
 using System;
 using System.Runtime.InteropServices;
-using Bentley.Deliverables.Common.Tracing;
 using Bentley.Deliverables.Gateway.Properties;
-using ProjectWise.Managed.API;
 using Microsoft.Extensions.Logging;
-using Bentley.Deliverables.Gateway.Tracing;
 using Bentley.Deliverables.Common;
 using BRIRIBEX.Model.Enum;
 

@@ -1,7 +1,5 @@
 using System;
-using Bentley.Deliverables.Common.Tracing;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using ProjectWise.Managed.API;
 
 namespace Bentley.Deliverables.Gateway
 {

@@ -5,13 +5,12 @@ using System.Linq;
 
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Common.Exceptions;
-using Bentley.Deliverables.Common.Naming;
 using Bentley.Deliverables.Gateway.Properties;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
@@ -92,7 +91,7 @@ namespace Bentley.Deliverables.Gateway
                         }
                         else if (attachment.FileInstanceId == Guid.Empty)
                         {
-                            var fileInstanceId = FileUploader.UploadFileAsync(m_logScope, m_server, m_transmittalUri.BentleyConnectKey, Path.GetFileName(attachment.UploadedPath), attachment.UploadedPath, 104857600, m_progress).ConfigureAwait(false).GetAwaiter().GetResult();
+                            var fileInstanceId = FileUploader.UploadFileAsync(m_logScope, m_server, m_transmittalUri.BentleyConnectKey, Path.GetFileName(attachment.UploadedPath), attachment.UploadedPath, 104857600, m_progress, System.Threading.CancellationToken.None).ConfigureAwait(false).GetAwaiter().GetResult();
                             attachment.FileInstanceId = fileInstanceId;
                         }
                         var a = new ResponseChangeSet()

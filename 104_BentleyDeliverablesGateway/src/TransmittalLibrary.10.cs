@@ -1,4 +1,3 @@
-using BtsAudit;
 using System;
 using System.Linq;
 

@@ -3,7 +3,6 @@ using System.Net.Http;
 using BTSTypes;
 using Newtonsoft.Json.Linq;
 using WSGSharp;
-using Bentley.Deliverables.Common.ProjectWize;
 
 namespace Bentley.Deliverables.Gateway
 {

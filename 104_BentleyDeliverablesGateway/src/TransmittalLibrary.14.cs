@@ -1,6 +1,6 @@
 using System.Linq;
-using Bentley.BTSTypes;
-using Bentley.WSGSharp;
+using BTSTypes;
+using WSGSharp;
 
 
 namespace Bentley.Deliverables.Gateway

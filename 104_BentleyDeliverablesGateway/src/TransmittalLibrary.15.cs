@@ -4,7 +4,7 @@ using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using WSGSharp;
 using ProjectWise;
 using System;

@@ -1,21 +1,15 @@
 #region using Statements
 
-using Bentley.Bts.Tools;
 using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using Bentley.Deliverables.Common;
-using Bentley.Deliverables.Common.ConnectDeepLinks;
-using Bentley.Deliverables.Common.Entities.Packages;
 using Bentley.Deliverables.Common.Exceptions;
-using Bentley.Deliverables.Common.UserMessages.Local;
-using Bentley.Deliverables.Gateway.Extensions;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
 using Bentley.Deliverables.Gateway.RefHealing;
 using Bentley.Deliverables.Login;
-using Bentley.IO;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using Microsoft.Azure.Storage;
 using Microsoft.Azure.Storage.Blob;
 using Microsoft.Extensions.Logging;
@@ -87,12 +81,12 @@ namespace Bentley.Deliverables.Gateway
 
         try
         {
-          results = ProjectWiseFileExport.Export(logScope.CreateScope("ProjectWiseFileExport.Export ({0})", tempDownloadFolder), GetActiveProjectWiseDatasource(), tempDownloadFolder, packagesInfo.GetResponseAsync().Result, exportCopies: true);
+          results = ProjectWiseFileExport.Export(logScope.CreateScope("ProjectWiseFileExport.Export ({0})", tempDownloadFolder), GetActiveProjectWiseDatasource(), tempDownloadFolder, packagesInfo.GetResponseAsync().Result, true);
         }
         catch (PwException ex)
         {
           this.m_logger.LogError(ex, "ProjectWise error id - {ErrorId}", ex.ErrorId);
-          if (ex.ErrorId == PwExplorerErrorId.NO_ACCESS)
+          if (ex.ErrorId == ErrorCode.ACL_NO_ACCESS)
           {
             throw new ForDisplayException(Resources.ErrorFailedToExportFiles_NoAccess, ex.Message, ex);
           }
@@ -108,7 +102,10 @@ namespace Bentley.Deliverables.Gateway
             transmittalUri.BentleyConnectKey,
             results,
             progress,
-            token).Result;
+            token,
+            512 * 1024 * 1024,
+            null,
+            0).Result;
         }
         catch (AggregateException ae)
         {
@@ -166,111 +163,6 @@ namespace Bentley.Deliverables.Gateway
       }
     }
 
-    private async Task<List<ExternalFileMapping>> UploadPWDocumentsToBlobStorageInParallel(ILogContext logScope, string bentleyConnectKey, List<ProjectWiseFileExport.Result> documentList, IFileProgress progress, CancellationToken parentToken, int maxRamUsageForAllThreads = 512 * 1024 * 1024, int? threadCountForFiles = null, int retryCounter = 0)
-    {
-      var externalItemsResult = new List<ExternalFileMapping>();
-
-      try
-      {
-        CancellationTokenSource tokensource = CancellationTokenSource.CreateLinkedTokenSource(parentToken);
-        CancellationToken token = tokensource.Token;
-
-        using var semaphoreSlim = new SemaphoreSlim(threadCountForFiles ?? Environment.ProcessorCount);
-        var tasks = new Task[documentList.Count];
-
-        var exceptions = new ConcurrentBag<Exception>();
-        for (var i = 0; i < documentList.Count; i++)
-        {
-          var document = documentList[i];
-          await semaphoreSlim.WaitAsync();
-
-          var task = new Task<IList<ExternalFileMapping>>(() =>
-          {
-            this.UploadDocumentToBlobStorageAndGenerateMappings(sFilePath: document.FilePath,
-                packageItemId: document.PackageItemId,
-                packageId: document.PackageId,
-                ref logScope);
-
-            // Give the progress indicator the Source Document Id (GUID)
-            progress.ReportProgress(document.PwGuid);
-
-            ExternalFileMapping existing = null;
-            lock (externalItemsResult)
-            {
-              existing = externalItemsResult.FirstOrDefault(x => x.PackageItemId == document.PackageItemId);
-              if (existing == null)
-              {
-                externalItemsResult.Add(new ExternalFileMapping(document.PackageItemId));
-              }
-            }
-
-            return new[] { existing ?? externalItemsResult.Last() };
-          }, token);
-
-          var continuation = task.ContinueWith((t) =>
-          {
-            if (t.Exception != null)
-            {
-              exceptions.Add(t.Exception);
-              tokensource.Cancel();
-            }
-
-            if (t.Status == TaskStatus.RanToCompletion)
-            {
-              semaphoreSlim.Release();
-            }
-          }, token);
-
-          task.Start();
-          tasks[i] = continuation;
-        }
-
-        await Task.WhenAll(tasks);
-
-        if (exceptions.Count != 0)
-        {
-          throw new AggregateException(exceptions);
-        }
-
-        return externalItemsResult;
-      }
-      catch (AggregateException ae)
-      {
-        if (ae.InnerExceptions.FirstOrDefault(ex => ex is OperationCanceledException) != null && (retryCounter < Resources.FileTransferRetryCount) && !parentToken.IsCancellationRequested)
-        {
-          // Repeat file upload with lowest valid thread count.
-          logScope.Log(Resources.File_exces_ram_Increase_UploadPWDocumentsToBlobStorageInParallel_Retry_with_Lower_thread_count);
-          return await this.UploadPWDocumentsToBlobStorageInParallel(
-              logScope: logScope,
-              bentleyConnectKey: bentleyConnectKey,
-              documentList: documentList,
-              progress: progress,
-              parentToken: parentToken,
-              threadCountForFiles: 1,
-              retryCounter: ++retryCounter);
-        }
-        else if (ae.InnerExceptions.FirstOrDefault(ex => ex is OutOfMemoryException) != null && (retryCounter < Resources.FileTransferRetryCount) && !parentToken.IsCancellationRequested)
-        {
-          // Repeat file upload with lower thread count and more RAM usage.
-          logScope.Log(Resources.File_exces_ram_Reduce_UploadPWDocumentsToBlobStorageInParallel_Retry_with_Lower_thread_count_and_increased_RAM_usage);
-          maxRamUsageForAllThreads += 20 * 1024 * 1024;
-          return await this.UploadPWDocumentsToBlobStorageInParallel(
-              logScope: logScope,
-              bentleyConnectKey: bentleyConnectKey,
-              documentList: documentList,
-              progress: progress,
-              parentToken: parentToken,
-              maxRamUsageForAllThreads: maxRamUsageForAllThreads,
-              retryCounter: ++retryCounter);
-        }
-        else
-        {
-          // Propagate all cases if max retry is reached or any other Exceptions
-          throw;
-        }
-      }
-    }
-
     /// <summary>Cancels an issue on the transmittal uri</summary>
     public void CancelIssue(ILogContext logScope, PackageId transmittalUri)
     {
@@ -285,7 +177,7 @@ namespace Bentley.Deliverables.Gateway
     {
       logScope.Log("Client.OutgoingPackages.Get ({0})", transmittalUri);
       var outgoingPackageRequest = m_wsgClient.OutgoingPackages.Get(transmittalUri.BentleyConnectKey, transmittalUri.Id, x => new { x.CoverLetterFile.Url, x.CoverLetterFile.Name }, null);
-      return DownloadFile(logScope, EnsureTempDirectory(), new DownloadFileUri(outgoingPackageRequest.CoverLetterFile.Url), outgoingPackageRequest.CoverLetterFile.Name);
+      return DownloadFile(logScope, EnsureTempDirectory(), new DownloadFileUri(outgoingPackageRequest.CoverLetterFile.Url), outgoingPackageRequest.CoverLetterFile.Name, true, null, true);
     }
 
     private TemporaryDirectory EnsureTempDirectory()
@@ -313,7 +205,7 @@ namespace Bentley.Deliverables.Gateway
       }
 
       scope.Log("Starting to download file.");
-      var packageFile = DownloadFile(scope, EnsureTempDirectory(), new DownloadFileUri(outgoingPackageFile.Url), outgoingPackageFile.Name);
+      var packageFile = DownloadFile(scope, EnsureTempDirectory(), new DownloadFileUri(outgoingPackageFile.Url), outgoingPackageFile.Name, true, null, true);
       scope.Log("Starting to download finished.");
 
       return packageFile;
@@ -348,7 +240,7 @@ namespace Bentley.Deliverables.Gateway
     /// <returns>A string containing the downloaded file. Empty if not found.</returns>
     public string DownloadPackageFile(ILogContext logScope, string url, string name)
     {
-      return DownloadFile(logScope, EnsureTempDirectory(), new DownloadFileUri(url), name);
+      return DownloadFile(logScope, EnsureTempDirectory(), new DownloadFileUri(url), name, true, null, true);
     }
     /// <summary>Downloads an file that is part of the transmittal.</summary>
     /// <param name="url">The URL of the file.</param>

@@ -13,7 +13,7 @@ using Bts = BTSTypes.Operations;
 using Bts1 = BRIRIBEX.Model.Enum;
 using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using Newtonsoft.Json;
 using PackageDirection = Bentley.Deliverables.Gateway.TransmittalTypes.PackageDirection;
 
@@ -66,7 +66,7 @@ namespace Bentley.Deliverables.Gateway
 
         public Dictionary<Guid, Guid> SetFileBindings(ILogContext logScope, List<FileBindingInfo> fileBindings)
         {
-            var saveFileBindingsRequest = new Bts.SaveFileBindingsRequest();
+            var saveFileBindingsRequest = new SaveFileBindingsRequest();
             var idMap = new Dictionary<Guid, Guid>();
 
             string linkedProjectId = null;
@@ -204,12 +204,12 @@ namespace Bentley.Deliverables.Gateway
         {
             try
             {
-                return await m_wsgClient.Operations.GetRelatedItemsInfoAsync(externalId, type, revision, altExtId, onlyOrganizationWide: false, ct: ct);
+                return await m_wsgClient.Operations.GetOrganizationWideRelatedItemsInfoAsync(externalId, type, revision, altExtId);
             }
             catch (Exception ex)
             {
                 m_logger.LogWarning(ex, "Error in GetRelatedItemsInfoAsync, retrying with only justification info");
-                return await m_wsgClient.Operations.GetRelatedItemsInfoAsync(externalId, type, revision, altExtId, onlyJustification: true, ct: ct);
+                return await m_wsgClient.Operations.GetOrganizationWideRelatedItemsInfoAsync(externalId, type, revision, altExtId);
             }
         }
 
@@ -276,7 +276,7 @@ namespace Bentley.Deliverables.Gateway
                     Optional = eachResponse.Optional,
                     Comment = eachResponse.Comment,
                     ResponseDate = eachResponse.ReceiveDate,
-                    Attachments = eachResponse.Attachments?.Select(f => new PWResponseAttachment { FileName = f.Name, PWAttachmentGuid = f.ExternalId.GetPWDocId() }).ToArray(),
+                    Attachments = eachResponse.Attachments?.Select(f => new PWResponseAttachment { FileName = f.Name, PWAttachmentGuid = Helpers.PWHelper.GetPWDocId(f.ExternalId) }).ToArray(),
                     PersonEmail = eachResponse.Recipient,
                     ResponseId = eachResponse.Id
                 };
@@ -287,30 +287,30 @@ namespace Bentley.Deliverables.Gateway
             return resp;
         }
 
-        private PackageDirection GetPackageDirection(Bts.PackageDirection direction)
+        private PackageDirection GetPackageDirection(BTSTypes.Operations.PackageDirection direction)
         {
             switch (direction)
             {
-                case Bts.PackageDirection.Draft:
+                case BTSTypes.Operations.PackageDirection.Draft:
                     return PackageDirection.Draft;
-                case Bts.PackageDirection.Incoming:
+                case BTSTypes.Operations.PackageDirection.Incoming:
                     return PackageDirection.Incoming;
-                case Bts.PackageDirection.Outgoing:
+                case BTSTypes.Operations.PackageDirection.Outgoing:
                     return PackageDirection.Outgoing;
                 default:
                     throw new ArgumentException($"Unrecognized package direction type", nameof(direction));
             }
         }
 
-        private TransmittalStatuses GetTransmittalStatus(Bts.PackageDirection direction)
+        private TransmittalStatuses GetTransmittalStatus(BTSTypes.Operations.PackageDirection direction)
         {
             switch (direction)
             {
-                case Bts.PackageDirection.Draft:
+                case BTSTypes.Operations.PackageDirection.Draft:
                     return TransmittalStatuses.Draft;
-                case Bts.PackageDirection.Incoming:
+                case BTSTypes.Operations.PackageDirection.Incoming:
                     return TransmittalStatuses.Submittal;
-                case Bts.PackageDirection.Outgoing:
+                case BTSTypes.Operations.PackageDirection.Outgoing:
                     return TransmittalStatuses.DispatchCompleted;
                 default:
                     throw new ArgumentException($"Unrecognized package direction type", nameof(direction));

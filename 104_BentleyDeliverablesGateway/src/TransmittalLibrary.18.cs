@@ -3,18 +3,14 @@ using System.Linq;
 using System.Collections.Generic;
 using System.Net.Http;
 
-using Bentley.Bts.Utilities.AsyncBridge;
+using Bentley.Bts.Utilities;
 using Bentley.Deliverables.Common;
 
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using Bentley.Deliverables.Gateway.Types;
 
-using BTS.Common.Utils;
 using BTSTypes;
 using BRIRIBEX.Model.Enum;
-using BTSTypes.Requests;
 using BTSTypes.Objects;
-using Bentley.WSGClient.Exceptions;
 
 namespace Bentley.Deliverables.Gateway
 {

@@ -1,15 +1,12 @@
-using Bentley.ProjectWise.Deliverables.Login;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
 using BTSTypes.Objects;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using TransmittalTypes = Bentley.Deliverables.Gateway.TransmittalTypes;
-using CTypes = Bentley.Deliverables.Gateway.CommonTypes;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using Bentley.Deliverables.Gateway.CommonTypes;
 
 using Bentley.Deliverables.Gateway.Properties;
 using Bentley.Deliverables.Common;
@@ -211,7 +208,7 @@ namespace Bentley.Deliverables.Gateway
         public PWPackageSubtype[] GetAvailableGeneralCorrespondenceSubtypes(ILogContext logScope, string bcKey)
         {
             logScope.Log("Client.Projects.GetAllRequest ({0})", bcKey);
-            var project = m_wsgClient.Projects.GetAll(bcKey, expand: x => x.PackageSubtypes, filter: x => x.Uri == bcKey).FirstOrDefault();
+            var project = m_wsgClient.Projects.GetAll(bcKey, propertyAccessExpression: x => x.PackageSubtypes, predicate: x => x.Uri == bcKey).FirstOrDefault();
 
             if (project == null)
                 throw new Exception(Resources.ErrorProjectNotFound);
@@ -258,8 +255,8 @@ namespace Bentley.Deliverables.Gateway
             var packageType = isSubmittal ? PackageDirectionType.Incoming : PackageDirectionType.Outgoing;
             return m_wsgClient.SharedPackageSavedUsers.GetAll(
                                packageId.BentleyConnectKey,
-                               filter: x => x.PackageType == packageType && x.SavedParticipant.IsActive,
-                               expand: x => new { x, x.SavedParticipant })
+                               predicate: x => x.PackageType == packageType && x.SavedParticipant.IsActive,
+                               propertyAccessExpression: x => new { x, x.SavedParticipant })
                                .Select(s => s.SavedParticipant.Id);
         }
 
@@ -271,7 +268,7 @@ namespace Bentley.Deliverables.Gateway
                                         packageId.Id,
                                         comment,
                                         isSubmittal ? PackageDirectionType.Incoming : PackageDirectionType.Outgoing,
-                                        recipients: usersToNotify);
+                                        selectedIds: usersToNotify);
         }
 
         public ILookup<string, PWTrExternalPerson> GetExternalProjectParticipantsLookup(ILogContext logScope, int projectId, bool includeMyself, string pattern)

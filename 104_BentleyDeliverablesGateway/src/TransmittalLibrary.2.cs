@@ -4,12 +4,10 @@ using System.Linq;
 using System.Linq.Expressions;
 using System.Net.Http;
 using Bentley.Deliverables.Common;
-using Bentley.Deliverables.Gateway.Extensions;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
 using Newtonsoft.Json;
 using WSGSharp;
-using HttpRequestException = SupplyChain.Authentication.HttpRequestException;
 using BtsFile = BTSTypes.File;
 
 namespace Bentley.Deliverables.Gateway

@@ -1,13 +1,12 @@
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using BTSTypes.Operation.GetIncomingPackage;
-using Bentley.Bts.Utilities.AsyncBridge;
+using Bentley.Bts.Utilities;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Login;
 using Bentley.Deliverables.Gateway.Helpers;
 using ProjectWise;
-using ProjectWise.SQL;
 using ProjectWise.SqlQuery;
 using System;
 using System.Collections.Generic;
@@ -242,7 +241,7 @@ namespace Bentley.Deliverables.Gateway
 
             this.m_wsgClient.Operations.SaveQuestionAnswer(repositoryId, response.Id, response.Text, response.Type == BRIRIBEX.Model.Enum.PackageQuestionAnswerType.RFC,
                                                     fileAttachmentsToAdd, attachmentsToRemove,
-                                                    customProperties);
+                                                    customProperties, new Guid[0]);
             if (saveFileBindingsRequest.CreateRequests.Count > 0)
             {
                 logScope.Log("Client.Operations.SaveFileBindings ({0})", repositoryId);
@@ -340,7 +339,7 @@ where B.o_envno > 0", guidsString, revision - 10000000);
             docsStatus.Sort(s_docStatusComp);
             foreach (var curProp in propsArray)
             {
-                int tableId = (int)curProp.Values[0].Data;
+                int tableId = int.Parse(curProp.Values[0].Data);
                 List<DocInfo> nestedId;
                 if (!resultsMap.TryGetValue(tableId, out nestedId))
                 {
@@ -350,7 +349,7 @@ where B.o_envno > 0", guidsString, revision - 10000000);
                 Guid pwGuid = Guid.Parse((string)curProp.Values[1].Data);
                 int indStatus = docsStatus.BinarySearch(new PwDocsResponseStatus { PwDocId = pwGuid, Revision = revision }, s_docStatusComp);
                 if (indStatus >= 0)
-                    nestedId.Add(new DocInfo((int)curProp.Values[2].Data, (int)curProp.Values[3].Data, docsStatus[indStatus].RespName));
+                    nestedId.Add(new DocInfo(int.Parse(curProp.Values[2].Data), int.Parse(curProp.Values[3].Data), docsStatus[indStatus].RespName));
             }
         }
 
@@ -394,7 +393,7 @@ where B.o_envno > 0", guidsString, revision - 10000000);
             return from r in ds.SQL.Select(string.Format(@"select A.o_tabno, A.o_tabname, B.o_precision from dms_tabs A inner join dms_cols B
    on A.o_tabno = B.o_tabno
  where A.o_tabno in ({0}) and B.o_colname  = '{1}' and B.o_sqltype in (10, 13);", ids, columnName.Replace("'", "''")))
-                   select new TableInfo((int)r.Values[0].Data, (string)r.Values[1].Data, (int)r.Values[2].Data);
+                   select new TableInfo(int.Parse(r.Values[0].Data), (string)r.Values[1].Data, int.Parse(r.Values[2].Data));
         }
     }
 }

@@ -1,4 +1,4 @@
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Common.Exceptions;
 using Bentley.Deliverables.Gateway.RefHealing;
@@ -13,7 +13,17 @@ namespace Bentley.Deliverables.Gateway
 {
     public partial class TransmittalLibrary : ITransmittalLibrary
     {
-        public async Task<List<ExternalFileMapping>> InitiateUploadAndUpdateTransmittalPackageAsync(ILogContext logScope,
+        // Files whose size is summed up before one batch of uploads.
+        private const int PageSize = 20;
+
+        // Uploads one exported document as a new file of the package's repository; gives back the file's id.
+        private Task<Guid> CreateDocumentAndUploadFile(ProjectWiseFileExport.Result document, ILogContext logScope, string bentleyConnectKey, int retryCounter)
+        {
+            logScope.Log("CreateDocumentAndUploadFile ({0}), retry {1}", document.Path, retryCounter);
+            return Helpers.FileUploader.UploadFileAsync(logScope, this, bentleyConnectKey, Path.GetFileName(document.Path), document.Path, 104857600, null, CancellationToken.None);
+        }
+
+        internal async Task<List<ExternalFileMapping>> InitiateUploadAndUpdateTransmittalPackageAsync(ILogContext logScope,
                                                                                                     string bentleyConnectKey,
                                                                                                     int maxRamUsageForAllThreads,
                                                                                                     int? threadCountForFiles,

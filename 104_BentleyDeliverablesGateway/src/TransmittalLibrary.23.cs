@@ -11,21 +11,17 @@ using Bentley.Deliverables.Gateway.Connection;
 using Bentley.Deliverables.Login;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using Bentley.Deliverables.Common.DependencyInjection;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
-using Bentley.Deliverables.Gateway.Httpbetter;
 using Microsoft.Azure.Storage.Blob;
 using Microsoft.Azure.Storage;
-using Bentley.Deliverables.Common.Tracing;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Gateway.RefHealing;
 using Bentley.Deliverables.Gateway.Properties;
-using ProjectWise.Managed.API;
-using Bentley.Deliverables.Common.Tracing.NLog;
 
 
 namespace Bentley.Deliverables.Gateway
@@ -141,9 +137,8 @@ namespace Bentley.Deliverables.Gateway
                                         {
                                             packageItemIdToNewFileIds.Add(new ExternalFileMapping
                                             {
-                                                exportId = document.Id,
-                                                newFileId = task.Result,
-                                                newVersionId = 0
+                                                PackageItemId = document.PackageItemId,
+                                                FileId = task.Result
                                             });
                                         }
                                     },
@@ -188,7 +183,7 @@ namespace Bentley.Deliverables.Gateway
                             logScope.Log("UploadPWDocumentsToBlobStorageInParallel - Caught inner exception: " + exception);
                         }
 
-                        throw userFriendlyException
+                        throw (Exception)userFriendlyException
                             ?? new ForDisplayException(Resources.Error_UploadFailed_ManualRetry, aggregateException);
                     }
                     else

@@ -8,30 +8,13 @@ using BTSTypes;
 using BTSTypes.Objects;
 using BTSTypes.PWAttributeTypes;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using Bentley.SupplyChain.Authentication;
 using Eb.Client;
-using Eb.Client.Services.Documents;
-using Eb.Model;
-using Eb.Model.Document;
-using Eb.StorageUtilities;
 using ProjectWise;
-using ProjectWise.Managed.API;
-using ProjectWise.Managed.Extensions;
-using Eb.Client.Services.Services;
-using Eb.Client.Services.ProjectManager;
-using Eb.Client.Services.TransactionManager;
-using Bentley.Bts.Gateway;
-using Eb.Exceptions;
 using Microsoft.Azure.Storage.Blob;
 using Project = BTSTypes.Project;
-using Eb.Model.Core;
-using Bentley.Deliverables.Gateway.ProjectWise.Caches;
 using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using Microsoft.Extensions.Logging;
 using BRIRIBEX.Model.Enum;
-using SearchFilterSource = BTSTypes.IBtsSearch.SearchFilterSource;
-using Bentley.Deliverables.Audit.Types;
-using Bentley.Deliverables.Gateway.Data.WsgEntities;
 using IOperations = BTSTypes.IOperations;
 
 namespace Bentley.Deliverables.Gateway
@@ -103,7 +86,7 @@ namespace Bentley.Deliverables.Gateway
             }
         }
 
-        public TransmittalTypes.NotificationSetting GetProjectNotificationSetting(ILogContext logScope, int projectId, NotificationType type)
+        public TransmittalTypes.NotificationSetting GetProjectNotificationSetting(ILogContext logScope, int projectId, TransmittalTypes.NotificationType type)
         {
             string repositoryId = GetExistingBcProjectId(projectId, out _);
 

@@ -4,41 +4,32 @@ namespace Bentley.Deliverables.Gateway
   using System.Collections.Generic;
   using System.Linq;
 
-  using Bentley.Bts.Utilities.AsyncBridge;
+  using Bentley.Bts.Utilities;
   using Bentley.ConnectCoreLibs.Providers.Abstractions;
   using Bentley.Deliverables.Common.Helpers;
-  using Bentley.Deliverables.Common.PW.Helpers;
   using Bentley.Deliverables.Gateway;
   using Bentley.Deliverables.Gateway.Helpers;
   using Bentley.Deliverables.Gateway.Properties;
   using Bentley.Deliverables.Login;
 
   using BTSTypes;
-  using BTSTypes.Operations;
+  using static BTSTypes.Operations;
   using BTSTypes.PWAttributeTypes;
 
   using Microsoft.Extensions.Logging;
 
   using ProjectWise;
-  using ProjectWise.Types;
 
   using Project = BTSTypes.Project;
 
   public partial class TransmittalLibrary : ITransmittalLibrary
   {
     #region Fields
-    private readonly ILogger<TransmittalLibrary> m_logger;
-    private Repository m_wsgClient;
-    private Dictionary<Guid, GetClientAnnouncementResponse> m_cachedProjectAnnouncements = new Dictionary<Guid, GetClientAnnouncementResponse>();
 
     #endregion
 
     #region Properties
 
-    /// <summary>
-    /// A property that is passed through from the wsgClient
-    /// </summary>
-    public IOperations Operations => this.m_wsgClient.Operations;
 
     #endregion
 
@@ -74,7 +65,7 @@ namespace Bentley.Deliverables.Gateway
             Attributes = at.Attributes,
           }),
         }),
-      });
+      }, x => x.Uri == repositoryId);
 
       if (myProj == null)
       {
@@ -99,7 +90,7 @@ namespace Bentley.Deliverables.Gateway
     {
       var projectWise = this.GetActiveProjectWiseDatasource();
       var projectGuid = (Guid)projectWise.Projects.MakeFromLocalId(projectId).PersistentId;
-      var repositoryId = this.GetBCProjectId(projectWise, new ProjectId(projectGuid));
+      var repositoryId = GetBCProjectId(projectWise, new ProjectId(projectGuid));
       return this.CheckTransmittalProject(LogContextHelper.CreatePWProjectScope(logScope, "CheckTransmittalProject", projectId), repositoryId, projectGuid);
     }
 

@@ -1,37 +1,23 @@
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using ProjectWise;
-using ProjectWise.Folder;
 using ProjectWise.User;
 using ProjectWise.Document;
 using System;
 using System.Collections.Generic;
 using Bentley.Deliverables.Common;
-using Bentley.Deliverables.Common.Models;
 using System.IO.Compression;
-using Bentley.Deliverables.BTSConnector.Types;
-using BTSTypes.Operations.Providers;
-using BTSTypes.Operations.Document;
 using System.CodeDom.Compiler;
 using System.Net.Http;
-using BTSTypes.Responses;
 using System.Web;
 using Newtonsoft.Json;
-using BTSTypes.Operations.Project;
 using WSGSharp;
 using System.Linq;
 using BRIRIBEX.Model.Enum;
 using System.Xml.Serialization;
-using Bentley.Bts.Utilities.AsyncBridge;
+using Bentley.Bts.Utilities;
 using ArgumentException = System.ArgumentException;
-using ProjectWise.SBuffer.Audit.DataContracts;
 using System.Security.Cryptography;
-using PW.WorkSet.Entities;
-using ProjectWise.Tools.WorkSet;
-using ProjectWise.Folder.DataTypes;
-using Eb.Client.DataContracts;
-using ProjectWise.Tools;
-using Eb.Client.Metadata.v2.DataContracts;
 
 namespace Bentley.Deliverables.Gateway
 {

@@ -2,32 +2,12 @@ using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using System.Diagnostics.CodeAnalysis;
 using System.Linq;
 using BTSTypes;
-using Bentley.Bts.Audit;
-using Bentley.Bts.AuditData;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Common.Helpers;
-using Bentley.Deliverables.Common.Interfaces;
-using Bentley.Deliverables.Common.Interfaces.SupplyChainInterfaces.Partners;
-using Bentley.Deliverables.Common.Interfaces.SupplyChainInterfaces.Partners.TaskClasses;
-using Bentley.Deliverables.Common.Interfaces.SupplyChainInterfaces.Partners.TaskClasses.Pagination;
-using Bentley.Deliverables.Common.Interfaces.SupplyChainInterfaces.ProjectLink;
-using Bentley.Deliverables.Common.Models;
-using Bentley.Deliverables.Common.Models.Partners.Tasks;
-using Bentley.Deliverables.Common.Models.Transmittal;
-using Bentley.Deliverables.Common.Orchestration.BtsClient;
-using Bentley.Deliverables.Common.Orchestration.StorageClient;
-using Bentley.Deliverables.Common.Types;
 using Bentley.Deliverables.Gateway.Helpers;
-using Bentley.Deliverables.Gateway.Logging;
-using Bentley.Deliverables.Gateway.Parsers;
-using Bentley.Deliverables.Gateway.StorageClient;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using BRIRIBEX.Model.Enum;
-using BtsUtilities;
-using ConnectClasses.Interfaces;
-using ConnectClasses.Security;
 using Newtonsoft.Json;
-using ProjectWiseDocument = Bentley.Deliverables.Gateway.TransmittalTypes.ProjectWiseDocument;
 
 #nullable enable
 
@@ -75,7 +55,7 @@ namespace Bentley.Deliverables.Gateway
                         p.IsResponseRequired
                     },
                     x => x.ForwardedFromPackage.Id == transmittalUri.Id)
-                .Where(p => p.IssueStatus.HasBeenIssued());
+                .Where(p => Helpers.ProjectInfoTranslator.HasBeenIssued(p.IssueStatus));
             var result = PWForwardedTrInfo.From(transmittalUri.BentleyConnectKey, transmittals);
             return result.ToArray();
         }

@@ -1,26 +1,16 @@
-using Bentley.BtsAudit;
 using Bentley.Deliverables.Common;
-using Bentley.Deliverables.Common.BtsProject;
-using Bentley.Deliverables.Common.BtsProject.DocumentPackages.OutgoingPackageRetrievers;
 using Bentley.Deliverables.Common.Helpers;
-using Bentley.Deliverables.Common.Transmittals;
-using Bentley.Deliverables.Common.Transmittals.Exceptions;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Login;
-using BRIRIBEX.Model.Enum.BTS;
 using BTSTypes;
-using BTSTypes.IOOperations.Workflow;
-using BTSTypes.IOOperations.Workflow.Request;
 using BTSTypes.Operation.GetOutgoingPackage;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 using BTSTypes.PWAttributeTypes;
-using BTSTypes.Repositories.ProjectHandlers.Factories;
 using Eb.Client;
 using Microsoft.Extensions.Logging;
 using ProjectWise;
-using ProjectWise.Managed;
 using ProjectWise.SqlQuery;
 using SupplyChain.Authentication;
 using System;
@@ -35,14 +25,8 @@ using System.Runtime.CompilerServices;
 using System.Text.RegularExpressions;
 using System.Web;
 using WSGSharp;
-using WSGSharp.Listener;
 using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using Microsoft.Extensions.Logging.Abstractions;
-using Bentley.BtsAudit.Extensions;
-using Bentley.Deliverables.Gateway.HttpHelpers;
-using Bentley.BtsAudit.Models;
-using static Bentley.Deliverables.Gateway.ConverterExtensions;
-using Bentley.Deliverables.Gateway.SharedInterfaces;
 
 namespace Bentley.Deliverables.Gateway
 {
@@ -153,13 +137,13 @@ namespace Bentley.Deliverables.Gateway
             {
                 if (rows.Length > 1)
                 {
-                    return FindPrimaryProjectId(repositoryId, rows.Select(r => r.Values).ToDictionary(v => new Guid(v[1].Data.ToString()), v => (int)v[0].Data), cacheGuidToPrimaryId);
+                    return FindPrimaryProjectId(repositoryId, rows.Select(r => r.Values).ToDictionary(v => new Guid(v[1].Data.ToString()), v => int.Parse(v[0].Data)), cacheGuidToPrimaryId);
                 }
 
                 return -1;
             }
 
-            return (int)rows[0].Values[0].Data;
+            return int.Parse(rows[0].Values[0].Data);
         }
 
         private int FindPrimaryProjectId(string bcProjectId, IDictionary<Guid, int> associatedProjects, Dictionary<string, int> cacheGuidToPrimaryId)

@@ -9,11 +9,9 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.Http;
 
-using Bentley.Deliverables.Common.Security;
 using Bentley.Deliverables.Gateway;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
-using Bentley.Deliverables.Gateway.Utilities;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Gateway.Connection.PackageData;
 using Bentley.Deliverables.Gateway.Connection;
@@ -22,9 +20,8 @@ using WSGSharp;
 
 namespace Bentley.Deliverables.Gateway
 {
-    using ProjectWise.Models;
 
-    using BTSTypes.Operations;
+    using static BTSTypes.Operations;
 
     public partial class TransmittalLibrary : ITransmittalLibrary
     {
@@ -55,7 +52,7 @@ namespace Bentley.Deliverables.Gateway
                 var multipleRequest = GetTransmittalProjectForDraftsRequest(logScope, bentleyConnectKey);
                 m_wsgClient.ExecuteMultipartRequest(new ICrudRequestMessage[] { multipleRequest });
 
-                var pkg = PackageData.DraftTransmittal.GetDraftPackage(logScope, m_wsgClientMinimalTree, transmittalUri);
+                var pkg = DraftTransmittal.GetDraftPackage(logScope, m_wsgClientMinimalTree, transmittalUri);
 
                 if (pkg == null)
                 {
@@ -202,7 +199,7 @@ namespace Bentley.Deliverables.Gateway
             out DateTime lastIssuedDate)
         {
             var currentPackageId = package.Id;
-            lastIssuedDate = package.IssuedDate;
+            lastIssuedDate = package.IssuedDate.GetValueOrDefault();
             var relatedVersions = package.RelatedVersionedPackages.Where(r => r.Id != currentPackageId).ToArray();
             var documentKeys = relatedVersions.Select(r => r.Id).ToList();
 
@@ -219,7 +216,15 @@ namespace Bentley.Deliverables.Gateway
             }
 
             logScope.Log("Client.OutgoingPackages.GetAllRequest * {0}", documentKeys.Count);
-            var packageRequests = documentKeys.Select(r => m_wsgClient.OutgoingPackages.GetAllRequest(bentleyConnectKey, r)).ToArray();
+            var packageRequests = documentKeys.Select(r => m_wsgClient.OutgoingPackages.GetAllRequest(
+                bentleyConnectKey,
+                p => new
+                {
+                    p,
+                    Folders = p.Folders.Select(f => new { f, f.ParentFolder, f.Package }),
+                    Items = p.Items.Select(i => new { i, i.File, i.Folder, i.Package })
+                },
+                p => p.Id == r)).ToArray();
             logScope.Log("Client.ExecuteMultipartRequest ({0})", bentleyConnectKey);
             m_wsgClient.ExecuteMultipartRequest(packageRequests);
 
@@ -237,10 +242,9 @@ namespace Bentley.Deliverables.Gateway
             TransmittalTypes.PWTrDocument ConvertItemToTrDocument(BTSTypes.OutgoingPackageItem d)
             {
                 var trDocument = new TransmittalTypes.PWTrDocument(d);
-                var selectedVersion = d.Versions.First();
 
-                trDocument.ProjectFolderId = selectedVersion.OutgoingPackageFolder != null ?
-                    getFolderIdFn(selectedVersion.OutgoingPackageFolder.Id, selectedVersion.OutgoingPackage.Id) : 0;
+                trDocument.FolderId = d.Folder != null && d.Folder.ParentFolder != null ?
+                    getFolderIdFn(d.Folder.Id, d.Package.Id) : 0;
 
                 return trDocument;
             }

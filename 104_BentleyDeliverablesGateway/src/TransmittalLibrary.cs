@@ -4,16 +4,14 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
-using Bentley.Bts.Utilities.AsyncBridge;
+using Bentley.Bts.Utilities;
 using Bentley.ConnectCoreLibs.Providers.Abstractions;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Common.DependencyInjection;
 using Bentley.Deliverables.Common.Exceptions;
-using Bentley.Deliverables.Common.Reporting;
 using Bentley.Deliverables.Gateway;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
-using Bentley.Deliverables.Gateway.TransmittalDataClasses;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Login;
 using BRIRIBEX.Model.Enum;
@@ -35,7 +33,7 @@ namespace Bentley.Deliverables.Gateway
         private static TransmittalLibrary s_instance;
 
         private readonly ILogger<TransmittalLibrary> m_logger;
-        private readonly Connection m_connection;
+        private readonly TransmittalTypes.Connection m_connection;
         private TemporaryDirectory m_temporaryDirectory;
         private Repository m_wsgClient;
         private Repository m_wsgClientMinimalTree;
@@ -82,7 +80,7 @@ namespace Bentley.Deliverables.Gateway
             m_logger = ServiceProviderInstance.Instance.GetRequiredService<ILogger<TransmittalLibrary>>(); 
 
             ProjectWise.Api.Initialize(Api.InitFlags.Application);
-            m_connection = new Connection();
+            m_connection = new TransmittalTypes.Connection();
 
             OidcLogin.Instance.OnLogin += (s, e) => { OnLogin(); };
             OidcLogin.Instance.OnLogout += (s, e) => { OnLogout(); };
@@ -107,26 +105,26 @@ namespace Bentley.Deliverables.Gateway
             }
 
             m_wsgClient = new Repository(
-                btsUrl: btsUrl,
-                configPage: null,
-                configUri: null,
-                tokenString: null,
-                accessKey: null,
-                productInfo: s_productInfo,
+                url: btsUrl,
+                repositoryId: null,
+                imsAddress: null,
+                username: null,
+                password: null,
+                currentProductInfo: s_productInfo,
                 tokenProvider: OidcTokenProvider.Instance,
                 httpProxy: null,
-                minimalTree: false);
+                buildMinimalTree: false);
 
             m_wsgClientMinimalTree = new Repository(
-                btsUrl: btsUrl,
-                configPage: null,
-                configUri: null,
-                tokenString: null,
-                accessKey: null,
-                productInfo: s_productInfo,
+                url: btsUrl,
+                repositoryId: null,
+                imsAddress: null,
+                username: null,
+                password: null,
+                currentProductInfo: s_productInfo,
                 tokenProvider: OidcTokenProvider.Instance,
                 httpProxy: null,
-                minimalTree: true);
+                buildMinimalTree: true);
         }
 
         private void OnLogout()

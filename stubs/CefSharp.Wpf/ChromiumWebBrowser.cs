@@ -47,6 +47,7 @@ namespace CefSharp.Wpf
 
         public void Dispose()
         {
+            IsDisposed = true;
         }
 
         private class ObjectRepository : IJavascriptObjectRepository

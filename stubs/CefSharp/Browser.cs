@@ -15,6 +15,7 @@ namespace CefSharp
         bool IsBrowserInitialized { get; }
         IJavascriptObjectRepository JavascriptObjectRepository { get; }
         void Load(string url);
+        IBrowser GetBrowser();
     }
 
     public interface IJavascriptObjectRepository
@@ -277,7 +278,7 @@ namespace CefSharp
         }
     }
 
-    public static class WebBrowserExtensions
+    public static partial class WebBrowserExtensions
     {
         public static void ExecuteScriptAsync(this IWebBrowser browser, string script)
         {

@@ -98,8 +98,12 @@ namespace CefSharp
     public interface IWindowInfo { }
     public interface IBrowserSettings { }
     public interface IAuthCallback { }
-    public interface ISelectClientCertificateCallback { }
-    public interface IRunContextMenuCallback { }
+    public interface ISelectClientCertificateCallback : System.IDisposable { }
+    public interface IRunContextMenuCallback : System.IDisposable
+    {
+        bool IsDisposed { get; }
+        void Cancel();
+    }
     public interface IContextMenuParams
     {
         ContextMenuEditState EditStateFlags { get; }

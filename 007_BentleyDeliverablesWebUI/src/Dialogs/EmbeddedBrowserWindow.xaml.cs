@@ -9,7 +9,6 @@ using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Common.DependencyInjection;
-using Bentley.Deliverables.Common.Extensions;
 using Bentley.Deliverables.Common.WindowHandling;
 using Bentley.Deliverables.Login;
 using Bentley.Deliverables.WebUI.Downloads;
@@ -121,7 +120,7 @@ namespace Bentley.Deliverables.WebUI.Dialogs
                 ProjectBentleyConnectKeyId = packageActionData.RepositoryId;
                 // if creating a request - don't set previous transmittal ID
                 m_lastValidIdentifier = packageActionData is IDraftPackageActionData draftPackageActionData &&
-                                        draftPackageActionData.TemplateType != TemplateType.None
+                                        draftPackageActionData.TemplateType != TemplateTypeDraft.None
                     ? Guid.Empty
                     : packageActionData.PackageId;
             }

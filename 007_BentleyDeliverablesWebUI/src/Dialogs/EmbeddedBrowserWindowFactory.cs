@@ -7,7 +7,6 @@ using Bentley.Deliverables.Common.WindowHandling;
 using Bentley.Deliverables.Login;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package;
-using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Project;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Other;
 using Bentley.Deliverables.WebUI.Downloads;
 
@@ -78,7 +77,7 @@ namespace Bentley.Deliverables.WebUI.Dialogs
             EmbeddedBrowserWindow packageDlgWindow = null;
 
             if (!(navigationActionData is IDraftPackageActionData draftPackageActionData &&
-                  draftPackageActionData.TemplateType != TemplateType.None))
+                  draftPackageActionData.TemplateType != TemplateTypeDraft.None))
             {
                 // don't reuse windows for creating a request
                 packageDlgWindow = s_existingWindowList.FirstOrDefault(

@@ -2,7 +2,7 @@ using System;
 using System.Security;
 using System.Windows;
 using Bentley.Deliverables.Common.DependencyInjection;
-using Bentley.Deliverables.WebUI.PWCallbacks.NativeCallbackHandler;
+using static Bentley.Deliverables.WebUI.PWCallbacks.NativeCallbackHandler;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Win32;

@@ -4,23 +4,6 @@ using System;
 
 namespace Bentley.Deliverables.WebUI.ErrorHandling
 {
-    public enum ErrorType
-    {
-        /// <summary>
-        /// Good luck..
-        /// </summary>
-        Unknown,
-
-        /// <summary>
-        /// PWDM error, this one you can find in enum PwdmErrorId
-        /// </summary>
-        PWDM,
-
-        /// <summary>
-        /// Suitable PW managed error
-        /// </summary>
-        ProjectWise
-    }
     /// <summary>
     /// This is being sent to switched to serialize to javascript, that might serialize Id to camelCase
     /// </summary>

@@ -7,6 +7,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
     public enum CloseDialogChoice
     {
         ShouldClose = 0,
-        WasNotShown = 1
+        WasNotShown = 1,
+        ClosePage = ShouldClose
     }
 }

@@ -27,6 +27,7 @@ namespace Bentley.Deliverables.Common.Exceptions
         ResponseUnlocked,
         LockReleased,
         NotAllowedToCreateReview,
+        ProjectWise, // a DMS error (the name 007 reads; H19)
     }
 
     [Serializable]

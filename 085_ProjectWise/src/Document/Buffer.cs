@@ -220,6 +220,7 @@ namespace ProjectWise.Document
 
 			/* The names that the Deliverables parts (047, 104) use. */
 			DocumentGuid = DocGuid,
+			GUID = DocGuid, // the name 104 uses (H19)
 			Flags = ItemFlags,
 			Modified = UpdateTime,
 			FileModified = FileUpdateTime,

@@ -9,7 +9,7 @@ using Bentley.Bts.Utilities;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 
 using BRIRIBEX.Model.Enum;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 namespace Bentley.Deliverables.Gateway.Helpers
 {
@@ -777,7 +777,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             foreach (var customProperty in sortedByMetadataDefinition)
             {
                 AttributeDataType type = customProperty.Template.DataType;
-                var parsedValue = PropertyConverter.ParsePropertyValues(customProperty.Value, type);
+                var parsedValue = Model.Properties.PropertyConverter.ParsePropertyValues(customProperty.Value, type);
                 switch (type)
                 {
                     case AttributeDataType.ValueListWithJustification:
@@ -1014,7 +1014,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 }
                 if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.FoundBy) && context.LastSavedRFIQuestion.FoundDate != null)
                 {
-                    detailLines.Add(string.Format(Properties.Resources.History_IdentifiedBy_On, "{0}".Format(context.LastSavedRFIQuestion.FoundBy), context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, showTime: true)));
+                    detailLines.Add(string.Format(Properties.Resources.History_IdentifiedBy_On, "{0}".Format(context.LastSavedRFIQuestion.FoundBy), context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, dateOnly: false)));
                 }
                 var priorityLabel = GetPriorityLabel(context.LastSavedRFIQuestion.Priority);
                 if (priorityLabel != null)
@@ -1744,7 +1744,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     }
                     if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.FoundBy) && context.LastSavedRFIQuestion.FoundDate != null)
                     {
-                        detailLines.Add(string.Format(Properties.Resources.History_IdentifiedBy_On, "{0}".Format(context.LastSavedRFIQuestion.FoundBy), context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, showTime: true)));
+                        detailLines.Add(string.Format(Properties.Resources.History_IdentifiedBy_On, "{0}".Format(context.LastSavedRFIQuestion.FoundBy), context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, dateOnly: false)));
                     }
                     var priorityLabel = GetPriorityLabel(context.LastSavedRFIQuestion.Priority);
                     if (priorityLabel != null)
@@ -1798,8 +1798,8 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
                     CheckPropertyChange(detailLines, Properties.Resources.Prop_Question, updateQuestion.Text, context.LastSavedRFIQuestion.Text);
                     CheckPropertyChange(detailLines, Properties.Resources.Prop_Issue_Found_By, updateQuestion.FoundBy, context.LastSavedRFIQuestion.FoundBy);
-                    var oldvalue = context.LastSavedRFIQuestion.FoundDate.HasValue ? context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, showTime: true) : "";
-                    var newvalue = updateQuestion.FoundDate.HasValue ? updateQuestion.FoundDate.Value.ToAuditDetailsString(context, showTime: true) : "";
+                    var oldvalue = context.LastSavedRFIQuestion.FoundDate.HasValue ? context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, dateOnly: false) : "";
+                    var newvalue = updateQuestion.FoundDate.HasValue ? updateQuestion.FoundDate.Value.ToAuditDetailsString(context, dateOnly: false) : "";
                     CheckPropertyChange(detailLines, Properties.Resources.Prop_Date_Found, newvalue, oldvalue, false);
                     CheckPropertyChange(detailLines, Properties.Resources.Prop_Priority, GetPriorityLabel(updateQuestion.Priority), GetPriorityLabel(context.LastSavedRFIQuestion.Priority));
 
@@ -1917,7 +1917,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             }
             if (isCalendar)
             {
-                return dueDate.Value.ToAuditDetailsString(context, showTime: false);
+                return dueDate.Value.ToAuditDetailsString(context, dateOnly: true);
             }
             else
             {

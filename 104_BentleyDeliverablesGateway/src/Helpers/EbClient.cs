@@ -5,7 +5,7 @@ using System.Linq.Expressions;
 using System.Net.Http;
 using System.Threading.Tasks;
 
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 namespace Bentley.Deliverables.Gateway.Helpers
 {
@@ -129,6 +129,18 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return ebObjects != null ? ProcessEbObjects(ebObjects, eBObjectType).Concat(unknownObjects).ToList() : unknownObjects.ToList();
         }
 
+        // The filter of the pick list: objects not yet chosen whose code or name holds the text typed.
+        private static Expression<Func<Eb.Client.Objects.BaseObject, bool>> ConstructFilterExpression(EbObjectClassType eBObjectType, string filterString, ICollection<int> existingIds)
+        {
+            var excludedIds = existingIds ?? new List<int>();
+            if (string.IsNullOrEmpty(filterString))
+            {
+                return o => !excludedIds.Contains(o.Id);
+            }
+
+            return o => !excludedIds.Contains(o.Id) && (o.Code.Contains(filterString) || o.Name.Contains(filterString));
+        }
+
         private async Task<IEnumerable<Eb.Client.Objects.BaseObject>> GetEbObjectsRawAsync(EbObjectClassType eBObjectType,
                                                                          Expression<Func<Eb.Client.Objects.BaseObject, bool>> filter,
                                                                          uint topCount,
@@ -153,25 +165,25 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 case EbObjectClassType.Document:
                     return await m_ebClient.Documents.GetAsync(Expression.Lambda<Func<Eb.Client.Objects.Document, bool>>(filter.Body, filter.Parameters),
-                                                                orderBy: x => x.OrderBy(document => document.Code),
-                                                                skip: (uint)(page * topCount),
-                                                                top: topCount).ConfigureAwait(false);
+                                                                orderbyExpression: x => x.OrderBy(document => document.Code),
+                                                                skipCount: (uint)(page * topCount),
+                                                                topCount: topCount).ConfigureAwait(false);
                 case EbObjectClassType.Location:
                     return await m_ebClient.Locations.GetAsync(Expression.Lambda<Func<Eb.Client.Objects.Location, bool>>(filter.Body, filter.Parameters),
-                                                                orderBy: x => x.OrderBy(location => location.Code),
-                                                                skip: (uint)(page * topCount),
-                                                                top: topCount).ConfigureAwait(false);
+                                                                orderbyExpression: x => x.OrderBy(location => location.Code),
+                                                                skipCount: (uint)(page * topCount),
+                                                                topCount: topCount).ConfigureAwait(false);
                 case EbObjectClassType.Tag:
                     return await m_ebClient.Tags.GetAsync(Expression.Lambda<Func<Eb.Client.Objects.Tag, bool>>(filter.Body, filter.Parameters),
-                                                            orderBy: x => x.OrderBy(tag => tag.Code),
-                                                            skip: (uint)(page * topCount),
-                                                            top: topCount).ConfigureAwait(false);
+                                                            orderbyExpression: x => x.OrderBy(tag => tag.Code),
+                                                            skipCount: (uint)(page * topCount),
+                                                            topCount: topCount).ConfigureAwait(false);
 
                 case EbObjectClassType.Project:
                     return await m_ebClient.eBProjects.GetAsync(Expression.Lambda<Func<Eb.Client.Objects.eBProject, bool>>(filter.Body, filter.Parameters),
-                                                                    orderBy: x => x.OrderBy(project => project.Code),
-                                                                    skip: (uint)(page * topCount),
-                                                                    top: topCount).ConfigureAwait(false);
+                                                                    orderbyExpression: x => x.OrderBy(project => project.Code),
+                                                                    skipCount: (uint)(page * topCount),
+                                                                    topCount: topCount).ConfigureAwait(false);
 
                 default: throw new NotImplementedException("eB class is not supported");
             }

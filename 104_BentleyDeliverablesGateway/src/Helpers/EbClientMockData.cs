@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 namespace Bentley.Deliverables.Gateway.Helpers
 {

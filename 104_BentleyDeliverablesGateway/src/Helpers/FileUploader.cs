@@ -1,3 +1,4 @@
+using Azure.Core;
 using Azure;
 using Azure.Storage;
 using Azure.Storage.Blobs;

@@ -61,7 +61,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return Guid.Empty;
         }
 
-        public static Guid GetPWDocId(string externalId, IEnumerable<BTSTypes.Operation.GetOutgoingPackage.FileBindingInfo> bindings)
+        public static Guid GetPWDocId(string externalId, IEnumerable<BTSTypes.Operation.GetDraft.FileBindingInfo> bindings)
         {
             IEnumerable<FileBinding> bindings2 = null;
             if (bindings != null)
@@ -115,7 +115,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return GetPWDocSequence(item?.Revision);
         }
 
-        internal static int GetPWDocSequence(IEnumerable<BTSTypes.Operation.GetOutgoingPackage.FileBindingInfo> bindings)
+        internal static int GetPWDocSequence(IEnumerable<BTSTypes.Operation.GetDraft.FileBindingInfo> bindings)
         {
             if (bindings == null)
                 return -1;

@@ -2,19 +2,13 @@ using ProjectWise;
 using System.Linq;
 using System.Collections.Generic;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using BRIRIBEX.Model.BtsAudit;
 using Bentley.Deliverables.Gateway.Connection.PackageData;
 using BRIRIBEX.Model.Enum;
 using Newtonsoft.Json;
 using System;
 using BTSTypes;
-using BTSTypes.Operations;
-using BTSTypesRecipient = BTSTypes.Recipient;
-using BTSTypesRecipientCollection = BTSTypes.RecipientCollection;
+using static BTSTypes.Operations;
 using Bentley.Deliverables.Gateway.Properties;
-using BTSTypesRoutingSlipApprover = BTSTypes.RoutingSlipApprover;
-using BTSTypesRoutingSlip = BTSTypes.RoutingSlip;
-using ipwTrRoutingSlip = Bentley.Deliverables.Gateway.TransmittalTypes.RoutingSlip;
 using Bentley.Deliverables.Gateway.Connection;
 using BRIRIBEX.Model;
 
@@ -569,7 +563,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             var packageId = PackageId.Create(repositoryId, newTr.Id.Value);
 
             m_logScope.Log("Client.OutgoingPackages.GetRequest ({0})", packageId);
-            var createdPackage = PackageData.DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
+            var createdPackage = DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
             createdPackage.Attributes = CreateUpdateIgnoredDocuments(createdPackage.Folders, referencedFolders, newFolders, newDocuments, packageId, createdPackage.Attributes, viewColumns);
 
             var updateDraft = new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);
@@ -655,7 +649,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             }
 
             m_logScope.Log("Client.OutgoingPackages.GetRequest ({0})", packageId);
-            var createdPackage = PackageData.DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
+            var createdPackage = DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
             createdPackage.Attributes = CreateUpdateIgnoredDocuments(createdPackage.Folders, referencedFolders, newFolders, newDocuments, packageId, createdPackage.Attributes, viewColumns);
 
             PWOutgoingTransmittal createdDraft = new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);

@@ -3,16 +3,13 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Linq;
-using Bentley.Deliverables.Gateway.DBAccess.EntityQueries;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Gateway.Properties;
 
 using BRIRIBEX.Model.Enum;
-using ProjectWiseParticipant = Bentley.Deliverables.Gateway.TransmittalTypes.ProjectWiseParticipant;
 
 using BTSTypes;
 using WSGSharp;
-using EbRestSettings = Bentley.Deliverables.Gateway.TransmittalTypes.EbRestSettings;
 
 namespace Bentley.Deliverables.Gateway.Helpers
 {
@@ -29,8 +26,8 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 IsTurnOff = !isEnabled,
                 InternalParticipants = CollectInternalParticipants(pwProjectId, manager, projectParticipants, snapshot, removedParticipants, currentUser),
-                SubmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Transmittal).CodePrefixTemplate),
-                TransmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Package).CodePrefixTemplate),
+                SubmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Transmittal).CodePrefixTemplate, 10u),
+                TransmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Package).CodePrefixTemplate, 10u),
                 Notifications = GetNotificationSettings(notificationSettings),
                 TransmittalsViewId = PWPackageBase.GetIntProjectAttribute(attributes, "TrViewId", -1),
                 TransmittalsViewName = PWPackageBase.GetStringProjectAttribute(attributes, "TrViewName"),
@@ -201,7 +198,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         {
             return new TransmittalTypes.NotificationSetting()
             {
-                Type = notificationSetting.Type,
+                Type = (TransmittalTypes.NotificationType)notificationSetting.Type,
                 Subject = notificationSetting.Subject,
                 EmailBodyText = notificationSetting.Body,
                 Footer = notificationSetting.Footer

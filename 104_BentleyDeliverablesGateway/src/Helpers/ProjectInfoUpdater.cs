@@ -10,7 +10,7 @@ using Bentley.Deliverables.Gateway.TransmittalTypes;
 using BRIRIBEX.Model.Enum;
 
 using BTSTypes;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 using WSGSharp;
 

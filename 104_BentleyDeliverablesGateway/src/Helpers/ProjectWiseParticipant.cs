@@ -1,4 +1,3 @@
-using Bentley.Deliverables.WebHelpers;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
 

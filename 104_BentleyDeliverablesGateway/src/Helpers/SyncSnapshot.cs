@@ -1,10 +1,7 @@
 using Azure.Storage.Blobs;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
-using Bentley.ConnectCoreLibs.Providers.Exceptions;
-using Bentley.Deliverables.AccessControl;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
-using Bentley.Deliverables.WebHelpers;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Serialization;
 using System;

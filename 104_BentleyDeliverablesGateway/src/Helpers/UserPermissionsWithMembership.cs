@@ -1,5 +1,3 @@
-using Bentley.Deliverables.AccessControl;
-using Bentley.Deliverables.WebHelpers;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,5 +1,4 @@
 using ProjectWise;
-using ProjectWise.Documents;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -37,7 +36,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         public string DownloadDocument(Guid docId, string directory)
         {
             var doc = new DocumentId(docId);
-            return m_datasource.Documents.Download(doc, FetchFlags.FetchFile, directory);
+            return m_datasource.Documents.Download(doc, Documents.FetchFlags.FetchFile, directory);
         }
 
         public async Task<string[]> DownloadDocumentsAsync(int threads, IEnumerable<Guid> documentsGuids, string directory, Action<Guid, int> progress, CancellationToken cancellationToken)

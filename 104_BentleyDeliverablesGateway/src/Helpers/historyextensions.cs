@@ -1,6 +1,6 @@
 using BRIRIBEX.Audit.Info;
 using System;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 namespace Bentley.Deliverables.Gateway.Helpers
 {

@@ -183,6 +183,11 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// This state means that package was received for review.
         /// </summary>
         ReceivedForReview = 5,
+
+        /// <summary>
+        /// This state means that the review of the package was closed (cancelled).
+        /// </summary>
+        ReviewCanceled = 6,
     }
 
     /// <summary>
@@ -259,7 +264,12 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// </summary>
         None = 0,
         Acknowledged = 1,
-        Rejected = 2
+        Rejected = 2,
+
+        // Not acknowledged yet: the names the recipient classes use.
+        Pending = None,
+        NotYetAcknowledged = None,
+        NeedToAcknowledge = None,
     }
 
     /// <summary>
@@ -276,7 +286,11 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
     {
         Existing,
         Added,
-        Removed
+        Removed,
+
+        // Unchanged attachment: the names the response code uses.
+        None = Existing,
+        NoChange = Existing,
     }
 
     /// <summary>
@@ -293,6 +307,19 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         EBLocation = 102,
         EBProject = 103,
         EBTag = 104,
+
+        None = Default,
+    }
+
+    /// <summary>
+    /// Sequence numbers of the standard RFI properties among the template properties
+    /// </summary>
+    public enum PWOutgoingRFIStandardProperties
+    {
+        Classification = -40,
+        Priority = -32,
+        FoundBy = -24,
+        FoundDate = -16,
     }
 
     /// <summary>
@@ -308,6 +335,11 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         None = 6, //0x00000006
         Commented = 7, //0x00000007
         NotRequired = 8, //0x00000008
+
+        // Reactions to an answer (review responses)
+        Approve = Approved,
+        Object = Rejected,
+        Confirm = 9,
     }
 
     public enum PWTrDocType
@@ -315,6 +347,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         Regular,
         Reference,
         Ignored,
+        Form,
+
+        Document = Regular,
     }
 
     /// <summary>

@@ -6,7 +6,6 @@ using System.Text;
 
 using BTSTypes;
 using ProjectWise;
-using BTSTypes.Logging;
 using Bentley.Deliverables.Gateway.Properties;
 
 namespace Bentley.Deliverables.Gateway.RefHealing
@@ -139,7 +138,7 @@ namespace Bentley.Deliverables.Gateway.RefHealing
             logScope.Log("new PwGiveOutContext");
             using (var context = new PwGiveOutContext(exportPath, fileInfo.ToDictionary(k => k.Value.Document.PersistentId, v => (PwGiveOutContext.PwGiveOutInfo)v.Value)))
             {
-                IEnumerable<CheckOutLocation.Properties> coLocations = null;
+                IEnumerable<ProjectWise.CheckOutLocation.Properties> coLocations = null;
                 foreach (var myPair in fileInfo)
                 {
                     var givoutInfo = myPair.Value;
@@ -147,7 +146,7 @@ namespace Bentley.Deliverables.Gateway.RefHealing
                         continue;
 
                     logScope.Log("ds.Documents.Download {0}", new object[] { myPair.Value.Document.PersistentId });
-                    ds.Documents.Download(givoutInfo.Document, ref coLocations, Documents.FetchFlags.IncludeReferences | Documents.FetchFlags.ForceOverwrite, exportPath, context);
+                    ds.Documents.Download(givoutInfo.Document, out coLocations, Documents.FetchFlags.IncludeReferences | Documents.FetchFlags.ForceOverwrite, exportPath, context);
                     foreach (var location in coLocations)
                     {
                         ExportInfo outInfo;

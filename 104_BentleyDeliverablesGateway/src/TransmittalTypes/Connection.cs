@@ -4,8 +4,6 @@ using System.Net;
 using System.Net.Security;
 using System.Net.Http;
 using Bentley.Deliverables.Login;
-using Bentley.Deliverables.Common.Configuration;
-using Bentley.Deliverables.Common.Tracing;
 using Bentley.Deliverables.Common.DependencyInjection;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;

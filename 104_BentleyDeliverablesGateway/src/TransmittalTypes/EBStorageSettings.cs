@@ -1,7 +1,7 @@
 using System;
 using System.Text;
 using System.Security.Cryptography;
-using BTSTypes.Operations;
+using static BTSTypes.Operations;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {

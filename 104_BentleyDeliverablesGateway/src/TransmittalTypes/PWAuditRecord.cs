@@ -1,7 +1,5 @@
-using ProjectWise.Managed.API;
 using System;
 using BRIRIBEX.Model.Enum;
-using Bentley.Deliverables.Common.Configuration;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {

@@ -1,6 +1,4 @@
-using Bentley.Deliverables.Common.Contracts.Model;
-using Bentley.Deliverables.Gateway.Constants;
-using Bentley.Deliverables.Gateway.Enums;
+using OutgoingRecipientInfo = BTSTypes.Operation.GetDraft.OutgoingRecipientInfo;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
 using BRIRIBEX.Model.Enum;
@@ -167,7 +165,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         internal static PWDocResponse ConvertOutgoingResponse(OutgoingRecipientInfo recipient, OutgoingPackageItemResponse responses)
         {
-            if (recipient.LinkInviteStatus == ProjectLinkStatus.PendingAccept || recipient.LinkInviteStatus == ProjectLinkStatus.Rejected)
+            if (recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.PendingAccept || recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.Rejected)
             {
                 return null;
             }
@@ -257,7 +255,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// <summary>
         /// Create a PWDocResponse for each Outgoing Package Item Response associated with a Recipient on the Outgoing Package Item
         /// </summary>
-        internal static IEnumerable<PWDocResponse> ConvertItemResponses(IDictionary<Guid, OutgoingRecipientInfo> recipientMap, Dictionary<Guid, string> possibleResponseNames, BTSTypes.Operation.GetOutgoingPackage.ItemInfo item)
+        internal static IEnumerable<PWDocResponse> ConvertItemResponses(IDictionary<Guid, OutgoingRecipientInfo> recipientMap, Dictionary<Guid, string> possibleResponseNames, BTSTypes.Operation.GetDraft.ItemInfo item)
         {
            return item.Responses
                 .Where(resp => recipientMap.ContainsKey(resp.RecipientId))

@@ -1,9 +1,5 @@
 using BTSTypes;
 using BTSTypes.Operation.GetIncomingPackage;
-using BTSTypes.Operation.IncomingPackageResponse.Review;
-using BTSTypes.Operation.MyTransmittals.GetPackageResponse;
-using BTSTypes.Operation.MyTransmittals.GetResponseHistoryForNotification;
-using BTSTypes.Operation.MyTransmittals.GetTransferNotification;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -6,9 +6,7 @@ using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
 using BRIRIBEX.Model.Enum;
 using BTSTypes;
-using BTSTypes.Contracts;
 using BTSTypes.Objects;
-using BTSTypes.Parameters;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {
@@ -79,7 +77,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         {
             get
             {
-                var tr = new PWTrExternalPerson(m_package.IssuedBy);
+                var tr = new PWTrExternalPerson(m_package.IssuedBy, true);
                 tr.Membership = new[] {new PWTrOrgMember() {OrgName = m_package.IssuedBy.Company}};
 
                 return tr;
@@ -95,13 +93,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// Gets the acknowledgement due date.
         /// </summary>
         public override PWScheduleEntry AcknowledgementDueDate => ScheduleFrom(ActiveDueDateType.RelativeToLocalTime,
-            m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount);
+            m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
 
         /// <summary>
         /// Gets the response due date.
         /// </summary>
         public override PWScheduleEntry ResponseDueDate => ScheduleFrom(ActiveDueDateType.RelativeToLocalTime,
-            m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount);
+            m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
 
         /// <summary>
         /// Gets the reviewer.
@@ -131,7 +129,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// <summary>
         /// Gets the recalled P by.
         /// </summary>
-        public override PWTrExternalPerson RecalledBy => PWTrExternalPerson.Create(m_package.RecalledBy);
+        public override PWTrExternalPerson RecalledBy => PWTrExternalPerson.Create(m_package.RecalledBy, true);
 
         private IncomingRfiRecipient EnsureRejectedBy()
         {
@@ -175,7 +173,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             get
             {
                 var rejectedBy = EnsureRejectedBy();
-                return rejectedBy != null ? new PWTrExternalPerson(rejectedBy.Recipient) : null;
+                return rejectedBy != null ? new PWTrExternalPerson(rejectedBy.Recipient, true) : null;
             }
         }
 
@@ -405,7 +403,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     r.DelegatedTo == null && r.IsResponseRequired);
 
                 var rootAdvisoryResponseConsolidator =
-                    new PWTrExternalPerson(mainRFIRecipient.Recipient)
+                    new PWTrExternalPerson(mainRFIRecipient.Recipient, true)
                     {
                         RecipientId = (mainRecipient is not null ? mainRecipient.Id : Guid.Empty),
                     };
@@ -516,9 +514,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                                     TransmittalDocUri = new Uri(qaf.File.Url),
                                     FileType = Helpers.PWHelper.GetFileType(qaf.File),
                                     State = PWAttachmentState.Existing,
-                                    PWAttachmentGuid = qaf.File.Bindings.GetPWDocId(),
-                                    PwSequenceNo = qaf.File.Bindings.GetPWDocSequence(),
-                                    BindingId = qaf.File.Bindings.GetPWBindingId(),
+                                    PWAttachmentGuid = Helpers.PWHelper.GetPWDocId(qaf.File.Bindings),
+                                    PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(qaf.File.Bindings),
+                                    BindingId = Helpers.PWHelper.GetPWBindingId(qaf.File.Bindings),
                                     Size = qaf.File.Size
                                 })]
                                 : [];
@@ -531,7 +529,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                             response.ReviewStatus = r.ReviewStatus;
                             response.ReviewComment = r.ReviewComment;
                             response.ReviewDate = r.ReviewDate;
-                            response.Reviewer = PWTrExternalPerson.Create(r.Reviewer);
+                            response.Reviewer = PWTrExternalPerson.Create(r.Reviewer, true);
                             response.CustomAttributes = !isAnswerReviewer
                                 ? null
                                 : CollectAnswerCustomAttributes(m_context, r.TemplatableProperties,
@@ -687,7 +685,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
                     attributes.Add(new PWRFIAttribute(
                         CreateRfiAttributeId(-16, AttributeDataType.String, 0),
-                        Properties.Resources.Label_RFI_Date_Found, question.FoundDate));
+                        Properties.Resources.Label_RFI_Date_Found, question.FoundDate?.ToLocalTime().ToString()));
                 }
 
                 if (m_package.TemplatableProperties != null)
@@ -721,7 +719,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 AcknowledgedOn = recipient.AcknowledgedDate,
                 RejectedDate = recipient.RejectedDate,
                 RejectReason = recipient.RejectReason,
-                Person = new PWTrExternalPerson(recipient.Recipient)
+                Person = new PWTrExternalPerson(recipient.Recipient, true)
             };
 
             return participant;
@@ -742,7 +740,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     recipient.AcknowledgedDate != null ? PWAckStatus.Acknowledged : PWAckStatus.None,
                 AcknowledgedOn = recipient.AcknowledgedDate,
                 HasResponded = recipient.RespondedDate != null,
-                Person = new PWTrExternalPerson(recipient.ProjectParticipant.UserInfo)
+                Person = new PWTrExternalPerson(recipient.ProjectParticipant.UserInfo, true)
                 { RecipientId = recipient.Id },
                 DelegatedToId = recipient.DelegatedTo != null ? recipient.DelegatedTo.Id : Guid.Empty
             };
@@ -803,9 +801,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                         FileId = qaf.Id,
                         FileInstanceId = qaf.File.Id,
                         FileName = qaf.File.Name,
-                        PWAttachmentGuid = qaf.File.Bindings.GetPWDocId(),
-                        PwSequenceNo = qaf.File.Bindings.GetPWDocSequence(),
-                        BindingId = qaf.File.Bindings.GetPWBindingId(),
+                        PWAttachmentGuid = Helpers.PWHelper.GetPWDocId(qaf.File.Bindings),
+                        PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(qaf.File.Bindings),
+                        BindingId = Helpers.PWHelper.GetPWBindingId(qaf.File.Bindings),
                         TransmittalDocUri = new Uri(qaf.File.Url),
                         FileType = Helpers.PWHelper.GetFileType(qaf.File),
                         State = PWAttachmentState.Existing,
@@ -820,7 +818,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 ReviewStatus = r.ReviewStatus,
                 ReviewComment = r.ReviewComment,
                 ReviewDate = r.ReviewDate,
-                Reviewer = PWTrExternalPerson.Create(r.Reviewer),
+                Reviewer = PWTrExternalPerson.Create(r.Reviewer, true),
                 CustomAttributes = CollectAnswerCustomAttributes(logScope, r.TemplatableProperties,
                     question?.RecipientAnswerPropertyTemplates,
                     r.Iteration,
@@ -941,9 +939,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     TransmittalDocUri = new Uri(item.File.Url),
                     FileType = Helpers.PWHelper.GetFileType(item.File),
                     State = PWAttachmentState.Existing,
-                    PWAttachmentGuid = item.File.Bindings.GetPWDocId(),
-                    PwSequenceNo = item.File.Bindings.GetPWDocSequence(),
-                    BindingId = item.File.Bindings.GetPWBindingId(),
+                    PWAttachmentGuid = Helpers.PWHelper.GetPWDocId(item.File.Bindings),
+                    PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(item.File.Bindings),
+                    BindingId = Helpers.PWHelper.GetPWBindingId(item.File.Bindings),
                     Size = item.File.Size
                 }).ToArray(),
                 Status = ConvertStatus(answer.Status, hasRequesterAnswered),
@@ -994,9 +992,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                         TransmittalDocUri = new Uri(qaf.File.Url),
                         FileType = Helpers.PWHelper.GetFileType(qaf.File),
                         State = PWAttachmentState.Existing,
-                        PWAttachmentGuid = qaf.File.Bindings.GetPWDocId(),
-                        PwSequenceNo = qaf.File.Bindings.GetPWDocSequence(),
-                        BindingId = qaf.File.Bindings.GetPWBindingId(),
+                        PWAttachmentGuid = Helpers.PWHelper.GetPWDocId(qaf.File.Bindings),
+                        PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(qaf.File.Bindings),
+                        BindingId = Helpers.PWHelper.GetPWBindingId(qaf.File.Bindings),
                         Size = qaf.File.Size
                     })]
                     : [],
@@ -1006,7 +1004,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 ReactedDate = qa.ReactedDate,
                 ReactionType = qa.ReactionType,
                 ReactionDueDate = qa.ReactionDueDate,
-                ReactedBy = PWTrExternalPerson.Create(qa.ReactedBy)
+                ReactedBy = PWTrExternalPerson.Create(qa.ReactedBy, true)
             };
             var tempAttributes = new Dictionary<Guid, string>();
             if (qa.TemplatableProperties != null && qa.TemplatableProperties.Length > 0)

@@ -7,6 +7,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
     using BRIRIBEX.Model.Enum;
     using BTSTypes.Objects;
     using BTSTypes.Operation.GetIncomingPackage;
+    using IncomingRecipientInfo = BTSTypes.Operation.GetIncomingPackage.IncomingRecipientInfo;
 
     public class PWIncomingTransmittal : PWTransmittal
     {
@@ -131,9 +132,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 .Where(i => !i.IsDeleted)
                 .Select(item => new PWTrDocument
                 {
-                    PwItemId = item.File.Bindings.GetPWDocId(),
-                    PwSequenceNo = item.File.Bindings.GetPWDocSequence(),
-                    BindingId = item.File.Bindings.GetPWBindingId(),
+                    PwItemId = Helpers.PWHelper.GetPWDocId(item.File.Bindings),
+                    PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(item.File.Bindings),
+                    BindingId = Helpers.PWHelper.GetPWBindingId(item.File.Bindings),
                     Id = item.Id,
                     Name = item.Name,
                     FileId = item.File.Id,
@@ -278,7 +279,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         public override string VersionCode => m_package.VersionCode;
 
-        public void MarkAsTemplate(ref PWTransmittal.TransmittalPWAttribute[] projectAttributeSet)
+        public void MarkAsTemplate(ref TransmittalPWAttribute[] projectAttributeSet)
         {
             m_isTemplate = true;
             if (m_package.PackageItemAttributeTemplates != null)

@@ -1,3 +1,4 @@
+using OutgoingRecipientInfo = BTSTypes.Operation.GetDraft.OutgoingRecipientInfo;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -277,7 +278,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
             var folderGuidToId = GetFolderHierarchy();
 
-            Func<ICollection<BTSTypes.Operation.GetOutgoingPackage.ItemInfo>, IEnumerable<PWTrDocument>> projectToPWTrDoc = delegate(ICollection<BTSTypes.Operation.GetOutgoingPackage.ItemInfo> items)
+            Func<ICollection<BTSTypes.Operation.GetDraft.ItemInfo>, IEnumerable<PWTrDocument>> projectToPWTrDoc = delegate(ICollection<BTSTypes.Operation.GetDraft.ItemInfo> items)
             {
                 return items.Where(i => !i.IsDeleted).Select(item => new PWTrDocument
                 {

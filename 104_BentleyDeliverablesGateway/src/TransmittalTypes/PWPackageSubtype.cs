@@ -1,5 +1,5 @@
 using System;
-using Eb = BRIRIBEX.Model.Enum;
+using EbEnum = BRIRIBEX.Model.Enum;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {
@@ -7,7 +7,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
     {
         public Guid Id;
         public string Name;
-        public Eb.PackageType PackageType;
+        public EbEnum.PackageType PackageType;
 
 
         public override bool Equals(object obj)

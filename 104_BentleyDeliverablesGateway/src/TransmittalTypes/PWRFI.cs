@@ -4,16 +4,14 @@ using System.Linq;
 using System.Threading.Tasks;
 using BRIRIBEX.Model;
 using BRIRIBEX.Model.Enum;
-using BTSTypes.Operations;
-using BTSTypes.Project;
+using static BTSTypes.Operations;
 using Bentley.Deliverables.Gateway.Helpers;
 using Bentley.Deliverables.Gateway.Properties;
 using BTSTypes;
-using Bentley.Deliverables.Models.PW;
+using static BTSTypes.Project;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using ValueListEntry = Bentley.Deliverables.Gateway.TransmittalTypes.ValueListEntry;
-using ProjectWiseDrawingRevisionBinding = Bentley.Deliverables.Gateway.TransmittalTypes.ProjectWiseDrawingRevisionBinding;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {
@@ -285,7 +283,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                         continue;
                     }
                     var justValue = justificationsByValue.ContainsKey(v.Value) ? justificationsByValue[v.Value] : "";
-                    var rowAttr = new PWRFIAttribute(CreateRfiAttributeId(sequenceNumber, AttributeDataType.Text, rowSeq++), string.Format(Resources.Label_RFI_Justification_Row, string.IsNullOrEmpty(v.Description) ? v.Value : v.Description), justValue)
+                    var rowAttr = new PWRFIAttribute(CreateRfiAttributeId(sequenceNumber, AttributeDataType.String, rowSeq++), string.Format(Resources.Label_RFI_Justification_Row, string.IsNullOrEmpty(v.Description) ? v.Value : v.Description), justValue)
                                   {
                                       Indent = 1,
                                       Role = PWRFIAttributeRole.ImpactAssessmentRow,
@@ -474,7 +472,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             return $"{v.Value} - ({v.Description})";
         }
 
-        internal static Guid CreateRfiAttributeId(int sequenceNumber, AttributeDataType dataType = AttributeDataType.Text, short childSequenceNumber = 0)
+        internal static Guid CreateRfiAttributeId(int sequenceNumber, AttributeDataType dataType = AttributeDataType.String, short childSequenceNumber = 0)
         {
             short dt = (short)dataType;
             return new Guid(sequenceNumber + 50, childSequenceNumber, dt, new byte[8]);

@@ -1,9 +1,6 @@
-using Bentley.Deliverables.OperationService.Sdk.Model;
-using ProjectWise.Buffer;
-using ProjectWise.Document.Buffer;
-using ProjectWise.Query;
+using Property = ProjectWise.Document.Buffer.Property;
 using ProjectWise.SqlQuery;
-using ProjectWise.SQL;
+using static ProjectWise.Query;
 using System;
 using System.Collections.Generic;
 using System.Linq;

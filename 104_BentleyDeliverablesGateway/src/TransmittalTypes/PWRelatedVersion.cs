@@ -8,7 +8,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         public PWRelatedVersion()
         { }
 
-        public PWRelatedVersion(GetOutgoingPackage.RelatedVersionedPackageInfo v)
+        public PWRelatedVersion(BTSTypes.Operation.GetDraft.RelatedVersionedPackageInfo v)
         {
             Id = v.Id;
             Code = v.Code;
@@ -23,7 +23,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             VersionCode = v.VersionCode;
         }
 
-        public PWRelatedVersion(GetIncomingPackage.RelatedVersionedPackageInfo v)
+        public PWRelatedVersion(BTSTypes.Operation.GetIncomingPackage.RelatedVersionedPackageInfo v)
         {
             Id = v.Id;
             Code = v.Code;

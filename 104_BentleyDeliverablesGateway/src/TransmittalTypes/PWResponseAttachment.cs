@@ -1,5 +1,4 @@
 using System;
-using Bentley.Deliverables.OperationService.Sdk.Model;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {

@@ -57,7 +57,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			BTSTypes.OutgoingPackageItemAttribute[] itemAttributes)
 		{
 			var attTemplates = attributeTemplates
-				.Select(at => new BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo
+				.Select(at => new BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo
 				{
 					SequenceNumber = at.SequenceNumber,
 					Id = at.Id,
@@ -65,7 +65,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 				});
 
 			var attributes = itemAttributes
-				.Select(a => new BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo
+				.Select(a => new BTSTypes.Operation.GetDraft.ItemAttributeInfo
 				{
 					PackageItemAttributeTemplateId = a.PackageItemAttributeTemplate == null
 						? Guid.Empty
@@ -78,8 +78,8 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 		}
 
 		internal static PWTrDocumentAttribute[] CollectItemAttributes(
-			IEnumerable<BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo> attributeTemplates,
-			IEnumerable<BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo> itemAttributes)
+			IEnumerable<BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo> attributeTemplates,
+			IEnumerable<BTSTypes.Operation.GetDraft.ItemAttributeInfo> itemAttributes)
 		{
 			var seeker = AttributeValueSeeker
 				.Create(itemAttributes);
@@ -98,7 +98,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			m_attributes = attributes?.ToArray();
 		}
 
-		internal static AttributeValueSeeker Create(IEnumerable<BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo> itemAttributes)
+		internal static AttributeValueSeeker Create(IEnumerable<BTSTypes.Operation.GetDraft.ItemAttributeInfo> itemAttributes)
 		{
 			return new AttributeValueSeeker(
 				itemAttributes == null
@@ -114,7 +114,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 					: itemAttributes.Select(SeekerItemAttributeInfo.Convert));
 		}
 
-		internal PWTrDocumentAttribute CreateDocumentAttribute(BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo info)
+		internal PWTrDocumentAttribute CreateDocumentAttribute(BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo info)
 		{
 			return this.CreateDocumentAttribute(SeekerPackageItemAttributeTemplateInfo.Convert(info));
 		}

@@ -1,10 +1,11 @@
+using OutgoingRecipientInfo = BTSTypes.Operation.GetDraft.OutgoingRecipientInfo;
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {
 	using BRIRIBEX.Model.Enum;
 	using BTSTypes;
 	using BTSTypes.Operation.GetIncomingPackage;
 	using BTSTypes.Operation.GetOutgoingPackage;
-	using BTSTypes.Operations;
+	using static BTSTypes.Operations;
 	using Deliverables.Gateway.Helpers;
 	using Deliverables.Gateway.Properties;
 	using System;
@@ -346,7 +347,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 		/// Initializes a new instance of the <see cref="PWTrExternalPerson"/> class.
 		/// </summary>
 		/// <param name="personInfo">Person details from DB</param>
-		public PWTrExternalPerson(BTSTypes.Operation.GetOutgoingPackage.PersonInfo personInfo)
+		public PWTrExternalPerson(BTSTypes.Operation.GetDraft.PersonInfo personInfo)
 			: this(
 				personInfo.PersonEmail,
 				personInfo.PersonName,
@@ -439,7 +440,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			return new PWTrExternalPerson(recipient, hasAccess);
 		}
 
-		internal static PWTrExternalPerson Create(BTSTypes.Operation.GetOutgoingPackage.PersonInfo personInfo)
+		internal static PWTrExternalPerson Create(BTSTypes.Operation.GetDraft.PersonInfo personInfo)
 		{
 			if (personInfo == null)
 			{

@@ -24,5 +24,21 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 		/// Gets or sets Name of the folder
 		/// </summary>
 		public string Name;
+
+		public PWTrFolder()
+		{
+		}
+
+		/// <summary>
+		/// A folder of an earlier version of the package; getFolderId(folderId, packageId) gives the integer ids
+		/// of the folders gathered (a folder under the package's root has no parent among them: -1)
+		/// </summary>
+		public PWTrFolder(BTSTypes.OutgoingPackageFolder folder, System.Func<System.Guid, System.Guid, int> getFolderId)
+		{
+			Uri = folder.Id.ToString();
+			Name = folder.Name;
+			Id = getFolderId(folder.Id, folder.Package.Id);
+			ParentId = folder.ParentFolder?.ParentFolder != null ? getFolderId(folder.ParentFolder.Id, folder.Package.Id) : -1;
+		}
 	}
 }

@@ -1,3 +1,4 @@
+using OutgoingRecipientInfo = BTSTypes.Operation.GetDraft.OutgoingRecipientInfo;
 namespace Bentley.Deliverables.Gateway.TransmittalTypes
 {
 	using BTSTypes;

@@ -65,11 +65,11 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
 
             return mFolderGuidToId;
         }
-        protected static IEnumerable<PWRelatedVersion> ConvertRelatedVersionInfo(ICollection<BTSTypes.Operation.GetOutgoingPackage.RelatedVersionedPackageInfo> relatedVersionedPackages)
+        protected static IEnumerable<PWRelatedVersion> ConvertRelatedVersionInfo(ICollection<BTSTypes.Operation.GetDraft.RelatedVersionedPackageInfo> relatedVersionedPackages)
             => relatedVersionedPackages.Select(v => new PWRelatedVersion(v)).OrderByDescending(v => v.PackageVersion);
         protected static IEnumerable<PWRelatedVersion> ConvertRelatedVersionInfo(ICollection<BTSTypes.Operation.GetIncomingPackage.RelatedVersionedPackageInfo> relatedVersionedPackages) 
             => relatedVersionedPackages.Select(v => new PWRelatedVersion(v)).OrderByDescending(v => v.PackageVersion);
-        protected static BTSTypes.File FileFromFileInfo(BTSTypes.Operation.GetOutgoingPackage.FileInfo file) {
+        protected static BTSTypes.File FileFromFileInfo(BTSTypes.Operation.GetDraft.FileInfo file) {
             return file == null
                 ? null
                 : new BTSTypes.File {

@@ -51,7 +51,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
                 };
         }
         public static PWTransmittalViewData CollectViewDataColumns(
-                IEnumerable<BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo> attributeTemplates) {
+                IEnumerable<BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo> attributeTemplates) {
             return new PWTransmittalViewData {
                     Columns = attributeTemplates
                         .Select(TransmittalPWAttribute.CreateAttribute)
@@ -89,5 +89,24 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
         public ChangedDocumentState ChangedState;
 
         public int PwSequenceNo = -1;
+
+        public PWTrDocument()
+        {
+        }
+
+        // A document of an earlier version of the package (documents gathered from related versions).
+        public PWTrDocument(OutgoingPackageItem item)
+        {
+            Id = item.Id;
+            PwItemId = Helpers.PWHelper.GetPWDocId(item.ExternalId, item.File?.Bindings);
+            PwSequenceNo = Helpers.PWHelper.GetPWDocSequence(item.File?.Bindings);
+            Name = item.Name;
+            FileId = item.File?.Id ?? System.Guid.Empty;
+            FileName = item.File?.Name;
+            FileUri = item.File?.Url;
+            FileSize = item.File?.Size ?? 0;
+            DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Document : PWTrDocType.Form;
+            ChangedState = ChangedDocumentState.Unknown;
+        }
     }
 }

@@ -10,7 +10,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
 		internal abstract bool IsDefinedBy(SeekerPackageItemAttributeTemplateInfo info);
 
-		internal static SeekerItemAttributeInfo Convert(BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo info)
+		internal static SeekerItemAttributeInfo Convert(BTSTypes.Operation.GetDraft.ItemAttributeInfo info)
 		{
 			return new OutgoingItemAttributeInfo(info);
 		}
@@ -43,9 +43,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
 		private class OutgoingItemAttributeInfo : SeekerItemAttributeInfo
 		{
-			private readonly BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo m_info;
+			private readonly BTSTypes.Operation.GetDraft.ItemAttributeInfo m_info;
 
-			public OutgoingItemAttributeInfo(BTSTypes.Operation.GetOutgoingPackage.ItemAttributeInfo info)
+			public OutgoingItemAttributeInfo(BTSTypes.Operation.GetDraft.ItemAttributeInfo info)
 			{
 				m_info = info;
 			}

@@ -10,7 +10,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
 		internal abstract int GetSequenceNumber();
 
-		internal static SeekerPackageItemAttributeTemplateInfo Convert(BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo info)
+		internal static SeekerPackageItemAttributeTemplateInfo Convert(BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo info)
 		{
 			return new OutgoingItemAttributeTemplateInfo(info);
 		}
@@ -22,9 +22,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
 		private class OutgoingItemAttributeTemplateInfo : SeekerPackageItemAttributeTemplateInfo
 		{
-			private readonly BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo m_info;
+			private readonly BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo m_info;
 
-			public OutgoingItemAttributeTemplateInfo(BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo info)
+			public OutgoingItemAttributeTemplateInfo(BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo info)
 			{
 				m_info = info;
 			}

@@ -42,7 +42,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 existingAttribute.PredefinedValues, FileSystemAttributeType.None, existingAttribute.SequenceNumber);
         }
 
-        public static TransmittalPWAttribute CreateAttribute(BTSTypes.Operation.GetOutgoingPackage.PackageItemAttributeTemplateInfo existingAttribute)
+        public static TransmittalPWAttribute CreateAttribute(BTSTypes.Operation.GetDraft.PackageItemAttributeTemplateInfo existingAttribute)
         {
             var attrs = existingAttribute.Attributes.Select(a => new BTSTypes.Attribute()
             {

@@ -7,7 +7,7 @@ using BTSTypes.Operation.GetIncomingPackage;
 using BTSTypes.Operation.GetOutgoingPackage;
 
 using IncomingRecipientInfo = BTSTypes.Operation.GetIncomingPackage.IncomingRecipientInfo;
-using OutgoingRecipientInfo = BTSTypes.Operation.GetOutgoingPackage.OutgoingRecipientInfo;
+using OutgoingRecipientInfo = BTSTypes.Operation.GetDraft.OutgoingRecipientInfo;
 using PackageItemAttributeTemplateInfo = BTSTypes.Operation.GetIncomingPackage.PackageItemAttributeTemplateInfo;
 using Operation_Attribute = BTSTypes.Operation.GetIncomingPackage.Attribute;
 using OutgoingPackageInfo = BTSTypes.Operation.GetOutgoingPackage.OutgoingPackageInfo;

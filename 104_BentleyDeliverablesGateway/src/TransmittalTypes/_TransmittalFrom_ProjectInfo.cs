@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using BTSTypes;
-using BTSTypes.Module.Configuration.GetEBStorageSettings;
 using BRIRIBEX.Model.Enum;
 
 namespace Bentley.Deliverables.Gateway.TransmittalTypes

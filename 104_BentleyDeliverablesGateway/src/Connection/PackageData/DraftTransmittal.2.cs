@@ -5,7 +5,7 @@ using BRIRIBEX.Model.Enum;
 
 namespace Bentley.Deliverables.Gateway.Connection.PackageData
 {
-    public static class DraftTransmittal
+    public static partial class DraftTransmittal
     {
         private static IEnumerable<OutgoingPackageRecipient> GetDraftPackageRecipients(
             Repository repo,

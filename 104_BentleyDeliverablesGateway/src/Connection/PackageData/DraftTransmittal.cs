@@ -2,8 +2,6 @@ using Newtonsoft.Json;
 using System.Linq;
 using System.Threading.Tasks;
 using WSGSharp;
-using BTSTypes = BRIRIBEX.Model.V1;
-using POM = ProjectWise.Pom;
 
 namespace Bentley.Deliverables.Gateway.Connection.PackageData
 {
@@ -52,6 +50,11 @@ namespace Bentley.Deliverables.Gateway.Connection.PackageData
             draftPackage.PackageRecipients = packageRecipients.ToArray();
 
             return draftPackage;
+        }
+
+        private static ISingleItemRequestMessage<BTSTypes.OutgoingPackage> GetDraftPackageRequest(BTSTypes.Repository repo, PackageId id)
+        {
+            return repo.OutgoingPackages.GetRequest(id.BentleyConnectKey, id.Id);
         }
 
         private static ISingleItemRequestMessage<BTSTypes.OutgoingPackage> GetDraftPackageRelatedUserDataRequest(BTSTypes.Repository repo, PackageId id)

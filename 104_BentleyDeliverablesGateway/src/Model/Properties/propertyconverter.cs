@@ -1,4 +1,3 @@
-using Bentley.Deliverables.Gateway.Model.Tasks;
 using BRIRIBEX.Model.Enum;
 using Newtonsoft.Json;
 using System;

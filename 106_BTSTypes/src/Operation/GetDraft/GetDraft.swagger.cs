@@ -296,6 +296,20 @@ namespace BTSTypes.Operation.GetDraft
         public ResponseTypeInfo ResponseType { get; set; }
 
         public System.Guid RecipientId { get; set; }
+
+        // Read by 104 (Bentley.Deliverables.Gateway) for the responses to a draft's items.
+        public string Comment { get; set; }
+
+        public System.DateTime? CommitedDate { get; set; }
+
+        public ICollection<ResponseFileInfo> Files { get; set; }
+    }
+
+    public sealed class ResponseFileInfo
+    {
+        public System.Guid Id { get; set; }
+
+        public FileInfo File { get; set; }
     }
 
     public sealed class ResponseTypeInfo
@@ -303,6 +317,8 @@ namespace BTSTypes.Operation.GetDraft
         public System.Guid Id { get; set; }
 
         public string Name { get; set; }
+
+        public int SequenceNumber { get; set; }
 
         public BRIRIBEX.Model.Enum.ResponseType Type { get; set; }
     }

@@ -10,6 +10,7 @@ namespace BTSTypes.Operation.GetDraft
         public String Code { get; set; }
         public int PackageVersion { get; set; }
         public DateTime? IssuedDate { get; set; }
+        public BRIRIBEX.Model.Enum.IssueStatus IssueStatus { get; set; }
         public String VersionCode { get; set; }
         public ICollection<ItemInfo> Items { get; set; } = new List<ItemInfo>();
     }

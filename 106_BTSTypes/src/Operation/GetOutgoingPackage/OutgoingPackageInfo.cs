@@ -18,6 +18,8 @@ namespace BTSTypes.Operation.GetOutgoingPackage
         public string ClassificationLabel { get; set; }
         public IssueStatus IssueStatus { get; set; }
         public string PurposeName { get; set; }
+        public bool IsAcknowledgeRequired { get; set; }
+        public bool IsResponseRequired { get; set; }
         public bool IsConfidential { get; set; }
         public DistributionMatrixRow DxMatrixRow { get; set; }
         public Guid? CoverLetterTemplateId { get; set; }
