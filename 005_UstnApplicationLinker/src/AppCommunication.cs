@@ -28,6 +28,7 @@ namespace UstnApplicationLinker
     [Serializable]
     public class Parameters
     {
+        public string ShortText;
         public string DisplayText;
         public Parameter[] Params;
 

@@ -66,6 +66,7 @@ namespace DmWpfControls
             DependencyView = 0, // Dependency View and Attachments View
             DesignMap = 1,  // the Design Map
             DesignNavigator = 2,// the design navigator
+            ReportCenter = 3,   // the add-ins' navigator (105)
         }
 
         /// <summary>

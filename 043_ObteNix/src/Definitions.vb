@@ -119,6 +119,9 @@ Public Enum EnumSelectMode
     SelectZoomIn
     SelectZoomOut
     SelectZoomWindow
+    ' The names the DMS client's designer pane (082) uses.
+    SelectNodes = SelectNormal
+    SelectWindow = SelectZoomWindow
 End Enum
 Friend Enum EnumMenuItemObject
     Blank
@@ -145,4 +148,10 @@ Public Enum EnumGraphMode
     ' The ordinary design view (GraphMode 0), under the names some callers use.
     DefaultView = DesignMode
     Normal = DesignMode
+    ' The names the DMS client's designer pane (082) uses.
+    Edit = DesignMode
+    EditInView = DesignMode
+    Viewer = ViewOnlyMode
+    ' The requirement navigator of the add-ins (105) edits as the design view does.
+    Require = DesignMode
 End Enum

@@ -187,7 +187,7 @@ Public MustInherit Class ConnectBase
     ''' These ids must match the ribbon XML resource. Does nothing until Office has passed in the
     ''' ribbon.
     ''' </summary>
-    Public Sub InvalidateRibbonCtls()
+    Public Sub InvalidateRibbonCtls() Implements PWOfficeAddIn.CustomEventsProcessorInt.InvalidateRibbonCtls
         If m_ribbon Is Nothing Then Exit Sub
         m_ribbon.InvalidateControl("ObbeRix_commit")
         m_ribbon.InvalidateControl("ObbeRix_container_folder")

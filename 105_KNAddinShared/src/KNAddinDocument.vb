@@ -311,7 +311,7 @@ LoadTypes:
                     ReDim m_canUseNodeTypes(types.Count - 1)
                     For index As Integer = 0 To types.Count - 1
                         Dim nType As DranoTo.KNNodeType = CType(types(index), DranoTo.KNNodeType)
-                        m_canUseNodeTypes(index) = nType.DisplayName()
+                        m_canUseNodeTypes(index) = nType.DisplayName
                     Next
                 End If
             End If

@@ -66,6 +66,11 @@
         Vertical = Down
         Vertical_Inversed = Up
         Bottom = Down
+        ' Names the add-in's navigator (105) uses: the root at the left, right, top or bottom.
+        TOP_LEFT = Left
+        TOP_RIGHT = Right
+        LEFT_LEFT = Up
+        LEFT_RIGHT = Down
     End Enum
 
     Public Property Orientation() As enumOrientation

@@ -6,6 +6,10 @@ Imports System.Runtime.InteropServices
 Imports System.Linq
 
 <System.CLSCompliant(True)> Public Class KNDesignMapFilter
+    ''' <summary>Filter directions as KNCustomziedFilter.SetDirection takes them (2: closure, to and from the root).</summary>
+    Public Enum enumFDirection
+        TO_AND_FROM_ROOT2 = 2
+    End Enum
     Private m_mapIDs As ArrayList
     Public Depth As Integer
 

@@ -47,6 +47,9 @@ namespace Autodesk.Revit.ApplicationServices
 
         public event EventHandler<DocumentOpeningEventArgs> DocumentOpening;
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
+        public event EventHandler<DocumentCreatingEventArgs> DocumentCreating;
+        public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
+        public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
         public event EventHandler<DocumentClosedEventArgs> DocumentClosed;
         public event EventHandler<DocumentSavingEventArgs> DocumentSaving;
@@ -68,6 +71,8 @@ namespace Autodesk.Revit.ApplicationServices
 
         /// <summary>The host's part: raise an event to the add-ins.</summary>
         public void RaiseDocumentOpened(Document document) => DocumentOpened?.Invoke(this, new DocumentOpenedEventArgs { Document = document });
+        public void RaiseDocumentCreated(Document document) => DocumentCreated?.Invoke(this, new DocumentCreatedEventArgs { Document = document });
+        public void RaiseApplicationInitialized() => ApplicationInitialized?.Invoke(this, new ApplicationInitializedEventArgs());
         public void RaiseDocumentOpening(string path) => DocumentOpening?.Invoke(this, new DocumentOpeningEventArgs { PathName = path });
         public void RaiseDocumentClosing(Document document) => DocumentClosing?.Invoke(this, new DocumentClosingEventArgs { Document = document });
         public void RaiseDocumentClosed(int documentId) => DocumentClosed?.Invoke(this, new DocumentClosedEventArgs { DocumentId = documentId });

@@ -18,6 +18,7 @@ namespace Autodesk.Revit.DB
     public enum ACADVersion { Default, R2000, R2004, R2007, R2010, R2013, R2018 }
     public enum IFCImportAction { Open, Link }
     public enum IFCImportIntent { Parametric, Reference }
+    public enum PathType { Absolute, Relative, Server }
 
     public class Categories : IEnumerable
     {

@@ -92,7 +92,14 @@ namespace Autodesk.Revit.DB.Events
         public string PathName { get; set; }
         public DocumentType DocumentType { get; set; }
     }
+    public class ApplicationInitializedEventArgs : RevitAPIEventArgs { }
     public class DocumentOpenedEventArgs : RevitAPIPostDocEventArgs { }
+    public class DocumentCreatingEventArgs : RevitAPIPreEventArgs
+    {
+        public DocumentType DocumentType { get; set; }
+        public string Template { get; set; }
+    }
+    public class DocumentCreatedEventArgs : RevitAPIPostDocEventArgs { }
     public class DocumentClosingEventArgs : RevitAPIPreDocEventArgs
     {
         public int DocumentId { get; set; }

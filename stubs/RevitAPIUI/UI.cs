@@ -74,12 +74,6 @@ namespace Autodesk.Revit.UI
         public event EventHandler<ApplicationClosingEventArgs> ApplicationClosing;
         public event EventHandler<ViewActivatingEventArgs> ViewActivating;
         public event EventHandler<ViewActivatedEventArgs> ViewActivated;
-        public event EventHandler<Autodesk.Revit.DB.Events.ApplicationInitializedEventArgs> ApplicationInitialized
-        {
-            add => ControlledApplication_ApplicationInitialized += value;
-            remove => ControlledApplication_ApplicationInitialized -= value;
-        }
-        internal EventHandler<Autodesk.Revit.DB.Events.ApplicationInitializedEventArgs> ControlledApplication_ApplicationInitialized;
 
         /// <summary>The host's part: one idle moment of the session.</summary>
         public void RaiseIdling() => Idling?.Invoke(UIApplication, new IdlingEventArgs());
@@ -87,8 +81,6 @@ namespace Autodesk.Revit.UI
         public void RaiseApplicationClosing() => ApplicationClosing?.Invoke(this, new ApplicationClosingEventArgs());
         public void RaiseViewActivated(Document document, View previous, View current) =>
             ViewActivated?.Invoke(UIApplication, new ViewActivatedEventArgs { Document = document, PreviousActiveView = previous, CurrentActiveView = current });
-        public void RaiseApplicationInitialized() =>
-            ControlledApplication_ApplicationInitialized?.Invoke(ControlledApplication, new Autodesk.Revit.DB.Events.ApplicationInitializedEventArgs());
     }
 
     public class Rectangle
@@ -286,11 +278,6 @@ namespace Autodesk.Revit.UI.Selection
         public ICollection<ElementId> GetElementIds() => new List<ElementId>(ids);
         public void SetElementIds(ICollection<ElementId> elementIds) { ids = new List<ElementId>(elementIds); }
     }
-}
-
-namespace Autodesk.Revit.DB.Events
-{
-    public class ApplicationInitializedEventArgs : RevitAPIEventArgs { }
 }
 
 namespace Autodesk.Revit.UI.Events

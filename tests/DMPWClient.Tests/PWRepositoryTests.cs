@@ -87,10 +87,15 @@ namespace DMPWClient.Tests
             Assert.Equal(0, repository.GetLatestVersion(doc, true));
             string local = repository.GetDocumentLocalPath(doc);
 
-            DranoTo.KNDocument found = repository.FindLocalDocument(Path.GetDirectoryName(local), Path.GetFileName(local));
+            string folder = Path.GetDirectoryName(local), name = Path.GetFileName(local);
+            DranoTo.KNDocument found = repository.FindLocalDocument2(folder, name, false);
             Assert.NotNull(found);
             Assert.Equal(doc.ID, found.ID);
-            Assert.Null(repository.FindLocalDocument2(Path.GetDirectoryName(local), Path.GetFileName(local), true));
+
+            // for writing, only the copy of a document checked out to the user counts
+            Assert.Null(repository.FindLocalDocument(folder, name));
+            Assert.Equal(0, repository.CheckOut(doc));
+            Assert.Equal(doc.ID, repository.FindLocalDocument(folder, name).ID);
         }
     }
 }

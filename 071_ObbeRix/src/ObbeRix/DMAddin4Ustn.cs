@@ -7,11 +7,9 @@ using System.Windows.Forms;
 using Bentley.Interop.MicroStationDGN;
 using Bentley.MicroStation;
 using Bentley.MicroStation.InteropServices;
-using Bentley.MicroStation.Extensions;
 
 using WelriLia;
 using DranoTo;
-using DMClientInterface;
 using KNAddinShared;
 
 using UstnApplicationLinker;
@@ -375,7 +373,7 @@ public partial class UstnProvider: IAppCommunication
 			Bentley.Interop.MicroStationDGN.Element foundElement = null;
 			string modelname = null, elID = null, nodeName = null;
 
-			UstnLinker.SplitReferenceIntoParts(in_reference, ref modelname, ref elID, ref nodeName);
+			UstnLinker.SplitReferenceIntoParts(in_reference, out modelname, out elID, out nodeName);
 
 			try
 			{
@@ -432,7 +430,7 @@ public partial class UstnProvider: IAppCommunication
 			Bentley.Interop.MicroStationDGN.Element foundElement = null;
 			string modelname = null, elID = null, nodeName = null;
 
-			UstnLinker.SplitReferenceIntoParts(in_reference, ref modelname, ref elID, ref nodeName);
+			UstnLinker.SplitReferenceIntoParts(in_reference, out modelname, out elID, out nodeName);
 
 			try
 			{

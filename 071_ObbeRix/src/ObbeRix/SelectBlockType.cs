@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Windows.Forms;
 using System.Data.OleDb;
 
-using DMClientInterface;
 using DranoTo;
 using WelriLia;
 using KNAddinShared;

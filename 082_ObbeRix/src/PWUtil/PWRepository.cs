@@ -1,11 +1,7 @@
-using Bentley.ProjectWise.AAApi;
-using Bentley.ProjectWise.AAApi.Utils;
-using KNLibShareCS;
 using DranoTo;
 using System.Collections;
 using System;
 using System.Collections.Generic;
-using StructOperation;
 using System.DirectoryServices.ActiveDirectory;
 
 namespace PWUtil
