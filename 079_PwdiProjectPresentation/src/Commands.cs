@@ -42,7 +42,8 @@ namespace PwdiProjectPresentation
 		AssingnConnectedProject,
         Unlock,
         SetAsActiveVersion,
-        ManageLinksVersions
+        ManageLinksVersions,
+        ReloadAttachmentId = Reload, ReloadAllAttachmentId = ReloadAll, OpenGHA = CreateLocalCopy
     }
 
     public interface ICommandObserver

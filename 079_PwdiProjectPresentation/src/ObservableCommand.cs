@@ -48,6 +48,8 @@ namespace PwdiProjectPresentation
             this.CommandId = cmdId;
 		}
 
+		protected ObservableCommand(object parameter = null, CommandId cmdId = CommandId.Unknown) : this(null, null, parameter, cmdId) { }
+
 		/// <summary>
 		/// Execute command
 		/// </summary>

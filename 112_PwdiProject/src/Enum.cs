@@ -8,7 +8,8 @@ namespace PwdiProject
         PW = DocumentToEnvironment,
         ProjectToDocumentMapping = ProjectToDocument,
         RevitFile = ProjectToDocument,
-        Submittal = ProjectToDocument
+        Submittal = ProjectToDocument,
+        DocToEnv = DocumentToEnvironment, Environment = DocumentToEnvironment, EnvToProject = ProjectToDocument, Project = ProjectToDocument
     }
 
     public enum RepositoryType
@@ -38,7 +39,8 @@ namespace PwdiProject
         RealSite = PW,
         A360Dms = A360,
         ProjectShareWsg = ProjectShare,
-        ProjectShareCloud = ProjectShare
+        ProjectShareCloud = ProjectShare,
+        FileBased = Local, UserLocal = Local, LocalCache = Local, Standard = Local, DMS = PW, Dgn = PW, Cws = PW, PwUrl = PW, SSCWIP = PW, Cloud = A360, CloudDocument = A360, PROJECTWISE_CLOUD = ProjectShare, ProjectExchange = ProjectShare, SwUrl = ProjectShare
     }
 
     public enum Suitability
@@ -220,6 +222,7 @@ namespace PwdiProject
         FamilyPublish = FamilyPublishFolder,
         eFamilyPublish = FamilyPublishFolder,
         ByShotGridFolder = FamilyPublishFolder,
-        eFamilySource = FamilySourceFolder
+        eFamilySource = FamilySourceFolder,
+        Default = Undefined, DataCardFolder = Undefined, Spatial = Undefined, Cw = WorkingFolder, WORKING = WorkingFolder, Local = WorkingFolder, Document = WorkingFolder, Project = WorkingFolder, Models = WorkingFolder, MasterModels = WorkingFolder, ModelSource = WorkingFolder, Drawings = PublishFolder, Output = PublishFolder, Publications = PublishFolder, Renderings = PublishFolder, STANDARD = StandardsFolder, Attachments = ExternalContent, Families = FamilyPublishFolder
     }
 }

@@ -1,10 +1,12 @@
-// Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.ApplicationServices): the session's open documents and
-// the application events, raised by the host's stand-in (examples/RevitHost) through the Raise* members.
+// Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.ApplicationServices and .Creation): the session's open
+// documents, opening files, shared parameter files and the application events (raised by the host).
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
+
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("RevitAPIUI")]
 
 namespace Autodesk.Revit.DB
 {
@@ -14,42 +16,31 @@ namespace Autodesk.Revit.DB
         public void Insert(Document document) { if (!items.Contains(document)) items.Add(document); }
         internal void Remove(Document document) { items.Remove(document); }
         public int Size => items.Count;
-        public bool IsEmpty => items.Count == 0;
         public IEnumerator GetEnumerator() => new List<Document>(items).GetEnumerator();
-        public DocumentSetIterator ForwardIterator() => new DocumentSetIterator(items);
     }
 
-    public class DocumentSetIterator
+    public enum DetachFromCentralOption { DoNotDetach, DetachAndPreserveWorksets, DetachAndDiscardWorksets, ClearTransmittedSaveAsNewCentral }
+
+    public class OpenOptions
     {
-        readonly List<Document> items;
-        int index = -1;
-        internal DocumentSetIterator(List<Document> items) { this.items = new List<Document>(items); }
-        public bool MoveNext() => ++index < items.Count;
-        public object Current => items[index];
-        public void Reset() { index = -1; }
+        public DetachFromCentralOption DetachFromCentralOption { get; set; }
     }
 }
 
 namespace Autodesk.Revit.ApplicationServices
 {
-    public enum ProductType { Unknown, Revit, MEP, Structure, Architecture, LT }
-
+    /// <summary>The session as add-ins see it at start: the application in its private field (which add-ins read)
+    /// and the document events.</summary>
     public class ControlledApplication
     {
-        public string VersionNumber { get; set; } = "2020";
-        public string VersionName { get; set; } = "2020";
-        public string VersionBuild { get; set; } = "20200101_0000(x64)";
-        public string SubVersionNumber { get; set; } = "2020";
-        public ProductType Product { get; set; } = ProductType.Revit;
-        public string Language { get; set; } = "English_USA";
-        public string SharedParametersFilename { get; set; } = "";
-        public string CurrentUsersDataFolderPath { get; set; } = System.IO.Path.GetTempPath();
+        private readonly Application m_application;
+        internal ControlledApplication(Application application) { m_application = application; }
+
+        public string VersionNumber => m_application.VersionNumber;
+        public string VersionName => m_application.VersionName;
 
         public event EventHandler<DocumentOpeningEventArgs> DocumentOpening;
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
-        public event EventHandler<DocumentCreatingEventArgs> DocumentCreating;
-        public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
-        public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
         public event EventHandler<DocumentClosedEventArgs> DocumentClosed;
         public event EventHandler<DocumentSavingEventArgs> DocumentSaving;
@@ -69,38 +60,42 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<FileImportedEventArgs> FileImported;
         public event EventHandler<FamilyLoadedIntoDocumentEventArgs> FamilyLoadedIntoDocument;
 
-        /// <summary>The host's part: raise an event to the add-ins.</summary>
+        /// <summary>The host's part: a document of the session was opened.</summary>
         public void RaiseDocumentOpened(Document document) => DocumentOpened?.Invoke(this, new DocumentOpenedEventArgs { Document = document });
-        public void RaiseDocumentCreated(Document document) => DocumentCreated?.Invoke(this, new DocumentCreatedEventArgs { Document = document });
-        public void RaiseApplicationInitialized() => ApplicationInitialized?.Invoke(this, new ApplicationInitializedEventArgs());
-        public void RaiseDocumentOpening(string path) => DocumentOpening?.Invoke(this, new DocumentOpeningEventArgs { PathName = path });
-        public void RaiseDocumentClosing(Document document) => DocumentClosing?.Invoke(this, new DocumentClosingEventArgs { Document = document });
-        public void RaiseDocumentClosed(int documentId) => DocumentClosed?.Invoke(this, new DocumentClosedEventArgs { DocumentId = documentId });
-        public void RaiseDocumentSaving(Document document) => DocumentSaving?.Invoke(this, new DocumentSavingEventArgs { Document = document });
-        public void RaiseDocumentSaved(Document document) => DocumentSaved?.Invoke(this, new DocumentSavedEventArgs { Document = document });
-        public void RaiseDocumentSavingAs(Document document, string path) => DocumentSavingAs?.Invoke(this, new DocumentSavingAsEventArgs { Document = document, PathName = path });
-        public void RaiseDocumentSavedAs(Document document, string originalPath) => DocumentSavedAs?.Invoke(this, new DocumentSavedAsEventArgs { Document = document, OriginalPath = originalPath });
-        public void RaiseViewPrinted(Document document, View view) => ViewPrinted?.Invoke(this, new ViewPrintedEventArgs { Document = document, View = view });
-        public void RaiseFileExported(Document document, string path, string format) => FileExported?.Invoke(this, new FileExportedEventArgs { Document = document, Path = path, Format = format });
-        public void RaiseDocumentSynchronizingWithCentral(Document document) => DocumentSynchronizingWithCentral?.Invoke(this, new DocumentSynchronizingWithCentralEventArgs { Document = document });
-        public void RaiseDocumentSynchronizedWithCentral(Document document) => DocumentSynchronizedWithCentral?.Invoke(this, new DocumentSynchronizedWithCentralEventArgs { Document = document });
     }
 
-    public class Application : ControlledApplication
+    public class Application
     {
+        public Application() { Controlled = new ControlledApplication(this); }
+        internal ControlledApplication Controlled { get; }
+        public string VersionNumber { get; set; } = "2020";
+        public string VersionName { get; set; } = "Autodesk Revit 2020";
+        public string SharedParametersFilename { get; set; } = "";
         public DocumentSet Documents { get; } = new DocumentSet();
-        public string Username { get; set; } = Environment.UserName;
-        /// <summary>The user signed in to the host's cloud services (none unless the host's stand-in sets one).</summary>
+        /// <summary>The user signed in to the host's cloud services (none unless the host sets one).</summary>
         public string LoginUserId { get; set; } = "";
         public Autodesk.Revit.Creation.Application Create { get; } = new Autodesk.Revit.Creation.Application();
 
-        /// <summary>Opens the shared-parameter file named by SharedParametersFilename (kept in memory by name).</summary>
+        /// <summary>Opens an existing file as a document of the session (its content is not read here).</summary>
+        public Document OpenDocumentFile(string path)
+        {
+            if (!System.IO.File.Exists(path)) throw new Autodesk.Revit.Exceptions.FileNotFoundException(path);
+            var document = new Document { PathName = path, Title = System.IO.Path.GetFileNameWithoutExtension(path), Application = this,
+                IsFamilyDocument = string.Equals(System.IO.Path.GetExtension(path), ".rfa", StringComparison.OrdinalIgnoreCase) };
+            Documents.Insert(document);
+            Controlled.RaiseDocumentOpened(document);
+            return document;
+        }
+
+        public Document OpenDocumentFile(ModelPath path, OpenOptions options) => OpenDocumentFile(ModelPathUtils.ConvertModelPathToUserVisiblePath(path));
+
+        /// <summary>Opens the shared-parameter file named by SharedParametersFilename (its groups are kept in memory).</summary>
         public DefinitionFile OpenSharedParameterFile()
         {
             if (string.IsNullOrEmpty(SharedParametersFilename) || !System.IO.File.Exists(SharedParametersFilename)) return null;
             lock (sharedFiles)
                 return sharedFiles.TryGetValue(SharedParametersFilename, out var file) ? file
-                    : sharedFiles[SharedParametersFilename] = new DefinitionFile { Filename = SharedParametersFilename };
+                    : sharedFiles[SharedParametersFilename] = new DefinitionFile();
         }
         static readonly Dictionary<string, DefinitionFile> sharedFiles = new Dictionary<string, DefinitionFile>();
 
@@ -112,18 +107,6 @@ namespace Autodesk.Revit.ApplicationServices
             Documents.Insert(document);
             return document;
         }
-
-        public Document OpenDocumentFile(string path)
-        {
-            if (!System.IO.File.Exists(path)) throw new Autodesk.Revit.Exceptions.ArgumentException("The file does not exist: " + path);
-            var document = new Document { PathName = path, Title = System.IO.Path.GetFileNameWithoutExtension(path), Application = this,
-                IsFamilyDocument = string.Equals(System.IO.Path.GetExtension(path), ".rfa", StringComparison.OrdinalIgnoreCase) };
-            Documents.Insert(document);
-            RaiseDocumentOpened(document);
-            return document;
-        }
-
-        public Document OpenDocumentFile(ModelPath path, OpenOptions options) => OpenDocumentFile(ModelPathUtils.ConvertModelPathToUserVisiblePath(path));
     }
 }
 
@@ -133,28 +116,5 @@ namespace Autodesk.Revit.Creation
     {
         public CategorySet NewCategorySet() => new CategorySet();
         public InstanceBinding NewInstanceBinding(CategorySet categories) => new InstanceBinding(categories);
-    }
-}
-
-namespace Autodesk.Revit.DB
-{
-    public class OpenOptions
-    {
-        public bool Audit { get; set; }
-        public bool AllowOpeningLocalByWrongUser { get; set; }
-        public DetachFromCentralOption DetachFromCentralOption { get; set; }
-        WorksetConfiguration worksets;
-        public void SetOpenWorksetsConfiguration(WorksetConfiguration configuration) { worksets = configuration; }
-        public WorksetConfiguration GetOpenWorksetsConfiguration() => worksets;
-    }
-
-    public enum DetachFromCentralOption { DoNotDetach, DetachAndPreserveWorksets, DetachAndDiscardWorksets, ClearTransmittedSaveAsNewCentral }
-    public enum WorksetConfigurationOption { OpenAllWorksets, CloseAllWorksets, OpenLastViewed }
-
-    public class WorksetConfiguration
-    {
-        public WorksetConfiguration() { }
-        public WorksetConfiguration(WorksetConfigurationOption option) { Option = option; }
-        public WorksetConfigurationOption Option { get; }
     }
 }

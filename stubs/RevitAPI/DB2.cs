@@ -1,6 +1,6 @@
-// Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): links and external files, views and sheets,
-// export and import options, shared parameters, file information. Only the members that built code calls; the
-// host's own file formats are not read (a plain stand-in: exports and imports write or read nothing).
+// Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): links and external files, sheets and schedules,
+// export/import options, shared parameters and their bindings, file information. Only the members that built code
+// calls; the host's file formats are not read or written (exports write empty files).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -8,19 +8,18 @@ using System.Linq;
 
 namespace Autodesk.Revit.DB
 {
-    public enum BuiltInCategory { INVALID = -1, OST_ProjectInformation = -2003101, OST_Views = -2000279, OST_Sheets = -2003100 }
-    public enum BuiltInParameterGroup { INVALID = -1, PG_DATA = -5000100, PG_IDENTITY_DATA = -5000000 }
-    public enum ParameterType { Invalid, Text, Integer, Number, Length, YesNo, URL }
+    public enum BuiltInCategory { INVALID = -1, OST_ProjectInformation = -2003101 }
+    public enum BuiltInParameterGroup { INVALID = -1, PG_DATA = -5000100 }
+    public enum ParameterType { Invalid, Text }
     public enum ExternalFileReferenceType { CADLink, DWFMarkup, Decal, KeynoteTable, RevitLink, AssemblyCodeTable, PointCloud }
-    public enum LinkLoadResultType { LinkLoaded, LinkNotFound, LinkNotLoaded, LinkOpenedInUseByAnother, LinkNotOpenedWorksetNotFound, LinkNotLoadedNothingToLoad }
+    public enum LinkLoadResultType { LinkLoaded, LinkNotFound }
     public enum ImageFileType { BMP, JPEGLossless, JPEGMedium, JPEGSmallest, PNG, TARGA, TIFF }
     public enum ExportRange { VisibleRegionOfCurrentView, CurrentView, SetOfViews }
     public enum ACADVersion { Default, R2000, R2004, R2007, R2010, R2013, R2018 }
     public enum IFCImportAction { Open, Link }
     public enum IFCImportIntent { Parametric, Reference }
-    public enum PathType { Absolute, Relative, Server }
 
-    public class Categories : IEnumerable
+    public class Categories
     {
         readonly Dictionary<BuiltInCategory, Category> items = new Dictionary<BuiltInCategory, Category>();
         public Category get_Item(BuiltInCategory category)
@@ -29,7 +28,6 @@ namespace Autodesk.Revit.DB
                 items[category] = c = new Category { Name = category.ToString().Replace("OST_", ""), Id = new ElementId((int)category) };
             return c;
         }
-        public IEnumerator GetEnumerator() => items.Values.GetEnumerator();
     }
 
     public class Settings
@@ -40,23 +38,19 @@ namespace Autodesk.Revit.DB
     public class InternalDefinition : Definition
     {
         public bool Visible { get; set; } = true;
-        public BuiltInParameterGroup ParameterGroup { get; set; }
     }
 
     public class ExternalDefinition : Definition
     {
-        public Guid GUID { get; set; } = Guid.NewGuid();
         public bool UserModifiable { get; set; } = true;
     }
 
     public class ExternalDefinitionCreationOptions
     {
         public ExternalDefinitionCreationOptions(string name, ParameterType type) { Name = name; Type = type; }
-        public string Name { get; set; }
-        public ParameterType Type { get; set; }
+        public string Name { get; }
+        public ParameterType Type { get; }
         public bool UserModifiable { get; set; } = true;
-        public bool Visible { get; set; } = true;
-        public Guid GUID { get; set; } = Guid.NewGuid();
     }
 
     public class Definitions : IEnumerable<Definition>
@@ -64,11 +58,10 @@ namespace Autodesk.Revit.DB
         readonly List<Definition> items = new List<Definition>();
         public Definition Create(ExternalDefinitionCreationOptions options)
         {
-            var definition = new ExternalDefinition { Name = options.Name, GUID = options.GUID, UserModifiable = options.UserModifiable };
+            var definition = new ExternalDefinition { Name = options.Name, UserModifiable = options.UserModifiable };
             items.Add(definition);
             return definition;
         }
-        public Definition get_Item(string name) => items.FirstOrDefault(d => d.Name == name);
         public IEnumerator<Definition> GetEnumerator() => items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -80,7 +73,7 @@ namespace Autodesk.Revit.DB
         public Definitions Definitions { get; } = new Definitions();
     }
 
-    public class DefinitionGroups : IEnumerable<DefinitionGroup>
+    public class DefinitionGroups
     {
         readonly List<DefinitionGroup> items = new List<DefinitionGroup>();
         public DefinitionGroup Create(string name)
@@ -90,14 +83,10 @@ namespace Autodesk.Revit.DB
             items.Add(group);
             return group;
         }
-        public DefinitionGroup get_Item(string name) => items.FirstOrDefault(g => g.Name == name);
-        public IEnumerator<DefinitionGroup> GetEnumerator() => items.GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class DefinitionFile
     {
-        public string Filename { get; set; }
         public DefinitionGroups Groups { get; } = new DefinitionGroups();
     }
 
@@ -112,30 +101,27 @@ namespace Autodesk.Revit.DB
         public InstanceBinding(CategorySet categories) : base(categories) { }
     }
 
-    /// <summary>The document's shared-parameter bindings: each bound definition becomes a parameter of the
-    /// elements of its categories (here: the project information).</summary>
+    /// <summary>The document's shared-parameter bindings: a definition bound to the project information category
+    /// becomes a parameter of the document's project information.</summary>
     public class BindingMap
     {
         readonly Document document;
-        readonly Dictionary<string, ElementBinding> items = new Dictionary<string, ElementBinding>();
+        readonly HashSet<string> bound = new HashSet<string>();
         internal BindingMap(Document document) { this.document = document; }
         public bool Insert(Definition definition, ElementBinding binding, BuiltInParameterGroup group)
         {
-            if (items.ContainsKey(definition.Name)) return false;
-            items[definition.Name] = binding;
+            if (!bound.Add(definition.Name)) return false;
             foreach (Category category in binding.Categories)
                 if (category.Id.IntegerValue == (int)BuiltInCategory.OST_ProjectInformation)
-                    document.ProjectInformation.Parameters.Insert(new Parameter(definition.Name));
+                    document.ProjectInformation.Parameters.Insert(new Parameter(definition));
             return true;
         }
-        public bool Contains(Definition definition) => items.ContainsKey(definition.Name);
-        public int Size => items.Count;
     }
 
     public class BoundingBoxXYZ
     {
-        public XYZ Min { get; set; } = XYZ.Zero;
-        public XYZ Max { get; set; } = XYZ.Zero;
+        public XYZ Min { get; set; }
+        public XYZ Max { get; set; }
     }
 
     public class FilteredElementIterator : IEnumerator<Element>
@@ -151,7 +137,6 @@ namespace Autodesk.Revit.DB
 
     public class ViewSheet : View
     {
-        public ViewSheet() { ViewType = ViewType.DrawingSheet; }
         public string SheetNumber { get; set; } = "";
     }
 
@@ -163,33 +148,31 @@ namespace Autodesk.Revit.DB
     public class ViewScheduleExportOptions
     {
         public string FieldDelimiter { get; set; } = "\t";
-        public string TextQualifier { get; set; } = "\"";
-        public bool Title { get; set; } = true;
-        public bool HeadersFootersBlanks { get; set; } = true;
     }
 
     public class ViewSchedule : View
     {
-        public ViewSchedule() { ViewType = ViewType.Schedule; }
-        /// <summary>Writes the schedule's rows (none are kept here: its title line) as delimited text.</summary>
+        /// <summary>Writes the schedule as delimited text (its rows are not kept here: the title line).</summary>
         public void Export(string folder, string name, ViewScheduleExportOptions options) =>
-            System.IO.File.WriteAllText(System.IO.Path.Combine(folder, name), (options?.Title ?? true) ? Name + Environment.NewLine : "");
+            System.IO.File.WriteAllText(System.IO.Path.Combine(folder, name), Name + Environment.NewLine);
     }
 
     public class ExternalFileReference
     {
-        public ExternalFileReference(ExternalFileReferenceType type, ModelPath path) { ExternalFileReferenceType = type; path_ = path; }
-        readonly ModelPath path_;
+        public ExternalFileReference(ExternalFileReferenceType type, ModelPath path) { ExternalFileReferenceType = type; this.path = path; }
+        readonly ModelPath path;
         public ExternalFileReferenceType ExternalFileReferenceType { get; }
-        public ModelPath GetPath() => path_;
-        public ModelPath GetAbsolutePath() => path_;
+        public ModelPath GetAbsolutePath() => path;
     }
 
-    /// <summary>An element that stands for an external file (a link, an image, a point cloud).</summary>
+    /// <summary>An element type that stands for an external file (a link, an image, a point cloud).</summary>
     public class LinkElementType : ElementType
     {
+        /// <summary>The file (set by the host when it links it).</summary>
         public ExternalFileReference ExternalFile { get; set; }
-        public ModelPath GetPath() => ExternalFile?.GetPath();
+        public ModelPath GetPath() => ExternalFile?.GetAbsolutePath();
+        internal LinkLoadResult LoadExisting() =>
+            new LinkLoadResult { LoadResult = System.IO.File.Exists(ModelPathUtils.ConvertModelPathToUserVisiblePath(GetPath())) ? LinkLoadResultType.LinkLoaded : LinkLoadResultType.LinkNotFound };
     }
 
     public class LinkLoadResult
@@ -200,21 +183,10 @@ namespace Autodesk.Revit.DB
 
     public class RevitLinkType : LinkElementType
     {
-        public bool Loaded { get; private set; }
-        public LinkLoadResult Load()
-        {
-            var path = ModelPathUtils.ConvertModelPathToUserVisiblePath(GetPath());
-            Loaded = System.IO.File.Exists(path);
-            return new LinkLoadResult { LoadResult = Loaded ? LinkLoadResultType.LinkLoaded : LinkLoadResultType.LinkNotFound };
-        }
-        public LinkLoadResult Reload() => Load();
-        public LinkLoadResult LoadFrom(ModelPath path, WorksetConfiguration config)
-        {
-            ExternalFile = new ExternalFileReference(ExternalFileReferenceType.RevitLink, path);
-            return Load();
-        }
-        public void Unload(object saveCoordinates) { Loaded = false; }
-        /// <summary>Re-links the IFC file through its .rvt copy (the IFC content is not read here: the copy must exist).</summary>
+        public LinkLoadResult Load() => LoadExisting();
+        public LinkLoadResult Reload() => LoadExisting();
+
+        /// <summary>Re-links the IFC file through its .rvt copy (the IFC content is not read here).</summary>
         public bool UpdateFromIFC(Document document, string ifcFilePath, string revitLinkedFilePath, bool recreateLink)
         {
             if (!System.IO.File.Exists(ifcFilePath)) return false;
@@ -225,16 +197,7 @@ namespace Autodesk.Revit.DB
 
     public class CADLinkType : LinkElementType
     {
-        public LinkLoadResult Reload()
-        {
-            var path = ModelPathUtils.ConvertModelPathToUserVisiblePath(GetPath());
-            return new LinkLoadResult { LoadResult = System.IO.File.Exists(path) ? LinkLoadResultType.LinkLoaded : LinkLoadResultType.LinkNotFound };
-        }
-        public LinkLoadResult LoadFrom(string path)
-        {
-            ExternalFile = new ExternalFileReference(ExternalFileReferenceType.CADLink, ModelPathUtils.ConvertUserVisiblePathToModelPath(path));
-            return Reload();
-        }
+        public LinkLoadResult Reload() => LoadExisting();
     }
 
     public class PointCloudType : LinkElementType
@@ -244,17 +207,15 @@ namespace Autodesk.Revit.DB
     public class ImageTypeOptions
     {
         public ImageTypeOptions(string path) { Path = path; }
-        public string Path { get; set; }
+        public string Path { get; }
     }
 
     public class ImagePlacementOptions
     {
-        public XYZ Location { get; set; } = XYZ.Zero;
     }
 
     public class ImageType : LinkElementType
     {
-        public string Path => ModelPathUtils.ConvertModelPathToUserVisiblePath(GetPath());
         public static ImageType Create(Document document, ImageTypeOptions options)
         {
             if (!System.IO.File.Exists(options.Path)) throw new Autodesk.Revit.Exceptions.ArgumentException("The image does not exist: " + options.Path);
@@ -263,16 +224,19 @@ namespace Autodesk.Revit.DB
             document.Add(type);
             return type;
         }
-        public void Reload() { if (!System.IO.File.Exists(Path)) throw new Autodesk.Revit.Exceptions.FileNotFoundException(Path); }
-        public void ReloadFrom(string path) { ExternalFile = new ExternalFileReference(ExternalFileReferenceType.Decal, ModelPathUtils.ConvertUserVisiblePathToModelPath(path)); Reload(); }
+
+        public void Reload()
+        {
+            if (LoadExisting().LoadResult != LinkLoadResultType.LinkLoaded)
+                throw new Autodesk.Revit.Exceptions.FileNotFoundException(ModelPathUtils.ConvertModelPathToUserVisiblePath(GetPath()));
+        }
     }
 
     public class ImageInstance : Element
     {
-        public ElementId TypeIdOfImage { get; private set; }
         public static ImageInstance Create(Document document, View view, ElementId typeId, ImagePlacementOptions options)
         {
-            var instance = new ImageInstance { TypeIdOfImage = typeId, TypeId = typeId };
+            var instance = new ImageInstance { typeId = typeId };
             document.Add(instance);
             return instance;
         }
@@ -284,7 +248,6 @@ namespace Autodesk.Revit.DB
             document.Elements.OfType<LinkElementType>().Where(e => e.ExternalFile != null).Select(e => e.Id).ToList();
         public static ExternalFileReference GetExternalFileReference(Document document, ElementId id) =>
             (document.GetElement(id) as LinkElementType)?.ExternalFile;
-        public static bool IsExternalFileReference(Document document, ElementId id) => GetExternalFileReference(document, id) != null;
     }
 
     public class BaseExportOptions
@@ -294,7 +257,7 @@ namespace Autodesk.Revit.DB
 
     public class DWGExportOptions : BaseExportOptions
     {
-        public ACADVersion FileVersion { get; set; } = ACADVersion.Default;
+        public ACADVersion FileVersion { get; set; }
         public bool MergedViews { get; set; }
         public static DWGExportOptions GetPredefinedOptions(Document document, string setupName) =>
             document.ExportSetups.Contains(setupName) ? new DWGExportOptions() : null;
@@ -303,11 +266,9 @@ namespace Autodesk.Revit.DB
     public class ImageExportOptions
     {
         public string FilePath { get; set; }
-        public ImageFileType HLRandWFViewsFileType { get; set; } = ImageFileType.PNG;
-        public ImageFileType ShadowViewsFileType { get; set; } = ImageFileType.PNG;
+        public ImageFileType HLRandWFViewsFileType { get; set; }
         public ExportRange ExportRange { get; set; }
-        public int PixelSize { get; set; } = 512;
-        public double ZoomType { get; set; }
+        public int PixelSize { get; set; }
     }
 
     public class IFCImportOptions
@@ -323,16 +284,13 @@ namespace Autodesk.Revit.DB
     {
     }
 
-    /// <summary>The file information the host keeps in a project file (not read here: a file written by this
-    /// stand-in is a plain, not workshared project).</summary>
+    /// <summary>The file information the host keeps in a project file (not read here: a plain, not workshared
+    /// project).</summary>
     public class BasicFileInfo
     {
-        public bool IsWorkshared { get; private set; }
         public bool IsCentral { get; private set; }
         public bool IsLocal { get; private set; }
         public string CentralPath { get; private set; } = "";
-        public string Username { get; private set; } = "";
-        public string SavedInVersion { get; private set; } = "";
         public static BasicFileInfo Extract(string file)
         {
             if (!System.IO.File.Exists(file)) throw new Autodesk.Revit.Exceptions.FileNotFoundException(file);
@@ -342,6 +300,7 @@ namespace Autodesk.Revit.DB
 
     public static class TransmissionData
     {
+        /// <summary>No document here was made by the host's eTransmit.</summary>
         public static bool IsDocumentTransmitted(ModelPath path) => false;
     }
 }
@@ -350,22 +309,22 @@ namespace Autodesk.Revit.Exceptions
 {
     public class FileAccessException : ApplicationException
     {
-        public FileAccessException() { }
         public FileAccessException(string message) : base(message) { }
+    }
+    public class OperationCanceledException : ApplicationException
+    {
+        public OperationCanceledException(string message) : base(message) { }
     }
     public class FileNotFoundException : ApplicationException
     {
-        public FileNotFoundException() { }
         public FileNotFoundException(string message) : base(message) { }
     }
     public class ForbiddenForDynamicUpdateException : InvalidOperationException
     {
-        public ForbiddenForDynamicUpdateException() { }
         public ForbiddenForDynamicUpdateException(string message) : base(message) { }
     }
     public class CannotOpenBothCentralAndLocalException : InvalidOperationException
     {
-        public CannotOpenBothCentralAndLocalException() { }
         public CannotOpenBothCentralAndLocalException(string message) : base(message) { }
     }
 }

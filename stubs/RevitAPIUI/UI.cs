@@ -1,9 +1,8 @@
 // Stand-in for the CAD host's UI API (RevitAPIUI, Autodesk.Revit.UI): the application and document objects handed
-// to add-ins, commands, ribbon items (held in memory), dockable panes and task dialogs (answered by the host's
-// stand-in). Only the members that built code calls.
+// to add-ins, command interfaces, dockable panes and the UI events (raised by the host). Only the members that
+// built code calls.
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI.Events;
 
@@ -30,44 +29,28 @@ namespace Autodesk.Revit.UI
     public class ExternalCommandData
     {
         public UIApplication Application { get; set; }
-        public View View { get; set; }
-        public IDictionary<string, string> JournalData { get; set; } = new Dictionary<string, string>();
     }
 
+    /// <summary>What an add-in gets at start: the session (in its private field, which add-ins read), its panes and
+    /// the UI events.</summary>
     public class UIControlledApplication
     {
-        public UIControlledApplication(Autodesk.Revit.ApplicationServices.Application application) { ControlledApplication = application; }
-        public Autodesk.Revit.ApplicationServices.ControlledApplication ControlledApplication { get; }
-        internal UIApplication UIApplication { get; set; }
+        private readonly UIApplication m_uiapplication;
+
+        public UIControlledApplication(UIApplication application) { m_uiapplication = application; }
+
+        public Autodesk.Revit.ApplicationServices.ControlledApplication ControlledApplication => m_uiapplication.Application.Controlled;
         public IntPtr MainWindowHandle { get; set; }
-        public bool IsLateAddinLoading { get; set; }
-        public AddInId ActiveAddInId { get; set; } = new AddInId(Guid.Empty);
 
-        internal readonly List<string> tabs = new List<string>();
-        internal readonly List<RibbonPanel> panels = new List<RibbonPanel>();
-        internal readonly Dictionary<DockablePaneId, IDockablePaneProvider> panes = new Dictionary<DockablePaneId, IDockablePaneProvider>();
+        /// <summary>The panes the add-ins registered, with their titles.</summary>
+        public readonly Dictionary<DockablePaneId, string> Panes = new Dictionary<DockablePaneId, string>();
 
-        public void CreateRibbonTab(string tabName)
-        {
-            if (tabs.Contains(tabName)) throw new Autodesk.Revit.Exceptions.ArgumentException("Tab " + tabName + " already exists.");
-            tabs.Add(tabName);
-        }
-        public RibbonPanel CreateRibbonPanel(string panelName) => CreateRibbonPanel("Add-Ins", panelName);
-        public RibbonPanel CreateRibbonPanel(string tabName, string panelName)
-        {
-            var panel = new RibbonPanel(tabName, panelName);
-            panels.Add(panel);
-            return panel;
-        }
-        public List<RibbonPanel> GetRibbonPanels(string tabName) => panels.Where(p => p.TabName == tabName).ToList();
         public void RegisterDockablePane(DockablePaneId id, string title, IDockablePaneProvider provider)
         {
-            var data = new DockablePaneProviderData();
-            provider.SetupDockablePane(data);
-            panes[id] = provider;
-            titles[id] = title;
+            if (Panes.ContainsKey(id)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The pane is already registered.");
+            provider.SetupDockablePane(new DockablePaneProviderData());
+            Panes[id] = title;
         }
-        internal readonly Dictionary<DockablePaneId, string> titles = new Dictionary<DockablePaneId, string>();
 
         public event EventHandler<IdlingEventArgs> Idling;
         public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing;
@@ -76,11 +59,41 @@ namespace Autodesk.Revit.UI
         public event EventHandler<ViewActivatedEventArgs> ViewActivated;
 
         /// <summary>The host's part: one idle moment of the session.</summary>
-        public void RaiseIdling() => Idling?.Invoke(UIApplication, new IdlingEventArgs());
-        public void RaiseDialogBoxShowing(DialogBoxShowingEventArgs e) => DialogBoxShowing?.Invoke(UIApplication, e);
-        public void RaiseApplicationClosing() => ApplicationClosing?.Invoke(this, new ApplicationClosingEventArgs());
-        public void RaiseViewActivated(Document document, View previous, View current) =>
-            ViewActivated?.Invoke(UIApplication, new ViewActivatedEventArgs { Document = document, PreviousActiveView = previous, CurrentActiveView = current });
+        public void RaiseIdling() => Idling?.Invoke(m_uiapplication, new IdlingEventArgs());
+
+        /// <summary>The host's part: one of its dialogs is about to show; the add-ins may answer it.</summary>
+        public int RaiseDialogBoxShowing(DialogBoxShowingEventArgs e)
+        {
+            DialogBoxShowing?.Invoke(m_uiapplication, e);
+            return e.OverriddenResult;
+        }
+    }
+
+    public class UIApplication
+    {
+        public UIApplication(Autodesk.Revit.ApplicationServices.Application application) { Application = application; }
+        public Autodesk.Revit.ApplicationServices.Application Application { get; }
+        public UIDocument ActiveUIDocument { get; set; }
+        public Rectangle MainWindowExtents { get; set; } = new Rectangle(0, 0, 1280, 1024);
+        /// <summary>The external applications the host loaded.</summary>
+        public List<IExternalApplication> LoadedApplications { get; } = new List<IExternalApplication>();
+
+        public UIDocument OpenAndActivateDocument(string path)
+        {
+            ActiveUIDocument = new UIDocument(Application.OpenDocumentFile(path));
+            return ActiveUIDocument;
+        }
+
+        public UIDocument OpenAndActivateDocument(ModelPath path, OpenOptions options, bool detachAndPrompt) =>
+            OpenAndActivateDocument(ModelPathUtils.ConvertModelPathToUserVisiblePath(path));
+
+        readonly Dictionary<DockablePaneId, DockablePane> panes = new Dictionary<DockablePaneId, DockablePane>();
+        public DockablePane GetDockablePane(DockablePaneId id)
+        {
+            if (!panes.TryGetValue(id, out var pane))
+                panes[id] = pane = new DockablePane(id);
+            return pane;
+        }
     }
 
     public class Rectangle
@@ -93,71 +106,6 @@ namespace Autodesk.Revit.UI
         public override string ToString() => "(" + Left + ", " + Top + ", " + Right + ", " + Bottom + ")";
     }
 
-    public class AddInId
-    {
-        public AddInId(Guid guid) { Guid = guid; }
-        public Guid Guid { get; }
-        public Guid GetGUID() => Guid;
-    }
-
-    public class UIApplication
-    {
-        public UIApplication(Autodesk.Revit.ApplicationServices.Application application) { Application = application; }
-        public UIApplication(UIControlledApplication controlled)
-        {
-            Application = (Autodesk.Revit.ApplicationServices.Application)controlled.ControlledApplication;
-            Controlled = controlled;
-            controlled.UIApplication = this;
-        }
-        public Autodesk.Revit.ApplicationServices.Application Application { get; }
-        internal UIControlledApplication Controlled { get; }
-        public UIDocument ActiveUIDocument { get; set; }
-        public IntPtr MainWindowHandle { get; set; }
-        public Rectangle MainWindowExtents { get; set; } = new Rectangle(0, 0, 1280, 1024);
-        /// <summary>The external applications the host loaded (set by the host's stand-in).</summary>
-        public List<IExternalApplication> LoadedApplications { get; } = new List<IExternalApplication>();
-
-        public UIDocument OpenAndActivateDocument(string path)
-        {
-            var document = Application.OpenDocumentFile(path);
-            ActiveUIDocument = new UIDocument(document);
-            return ActiveUIDocument;
-        }
-        public UIDocument OpenAndActivateDocument(ModelPath path, OpenOptions options, bool detachAndPrompt) =>
-            OpenAndActivateDocument(ModelPathUtils.ConvertModelPathToUserVisiblePath(path));
-
-        /// <summary>Posted commands wait here until the host runs them.</summary>
-        public readonly Queue<RevitCommandId> PostedCommands = new Queue<RevitCommandId>();
-        public void PostCommand(RevitCommandId commandId) { PostedCommands.Enqueue(commandId); }
-        public bool CanPostCommand(RevitCommandId commandId) => commandId != null;
-
-        internal readonly Dictionary<RevitCommandId, AddInCommandBinding> bindings = new Dictionary<RevitCommandId, AddInCommandBinding>();
-        public AddInCommandBinding CreateAddInCommandBinding(RevitCommandId commandId)
-        {
-            if (bindings.ContainsKey(commandId)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The command is already bound.");
-            return bindings[commandId] = new AddInCommandBinding(commandId);
-        }
-        public void RemoveAddInCommandBinding(RevitCommandId commandId) { bindings.Remove(commandId); }
-
-        public DockablePane GetDockablePane(DockablePaneId id) => new DockablePane(id);
-
-        public event EventHandler<IdlingEventArgs> Idling
-        {
-            add { if (Controlled != null) Controlled.Idling += value; }
-            remove { if (Controlled != null) Controlled.Idling -= value; }
-        }
-        public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing
-        {
-            add { if (Controlled != null) Controlled.DialogBoxShowing += value; }
-            remove { if (Controlled != null) Controlled.DialogBoxShowing -= value; }
-        }
-        public event EventHandler<ViewActivatedEventArgs> ViewActivated
-        {
-            add { if (Controlled != null) Controlled.ViewActivated += value; }
-            remove { if (Controlled != null) Controlled.ViewActivated -= value; }
-        }
-    }
-
     public class UIDocument
     {
         public UIDocument(Document document) { Document = document; }
@@ -168,64 +116,34 @@ namespace Autodesk.Revit.UI
         public void RefreshActiveView() { }
         /// <summary>Shows the host's Save As dialog (none here: nothing is saved).</summary>
         public bool SaveAs() => false;
-        public void ShowElements(ICollection<ElementId> ids) { }
-        public void ShowElements(ElementId id) { }
     }
 
     public class UIView
     {
+        XYZ min = new XYZ(-50, -50, 0), max = new XYZ(50, 50, 0);
         internal UIView(View view) { ViewId = view.Id; }
         public ElementId ViewId { get; }
-        XYZ min = new XYZ(-50, -50, 0), max = new XYZ(50, 50, 0);
-        public void ZoomToFit() { }
         public IList<XYZ> GetZoomCorners() => new List<XYZ> { min, max };
         public void ZoomAndCenterRectangle(XYZ corner1, XYZ corner2) { min = corner1; max = corner2; }
     }
 
+    /// <summary>A host command: its name and the number the host's main window takes as WM_COMMAND (numbered here in
+    /// the order the commands are first looked up).</summary>
     public class RevitCommandId
     {
+        static readonly Dictionary<string, RevitCommandId> known = new Dictionary<string, RevitCommandId>();
         RevitCommandId(string name, int id) { Name = name; Id = id; }
         public string Name { get; }
         public int Id { get; }
-        public bool HasBinding { get; internal set; }
-        static readonly Dictionary<string, RevitCommandId> byName = new Dictionary<string, RevitCommandId>();
-        static int nextId = 1;
-        public static RevitCommandId LookupCommandId(string name)
+        public static RevitCommandId LookupPostableCommandId(PostableCommand command)
         {
-            if (string.IsNullOrEmpty(name)) return null;
-            lock (byName)
-                return byName.TryGetValue(name, out var id) ? id : byName[name] = new RevitCommandId(name, nextId++);
-        }
-        public static RevitCommandId LookupPostableCommandId(PostableCommand command) => LookupCommandId("ID_" + command.ToString().ToUpperInvariant());
-        public override string ToString() => Name;
-    }
-
-    public enum PostableCommand
-    {
-        Open, Save, SaveAsProject, SaveAsFamily, SaveAsTemplate, Print, ReloadLatest, SynchronizeAndModifySettings,
-        SynchronizeNow, ManageLinks, LinkRevit, LinkIFC, LinkCAD, ImportCAD, LoadFamily, CloseInactiveViews, ExportImage,
-        DWFMarkup, PointCloud, Render, RenderInCloud, ETransmit, Close, ImportGBXML
-    }
-
-    public class AddInCommandBinding
-    {
-        internal AddInCommandBinding(RevitCommandId commandId) { RevitCommandId = commandId; }
-        public RevitCommandId RevitCommandId { get; }
-        public event EventHandler<ExecutedEventArgs> Executed;
-        public event EventHandler<BeforeExecutedEventArgs> BeforeExecuted;
-        public event EventHandler<CanExecuteEventArgs> CanExecute;
-
-        /// <summary>The host's part: run the bound command; true when the add-in took it.</summary>
-        public bool Run(object sender, Document document)
-        {
-            var before = new BeforeExecutedEventArgs { CommandId = RevitCommandId, ActiveDocument = document };
-            BeforeExecuted?.Invoke(sender, before);
-            if (before.Cancel) return false;
-            if (Executed == null) return false;
-            Executed(sender, new ExecutedEventArgs { CommandId = RevitCommandId, ActiveDocument = document });
-            return true;
+            var name = "ID_" + command.ToString().ToUpperInvariant();
+            lock (known)
+                return known.TryGetValue(name, out var id) ? id : known[name] = new RevitCommandId(name, 40000 + known.Count);
         }
     }
+
+    public enum PostableCommand { Open, Close, Print, ReloadLatest, ManageLinks, ImportCAD, ImportGBXML, RenderInCloud }
 
     public class DockablePaneId
     {
@@ -241,13 +159,13 @@ namespace Autodesk.Revit.UI
     {
         public DockPosition DockPosition { get; set; }
         public DockablePaneId TabBehind { get; set; }
-        public System.Windows.Rect FloatingRectangle { get; set; }
     }
 
     public class DockablePaneProviderData
     {
+        /// <summary>The pane's content (a WPF element).</summary>
         public object FrameworkElement { get; set; }
-        public DockablePaneState InitialState { get; set; } = new DockablePaneState();
+        public DockablePaneState InitialState { get; set; }
         public bool VisibleByDefault { get; set; } = true;
     }
 
@@ -258,15 +176,12 @@ namespace Autodesk.Revit.UI
 
     public class DockablePane
     {
+        bool shown;
         internal DockablePane(DockablePaneId id) { Id = id; }
         public DockablePaneId Id { get; }
-        bool shown;
         public void Show() { shown = true; }
         public void Hide() { shown = false; }
         public bool IsShown() => shown;
-        public string GetTitle() => "";
-        public static bool PaneExists(DockablePaneId id) => true;
-        public static bool PaneIsRegistered(DockablePaneId id) => true;
     }
 }
 
@@ -282,71 +197,27 @@ namespace Autodesk.Revit.UI.Selection
 
 namespace Autodesk.Revit.UI.Events
 {
-    public class RevitAPIEventArgs : EventArgs
+    using Autodesk.Revit.DB;
+
+    public class IdlingEventArgs : EventArgs { }
+    public class ApplicationClosingEventArgs : EventArgs { }
+    public class ViewActivatingEventArgs : EventArgs { }
+    public class ViewActivatedEventArgs : EventArgs
     {
-        public bool Cancellable { get; protected set; }
+        public Document Document { get; set; }
     }
 
-    public class RevitAPIPreEventArgs : Autodesk.Revit.DB.Events.RevitAPIPreEventArgs { }
-
-    public class IdlingEventArgs : RevitAPIEventArgs
+    public class DialogBoxShowingEventArgs : EventArgs
     {
-        public void SetRaiseWithoutDelay() { RaiseWithoutDelay = true; }
-        internal bool RaiseWithoutDelay { get; private set; }
-    }
-
-    public class ApplicationClosingEventArgs : Autodesk.Revit.DB.Events.RevitAPIPreEventArgs { }
-
-    public class DialogBoxShowingEventArgs : RevitAPIEventArgs
-    {
-        public string DialogId { get; set; }
-        public int HelpId { get; set; } = -1;
-        public int OverriddenResult { get; private set; }
+        public DialogBoxShowingEventArgs(string dialogId) { DialogId = dialogId; }
+        public string DialogId { get; }
+        internal int OverriddenResult { get; private set; }
         public bool OverrideResult(int resultCode) { OverriddenResult = resultCode; return true; }
     }
 
     public class TaskDialogShowingEventArgs : DialogBoxShowingEventArgs
     {
-        public string Message { get; set; }
-    }
-
-    public class MessageBoxShowingEventArgs : DialogBoxShowingEventArgs
-    {
-        public string Message { get; set; }
-        public int DialogType { get; set; }
-    }
-
-    public class ViewActivatingEventArgs : Autodesk.Revit.DB.Events.RevitAPIPreEventArgs
-    {
-        public Document Document { get; set; }
-        public View CurrentActiveView { get; set; }
-        public View NewActiveView { get; set; }
-    }
-
-    public class ViewActivatedEventArgs : Autodesk.Revit.DB.Events.RevitAPIPostEventArgs
-    {
-        public Document Document { get; set; }
-        public View PreviousActiveView { get; set; }
-        public View CurrentActiveView { get; set; }
-    }
-
-    public class BeforeExecutedEventArgs : Autodesk.Revit.DB.Events.RevitAPIPreEventArgs
-    {
-        public RevitCommandId CommandId { get; set; }
-        public Document ActiveDocument { get; set; }
-        public bool Cancel { get; set; }
-    }
-
-    public class ExecutedEventArgs : EventArgs
-    {
-        public RevitCommandId CommandId { get; set; }
-        public Document ActiveDocument { get; set; }
-    }
-
-    public class CanExecuteEventArgs : EventArgs
-    {
-        public RevitCommandId CommandId { get; set; }
-        public Document ActiveDocument { get; set; }
-        public bool CanExecute { get; set; }
+        public TaskDialogShowingEventArgs(string dialogId, string message) : base(dialogId) { Message = message; }
+        public string Message { get; }
     }
 }

@@ -13,24 +13,14 @@ namespace UIFramework
         public string CommandId { get; set; }
     }
 
-    public static class ControlHelper
-    {
-        public static string GetCommandId(RibbonItem item) =>
-            (item?.Tag as ControlHelperExtension)?.CommandId ?? item?.Id;
-    }
-
     /// <summary>The host's own handler of its ribbon items: runs the item's command id.</summary>
     public class RibbonGenericHandler : ICommand
     {
         public event EventHandler CanExecuteChanged { add { } remove { } }
         public bool CanExecute(object parameter) => UIFrameworkServices.CommandHandlerService.canExecute(Id(parameter));
         public void Execute(object parameter) => UIFrameworkServices.CommandHandlerService.invokeCommandHandler(Id(parameter));
-        static string Id(object parameter) => parameter is RibbonItem item ? ControlHelper.GetCommandId(item) : parameter as string;
-    }
-
-    /// <summary>Handler the host gives add-in ribbon items.</summary>
-    public class CustomRibbonItemHandler : RibbonGenericHandler
-    {
+        static string Id(object parameter) =>
+            parameter is RibbonItem item ? (item.Tag as ControlHelperExtension)?.CommandId ?? item.Id : parameter as string;
     }
 
     public class RvtRibbonTab : RibbonTab

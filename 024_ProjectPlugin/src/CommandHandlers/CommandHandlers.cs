@@ -6,7 +6,7 @@ namespace ProjectPlugin.CommandHandlers
 {
     class CommandHandlers
     {
-        public CommandHandlers(CommandsHook hook, PwdiProjectPresentation.Application app)
+        public CommandHandlers(CommandsHook hook, Application app)
         {
             hook.AddHandler("CustomCtrl_%CustomCtrl_%Add-Ins%eTransmit%eTransmit", new ETransmitHandler() { Application = app });
             hook.AddHandler(RevitCommandId.LookupPostableCommandId(PostableCommand.Print).Name, new PrintHandler() { Application = app });

@@ -88,9 +88,9 @@ namespace ProjectPlugin.CommandHandlers
 
         internal void DocumentSavedAsHandler(object sender, DocumentSavedAsEventArgs e)
         {
-            if (PwdiProjectPresentation.Application.Instance.ProjectViewModel != null)
+            if (ProjectPlugin.Application.Instance.ProjectViewModel != null)
             {
-                PwdiProjectPresentation.Application.Instance.ProjectViewModel.UpdateCommandsAvailability();
+                ProjectPlugin.Application.Instance.ProjectViewModel.UpdateCommandsAvailability();
             }
         }
 
@@ -108,11 +108,11 @@ namespace ProjectPlugin.CommandHandlers
                 }
 
                 ProjectItem projectItem = RevitUtils.GetProjectItem(e.Document, true, true);
-                ProjectDocument projectDocument = PwdiProjectPresentation.Application.Instance.ProjectDocument;
+                ProjectDocument projectDocument = ProjectPlugin.Application.Instance.ProjectDocument;
 
                 if (projectItem != null && projectItem.ParentFolder.FolderRole == FolderRole.Drawings)
                 {
-                    List<Attachment> drawingReferences = ReferenceUtils.GetReferencesForProject(e.Document, PwdiProjectPresentation.Application.Instance.ProjectDocument.Project);
+                    List<Attachment> drawingReferences = ReferenceUtils.GetReferencesForProject(e.Document, ProjectPlugin.Application.Instance.ProjectDocument.Project);
                     if (!ReferenceUtils.AreSame(drawingReferences, projectItem.Attachments))
                     {
                         using (ProjectLocker pLocker = new ProjectLocker(projectDocument))
@@ -131,9 +131,9 @@ namespace ProjectPlugin.CommandHandlers
 
                             pLocker.NeedUpdate = true;
 
-                            if (PwdiProjectPresentation.Application.Instance.ProjectViewModel != null)
+                            if (ProjectPlugin.Application.Instance.ProjectViewModel != null)
                             {
-                                PwdiProjectPresentation.Application.Instance.ProjectViewModel.Update(projectItem);
+                                ProjectPlugin.Application.Instance.ProjectViewModel.Update(projectItem);
                             }
                         }
                     }
@@ -149,7 +149,7 @@ namespace ProjectPlugin.CommandHandlers
                 if (projectItem == null)
                     return;
 
-                PwdiProjectPresentation.Application.Instance.ProjectDocument.Reload(true);
+                ProjectPlugin.Application.Instance.ProjectDocument.Reload(true);
 
                 projectItem = RevitUtils.GetProjectItem(e.Document, true, true);
                 if (projectItem != null && projectItem.Attachments != null && projectItem.Attachments.Any())
@@ -158,7 +158,7 @@ namespace ProjectPlugin.CommandHandlers
                     {
                         bool blocked;
 
-                        PwdiProjectPresentation.Application.Instance.ProjectDocument.GetMappedPath(att.ProjectItem, true, out blocked);
+                        ProjectPlugin.Application.Instance.ProjectDocument.GetMappedPath(att.ProjectItem, true, out blocked);
                     }
                 }
             }
@@ -169,11 +169,11 @@ namespace ProjectPlugin.CommandHandlers
             using (new ScopesLogger())
             {
                 ProjectItem projectItem = RevitUtils.GetProjectItem(e.Document, true, true);
-                ProjectDocument projectDocument = PwdiProjectPresentation.Application.Instance.ProjectDocument;
+                ProjectDocument projectDocument = ProjectPlugin.Application.Instance.ProjectDocument;
 
                 if (projectItem != null)
                 {
-                    List<Attachment> drawingReferences = ReferenceUtils.GetReferencesForProject(e.Document, PwdiProjectPresentation.Application.Instance.ProjectDocument.Project);
+                    List<Attachment> drawingReferences = ReferenceUtils.GetReferencesForProject(e.Document, ProjectPlugin.Application.Instance.ProjectDocument.Project);
                     if (!ReferenceUtils.AreSame(drawingReferences, projectItem.Attachments))
                     {
                         using (ProjectLocker pLocker = new ProjectLocker(projectDocument))
@@ -194,9 +194,9 @@ namespace ProjectPlugin.CommandHandlers
 
                             pLocker.NeedUpdate = true;
 
-                            if (PwdiProjectPresentation.Application.Instance.ProjectViewModel != null)
+                            if (ProjectPlugin.Application.Instance.ProjectViewModel != null)
                             {
-                                PwdiProjectPresentation.Application.Instance.ProjectViewModel.Update(projectItem);
+                                ProjectPlugin.Application.Instance.ProjectViewModel.Update(projectItem);
                             }
                         }
                     }
@@ -218,7 +218,7 @@ namespace ProjectPlugin.CommandHandlers
                 ProjectId projectId = null;
                 if (RevitServerProvider.LooksLikeRevitServerPath(e.PathName))
                 {
-                    projectId = PwdiProjectPresentation.Application.Instance.RevitServer.GetProjectId(e.PathName);
+                    projectId = ProjectPlugin.Application.Instance.RevitServer.GetProjectId(e.PathName);
                 }
                 else
                 {
@@ -234,7 +234,7 @@ namespace ProjectPlugin.CommandHandlers
                             BasicFileInfo info = BasicFileInfo.Extract(e.PathName);
                             if (info != null && info.IsLocal)
                             {
-                                PwdiProjectPresentation.Application.Instance.RegisterLocalCopy(e.PathName, info.CentralPath);
+                                ProjectPlugin.Application.Instance.RegisterLocalCopy(e.PathName, info.CentralPath);
                                 pathName = info.CentralPath;
                             }
                         }
@@ -250,28 +250,28 @@ namespace ProjectPlugin.CommandHandlers
                     return;
                 }
 
-                if (!PwdiProjectPresentation.Application.Instance.ProjectDocManager.OpenProject(projectId,
-                    PwdiProjectPresentation.Application.Instance.ProjectViewModel.RecentListViewModel, true))
+                if (!ProjectPlugin.Application.Instance.ProjectDocManager.OpenProject(projectId,
+                    ProjectPlugin.Application.Instance.ProjectViewModel.RecentListViewModel, true))
                     {
                         ProjectRejectedToLogin = projectId;
                         return;
                     }
 
-                if ((DateTime.Now - PwdiProjectPresentation.Application.Instance.ProjectDocument.LastTimeReloaded).TotalSeconds > 15)
+                if ((DateTime.Now - ProjectPlugin.Application.Instance.ProjectDocument.LastTimeReloaded).TotalSeconds > 15)
                 {
-                    PwdiProjectPresentation.Application.Instance.ProjectDocument.Reload(true, false);
+                    ProjectPlugin.Application.Instance.ProjectDocument.Reload(true, false);
                 }
 
-                if (!PwdiProjectPresentation.Application.Instance.ProjectDocument.IsConnected)
+                if (!ProjectPlugin.Application.Instance.ProjectDocument.IsConnected)
                 {
                     ProjectRejectedToLogin = projectId;
                     return;
                 }
 
-                if (PwdiProjectPresentation.Application.Instance.ProjectDocument.IsDeleted)
+                if (ProjectPlugin.Application.Instance.ProjectDocument.IsDeleted)
                 {
-                    string path = PwdiProjectPresentation.Application.Instance.ProjectDocument.Project.ProjectPath;
-                    PwdiProjectPresentation.Application.Instance.ProjectViewModel.CloseCmdExecute(null);
+                    string path = ProjectPlugin.Application.Instance.ProjectDocument.Project.ProjectPath;
+                    ProjectPlugin.Application.Instance.ProjectViewModel.CloseCmdExecute(null);
                     try
                     {
                         string deletedPath = path + ".dms_deleted";
@@ -289,17 +289,17 @@ namespace ProjectPlugin.CommandHandlers
                     return;
                 }
 
-                ProjectItem projectItem = PwdiProjectPresentation.Application.Instance.ProjectDocument.Project.GetItemByPathAndFolder(pathName, FolderRole.Drawings);
+                ProjectItem projectItem = ProjectPlugin.Application.Instance.ProjectDocument.Project.GetItemByPathAndFolder(pathName, FolderRole.Drawings);
                 if (projectItem != null && projectItem.Attachments != null && projectItem.Attachments.Any())
                 {
                     foreach (var att in projectItem.Attachments.Where(att => att.ProjectItem != null))
                     {
                         bool blocked;
 
-                        PwdiProjectPresentation.Application.Instance.ProjectDocument.GetMappedPath(att.ProjectItem, true, out blocked, !IntegrationServices.SilentDocumentOpen);
+                        ProjectPlugin.Application.Instance.ProjectDocument.GetMappedPath(att.ProjectItem, true, out blocked, !IntegrationServices.SilentDocumentOpen);
                     }
 
-                    ReferenceUtils.RecreateIfcAttachments(PwdiProjectPresentation.Application.Instance.ProjectDocument, projectItem.Attachments, false);
+                    ReferenceUtils.RecreateIfcAttachments(ProjectPlugin.Application.Instance.ProjectDocument, projectItem.Attachments, false);
                 }
             }
         }
@@ -323,7 +323,7 @@ namespace ProjectPlugin.CommandHandlers
 
                 if (RevitUtils.IsLocalCopy(e.Document))
                 {
-                    PwdiProjectPresentation.Application.Instance.RegisterLocalCopy(
+                    ProjectPlugin.Application.Instance.RegisterLocalCopy(
                         e.Document.PathName,
                         ModelPathUtils.ConvertModelPathToUserVisiblePath(e.Document.GetWorksharingCentralModelPath()));
                 }
@@ -340,14 +340,14 @@ namespace ProjectPlugin.CommandHandlers
                     ProjectRejectedToLogin = null;
                 }
 
-                DmsDocument document = PwdiProjectPresentation.Application.Instance.Storage.GetByPath(e.Document.PathName);
+                DmsDocument document = ProjectPlugin.Application.Instance.Storage.GetByPath(e.Document.PathName);
                 if (document != null)
                 {
                     document.AppID = RevitUtils.GetDocumentID(e.Document);
                 }
 
                 ProjectItem projectItem = RevitUtils.GetProjectItem(e.Document, true, true);
-                ProjectDocument projectDocument = PwdiProjectPresentation.Application.Instance.ProjectDocument;
+                ProjectDocument projectDocument = ProjectPlugin.Application.Instance.ProjectDocument;
                 if (projectItem != null)
                 {
                     if (projectItem.ParentFolder.FolderRole == FolderRole.Drawings && projectDocument.Project.UpdateDrawingAttributesOnOpen)
@@ -391,15 +391,15 @@ namespace ProjectPlugin.CommandHandlers
                     return;
                 }
 
-                if (PwdiProjectPresentation.Application.Instance.UIApp.ActiveUIDocument != null)
+                if (ProjectPlugin.Application.Instance.UIApp.ActiveUIDocument != null)
                 {
-                    DockablePane pane = PwdiProjectPresentation.Application.Instance.UIApp.GetDockablePane(PwdiProjectPresentation.Application.Instance.PwdiProjectBrowserId);
+                    DockablePane pane = ProjectPlugin.Application.Instance.UIApp.GetDockablePane(ProjectPlugin.Application.Instance.PwdiProjectBrowserId);
                     _needOpenProjectWindow = pane.IsShown();
                 }
 
                 var hwnd = RevitUtils.GetDocumentID(e.Document);
 
-                DmsDocument doc = PwdiProjectPresentation.Application.Instance.Storage.GetById(hwnd);
+                DmsDocument doc = ProjectPlugin.Application.Instance.Storage.GetById(hwnd);
                 if (doc == null)
                 {
                     return;
@@ -431,18 +431,18 @@ namespace ProjectPlugin.CommandHandlers
                 {
                     _docIdToDoc.Remove(e.DocumentId);
 
-                    var document = PwdiProjectPresentation.Application.Instance.Storage.GetById(hwnd);
+                    var document = ProjectPlugin.Application.Instance.Storage.GetById(hwnd);
                     if (document != null)
                     {
-                        Dms.Provider.UI.CloseDialog(LocalizedStrings.Documents_DocumentClosedHandler_Document_check_in, new List<String> { document.OdmaId });
+                        Dms.Provider.UI.CloseDialog(LocalizedStrings.Documents_DocumentClosedHandler_Document_check_in, new List<String> { document.OdmaId }, false);
                         document.Close();
                     }                    
                 }
 
                 // 2. Hide Activity/Issue windows
-                if (PwdiProjectPresentation.Application.Instance.UIApp.ActiveUIDocument == null)
+                if (ProjectPlugin.Application.Instance.UIApp.ActiveUIDocument == null)
                 {
-                    IssuesPalette palette = PwdiProjectPresentation.Application.Instance.IssuesPallete;
+                    IssuesPalette palette = ProjectPlugin.Application.Instance.IssuesPallete;
                     if (palette.Visibility == System.Windows.Visibility.Visible)
                     {
                         palette.HideWindow();
@@ -450,10 +450,10 @@ namespace ProjectPlugin.CommandHandlers
 
                     if (_needOpenProjectWindow)
                     {
-                        PwdiProjectPresentation.Application.Instance.ProjectBrowser.Show(PwdiProjectPresentation.Application.Instance.ProjectViewModel);
-                        if (PwdiProjectPresentation.Application.Instance.ProjectViewModel != null)
+                        ProjectPlugin.Application.Instance.ProjectBrowser.Show(ProjectPlugin.Application.Instance.ProjectViewModel);
+                        if (ProjectPlugin.Application.Instance.ProjectViewModel != null)
                         {
-                            PwdiProjectPresentation.Application.Instance.ProjectViewModel.UpdateCommandsAvailability();
+                            ProjectPlugin.Application.Instance.ProjectViewModel.UpdateCommandsAvailability();
                         }
                     }
                 }

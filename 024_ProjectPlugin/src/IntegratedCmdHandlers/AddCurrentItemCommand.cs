@@ -9,8 +9,7 @@ using SolriLia;
 using ProjectPlugin;
 using ProjectPlugin.Cloud;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.ClassicIntegration;
-using Document = PwdiProject.Document;
+using static ProjectPlugin.Utils.ClassicIntegration;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

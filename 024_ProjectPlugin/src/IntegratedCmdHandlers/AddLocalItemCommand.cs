@@ -3,12 +3,10 @@ using System.IO;
 using PwdiProjectPresentation;
 using PwdiProjectPresentation.Messages;
 using PwdiProjectPresentation.Utils;
-using ProjectPlugin.Properties;
 using System.Windows;
 using Microsoft.Win32;
 using System.Linq;
 using ProjectPlugin.Utils;
-using PwdiProjectPresentation.PwdiRequests;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

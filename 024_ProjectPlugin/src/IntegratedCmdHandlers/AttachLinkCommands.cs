@@ -10,7 +10,7 @@ using PwdiProjectPresentation;
 using PwdiProjectPresentation.Messages;
 using PwdiProjectPresentation.Utils;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.ClassicIntegration;
+using static ProjectPlugin.Utils.ClassicIntegration;
 using Path = System.IO.Path;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
@@ -86,7 +86,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         var curItem = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(
                         pi => (pi).Id == (ProjectItem).Id);
 
-                        if (!Application.Instance.ProjectDocument.SetAsActiveVersionWithSwitch(curItem, ref attachments))
+                        if (!Application.Instance.ProjectDocument.SetAsActiveVersionWithSwitch(curItem, out attachments))
                             return;
                         ProjectItem = curItem;
                         locker.NeedUpdate = true;

@@ -4,6 +4,7 @@ using System.Windows.Media.Imaging;
 using PwdiProjectPresentation;
 using PwdiProjectPresentation.Utils;
 using System.Linq;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

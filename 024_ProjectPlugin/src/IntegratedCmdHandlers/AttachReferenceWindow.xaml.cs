@@ -1,4 +1,5 @@
 using System.Windows;
+using ProjectWise.Integrations.Common.Utils;
 using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Interop;

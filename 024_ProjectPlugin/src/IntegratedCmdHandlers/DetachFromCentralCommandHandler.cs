@@ -2,7 +2,7 @@ using PwdiProject;
 using PwdiProjectPresentation;
 using ProjectPlugin.Cloud;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.ClassicIntegration;
+using static ProjectPlugin.Utils.ClassicIntegration;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.Browsers;
 using PwdiProjectPresentation.Editors;
@@ -173,7 +173,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 if (projectFolder.IsPwMapped)
                 {
                   using (File.Create(folder)) { }
-                  createdName = DmsExtenstions.PublishFile(projectFolder, folder, ref viewParams, ref fod, false, null);
+                  createdName = DmsExtenstions.PublishFile(projectFolder, folder, out viewParams, ref fod, false, null);
                   File.Delete(folder);
                   var revitModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(folder);
                   doc.SaveAs(revitModelPath, new SaveAsOptions { OverwriteExistingFile = true });

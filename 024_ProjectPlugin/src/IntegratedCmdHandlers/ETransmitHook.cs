@@ -7,7 +7,7 @@ using System.Windows.Forms;
 using Autodesk.Revit.DB;
 using ProjectPlugin.Cloud;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.ClassicIntegration;
+using static ProjectPlugin.Utils.ClassicIntegration;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProject;
 using PwdiProjectPresentation;
@@ -285,7 +285,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             {
                                 ProgressDialog showDialog = new ProgressDialog(LocalizedStrings.eTransmitPublish_Title);
                                 showDialog.Start();
-                                showDialog.InitStage(LocalizedStrings.eTransmitPublish_Stage1, ProgressBarStyle.Marquee, 0);
+                                showDialog.InitStage(LocalizedStrings.eTransmitPublish_Stage1, ProgressBarStyle.Marquee, 0, false);
 
                                 //all the files where ETransmit created - document and it's references
                                 string[] outfiles = Directory.GetFiles(outputDir);
@@ -371,7 +371,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             }
 
                             //CSDEV-5
-                            var attributes = doc.ProjectInformation.Parameters.GetAttributes(includeEmptyOnes: false);
+                            var attributes = doc.ProjectInformation.Parameters.GetAttributes(onlyWithValues: true);
 
                             if (_projectFolder.IsPwMapped)
                             {
@@ -382,8 +382,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 _projectItem.ParentFolder.Project.UpdateDrawingAttributesOnPublish)
                             {
                                 //we need to update document properites
-                                var needSave = doc.UpdateAttributes(_projectItem, Application.Instance.ProjectDocument,
-                                    saveExtensionsState:true);
+                                var needSave = doc.UpdateAttributes(_projectItem, Application.Instance.ProjectDocument);
                                 string tempFile = "";
                                 if (needSave)
                                 {
@@ -467,7 +466,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 string masterWorkingFile = "";
                 // Publsh the Master
                 showDialog.InitStage(LocalizedStrings.eTransmitPublish_Stage2,
-                    ProgressBarStyle.Marquee, 0);
+                    ProgressBarStyle.Marquee, 0, false);
 
                 if (_projectFolder.IsProjectShareMapped || _projectFolder.IsLocallyMapped)
                 {
@@ -495,7 +494,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 {
                     // publish the Master
                     string tempName = null;
-                    masterWorkingFile = _projectFolder.PublishFile(masterFilePath, ref tempName, ref opDialogParams, false);
+                    masterWorkingFile = _projectFolder.PublishFile(masterFilePath, out tempName, ref opDialogParams, false);
                     if (string.IsNullOrEmpty(masterWorkingFile) ||
                         (FileOperation.OperationAbandoned == opDialogParams.lastFileOperation ||
                          opDialogParams.lastFileOperation == FileOperation.OperationFailed))
@@ -532,7 +531,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 // publsih the files and their refrences
                 showDialog.Value = 0;
                 showDialog.InitStage(string.Format(LocalizedStrings.eTransmitPublish_Stage3, showDialog.Value, outfiles.Length),
-                    ProgressBarStyle.Blocks, outfiles.Length);
+                    ProgressBarStyle.Blocks, outfiles.Length, false);
 
                 string refTempName = null;
                 foreach (string file in outfiles)
@@ -565,7 +564,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         }
                         else
                         {
-                            string workingFile = _projectFolder.PublishFile(file, ref refTempName, ref opDialogParams, false);
+                            string workingFile = _projectFolder.PublishFile(file, out refTempName, ref opDialogParams, false);
                             if (FileOperation.OperationAbandoned != opDialogParams.lastFileOperation)
                             {
                                 if (opDialogParams.lastFileOperation == FileOperation.OperationFailed) break;
@@ -587,7 +586,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     int progress = refMap.Count + 1;
                     showDialog.Value = 0;
                     showDialog.InitStage(string.Format(LocalizedStrings.eTransmitPublish_Stage4, 0, progress),
-                        ProgressBarStyle.Blocks, progress);
+                        ProgressBarStyle.Blocks, progress, false);
                     //Removing direct references from master
                     foreach (DmsApi.ReferenceInformation refInfo in Dms.Provider.References.GetDirectReferences(masterWorkingFile))
                     {
@@ -699,6 +698,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
         private readonly List<string> _requriedControls = new List<string> { AddFile, FileList, RemoveFile };
         private EventHandler _addFileOriginal;
 
+        /// <summary>Controls of the system file dialog that the hook fills.</summary>
+        private enum Controls { fileNameEditControl = 1148 }
+
         private EventHandler _removeFileOriginal;
 
         public WinHooks WinHook { get; set; }
@@ -727,8 +729,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             string actualPath = null;
             //CSDEV-641
             string onlySelectFilter = "";
-            var selectResult = Dms.Provider.UI.SelectDocument(LocalizedStrings.AddFileHook_AddFileClick_Select_document_to_eTransmit, filter: onlySelectFilter, multiSelect: true,
-                                     newDocThen: false, isPublished: ref needPublishedVersion, selectedRepositoryPath: ref actualPath);
+            var selectResult = Dms.Provider.UI.SelectDocument(LocalizedStrings.AddFileHook_AddFileClick_Select_document_to_eTransmit, onlySelectFilter, string.Empty,
+                                     false, false, ref needPublishedVersion, out actualPath);
             if (DmsApi.DmsDialogResult.Cancel == selectResult)
             {
                 return;

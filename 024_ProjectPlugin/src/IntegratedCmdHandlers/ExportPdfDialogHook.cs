@@ -7,9 +7,7 @@ using System.Windows;
 using System;
 using System.IO;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.IntegrationServices;
 using PwdiProjectPresentation;
-using Application = ProjectPlugin.Utils.Application;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

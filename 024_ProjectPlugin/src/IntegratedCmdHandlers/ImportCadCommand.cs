@@ -1,6 +1,5 @@
 using PwdiProject;
 using PwdiProjectPresentation;
-using PwdiProjectPresentation.Commands;
 using PwdiProjectPresentation.Messages;
 using System;
 using System.Collections.Generic;

@@ -4,10 +4,7 @@ using System.Linq;
 using System.Windows;
 using PwdiProject;
 using PwdiProjectPresentation;
-using PwdiProjectPresentation.Classic;
-using PwdiProjectPresentation.Commands;
 using PwdiProjectPresentation.Messages;
-using PwdiProjectPresentation.ProjectUI;
 using ProjectPlugin.Utils;
 using ProjectWise.Integrations.Common.Utils;
 

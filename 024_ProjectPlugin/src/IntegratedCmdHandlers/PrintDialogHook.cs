@@ -1,3 +1,4 @@
+using Messages = PwdiProjectPresentation.Messages;
 using NW = ProjectWise.Integrations.Common.Utils.Win32;
 using ProjectPlugin.Utils;
 using System;
@@ -8,11 +9,9 @@ using System.Windows;
 using System.Windows.Forms;
 using PwdiProject;
 using DmsApi;
-using Application = ProjectPlugin.Utils.Application;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation;
 using PwdiProjectPresentation.Browsers;
-using ProjectPlugin.Utils.IntegrationServices;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using PwdiProjectPresentation;
 using DmsApi;
-using DmsApi.Presentation.Browser;
 using Autodesk.Revit.UI;
 using ProjectWise.Integrations.Common.Utils;
 using System.IO;
@@ -15,13 +14,11 @@ using ProjectPlugin.Utils;
 using System.Windows.Controls;
 using Microsoft.Win32;
 using System.Windows.Forms;
-using ProjectPlugin.Utils.Extenstions;
-using Autodesk.Revit.DB.ExtensibleStorage;
+using static ProjectPlugin.Utils.Extenstions;
 using PwdiProject;
 using System.Drawing.Imaging;
 using System.Diagnostics;
 using Autodesk.Revit;
-using Autodesk.Revit.DB.Visual;
 using ProjectPlugin;
 
 namespace ProjectPlugin.IntegratedCmdHandlers

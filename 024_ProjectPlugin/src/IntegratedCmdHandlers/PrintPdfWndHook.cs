@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using DmsApi.Presentation.Browser;
 using DmsApi;
 using PwdiProject;
 using ProjectWise.Integrations.Common.Utils;
@@ -8,7 +7,7 @@ using System.Windows.Controls;
 using System.Windows.Forms;
 using PwdiProjectPresentation;
 using ProjectPlugin.Utils;
-using ProjectPlugin.Utils.Extenstions;
+using static ProjectPlugin.Utils.Extenstions;
 using System.Linq;
 using static ProjectPlugin.Utils.WndProcHook;
 
@@ -24,6 +23,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 		{
 			get; set;
 		}
+
+		protected void UnHook() => WinHook?.UnHook();
 		
 		public string ProjectName
 		{

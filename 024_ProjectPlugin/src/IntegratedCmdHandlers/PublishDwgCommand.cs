@@ -476,7 +476,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                 if (_folder.IsPwMapped)
                 {
-                    var dwgFilePath = _folder.PublishFile(referencePath, ref stLocalPath, ref parameters);
+                    var dwgFilePath = _folder.PublishFile(referencePath, out stLocalPath, ref parameters);
 
                     if (parameters.lastFileOperation == FileOperation.Ignore)
                         continue;
@@ -579,7 +579,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         {
                             if (_folder.IsPwMapped)
                             {
-                                var dwgFilePath = _folder.PublishFile(file, ref stVersionPath, ref parameters);
+                                var dwgFilePath = _folder.PublishFile(file, out stVersionPath, ref parameters);
 
                                 if (parameters.lastFileOperation == FileOperation.Ignore)
                                     continue;
@@ -703,7 +703,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             Dms.Provider.Document.UnLock(existingDwgFile);
 
                             // step 3
-                            dwgFilePath = _folder.PublishFile(filePath, ref stRemovablePath, ref parameters);
+                            dwgFilePath = _folder.PublishFile(filePath, out stRemovablePath, ref parameters);
 
                             // step 4
                             foreach (var reference in Dms.Provider.References.GetDirectReferences(existingDwgFile))
@@ -713,7 +713,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         }
                         else
                         {
-                            dwgFilePath = _folder.PublishFile(filePath, ref stRemovablePath, ref parameters);
+                            dwgFilePath = _folder.PublishFile(filePath, out stRemovablePath, ref parameters);
                         }
 
                         if (parameters.lastFileOperation == FileOperation.Ignore)

@@ -3,8 +3,6 @@ using System.Windows;
 using Autodesk.Revit.DB;
 using PwdiProject;
 using PwdiProjectPresentation;
-using PwdiProjectPresentation.Classic;
-using PwdiProjectPresentation.ProjectUI;
 using ProjectWise.Integrations.Common.Utils;
 using static ProjectWise.Integrations.Common.Utils.PropertySupport;
 using View = Autodesk.Revit.DB.View;

@@ -45,7 +45,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 {
                     if (!createVersion.HasValue)
                     {
-                        extGuid = _projectFolder.PublishFile(familyPath, ref publishResult, ref dialogParams);
+                        extGuid = _projectFolder.PublishFile(familyPath, out publishResult, ref dialogParams);
                     }
                     else
                     {
@@ -128,7 +128,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                                 if (!createVersion.HasValue)
                                 {
-                                    txtGuid = _projectFolder.PublishFile(txtFile, ref publishResult, ref dialogParams);
+                                    txtGuid = _projectFolder.PublishFile(txtFile, out publishResult, ref dialogParams);
                                 }
                                 else
                                 {
@@ -247,7 +247,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     }
                     Application.Instance.TrackFeatureUsage(FeatureTrackingIds.PublishRFA);
 
-                    var currentOperation = new FileOperationDialogParams(FileOperation.NewVersion, true);
+                    var currentOperation = new FileOperationDialogParams(FileOperation.NewVersion, true, true);
 
                     bool? createVersion = null;
 
@@ -300,7 +300,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 System.IO.File.Delete(newPath);
                             }
 
-                            if (!_projectFolder.GetOverWriteOptions(newPath, ref createVersion,
+                            if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion,
                                     ref currentOperation))
                             {
                                 return;
@@ -389,7 +389,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                         if (PwdiProjectBrowserCommand.ExecuteInCommandContext(editFunc))
                         {
-                            if (!_projectFolder.GetOverWriteOptions(newPath, ref createVersion,
+                            if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion,
                                     ref currentOperation))
                             {
                                 break;

@@ -1,3 +1,4 @@
+using Messages = PwdiProjectPresentation.Messages;
 using System;
 using System.IO;
 using System.Linq;
@@ -168,7 +169,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
         {
           foldermgr.FolderUpdated += (s, folder) =>
           {
-            var item = folder.projectFolder.Items.FirstOrDefault(itm => itm.Name == filename);
+            var item = folder.Items.FirstOrDefault(itm => itm.Name == filename);
             if (null != item)
             {
               item.SourceModelDocumentName = Application.Instance.UIApp.ActiveUIDocument.Document.PathName;
@@ -186,7 +187,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
           
           if (_folder.IsPwMapped)
           {
-            string pwPath = _folder.PublishFile(filepath, ref filter, ref operParams);
+            string pwPath = _folder.PublishFile(filepath, out filter, ref operParams);
             if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
               return;
 

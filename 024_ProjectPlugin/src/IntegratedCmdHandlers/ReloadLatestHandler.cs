@@ -1,3 +1,4 @@
+using ProjectPlugin.Utils;
 using PwdiProjectPresentation;
 using System.Collections.Generic;
 using System.Linq;
@@ -30,7 +31,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
       {
         foreach (var reference in p.Attachments.Where(att => null != att.ProjectItem))
         {
-          Application.Instance.ProjectDocument.GetMappedPath(reference.ProjectItem, true, out _);
+          Application.Instance.ProjectDocument.GetMappedPath(reference.ProjectItem, true, out bool _);
           if (reference.ProjectItem != null && !realAttachments.Any(at => at.ProjectItem != null && at.ProjectItem.Id == reference.ProjectItem.Id))
             _newAttachments.Add(reference);
         }

@@ -1,3 +1,4 @@
+using Messages = PwdiProjectPresentation.Messages;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -125,7 +126,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
       if (folder.IsPwMapped)
       {
         string filter = null;
-        string pwPath = folder.PublishFile(filepath, ref filter, ref operParams);
+        string pwPath = folder.PublishFile(filepath, out filter, ref operParams);
         if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
           return IntPtr.Zero;
 

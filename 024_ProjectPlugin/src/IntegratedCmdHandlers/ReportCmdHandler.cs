@@ -229,7 +229,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         if (_projectFolder.IsPwMapped)
                         {
                             string iMId = null;
-                            var resfile = _projectFolder.PublishFile(Path.Combine(temporaryFolder.Path, reportFileName), ref iMId, ref fileOperationDialogParams, true, null);
+                            var resfile = _projectFolder.PublishFile(Path.Combine(temporaryFolder.Path, reportFileName), out iMId, ref fileOperationDialogParams, true, null);
                             if (fileOperationDialogParams.lastFileOperation == FileOperation.Cancel ||
                                 fileOperationDialogParams.lastFileOperation == FileOperation.Replace)
                             {

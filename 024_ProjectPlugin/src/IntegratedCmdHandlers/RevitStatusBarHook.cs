@@ -1,3 +1,4 @@
+using ProjectPlugin.Utils;
 using PwdiProjectPresentation.Messages;
 using ProjectWise.Integrations.Common.Utils;
 using System;

@@ -13,7 +13,7 @@ using ProjectPlugin.Utils;
 using System.Management;
 using System.Diagnostics;
 using System.Xml.XPath;
-using ProjectPlugin.Utils.Extenstions;
+using static ProjectPlugin.Utils.Extenstions;
 using System.Xml.Xsl;
 using UIFrameworkServices;
 using DmsApi;

@@ -3,17 +3,24 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using Autodesk.Revit.UI;
-using IssuesPresentation.Utils.Providers;
 using IssuesPresentation;
 using IssuesPresentation.Utils;
 using Autodesk.Revit.DB;
 using IssuesProvider.IrsModel;
+using IRS = ProjectWise.Integrations.Common.IRS;
 using PwdiProjectPresentation.Messages;
 
 namespace ProjectPlugin.IssuesResolution
 {
     public class CommandsObserver : ICommandObserver
     {
+        /// <summary>
+        /// The issues presentation's issue seen as the IRS issue data that the Revit issue helpers read and write
+        /// (one and the same instance properties).
+        /// </summary>
+        private static IRS.IssueData AsIssueData(Issue issue) =>
+            new IRS.Instance { className = issue.Instance.className, schemaName = issue.Instance.schemaName, instanceId = issue.Instance.instanceId, properties = issue.Instance.properties }.AsIssue();
+
         public static void InitCommandsObserver()
         {
             ObservableCommand.Observer = new CommandsObserver();  
@@ -43,7 +50,7 @@ namespace ProjectPlugin.IssuesResolution
                 if (null == iss) return false;
 
                 if (null == Application.Instance.UIApp.ActiveUIDocument) return false;
-                Cube cube = Cube.NotSet;
+                IRS.Cube cube = IRS.Cube.NotSet;
                 RevitIssueIndicator indicator = Application.Instance.UIApp.ActiveUIDocument.GetSelectionAsIndicator(ref cube);
                 if (null == indicator) return false;
                 
@@ -54,9 +61,9 @@ namespace ProjectPlugin.IssuesResolution
                     return false;
                 }
 
-                iss.SetIndicator(indicator);
+                AsIssueData(iss).SetIndicator(indicator);
 
-                if (!cube.Equals(Cube.NotSet)) iss.Cube = cube;
+                if (!cube.Equals(IRS.Cube.NotSet)) AsIssueData(iss).Cube = cube;
                 iss.ModelName = Application.Instance.UIApp.ActiveUIDocument.Document.Title;
                 //In case of Revit, get name of elements selected in current active document.
                 List<string> names = (Application.Instance.UIApp.ActiveUIDocument.GetSelectionAsNames());
@@ -77,13 +84,13 @@ namespace ProjectPlugin.IssuesResolution
                 IssueViewModel vm = parameter as IssueViewModel;
                 if (null != vm)
                 {
-                    IssueIndicatorBase ind = vm.Issue.GetIndicator();
+                    IRS.IssueIndicatorBase ind = AsIssueData(vm.Issue).GetIndicator();
                     bool issueIsCreatedInRevit = ind is RevitIssueIndicator;
                     
                     if (issueIsCreatedInRevit)
                     {
                         // In Revit environment switch to Document.
-                        if (!vm.Issue.SwitchToDocumentByRevitIndicator(true))
+                        if (!AsIssueData(vm.Issue).SwitchToDocumentByRevitIndicator(true))
                         {
                             Ump.Provider.MsgBox(LocalizedStrings.CommandsObserver_WillStart_Cannot_switch_to_the_target_document,
                                 LocalizedStrings.CommandsObserver_WillStart_Error,
@@ -95,12 +102,12 @@ namespace ProjectPlugin.IssuesResolution
                     {
                         // In NavisWorks environment switch to View
                         if (null != Application.Instance.ProjectDocument)
-                            vm.Issue.SwitchToDocumentByNavigatorIndicator(Application.Instance.ProjectDocument.Project);
+                            AsIssueData(vm.Issue).SwitchToDocumentByNavigatorIndicator(Application.Instance.ProjectDocument.Project);
                     }
                     UIView view = Application.Instance.UIApp.ActiveUIDocument.GetActiveUIView();
                     if (null == view) return false;
-                    Cube cube = Application.Instance.UIApp.ActiveUIDocument.GetCubeFromIndicator(vm.Issue);
-                    if (!cube.Equals(Cube.NotSet))
+                    IRS.Cube cube = Application.Instance.UIApp.ActiveUIDocument.GetCubeFromIndicator(AsIssueData(vm.Issue));
+                    if (!cube.Equals(IRS.Cube.NotSet))
                     {
                         view.ZoomAndCenterRectangle(cube.Min.ToXYZ(), cube.Max.ToXYZ());
                         Application.Instance.UIApp.ActiveUIDocument.SelectByIndicator(ind);
@@ -108,7 +115,7 @@ namespace ProjectPlugin.IssuesResolution
                     }
                     if (!issueIsCreatedInRevit)
                     {
-                        var issue = vm.Issue;
+                        var issue = AsIssueData(vm.Issue);
                         XYZ min = issue.MinPoint.ToXYZ();
                         XYZ max = issue.MaxPoint.ToXYZ();
                         //May occure exception if min or max is outside visible space

@@ -4,7 +4,7 @@ using System.Linq;
 using DmsApi;
 using IssuesPresentation;
 
-using PwdiProjectPresentationDms.Dms;
+using PwdiProjectPresentationDms;
 
 namespace ProjectPlugin.IssuesResolution
 {
@@ -27,7 +27,7 @@ namespace ProjectPlugin.IssuesResolution
                 + allowedExtenstions.Aggregate((a, b) => a + ";" + b) + "|"+ "|";
 
             DmsDialogResult result = Dms.Provider.UI.SelectDocument(dialogTitle, filter, string.Empty, true, true,
-                ref multiple, ref selection);
+                ref multiple, out selection);
             if (result == DmsDialogResult.DMS_DLG_CANCELLED)
             {
                 return string.Empty;
@@ -60,7 +60,7 @@ namespace ProjectPlugin.IssuesResolution
               + allowedExtenstions.Aggregate((a, b) => a + ";" + b) + "|" + "|";
 
             DmsDialogResult result = Dms.Provider.UI.SelectDocuments(dialogTitle, filter, string.Empty, true, true,
-                ref multiple, ref selection);
+                ref multiple, out selection);
 
             List<string> ret = new List<string>();
             if (result == DmsDialogResult.DMS_DLG_CANCELLED)

@@ -4,12 +4,10 @@ using ProjectWise.Integrations.Common.Utils;
 using PwdiProject;
 using PwdiProjectPresentation;
 using PwdiProjectPresentation.Messages;
-using PwdiProjectPresentationProject;
 using SolriLia;
 using ProjectPlugin.CommandHandlers;
 using ProjectPlugin.Utils;
 using System.Windows;
-using PwdiProject.Dynamics;
 using ProjectPlugin;
 
 namespace ProjectPlugin.ProjectCmdHandlers

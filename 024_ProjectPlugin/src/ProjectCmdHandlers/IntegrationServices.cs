@@ -1,3 +1,4 @@
+using ProjectPlugin.ProjectCmdHandlers;
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -5,7 +6,6 @@ using System.Linq;
 using System.Reflection;
 using System.Windows.Media.Imaging;
 using Autodesk.Revit.DB;
-using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI;
 using PwdiProject;
 using PwdiProjectPresentation;
@@ -13,7 +13,7 @@ using PwdiProjectPresentation.Messages;
 using ProjectPlugin.Utils;
 using ProjectWise.Integrations.Common.Utils;
 
-namespace ProjectPlugin.ProjectCmdHandlers
+namespace ProjectPlugin.Utils
 {
 	/// <summary>
 	/// Provides integration services that could be used by any other ProjectWise Design Integrations run on a machine
@@ -209,10 +209,10 @@ namespace ProjectPlugin.ProjectCmdHandlers
 
 			foreach (IntPtr child in Win32.GetChildWindows(IntPtr.Zero))
 			{
-				IntPtr pid;
+				uint pid;
 				Win32.GetWindowThreadProcessId(child,out  pid);
 
-				if (pid.ToInt64() == processId
+				if (pid == processId
 					&& Win32.GetClassName(child).StartsWith("Afx"))
 				{
 					if (Win32.GetChildWindows(child).Any(h => Win32.GetClassName(h).StartsWith("MDI")))

@@ -94,7 +94,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                     var link = existingElement as RevitLinkType;
                     if (extension != null && ".ifc.ifczip.ifcxml".Contains(extension))
                     {
-                        dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate
+                        dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate ()
                                                                                                 {
                                                                                                     var ifcCopyFile = mappedPath + ".rvt";
                                                                                                     if (File.Exists(ifcCopyFile))
@@ -134,7 +134,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                 if (existingElement is CADLinkType)
                 {
                     var link = existingElement as CADLinkType;
-                    dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate
+                    dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate ()
                                                                                     {
                                                                                         pTrans.Start();
                                                                                         var result = link.Reload();
@@ -154,7 +154,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                 if (existingElement is ImageType)
                 {
                     var imageLink = existingElement as ImageType;
-                    dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate
+                    dynapiSuccess = PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate ()
                                                                                             {
                                                                                                 var method = imageLink.GetType().GetMethod("CanReload");
                                                                                                 if (method == null || (bool)method.Invoke(imageLink, null))

@@ -1,3 +1,4 @@
+using ProjectPlugin.Attrs;
 using Autodesk.Revit.DB;
 using PwdiProject;
 using ProjectPlugin.Utils;

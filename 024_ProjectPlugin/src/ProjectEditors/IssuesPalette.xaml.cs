@@ -1,3 +1,4 @@
+using IssuesPresentation.Controls;
 using System;
 using System.ComponentModel;
 using System.Windows;

@@ -6,7 +6,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using Autodesk.Revit.DB;
-using PwdiProjectPresentation.Presentation;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProject;
 using System.Windows.Controls;

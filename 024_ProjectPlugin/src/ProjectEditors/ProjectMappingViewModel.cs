@@ -78,7 +78,7 @@ namespace ProjectPlugin.ProjectEditors
 
                     if (dlg.ShowDialog() == true)
                     {
-                        locker.NeedUpdateOnServer = true;
+                        locker.NeedUpdate = true;
                         _prj.Add(VM.ProjectAttrSource);
 
                         ProjectAttributesSourceVM asrcVm = new ProjectAttributesSourceVM(new ProjectAttrReader(VM.ProjectAttrSource));
@@ -167,7 +167,7 @@ namespace ProjectPlugin.ProjectEditors
                     AllSources.Remove(SelectedSource);
 
                     _sourcesChanged = true;
-                    locker.NeedUpdateOnServer = true;
+                    locker.NeedUpdate = true;
 
                     OnPropertyChanged(PropertySupport.ExtractPropertyName(() => CanSaveChanges));
                     OnPropertyChanged(PropertySupport.ExtractPropertyName(() => HaveChanges));

@@ -4,7 +4,6 @@ namespace ProjectPlugin.ProjectEditors
 {
     using Autodesk.Revit.DB;
     using PwdiProject;
-    using PwdiProjectPresentation.Presentation;
     using ProjectWise.Integrations.Common.Utils;
     using PwdiProjectPresentation.ProjectEditors;
     using System.Windows.Controls;

@@ -1,5 +1,4 @@
 using Autodesk.Revit.UI;
-using ProjectPlugin.Properties;
 using ProjectPlugin.Utils;
 using ProjectWise.Integrations.Common.Utils;
 using System;

@@ -1,9 +1,7 @@
 using Microsoft.Win32;
-using ProjectPlugin.Properties;
 using ProjectPlugin.Utils;
 using PwdiProjectPresentation;
 using PwdiProjectPresentation.Utils;
-using PwdiProjectPresentation.ViewModels;
 using System;
 using System.Diagnostics.CodeAnalysis;
 using System.Windows;
@@ -25,7 +23,7 @@ namespace ProjectPlugin.ProjectEditors
             // to have modal dialog showed over a window of this assembly rather
             // than over the main process window.
             var wih = new System.Windows.Interop.WindowInteropHelper(this);
-            wih.Owner = PwdiProjectPresentation.Application.MainWindow;
+            wih.Owner = ProjectPlugin.Application.MainWindow;
 
             InitializeComponent();
             Loaded += (sender, e) => MoveFocus(new TraversalRequest(FocusNavigationDirection.Next));

@@ -1,5 +1,5 @@
 using PwdiProjectPresentation;
-using PwdiProjectPresentation.Messages.Ump;
+using static PwdiProjectPresentation.Messages.Ump;
 using ProjectWise.Integrations.Common.Utils;
 
 namespace ProjectPlugin.RevitServer

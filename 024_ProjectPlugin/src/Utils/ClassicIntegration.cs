@@ -1,6 +1,5 @@
 using System;
 using DmsApi;
-using DmsInterfaces;
 
 namespace ProjectPlugin.Utils
 {

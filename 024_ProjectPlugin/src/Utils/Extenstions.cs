@@ -166,7 +166,7 @@ namespace ProjectPlugin.Utils
 			return newFileName;
 		}
 		
-		public static string GetWorkingFolderLwr(string path)
+		public static string GetWorkingFolderLwr(this string path)
 		{
 			if (path == null)
 				return null;

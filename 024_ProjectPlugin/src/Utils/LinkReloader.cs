@@ -1,9 +1,9 @@
-using ZalteRen;
-using ZalteRenPresentation.Links;
+using PwdiProject;
+using PwdiProjectPresentation.Links;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Ump = ZalteRenPresentation.Messages.Ump;
+using Ump = PwdiProjectPresentation.Messages.Ump;
 
 namespace ProjectPlugin.Utils
 {
@@ -174,7 +174,7 @@ namespace ProjectPlugin.Utils
                     {
                         foreach (var link in parentLinks)
                         {
-                            ProjectCmdHandlers.ReloadAttachmentCommandGarlavelHandler.ReloadReference(doc, link, ref RefsCannotReload);
+                            ProjectCmdHandlers.ReloadAttachmentCommandPwdiHandler.ReloadReference(doc, link, ref RefsCannotReload);
                         }
                     }
                 }

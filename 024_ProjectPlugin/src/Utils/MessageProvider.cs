@@ -1,10 +1,9 @@
-using ZalteRenPresentation.Messages;
+using PwdiProjectPresentation.Messages;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
-using Dms = DmsApi.Dms;
-using ProjPres = ZalteRenPresentation.ProjectPresentation;
+using ProjPres = PwdiProjectPresentation.ProjectPresentation;
 
 namespace ProjectPlugin.Utils
 {

@@ -1,5 +1,5 @@
 using ProjectWise.Integrations.Common.Utils;
-using ZalteRenPresentation;
+using PwdiProjectPresentation;
 using System;
 using System.Collections.Generic;
 using System.Windows;

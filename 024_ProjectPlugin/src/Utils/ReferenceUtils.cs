@@ -2,19 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
-using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Events;
-using Autodesk.Revit.DB.IFC;
 using Autodesk.Revit.UI;
 
-using ClassicIntegration;
-using ClassicIntegration.Diagnostics;
 
 using Exception = System.Exception;
-using Level = Autodesk.Revit.DB.Level;
 using View = Autodesk.Revit.DB.View;
 using System.IO;
-using ZalteRen;
+using PwdiProject;
 using SolriLia;
 using ProjectPlugin.IntegratedCmdHandlers;
 
@@ -231,7 +226,7 @@ namespace ProjectPlugin.Utils
                     }
                     catch
                     {
-                        ZalteRenPresentation.Messages.Ump.Provider.WriteError("Failed to create .rvt for:" + path, true);
+                        PwdiProjectPresentation.Messages.Ump.Provider.WriteError("Failed to create .rvt for:" + path, true);
                     }
                 }
             }

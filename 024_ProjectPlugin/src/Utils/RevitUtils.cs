@@ -10,23 +10,20 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using DmsApi;
 using DmsApi.Interfaces;
-using DmsInterfaces;
 using PwdiProject;
-using PwdiProject.Document;
-using PwdiProject.Messages.Ump;
 using ProjectPlugin.ProjectEditors;
 using ProjectPlugin.RevitServer;
 using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation;
-using PwdiProjectPresentation.Messages.Ump;
+using UMP = PwdiProjectPresentation.Messages.Ump;
 using PwdiProjectPresentation.Mappings;
 using Environment = DmsApi.Environment;
 using Path = System.IO.Path;
 using ProjectItem = PwdiProject.ProjectItem;
-using PwdiProjectPresentation.Document;
 using System.Reflection;
 using System.Globalization;
 using System.Text;
+using SolriLia;
 
 namespace ProjectPlugin.Utils
 {
@@ -246,7 +243,7 @@ namespace ProjectPlugin.Utils
         }
 
         // modifies the dms document attributes due to specified project attribute mappings
-        public static bool AttributesToDmsDocument(this Dictionary<string, string> attributes, string publishDocOdmaid, ProjectFolder folder, List<Environment> environments)
+        public static bool AttributesToDmsDocument(this Dictionary<string, string> attributes, string publishDocOdmaid, ProjectFolder folder, List<Environment> environments = null)
         {
             using (new ScopesLogger())
             {
@@ -438,7 +435,7 @@ namespace ProjectPlugin.Utils
                     UMP.Provider.WriteError(LocalizedStrings.CannotUpdateAttrMappingSourceNotDefined, true);
                     return false;
                 }
-                IAttributeSource revitSource = AttrHelper.GetAttributeSources(doc).FirstOrDefault();
+                IAttributeSource revitSource = AttrHelper.GetAttributeSources(doc, false).FirstOrDefault();
                 if (revitSource == null)
                 {
                     UMP.Provider.WriteError(LocalizedStrings.CannotUpdateAttrMappingTargetNotDefined, true);
@@ -596,7 +593,7 @@ namespace ProjectPlugin.Utils
             if (IntPtr.Zero != hResource)
             {
                 var buffer = new StringBuilder(1024);
-                if (Win32.LoadString(hResource, resourceID, buffer, 1024) != 0)
+                if (Win32.LoadString(hResource, (uint)resourceID, buffer, 1024) != 0)
                 {
                     result = buffer.ToString();
                 }

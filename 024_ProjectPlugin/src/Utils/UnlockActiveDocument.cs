@@ -1,9 +1,7 @@
 using System;
 using System.IO;
 using Autodesk.Revit.DB;
-using DmsInterfaces;
-using PwdiProject.Messages.Ump;
-using PwdiProjectPresentation.Messages.Ump;
+using UMP = PwdiProjectPresentation.Messages.Ump;
 
 namespace ProjectPlugin.Utils
 {

@@ -10,13 +10,13 @@ using PwdiProjectPresentation;
 
 namespace ProjectPlugin.Utils
 {
-    interface IHook
+    public interface IHook
     {
         void ProcessWindow(IntPtr hwnd);
         WinHooks WinHook { get; set; }
     }
 
-    interface IUnhookHandler
+    public interface IUnhookHandler
     {
         void OnUnhook();
     }

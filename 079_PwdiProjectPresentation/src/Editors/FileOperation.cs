@@ -5,6 +5,8 @@ namespace PwdiProjectPresentation.Editors
         Cancel,
         Overwrite,
         CreateVersion,
-        Skip
+        Skip,
+        OperationFailed, FileAlreadyExists, AbortedOnLastCheckinAttempt, EditCopy, SaveAs,
+        Canceled = Cancel, None = Cancel, Undefined = Cancel, OperationAbandoned = Cancel, Ignore = Skip, SkipFile = Skip, NewVersion = CreateVersion, AddVersion = CreateVersion, Version = CreateVersion, Replace = Overwrite, ReplaceWithLastRevision = Overwrite
     }
 }

@@ -17,6 +17,7 @@ namespace PwdiProjectPresentation.Mappings
        ViewParameter,
        Project,
        Environment,
-       Family
+       Family,
+       View = ViewParameter
     }
 }

@@ -4,19 +4,16 @@ using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.ApplicationServices;
-using Autodesk.Revit.DB.ExtensibleStorage;
-using ZalteRen;
-using ZalteRenPresentation;
-using ProjectPlugin.Commands;
+using PwdiProject;
+using PwdiProjectPresentation;
 using ProjectPlugin.Utils;
 using Exception = System.Exception;
-using PropertySupport = ZalteRenPresentation.PropertySupport;
-using Win32 = ProjectPlugin.Utils.Win32;
-using ProjectItem = ZalteRen.ProjectItem;
-using ScopesLogger = ZalteRenPresentation.ScopesLogger;
-using Attachment = ZalteRen.Attachment;
-using NamedObject = ZalteRen.NamedObject;
-using NamedWithAttachments = ZalteRen.NamedWithAttachments;
+using Win32 = ProjectWise.Integrations.Common.Utils.Win32;
+using ProjectItem = PwdiProject.ProjectItem;
+using ScopesLogger = PwdiProjectPresentation.ScopesLogger;
+using Attachment = PwdiProject.Attachment;
+using NamedObject = PwdiProject.NamedObject;
+using NamedWithAttachments = PwdiProject.NamedWithAttachments;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {

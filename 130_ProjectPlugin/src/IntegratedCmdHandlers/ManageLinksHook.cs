@@ -1,11 +1,12 @@
 using System;
+using ProjectWise.Integrations.Common.Utils;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
 
 using ProjectPlugin.Utils;
 using System.Windows;
-using ZalteRen;
+using PwdiProject;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
 {
@@ -116,7 +117,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             IntPtr paramId = IntPtr.Zero;
 
             if (Win32.SendMessage(_hTabCtrl, Win32.TCM_GETITEMW, curIdNative, ref itemData) != IntPtr.Zero)
-                paramId = itemData.param;
+                paramId = itemData.lParam;
 
             if (paramId == IntPtr.Zero)
                 return;

@@ -1,10 +1,11 @@
 using System;
+using ProjectWise.Integrations.Common.Utils;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows;
 using Autodesk.Revit.DB;
-using ZalteRen;
+using PwdiProject;
 using ProjectPlugin.Utils;
 
 namespace ProjectPlugin.IntegratedCmdHandlers
@@ -74,7 +75,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 pi = RevitUtils.GetProjectItem(Application.Instance.UIApp.ActiveUIDocument.Document);
                                 if (null != pi && null != pi.Attachments)
                                 {
-                                    foreach (ZalteRen.Attachment reference in pi.Attachments
+                                    foreach (PwdiProject.Attachment reference in pi.Attachments
                                         .Where(att => null != att.ProjectItem && null != att.ProjectItem.Document))
                                     {
                                         string ext = Path.GetExtension(reference.ProjectItem.Document.OriginalName);
@@ -88,11 +89,11 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                         }
                                         if (null != ext && "" != mappedPath && ".ifc.ifcZIP.ifcXML".Contains(ext))
                                         {
-                                            ZalteRen.Project currentProject = reference.ProjectItem.ParentFolder.Project;
+                                            PwdiProject.Project currentProject = reference.ProjectItem.ParentFolder.Project;
                                             Autodesk.Revit.DB.Document doc = Application.Instance.UIApp.ActiveUIDocument.Document;
-                                            List<ZalteRen.Attachment> docReferencesData = ReferenceUtils.GetReferencesForProject(doc, currentProject);
+                                            List<PwdiProject.Attachment> docReferencesData = ReferenceUtils.GetReferencesForProject(doc, currentProject);
                                             // find the corresponding data
-                                            ZalteRen.Attachment r = docReferencesData.FirstOrDefault(
+                                            PwdiProject.Attachment r = docReferencesData.FirstOrDefault(
                                                 item => item.ProjectItem.Id == reference.ProjectItem.Id);
 
                                             if (null == r)
@@ -103,7 +104,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                             if (element is RevitLinkType)
                                             {
                                                 RevitLinkType link = element as RevitLinkType;
-                                                ZalteRenBrowserCommand.ExecuteInCommandContext(delegate()
+                                                PwdiProjectBrowserCommand.ExecuteInCommandContext(delegate()
                                                 {
                                                     Transaction t = new Transaction(doc, "IFCUpdate");
                                                     try

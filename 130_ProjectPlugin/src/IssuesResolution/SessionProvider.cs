@@ -100,7 +100,7 @@ namespace ProjectPlugin.IssuesResolution
                 case IssuesProvider.LogSeverity.Warning:
                     Ump.Provider.WriteWarning(message, userVisible);
                     break;
-                case IssuesProvider.LogSeverity.Information:
+                case IssuesProvider.LogSeverity.Info:
                     Ump.Provider.WriteInfo(message, userVisible);
                     break;                
             }            

@@ -1,7 +1,8 @@
 using System.ComponentModel;
+using ProjectWise.Integrations.Common.Utils;
 using System.Windows;
-using ZalteRenPresentation;
-using ZalteRenPresentation.ProjectPresentation;
+using PwdiProjectPresentation;
+using PwdiProjectPresentation.ProjectPresentation;
 
 namespace ProjectPlugin.ProjectEditors
 {

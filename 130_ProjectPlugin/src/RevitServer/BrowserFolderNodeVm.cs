@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Collections.ObjectModel;
 using PwdiProject;
+using ProjectWise.Integrations.Common.Utils;
 using PwdiProjectPresentation.NodeViewModels;
 
 namespace ProjectPlugin.RevitServer
@@ -93,7 +94,7 @@ namespace ProjectPlugin.RevitServer
                     _children = new ObservableCollection<BaseTreeNodeVm>();
                     List<RFolder> folders;
                     List<RDocument> items;
-                    Provider.GetFilesAndFolders(Pfolder.Path, out folders, out items);
+                    Provider.GetFilesAndFolders(Provider.ActiveServer, Pfolder.Path, out folders, out items);
                     foreach (var d in folders)
                         _children.Add(new FolderNodeVm(_model, this, d, Provider));
 

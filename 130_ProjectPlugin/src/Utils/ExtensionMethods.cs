@@ -6,5 +6,10 @@ namespace ProjectPlugin.Utils
         {
             return number & ushort.MaxValue;
         }
+
+        public static int HIWORD( this int number )
+        {
+            return ( number >> 16 ) & ushort.MaxValue;
+        }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace ProjectPlugin.Utils
 {

@@ -1,4 +1,5 @@
 using System;
+using ProjectWise.Integrations.Common.Utils;
 using DmsApi;
 using DmsApi.Interfaces;
 using Revit = Autodesk.Revit.UI;

@@ -1,0 +1,68 @@
+using System;
+using System.Collections.Generic;
+using System.Windows.Input;
+using Autodesk.Windows;
+using ProjectPlugin.Utils;
+using Xunit;
+
+namespace ProjectPlugin.Tests
+{
+    public class CommandsHookTests
+    {
+        class HostCommand : ICommand
+        {
+            public int Runs;
+            public event EventHandler CanExecuteChanged { add { } remove { } }
+            public bool CanExecute(object parameter) => true;
+            public void Execute(object parameter) => Runs++;
+        }
+
+        class RecordingHandler : CommandHandler
+        {
+            public bool? Answer;
+            public readonly List<string> Calls = new List<string>();
+            public override bool? WillStart(object parameter) { Calls.Add("WillStart"); return Answer; }
+            public override void Ended(object parameter) { Calls.Add("Ended"); }
+        }
+
+        // The plug-in takes over the host's ribbon commands it handles (here one in a row panel of a host tab):
+        // the handler is asked first, refuses or lets the host's own command run, and hears when it ended; the
+        // hook can still run the host's command itself.
+        [Fact]
+        public void HookedRibbonCommand_AsksTheHandlerBeforeTheHostCommand()
+        {
+            var hostPrint = new HostCommand();
+            var print = new RibbonButton { Id = "ID_TEST_PRINT", CommandHandler = hostPrint };
+            var other = new RibbonButton { Id = "ID_TEST_OTHER", CommandHandler = new HostCommand() };
+            var row = new RibbonRowPanel();
+            row.Items.Add(print);
+            var source = new RibbonPanelSource();
+            source.Items.Add(row);
+            source.Items.Add(other);
+            var tab = new UIFramework.RvtRibbonTab();
+            tab.Panels.Add(new UIFramework.RvtRibbonPanel { Source = source });
+            UIFramework.RevitRibbonControl.RibbonControl.Tabs.Add(tab);
+
+            var handler = new RecordingHandler { Answer = false };
+            var hook = new CommandsHook();
+            hook.AddHandler("ID_TEST_PRINT", handler);
+            hook.SetHook();
+
+            Assert.NotSame(hostPrint, print.CommandHandler);
+            Assert.IsType<HostCommand>(other.CommandHandler);
+
+            print.CommandHandler.Execute(print);
+            Assert.Equal(0, hostPrint.Runs);
+            Assert.Equal(new[] { "WillStart" }, handler.Calls);
+
+            handler.Answer = null;
+            print.CommandHandler.Execute(print);
+            Assert.Equal(1, hostPrint.Runs);
+            Assert.Equal(new[] { "WillStart", "WillStart", "Ended" }, handler.Calls);
+
+            Assert.True(hook.ExecuteCommand("ID_TEST_PRINT", print));
+            Assert.Equal(2, hostPrint.Runs);
+            Assert.Same(print, hook.GetCommendRibonItem("ID_TEST_PRINT"));
+        }
+    }
+}
