@@ -36,10 +36,21 @@ namespace Bentley.Deliverables.Gateway.Tests
                     response.Headers["Last-Modified"] = "Wed, 01 May 2024 10:00:00 GMT";
                     response.Headers["x-ms-version"] = "2019-07-07";
                     response.ContentType = "application/pdf";
-                    response.ContentLength64 = contents.Length;
+                    // a GET may ask for a range (the storage client resumes a download so): answered as blob storage does
+                    int from = 0, to = contents.Length - 1;
+                    string range = context.Request.Headers["x-ms-range"] ?? context.Request.Headers["Range"];
+                    if (range != null && range.StartsWith("bytes="))
+                    {
+                        string[] bounds = range.Substring(6).Split('-');
+                        from = int.Parse(bounds[0]);
+                        if (bounds[1].Length > 0) to = Math.Min(to, int.Parse(bounds[1]));
+                        response.StatusCode = 206;
+                        response.Headers["Content-Range"] = $"bytes {from}-{to}/{contents.Length}";
+                    }
+                    response.ContentLength64 = to - from + 1;
                     if (context.Request.HttpMethod == "GET")
                     {
-                        response.OutputStream.Write(contents, 0, contents.Length);
+                        response.OutputStream.Write(contents, from, to - from + 1);
                     }
                     response.Close();
                 }
@@ -50,6 +61,8 @@ namespace Bentley.Deliverables.Gateway.Tests
         [Fact]
         public async Task APackageFileIsDownloadedFromItsBlobWithProgressToTheEnd()
         {
+            // Mono has no advapi32: the storage client checks what it reads with the framework's MD5
+            Microsoft.Azure.Storage.CloudStorageAccount.UseV1MD5 = true;
             var contents = Encoding.ASCII.GetBytes("%PDF-1.4 cover letter of the package");
             var requests = new List<string>();
             var localFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".pdf");

@@ -6,6 +6,9 @@ using Bentley.Deliverables.Login;
 using BRIRIBEX.Model.Enum;
 using Xunit;
 
+// The library and its sign-in are one instance a process, and the tests sign in and out: one test at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Bentley.Deliverables.Gateway.Tests
 {
     [Collection("deliverables services")]
