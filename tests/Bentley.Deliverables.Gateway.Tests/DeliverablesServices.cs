@@ -19,9 +19,6 @@ namespace Bentley.Deliverables.Gateway.Tests
 
         private static LocalHttpServer Create()
         {
-            // the refresh token is kept in the current user's registry: a registry of this test run's own, so that
-            // other test runs that sign in at the same time do not change it
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", System.IO.Path.Combine(System.IO.Path.GetTempPath(), "registry-" + Guid.NewGuid().ToString("N")));
             var server = new LocalHttpServer();
             server.Respond = r => Services(server, r);
             FeatureConfiguration.Register(new Settings { BuddiUri = server.BaseUri.AbsoluteUri });

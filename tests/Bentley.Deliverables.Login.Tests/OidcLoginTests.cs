@@ -23,9 +23,6 @@ namespace Bentley.Deliverables.Login.Tests
 
         private static LocalHttpServer Start()
         {
-            // the refresh token is kept in the current user's registry: a registry of this test run's own, so that
-            // other test runs that sign in at the same time do not change it
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", System.IO.Path.Combine(System.IO.Path.GetTempPath(), "registry-" + Guid.NewGuid().ToString("N")));
             var server = new LocalHttpServer();
             server.Respond = r => SignInService(server, r, s_refreshTokenValid);
             FeatureConfiguration.Register(new Settings { BuddiUri = server.BaseUri.AbsoluteUri });
