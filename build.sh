@@ -6,5 +6,5 @@ cmake -S stubs/native -B build/native >/dev/null && cmake --build build/native >
 export LD_LIBRARY_PATH="$PWD/build/native${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" MONO_IOMAP=all
 dotnet build Enterprise.sln -v q -nologo -clp:ErrorsOnly
 xvfb-run -a -n $((100 + RANDOM % 800)) -s "-screen 0 1280x1024x24 -noreset" dotnet test Enterprise.sln --no-build -nologo 2>&1 | tee build/test.log
-awk '/^(Passed|Failed)!/ { for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
+awk '/(Passed|Failed)!  - Failed:/ { for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
      END { printf "tests: %d passed, %d failed\n", p, f; exit (f > 0) }' build/test.log
