@@ -12,6 +12,8 @@ namespace IssuesProvider.Tests
     class HostServices : IClientServices
     {
         public List<string> Log { get; } = new List<string>();
+        // the project loads in the background and goes on logging while a test reads the log
+        public string[] Logged { get { lock (Log) return Log.ToArray(); } }
         public IntPtr MainWindow => IntPtr.Zero;
         public string CurrentUserName => "ann";
         public string CurrentUserDisplay => "Ann Lee";
@@ -107,12 +109,12 @@ namespace IssuesProvider.Tests
             var project = LoadProject();
             var cls = project.GetIssueClasses().Single();
             Assert.Null(project.AllIssues(cls));
-            Assert.Contains("Error: Failed to load issues for category!", _host.Log);
+            Assert.Contains("Error: Failed to load issues for category!", _host.Logged);
 
             _service.RefuseCreate = true;
             var form = project.GetFormDefinitionByClass(cls).Single();
             Assert.Null(project.CreateIssue(new Issue(cls.ClassName, form, "", "Tower.rvt", project)));
-            Assert.Contains("Error: Failed to create issue: Subject is required", _host.Log);
+            Assert.Contains("Error: Failed to create issue: Subject is required", _host.Logged);
         }
     }
 }
