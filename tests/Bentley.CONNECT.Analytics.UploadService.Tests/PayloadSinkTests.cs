@@ -5,6 +5,7 @@ using Bentley.CONNECT.Analytics.ServiceConfigLib;
 using Bentley.CONNECT.Analytics.UploadClient;
 using Newtonsoft.Json.Linq;
 using Xunit;
+using Bentley.CONNECT.Analytics.UploadClient.Tests;
 
 namespace Bentley.CONNECT.Analytics.UploadService.Tests
 {

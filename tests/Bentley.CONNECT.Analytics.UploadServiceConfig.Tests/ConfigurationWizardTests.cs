@@ -10,6 +10,7 @@ using Bentley.CONNECT.Analytics.UploadServiceConfig.Resources;
 using Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel;
 using Bentley.CONNECT.Analytics.UploadServiceConfigCommon;
 using Xunit;
+using Bentley.CONNECT.Analytics.UploadService.Tests;
 
 namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Tests
 {

@@ -6,6 +6,7 @@ using Bentley.CONNECT.Analytics.ServiceConfigLib;
 using Bentley.CONNECT.Analytics.UploadPluginCommon;
 using Bentley.CONNECT.Analytics.UploadServiceConfig.Model;
 using Xunit;
+using Bentley.CONNECT.Analytics.UploadService.Tests;
 
 namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Tests
 {

@@ -4,6 +4,7 @@ using Bentley.CONNECT.Analytics.UploadClient;
 using Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel;
 using Newtonsoft.Json.Linq;
 using Xunit;
+using Bentley.CONNECT.Analytics.UploadClient.Tests;
 
 namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Tests
 {
