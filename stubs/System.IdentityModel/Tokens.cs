@@ -236,7 +236,7 @@ namespace System.IdentityModel.Tokens
                 signedXml.LoadXml(signature);
                 X509Certificate2 certificate = signedXml.KeyInfo.OfType<KeyInfoX509Data>()
                     .SelectMany(data => data.Certificates.Cast<X509Certificate>()).Select(c => new X509Certificate2(c)).FirstOrDefault();
-                if (certificate == null || !signedXml.CheckSignature(certificate, true))
+                if (certificate == null || !signedXml.CoversOnly(root.GetAttribute("AssertionID")) || !signedXml.CheckSignature(certificate, true))
                     throw new SignatureVerificationFailedException("The signature of the SAML assertion is not valid.");
                 assertion.SigningToken = new X509SecurityToken(certificate);
             }
@@ -276,15 +276,24 @@ namespace System.IdentityModel.Tokens
         }
     }
 
-    // A SAML 1.1 assertion names its id in AssertionID, which SignedXml does not look for by itself.
+    // A SAML 1.1 assertion names its id in AssertionID, which SignedXml does not look for by itself. The signature
+    // must cover the assertion being read: its one reference names that assertion's own id, which resolves to it
+    // alone, so that a genuine signature moved onto another assertion (wrapping the signed one) fails.
     internal class AssertionSignedXml : SignedXml
     {
-        public AssertionSignedXml(XmlElement element) : base(element) { }
+        private readonly XmlElement m_assertion;
+
+        public AssertionSignedXml(XmlElement element) : base(element) { m_assertion = element; }
+
+        public bool CoversOnly(string assertionId)
+        {
+            return !string.IsNullOrEmpty(assertionId) && SignedInfo.References.Count == 1
+                && ((Reference)SignedInfo.References[0]).Uri == "#" + assertionId;
+        }
 
         public override XmlElement GetIdElement(XmlDocument document, string idValue)
         {
-            return base.GetIdElement(document, idValue)
-                ?? document.SelectNodes("//*[@AssertionID]").OfType<XmlElement>().FirstOrDefault(e => e.GetAttribute("AssertionID") == idValue);
+            return m_assertion.GetAttribute("AssertionID") == idValue ? m_assertion : null;
         }
     }
 

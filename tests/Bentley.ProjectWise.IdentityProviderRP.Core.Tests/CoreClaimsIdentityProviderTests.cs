@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Security.Cryptography.Xml;
+using System.Xml;
 using Bentley.ProjectWise.Logging.Managed;
 using Bentley.ProjectWise.IdentityProviderRelyingParty.Core;
 using Xunit;
@@ -56,6 +58,29 @@ namespace Bentley.ProjectWise.IdentityProviderRP.Core.Tests
             string token = TrustedSts.Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org").Replace("ann@", "eve@");
 
             Assert.Contains("SignatureVerificationFailedException occurred", Refusal(token, store));
+            Assert.DoesNotContain(store.Claims, c => c.Key == "Email");
+        }
+
+        [Fact]
+        public void AGenuineSignatureMovedOntoAnotherAssertionIsRefused()
+        {
+            var store = new ClaimList();
+            var genuine = new XmlDocument { PreserveWhitespace = true };
+            genuine.LoadXml(TrustedSts.Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org"));
+            var ns = new XmlNamespaceManager(genuine.NameTable);
+            ns.AddNamespace("ds", SignedXml.XmlDsigNamespaceUrl);
+            XmlElement signature = (XmlElement)genuine.DocumentElement.SelectSingleNode("ds:Signature", ns);
+            genuine.DocumentElement.RemoveChild(signature);
+            // the forged assertion: another id and claims, the signed one wrapped in its Advice, the signature on it
+            var forged = (XmlElement)genuine.DocumentElement.CloneNode(true);
+            forged.SetAttribute("AssertionID", "_forged");
+            ((XmlElement)forged.GetElementsByTagName("saml:AttributeValue")[0]).InnerText = "eve@example.org";
+            XmlElement advice = genuine.CreateElement("saml", "Advice", TestSts.Saml);
+            forged.InsertBefore(advice, forged.FirstChild);
+            advice.AppendChild(genuine.DocumentElement.CloneNode(true));
+            forged.AppendChild(signature);
+
+            Assert.Contains("SignatureVerificationFailedException occurred", Refusal(forged.OuterXml, store));
             Assert.DoesNotContain(store.Claims, c => c.Key == "Email");
         }
 
