@@ -19,6 +19,7 @@ namespace Bentley
     public unsafe ClaimStore(IClaimsIdentity* claimsIdentity, bool freeWrappedObjectOnDestruct)
     {
       this.m_claimsIdentity = claimsIdentity;
+      this.m_freeWrappedObjectOnDestruct = freeWrappedObjectOnDestruct;
     }
 
     protected virtual void Dispose(bool disposing)

@@ -110,6 +110,7 @@ namespace Bentley.ProjectWise.IdentityProviderRP.Tests
 
                 Assert.Equal(new[] { "Name=Ann" }, native.Claims[identity]);
                 Assert.Equal(new[] { identity }, native.Listed);
+                Assert.Equal(new[] { identity }, native.Destroyed);
             }
         }
 
