@@ -25,6 +25,14 @@ namespace SessionFileMgr
             return true;
         }
 
+        /// <summary>
+        /// The command serves a document that no one has checked out.
+        /// </summary>
+        public new DocumentStates getSupportedDocumentState()
+        {
+            return DocumentStates.CopiedOut | DocumentStates.ReadOnly;
+        }
+
         public override bool Execute(Guid documenID)
         {
             System.Text.StringBuilder fileName = new System.Text.StringBuilder(1024);

@@ -25,6 +25,14 @@ namespace SessionFileMgr
             return true;
         }
 
+        /// <summary>
+        /// The command serves a document that is not checked out to the user.
+        /// </summary>
+        public new DocumentStates getSupportedDocumentState()
+        {
+            return DocumentStates.CopiedOut | DocumentStates.ReadOnly | DocumentStates.CheckedOutByOther | DocumentStates.FinalStatus;
+        }
+
         public override bool Execute(Guid documenID)
         {
             System.Text.StringBuilder fileName = new System.Text.StringBuilder(1024);

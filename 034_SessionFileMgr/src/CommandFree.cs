@@ -25,6 +25,14 @@ namespace SessionFileMgr
             return true;
         }
 
+        /// <summary>
+        /// The command serves a document checked out to the user.
+        /// </summary>
+        public new DocumentStates getSupportedDocumentState()
+        {
+            return DocumentStates.CheckedOut;
+        }
+
         public override bool Execute(Guid documenID)
         {
             return NativeMethods.GUIDFreeDocument(ref documenID, (uint)NativeMethods.GetCurrentUserId());

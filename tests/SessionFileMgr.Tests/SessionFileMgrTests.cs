@@ -174,6 +174,37 @@ namespace SessionFileMgr.Tests
             Assert.Equal("notes v1", File.ReadAllText(Path.Combine(ds.WorkDir, "Site", "Notes.txt")));
         }
 
+        // Opens the flat view's context menu on its first document; the commands it enables
+        static ISFMCommand[] Offered(DocumentFlatView view)
+        {
+            ListView list = (ListView)typeof(DocumentFlatView).GetField("listViewFiles", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(view);
+            Assert.NotEqual(IntPtr.Zero, list.Handle);
+            list.Items[0].Selected = true;
+            ContextMenuStrip menu = list.ContextMenuStrip;
+            typeof(DocumentFlatView).GetMethod("contextMenu_Opening", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(view, new object[] { menu, new System.ComponentModel.CancelEventArgs() });
+            return menu.Items.Cast<ToolStripItem>().Where(i => i.Enabled && i.Tag is ISFMCommand).Select(i => (ISFMCommand)i.Tag).ToArray();
+        }
+
+        [Fact]
+        public void ContextMenu_OffersCheckInAndFreeOnlyForADocumentCheckedOut()
+        {
+            Guid notes = ds.DocumentGuid(8);
+            sfm.Initialise(InitialiseFlags.ShowFlatView);
+            sfm.AddManagedDocument(ref notes, "ODMA", "3:8");
+            foreach (ISFMCommand command in new ISFMCommand[] { new CommandCheckIn(), new CommandCheckOut(), new CommandFree(), new CommandCopyOut() })
+                sfm.AddCommand(command);
+            DocumentFlatView view = sfm.ViewsList().OfType<DocumentFlatView>().Single();
+
+            sfm.ExecuteCommand(new CommandCopyOut(), notes, CmdExecutionType.CmdSingle);
+            view.Refresh();
+            Assert.Equal(new[] { typeof(CommandCheckOut), typeof(CommandCopyOut) }, Offered(view).Select(c => c.GetType()).OrderBy(t => t.Name));
+
+            sfm.ExecuteCommand(new CommandCheckOut(), notes, CmdExecutionType.CmdSingle);
+            view.Refresh();
+            Assert.Equal(new[] { typeof(CommandCheckIn), typeof(CommandFree) }, Offered(view).Select(c => c.GetType()).OrderBy(t => t.Name));
+        }
+
         [Fact]
         public void Commands_OnADocumentCheckedOutByAnotherUser_AreRefused()
         {
