@@ -2,7 +2,9 @@
 // disk. Root: environment variable DMS_DATASOURCE (or appSetting DMS_DATASOURCE of the calling program); every
 // folder under it is a project folder with a `.project` file (id=, description=, name=); every other file is a
 // document with its properties in `<folder>/.docs/<file>.props` (id=, version=, state=in|out, outuser=, outpath=,
-// description=, attr.<name>=). New ids are the highest id in use plus one. User: DMS_USER (default `user`).
+// description=, attr.<name>=). New ids are the highest id in use plus one. A folder or file put in by hand, without
+// a stored id, has one made from its path (in a range of its own) until an operation that writes its properties
+// stores it: browsing writes nothing. User: DMS_USER (default `user`).
 // Local copies live in the working directory DMS_WORKDIR (default <temp>/dms_workdir/<user>).
 using System;
 using System.Collections.Generic;
@@ -103,18 +105,25 @@ namespace PwIntegrationProvider
             }
         }
 
-        public Props FolderProps(string dir) { return new Props(Path.Combine(dir, ProjectFile)); }
+        public Props FolderProps(string dir) { return WithId(new Props(Path.Combine(dir, ProjectFile)), dir); }
 
         public string FolderOdmaid(string dir)
         {
-            if (IsRoot(dir)) return FolderOdmaid(0);
-            Props p = FolderProps(dir);
-            if (p.Id == 0)
-            {
-                p["id"] = NextFolderId().ToString();
-                p.Save();
-            }
-            return FolderOdmaid(p.Id);
+            return FolderOdmaid(IsRoot(dir) ? 0 : FolderProps(dir).Id);
+        }
+
+        const int UnstoredIds = 0x40000000;
+
+        static int StoredId(Props p) { return p.Id < UnstoredIds ? p.Id : 0; }
+
+        // the stored id, else one from the path (FNV-1a of the path below the root)
+        Props WithId(Props p, string path)
+        {
+            if (p.Id != 0 || IsRoot(path)) return p;
+            uint hash = 2166136261;
+            foreach (char c in RelativePath(path)) hash = (hash ^ c) * 16777619;
+            p["id"] = (UnstoredIds | (int)(hash & 0x3FFFFFFF)).ToString();
+            return p;
         }
 
         public bool IsRoot(string dir)
@@ -125,7 +134,7 @@ namespace PwIntegrationProvider
         int NextFolderId()
         {
             int max = 0;
-            foreach (string dir in AllFolders()) max = Math.Max(max, FolderProps(dir).Id);
+            foreach (string dir in AllFolders()) max = Math.Max(max, StoredId(FolderProps(dir)));
             return max + 1;
         }
 
@@ -184,25 +193,18 @@ namespace PwIntegrationProvider
 
         public Props DocProps(string file)
         {
-            return new Props(Path.Combine(Path.GetDirectoryName(file), DocsFolder, Path.GetFileName(file) + ".props"));
+            return WithId(new Props(Path.Combine(Path.GetDirectoryName(file), DocsFolder, Path.GetFileName(file) + ".props")), file);
         }
 
         public string DocOdmaid(string file)
         {
-            Props p = DocProps(file);
-            if (p.Id == 0)
-            {
-                p["id"] = NextDocumentId().ToString();
-                if (p["state"] == null) p["state"] = "in";
-                p.Save();
-            }
-            return DocOdmaid(p.Id);
+            return DocOdmaid(DocProps(file).Id);
         }
 
         public int NextDocumentId()
         {
             int max = 0;
-            foreach (string f in AllDocuments()) max = Math.Max(max, DocProps(f).Id);
+            foreach (string f in AllDocuments()) max = Math.Max(max, StoredId(DocProps(f)));
             return max + 1;
         }
 

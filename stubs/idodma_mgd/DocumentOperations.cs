@@ -301,6 +301,7 @@ namespace PwIntegrationProvider
             string target = Path.Combine(Path.GetDirectoryName(file), Path.GetFileName(newFileName));
             if (File.Exists(target)) return false;
             Props p = DocProps(file);
+            p.Save();   // the id stays with the renamed document
             string local = Data.LocalPath(file);
             File.Move(file, target);
             File.Move(p.FilePath, DocProps(target).FilePath);
