@@ -7,7 +7,7 @@ using Bentley.NativeLogging.Provider;
 
 namespace Bentley.NativeLogging.Provider
 {
-    internal class NativeInteropProviderContext : ILogProviderContext, System.IDisposable
+    internal class NativeInteropProviderContext : Bentley.Logging.Provider.ILogProviderContext, System.IDisposable
     {
         public unsafe ILogger* pLogger;
 
@@ -35,7 +35,7 @@ namespace Bentley.NativeLogging.Provider
         }
 
 
-        public virtual int destroyLogger(ILogProviderContext pContext)
+        public virtual int destroyLogger(Bentley.Logging.Provider.ILogProviderContext pContext)
         {
             return 0;
         }
