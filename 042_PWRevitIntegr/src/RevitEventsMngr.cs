@@ -262,7 +262,7 @@ namespace PWRevitIntegr
             m_Handler = new CustomRibbonItemHandler();
         }
         [return: MarshalAs(UnmanagedType.U1)]
-        public virtual bool CanExecute(object parameter)
+        public virtual unsafe bool CanExecute(object parameter)
         {
             if (m_bCanExecute == true)
             {

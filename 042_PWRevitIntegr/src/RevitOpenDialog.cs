@@ -452,9 +452,9 @@ namespace PWRevitIntegr
         this.txtFileName.Select(0, 0);
 
         if ((oDoc.DocType == DocType.CentralFile && DocStorage.Instance.IsDocumentOpenedInApp(oDoc.AppFilePath)) ||
-        (oDoc.DocType == DocType.LocalFile && oDoc.CentralFile != null && DocStorage.Instance.IsDocumentOpenedInApp(oDoc.CentralFile.AppFilePath)))
+        (oDoc.DocType == DocType.LocalCopy && oDoc.CentralFile != null && DocStorage.Instance.IsDocumentOpenedInApp(oDoc.CentralFile.AppFilePath)))
         {
-          this.m_ErrStatus = ErrStatus.Cancelled;
+          this.m_ErrStatus = ErrStatus.Cancel;
           Close();
           System.Windows.Forms.MessageBox.Show((IWin32Window)RevitPlugin.Instance.GetAppWindow(), LocalizedStrings.DocumentAlreadyOpenedFromPW,
           LocalizedStrings.GeneralDlgTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand);
@@ -487,7 +487,7 @@ namespace PWRevitIntegr
     /// </summary>
     private void btnCancel_Click(object sender, System.EventArgs e)
     {
-      this.m_ErrStatus = ErrStatus.Cancelled;
+      this.m_ErrStatus = ErrStatus.Cancel;
       this.Close();
     }
 

@@ -95,7 +95,7 @@ namespace PWRevitIntegr
             {
                 System.Windows.Automation.ValuePattern.ValuePatternInformation curValue = ((System.Windows.Automation.ValuePattern)Pattern).Current;
                 sVal = curValue.Value;
-                if (DocStorage.Instance.IsPWFile(sVal) == ErrStatus.Success && File.Exists(sVal))
+                if (DocStorage.Instance.IsPWFile(sVal) == ErrStatus.OK && File.Exists(sVal))
                     File.Delete(sVal);
             }
 

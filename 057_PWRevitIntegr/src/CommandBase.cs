@@ -20,7 +20,7 @@ namespace PWRevitIntegr
     /// The base class for any Command
     /// </summary>
     /// 
-    public class CommandBase : IExternalCommand
+    public partial class CommandBase : IExternalCommand
     {
         //The protected members of the command
 

@@ -79,8 +79,8 @@ namespace PWRevitIntegr
 			AddCommand(new OpenRevitFileCmd());
 			AddCommand(new OpenFamilyFileCmd());
 
-			AddCommand(new ImportImage());
-			AddCommand(new ImportPDF());			
+			AddCommand(new AttachImage());
+			AddCommand(new AttachPDF());			
 			AddCommand(new InsertViews());
 			AddCommand(new InsertViews2D());
 			AddCommand(new Worksets());

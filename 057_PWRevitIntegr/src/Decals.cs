@@ -51,7 +51,7 @@ namespace PWRevitIntegr
 
                             if (string.IsNullOrEmpty(sPath))
                             {
-                                if (pDsDoc.DocType == DS.DocType.eLocalCopy)
+                                if (pDsDoc.DocType == DS.DocType.LocalCopy)
                                 {
                                     pDsDoc = pDsDoc.CentralFile;
                                 }

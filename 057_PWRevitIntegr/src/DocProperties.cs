@@ -17,7 +17,7 @@ namespace PWRevitIntegr
 
     [Regeneration(RegenerationOption.Manual)]
     [Transaction(TransactionMode.Manual)]
-    public class DocProperties : IExternalCommand, IDisposable
+    public partial class DocProperties : IExternalCommand, IDisposable
     {
         #region Constructor
 

@@ -54,7 +54,7 @@ namespace PWRevitIntegr
 
     #region open/close project/family commands
 
-    public class OpenRevitFileCmd : CommandBase
+    public partial class OpenRevitFileCmd : CommandBase
     {
         //Use path for external calls
         public static string FilePathToOpen
@@ -75,7 +75,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected virtual DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenRevitFile;
+            return DS.OpenDlgType.All;
         }
 
         //We need to store this data since no native command arguments available
@@ -93,7 +93,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected override DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenProjectFile;
+            return DS.OpenDlgType.Project;
         }
     }
 
@@ -108,7 +108,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected override DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenFamilyFile;
+            return DS.OpenDlgType.Family;
         }
     }
 
@@ -309,7 +309,7 @@ namespace PWRevitIntegr
         //This function returns document storage type
         protected override DS.DocType SaveAsDocumentType()
         {
-            return DS.DocType.Template;
+            return DS.DocType.ProjTemplate;
         }
     }
 
@@ -396,7 +396,7 @@ namespace PWRevitIntegr
 
         public virtual DS.DocType LinkType
         {
-            get { return DS.DocType.Revit; }
+            get { return DS.DocType.RVTLink; }
         }
 
         public virtual void DisableManualPositioning(bool bNewValue)
@@ -522,7 +522,7 @@ namespace PWRevitIntegr
 
         public override DS.DocType LinkType
         {
-            get { return DS.DocType.Cad; }
+            get { return DS.DocType.CADLink; }
         }
 
         //Command class destructor
@@ -619,7 +619,7 @@ namespace PWRevitIntegr
 
         public override DS.DocType LinkType
         {
-            get { return DS.DocType.DWF; }
+            get { return DS.DocType.MarkupLink; }
         }
 
         //Class destructor
@@ -727,7 +727,7 @@ namespace PWRevitIntegr
 
     //Command based on "Export -> CAD Formats" group
     //Parameters for the export CAD type command
-    public class ExportCAD : CommandBase
+    public partial class ExportCAD : CommandBase
     {
         //This is a member variable to store export type
 

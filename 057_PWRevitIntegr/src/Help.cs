@@ -14,7 +14,7 @@ namespace PWRevitIntegr
 
     [Regeneration(RegenerationOption.Manual)]
     [Transaction(TransactionMode.Manual)]
-    public class Help : IExternalCommand, IDisposable
+    public partial class Help : IExternalCommand, IDisposable
     {
         #region Constructor
 

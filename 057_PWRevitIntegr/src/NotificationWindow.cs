@@ -45,7 +45,7 @@ namespace PWRevitIntegr
 
       thisInstance = this;
       m_previousInvokeResult = null;
-      m_PriorityOfLastNotification = NotificationPriority.NtLow;
+      m_PriorityOfLastNotification = NotificationPriority.low;
       this.SetStyle(ControlStyles.AllPaintingInWmPaint, true);
 
       m_pNotificationTimerDelegate = new TimerCallback(NotificationTimerChanged);

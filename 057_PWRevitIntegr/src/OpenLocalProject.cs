@@ -15,7 +15,7 @@ namespace PWRevitIntegr
 
     [Regeneration(RegenerationOption.Manual)]
     [Transaction(TransactionMode.Manual)]
-    public class OpenLocalProject : IExternalCommand, IDisposable
+    public partial class OpenLocalProject : IExternalCommand, IDisposable
     {
         #region Constructor
 

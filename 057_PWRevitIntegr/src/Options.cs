@@ -15,7 +15,7 @@ namespace PWRevitIntegr
 
     [Transaction(TransactionMode.Manual)]
     [Regeneration(RegenerationOption.Manual)]
-    public class Options : IExternalCommand, IDisposable
+    public partial class Options : IExternalCommand, IDisposable
     {
         #region Constructor
 

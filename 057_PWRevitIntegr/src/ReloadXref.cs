@@ -15,7 +15,7 @@ namespace PWRevitIntegr
 
     [Regeneration(RegenerationOption.Manual)]
     [Transaction(TransactionMode.Manual)]
-    public class ReloadXref : IExternalCommand, IDisposable
+    public partial class ReloadXref : IExternalCommand, IDisposable
     {
         #region Constructor
 

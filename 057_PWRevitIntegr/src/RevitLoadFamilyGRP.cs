@@ -158,7 +158,7 @@ namespace PWRevitIntegr
         
         private void btnOpen_Click(object sender, System.EventArgs e)
         {
-            m_ErrStatus = (null != m_oDoc) ? ErrStatus.ES_Success : ErrStatus.ES_Failure;
+            m_ErrStatus = (null != m_oDoc) ? ErrStatus.OK : ErrStatus.Fail;
 
             this.Close();
         }

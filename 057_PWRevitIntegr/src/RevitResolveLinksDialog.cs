@@ -338,7 +338,7 @@ namespace PWRevitIntegr
         dsDoc = null;
         lstLinks.Enabled = false;
         DS.ErrStatus errorStatus = DS.DocStorage.Instance.SelectLinkToReplace(ref dsDoc, m_masterFilePath, link.PathFilesystem, link.OdmaId);
-        while (DS.ErrStatus.ErrorStatus_Success == errorStatus)
+        while (DS.ErrStatus.OK == errorStatus)
         {
           if (ArePathsEqual(dsDoc.AppFilePath, link.PathPW) || !IsDocumentResolved(dsDoc.AppFilePath, false))
           {
@@ -353,7 +353,7 @@ namespace PWRevitIntegr
           errorStatus = DS.DocStorage.Instance.SelectLinkToReplace(ref dsDoc, m_masterFilePath, link.PathFilesystem, link.OdmaId);
         }
 
-        if (DS.ErrStatus.ErrorStatus_Success != errorStatus)
+        if (DS.ErrStatus.OK != errorStatus)
         {
           lstLinks.Enabled = true;
           lstLinks.Focus();
@@ -509,7 +509,7 @@ namespace PWRevitIntegr
     public bool IsDocumentResolved(string pathPW, bool orAuto)
     {
       DS.DocType finType = DS.DocStorage.Instance.GetTypeByExtension(System.IO.Path.GetExtension(pathPW));
-      if (DS.DocType._dtRevitFamily == finType)
+      if (DS.DocType.Family == finType)
       {
         return false;
       }

@@ -23,14 +23,14 @@ namespace PWRevitIntegr
 
         #region ICommand Members
 
-        public bool CanExecute(object parameter)
+        public unsafe bool CanExecute(object parameter)
         {
             if (RevitPlugin.Instance.CommandInProgress ||
                 RevitPlugin.Instance.DoNotPerformOpenCloseEvents)
                 return false;
 
-            IntPtr iptrMainWnd = RevitPlugin.Instance.GetRevitWndHandler();
-            if (Module1.cay)
+            RevitPlugin.Instance.GetRevitWndHandler();
+            if (RevitGlobals.IsRevitWndLocked)
                 return false;
 
             return m_oOldHandler.CanExecute(parameter);

@@ -14,7 +14,7 @@ namespace PWRevitIntegr
 
     [Transaction(TransactionMode.Manual)]
     [Regeneration(RegenerationOption.Manual)]
-    public class SwitchDMSOFF : IExternalCommand, IDisposable
+    public partial class SwitchDMSOFF : IExternalCommand, IDisposable
     {
         #region Constructor
 

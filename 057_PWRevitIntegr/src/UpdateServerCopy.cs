@@ -15,7 +15,7 @@ namespace PWRevitIntegr
 
     [Regeneration(RegenerationOption.Manual)]
     [Transaction(TransactionMode.Manual)]
-    public class UpdateServerCopy : IExternalCommand, IDisposable
+    public partial class UpdateServerCopy : IExternalCommand, IDisposable
     {
         #region Constructor
 

@@ -9,7 +9,7 @@ using DS;
 
 namespace PWRevitIntegr
 {
-    public class Utils
+    public partial class Utils
     {
         #region IniAPI
         [DllImport("kernel32.dll", CharSet = CharSet.Unicode)]
@@ -48,7 +48,7 @@ namespace PWRevitIntegr
             {
                 string sFileExtension = Path.GetExtension(sPath);
                 if (String.Compare(sFileExtension.ToLower(), Constants.ProjectTemplateFileExtension.ToLower()) == 0)
-                    return DocType.ProjectTemplate;
+                    return DocType.ProjTemplate;
                 else if (String.Compare(sFileExtension.ToLower(), Constants.ProjectFileExtension.ToLower()) == 0)
                     return DocType.Project;
                 else if (String.Compare(sFileExtension.ToLower(), Constants.FamilyFileExtension.ToLower()) == 0)
@@ -56,7 +56,7 @@ namespace PWRevitIntegr
                 else if (String.Compare(sFileExtension.ToLower(), Constants.FamilyTemplateFileExtension.ToLower()) == 0)
                     return DocType.FamilyTemplate;
             }
-            return DocType.Undefined;
+            return DocType.Unknown;
         }
 
         internal static DocType GetActiveDocumentType()

@@ -430,15 +430,15 @@ namespace PWRevitIntegr
         private void btnOpen_Click(object sender, EventArgs e)
         {
             if (this.m_oDoc != null)
-                this.m_ErrStatus = ErrStatus.ERR_STATUS_OK;
+                this.m_ErrStatus = ErrStatus.OK;
             else
-                this.m_ErrStatus = ErrStatus.ERR_STATUS_FAIL;
+                this.m_ErrStatus = ErrStatus.Fail;
             this.Close();
         }
 
         private void btnCancel_Click(object sender, EventArgs e)
         {
-            this.m_ErrStatus = ErrStatus.ERR_STATUS_CANCEL;
+            this.m_ErrStatus = ErrStatus.Cancel;
             this.Close();
         }
 
@@ -546,7 +546,7 @@ namespace PWRevitIntegr
                 return this.m_ErrStatus;
 
             ShowDialog(RevitPlugin.Instance.GetAppWindow());
-            if (this.m_ErrStatus != ErrStatus.ERR_STATUS_OK)
+            if (this.m_ErrStatus != ErrStatus.OK)
             {
                 DsDocument doc = this.m_oDoc;
                 if (doc != null)

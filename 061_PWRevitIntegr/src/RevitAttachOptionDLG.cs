@@ -46,7 +46,7 @@ namespace PWRevitIntegr
 
             Thread.CurrentThread.CurrentUICulture = oldCulture;// give culture back
 
-            m_wsState = WorkSetState.ALL;
+            m_wsState = WorkSetState.open_All;
             m_oDoc = null;
             m_bDisableManualPositioning = false;
             m_positions = new Dictionary<RadioButton, int>();
@@ -311,7 +311,7 @@ namespace PWRevitIntegr
         {
             if (m_oDoc == null)
             {
-                m_ErrStatus = DS.ErrStatus.FAILED;
+                m_ErrStatus = DS.ErrStatus.Fail;
             }
             else
             {
@@ -342,11 +342,11 @@ namespace PWRevitIntegr
         {
             if (rbtAll.Checked == true)
             {
-                m_wsState = WorkSetState.ALL;
+                m_wsState = WorkSetState.open_All;
             }
             else if (rbtSpecify.Checked == true)
             {
-                m_wsState = WorkSetState.SPECIFY;
+                m_wsState = WorkSetState.open_Specify;
             }
 
             return;

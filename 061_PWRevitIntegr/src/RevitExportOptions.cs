@@ -30,7 +30,7 @@ namespace PWRevitIntegr
 
                 System.Threading.Thread.CurrentThread.CurrentUICulture = preservedCulture;
 
-                this.m_ErrStatus = DS.ErrStatus.ERR_STATUS_CANCEL;
+                this.m_ErrStatus = DS.ErrStatus.Cancel;
                 this.m_sSelectedFolderID = "";
 
                 bSucceeded = true;
@@ -145,19 +145,19 @@ namespace PWRevitIntegr
 
         private void btnOpen_Click(object sender, EventArgs e)
         {
-            this.m_ErrStatus = DS.ErrStatus.ERR_STATUS_OK;
+            this.m_ErrStatus = DS.ErrStatus.OK;
             this.Close();
         }
 
         private void btnCancel_Click(object sender, EventArgs e)
         {
-            this.m_ErrStatus = DS.ErrStatus.ERR_STATUS_CANCEL;
+            this.m_ErrStatus = DS.ErrStatus.Cancel;
             this.Close();
         }
 
         private void btnExportToDisk_Click(object sender, EventArgs e)
         {
-            this.m_ErrStatus = DS.ErrStatus.ERR_STATUS_EXPORT_TO_DISK;
+            this.m_ErrStatus = DS.ErrStatus.OpenFromDisk;
             this.Close();
         }
         #endregion

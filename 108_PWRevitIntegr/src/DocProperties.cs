@@ -5,15 +5,9 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command Document Properties
   /// </summary>
-  [Autodesk.Revit.Attributes.TransactionAttribute(Autodesk.Revit.Attributes.TransactionMode.Manual)]
-  [Autodesk.Revit.Attributes.RegenerationAttribute(Autodesk.Revit.Attributes.RegenerationOption.Manual)]
-  public class DocProperties : Autodesk.Revit.UI.IExternalCommand
+  public partial class DocProperties : Autodesk.Revit.UI.IExternalCommand
   {
     #region Public constructors
-
-    public DocProperties()
-    {
-    }
     #endregion
 
     #region Public methods
@@ -61,7 +55,7 @@ namespace PWRevitIntegr
       }
       else
       {
-        if (DS.DocType.Local == dsDoc.DocType)
+        if (DS.DocType.LocalCopy == dsDoc.DocType)
         {
           // show properties of the linked remote central file
           dsDoc.CentralFile.ShowProperties();

@@ -3,15 +3,9 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command LocalProjectOpen
   /// </summary>
-  [Autodesk.Revit.Attributes.TransactionAttribute(Autodesk.Revit.Attributes.TransactionMode.Manual)]
-  [Autodesk.Revit.Attributes.RegenerationAttribute(Autodesk.Revit.Attributes.RegenerationOption.Manual)]
-  public class OpenLocalProject : Autodesk.Revit.UI.IExternalCommand
+  public partial class OpenLocalProject : Autodesk.Revit.UI.IExternalCommand
   {
     #region Public constructors
-
-    public OpenLocalProject()
-    {
-    }
 
     #endregion
 

@@ -7,15 +7,9 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command Options
   /// </summary>
-  [Autodesk.Revit.Attributes.TransactionAttribute(Autodesk.Revit.Attributes.TransactionMode.Manual)]
-  [Autodesk.Revit.Attributes.RegenerationAttribute(Autodesk.Revit.Attributes.RegenerationOption.Manual)]
-  public class Options : Autodesk.Revit.UI.IExternalCommand
+  public partial class Options : Autodesk.Revit.UI.IExternalCommand
   {
     #region Public constructors
-
-    public Options()
-    {
-    }
     #endregion
 
     #region Public methods

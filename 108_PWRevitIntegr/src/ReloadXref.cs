@@ -5,15 +5,9 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command external ReloadXref
   /// </summary>
-  [Autodesk.Revit.Attributes.TransactionAttribute(Autodesk.Revit.Attributes.TransactionMode.Manual)]
-  [Autodesk.Revit.Attributes.RegenerationAttribute(Autodesk.Revit.Attributes.RegenerationOption.Manual)]
-  public class ReloadXref : Autodesk.Revit.UI.IExternalCommand
+  public partial class ReloadXref : Autodesk.Revit.UI.IExternalCommand
   {
     #region Public constructors
-
-    public ReloadXref()
-    {
-    }
     #endregion
 
     #region Public methods
@@ -54,13 +48,13 @@ namespace PWRevitIntegr
         return Autodesk.Revit.UI.Result.Succeeded;
       }
 
-      if ((dsDoc.IsRemote) && (DS.DocType.Link != dsDoc.DocType))
+      if ((dsDoc.IsRemote) && (DS.DocType.RVTLink != dsDoc.DocType))
       {
         RevitPlugin.Instance.OnReferenceChanged(dsDoc, false, new System.Collections.Generic.List<string>(), null);
       }
       else
       {
-        if (DS.DocType.Local == dsDoc.DocType)
+        if (DS.DocType.LocalCopy == dsDoc.DocType)
         {
           RevitPlugin.Instance.OnReferenceChanged(dsDoc.CentralFile, false, new System.Collections.Generic.List<string>(), dsDoc);
         }

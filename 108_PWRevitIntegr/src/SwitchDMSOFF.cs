@@ -5,15 +5,9 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command SwitchDMSOFF
   /// </summary>
-  [Autodesk.Revit.Attributes.TransactionAttribute(Autodesk.Revit.Attributes.TransactionMode.Manual)]
-  [Autodesk.Revit.Attributes.RegenerationAttribute(Autodesk.Revit.Attributes.RegenerationOption.Manual)]
-  public class SwitchDMSOFF : Autodesk.Revit.UI.IExternalCommand
+  public partial class SwitchDMSOFF : Autodesk.Revit.UI.IExternalCommand
   {
     #region Public constructors
-
-    public SwitchDMSOFF()
-    {
-    }
     #endregion
 
     #region Public methods

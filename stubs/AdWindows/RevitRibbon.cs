@@ -22,12 +22,22 @@ namespace Autodesk.Windows
     {
     }
 
+    public class RibbonChecklistButton : RibbonListButton
+    {
+    }
+
+    public class RibbonFoldPanel : RibbonItem
+    {
+        public RibbonItemCollection Items { get; } = new RibbonItemCollection();
+    }
+
     public class RibbonTabCollection : ObservableCollection<RibbonTab>
     {
     }
 
     public class RibbonPanelCollection : ObservableCollection<RibbonPanel>
     {
+        public static implicit operator ReadOnlyObservableCollection<RibbonPanel>(RibbonPanelCollection panels) => new ReadOnlyObservableCollection<RibbonPanel>(panels);
     }
 
     public class ApplicationMenuItem : RibbonButton
@@ -44,6 +54,7 @@ namespace Autodesk.Windows
     public partial class ApplicationMenu
     {
         public RibbonButton OptionsButton { get; set; }
+        public bool IsOpen { get; set; }
         public ApplicationMenuContent MenuContent { get; } = new ApplicationMenuContent();
     }
 
@@ -58,5 +69,13 @@ namespace Autodesk.Windows
     public partial class RibbonItem
     {
         public string KeyTip { get; set; }
+    }
+
+    public partial class RibbonTab : System.ComponentModel.INotifyPropertyChanged
+    {
+        public string KeyTip { get; set; }
+        public event System.ComponentModel.PropertyChangedEventHandler PropertyChanged;
+        /// <summary>The host's part: a property of the tab changed (e.g. IsVisible).</summary>
+        public void RaisePropertyChanged(string name) => PropertyChanged?.Invoke(this, new System.ComponentModel.PropertyChangedEventArgs(name));
     }
 }

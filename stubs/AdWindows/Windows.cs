@@ -153,7 +153,7 @@ namespace Autodesk.Windows
         }
     }
 
-    public class RibbonTab
+    public partial class RibbonTab
     {
         public RibbonTab() { Panels = new RibbonPanelCollection(); IsVisible = true; }
         public string Id { get; set; }

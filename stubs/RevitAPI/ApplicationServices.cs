@@ -17,6 +17,17 @@ namespace Autodesk.Revit.DB
         internal void Remove(Document document) { items.Remove(document); }
         public int Size => items.Count;
         public IEnumerator GetEnumerator() => new List<Document>(items).GetEnumerator();
+        public DocumentSetIterator ForwardIterator() => new DocumentSetIterator(new List<Document>(items));
+    }
+
+    public class DocumentSetIterator : IEnumerator
+    {
+        readonly List<Document> items;
+        int index = -1;
+        internal DocumentSetIterator(List<Document> items) { this.items = items; }
+        public object Current => items[index];
+        public bool MoveNext() => ++index < items.Count;
+        public void Reset() { index = -1; }
     }
 
     public enum DetachFromCentralOption { DoNotDetach, DetachAndPreserveWorksets, DetachAndDiscardWorksets, ClearTransmittedSaveAsNewCentral }
@@ -39,6 +50,34 @@ namespace Autodesk.Revit.ApplicationServices
         public string VersionNumber => m_application.VersionNumber;
         public string VersionName => m_application.VersionName;
 
+        public event EventHandler<DocumentOpeningEventArgs> DocumentOpening { add => m_application.DocumentOpening += value; remove => m_application.DocumentOpening -= value; }
+        public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add => m_application.DocumentOpened += value; remove => m_application.DocumentOpened -= value; }
+        public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add => m_application.DocumentClosing += value; remove => m_application.DocumentClosing -= value; }
+        public event EventHandler<DocumentClosedEventArgs> DocumentClosed { add => m_application.DocumentClosed += value; remove => m_application.DocumentClosed -= value; }
+        public event EventHandler<DocumentSavingEventArgs> DocumentSaving { add => m_application.DocumentSaving += value; remove => m_application.DocumentSaving -= value; }
+        public event EventHandler<DocumentSavedEventArgs> DocumentSaved { add => m_application.DocumentSaved += value; remove => m_application.DocumentSaved -= value; }
+        public event EventHandler<DocumentSavingAsEventArgs> DocumentSavingAs { add => m_application.DocumentSavingAs += value; remove => m_application.DocumentSavingAs -= value; }
+        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs { add => m_application.DocumentSavedAs += value; remove => m_application.DocumentSavedAs -= value; }
+        public event EventHandler<DocumentPrintingEventArgs> DocumentPrinting { add => m_application.DocumentPrinting += value; remove => m_application.DocumentPrinting -= value; }
+        public event EventHandler<DocumentPrintedEventArgs> DocumentPrinted { add => m_application.DocumentPrinted += value; remove => m_application.DocumentPrinted -= value; }
+        public event EventHandler<DocumentChangedEventArgs> DocumentChanged { add => m_application.DocumentChanged += value; remove => m_application.DocumentChanged -= value; }
+        public event EventHandler<DocumentSynchronizingWithCentralEventArgs> DocumentSynchronizingWithCentral { add => m_application.DocumentSynchronizingWithCentral += value; remove => m_application.DocumentSynchronizingWithCentral -= value; }
+        public event EventHandler<DocumentSynchronizedWithCentralEventArgs> DocumentSynchronizedWithCentral { add => m_application.DocumentSynchronizedWithCentral += value; remove => m_application.DocumentSynchronizedWithCentral -= value; }
+        public event EventHandler<ViewPrintingEventArgs> ViewPrinting { add => m_application.ViewPrinting += value; remove => m_application.ViewPrinting -= value; }
+        public event EventHandler<ViewPrintedEventArgs> ViewPrinted { add => m_application.ViewPrinted += value; remove => m_application.ViewPrinted -= value; }
+        public event EventHandler<FileExportingEventArgs> FileExporting { add => m_application.FileExporting += value; remove => m_application.FileExporting -= value; }
+        public event EventHandler<FileExportedEventArgs> FileExported { add => m_application.FileExported += value; remove => m_application.FileExported -= value; }
+        public event EventHandler<FileImportingEventArgs> FileImporting { add => m_application.FileImporting += value; remove => m_application.FileImporting -= value; }
+        public event EventHandler<FileImportedEventArgs> FileImported { add => m_application.FileImported += value; remove => m_application.FileImported -= value; }
+        public event EventHandler<FamilyLoadedIntoDocumentEventArgs> FamilyLoadedIntoDocument { add => m_application.FamilyLoadedIntoDocument += value; remove => m_application.FamilyLoadedIntoDocument -= value; }
+
+        public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized { add => m_application.ApplicationInitialized += value; remove => m_application.ApplicationInitialized -= value; }
+        public void RaiseDocumentOpened(Document document) => m_application.RaiseDocumentOpened(document);
+    }
+
+    public class Application
+    {
+        public Application() { Controlled = new ControlledApplication(this); }
         public event EventHandler<DocumentOpeningEventArgs> DocumentOpening;
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened;
         public event EventHandler<DocumentClosingEventArgs> DocumentClosing;
@@ -59,17 +98,32 @@ namespace Autodesk.Revit.ApplicationServices
         public event EventHandler<FileImportingEventArgs> FileImporting;
         public event EventHandler<FileImportedEventArgs> FileImported;
         public event EventHandler<FamilyLoadedIntoDocumentEventArgs> FamilyLoadedIntoDocument;
+        public event EventHandler<DocumentCreatingEventArgs> DocumentCreating;
+        public event EventHandler<DocumentCreatedEventArgs> DocumentCreated;
+        public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized;
 
         /// <summary>The host's part: a document of the session was opened.</summary>
         public void RaiseDocumentOpened(Document document) => DocumentOpened?.Invoke(this, new DocumentOpenedEventArgs { Document = document });
-    }
-
-    public class Application
-    {
-        public Application() { Controlled = new ControlledApplication(this); }
+        /// <summary>The host's part: the session has started.</summary>
+        public void RaiseApplicationInitialized() => ApplicationInitialized?.Invoke(this, new ApplicationInitializedEventArgs());
+        /// <summary>The host's part: a document is about to be opened.</summary>
+        public bool RaiseDocumentOpening(string path)
+        {
+            var e = new DocumentOpeningEventArgs { PathName = path };
+            DocumentOpening?.Invoke(this, e);
+            return !e.IsCancelled();
+        }
+        /// <summary>The host's part: a document is being saved (before) and was saved (after).</summary>
+        public void RaiseDocumentSaving(Document document) => DocumentSaving?.Invoke(this, new DocumentSavingEventArgs { Document = document });
+        public void RaiseDocumentSaved(Document document) => DocumentSaved?.Invoke(this, new DocumentSavedEventArgs { Document = document });
+        /// <summary>The host's part: a document is closing (before) and was closed (after).</summary>
+        public void RaiseDocumentClosing(Document document) => DocumentClosing?.Invoke(this, new DocumentClosingEventArgs { Document = document, DocumentId = document.GetHashCode() });
+        public void RaiseDocumentClosed(int documentId) => DocumentClosed?.Invoke(this, new DocumentClosedEventArgs { DocumentId = documentId });
         internal ControlledApplication Controlled { get; }
         public string VersionNumber { get; set; } = "2020";
         public string VersionName { get; set; } = "Autodesk Revit 2020";
+        /// <summary>The user of the session (the host's stand-in: the signed-in system user).</summary>
+        public string Username { get; set; } = Environment.UserName;
         public string SharedParametersFilename { get; set; } = "";
         public DocumentSet Documents { get; } = new DocumentSet();
         /// <summary>The user signed in to the host's cloud services (none unless the host sets one).</summary>

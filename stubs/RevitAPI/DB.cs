@@ -38,6 +38,7 @@ namespace Autodesk.Revit.DB
         /// <summary>The element's extent (set by the host for elements that have one).</summary>
         public BoundingBoxXYZ get_BoundingBox(View view) => BoundingBox;
         public BoundingBoxXYZ BoundingBox { get; set; }
+        public string UniqueId => (Document?.UniqueKey ?? Guid.Empty) + "-" + Id.IntegerValue.ToString("x8");
     }
 
     public class ElementType : Element
@@ -145,6 +146,13 @@ namespace Autodesk.Revit.DB
     public class Document
     {
         public Document() { Add(ProjectInformation = new ProjectInfo { Name = "Project Information" }); }
+        internal Guid UniqueKey { get; } = Guid.NewGuid();
+        static int lastHandle;
+        readonly int handle = System.Threading.Interlocked.Increment(ref lastHandle);
+        /// <summary>The host's native document (a number here), which add-ins read to tell documents apart.</summary>
+        internal unsafe void* getMFCDoc() => (void*)handle;
+        /// <summary>Whether the document has changes not saved (set by the host).</summary>
+        public bool IsModified { get; set; }
         public string PathName { get; set; } = "";
         public string Title { get; set; } = "";
         public bool IsFamilyDocument { get; set; }
@@ -196,14 +204,24 @@ namespace Autodesk.Revit.DB
 
         public void SaveAs(ModelPath path, SaveAsOptions options) => SaveAs(ModelPathUtils.ConvertModelPathToUserVisiblePath(path), options);
 
-        public void Save() => SaveAs(PathName, new SaveAsOptions { OverwriteExistingFile = true });
+        /// <summary>Saves the document to its file, with the session's saving and saved events.</summary>
+        public void Save()
+        {
+            Application?.RaiseDocumentSaving(this);
+            SaveAs(PathName, new SaveAsOptions { OverwriteExistingFile = true });
+            IsModified = false;
+            Application?.RaiseDocumentSaved(this);
+        }
 
         public bool Close() => Close(true);
 
         public bool Close(bool saveModified)
         {
+            if (saveModified && IsModified) Save();
+            Application?.RaiseDocumentClosing(this);
             IsValidObject = false;
             Application?.Documents.Remove(this);
+            Application?.RaiseDocumentClosed(handle);
             return true;
         }
 

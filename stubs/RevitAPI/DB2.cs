@@ -163,6 +163,13 @@ namespace Autodesk.Revit.DB
         readonly ModelPath path;
         public ExternalFileReferenceType ExternalFileReferenceType { get; }
         public ModelPath GetAbsolutePath() => path;
+        public PathType PathType { get; set; } = PathType.Absolute;
+    }
+
+    public enum PathType { Relative, Absolute, Server }
+
+    public class View3D : View
+    {
     }
 
     /// <summary>An element type that stands for an external file (a link, an image, a point cloud).</summary>

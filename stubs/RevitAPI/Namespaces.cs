@@ -55,7 +55,13 @@ namespace Autodesk.Revit.DB.Events
     public enum RevitAPIEventStatus { Cancelled = -1, Succeeded = 0, Failed = 1 }
 
     public class RevitAPIEventArgs : EventArgs { }
-    public class RevitAPIPreEventArgs : RevitAPIEventArgs { }
+    public class RevitAPIPreEventArgs : RevitAPIEventArgs
+    {
+        bool cancelled;
+        public bool Cancellable => true;
+        public void Cancel() { cancelled = true; }
+        public bool IsCancelled() => cancelled;
+    }
     public class RevitAPIPostEventArgs : RevitAPIEventArgs
     {
         public RevitAPIEventStatus Status { get; set; }
@@ -109,4 +115,18 @@ namespace Autodesk.Revit.DB.Events
 {
     public class DocumentSynchronizingWithCentralEventArgs : RevitAPIPreDocEventArgs { }
     public class DocumentSynchronizedWithCentralEventArgs : RevitAPIPostDocEventArgs { }
+    public enum DocumentType { Project, Family, Template, Other }
+    public class DocumentCreatingEventArgs : RevitAPIPreEventArgs
+    {
+        public DocumentType DocumentType { get; set; }
+        public string Template { get; set; }
+    }
+    public class DocumentCreatedEventArgs : RevitAPIPostDocEventArgs { }
+    public class ApplicationInitializedEventArgs : RevitAPIPostEventArgs { }
 }
+
+
+// Namespaces the add-ins name in usings only.
+namespace Autodesk.Revit.DB.Structure { internal class NamespaceMarker { } }
+namespace Autodesk.Revit.DB.ExtensibleStorage { internal class NamespaceMarker { } }
+namespace Autodesk.Revit.DB.ExternalService { internal class NamespaceMarker { } }

@@ -52,21 +52,20 @@ namespace Autodesk.Revit.UI
             Panes[id] = title;
         }
 
-        public event EventHandler<IdlingEventArgs> Idling;
-        public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing;
-        public event EventHandler<ApplicationClosingEventArgs> ApplicationClosing;
-        public event EventHandler<ViewActivatingEventArgs> ViewActivating;
-        public event EventHandler<ViewActivatedEventArgs> ViewActivated;
+        public event EventHandler<IdlingEventArgs> Idling { add => m_uiapplication.Idling += value; remove => m_uiapplication.Idling -= value; }
+        public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing { add => m_uiapplication.DialogBoxShowing += value; remove => m_uiapplication.DialogBoxShowing -= value; }
+        public event EventHandler<ApplicationClosingEventArgs> ApplicationClosing { add => m_uiapplication.ApplicationClosing += value; remove => m_uiapplication.ApplicationClosing -= value; }
+        public event EventHandler<ViewActivatingEventArgs> ViewActivating { add => m_uiapplication.ViewActivating += value; remove => m_uiapplication.ViewActivating -= value; }
+        public event EventHandler<ViewActivatedEventArgs> ViewActivated { add => m_uiapplication.ViewActivated += value; remove => m_uiapplication.ViewActivated -= value; }
 
         /// <summary>The host's part: one idle moment of the session.</summary>
-        public void RaiseIdling() => Idling?.Invoke(m_uiapplication, new IdlingEventArgs());
+        public void RaiseIdling() => m_uiapplication.RaiseIdling();
 
         /// <summary>The host's part: one of its dialogs is about to show; the add-ins may answer it.</summary>
-        public int RaiseDialogBoxShowing(DialogBoxShowingEventArgs e)
-        {
-            DialogBoxShowing?.Invoke(m_uiapplication, e);
-            return e.OverriddenResult;
-        }
+        public int RaiseDialogBoxShowing(DialogBoxShowingEventArgs e) => m_uiapplication.RaiseDialogBoxShowing(e);
+
+        public AddInCommandBinding CreateAddInCommandBinding(RevitCommandId id) => m_uiapplication.CreateAddInCommandBinding(id);
+        public void RemoveAddInCommandBinding(RevitCommandId id) => m_uiapplication.RemoveAddInCommandBinding(id);
     }
 
     public class UIApplication
@@ -77,6 +76,61 @@ namespace Autodesk.Revit.UI
         public Rectangle MainWindowExtents { get; set; } = new Rectangle(0, 0, 1280, 1024);
         /// <summary>The external applications the host loaded.</summary>
         public List<IExternalApplication> LoadedApplications { get; } = new List<IExternalApplication>();
+
+        public event EventHandler<IdlingEventArgs> Idling;
+        public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing;
+        public event EventHandler<ApplicationClosingEventArgs> ApplicationClosing;
+        public event EventHandler<ViewActivatingEventArgs> ViewActivating;
+        public event EventHandler<ViewActivatedEventArgs> ViewActivated;
+
+        /// <summary>The host's part: one idle moment of the session; external events raised since run now.</summary>
+        public void RaiseIdling()
+        {
+            Idling?.Invoke(this, new IdlingEventArgs());
+            ExternalEvent.RunPending(this);
+        }
+
+        /// <summary>The host's part: one of its dialogs is about to show; the add-ins may answer it.</summary>
+        public int RaiseDialogBoxShowing(DialogBoxShowingEventArgs e)
+        {
+            DialogBoxShowing?.Invoke(this, e);
+            return e.OverriddenResult;
+        }
+
+        /// <summary>The host's part: the session is closing.</summary>
+        public void RaiseApplicationClosing() => ApplicationClosing?.Invoke(this, new ApplicationClosingEventArgs());
+
+        /// <summary>Commands that add-ins took over, by command name.</summary>
+        readonly Dictionary<string, AddInCommandBinding> bindings = new Dictionary<string, AddInCommandBinding>();
+
+        public AddInCommandBinding CreateAddInCommandBinding(RevitCommandId id)
+        {
+            if (bindings.ContainsKey(id.Name)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The command is already bound.");
+            id.HasBinding = true;
+            return bindings[id.Name] = new AddInCommandBinding(id);
+        }
+
+        public void RemoveAddInCommandBinding(RevitCommandId id)
+        {
+            bindings.Remove(id.Name);
+            id.HasBinding = false;
+        }
+
+        /// <summary>Runs a host command: the add-in's binding where one took it over, else the host's own command
+        /// (queued in CommandHandlerService.Invoked). Returns whether a binding ran it.</summary>
+        public bool RunCommand(string name)
+        {
+            if (bindings.TryGetValue(name, out var binding))
+            {
+                binding.RaiseExecuted(this, new ExecutedEventArgs(binding.RevitCommandId, ActiveUIDocument?.Document));
+                return true;
+            }
+            UIFrameworkServices.CommandHandlerService.invokeCommandHandler(name);
+            return false;
+        }
+
+        /// <summary>Posts a host command; it runs as the host's own command.</summary>
+        public void PostCommand(RevitCommandId id) => UIFrameworkServices.CommandHandlerService.invokeCommandHandler(id.Name);
 
         public UIDocument OpenAndActivateDocument(string path)
         {
@@ -135,9 +189,10 @@ namespace Autodesk.Revit.UI
         RevitCommandId(string name, int id) { Name = name; Id = id; }
         public string Name { get; }
         public int Id { get; }
-        public static RevitCommandId LookupPostableCommandId(PostableCommand command)
+        public bool HasBinding { get; internal set; }
+        public static RevitCommandId LookupPostableCommandId(PostableCommand command) => LookupCommandId("ID_" + command.ToString().ToUpperInvariant());
+        public static RevitCommandId LookupCommandId(string name)
         {
-            var name = "ID_" + command.ToString().ToUpperInvariant();
             lock (known)
                 return known.TryGetValue(name, out var id) ? id : known[name] = new RevitCommandId(name, 40000 + known.Count);
         }
@@ -185,6 +240,53 @@ namespace Autodesk.Revit.UI
     }
 }
 
+namespace Autodesk.Revit.UI
+{
+    /// <summary>A host command that an add-in took over: its Executed handlers run in place of the command.</summary>
+    public class AddInCommandBinding
+    {
+        internal AddInCommandBinding(RevitCommandId id) { RevitCommandId = id; }
+        public RevitCommandId RevitCommandId { get; }
+        public event EventHandler<ExecutedEventArgs> Executed;
+        internal void RaiseExecuted(object sender, ExecutedEventArgs e) => Executed?.Invoke(sender, e);
+    }
+
+    public interface IExternalEventHandler
+    {
+        void Execute(UIApplication app);
+        string GetName();
+    }
+
+    public enum ExternalEventRequest { Accepted, Pending, Denied, TimedOut }
+
+    /// <summary>An add-in's request to run code in the host's API context: raised requests run at the next idle
+    /// moment (UIApplication.RaiseIdling).</summary>
+    public class ExternalEvent : IDisposable
+    {
+        static readonly List<ExternalEvent> pending = new List<ExternalEvent>();
+        readonly IExternalEventHandler handler;
+        ExternalEvent(IExternalEventHandler handler) { this.handler = handler; }
+        public static ExternalEvent Create(IExternalEventHandler handler) => new ExternalEvent(handler);
+        public bool IsPending { get { lock (pending) return pending.Contains(this); } }
+        public ExternalEventRequest Raise()
+        {
+            lock (pending)
+            {
+                if (pending.Contains(this)) return ExternalEventRequest.Pending;
+                pending.Add(this);
+            }
+            return ExternalEventRequest.Accepted;
+        }
+        internal static void RunPending(UIApplication app)
+        {
+            List<ExternalEvent> run;
+            lock (pending) { run = new List<ExternalEvent>(pending); pending.Clear(); }
+            foreach (var e in run) e.handler.Execute(app);
+        }
+        public void Dispose() { lock (pending) pending.Remove(this); }
+    }
+}
+
 namespace Autodesk.Revit.UI.Selection
 {
     public class Selection
@@ -200,6 +302,12 @@ namespace Autodesk.Revit.UI.Events
     using Autodesk.Revit.DB;
 
     public class IdlingEventArgs : EventArgs { }
+    public class ExecutedEventArgs : EventArgs
+    {
+        public ExecutedEventArgs(Autodesk.Revit.UI.RevitCommandId commandId, Document document) { CommandId = commandId; ActiveDocument = document; }
+        public Autodesk.Revit.UI.RevitCommandId CommandId { get; }
+        public Document ActiveDocument { get; }
+    }
     public class ApplicationClosingEventArgs : EventArgs { }
     public class ViewActivatingEventArgs : EventArgs { }
     public class ViewActivatedEventArgs : EventArgs

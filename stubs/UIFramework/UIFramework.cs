@@ -23,6 +23,20 @@ namespace UIFramework
             parameter is RibbonItem item ? (item.Tag as ControlHelperExtension)?.CommandId ?? item.Id : parameter as string;
     }
 
+    /// <summary>The host's handler of items that add-ins put on its ribbon: runs the item's external command.</summary>
+    public class CustomRibbonItemHandler : ICommand
+    {
+        public event EventHandler CanExecuteChanged { add { } remove { } }
+        public bool CanExecute(object parameter) => UIFrameworkServices.ExternalCommandHelper.CanExecute(ControlHelper.GetCommandId(parameter as RibbonItem));
+        public void Execute(object parameter) => UIFrameworkServices.ExternalCommandHelper.executeExternalCommand(ControlHelper.GetCommandId(parameter as RibbonItem));
+    }
+
+    public static class ControlHelper
+    {
+        /// <summary>The command an item runs: its tag's command id, else its own id.</summary>
+        public static string GetCommandId(RibbonItem item) => item == null ? null : (item.Tag as ControlHelperExtension)?.CommandId ?? item.Id;
+    }
+
     public class RvtRibbonTab : RibbonTab
     {
     }
@@ -36,7 +50,7 @@ namespace UIFramework
         public static RibbonControl RibbonControl { get; } = new RibbonControl();
     }
 
-    public static class ContextualTabs
+    public class ContextualTabs
     {
         public static RibbonTabCollection TabSets { get; } = new RibbonTabCollection();
     }

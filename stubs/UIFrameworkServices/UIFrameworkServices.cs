@@ -31,3 +31,20 @@ namespace UIFrameworkServices
         public static int showStdTaskDialog(string dialogId, object properties, bool modeless) => Answer?.Invoke(dialogId, properties) ?? 6;
     }
 }
+
+namespace UIFrameworkServices
+{
+    /// <summary>A keyboard shortcut entry of a host command.</summary>
+    public class ShortcutItem
+    {
+        public string CommandId { get; set; }
+        public string CommandName { get; set; }
+        public string Shortcuts { get; set; }
+    }
+
+    public static class ShortcutsHelper
+    {
+        /// <summary>The host's commands with their shortcuts, by command id (filled by the host's stand-in).</summary>
+        public static System.Collections.Generic.Dictionary<string, ShortcutItem> Commands { get; } = new System.Collections.Generic.Dictionary<string, ShortcutItem>();
+    }
+}

@@ -18,6 +18,12 @@ namespace DS
         OpenFromDisk = 2,
         Fail = 3,
         NotConnected = 4,
+        // forms the Revit add-in names that no version holds
+        ErrStatus_Undefined = 5,
+        Explore = 6,
+        ES_NotOpen = 7,
+        DocNotFound = 8,
+        OK_CANCELLED = 9,
     }
 
     public enum OpenDlgType
@@ -94,7 +100,17 @@ namespace DS
         GbXML = 29,
         DGNSeed = 30,
         ImportIFC = 31,
-        PDF = 32
+        PDF = 32,
+        // forms the Revit add-in names that no version holds
+        Other = 33,
+        Unsupported = 34,
+        FamilyProject = 35,
+        dtServerCopy = 36,
+        dtFromServerCausedCopy = 37,
+        dtSelfHandled = 38,
+        dtServerSelfHandled = 39,
+        WSL = 40,
+        WSLE = 41
     };
 
     public enum PermResult

@@ -5,12 +5,12 @@ namespace DS
     using System.Globalization;
     using System.Resources;
 
-    internal class LocalizedStrings
+    public class LocalizedStrings
     {
         private static ResourceManager resourceMan;
         private static CultureInfo resourceCulture;
 
-        internal static ResourceManager ResourceManager
+        public static ResourceManager ResourceManager
         {
             get
             {
@@ -22,300 +22,550 @@ namespace DS
             }
         }
 
-        internal static CultureInfo Culture
+        public static CultureInfo Culture
         {
             get { return resourceCulture; }
             set { resourceCulture = value; }
         }
 
-        internal static string AllImportView2DDescr
+        public static string AllImportView2DDescr
         {
             get { return ResourceManager.GetString("AllImportView2DDescr", resourceCulture); }
         }
 
-        internal static string AllimagesExt
+        public static string AllimagesExt
         {
             get { return ResourceManager.GetString("AllimagesExt", resourceCulture); }
         }
 
-        internal static string AutodeskExForDescr
+        public static string AutodeskExForDescr
         {
             get { return ResourceManager.GetString("AutodeskExForDescr", resourceCulture); }
         }
 
-        internal static string BitmapFilesExt
+        public static string BitmapFilesExt
         {
             get { return ResourceManager.GetString("BitmapFilesExt", resourceCulture); }
         }
 
-        internal static string CFCantBeWrittenError
+        public static string CFCantBeWrittenError
         {
             get { return ResourceManager.GetString("CFCantBeWrittenError", resourceCulture); }
         }
 
-        internal static string CFCreateError
+        public static string CFCreateError
         {
             get { return ResourceManager.GetString("CFCreateError", resourceCulture); }
         }
 
-        internal static string CFReadOnlyError
+        public static string CFReadOnlyError
         {
             get { return ResourceManager.GetString("CFReadOnlyError", resourceCulture); }
         }
 
-        internal static string CannotCheckOutDocumentWithRetry
+        public static string CannotCheckOutDocumentWithRetry
         {
             get { return ResourceManager.GetString("CannotCheckOutDocumentWithRetry", resourceCulture); }
         }
 
-        internal static string CannotCheckOutSelectedDocument
+        public static string CannotCheckOutSelectedDocument
         {
             get { return ResourceManager.GetString("CannotCheckOutSelectedDocument", resourceCulture); }
         }
 
-        internal static string CannotCopyOutDocumentWithRetry
+        public static string CannotCopyOutDocumentWithRetry
         {
             get { return ResourceManager.GetString("CannotCopyOutDocumentWithRetry", resourceCulture); }
         }
 
-        internal static string CannotOpenSelectedDocument
+        public static string CannotOpenSelectedDocument
         {
             get { return ResourceManager.GetString("CannotOpenSelectedDocument", resourceCulture); }
         }
 
-        internal static string CheckinError
+        public static string CheckinError
         {
             get { return ResourceManager.GetString("CheckinError", resourceCulture); }
         }
 
-        internal static string CreateCFAuditRec
+        public static string CreateCFAuditRec
         {
             get { return ResourceManager.GetString("CreateCFAuditRec", resourceCulture); }
         }
 
-        internal static string CreateLCAuditRec
+        public static string CreateLCAuditRec
         {
             get { return ResourceManager.GetString("CreateLCAuditRec", resourceCulture); }
         }
 
-        internal static string DGNExt
+        public static string DGNExt
         {
             get { return ResourceManager.GetString("DGNExt", resourceCulture); }
         }
 
-        internal static string DWFExt
+        public static string DWFExt
         {
             get { return ResourceManager.GetString("DWFExt", resourceCulture); }
         }
 
-        internal static string DWFxExt
+        public static string DWFxExt
         {
             get { return ResourceManager.GetString("DWFxExt", resourceCulture); }
         }
 
-        internal static string DWGExt
+        public static string DWGExt
         {
             get { return ResourceManager.GetString("DWGExt", resourceCulture); }
         }
 
-        internal static string DXFExt
+        public static string DXFExt
         {
             get { return ResourceManager.GetString("DXFExt", resourceCulture); }
         }
 
-        internal static string DriveMappingFail
+        public static string DriveMappingFail
         {
             get { return ResourceManager.GetString("DriveMappingFail", resourceCulture); }
         }
 
-        internal static string ExportLayersDescr
+        public static string ExportLayersDescr
         {
             get { return ResourceManager.GetString("ExportLayersDescr", resourceCulture); }
         }
 
-        internal static string FamilyTemplateDescr
+        public static string FamilyTemplateDescr
         {
             get { return ResourceManager.GetString("FamilyTemplateDescr", resourceCulture); }
         }
 
-        internal static string GeneralDlgTitle
+        public static string GeneralDlgTitle
         {
             get { return ResourceManager.GetString("GeneralDlgTitle", resourceCulture); }
         }
 
-        internal static string HelpFileNotFound
+        public static string HelpFileNotFound
         {
             get { return ResourceManager.GetString("HelpFileNotFound", resourceCulture); }
         }
 
-        internal static string IFCDescr
+        public static string IFCDescr
         {
             get { return ResourceManager.GetString("IFCDescr", resourceCulture); }
         }
 
-        internal static string IFCXMLDescr
+        public static string IFCXMLDescr
         {
             get { return ResourceManager.GetString("IFCXMLDescr", resourceCulture); }
         }
 
-        internal static string IFCZipDescr
+        public static string IFCZipDescr
         {
             get { return ResourceManager.GetString("IFCZipDescr", resourceCulture); }
         }
 
-        internal static string ImportIFCDescr
+        public static string ImportIFCDescr
         {
             get { return ResourceManager.GetString("ImportIFCDescr", resourceCulture); }
         }
 
-        internal static string IntegrationDisabledQuestion
+        public static string IntegrationDisabledQuestion
         {
             get { return ResourceManager.GetString("IntegrationDisabledQuestion", resourceCulture); }
         }
 
-        internal static string InvalidNameWarning
+        public static string InvalidNameWarning
         {
             get { return ResourceManager.GetString("InvalidNameWarning", resourceCulture); }
         }
 
-        internal static string JPEGExt
+        public static string JPEGExt
         {
             get { return ResourceManager.GetString("JPEGExt", resourceCulture); }
         }
 
-        internal static string JPEGFilesExt
+        public static string JPEGFilesExt
         {
             get { return ResourceManager.GetString("JPEGFilesExt", resourceCulture); }
         }
 
-        internal static string JPGExt
+        public static string JPGExt
         {
             get { return ResourceManager.GetString("JPGExt", resourceCulture); }
         }
 
-        internal static string LibraryFilesDescr
+        public static string LibraryFilesDescr
         {
             get { return ResourceManager.GetString("LibraryFilesDescr", resourceCulture); }
         }
 
-        internal static string LinetypesFilesDescr
+        public static string LinetypesFilesDescr
         {
             get { return ResourceManager.GetString("LinetypesFilesDescr", resourceCulture); }
         }
 
-        internal static string LinkToItselfWarning
+        public static string LinkToItselfWarning
         {
             get { return ResourceManager.GetString("LinkToItselfWarning", resourceCulture); }
         }
 
-        internal static string LoadFromCFAuditRec
+        public static string LoadFromCFAuditRec
         {
             get { return ResourceManager.GetString("LoadFromCFAuditRec", resourceCulture); }
         }
 
-        internal static string PDFExt
+        public static string PDFExt
         {
             get { return ResourceManager.GetString("PDFExt", resourceCulture); }
         }
 
-        internal static string PNGExt
+        public static string PNGExt
         {
             get { return ResourceManager.GetString("PNGExt", resourceCulture); }
         }
 
-        internal static string PatternsFilesDescr
+        public static string PatternsFilesDescr
         {
             get { return ResourceManager.GetString("PatternsFilesDescr", resourceCulture); }
         }
 
-        internal static string ProjectDescr
+        public static string ProjectDescr
         {
             get { return ResourceManager.GetString("ProjectDescr", resourceCulture); }
         }
 
-        internal static string RVTExt
+        public static string RVTExt
         {
             get { return ResourceManager.GetString("RVTExt", resourceCulture); }
         }
 
-        internal static string RhinoExt
+        public static string RhinoExt
         {
             get { return ResourceManager.GetString("RhinoExt", resourceCulture); }
         }
 
-        internal static string SATExt
+        public static string SATExt
         {
             get { return ResourceManager.GetString("SATExt", resourceCulture); }
         }
 
-        internal static string SKPExt
+        public static string SKPExt
         {
             get { return ResourceManager.GetString("SKPExt", resourceCulture); }
         }
 
-        internal static string SaveToCFAuditRec
+        public static string SaveToCFAuditRec
         {
             get { return ResourceManager.GetString("SaveToCFAuditRec", resourceCulture); }
         }
 
-        internal static string SelectLinkTitle
+        public static string SelectLinkTitle
         {
             get { return ResourceManager.GetString("SelectLinkTitle", resourceCulture); }
         }
 
-        internal static string TIFFExt
+        public static string TIFFExt
         {
             get { return ResourceManager.GetString("TIFFExt", resourceCulture); }
         }
 
-        internal static string TemplateDescr
+        public static string TemplateDescr
         {
             get { return ResourceManager.GetString("TemplateDescr", resourceCulture); }
         }
 
-        internal static string TextFilesDescr
+        public static string TextFilesDescr
         {
             get { return ResourceManager.GetString("TextFilesDescr", resourceCulture); }
         }
 
-        internal static string TypeCatalogFileExistsError
+        public static string TypeCatalogFileExistsError
         {
             get { return ResourceManager.GetString("TypeCatalogFileExistsError", resourceCulture); }
         }
 
-        internal static string UnableCheckoutPermissions
+        public static string UnableCheckoutPermissions
         {
             get { return ResourceManager.GetString("UnableCheckoutPermissions", resourceCulture); }
         }
 
-        internal static string UnableCheckoutPermissionsWithUserName
+        public static string UnableCheckoutPermissionsWithUserName
         {
             get { return ResourceManager.GetString("UnableCheckoutPermissionsWithUserName", resourceCulture); }
         }
 
-        internal static string WorksharedFileNameTooLong
+        public static string WorksharedFileNameTooLong
         {
             get { return ResourceManager.GetString("WorksharedFileNameTooLong", resourceCulture); }
         }
 
-        internal static string WrongDecalExtMsg
+        public static string WrongDecalExtMsg
         {
             get { return ResourceManager.GetString("WrongDecalExtMsg", resourceCulture); }
         }
 
-        internal static string WrongFileExtMsg
+        public static string WrongFileExtMsg
         {
             get { return ResourceManager.GetString("WrongFileExtMsg", resourceCulture); }
         }
 
-        internal static string WrongLinkExtMsg
+        public static string WrongLinkExtMsg
         {
             get { return ResourceManager.GetString("WrongLinkExtMsg", resourceCulture); }
         }
 
-        internal static string XMLFilesDescr
+        public static string XMLFilesDescr
         {
             get { return ResourceManager.GetString("XMLFilesDescr", resourceCulture); }
+        }
+
+        public static string AlreadyLinkedDocumentMessage
+        {
+            get { return ResourceManager.GetString("AlreadyLinkedDocumentMessage", resourceCulture); }
+        }
+
+        public static string AuditWarningMsgBoxMessage
+        {
+            get { return ResourceManager.GetString("AuditWarningMsgBoxMessage", resourceCulture); }
+        }
+
+        public static string AuditWarningMsgBoxTitle
+        {
+            get { return ResourceManager.GetString("AuditWarningMsgBoxTitle", resourceCulture); }
+        }
+
+        public static string AutoResolvedLinkReplacedWarning
+        {
+            get { return ResourceManager.GetString("AutoResolvedLinkReplacedWarning", resourceCulture); }
+        }
+
+        public static string Collaborate_DontSaveBtn
+        {
+            get { return ResourceManager.GetString("Collaborate_DontSaveBtn", resourceCulture); }
+        }
+
+        public static string Collaborate_FileNotSavedMsg
+        {
+            get { return ResourceManager.GetString("Collaborate_FileNotSavedMsg", resourceCulture); }
+        }
+
+        public static string Collaborate_FileNotSavedTitle
+        {
+            get { return ResourceManager.GetString("Collaborate_FileNotSavedTitle", resourceCulture); }
+        }
+
+        public static string Collaborate_SaveAndContinueBtn
+        {
+            get { return ResourceManager.GetString("Collaborate_SaveAndContinueBtn", resourceCulture); }
+        }
+
+        public static string ConfirmCancelMessage
+        {
+            get { return ResourceManager.GetString("ConfirmCancelMessage", resourceCulture); }
+        }
+
+        public static string ConfirmResetMessage
+        {
+            get { return ResourceManager.GetString("ConfirmResetMessage", resourceCulture); }
+        }
+
+        public static string DetachWarningMsgBoxMessage
+        {
+            get { return ResourceManager.GetString("DetachWarningMsgBoxMessage", resourceCulture); }
+        }
+
+        public static string DetachWarningMsgBoxTitle
+        {
+            get { return ResourceManager.GetString("DetachWarningMsgBoxTitle", resourceCulture); }
+        }
+
+        public static string DocumentAlreadyOpenedFromPW
+        {
+            get { return ResourceManager.GetString("DocumentAlreadyOpenedFromPW", resourceCulture); }
+        }
+
+        public static string DoubleClickToSelectLink
+        {
+            get { return ResourceManager.GetString("DoubleClickToSelectLink", resourceCulture); }
+        }
+
+        public static string FamilyToSaveText
+        {
+            get { return ResourceManager.GetString("FamilyToSaveText", resourceCulture); }
+        }
+
+        public static string GeneralDMSOFFSetError
+        {
+            get { return ResourceManager.GetString("GeneralDMSOFFSetError", resourceCulture); }
+        }
+
+        public static string ImportCADOptions
+        {
+            get { return ResourceManager.GetString("ImportCADOptions", resourceCulture); }
+        }
+
+        public static string ImportCADOptionsText
+        {
+            get { return ResourceManager.GetString("ImportCADOptionsText", resourceCulture); }
+        }
+
+        public static string LinkProposed
+        {
+            get { return ResourceManager.GetString("LinkProposed", resourceCulture); }
+        }
+
+        public static string LinkResolved
+        {
+            get { return ResourceManager.GetString("LinkResolved", resourceCulture); }
+        }
+
+        public static string LinkUnresolved
+        {
+            get { return ResourceManager.GetString("LinkUnresolved", resourceCulture); }
+        }
+
+        public static string NotPWDocumentWarning
+        {
+            get { return ResourceManager.GetString("NotPWDocumentWarning", resourceCulture); }
+        }
+
+        public static string PermissionFilesCreateError
+        {
+            get { return ResourceManager.GetString("PermissionFilesCreateError", resourceCulture); }
+        }
+
+        public static string ReferenceDocumentsModified
+        {
+            get { return ResourceManager.GetString("ReferenceDocumentsModified", resourceCulture); }
+        }
+
+        public static string ResolveLocalLinks
+        {
+            get { return ResourceManager.GetString("ResolveLocalLinks", resourceCulture); }
+        }
+
+        public static string ResolvedLinksStatus
+        {
+            get { return ResourceManager.GetString("ResolvedLinksStatus", resourceCulture); }
+        }
+
+        public static string RibbonBtnDisableIntegration
+        {
+            get { return ResourceManager.GetString("RibbonBtnDisableIntegration", resourceCulture); }
+        }
+
+        public static string RibbonBtnDisableIntegrationTemporaryProhibitedToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnDisableIntegrationTemporaryProhibitedToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnDisableIntegrationToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnDisableIntegrationToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnDocProp
+        {
+            get { return ResourceManager.GetString("RibbonBtnDocProp", resourceCulture); }
+        }
+
+        public static string RibbonBtnDocPropToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnDocPropToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnEnableIntegration
+        {
+            get { return ResourceManager.GetString("RibbonBtnEnableIntegration", resourceCulture); }
+        }
+
+        public static string RibbonBtnEnableIntegrationProhibitedToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnEnableIntegrationProhibitedToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnEnableIntegrationToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnEnableIntegrationToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnHelp
+        {
+            get { return ResourceManager.GetString("RibbonBtnHelp", resourceCulture); }
+        }
+
+        public static string RibbonBtnHelpToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnHelpToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnOpenLocalProject
+        {
+            get { return ResourceManager.GetString("RibbonBtnOpenLocalProject", resourceCulture); }
+        }
+
+        public static string RibbonBtnOpenLocalProjectToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnOpenLocalProjectToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnOpt
+        {
+            get { return ResourceManager.GetString("RibbonBtnOpt", resourceCulture); }
+        }
+
+        public static string RibbonBtnOptToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnOptToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnReloadXref
+        {
+            get { return ResourceManager.GetString("RibbonBtnReloadXref", resourceCulture); }
+        }
+
+        public static string RibbonBtnReloadXrefToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnReloadXrefToolTip", resourceCulture); }
+        }
+
+        public static string RibbonBtnUpdateServerCopy
+        {
+            get { return ResourceManager.GetString("RibbonBtnUpdateServerCopy", resourceCulture); }
+        }
+
+        public static string RibbonBtnUpdateServerCopyToolTip
+        {
+            get { return ResourceManager.GetString("RibbonBtnUpdateServerCopyToolTip", resourceCulture); }
+        }
+
+        public static string RibbonPanelName
+        {
+            get { return ResourceManager.GetString("RibbonPanelName", resourceCulture); }
+        }
+
+        public static string RibbonTabName
+        {
+            get { return ResourceManager.GetString("RibbonTabName", resourceCulture); }
+        }
+
+        public static string SameAsFamilyName
+        {
+            get { return ResourceManager.GetString("SameAsFamilyName", resourceCulture); }
+        }
+
+        public static string SaveFamilyTitle
+        {
+            get { return ResourceManager.GetString("SaveFamilyTitle", resourceCulture); }
+        }
+
+        public static string SelectFileNameWarning
+        {
+            get { return ResourceManager.GetString("SelectFileNameWarning", resourceCulture); }
+        }
+
+        public static string SelectPWFolderWarning
+        {
+            get { return ResourceManager.GetString("SelectPWFolderWarning", resourceCulture); }
         }
     }
 }

@@ -1,0 +1,333 @@
+// The add-in's core, whose bodies stood in the native part and are in no copy: the start and end of the plug-in
+// (which also start ProjectPlugin through IntegrationServices), reference processing, the handlers of the host's
+// events, the command binding's handler and the standard handling of a taken-over command. Written from their
+// callers, their names and the members beside them.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Threading;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.DB.Events;
+using Autodesk.Revit.UI;
+using Autodesk.Revit.UI.Events;
+using ProjectPlugin.Utils;
+
+namespace PWRevitIntegr
+{
+    public partial class RevitPlugin
+    {
+        /// <summary>Set when a local copy of a central file is to be made from the recent-files list.</summary>
+        internal bool CreateLocalCopyFromRecentList { get; set; }
+
+        internal unsafe bool Initialize(UIControlledApplication pApplication)
+        {
+            m_pCtrlApp = pApplication;
+            m_pUIApp = (UIApplication)pApplication.GetType().GetField("m_uiapplication", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(pApplication);
+            m_pApp = m_pUIApp.Application;
+            m_pMainThreadDispatcher = Dispatcher.CurrentDispatcher;
+            m_pAppWindow = new AppWindow();
+            m_pLocalizationResolver = new LocalizationResolver();
+
+            DS.DocStorage.Instance.AppWindow = m_pAppWindow;
+            if (!DS.DocStorage.Instance.Initialize())
+                return false;
+
+            m_pWorksharedFileChangedDelegate = (sender, e) => DocumentWhereReferenceChanged = e.ChangedDoc;
+            m_pReferencesChangedDelegate = (sender, e) => OnReferenceChanged(e.ChangedDoc, e.CalledByServer, e.UpdatedRefsPath, e.LocalCopyDoc);
+            DS.DocStorage.Instance.WorksharedFileChanged += m_pWorksharedFileChangedDelegate;
+            DS.DocStorage.Instance.ReferencesChanged += m_pReferencesChangedDelegate;
+
+            // ProjectPlugin runs inside this add-in: it gets its basic services, then starts
+            IntegrationServices.Basic = new BasicIntegrationServices();
+            if (Result.Succeeded != IntegrationServices.OnStartup(pApplication))
+                return false;
+
+            CommandsRegistry.Initialize();
+
+            m_pUI = new RevitUI();
+            m_pUI.InitializeItems(pApplication);
+
+            m_pRevitEventsMngr = new RevitEventsMngr();
+            m_pRevitEventsMngr.AddEventHandlers();
+
+            m_pRevitRibbonHook = new RevitRibbonHookHandler();
+            m_pRevitRibbonHook.SetHook();
+
+            m_hFileOpenHook = NativeHooks.NewFileOpenHook();
+            m_hSaveOptionsHook = NativeHooks.NewSaveOptionsHook();
+            m_hRevitWndHook = NativeHooks.NewRevitWndHook();
+
+            m_pRevitAPIContextSwitcher = ExternalEvent.Create(new RevitAPIContextSwitcher());
+            m_pPostInitTimer.Change(Constants.POSTINIT_DELAY, Timeout.Infinite);
+            return true;
+        }
+
+        internal unsafe void Shutdown(UIControlledApplication pApplication)
+        {
+            m_pPostInitTimer.Change(Timeout.Infinite, Timeout.Infinite);
+            if (null != m_pRevitRibbonHook)
+                m_pRevitRibbonHook.DetachHandler();
+            if (null != m_pRevitEventsMngr)
+            {
+                m_pRevitEventsMngr.RemoveEventHandlers();
+                m_pRevitEventsMngr.Dispose();
+                m_pRevitEventsMngr = null;
+            }
+            if (null != m_pUI)
+                m_pUI.Destroy();
+            IntegrationServices.OnShutdown(pApplication);
+            DS.DocStorage.Instance.WorksharedFileChanged -= m_pWorksharedFileChangedDelegate;
+            DS.DocStorage.Instance.ReferencesChanged -= m_pReferencesChangedDelegate;
+            DS.DocStorage.Instance.CloseAll();
+            DS.DocStorage.Instance.Uninitialize();
+            NativeHooks.Free(m_hFileOpenHook); m_hFileOpenHook = null;
+            NativeHooks.Free(m_hSaveOptionsHook); m_hSaveOptionsHook = null;
+            NativeHooks.Free(m_hRevitWndHook); m_hRevitWndHook = null;
+            if (null != m_pRevitAPIContextSwitcher)
+                m_pRevitAPIContextSwitcher.Dispose();
+            if (null != m_pLocalizationResolver)
+                m_pLocalizationResolver.Dispose();
+            StopRevitWorker();
+        }
+
+        /// <summary>The references of a document changed in the data source (or the user asked to reload them):
+        /// the local copies are brought up to date now when the host's API may be called, else at its next idle
+        /// moment (through the external event).</summary>
+        internal void OnReferenceChanged(DS.DsDocument pDoc, bool bFromEvent, List<string> sUpdatedRefsPath, DS.DsDocument pLocalCopy)
+        {
+            m_pDocumentWhereReferenceChanged = pDoc;
+            m_pLocalCopyDocumentWhereReferenceChanged = pLocalCopy;
+            m_sUpdatedRefsPath = sUpdatedRefsPath ?? new List<string>(0);
+            if (bFromEvent && null != m_pRevitAPIContextSwitcher)
+                m_pRevitAPIContextSwitcher.Raise();
+            else
+                ProcessReferenceChanged(null);
+        }
+
+        /// <summary>Reloads the changed links of the document where references changed, and tells the user which.</summary>
+        internal void ProcessReferenceChanged(object pState)
+        {
+            DS.DsDocument pDoc = m_pDocumentWhereReferenceChanged;
+            if (null == pDoc)
+                return;
+            m_pDocumentWhereReferenceChanged = null;
+
+            List<string> changed = pDoc.AskReloadReferences(true);
+            foreach (string path in m_sUpdatedRefsPath)
+                if (!changed.Contains(path))
+                    changed.Add(path);
+
+            Document pRevitDoc = Utils.GetDocumentByDsDocument(m_pLocalCopyDocumentWhereReferenceChanged ?? pDoc) ?? Utils.GetCurrentDocument();
+            m_listUpdatedLinks = new List<string>(0);
+            if (null != pRevitDoc)
+            {
+                foreach (RevitLinkType link in new FilteredElementCollector(pRevitDoc).OfClass(typeof(RevitLinkType)))
+                {
+                    ExternalFileReference efr = link.ExternalFile;
+                    string path = null == efr ? null : ModelPathUtils.ConvertModelPathToUserVisiblePath(efr.GetAbsolutePath());
+                    if (!string.IsNullOrEmpty(path) && (0 == changed.Count || changed.Exists(p => string.Equals(Path.GetFileName(p), Path.GetFileName(path), StringComparison.OrdinalIgnoreCase))))
+                    {
+                        link.Reload();
+                        m_listUpdatedLinks.Add(path);
+                    }
+                }
+            }
+            m_pLocalCopyDocumentWhereReferenceChanged = null;
+            m_sUpdatedRefsPath = new List<string>(0);
+            ShowChangedReferences(m_listUpdatedLinks);
+        }
+    }
+
+    public partial class CommandBase
+    {
+        /// <summary>Runs the host's own command that this command took over.</summary>
+        protected void DoStdCommandHandling()
+        {
+            string id = ExecutedRibbonCommand;
+            if (string.IsNullOrEmpty(id) || "USE_WM_COMMAND_STRCMD" == id)
+                return;
+            RevitCommandId cmdId = RevitCommandId.LookupCommandId(id);
+            if (cmdId.HasBinding)
+                RevitPlugin.Instance.GetUIApplication().RemoveAddInCommandBinding(cmdId);
+            RevitPlugin.Instance.GetUIApplication().PostCommand(cmdId);
+        }
+    }
+
+    public partial class CommandsBinding
+    {
+        /// <summary>A bound host command was run: the registered command runs in its place.</summary>
+        private void BindingExecuteHandler(object sender, ExecutedEventArgs e)
+        {
+            string id = e.CommandId.Name;
+            if (!DS.DocStorage.Instance.IntegrationEnabled || !CommandsRegistry.HasCommand(id))
+            {
+                RevitPlugin.Instance.GetUIApplication().PostCommand(e.CommandId);
+                return;
+            }
+            CommandBase command = CommandsRegistry.GetCommand(id);
+            DS.Logger.WriteTrace("CMD STARTED: " + command.GetType().Name);
+            RevitPlugin.Instance.CommandInProgress = true;
+            try
+            {
+                command.Execute();
+            }
+            finally
+            {
+                RevitPlugin.Instance.CommandInProgress = false;
+                DS.Logger.WriteTrace("CMD ENDED: " + command.GetType().Name);
+            }
+        }
+    }
+
+    public partial class RevitEventsMngr
+    {
+        private void ApplicationInitializedHandler(object sender, ApplicationInitializedEventArgs e)
+        {
+            RevitPlugin.Instance.ApplicationInitialized = true;
+            if (!string.IsNullOrEmpty(RevitPlugin.Instance.DelayedOpenDocumentPath))
+            {
+                string path = RevitPlugin.Instance.DelayedOpenDocumentPath;
+                RevitPlugin.Instance.DelayedOpenDocumentPath = "";
+                RevitPlugin.Instance.GetUIApplication().OpenAndActivateDocument(path);
+            }
+        }
+
+        private void ApplicationClosingHandler(object sender, ApplicationClosingEventArgs e)
+        {
+            DS.DocStorage.Instance.CloseAll();
+        }
+
+        private void DialogBoxShowingHandler(object sender, DialogBoxShowingEventArgs e)
+        {
+            if (RevitPlugin.Instance.DoNotPerformShowDlgEvent || RevitPlugin.Instance.ARI_SkipEventsProcessing)
+                return;
+            ProcessAnyErrorMessages(e.DialogId);
+            if (RevitPlugin.Instance.OpenFromDiskOrRecentListStarted && DS.DocStorage.Instance.IntegrationEnabled
+                && (e.DialogId == "TaskDialog_Confirm_Create_New_Local" || e.DialogId == "TaskDialog_File_Name_In_Use"))
+                e.OverrideResult(ProcessCreateLocalCopyFromRecentList(e.DialogId));
+        }
+
+        private bool SkipEvents =>
+            RevitPlugin.Instance.DoNotPerformOpenCloseEvents || RevitPlugin.Instance.ARI_SkipEventsProcessing || !DS.DocStorage.Instance.IntegrationEnabled;
+
+        private void DocumentCreatingHandler(object sender, DocumentCreatingEventArgs e) { }
+
+        private void DocumentCreatedHandler(object sender, DocumentCreatedEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = IntPtr.Zero;
+        }
+
+        /// <summary>A file is about to open: one in the working directory is prepared from the data source.</summary>
+        private void DocumentOpeningHandler(object sender, DocumentOpeningEventArgs e)
+        {
+            if (SkipEvents || string.IsNullOrEmpty(e.PathName))
+                return;
+            RevitPlugin.Instance.IsLastOpenOperationSuccessful = false;
+            if (null != RevitPlugin.Instance.DocumentCreatedFromOpenEvent || !DS.DocStorage.Instance.IsPathPointsToWorkDir(e.PathName))
+                return;
+            DS.DsDocument oDoc = null;
+            DS.ErrStatus res = DS.DocStorage.Instance.PrepareFileForOpening(e.PathName, Utils.GetDocumentTypeByPath(e.PathName), ref oDoc, true, false, false);
+            if (DS.ErrStatus.Cancel == res)
+                e.Cancel();
+            else if (DS.ErrStatus.OK == res)
+                RevitPlugin.Instance.DocumentCreatedFromOpenEvent = oDoc;
+        }
+
+        /// <summary>A file opened: its DMS document gets the host document's id.</summary>
+        private void DocumentOpenedHandler(object sender, DocumentOpenedEventArgs e)
+        {
+            RevitPlugin.Instance.IsLastOpenOperationSuccessful = e.Status == RevitAPIEventStatus.Succeeded;
+            DS.DsDocument oDoc = RevitPlugin.Instance.DocumentCreatedFromOpenEvent;
+            RevitPlugin.Instance.DocumentCreatedFromOpenEvent = null;
+            if (null == oDoc || null == e.Document)
+                return;
+            if (RevitPlugin.Instance.IsLastOpenOperationSuccessful)
+                oDoc.AppID = Utils.GetDocumentID(e.Document);
+            else
+                oDoc.Close();
+        }
+
+        private void DocumentClosingHandler(object sender, DocumentClosingEventArgs e)
+        {
+            RevitPlugin.Instance.ClosingDocID = Utils.GetDocumentID(e.Document);
+        }
+
+        /// <summary>A document closed: its DMS document is checked in (or freed) and forgotten.</summary>
+        private void DocumentClosedHandler(object sender, DocumentClosedEventArgs e)
+        {
+            IntPtr id = RevitPlugin.Instance.ClosingDocID;
+            RevitPlugin.Instance.ClosingDocID = IntPtr.Zero;
+            if (IntPtr.Zero == id || RevitPlugin.Instance.DoNotPerformOpenCloseEvents)
+                return;
+            if (RevitPlugin.Instance.CurDocAppID == id)
+                RevitPlugin.Instance.CurDocAppID = IntPtr.Zero;
+            DS.DocStorage.Instance.CloseDocument(id);
+        }
+
+        private void DocumentSavingHandler(object sender, DocumentSavingEventArgs e)
+        {
+            if (SkipEvents) return;
+            RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document);
+        }
+
+        /// <summary>A DMS document was saved: its server copy is brought up to date, unless a command does that.</summary>
+        private void DocumentSavedHandler(object sender, DocumentSavedEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = IntPtr.Zero;
+            if (SkipEvents || RevitPlugin.Instance.UpdateServerCopyInProgress || e.Status != RevitAPIEventStatus.Succeeded)
+                return;
+            DS.DsDocument oDoc = DS.DocStorage.Instance.GetDocumentByAppID(Utils.GetDocumentID(e.Document));
+            if (null != oDoc && oDoc.IsRemote && !oDoc.IsReadOnly)
+                oDoc.UpdateServerCopy(false, DS.ARecType.None);
+        }
+
+        private void DocumentSavingAsHandler(object sender, DocumentSavingAsEventArgs e)
+        {
+            if (SkipEvents) return;
+            RevitPlugin.Instance.SavedAsDoc = e.Document;
+            RevitPlugin.Instance.OrigSaveAsPath = e.Document?.PathName;
+        }
+
+        private void DocumentSavedAsHandler(object sender, DocumentSavedAsEventArgs e)
+        {
+            RevitPlugin.Instance.SavedAsDoc = null;
+        }
+
+        private void DocumentSynchronizingWithCentralHandler(object sender, DocumentSynchronizingWithCentralEventArgs e)
+        {
+            RevitPlugin.Instance.IsLastSynchOperationSuccessful = false;
+        }
+
+        private void DocumentSynchronizedWithCentralHandler(object sender, DocumentSynchronizedWithCentralEventArgs e)
+        {
+            RevitPlugin.Instance.IsLastSynchOperationSuccessful = e.Status == RevitAPIEventStatus.Succeeded && !RevitPlugin.Instance.IsCommandFailed;
+            RevitPlugin.Instance.IsCommandFailed = false;
+        }
+
+        private void DocumentPrintingHandler(object sender, DocumentPrintingEventArgs e) { }
+        private void DocumentPrintedHandler(object sender, DocumentPrintedEventArgs e) { }
+        private void ViewPrintingHandler(object sender, ViewPrintingEventArgs e) { }
+        private void ViewPrintedHandler(object sender, ViewPrintedEventArgs e) { }
+
+        private void FileExportingHandler(object sender, FileExportingEventArgs e)
+        {
+            RevitPlugin.Instance.HandleExportEvent = !SkipEvents;
+        }
+
+        private void FileExportedHandler(object sender, FileExportedEventArgs e)
+        {
+            RevitPlugin.Instance.HandleExportEvent = false;
+        }
+
+        private void FileImportingHandler(object sender, FileImportingEventArgs e) { }
+        private void FileImportedHandler(object sender, FileImportedEventArgs e) { }
+
+        /// <summary>Another view (maybe of another document) becomes active: the ribbon follows its document.</summary>
+        private void ViewActivatingHandler(object sender, ViewActivatingEventArgs e)
+        {
+            RevitUI.ValidateRibbonState();
+        }
+    }
+}
