@@ -117,7 +117,7 @@ namespace PWRevitIntegr
     #region save project/family commands
 
     //Object for state of SAVE command
-    public class SaveCmd : CommandBase
+    public partial class SaveCmd : CommandBase
     {
         // Public methods
 

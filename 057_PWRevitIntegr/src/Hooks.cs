@@ -57,7 +57,7 @@ namespace PWRevitIntegr
             {
                 s_hooks[(IntPtr)handler] = new WinHooks(new WindowRecorder { Handler = (IntPtr)handler });
             }
-            catch (DllNotFoundException)
+            catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException)
             {
                 // no Win32 window manager (Mono on Linux): the host's dialogs are not native windows here
             }

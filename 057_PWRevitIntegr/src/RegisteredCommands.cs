@@ -152,6 +152,12 @@ namespace PWRevitIntegr
         public OpenIFCCmd() : base(0, "ID_IFC_OPEN") { }
     }
 
+    /// <summary>Save taken over: the host saves; the saved event brings the server copy up to date.</summary>
+    public partial class SaveCmd
+    {
+        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
+    }
+
     public partial class AttachReference
     {
         public AttachReference() : this(0, "ID_RVTDOC_LINK") { }

@@ -4,6 +4,7 @@
 // callers, their names and the members beside them.
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Reflection;
 using System.Threading;
@@ -14,10 +15,15 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Events;
 using ProjectPlugin.Utils;
 
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("PWRevitIntegr.Tests")]
+
 namespace PWRevitIntegr
 {
     public partial class RevitPlugin
     {
+        /// <summary>Whether ProjectPlugin's start completed (then it is shut down with the add-in).</summary>
+        private bool m_bAdvancedIntegrationStarted;
+
         /// <summary>Set when a local copy of a central file is to be made from the recent-files list.</summary>
         internal bool CreateLocalCopyFromRecentList { get; set; }
 
@@ -39,11 +45,6 @@ namespace PWRevitIntegr
             DS.DocStorage.Instance.WorksharedFileChanged += m_pWorksharedFileChangedDelegate;
             DS.DocStorage.Instance.ReferencesChanged += m_pReferencesChangedDelegate;
 
-            // ProjectPlugin runs inside this add-in: it gets its basic services, then starts
-            IntegrationServices.Basic = new BasicIntegrationServices();
-            if (Result.Succeeded != IntegrationServices.OnStartup(pApplication))
-                return false;
-
             CommandsRegistry.Initialize();
 
             m_pUI = new RevitUI();
@@ -61,6 +62,19 @@ namespace PWRevitIntegr
 
             m_pRevitAPIContextSwitcher = ExternalEvent.Create(new RevitAPIContextSwitcher());
             m_pPostInitTimer.Change(Constants.POSTINIT_DELAY, Timeout.Infinite);
+
+            // The advanced integration (ProjectPlugin) runs inside this add-in: it gets the basic services, then
+            // starts; the basic integration goes on without it if it cannot
+            IntegrationServices.Basic = new BasicIntegrationServices();
+            try
+            {
+                m_bAdvancedIntegrationStarted = Result.Succeeded == IntegrationServices.OnStartup(pApplication);
+            }
+            catch (Exception ex)
+            {
+                DS.Logger.WriteError("Advanced integration cannot start: " + ex.Message);
+                Trace.WriteLine("Advanced integration cannot start: " + ex);
+            }
             return true;
         }
 
@@ -77,7 +91,8 @@ namespace PWRevitIntegr
             }
             if (null != m_pUI)
                 m_pUI.Destroy();
-            IntegrationServices.OnShutdown(pApplication);
+            if (m_bAdvancedIntegrationStarted)
+                IntegrationServices.OnShutdown(pApplication);
             DS.DocStorage.Instance.WorksharedFileChanged -= m_pWorksharedFileChangedDelegate;
             DS.DocStorage.Instance.ReferencesChanged -= m_pReferencesChangedDelegate;
             DS.DocStorage.Instance.CloseAll();

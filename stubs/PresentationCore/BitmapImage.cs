@@ -16,6 +16,18 @@ namespace System.Windows.Media.Imaging
 
     public class BitmapImage : Freezable
     {
+        public BitmapImage()
+        {
+        }
+
+        /// <summary>An image at a URI (added for the Revit add-ins' ribbon buttons): the URI is kept.</summary>
+        public BitmapImage(Uri uriSource)
+        {
+            UriSource = uriSource;
+        }
+
+        public Uri UriSource { get; set; }
+
         public Stream StreamSource { get; set; }
 
         public BitmapCacheOption CacheOption { get; set; }

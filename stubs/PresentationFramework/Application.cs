@@ -2,7 +2,7 @@
 // the issue service client keeps as its UI application (Current, or a new one that becomes Current).
 namespace System.Windows
 {
-    public class Application
+    public partial class Application
     {
         public Application()
         {

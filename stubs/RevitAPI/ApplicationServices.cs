@@ -134,6 +134,7 @@ namespace Autodesk.Revit.ApplicationServices
         public Document OpenDocumentFile(string path)
         {
             if (!System.IO.File.Exists(path)) throw new Autodesk.Revit.Exceptions.FileNotFoundException(path);
+            if (!RaiseDocumentOpening(path)) throw new Autodesk.Revit.Exceptions.OperationCanceledException(path);
             var document = new Document { PathName = path, Title = System.IO.Path.GetFileNameWithoutExtension(path), Application = this,
                 IsFamilyDocument = string.Equals(System.IO.Path.GetExtension(path), ".rfa", StringComparison.OrdinalIgnoreCase) };
             Documents.Insert(document);

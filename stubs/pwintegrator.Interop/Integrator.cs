@@ -312,7 +312,20 @@ namespace pwintegrator.Interop
         public FileDialogResult SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return FileDialogResult.Cancel; }
         public FileDialogResult ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId) { path = odmaId = ""; return FileDialogResult.Cancel; }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
-        public void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter) { localPath = ""; openLocal = false; }
+        /// <summary>The document (ODMA id) that the client's open dialog picks: named by a test or the host's
+        /// stand-in; when none is named the dialog answers Cancel.</summary>
+        public static Func<string, string, string> ChooseDocument;
+
+        /// <summary>The client's open dialog: the picked document is copied out (checked out unless read-only);
+        /// cancelled, no path and no local open.</summary>
+        public void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter)
+        {
+            string odmaId = ChooseDocument?.Invoke(title, filter);
+            openLocal = string.IsNullOrEmpty(odmaId);
+            localPath = null;
+            if (!openLocal)
+                OpenDocument(odmaId, out localPath, ref readOnly);
+        }
         public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple) { localPath = ""; openLocal = false; }
         public void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter) { paths = ""; localOpen = false; }
         public void SaveDocumentAsDlg(string name, ref uint filterIndex, ref string extension, ref string description, uint flags, ref string relativePath, out bool oked) { oked = false; }

@@ -4,7 +4,8 @@
 // Works over the folder-tree data source of the DMS client stand-ins (root $DMS_DATASOURCE; documents' properties in
 // <folder>/.docs/<file>.props; local copies in $DMS_WORKDIR, default ~/dms_work, below the folder path relative to the
 // root). A document's ODMA id is "::ODMA\PWise\<document id>". The client's own dialogs (open, save as, insert,
-// select, properties) are its user interface, which can't be had here: they answer as if cancelled.
+// select, properties) are its user interface, which can't be had here: they answer as if cancelled, except that the
+// Revit open dialog picks the document that ChooseDocument names and the properties dialog reports itself (DialogShown).
 namespace pwintegrator.Interop
 {
     using System;
@@ -407,8 +408,17 @@ namespace pwintegrator.Interop
             odmaId = "";
         }
 
+        /// <summary>The client's dialogs that were asked for, with the document they show (raised for the host's
+        /// stand-in or a test; no window is shown).</summary>
+        public static event Action<string, string> DialogShown;
+
+        /// <summary>The properties dialog of a document of the data source: closed without changes.</summary>
         public void PropertiesDlg(string filePath, out bool cancel)
         {
+            Doc doc = ByLocalPath(filePath);
+            if (doc == null)
+                throw new System.Runtime.InteropServices.COMException("No such document: " + filePath, unchecked((int)0x80004005));
+            DialogShown?.Invoke("Properties", GetDocumentODMAId(filePath));
             cancel = true;
         }
     }

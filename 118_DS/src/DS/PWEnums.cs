@@ -137,3 +137,15 @@ namespace DS
         System.Windows.Forms.Control PropertyPageControl { get; }
     }
 }
+
+namespace DS
+{
+    /// <summary>How an open from the data source ended (the Revit add-in's open commands; in no version).</summary>
+    public enum OpenResults
+    {
+        Opened = 0,
+        Cancelled = 1,
+        Failed = 2,
+        Blocked = 3
+    }
+}

@@ -271,10 +271,10 @@ namespace DS
         private void UnmapWorkDir()
         {
             bool bExistsRevit = false;
-            Process[] processes = Process.GetProcesses();
+            Process[] processes = Process.GetProcessesByName("revit");
             foreach (Process p in processes)
             {
-                if ("revit" == p.ProcessName.ToLower() && p.Id != Process.GetCurrentProcess().Id)
+                if (p.Id != Process.GetCurrentProcess().Id)
                 {
                     bExistsRevit = true;
                     break;

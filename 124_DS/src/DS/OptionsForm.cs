@@ -32,7 +32,8 @@ namespace DS
             Configuration.Load();
             using (var form = new OptionsForm())
             {
-                DialogResult res = form.ShowDialog(DocStorage.Instance.AppWindow);
+                IWin32Window owner = DocStorage.Instance.AppWindow;
+                DialogResult res = form.ShowDialog(null != owner && System.IntPtr.Zero != owner.Handle ? owner : null);
                 if (DialogResult.OK == res)
                 {
                     Configuration.ResolveLinksOnOpen = form.chkResolveLinksOnOpen.Checked;
