@@ -121,7 +121,8 @@ namespace PWRevitIntegr
                 ProcessReferenceChanged(null);
         }
 
-        /// <summary>Reloads the changed links of the document where references changed, and tells the user which.</summary>
+        /// <summary>Brings the references of the document where they changed up to date from the data source, tells
+        /// the user which changed there, and reloads those links in the host (all its links when none is named).</summary>
         internal void ProcessReferenceChanged(object pState)
         {
             DS.DsDocument pDoc = m_pDocumentWhereReferenceChanged;
@@ -151,7 +152,7 @@ namespace PWRevitIntegr
             }
             m_pLocalCopyDocumentWhereReferenceChanged = null;
             m_sUpdatedRefsPath = new List<string>(0);
-            ShowChangedReferences(m_listUpdatedLinks);
+            ShowChangedReferences(changed);
         }
     }
 

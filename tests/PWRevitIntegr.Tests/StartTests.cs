@@ -65,6 +65,27 @@ namespace PWRevitIntegr.Tests
             }
         }
 
+        // Reload: the add-in's reload button on a model of the data source reloads the model's links in the host.
+        [Fact]
+        public void ReloadLinksOfTheDataSourceModel()
+        {
+            var doc = _session.OpenModel();
+            try
+            {
+                string linkPath = Path.Combine(_session.Root, "site.rvt");
+                File.WriteAllText(linkPath, "site");
+                doc.Add(new Autodesk.Revit.DB.RevitLinkType { Name = "site", ExternalFile = new Autodesk.Revit.DB.ExternalFileReference(
+                    Autodesk.Revit.DB.ExternalFileReferenceType.RevitLink, Autodesk.Revit.DB.ModelPathUtils.ConvertUserVisiblePathToModelPath(linkPath)) });
+
+                Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, RevitHost.Host.ClickButton(DS.LocalizedStrings.RibbonBtnReloadXref));
+                Assert.Equal(new[] { linkPath }, PWRevitIntegr.RevitPlugin.Instance.UpdatedLinks);
+            }
+            finally
+            {
+                doc?.Close(false);
+            }
+        }
+
         // DMS off: a taken-over host command runs as the host's own command.
         [Fact]
         public void TakenOverCommandWithIntegrationOffRunsTheHostsCommand()
