@@ -1042,7 +1042,7 @@ namespace PWRevitIntegr
     }
 
     //Command to edit group
-    public class EditGroupCmd : CommandBase
+    public partial class EditGroupCmd : CommandBase
     {
         public EditGroupCmd()
             : base(2130, "Dialog_ElementGroup_EditGroupNew:Control_ElementGroup_EditgroupGroupEdit", "ID_EDITGROUP_GROUP_EDIT")

@@ -5,17 +5,10 @@ namespace PWRevitIntegr
   /// <summary>
   /// Command Edit Group
   /// </summary>
-  public class EditGroupCmd : CommandBase
+  public partial class EditGroupCmd : CommandBase
   {
     #region Public constructors
 
-    /// <summary>
-    /// Constructor
-    /// </summary>
-    public EditGroupCmd()
-      : base(2130, "Dialog_ElementGroup_EditGroupNew:Control_ElementGroup_EditgroupGroupEdit", "ID_EDITGROUP_GROUP_EDIT")
-    {
-    }
 
     #endregion
 
@@ -36,7 +29,7 @@ namespace PWRevitIntegr
         return Autodesk.Revit.UI.Result.Succeeded;
       }
 
-      if (DS.DocType.Local != dsDoc.DocType)
+      if (DS.DocType.LocalCopy != dsDoc.DocType)
       {
         DS.Logger.WriteTrace("Current document is not a local copy, so command will not be integrated");
 

@@ -62,6 +62,13 @@ namespace Autodesk.Revit.DB
     {
         readonly List<Element> items = new List<Element>();
         public IEnumerator GetEnumerator() => items.GetEnumerator();
+        public bool Insert(Element element) { if (element == null || items.Contains(element)) return false; items.Add(element); return true; }
+        public int Size => items.Count;
+    }
+
+    /// <summary>A group of elements.</summary>
+    public class Group : Element
+    {
     }
 
     public class Definition

@@ -567,5 +567,10 @@ namespace DS
         {
             get { return ResourceManager.GetString("SelectPWFolderWarning", resourceCulture); }
         }
+
+        public static string GroupNotEditableWarning
+        {
+            get { return ResourceManager.GetString("GroupNotEditableWarning", resourceCulture); }
+        }
     }
 }
