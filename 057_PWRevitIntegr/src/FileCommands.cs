@@ -804,7 +804,7 @@ namespace PWRevitIntegr
     }
 
     //Command to relinquish all mine
-    public class RelinquishAllMine : CommandBase
+    public partial class RelinquishAllMine : CommandBase
     {
         //The command state
         private DS.ErrStatus m_CommandResult;

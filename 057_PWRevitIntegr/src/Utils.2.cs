@@ -50,11 +50,36 @@ namespace PWRevitIntegr
         /// source; false stops the synchronization.</summary>
         internal static bool UpdateCentralFile_Before(long lDocID)
         {
-            DS.DsDocument oDoc = DS.DocStorage.Instance.GetDocumentByAppID(new IntPtr(lDocID));
+            DS.DsDocument oDoc = DS.DocStorage.Instance.GetDocumentByID(lDocID);
             if (null == oDoc)
                 return true;
             DS.DsDocument oCentral = DS.DocType.LocalCopy == oDoc.DocType ? oDoc.CentralFile : oDoc;
             return null == oCentral || DS.ErrStatus.OK == oCentral.LockDocument();
+        }
+    }
+
+    public partial class Utils
+    {
+        /// <summary>Before a command that writes the central file's permissions: its permission files are checked
+        /// out; when they cannot be, the user is told (unless silent) and false stops the command.</summary>
+        internal static bool UpdatePermissions_Before(long lCentralDocID, bool bNotify)
+        {
+            DS.DsDocument oCentral = DS.DocStorage.Instance.GetDocumentByID(lCentralDocID);
+            if (null == oCentral)
+                return false;
+            if (DS.ErrStatus.OK == oCentral.CheckoutPermissionDocuments())
+                return true;
+            if (bNotify)
+                MessageBox.Show(RevitPlugin.Instance.GetAppWindow(), DS.LocalizedStrings.PermissionFilesCreateError, DS.LocalizedStrings.GeneralDlgTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning);
+            return false;
+        }
+
+        /// <summary>After such a command: the permission files go back to the data source.</summary>
+        internal static void UpdatePermissions_After(long lCentralDocID)
+        {
+            DS.DsDocument oCentral = DS.DocStorage.Instance.GetDocumentByID(lCentralDocID);
+            if (null != oCentral)
+                oCentral.UpdateAllPermissionsDocumentsOnDms(false, true);
         }
     }
 

@@ -24,6 +24,7 @@ namespace DS
         ES_NotOpen = 7,
         DocNotFound = 8,
         OK_CANCELLED = 9,
+        CouldNotSaveLocalPermisionFile = 10,
     }
 
     public enum OpenDlgType
