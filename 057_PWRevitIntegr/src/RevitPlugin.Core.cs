@@ -322,8 +322,9 @@ namespace PWRevitIntegr
             RevitPlugin.Instance.IsCommandFailed = false;
         }
 
-        private void DocumentPrintingHandler(object sender, DocumentPrintingEventArgs e) { }
-        private void DocumentPrintedHandler(object sender, DocumentPrintedEventArgs e) { }
+        // While the host prints or imports into a document, that document is the add-in's current one.
+        private void DocumentPrintingHandler(object sender, DocumentPrintingEventArgs e) { RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document); }
+        private void DocumentPrintedHandler(object sender, DocumentPrintedEventArgs e) { RevitPlugin.Instance.CurDocAppID = IntPtr.Zero; }
         private void ViewPrintingHandler(object sender, ViewPrintingEventArgs e) { }
         private void ViewPrintedHandler(object sender, ViewPrintedEventArgs e) { }
 
@@ -337,8 +338,8 @@ namespace PWRevitIntegr
             RevitPlugin.Instance.HandleExportEvent = false;
         }
 
-        private void FileImportingHandler(object sender, FileImportingEventArgs e) { }
-        private void FileImportedHandler(object sender, FileImportedEventArgs e) { }
+        private void FileImportingHandler(object sender, FileImportingEventArgs e) { RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document); }
+        private void FileImportedHandler(object sender, FileImportedEventArgs e) { RevitPlugin.Instance.CurDocAppID = IntPtr.Zero; }
 
         /// <summary>Another view (maybe of another document) becomes active: the ribbon follows its document.</summary>
         private void ViewActivatingHandler(object sender, ViewActivatingEventArgs e)
