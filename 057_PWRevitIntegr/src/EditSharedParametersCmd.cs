@@ -2,7 +2,7 @@ namespace PWRevitIntegr
 {
     #region Command EditSharedParameters
 
-    public class EditSharedParametersCmd : CommandBase
+    public partial class EditSharedParametersCmd : CommandBase
     {
         public EditSharedParametersCmd()
             : base(33748, "ID_FILE_EXTERNAL_PARAMETERS")

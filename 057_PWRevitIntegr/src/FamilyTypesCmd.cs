@@ -2,7 +2,7 @@ namespace PWRevitIntegr
 {
     #region Command FamilyTypes
 
-    public class FamilyTypesCmd : CommandBase
+    public partial class FamilyTypesCmd : CommandBase
     {
         public FamilyTypesCmd()
             : base(33203, "ID_FAMILY_TYPE")

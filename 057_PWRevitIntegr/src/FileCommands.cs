@@ -42,7 +42,7 @@ namespace PWRevitIntegr
     #region new project commands
 
     //Object for state of NEW PROJECT command
-    public class NewProject : CommandBase
+    public partial class NewProject : CommandBase
     {
         public NewProject()
             : base(33179, "ID_FILE_NEW_CHOOSE_TEMPLATE")
@@ -166,7 +166,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class LoadFamilyGRPCmd : CommandBase
+    public partial class LoadFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -183,7 +183,7 @@ namespace PWRevitIntegr
 
     #region save to family commands
     //Object for state of SAVE TO FAMILY command
-    public class SaveToFamilyCmd : CommandBase
+    public partial class SaveToFamilyCmd : CommandBase
     {
         //The constructor with associated WM command message
         public SaveToFamilyCmd(int WmCommandId, string strCommandId)
@@ -198,7 +198,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class ReloadFamilyCmd : CommandBase
+    public partial class ReloadFamilyCmd : CommandBase
     {
         //Public methods
 
@@ -213,7 +213,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd/SaveToFamilyCmd command pair
     //instead
-    public class SaveToFamilyGRPCmd : CommandBase
+    public partial class SaveToFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -237,7 +237,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class ReloadFamilyGRPCmd : CommandBase
+    public partial class ReloadFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -252,7 +252,7 @@ namespace PWRevitIntegr
     }
 
     //Object for state of SAVE AS VIEW command
-    public class SaveAsViewMenuCmd : CommandBase
+    public partial class SaveAsViewMenuCmd : CommandBase
     {
         //Public methods
 
@@ -263,7 +263,7 @@ namespace PWRevitIntegr
 
     #region save as commands
 
-    public class SaveAs : CommandBase
+    public partial class SaveAs : CommandBase
     {
         //Virtual function to return document types
 
@@ -349,7 +349,7 @@ namespace PWRevitIntegr
         }
     }
 
-    public class ReloadLatest : CommandBase
+    public partial class ReloadLatest : CommandBase
     {
         public ReloadLatest()
             : base(1729, "ID_WORKSETS_RELOAD_LATEST")
@@ -447,7 +447,7 @@ namespace PWRevitIntegr
     
     //Command for Reload From command
     //AttachDlgCommand would be a more effective shortcut for this command
-    public class ReloadFrom : CommandBase
+    public partial class ReloadFrom : CommandBase
     {
         public ReloadFrom()
             : base(1386, "USE_WM_COMMAND_STRCMD")
@@ -677,7 +677,7 @@ namespace PWRevitIntegr
     //Manage links dialog visibility
 
     //Object for state of manage external links command
-    public class ManageLinks : CommandBase
+    public partial class ManageLinks : CommandBase
     {
         //Public methods
 
@@ -744,14 +744,14 @@ namespace PWRevitIntegr
     }
 
     //Command for exporting to IFC (Industry Foundation Classes) format
-    public class ExportIFC : CommandBase
+    public partial class ExportIFC : CommandBase
     {
         //Public methods
 
         //The constructor with associated WM command message
         public ExportIFC() : base(3278, "ID_EXPORT_IFC") { }
     }
-    public class ExportFBX : CommandBase
+    public partial class ExportFBX : CommandBase
     {
         //This is a member variable to store export type
 
@@ -773,7 +773,7 @@ namespace PWRevitIntegr
     }
 
     //Command for exporting current view image dialog
-    public class ExportToImage : CommandBase
+    public partial class ExportToImage : CommandBase
     {
         //Public methods
 
@@ -792,13 +792,13 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for managing the worksets
-    public class Worksets : CommandBase
+    public partial class Worksets : CommandBase
     {
         public Worksets() : base(33460, "ID_SETTINGS_PARTITIONS") { }
     }
 
     //Command for the dialog to open for processing of 'relinquish' requests
-    public class EditingRequests : CommandBase
+    public partial class EditingRequests : CommandBase
     {
         public EditingRequests() : base(33911, "ID_WORKSET_EDITING_REQUESTS") { }
     }
@@ -840,14 +840,14 @@ namespace PWRevitIntegr
     }
 
     //Command to export layers setup command
-    public class ExportLayers : CommandBase
+    public partial class ExportLayers : CommandBase
     {
         //Public methods
         public ExportLayers() : base(33251, "ID_SETTINGS_EXPORT_SETUPS_DWGDXF") { }
     }
 
     //Command to export layers setup command
-    public class ExportLayersDGN : CommandBase
+    public partial class ExportLayersDGN : CommandBase
     {
         //Public methods
 
@@ -907,7 +907,7 @@ namespace PWRevitIntegr
     }
 
     //Command to rename Element - command exists in the native context menu
-    public class RenameElement : CommandBase
+    public partial class RenameElement : CommandBase
     {
         public RenameElement()
             : base(33247, "USE_WM_COMMAND_STRCMD")
@@ -925,7 +925,7 @@ namespace PWRevitIntegr
 
     #region create new project elements commands
     //Object for state of NEW SHEET command
-    public class NewSheet : CommandBase
+    public partial class NewSheet : CommandBase
     {
         public NewSheet()
             : base(32958, "ID_VIEW_NEW_SHEET")
@@ -936,7 +936,7 @@ namespace PWRevitIntegr
 
     #region settings/export family types commands
     //Command for the dialog to open for managing the decals
-    public class DecalTypes : CommandBase
+    public partial class DecalTypes : CommandBase
     {
         //Should the existing decals be checked
         private bool m_bCheckDecalsExist;
@@ -970,7 +970,7 @@ namespace PWRevitIntegr
     }
 
     //Command for TransferStandardsCmd command dialog
-    public class TransferStandards : CommandBase
+    public partial class TransferStandards : CommandBase
     {
         //Public methods
         public TransferStandards()
@@ -983,7 +983,7 @@ namespace PWRevitIntegr
     #region settings commands
 
     //Command for the dialog to open for managing the materials
-    public class MaterialsCmd : CommandBase
+    public partial class MaterialsCmd : CommandBase
     {
         public MaterialsCmd(int WmCommandId, string strCommandId)
             : base(WmCommandId, strCommandId)
@@ -997,7 +997,7 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for fill patterns
-    public class FillPatternsCmd : CommandBase
+    public partial class FillPatternsCmd : CommandBase
     {
         //Public methods
 
@@ -1008,7 +1008,7 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for Options
-    public class RevitOptionsCmd : CommandBase
+    public partial class RevitOptionsCmd : CommandBase
     {
         //Public methods
         public RevitOptionsCmd()
@@ -1021,7 +1021,7 @@ namespace PWRevitIntegr
     #region photorendering commands
     
     //Command to open render dialog
-    public class RenderCmd : CommandBase
+    public partial class RenderCmd : CommandBase
     {
         public RenderCmd()
             : base(1782, "ID_PHOTO_RENDERING_VIEW")
@@ -1033,7 +1033,7 @@ namespace PWRevitIntegr
     #region additional commands
 
     //Command to switch between project browser and system browser
-    public class ProjectBrowserSwithCmd : CommandBase
+    public partial class ProjectBrowserSwithCmd : CommandBase
     {
         public ProjectBrowserSwithCmd()
             : base(32957, "ID_VIEW_PROJECTEXPLORER")

@@ -2,7 +2,7 @@ namespace PWRevitIntegr
 {
     #region Command ManageImages
 
-    public class ManageImages : CommandBase
+    public partial class ManageImages : CommandBase
     {
         public ManageImages()
             : base(33648, "ID_EDIT_RASTER_SYMBOLS")

@@ -2,7 +2,7 @@ namespace PWRevitIntegr
 {
     #region Command ProjectParameters
 
-    public class ProjectParametersCmd : CommandBase
+    public partial class ProjectParametersCmd : CommandBase
     {
         public ProjectParametersCmd()
             : base(33855, "ID_SETTINGS_PROJECT_PARAMETERS")

@@ -34,21 +34,18 @@ namespace PWRevitIntegr
     public class SaveAsViewCmd : SaveAsViewMenuCmd
     {
         public SaveAsViewCmd() { AddCommands(new int[0], new[] { "ID_SAVE_VIEWS_TO_LIBRARY" }, "ID_SAVE_VIEWS_TO_LIBRARY"); }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     /// <summary>Save to family from the application menu (SaveToFamilyCmd takes the WM command).</summary>
     public class SaveToFamilyMenuCmd : SaveToFamilyCmd
     {
         public SaveToFamilyMenuCmd() : base(0, "ID_SAVE_FAMILY_TO_LIBRARY") { }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     /// <summary>Save group to library from the application menu (SaveToFamilyGRPCmd takes the WM command).</summary>
     public class SaveToFamilyGRPMenuCmd : SaveToFamilyGRPCmd
     {
         public SaveToFamilyGRPMenuCmd() : base(0, "ID_SAVE_GROUP_TO_LIBRARY") { }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     public class InsertViews : CommandBase
@@ -66,25 +63,21 @@ namespace PWRevitIntegr
     public class ExportDXF : ExportCAD
     {
         public ExportDXF() : base(0, "ID_EXPORT_DXF") { m_etType = ExportType.DXF; }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     public class ExportDGN : ExportCAD
     {
         public ExportDGN() : base(0, "ID_EXPORT_DGN") { m_etType = ExportType.DGN; }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     public class ExportBuilding : ExportCAD
     {
         public ExportBuilding() : base(0, "ID_EXPORT_BUILDING_SITE") { }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     public class ExportSAT : ExportCAD
     {
         public ExportSAT() : base(0, "ID_EXPORT_SAT") { m_etType = ExportType.SAT; }
-        public override Result Execute() { DoStdCommandHandling(); return Result.Succeeded; }
     }
 
     public class ExportDWF : CommandBase
