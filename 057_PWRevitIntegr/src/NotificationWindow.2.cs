@@ -52,7 +52,7 @@ namespace PWRevitIntegr
     internal static int HideCaret(void* hWnd)
     {
       try { return NativeHideCaret(hWnd); }
-      catch (DllNotFoundException) { return 0; } // no user32 (Mono on Linux): the caret is the toolkit's
+      catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException) { return 0; } // no user32 (Mono on Linux): the caret is the toolkit's
     }
 
     internal static uint GetTickCount() => (uint)Environment.TickCount;

@@ -37,6 +37,8 @@ namespace PWRevitIntegr
             m_pLocalizationResolver = new LocalizationResolver();
 
             DS.DocStorage.Instance.AppWindow = m_pAppWindow;
+            // the notification window is owned by the host's main window, when it has one
+            NotificationWindow.Initialize(IntPtr.Zero != m_pAppWindow.Handle ? m_pAppWindow : null);
             if (!DS.DocStorage.Instance.Initialize())
                 return false;
 

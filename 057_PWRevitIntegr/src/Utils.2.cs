@@ -34,15 +34,16 @@ namespace PWRevitIntegr
             return null;
         }
 
-        /// <summary>Points the host at the shared-parameter file that the data source keeps in the working
-        /// directory, when one is there.</summary>
+        /// <summary>When the host's shared-parameter file is a document of the data source, its local copy is
+        /// brought up to date from there; when it cannot be, the user is told (unless silent).</summary>
         internal static void UpdateSharedParametersFile(bool bSilent)
         {
             var app = RevitPlugin.Instance.GetApplication();
             string current = app?.SharedParametersFilename;
-            if (null == app || string.IsNullOrEmpty(current) || !DS.DocStorage.Instance.IsPathPointsToWorkDir(current))
+            if (string.IsNullOrEmpty(current) || !DS.DocStorage.Instance.IsPathPointsToWorkDir(current))
                 return;
-            if (!File.Exists(current) && !bSilent)
+            DS.DsDocument oDoc = DS.DocStorage.Instance.GetDocumentByAppPath(current);
+            if ((null == oDoc || !oDoc.UpdateLocalCopy()) && !bSilent)
                 MessageBox.Show(RevitPlugin.Instance.GetAppWindow(), DS.LocalizedStrings.NotPWDocumentWarning, DS.LocalizedStrings.GeneralDlgTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning);
         }
 
