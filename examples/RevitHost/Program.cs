@@ -82,12 +82,16 @@ namespace RevitHost
             RunPostedCommands();
         }
 
+        /// <summary>The host's own commands that ran, in order.</summary>
+        public static readonly System.Collections.Generic.List<string> CommandsRun = new System.Collections.Generic.List<string>();
+
         /// <summary>The host's own commands: Save saves the active model; the others are recorded only.</summary>
         public static void RunPostedCommands()
         {
             foreach (string id in CommandHandlerService.Invoked.ToList())
             {
                 CommandHandlerService.Invoked.Remove(id);
+                CommandsRun.Add(id);
                 Console.WriteLine("host command " + id);
                 if (id == "ID_REVIT_FILE_SAVE")
                     UIApp.ActiveUIDocument?.Document.Save();

@@ -65,6 +65,17 @@ namespace PWRevitIntegr.Tests
             }
         }
 
+        // Open cancelled in the data source's dialog: the host opens nothing (and does not fall back to its own Open).
+        [Fact]
+        public void CancelledOpenOpensNothing()
+        {
+            int before = RevitHost.Host.UIApp.Application.Documents.Size;
+            RevitHost.Host.CommandsRun.Clear();
+            RevitHost.Host.Click("ID_REVIT_FILE_OPEN");
+            Assert.Equal(before, RevitHost.Host.UIApp.Application.Documents.Size);
+            Assert.Empty(RevitHost.Host.CommandsRun);
+        }
+
         // Reload: the add-in's reload button on a model of the data source reloads the model's links in the host.
         [Fact]
         public void ReloadLinksOfTheDataSourceModel()
