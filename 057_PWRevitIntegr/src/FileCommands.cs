@@ -42,7 +42,7 @@ namespace PWRevitIntegr
     #region new project commands
 
     //Object for state of NEW PROJECT command
-    public class NewProject : CommandBase
+    public partial class NewProject : CommandBase
     {
         public NewProject()
             : base(33179, "ID_FILE_NEW_CHOOSE_TEMPLATE")
@@ -54,7 +54,7 @@ namespace PWRevitIntegr
 
     #region open/close project/family commands
 
-    public class OpenRevitFileCmd : CommandBase
+    public partial class OpenRevitFileCmd : CommandBase
     {
         //Use path for external calls
         public static string FilePathToOpen
@@ -75,7 +75,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected virtual DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenRevitFile;
+            return DS.OpenDlgType.All;
         }
 
         //We need to store this data since no native command arguments available
@@ -93,7 +93,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected override DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenProjectFile;
+            return DS.OpenDlgType.Project;
         }
     }
 
@@ -108,7 +108,7 @@ namespace PWRevitIntegr
         //The dialog type to assign for the command 
         protected override DS.OpenDlgType GetOpenDlgType()
         {
-            return DS.OpenDlgType.OpenFamilyFile;
+            return DS.OpenDlgType.Family;
         }
     }
 
@@ -117,7 +117,7 @@ namespace PWRevitIntegr
     #region save project/family commands
 
     //Object for state of SAVE command
-    public class SaveCmd : CommandBase
+    public partial class SaveCmd : CommandBase
     {
         // Public methods
 
@@ -166,7 +166,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class LoadFamilyGRPCmd : CommandBase
+    public partial class LoadFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -183,7 +183,7 @@ namespace PWRevitIntegr
 
     #region save to family commands
     //Object for state of SAVE TO FAMILY command
-    public class SaveToFamilyCmd : CommandBase
+    public partial class SaveToFamilyCmd : CommandBase
     {
         //The constructor with associated WM command message
         public SaveToFamilyCmd(int WmCommandId, string strCommandId)
@@ -198,7 +198,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class ReloadFamilyCmd : CommandBase
+    public partial class ReloadFamilyCmd : CommandBase
     {
         //Public methods
 
@@ -213,7 +213,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd/SaveToFamilyCmd command pair
     //instead
-    public class SaveToFamilyGRPCmd : CommandBase
+    public partial class SaveToFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -237,7 +237,7 @@ namespace PWRevitIntegr
     //The limitation is that the family file is NOT ACCESSIBLE
     //It is recommended to use the LoadFamilyCmd command
     //instead
-    public class ReloadFamilyGRPCmd : CommandBase
+    public partial class ReloadFamilyGRPCmd : CommandBase
     {
         //Public methods
 
@@ -252,7 +252,7 @@ namespace PWRevitIntegr
     }
 
     //Object for state of SAVE AS VIEW command
-    public class SaveAsViewMenuCmd : CommandBase
+    public partial class SaveAsViewMenuCmd : CommandBase
     {
         //Public methods
 
@@ -263,7 +263,7 @@ namespace PWRevitIntegr
 
     #region save as commands
 
-    public class SaveAs : CommandBase
+    public partial class SaveAs : CommandBase
     {
         //Virtual function to return document types
 
@@ -309,7 +309,7 @@ namespace PWRevitIntegr
         //This function returns document storage type
         protected override DS.DocType SaveAsDocumentType()
         {
-            return DS.DocType.Template;
+            return DS.DocType.ProjTemplate;
         }
     }
 
@@ -349,7 +349,7 @@ namespace PWRevitIntegr
         }
     }
 
-    public class ReloadLatest : CommandBase
+    public partial class ReloadLatest : CommandBase
     {
         public ReloadLatest()
             : base(1729, "ID_WORKSETS_RELOAD_LATEST")
@@ -396,7 +396,7 @@ namespace PWRevitIntegr
 
         public virtual DS.DocType LinkType
         {
-            get { return DS.DocType.Revit; }
+            get { return DS.DocType.RVTLink; }
         }
 
         public virtual void DisableManualPositioning(bool bNewValue)
@@ -447,7 +447,7 @@ namespace PWRevitIntegr
     
     //Command for Reload From command
     //AttachDlgCommand would be a more effective shortcut for this command
-    public class ReloadFrom : CommandBase
+    public partial class ReloadFrom : CommandBase
     {
         public ReloadFrom()
             : base(1386, "USE_WM_COMMAND_STRCMD")
@@ -522,7 +522,7 @@ namespace PWRevitIntegr
 
         public override DS.DocType LinkType
         {
-            get { return DS.DocType.Cad; }
+            get { return DS.DocType.CADLink; }
         }
 
         //Command class destructor
@@ -619,7 +619,7 @@ namespace PWRevitIntegr
 
         public override DS.DocType LinkType
         {
-            get { return DS.DocType.DWF; }
+            get { return DS.DocType.MarkupLink; }
         }
 
         //Class destructor
@@ -677,7 +677,7 @@ namespace PWRevitIntegr
     //Manage links dialog visibility
 
     //Object for state of manage external links command
-    public class ManageLinks : CommandBase
+    public partial class ManageLinks : CommandBase
     {
         //Public methods
 
@@ -727,7 +727,7 @@ namespace PWRevitIntegr
 
     //Command based on "Export -> CAD Formats" group
     //Parameters for the export CAD type command
-    public class ExportCAD : CommandBase
+    public partial class ExportCAD : CommandBase
     {
         //This is a member variable to store export type
 
@@ -744,14 +744,14 @@ namespace PWRevitIntegr
     }
 
     //Command for exporting to IFC (Industry Foundation Classes) format
-    public class ExportIFC : CommandBase
+    public partial class ExportIFC : CommandBase
     {
         //Public methods
 
         //The constructor with associated WM command message
         public ExportIFC() : base(3278, "ID_EXPORT_IFC") { }
     }
-    public class ExportFBX : CommandBase
+    public partial class ExportFBX : CommandBase
     {
         //This is a member variable to store export type
 
@@ -773,7 +773,7 @@ namespace PWRevitIntegr
     }
 
     //Command for exporting current view image dialog
-    public class ExportToImage : CommandBase
+    public partial class ExportToImage : CommandBase
     {
         //Public methods
 
@@ -792,19 +792,19 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for managing the worksets
-    public class Worksets : CommandBase
+    public partial class Worksets : CommandBase
     {
         public Worksets() : base(33460, "ID_SETTINGS_PARTITIONS") { }
     }
 
     //Command for the dialog to open for processing of 'relinquish' requests
-    public class EditingRequests : CommandBase
+    public partial class EditingRequests : CommandBase
     {
         public EditingRequests() : base(33911, "ID_WORKSET_EDITING_REQUESTS") { }
     }
 
     //Command to relinquish all mine
-    public class RelinquishAllMine : CommandBase
+    public partial class RelinquishAllMine : CommandBase
     {
         //The command state
         private DS.ErrStatus m_CommandResult;
@@ -840,14 +840,14 @@ namespace PWRevitIntegr
     }
 
     //Command to export layers setup command
-    public class ExportLayers : CommandBase
+    public partial class ExportLayers : CommandBase
     {
         //Public methods
         public ExportLayers() : base(33251, "ID_SETTINGS_EXPORT_SETUPS_DWGDXF") { }
     }
 
     //Command to export layers setup command
-    public class ExportLayersDGN : CommandBase
+    public partial class ExportLayersDGN : CommandBase
     {
         //Public methods
 
@@ -907,7 +907,7 @@ namespace PWRevitIntegr
     }
 
     //Command to rename Element - command exists in the native context menu
-    public class RenameElement : CommandBase
+    public partial class RenameElement : CommandBase
     {
         public RenameElement()
             : base(33247, "USE_WM_COMMAND_STRCMD")
@@ -925,7 +925,7 @@ namespace PWRevitIntegr
 
     #region create new project elements commands
     //Object for state of NEW SHEET command
-    public class NewSheet : CommandBase
+    public partial class NewSheet : CommandBase
     {
         public NewSheet()
             : base(32958, "ID_VIEW_NEW_SHEET")
@@ -936,7 +936,7 @@ namespace PWRevitIntegr
 
     #region settings/export family types commands
     //Command for the dialog to open for managing the decals
-    public class DecalTypes : CommandBase
+    public partial class DecalTypes : CommandBase
     {
         //Should the existing decals be checked
         private bool m_bCheckDecalsExist;
@@ -970,7 +970,7 @@ namespace PWRevitIntegr
     }
 
     //Command for TransferStandardsCmd command dialog
-    public class TransferStandards : CommandBase
+    public partial class TransferStandards : CommandBase
     {
         //Public methods
         public TransferStandards()
@@ -983,7 +983,7 @@ namespace PWRevitIntegr
     #region settings commands
 
     //Command for the dialog to open for managing the materials
-    public class MaterialsCmd : CommandBase
+    public partial class MaterialsCmd : CommandBase
     {
         public MaterialsCmd(int WmCommandId, string strCommandId)
             : base(WmCommandId, strCommandId)
@@ -997,7 +997,7 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for fill patterns
-    public class FillPatternsCmd : CommandBase
+    public partial class FillPatternsCmd : CommandBase
     {
         //Public methods
 
@@ -1008,7 +1008,7 @@ namespace PWRevitIntegr
     }
 
     //Command for the dialog to open for Options
-    public class RevitOptionsCmd : CommandBase
+    public partial class RevitOptionsCmd : CommandBase
     {
         //Public methods
         public RevitOptionsCmd()
@@ -1021,7 +1021,7 @@ namespace PWRevitIntegr
     #region photorendering commands
     
     //Command to open render dialog
-    public class RenderCmd : CommandBase
+    public partial class RenderCmd : CommandBase
     {
         public RenderCmd()
             : base(1782, "ID_PHOTO_RENDERING_VIEW")
@@ -1033,7 +1033,7 @@ namespace PWRevitIntegr
     #region additional commands
 
     //Command to switch between project browser and system browser
-    public class ProjectBrowserSwithCmd : CommandBase
+    public partial class ProjectBrowserSwithCmd : CommandBase
     {
         public ProjectBrowserSwithCmd()
             : base(32957, "ID_VIEW_PROJECTEXPLORER")
@@ -1042,7 +1042,7 @@ namespace PWRevitIntegr
     }
 
     //Command to edit group
-    public class EditGroupCmd : CommandBase
+    public partial class EditGroupCmd : CommandBase
     {
         public EditGroupCmd()
             : base(2130, "Dialog_ElementGroup_EditGroupNew:Control_ElementGroup_EditgroupGroupEdit", "ID_EDITGROUP_GROUP_EDIT")

@@ -18,6 +18,13 @@ namespace DS
         OpenFromDisk = 2,
         Fail = 3,
         NotConnected = 4,
+        // forms the Revit add-in names that no version holds
+        ErrStatus_Undefined = 5,
+        Explore = 6,
+        ES_NotOpen = 7,
+        DocNotFound = 8,
+        OK_CANCELLED = 9,
+        CouldNotSaveLocalPermisionFile = 10,
     }
 
     public enum OpenDlgType
@@ -94,7 +101,17 @@ namespace DS
         GbXML = 29,
         DGNSeed = 30,
         ImportIFC = 31,
-        PDF = 32
+        PDF = 32,
+        // forms the Revit add-in names that no version holds
+        Other = 33,
+        Unsupported = 34,
+        FamilyProject = 35,
+        dtServerCopy = 36,
+        dtFromServerCausedCopy = 37,
+        dtSelfHandled = 38,
+        dtServerSelfHandled = 39,
+        WSL = 40,
+        WSLE = 41
     };
 
     public enum PermResult
@@ -119,5 +136,17 @@ namespace DS
         void ApplyChanges();
         string TabName { get; }
         System.Windows.Forms.Control PropertyPageControl { get; }
+    }
+}
+
+namespace DS
+{
+    /// <summary>How an open from the data source ended (the Revit add-in's open commands; in no version).</summary>
+    public enum OpenResults
+    {
+        Opened = 0,
+        Cancelled = 1,
+        Failed = 2,
+        Blocked = 3
     }
 }
