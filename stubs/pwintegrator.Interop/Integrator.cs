@@ -3,14 +3,13 @@
 // other part of the same partial types, whose data-source helpers these use). Over the same folder-tree data source:
 // locking checks a document out to $DMS_USER, unlocking frees it (copying the local file back where changes are kept);
 // data source settings of components come from "<root>/.attributes". The client's dialogs answer as cancelled;
-// references and polling have nothing to report.
+// references and polling have nothing to report. Locks and dialogs answer with the integer codes of DS's
+// FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
 using System;
 using System.Linq;
 
 namespace pwintegrator.Interop
 {
-    using PWIntegratorNet;
-
     [Flags]
     public enum OdmaFileModes : uint
     {
@@ -110,10 +109,10 @@ namespace pwintegrator.Interop
         void AddAuditRecord(string odmaId, string record);
         void AddSatellitesToDocument(string masterOdmaId, string satelliteOdmaId);
         void ImportLocalFolderToPW(string folderPath, string localFolderPath);
-        FileDialogResult LockDocument(string odmaId);
-        FileDialogResult UnlockDocument(string odmaId, bool acceptChanges);
-        FileDialogResult LockSatellites(string masterOdmaId);
-        FileDialogResult UnlockSatellites(string masterOdmaId, bool acceptChanges);
+        int LockDocument(string odmaId);
+        int UnlockDocument(string odmaId, bool acceptChanges);
+        int LockSatellites(string masterOdmaId);
+        int UnlockSatellites(string masterOdmaId, bool acceptChanges);
 
         void ReferenceAttach(string masterDocumentPath, string refOdmaId, ulong refElementId, int referenceType);
         void ReferenceAttachSelected(string masterOdmaId, string refPath, ulong refElementId, int referenceType);
@@ -124,11 +123,11 @@ namespace pwintegrator.Interop
         void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch);
         void SetReferenceType(string masterPath, ulong linkId, int referenceType);
         void UpdateReferenceCache(string masterOdmaId);
-        void StartReferencePolling(string masterDocumentPath, IwpsWOdm_ReferencePollingSinkModified listener, int minutesBetweenPolling);
+        void StartReferencePolling(string masterDocumentPath, object listener, int minutesBetweenPolling);
         void StopReferencePolling(string masterDocumentPath);
 
-        FileDialogResult SelectFolderEx(string extraButtonText, out string folderOdmaId);
-        FileDialogResult ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId);
+        int SelectFolderEx(string extraButtonText, out string folderOdmaId);
+        int ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId);
         void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags);
         void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter);
         void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple);
@@ -138,6 +137,9 @@ namespace pwintegrator.Interop
 
     public partial class PWIntegratorClass
     {
+        // The codes of DS's FileDialogResult.
+        private const int DialogOK = 0, DialogCancel = 1, DialogFail = 3;
+
         private static Exception Failed(string what)
         {
             return new System.Runtime.InteropServices.COMException(what, unchecked((int)0x80004005));
@@ -262,36 +264,36 @@ namespace pwintegrator.Interop
         public void ImportLocalFolderToPW(string folderPath, string localFolderPath) { throw Failed("Folders are made in the client, which can't be had here."); }
 
         /// <summary>Checks the document out to the user (the lock); fails where another user has it out.</summary>
-        public FileDialogResult LockDocument(string odmaId)
+        public int LockDocument(string odmaId)
         {
             Doc doc = ById(odmaId);
             if (doc == null)
-                return FileDialogResult.Fail;
+                return DialogFail;
             if (!IsDocumentWriteable(odmaId))
-                return FileDialogResult.Fail;
+                return DialogFail;
             doc.Values["state"] = "out";
             doc.Values["outuser"] = User;
             Write(doc);
-            return FileDialogResult.OK;
+            return DialogOK;
         }
 
         /// <summary>Frees the user's lock, copying the local file back first where the changes are kept.</summary>
-        public FileDialogResult UnlockDocument(string odmaId, bool acceptChanges)
+        public int UnlockDocument(string odmaId, bool acceptChanges)
         {
             Doc doc = ById(odmaId);
             if (doc == null || OutUser(doc) != User)
-                return FileDialogResult.Fail;
+                return DialogFail;
             string local = GetDocumentPathByODMAId(odmaId);
             if (acceptChanges && local != null)
                 SaveDocument(local);
             doc.Values["state"] = "in";
             doc.Values.Remove("outuser");
             Write(doc);
-            return FileDialogResult.OK;
+            return DialogOK;
         }
 
-        public FileDialogResult LockSatellites(string masterOdmaId) { return FileDialogResult.OK; }
-        public FileDialogResult UnlockSatellites(string masterOdmaId, bool acceptChanges) { return FileDialogResult.OK; }
+        public int LockSatellites(string masterOdmaId) { return DialogOK; }
+        public int UnlockSatellites(string masterOdmaId, bool acceptChanges) { return DialogOK; }
 
         // ---- references: the data source holds none ----
 
@@ -304,60 +306,17 @@ namespace pwintegrator.Interop
         public void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch) { }
         public void SetReferenceType(string masterPath, ulong linkId, int referenceType) { throw Failed("The data source holds no references."); }
         public void UpdateReferenceCache(string masterOdmaId) { }
-        public void StartReferencePolling(string masterDocumentPath, IwpsWOdm_ReferencePollingSinkModified listener, int minutesBetweenPolling) { }
+        public void StartReferencePolling(string masterDocumentPath, object listener, int minutesBetweenPolling) { }
         public void StopReferencePolling(string masterDocumentPath) { }
 
         // ---- the client's dialogs: cancelled ----
 
-        public FileDialogResult SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return FileDialogResult.Cancel; }
-        public FileDialogResult ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId) { path = odmaId = ""; return FileDialogResult.Cancel; }
+        public int SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return DialogCancel; }
+        public int ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId) { path = odmaId = ""; return DialogCancel; }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
         public void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter) { localPath = ""; openLocal = false; }
         public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple) { localPath = ""; openLocal = false; }
         public void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter) { paths = ""; localOpen = false; }
         public void SaveDocumentAsDlg(string name, ref uint filterIndex, ref string extension, ref string description, uint flags, ref string relativePath, out bool oked) { oked = false; }
-    }
-}
-
-// The integrator's enums and polling sink that DS reaches in its own namespace PWIntegratorNet (116 and 118 declared
-// them in their own sources; 124, built against the newer interop assembly, takes them from there).
-namespace PWIntegratorNet
-{
-    public enum FileDialogResult
-    {
-        OK = 0,
-        Cancel = 1,
-        ProcessInApplication = 2,
-        Fail = 3,
-        NotConnected = 4
-    }
-
-    public enum LOGGER_SEVERITY : int
-    {
-        LOG_FATAL = 0,
-        LOG_ERROR = -1,
-        LOG_WARNING = -2,
-        LOG_INFO = -3,
-        LOG_DEBUG = -4,
-        LOG_TRACE = -5
-    }
-
-    public enum ReferenceType
-    {
-        None = -1,
-        Attachment = 0,
-        Overlay = 1,
-        Image = 2,
-        DWF_Underlay = 3,
-        DGN_Underlay = 4,
-        Datalink = 5,
-        Sheet = 6
-    }
-
-    /// <summary>Receives the integrator's notice that referenced documents changed on the server.</summary>
-    public interface IwpsWOdm_ReferencePollingSinkModified
-    {
-        void Changed(IntPtr referenceODMAIDs, int referenceCount);
-        void IgnoreChanges(int IgnoreChanges);
     }
 }

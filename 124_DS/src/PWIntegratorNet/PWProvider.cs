@@ -325,7 +325,7 @@ namespace PWIntegratorNet
             FileDialogResult result = FileDialogResult.Fail;
             try
             {
-                result = Integrator.I.LockDocument(sDocumentODMAID);
+                result = (FileDialogResult)Integrator.I.LockDocument(sDocumentODMAID);
                 if ((result == FileDialogResult.NotConnected) &&
                     (ServerConnectionLost != null))
                     ServerConnectionLost(this, null);
@@ -341,7 +341,7 @@ namespace PWIntegratorNet
             FileDialogResult result = FileDialogResult.Fail;
             try
             {
-                result = Integrator.I.UnlockDocument(sDocumentODMAID, bAcceptChanges);
+                result = (FileDialogResult)Integrator.I.UnlockDocument(sDocumentODMAID, bAcceptChanges);
                 if ((result == FileDialogResult.NotConnected) &&
                     (ServerConnectionLost != null))
                     ServerConnectionLost(this, null);
@@ -624,7 +624,7 @@ namespace PWIntegratorNet
             try
             {
                 EnableDocumentCache(false);
-                dlgresult = Integrator.I.ReferenceSelectToAttachEx(sDialogTitle, sFilter,
+                dlgresult = (FileDialogResult)Integrator.I.ReferenceSelectToAttachEx(sDialogTitle, sFilter,
                      sDocumentToHighlightOdmaId, out path, out odmaid);
                 if ((dlgresult == FileDialogResult.NotConnected) &&
                     (ServerConnectionLost != null))
@@ -853,7 +853,7 @@ namespace PWIntegratorNet
             FileDialogResult result = FileDialogResult.Fail;
             try
             {
-                result = Integrator.I.LockSatellites(sMasterODMAID);
+                result = (FileDialogResult)Integrator.I.LockSatellites(sMasterODMAID);
                 if ((result == FileDialogResult.NotConnected) &&
                     (ServerConnectionLost != null))
                     ServerConnectionLost(this, null);
@@ -870,7 +870,7 @@ namespace PWIntegratorNet
             FileDialogResult result = FileDialogResult.Fail;
             try
             {
-                result = Integrator.I.UnlockSatellites(sMasterODMAID, AcceptChanges);
+                result = (FileDialogResult)Integrator.I.UnlockSatellites(sMasterODMAID, AcceptChanges);
                 if ((result == FileDialogResult.NotConnected) &&
                     (ServerConnectionLost != null))
                     ServerConnectionLost(this, null);
@@ -1065,7 +1065,7 @@ namespace PWIntegratorNet
             FileDialogResult filedialogres = FileDialogResult.Fail;
             try
             {
-                filedialogres = Integrator.I.SelectFolderEx(sExtraBtnText, out sFolderODMAID);
+                filedialogres = (FileDialogResult)Integrator.I.SelectFolderEx(sExtraBtnText, out sFolderODMAID);
                 if (string.IsNullOrEmpty(sFolderODMAID)) sFolderODMAID = "";
             }
             catch (Exception )
