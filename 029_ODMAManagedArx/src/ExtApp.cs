@@ -246,6 +246,13 @@ namespace ODMAManagedArx
                 odmaClient.NativeMethods.writeLogMessage( odmaClient.LOGGER_SEVERITY.LOG_DEBUG , "ODMA Managed Arx is loaded" );
 
                 AcCoreApp.UserConfigurationManager.OpenGlobalSection();
+
+                // what the ARX's native start registered: the command handler provider, the updaters and the DMS ribbon
+                ManagedServices.CommandHandlerProvider = new CommandHandlerProvider();
+                SheetSetMgr.Instance.setXrefPathUpdater(new XrefUpdater());
+                SheetSetMgr.Instance.setTileBlockUpdater(new TbUpdater());
+                PWRibbonControl.Initialize();
+                PWRibbonControl.Show(true);
             }
             catch ( System.Exception e )
             {
@@ -279,6 +286,7 @@ namespace ODMAManagedArx
                     SheetSetMgr.Instance.CloseAllDatabases(true);
                     SheetSetMgr.Instance.Dispose();
                 }
+                PWRibbonControl.Uninitialise();
 
                 GC.Collect();       
             }

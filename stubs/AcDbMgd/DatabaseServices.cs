@@ -129,6 +129,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsDynamicBlock { get; set; }
         public bool IsFromExternalReference { get; set; }
         public bool IsFromOverlayReference { get; set; }
+        public string PathName { get; set; }
 
         public ObjectId AppendEntity(Entity entity)
         {
@@ -138,6 +139,30 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
 
         public IEnumerator GetEnumerator() { return _entities.GetEnumerator(); }
+    }
+
+    /// <summary>An insert of a block (a title block); its attributes are held with it.</summary>
+    public class BlockReference : Entity
+    {
+        public string Name { get; set; }
+        public AttributeCollection AttributeCollection { get; } = new AttributeCollection();
+
+        public ObjectId AppendAttribute(AttributeReference attribute)
+        {
+            Database.Register(attribute);
+            AttributeCollection.Add(attribute.ObjectId);
+            return attribute.ObjectId;
+        }
+    }
+
+    public class AttributeCollection : List<ObjectId>
+    {
+    }
+
+    public class AttributeReference : Entity
+    {
+        public string Tag { get; set; }
+        public string TextString { get; set; }
     }
 
     public class BlockTable : DBObject, IEnumerable

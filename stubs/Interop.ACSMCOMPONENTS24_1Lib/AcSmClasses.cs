@@ -181,11 +181,12 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         public void Unregister(int cookie) { _handlers.Remove(cookie); }
     }
 
+    // One sheet-set manager a process, as the host's: every instance shares the open sheet sets and the handlers.
     public class AcSmSheetSetMgrClass : AcSmSheetSetMgr
     {
-        private readonly List<AcSmDatabase> _open = new List<AcSmDatabase>();
-        private readonly Dictionary<int, IAcSmEvents> _handlers = new Dictionary<int, IAcSmEvents>();
-        private int _nextCookie;
+        private static readonly List<AcSmDatabase> _open = new List<AcSmDatabase>();
+        private static readonly Dictionary<int, IAcSmEvents> _handlers = new Dictionary<int, IAcSmEvents>();
+        private static int _nextCookie;
 
         private class DatabaseEnumerator : Enumerator<AcSmDatabase>, IAcSmEnumDatabase
         {

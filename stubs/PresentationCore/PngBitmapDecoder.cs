@@ -13,7 +13,7 @@ namespace System.Windows.Media.Imaging
         PreservePixelFormat = 1
     }
 
-    public abstract class BitmapSource
+    public abstract class BitmapSource : System.Windows.Media.ImageSource
     {
     }
 

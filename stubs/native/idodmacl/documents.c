@@ -1,0 +1,552 @@
+/*
+ * Stand-in for idodmacl, the DMS client's ODMA client library (added for the CAD plug-in, 111): its documents over
+ * the folder-tree data source ($DMS_DATASOURCE; see stubs/native/dmscli/dmscli.c for its layout; user $DMS_USER,
+ * default "user"). A document's ODMA id is ::ODMA\PWise\<document id>, a folder's ::ODMA\PWise\F<project id>; its
+ * moniker pw:\\<data source folder name>\Documents\<folder path>\<file>. Local copies go to the working directory
+ * ($DMS_WORKDIR, default $HOME/dms_work) as d<7-digit project id>/<file>, the folder names by which the plug-in
+ * finds a local copy's DMS folder. Opening for write checks the document out (state=out, outuser=, outpath=);
+ * saving copies the local file back; closing checks it in. The application's own document handles
+ * (currentDocumentSetID) are kept in memory. Strings are UTF-16. Only the functions that the plug-in's jobs call.
+ */
+#include <ctype.h>
+#include <dirent.h>
+#include <stdint.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <strings.h>
+#include <sys/stat.h>
+#include <unistd.h>
+
+typedef uint16_t WCHAR;
+#define MAXP 4096
+#define PREFIX "::ODMA\\PWise\\"
+
+/* ErrorCodes and item codes of odmaClient.cs */
+enum { OK = 0, ERR_FAIL = -2, ERR_NOTFOUND = -186, ERR_NOTOPENED = -188, ERR_ACCESS = -190, ERR_OPEN = -199 };
+enum { ODM_AUTHOR = 1, ODM_NAME = 2, ODM_TITLETEXT = 4, ODM_DMS_DEFINED = 5, ODM_CHECKEDOUTBY = 8, ODM_DOCVERSION = 15,
+       ODM_PW_NAME = 0x10, ODM_PW_DESCRIPTION = 0x11, ODM_PW_MONIKER = 0x12 };
+enum { OPEN_DEFAULT = 0, OPEN_READONLY = 1, OPEN_REFCOPY = 2, OPEN_READORWRITE = 3 };
+
+/* ---------- strings ---------- */
+
+static void narrow(const WCHAR *in, char *out, int size)
+{
+    int n = 0;
+    for (; in && *in && n + 4 < size; ++in) {
+        uint32_t c = *in;
+        if (c < 0x80) out[n++] = (char)c;
+        else if (c < 0x800) { out[n++] = 0xC0 | (c >> 6); out[n++] = 0x80 | (c & 0x3F); }
+        else { out[n++] = 0xE0 | (c >> 12); out[n++] = 0x80 | ((c >> 6) & 0x3F); out[n++] = 0x80 | (c & 0x3F); }
+    }
+    out[n] = 0;
+}
+
+static void widen(const char *in, WCHAR *out, int size)
+{
+    int n = 0;
+    const unsigned char *s = (const unsigned char *)in;
+    if (!out || size <= 0) return;
+    while (*s && n + 1 < size) {
+        uint32_t c = *s++;
+        if (c >= 0xE0 && s[0] && s[1]) { c = ((c & 0x0F) << 12) | ((s[0] & 0x3F) << 6) | (s[1] & 0x3F); s += 2; }
+        else if (c >= 0xC0 && s[0]) { c = ((c & 0x1F) << 6) | (s[0] & 0x3F); s += 1; }
+        out[n++] = (WCHAR)c;
+    }
+    out[n] = 0;
+}
+
+static const char *base_name(const char *path)
+{
+    const char *a = strrchr(path, '/'), *b = strrchr(path, '\\');
+    const char *p = a > b ? a : b;
+    return p ? p + 1 : path;
+}
+
+/* ---------- the data source ---------- */
+
+typedef struct { int n; char key[64][128]; char val[64][1024]; } props_t;
+typedef struct { int id, project_id; char folder[MAXP]; char file[512]; } doc_t;
+
+static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
+static const char *user(void) { const char *u = getenv("DMS_USER"); return u && *u ? u : "user"; }
+
+static void props_read(const char *path, props_t *p)
+{
+    char line[1200];
+    FILE *f = fopen(path, "r");
+    p->n = 0;
+    if (!f) return;
+    while (p->n < 64 && fgets(line, sizeof line, f)) {
+        char *eq = strchr(line, '=');
+        line[strcspn(line, "\r\n")] = 0;
+        if (!eq || eq == line) continue;
+        *eq = 0;
+        snprintf(p->key[p->n], sizeof p->key[0], "%s", line);
+        snprintf(p->val[p->n], sizeof p->val[0], "%s", eq + 1);
+        p->n++;
+    }
+    fclose(f);
+}
+
+static const char *props_get(const props_t *p, const char *key)
+{
+    for (int i = 0; i < p->n; ++i)
+        if (!strcmp(p->key[i], key)) return p->val[i];
+    return "";
+}
+
+static void props_set(props_t *p, const char *key, const char *val)
+{
+    int i = 0;
+    while (i < p->n && strcmp(p->key[i], key)) ++i;
+    if (i == p->n) { if (p->n == 64) return; snprintf(p->key[p->n++], sizeof p->key[0], "%s", key); }
+    snprintf(p->val[i], sizeof p->val[0], "%s", val);
+}
+
+static void props_write(const char *path, const props_t *p)
+{
+    FILE *f = fopen(path, "w");
+    if (!f) return;
+    for (int i = 0; i < p->n; ++i) fprintf(f, "%s=%s\n", p->key[i], p->val[i]);
+    fclose(f);
+}
+
+static void doc_props_path(const doc_t *d, char *out, int size) { snprintf(out, size, "%s/.docs/%s.props", d->folder, d->file); }
+static void doc_file(const doc_t *d, char *out, int size) { snprintf(out, size, "%s/%s", d->folder, d->file); }
+
+static int project_id_of(const char *folder)
+{
+    char pf[MAXP];
+    props_t p;
+    snprintf(pf, sizeof pf, "%s/.project", folder);
+    props_read(pf, &p);
+    return atoi(props_get(&p, "id"));
+}
+
+/* Looks for a document by id (id > 0), or by project id and file name; or, with want_folder, for the project's
+ * folder (into d->folder). Returns 1 when found. */
+static int walk(const char *folder, int project_id, int id, int want_project, const char *file, int want_folder, doc_t *d)
+{
+    char path[MAXP];
+    DIR *dir = opendir(folder);
+    struct dirent *e;
+    int found = 0;
+    if (!dir) return 0;
+    while (!found && (e = readdir(dir))) {
+        struct stat st;
+        if (e->d_name[0] == '.') continue;
+        snprintf(path, sizeof path, "%s/%s", folder, e->d_name);
+        if (stat(path, &st)) continue;
+        if (S_ISDIR(st.st_mode)) {
+            int pid = project_id_of(path);
+            if (want_folder && pid == want_project) { snprintf(d->folder, sizeof d->folder, "%s", path); d->project_id = pid; found = 1; }
+            else found = walk(path, pid, id, want_project, file, want_folder, d);
+        } else if (project_id > 0 && !want_folder) {
+            char pp[MAXP];
+            props_t p;
+            snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder, e->d_name);
+            props_read(pp, &p);
+            if ((id > 0 && atoi(props_get(&p, "id")) == id) ||
+                (id <= 0 && project_id == want_project && file && !strcasecmp(file, e->d_name))) {
+                d->id = atoi(props_get(&p, "id"));
+                d->project_id = project_id;
+                snprintf(d->folder, sizeof d->folder, "%s", folder);
+                snprintf(d->file, sizeof d->file, "%s", e->d_name);
+                found = 1;
+            }
+        }
+    }
+    closedir(dir);
+    return found;
+}
+
+static int find_doc(int id, doc_t *d) { return root() && id > 0 && walk(root(), 0, id, 0, NULL, 0, d); }
+static int find_in_folder(int project_id, const char *file, doc_t *d) { return root() && walk(root(), 0, 0, project_id, file, 0, d); }
+static int find_folder(int project_id, doc_t *d) { return root() && project_id > 0 && walk(root(), 0, 0, project_id, NULL, 1, d); }
+
+static int parse_odmaid(const char *odmaid, int *is_folder)
+{
+    size_t n = strlen(PREFIX);
+    if (strncmp(odmaid, PREFIX, n)) return 0;
+    *is_folder = odmaid[n] == 'F';
+    return atoi(odmaid + n + (*is_folder ? 1 : 0));
+}
+
+static int doc_by_odmaid(const WCHAR *odmaidW, doc_t *d)
+{
+    char odmaid[MAXP];
+    int is_folder = 0, id;
+    narrow(odmaidW, odmaid, sizeof odmaid);
+    id = parse_odmaid(odmaid, &is_folder);
+    return !is_folder && find_doc(id, d);
+}
+
+static void local_path(const doc_t *d, char *out, int size)
+{
+    const char *w = getenv("DMS_WORKDIR");
+    char dir[MAXP];
+    if (w && *w) snprintf(dir, sizeof dir, "%s", w);
+    else snprintf(dir, sizeof dir, "%s/dms_work", getenv("HOME") ? getenv("HOME") : "/tmp");
+    snprintf(out, size, "%s/d%07d/%s", dir, d->project_id, d->file);
+}
+
+/* a local copy's document: its folder is d<7 digits> (or dms<5 digits>) after the project id */
+static int doc_by_local_path(const char *path, doc_t *d)
+{
+    char dir[MAXP];
+    const char *name;
+    int pid = 0;
+    snprintf(dir, sizeof dir, "%s", path);
+    for (char *p = dir; *p; ++p) if (*p == '\\') *p = '/';
+    if (!strrchr(dir, '/')) return 0;
+    *strrchr(dir, '/') = 0;
+    name = base_name(dir);
+    if (!strncasecmp(name, "dms", 3)) pid = atoi(name + 3);
+    else if (tolower((unsigned char)name[0]) == 'd') pid = atoi(name + 1);
+    return pid > 0 && find_in_folder(pid, base_name(path), d);
+}
+
+static int copy_file(const char *from, const char *to)
+{
+    char buf[65536], dir[MAXP];
+    size_t n;
+    FILE *in = fopen(from, "rb"), *out;
+    if (!in) return 0;
+    snprintf(dir, sizeof dir, "%s", to);
+    for (char *p = dir + 1; *p; ++p)
+        if (*p == '/') { *p = 0; mkdir(dir, 0777); *p = '/'; }
+    chmod(to, 0666);
+    out = fopen(to, "wb");
+    if (!out) { fclose(in); return 0; }
+    while ((n = fread(buf, 1, sizeof buf, in)) > 0) fwrite(buf, 1, n, out);
+    fclose(in);
+    return fclose(out) == 0;
+}
+
+static void moniker(const doc_t *d, int folder_only, char *out, int size)
+{
+    char rel[MAXP];
+    snprintf(rel, sizeof rel, "%s", d->folder + strlen(root()));
+    for (char *p = rel; *p; ++p) if (*p == '/') *p = '\\';
+    snprintf(out, size, "pw:\\\\%s\\Documents%s%s%s", base_name(root()), rel, folder_only ? "" : "\\", folder_only ? "" : d->file);
+}
+
+/* ---------- the documents the application has open ---------- */
+
+typedef struct { intptr_t handle; int id; int read_only; char local[MAXP]; } open_t;
+static open_t s_open[256];
+static int s_count;
+static int s_current = -1, s_stack[64], s_depth;
+
+static open_t *by_handle(intptr_t handle)
+{
+    for (int i = 0; i < s_count; ++i) if (s_open[i].handle == handle && handle) return &s_open[i];
+    return NULL;
+}
+
+static open_t *by_local(const char *path)
+{
+    for (int i = 0; i < s_count; ++i) if (!strcasecmp(s_open[i].local, path)) return &s_open[i];
+    return NULL;
+}
+
+static void forget(open_t *o) { *o = s_open[--s_count]; s_current = -1; }
+
+static int info(const doc_t *d, int type, const WCHAR *request, WCHAR *buf, int size)
+{
+    char key[64], value[MAXP], pp[MAXP];
+    props_t p;
+    narrow(request, key, sizeof key);
+    doc_props_path(d, pp, sizeof pp);
+    props_read(pp, &p);
+    if ((type == ODM_DMS_DEFINED || type == ODM_PW_MONIKER) && !strcmp(key, "DOC_FOLDER_ODMAID"))
+        snprintf(value, sizeof value, PREFIX "F%d", d->project_id);
+    else if (type == ODM_DMS_DEFINED || type == ODM_PW_MONIKER) moniker(d, 0, value, sizeof value);
+    else if (type == ODM_NAME || type == ODM_PW_NAME) snprintf(value, sizeof value, "%s", *props_get(&p, "name") ? props_get(&p, "name") : d->file);
+    else if (type == ODM_TITLETEXT || type == ODM_PW_DESCRIPTION) snprintf(value, sizeof value, "%s", props_get(&p, "description"));
+    else if (type == ODM_AUTHOR) snprintf(value, sizeof value, "%s", props_get(&p, "author"));
+    else if (type == ODM_DOCVERSION) snprintf(value, sizeof value, "%s", props_get(&p, "version"));
+    else if (type == ODM_CHECKEDOUTBY) snprintf(value, sizeof value, "%s", !strcmp(props_get(&p, "state"), "out") ? props_get(&p, "outuser") : "");
+    else return ERR_FAIL;
+    widen(value, buf, size);
+    return OK;
+}
+
+static void set_info(const doc_t *d, int type, const WCHAR *valueW)
+{
+    char value[1024], pp[MAXP];
+    const char *key = type == ODM_NAME || type == ODM_PW_NAME ? "name"
+                    : type == ODM_TITLETEXT || type == ODM_PW_DESCRIPTION ? "description"
+                    : type == ODM_AUTHOR ? "author" : NULL;
+    props_t p;
+    if (!key) return;   /* the other items are the DMS's own */
+    narrow(valueW, value, sizeof value);
+    doc_props_path(d, pp, sizeof pp);
+    props_read(pp, &p);
+    props_set(&p, key, value);
+    props_write(pp, &p);
+}
+
+/* fetches the document; for write, checks it out to the user unless someone else has it */
+static int fetch(const doc_t *d, int *mode, char *local, int size)
+{
+    char pp[MAXP], file[MAXP];
+    props_t p;
+    doc_props_path(d, pp, sizeof pp);
+    props_read(pp, &p);
+    doc_file(d, file, sizeof file);
+    local_path(d, local, size);
+    if (*mode == OPEN_DEFAULT || *mode == OPEN_READORWRITE) {
+        int mine = strcmp(props_get(&p, "state"), "out") || !strcmp(props_get(&p, "outuser"), user());
+        if (!mine && *mode == OPEN_DEFAULT) return ERR_ACCESS;
+        if (mine) {
+            if (!copy_file(file, local)) return ERR_OPEN;
+            props_set(&p, "state", "out");
+            props_set(&p, "outuser", user());
+            props_set(&p, "outpath", local);
+            props_write(pp, &p);
+            return OK;
+        }
+        *mode = OPEN_READONLY;
+    }
+    if (!copy_file(file, local)) return ERR_OPEN;
+    if (*mode == OPEN_READONLY) chmod(local, 0444);
+    return OK;
+}
+
+/* saves the local copy back to the data source; with check_in the document is checked in */
+static int store(open_t *o, int check_in)
+{
+    doc_t d;
+    char pp[MAXP], file[MAXP], num[32];
+    props_t p;
+    if (!find_doc(o->id, &d)) return ERR_NOTFOUND;
+    doc_props_path(&d, pp, sizeof pp);
+    props_read(pp, &p);
+    if (o->read_only || strcmp(props_get(&p, "state"), "out") || strcmp(props_get(&p, "outuser"), user()))
+        return check_in ? OK : ERR_ACCESS;
+    doc_file(&d, file, sizeof file);
+    if (!copy_file(o->local, file)) return ERR_FAIL;
+    if (check_in) {
+        props_set(&p, "state", "in");
+        props_set(&p, "outuser", "");
+        props_set(&p, "outpath", "");
+    }
+    snprintf(num, sizeof num, "%d", atoi(props_get(&p, "saves")) + 1);
+    props_set(&p, "saves", num);
+    props_write(pp, &p);
+    return OK;
+}
+
+int odmaClient_documentOpenW(const WCHAR *odmaid, WCHAR *path, int size, int silent, int *mode, int type)
+{
+    doc_t d;
+    char local[MAXP];
+    int ret;
+    if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
+    ret = fetch(&d, mode, local, sizeof local);
+    if (ret != OK) return ret;
+    widen(local, path, size);
+    if (*mode == OPEN_REFCOPY) return OK;   /* a reference copy is not an open document */
+    if (!by_local(local) && s_count < 256) {
+        open_t o = { 0, d.id, *mode == OPEN_READONLY, "" };
+        snprintf(o.local, sizeof o.local, "%s", local);
+        s_open[s_count++] = o;
+    }
+    s_current = (int)(by_local(local) - s_open);
+    return OK;
+}
+
+/* gives the application's handle to the document open at path (opened last, or a local copy of a DMS document) */
+void odmaClient_currentDocumentSetIDW(intptr_t handle, const WCHAR *pathW)
+{
+    char path[MAXP];
+    open_t *o;
+    doc_t d;
+    narrow(pathW, path, sizeof path);
+    o = by_local(path);
+    if (!o && doc_by_local_path(path, &d) && s_count < 256) {
+        open_t n = { 0, d.id, access(path, W_OK) != 0, "" };
+        snprintf(n.local, sizeof n.local, "%s", path);
+        s_open[s_count] = n;
+        o = &s_open[s_count++];
+    }
+    if (o) { o->handle = handle; s_current = (int)(o - s_open); }
+}
+
+void odmaClient_PushCurrentDocument(void) { if (s_depth < 64) s_stack[s_depth++] = s_current; }
+void odmaClient_PopCurrentDocument(void) { if (s_depth > 0) s_current = s_stack[--s_depth]; }
+
+int odmaClient_documentGetIDAndPathW(intptr_t handle, WCHAR *id, int idSize, WCHAR *path, int pathSize)
+{
+    char odmaid[64];
+    open_t *o = by_handle(handle);
+    if (!o) return ERR_NOTOPENED;
+    snprintf(odmaid, sizeof odmaid, PREFIX "%d", o->id);
+    widen(odmaid, id, idSize);
+    widen(o->local, path, pathSize);
+    return OK;
+}
+
+int odmaClient_documentGetInfoW(intptr_t handle, int type, WCHAR *buf, int size)
+{
+    doc_t d;
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, &d)) return ERR_NOTOPENED;
+    return info(&d, type, buf, buf, size);
+}
+
+int odmaClient_odmaDocumentGetInfoW(const WCHAR *odmaid, int type, WCHAR *buf, int size)
+{
+    doc_t d;
+    if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
+    return info(&d, type, buf, buf, size);
+}
+
+void odmaClient_odmaDocumentSetInfoW(const WCHAR *odmaid, int type, const WCHAR *value)
+{
+    doc_t d;
+    if (doc_by_odmaid(odmaid, &d)) set_info(&d, type, value);
+}
+
+unsigned int odmaClient_documentSetInfoW(intptr_t handle, int type, const WCHAR *value)
+{
+    doc_t d;
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, &d)) return (unsigned int)ERR_NOTOPENED;
+    set_info(&d, type, value);
+    return OK;
+}
+
+int odmaClient_documentSave(intptr_t handle, int allowSaveAs, int forceUpdateServerCopy, int showCommentDlg)
+{
+    open_t *o = by_handle(handle);
+    return o ? store(o, 0) : ERR_NOTOPENED;
+}
+
+unsigned int odmaClient_documentClose(intptr_t handle)
+{
+    open_t *o = by_handle(handle);
+    int ret;
+    if (!o) return (unsigned int)ERR_NOTOPENED;
+    ret = store(o, 1);
+    forget(o);
+    return (unsigned int)ret;
+}
+
+unsigned int odmaClient_documentCloseSilent(intptr_t handle) { return odmaClient_documentClose(handle); }
+
+unsigned int odmaClient_odmaDocumentCloseW(const WCHAR *odmaid, int silent)
+{
+    doc_t d;
+    if (!doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
+    for (int i = 0; i < s_count; ++i)
+        if (s_open[i].id == d.id) { int ret = store(&s_open[i], 1); forget(&s_open[i]); return (unsigned int)ret; }
+    return (unsigned int)ERR_NOTOPENED;
+}
+
+/* deletes the document from the data source (a sheet set closed with delete) */
+unsigned int odmaClient_documentDelete(intptr_t handle)
+{
+    doc_t d;
+    char file[MAXP], pp[MAXP];
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, &d)) return (unsigned int)ERR_NOTOPENED;
+    doc_file(&d, file, sizeof file);
+    doc_props_path(&d, pp, sizeof pp);
+    remove(file);
+    remove(pp);
+    forget(o);
+    return OK;
+}
+
+unsigned int odmaClient_haveDocumentsToClose(void) { return s_count > 0; }
+
+unsigned int odmaClient_documentsCloseAll(void)
+{
+    while (s_count > 0) { store(&s_open[0], 1); forget(&s_open[0]); }
+    return OK;
+}
+
+unsigned int odmaClient_getDocumentPathByOdmaId(const WCHAR *odmaid, WCHAR *path, int size)
+{
+    doc_t d;
+    char local[MAXP];
+    if (!doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
+    local_path(&d, local, sizeof local);
+    if (access(local, F_OK)) return (unsigned int)ERR_NOTFOUND;
+    widen(local, path, size);
+    return OK;
+}
+
+/* 1 when the folder holds a document of that file name (the caller may pass a full path) */
+unsigned int odmaClient_odmaFindDocumentInFolderW(int folderId, const WCHAR *fileNameW, WCHAR *odmaid)
+{
+    doc_t d;
+    char name[MAXP], id[64];
+    narrow(fileNameW, name, sizeof name);
+    if (!find_in_folder(folderId, base_name(name), &d)) return 0;
+    snprintf(id, sizeof id, PREFIX "%d", d.id);
+    widen(id, odmaid, 255);
+    return 1;
+}
+
+int odmaClient_odmaGetFolderODMAIDW(int folderId, WCHAR *odmaid, int size)
+{
+    doc_t d;
+    char id[64];
+    if (!find_folder(folderId, &d)) return 0;
+    snprintf(id, sizeof id, PREFIX "F%d", folderId);
+    widen(id, odmaid, size);
+    return 1;
+}
+
+int odmaClient_odmaFolderGetInfoW(const WCHAR *odmaidW, int type, WCHAR *buf, int size)
+{
+    doc_t d;
+    char odmaid[MAXP], value[MAXP], pf[MAXP];
+    int is_folder = 0;
+    props_t p;
+    narrow(odmaidW, odmaid, sizeof odmaid);
+    if (!find_folder(parse_odmaid(odmaid, &is_folder), &d) || !is_folder) return ERR_NOTFOUND;
+    snprintf(pf, sizeof pf, "%s/.project", d.folder);
+    props_read(pf, &p);
+    if (type == ODM_NAME || type == ODM_PW_NAME) snprintf(value, sizeof value, "%s", *props_get(&p, "name") ? props_get(&p, "name") : base_name(d.folder));
+    else if (type == ODM_TITLETEXT || type == ODM_PW_DESCRIPTION) snprintf(value, sizeof value, "%s", props_get(&p, "description"));
+    else moniker(&d, 1, value, sizeof value);
+    widen(value, buf, size);
+    return OK;
+}
+
+int odmaClient_GetOdmaIdByLocalPath(const WCHAR *pathW, WCHAR *odmaid)
+{
+    char path[MAXP], id[64];
+    open_t *o;
+    doc_t d;
+    narrow(pathW, path, sizeof path);
+    o = by_local(path);
+    if (o) d.id = o->id;
+    else if (!doc_by_local_path(path, &d)) return 0;
+    snprintf(id, sizeof id, PREFIX "%d", d.id);
+    widen(id, odmaid, 255);
+    return 1;
+}
+
+int odmaClient_odmaDocumentUpdateLocalCopy(const WCHAR *odmaid, WCHAR *fileName, int updateReferences)
+{
+    doc_t d;
+    char local[MAXP], file[MAXP];
+    if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
+    local_path(&d, local, sizeof local);
+    doc_file(&d, file, sizeof file);
+    if (!copy_file(file, local)) return ERR_FAIL;
+    widen(local, fileName, 255);
+    return OK;
+}
+
+/* The client takes a pending WM_QUIT out of the host's message queue before the plug-in closes its documents;
+ * the host stand-ins have no message queue, so there is none to take. */
+void odmaClient_RemoveWM_Quit(void)
+{
+}

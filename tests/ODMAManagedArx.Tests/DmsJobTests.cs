@@ -1,0 +1,173 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Text;
+using Autodesk.AutoCAD.ApplicationServices;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.Ribbon;
+using Autodesk.AutoCAD.Runtime;
+using Autodesk.Windows;
+using Interop.ACSMCOMPONENTS24_1Lib;
+using Xunit;
+using AcCoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application;
+
+namespace ODMAManagedArx.Tests
+{
+    // The plug-in's jobs on a folder-tree data source with a project of two drawings and a sheet set, started as the
+    // CAD host starts it (its IExtensionApplication). The host's ribbon holds the DMS tab of the loaded DMS menu.
+    [Collection("CAD host")]
+    public class DmsJobTests : IDisposable
+    {
+        readonly string _root = Path.Combine(Path.GetTempPath(), "odmads_" + Guid.NewGuid().ToString("N"));
+        readonly string _workdir;
+        readonly IExtensionApplication _app;
+
+        // the ODMA client's open, as the ARX's native part calls it before it hands the local copy to the host
+        [DllImport("idodmacl", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentOpenW")]
+        static extern int DocumentOpen(string odmaId, StringBuilder path, int size, int silent, ref int openMode, int type);
+
+        [DllImport("idodmacl", EntryPoint = "odmaClient_documentsCloseAll")]
+        static extern int DocumentsCloseAll();
+
+        public DmsJobTests()
+        {
+            _workdir = Path.Combine(_root, ".work");
+            string project = Path.Combine(_root, "Project A");
+            Directory.CreateDirectory(Path.Combine(project, ".docs"));
+            File.WriteAllText(Path.Combine(project, ".project"), "id=1\nname=Project A\n");
+            AddDocument(project, "Plan.dwg", 1, "plan v1");
+            AddDocument(project, "Base.dwg", 2, "base v1");
+            AddDocument(project, "Set.dst", 3, "set v1");
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", _root);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", _workdir);
+            Environment.SetEnvironmentVariable("ODMA_APPDATA", _root);
+
+            var ribbon = RibbonServices.RibbonPaletteSet ?? RibbonServices.CreateRibbonPaletteSet();
+            foreach (var old in ribbon.RibbonControl.Tabs.Where(t => t.Name == "DMS_SHORT").ToList())
+                ribbon.RibbonControl.Tabs.Remove(old);
+            ribbon.RibbonControl.Tabs.Add(new RibbonTab { Id = "DMS.DMS_SHORT", Name = "DMS_SHORT", Title = "DMS" });
+
+            _app = (IExtensionApplication)Activator.CreateInstance(typeof(PWLocaleMgr).Assembly.GetType("ODMAManagedArx.ExtApp"), true);
+            _app.Initialize();
+            AcCoreApp.RaiseIdle();
+        }
+
+        public void Dispose()
+        {
+            _app.Terminate();
+            DocumentsCloseAll();
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", null);
+            foreach (var file in Directory.GetFiles(_root, "*", SearchOption.AllDirectories))
+                File.SetAttributes(file, FileAttributes.Normal);
+            Directory.Delete(_root, true);
+        }
+
+        static void AddDocument(string project, string name, int id, string content)
+        {
+            File.WriteAllText(Path.Combine(project, name), content);
+            File.WriteAllText(Path.Combine(project, ".docs", name + ".props"), "id=" + id + "\nversion=1\nstate=in\ndescription=" + name + "\n");
+        }
+
+        string Props(string name) => File.ReadAllText(Path.Combine(_root, "Project A", ".docs", name + ".props"));
+
+        string Open(int id, int mode)
+        {
+            var path = new StringBuilder(255);
+            Assert.Equal(0, DocumentOpen("::ODMA\\PWise\\" + id, path, 255, 16, ref mode, 0));
+            return path.ToString();
+        }
+
+        [Fact]
+        public void DmsRibbon_IsPresent_AndSwitchesTheIntegrationOffAndOn()
+        {
+            RibbonTab tab = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.Single(t => t.Name == "DMS_SHORT");
+            RibbonItem button = tab.Panels.Single(p => p.Source.UID == PWRibbon.sPW_IntegrationPanelId).Source.Items.First();
+            Assert.Equal(LocalizedStrings.DisableIntegration, button.Text.Trim());
+
+            ComponentManager.Execute(button);
+            Assert.False(DmsOnOffProvider.Instance.DmsEnabled);
+            Assert.Equal(LocalizedStrings.EnableIntegration, button.Text.Trim());
+
+            ComponentManager.Execute(button);
+            Assert.True(DmsOnOffProvider.Instance.DmsEnabled);
+            Assert.Equal(LocalizedStrings.DisableIntegration, button.Text.Trim());
+        }
+
+        [Fact]
+        public void DmsSwitch_IsRefused_WhileDmsDocumentsAreOpen()
+        {
+            string local = Open(1, 0);
+            Assert.False(DmsOnOffProvider.Instance.CanChangeState);
+            DmsOnOffProvider.Instance.DmsEnabled = false;
+            Assert.True(DmsOnOffProvider.Instance.DmsEnabled);
+        }
+
+        [Fact]
+        public void DrawingCompare_PathUpdater_PointsXrefsAtTheirLocalCopies()
+        {
+            object updater = typeof(SheetSetMgr).GetProperty("PathUpdater", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .GetValue(SheetSetMgr.Instance);
+            string plan = Open(1, 1);
+            var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
+            var xref = new BlockTableRecord { Name = "Base", IsFromExternalReference = true, PathName = @"C:\old\Base.dwg" };
+            ((BlockTable)doc.Database.BlockTableId.GetObject(OpenMode.ForWrite)).Add(xref);
+
+            ((IXrefPathUpdater)updater).UpdateXrefPaths(plan, true);
+
+            Assert.Equal(Path.Combine(_workdir, "d0000001", "Base.dwg"), xref.PathName);
+            Assert.Equal("base v1", File.ReadAllText(xref.PathName));
+            Assert.Contains("state=in", Props("Base.dwg"));
+        }
+
+        [Fact]
+        public void TitleBlocks_TakeTheDocumentsProperties_AndGiveTheirsBackOnSave()
+        {
+            string plan = Open(1, 0);
+            var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
+            var table = (BlockTable)doc.Database.BlockTableId.GetObject(OpenMode.ForRead);
+            var paper = (BlockTableRecord)table[BlockTableRecord.PaperSpace].GetObject(OpenMode.ForWrite);
+            var block = new BlockReference { Name = "TITLEBLOCK" };
+            paper.AppendEntity(block);
+            var version = new AttributeReference { Tag = "VERSION", TextString = "?" };
+            var title = new AttributeReference { Tag = "TITLE", TextString = "?" };
+            var other = new AttributeReference { Tag = "SCALE", TextString = "1:50" };
+            block.AppendAttribute(version);
+            block.AppendAttribute(title);
+            block.AppendAttribute(other);
+            var updater = new TbUpdater();
+
+            Assert.True(updater.UpdateTitleblocks(plan, "::ODMA\\PWise\\1", TBUpdateType.UpdateDrawing));
+            Assert.Equal("1", version.TextString);
+            Assert.Equal("Plan.dwg", title.TextString);
+            Assert.Equal("1:50", other.TextString);
+
+            title.TextString = "Ground floor plan";
+            Assert.True(updater.UpdateTitleblocks(plan, "::ODMA\\PWise\\1", TBUpdateType.UpdateDMS));
+            Assert.Contains("description=Ground floor plan", Props("Plan.dwg"));
+            Assert.False(updater.UpdateTitleblocks(Path.Combine(_workdir, "none.dwg"), "::ODMA\\PWise\\1", TBUpdateType.UpdateDrawing));
+        }
+
+        [Fact]
+        public void SheetSet_OpenedFromTheDms_IsManaged_AndSavedBackAndCheckedInOnClose()
+        {
+            string local = Open(3, 0);
+            Assert.Contains("state=out", Props("Set.dst"));
+            SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, false);
+            var hostManager = new AcSmSheetSetMgr();
+            AcSmDatabase db = hostManager.OpenDatabase(local, false);
+
+            db.GetSheetSet().SetName("Set");
+            Assert.True(SheetSetMgr.Instance.ODMAIdIsManagedDatabase("::ODMA\\PWise\\3"));
+            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Set.dst (1.0)", SheetSetMgr.Instance.getDatabaseLocationWithVersion("Set"));
+
+            File.WriteAllText(local, "set v2");
+            hostManager.Close(db);
+
+            Assert.Null(SheetSetMgr.Instance.getDatabaseDescrByAcSmDatabase(db));
+            Assert.Equal("set v2", File.ReadAllText(Path.Combine(_root, "Project A", "Set.dst")));
+            Assert.Contains("state=in", Props("Set.dst"));
+        }
+    }
+}
