@@ -129,6 +129,8 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         void SetNewSheetLocation(IAcSmFileReference location);
         bool GetPromptForDwt();
         void GetDirectlyOwnedObjects(out object[] objects);
+        AcSmSheet ImportSheet(IAcSmAcDbLayoutReference layout);
+        void RemoveSheet(AcSmSheet sheet);
     }
 
     public interface IAcSmCalloutBlocks : IAcSmComponent
@@ -198,6 +200,11 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
 
     [ComImport, Guid("A0C5F002-0000-4000-8000-000000000000"), CoClass(typeof(AcSmSheetSetClass))]
     public interface AcSmSheetSet : IAcSmSheetSet
+    {
+    }
+
+    [ComImport, Guid("A0C5F00A-0000-4000-8000-000000000000"), CoClass(typeof(AcSmSheetClass))]
+    public interface AcSmSheet : IAcSmSheet
     {
     }
 

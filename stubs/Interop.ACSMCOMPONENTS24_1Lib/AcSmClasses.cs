@@ -93,6 +93,24 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         public IAcSmAcDbViewReference GetNamedView() { return null; }
     }
 
+    public class AcSmSheetClass : AcSmComponentBase, AcSmSheet
+    {
+        private IAcSmAcDbLayoutReference _layout;
+        public IAcSmAcDbLayoutReference GetLayout() { return _layout; }
+        public void SetLayout(IAcSmAcDbLayoutReference layout) { _layout = layout; }
+        public string GetNumber() { return ""; }
+        public string GetTitle() { return GetName(); }
+        public IAcSmSheetViews GetSheetViews() { return new SheetViews(); }
+        private class SheetViews : AcSmComponentBase, IAcSmSheetViews
+        {
+            public IAcSmEnumSheetView GetEnumerator() { return new ViewEnumerator(); }
+        }
+        private class ViewEnumerator : Enumerator<AcSmSheetView>, IAcSmEnumSheetView
+        {
+            public ViewEnumerator() : base(new AcSmSheetView[0]) { }
+        }
+    }
+
     public class AcSmPublishOptionsClass : AcSmComponentBase, AcSmPublishOptions
     {
         private AcSmFileReference _outputDir;
@@ -157,6 +175,28 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         public IAcSmPublishOptions GetPublishOptions() { return _publishOptions; }
         public int Register(IAcSmEvents eventHandler) { _handlers[++_nextCookie] = eventHandler; return _nextCookie; }
         public void Unregister(int cookie) { _handlers.Remove(cookie); }
+
+        /// <summary>A sheet of the layout's drawing, added as the user adds it in the host's sheet-set manager.</summary>
+        public AcSmSheet ImportSheet(IAcSmAcDbLayoutReference layout)
+        {
+            var sheet = new AcSmSheetClass();
+            sheet.InitNew(this);
+            sheet.SetName(layout.GetName());
+            sheet.SetLayout(layout);
+            _components.Add(sheet);
+            Raise(AcSmEvent.AC_SMEVENT_SHEET_ADD, sheet);
+            return sheet;
+        }
+
+        public void RemoveSheet(AcSmSheet sheet)
+        {
+            if (_components.Remove(sheet)) Raise(AcSmEvent.AC_SMEVENT_SHEET_DELETE, sheet);
+        }
+
+        private void Raise(AcSmEvent ev, IAcSmPersist comp)
+        {
+            foreach (IAcSmEvents handler in _handlers.Values.ToList()) handler.OnChanged(ev, comp);
+        }
     }
 
     public class AcSmDatabaseClass : AcSmComponentBase, AcSmDatabase

@@ -169,5 +169,36 @@ namespace ODMAManagedArx.Tests
             Assert.Equal("set v2", File.ReadAllText(Path.Combine(_root, "Project A", "Set.dst")));
             Assert.Contains("state=in", Props("Set.dst"));
         }
+    
+
+        [Fact]
+        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_AndDetachedWhenRemoved()
+        {
+            string local = Open(3, 0);
+            SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, false);
+            var hostManager = new AcSmSheetSetMgr();
+            AcSmDatabase db = hostManager.OpenDatabase(local, false);
+            AcSmSheetSet sheetSet = db.GetSheetSet();
+            var location = new AcSmFileReference();
+            location.SetFileName(Path.GetDirectoryName(local));
+            sheetSet.SetNewSheetLocation(location);
+            string sheetFile = Path.Combine(Path.GetDirectoryName(local), "Sheet1.dwg");
+            File.WriteAllText(sheetFile, "sheet 1");
+            var layout = new AcSmAcDbLayoutReference();
+            layout.SetFileName(sheetFile);
+
+            AcSmSheet sheet = sheetSet.ImportSheet(layout);
+
+            Assert.Equal("sheet 1", File.ReadAllText(Path.Combine(_root, "Project A", "Sheet1.dwg")));
+            Assert.Contains("id=4", Props("Sheet1.dwg"));
+            string sheetId = (string)sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue();
+            Assert.Contains("ref." + sheetId + "=4", Props("Set.dst"));
+            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Sheet1.dwg",
+                sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
+
+            sheetSet.RemoveSheet(sheet);
+            Assert.DoesNotContain("ref." + sheetId, Props("Set.dst"));
+            hostManager.Close(db);
+        }
     }
 }

@@ -550,3 +550,255 @@ int odmaClient_odmaDocumentUpdateLocalCopy(const WCHAR *odmaid, WCHAR *fileName,
 void odmaClient_RemoveWM_Quit(void)
 {
 }
+
+/* ---------- new documents ---------- */
+
+static int next_id(const char *folder)
+{
+    char path[MAXP];
+    int max = 0;
+    DIR *dir = opendir(folder);
+    struct dirent *e;
+    if (!dir) return 0;
+    while ((e = readdir(dir))) {
+        struct stat st;
+        if (e->d_name[0] == '.') continue;
+        snprintf(path, sizeof path, "%s/%s", folder, e->d_name);
+        if (stat(path, &st)) continue;
+        if (S_ISDIR(st.st_mode)) { int n = next_id(path); if (n - 1 > max) max = n - 1; }
+        else {
+            char pp[MAXP];
+            props_t p;
+            snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder, e->d_name);
+            props_read(pp, &p);
+            if (atoi(props_get(&p, "id")) > max) max = atoi(props_get(&p, "id"));
+        }
+    }
+    closedir(dir);
+    return max + 1;
+}
+
+/* a new document in the DMS folder of the local file's folder, holding the local file (the caller names and saves
+ * it); its ODMA id goes to docOdmaID */
+int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *format, const WCHAR *locationW)
+{
+    char location[MAXP], dir[MAXP], file[MAXP], pp[MAXP], num[32], id[64];
+    doc_t folder, existing;
+    const char *name;
+    int pid = 0;
+    props_t p = { 0 };
+    narrow(locationW, location, sizeof location);
+    snprintf(dir, sizeof dir, "%s", location);
+    if (!strrchr(dir, '/')) return ERR_FAIL;
+    *strrchr(dir, '/') = 0;
+    name = base_name(dir);
+    if (!strncasecmp(name, "dms", 3)) pid = atoi(name + 3);
+    else if (tolower((unsigned char)name[0]) == 'd') pid = atoi(name + 1);
+    if (!find_folder(pid, &folder)) return ERR_NOTFOUND;
+    if (find_in_folder(pid, base_name(location), &existing)) return ERR_ACCESS;
+    snprintf(file, sizeof file, "%s/%s", folder.folder, base_name(location));
+    if (!copy_file(location, file)) return ERR_FAIL;
+    snprintf(pp, sizeof pp, "%s/.docs", folder.folder);
+    mkdir(pp, 0777);
+    snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder.folder, base_name(location));
+    snprintf(num, sizeof num, "%d", next_id(root()));
+    props_set(&p, "id", num);
+    props_set(&p, "version", "1");
+    props_set(&p, "state", "in");
+    props_write(pp, &p);
+    snprintf(id, sizeof id, PREFIX "%s", num);
+    widen(id, docOdmaID, 255);
+    return OK;
+}
+
+/* stores the document's local copy in the data source; the saved document's ODMA id goes to newOdmaId */
+unsigned int odmaClient_odmaDocumentSaveAsW(const WCHAR *odmaid, WCHAR *newOdmaId, int silent, int type)
+{
+    doc_t d;
+    char local[MAXP], file[MAXP], id[64];
+    if (!doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
+    local_path(&d, local, sizeof local);
+    doc_file(&d, file, sizeof file);
+    if (access(local, F_OK) == 0 && !copy_file(local, file)) return (unsigned int)ERR_FAIL;
+    snprintf(id, sizeof id, PREFIX "%d", d.id);
+    widen(id, newOdmaId, 255);
+    return OK;
+}
+
+/* ---------- check-out (locks) ---------- */
+
+int odmaClient_odmaDocumentLockW(const WCHAR *odmaid, int flags)
+{
+    doc_t d;
+    char local[MAXP];
+    int mode = OPEN_DEFAULT;
+    if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
+    return fetch(&d, &mode, local, sizeof local);
+}
+
+int odmaClient_documentLock(intptr_t handle, int flags)
+{
+    doc_t d;
+    char local[MAXP], pp[MAXP];
+    props_t p;
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, &d)) return ERR_NOTOPENED;
+    doc_props_path(&d, pp, sizeof pp);
+    props_read(pp, &p);
+    if (!strcmp(props_get(&p, "state"), "out") && strcmp(props_get(&p, "outuser"), user())) return ERR_ACCESS;
+    props_set(&p, "state", "out");
+    props_set(&p, "outuser", user());
+    props_set(&p, "outpath", o->local);
+    props_write(pp, &p);
+    o->read_only = 0;
+    (void)local;
+    return OK;
+}
+
+/* Free (1) gives the document back unchanged, Checkin (2, 3) stores the local copy first */
+int odmaClient_documentUnlock(intptr_t handle, int type, int flags)
+{
+    doc_t d;
+    char pp[MAXP];
+    props_t p;
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, &d)) return ERR_NOTOPENED;
+    if (type >= 2) return store(o, 1);
+    doc_props_path(&d, pp, sizeof pp);
+    props_read(pp, &p);
+    if (strcmp(props_get(&p, "outuser"), user())) return OK;
+    props_set(&p, "state", "in");
+    props_set(&p, "outuser", "");
+    props_set(&p, "outpath", "");
+    props_write(pp, &p);
+    return OK;
+}
+
+/* ---------- references: lines ref.<element id>=<document id> of the master's properties ---------- */
+
+static int master_props(intptr_t handle, char *pp, int size, props_t *p, doc_t *master)
+{
+    open_t *o = by_handle(handle);
+    if (!o || !find_doc(o->id, master)) return 0;
+    doc_props_path(master, pp, size);
+    props_read(pp, p);
+    return 1;
+}
+
+static int reference_of(intptr_t handle, uint64_t element, const WCHAR *refPathW, doc_t *ref)
+{
+    char pp[MAXP], key[64], path[MAXP];
+    props_t p;
+    doc_t master;
+    if (!master_props(handle, pp, sizeof pp, &p, &master)) return 0;
+    snprintf(key, sizeof key, "ref.%llu", (unsigned long long)element);
+    if (*props_get(&p, key)) return find_doc(atoi(props_get(&p, key)), ref);
+    narrow(refPathW, path, sizeof path);   /* no element id: the reference of that file name */
+    for (int i = 0; i < p.n; ++i)
+        if (!strncmp(p.key[i], "ref.", 4) && find_doc(atoi(p.val[i]), ref) && !strcasecmp(ref->file, base_name(path))) return 1;
+    return 0;
+}
+
+static unsigned int attach(const char *pp, props_t *p, uint64_t element, int id)
+{
+    char key[64], num[32];
+    snprintf(key, sizeof key, "ref.%llu", (unsigned long long)element);
+    snprintf(num, sizeof num, "%d", id);
+    props_set(p, key, num);
+    props_write(pp, p);
+    return OK;
+}
+
+unsigned int odmaClient_documentReferenceAttachW(intptr_t handle, const WCHAR *odmaid, uint64_t element, int type, int masterModel, int model)
+{
+    char pp[MAXP];
+    props_t p;
+    doc_t master, ref;
+    if (!master_props(handle, pp, sizeof pp, &p, &master) || !doc_by_odmaid(odmaid, &ref)) return (unsigned int)ERR_NOTFOUND;
+    return attach(pp, &p, element, ref.id);
+}
+
+unsigned int odmaClient_odmaDocumentReferenceAttachW(const WCHAR *masterOdmaId, const WCHAR *odmaid, uint64_t element, int type, int masterModel, int model)
+{
+    char pp[MAXP];
+    props_t p;
+    doc_t master, ref;
+    if (!doc_by_odmaid(masterOdmaId, &master) || !doc_by_odmaid(odmaid, &ref)) return (unsigned int)ERR_NOTFOUND;
+    doc_props_path(&master, pp, sizeof pp);
+    props_read(pp, &p);
+    return attach(pp, &p, element, ref.id);
+}
+
+/* the client's selection dialog, answered as a user choosing the document of that file name beside the master */
+unsigned int odmaClient_documentReferenceAttachSelectedW(intptr_t handle, uint64_t element, int type, const WCHAR *fileNameW, int64_t masterModel, int64_t model)
+{
+    char pp[MAXP], name[MAXP];
+    props_t p;
+    doc_t master, ref;
+    narrow(fileNameW, name, sizeof name);
+    if (!master_props(handle, pp, sizeof pp, &p, &master)) return (unsigned int)ERR_NOTOPENED;
+    if (!find_in_folder(master.project_id, base_name(name), &ref)) return (unsigned int)-185;   /* NotSelected */
+    return attach(pp, &p, element, ref.id);
+}
+
+unsigned int odmaClient_documentReferenceDetachW(intptr_t handle, const WCHAR *refPath, uint64_t element)
+{
+    char pp[MAXP], key[64];
+    props_t p;
+    doc_t master;
+    if (!master_props(handle, pp, sizeof pp, &p, &master)) return (unsigned int)ERR_NOTOPENED;
+    snprintf(key, sizeof key, "ref.%llu", (unsigned long long)element);
+    for (int i = 0; i < p.n; ++i)
+        if (!strcmp(p.key[i], key)) { --p.n; memmove(&p.key[i], &p.key[p.n], sizeof p.key[0]); memmove(&p.val[i], &p.val[p.n], sizeof p.val[0]); }
+    props_write(pp, &p);
+    return OK;
+}
+
+unsigned int odmaClient_documentReferenceGetODMAIDW(intptr_t handle, uint64_t element, const WCHAR *refPath, WCHAR *odmaid, int size)
+{
+    doc_t ref;
+    char id[64];
+    if (!reference_of(handle, element, refPath, &ref)) return (unsigned int)ERR_NOTFOUND;
+    snprintf(id, sizeof id, PREFIX "%d", ref.id);
+    widen(id, odmaid, size);
+    return OK;
+}
+
+unsigned int odmaClient_documentReferenceGetFullPathW(intptr_t handle, uint64_t element, const WCHAR *refPath, WCHAR *fullPath, int size)
+{
+    doc_t ref;
+    char local[MAXP];
+    if (!reference_of(handle, element, refPath, &ref)) return (unsigned int)ERR_NOTFOUND;
+    local_path(&ref, local, sizeof local);
+    widen(local, fullPath, size);
+    return OK;
+}
+
+/* fetches the reference's copy (unless asked not to) and gives its local path */
+unsigned int odmaClient_documentReferenceOpenW(intptr_t handle, const WCHAR *sourceRefPath, WCHAR *refPath, int size, uint64_t element,
+                                               void *ptr, int depth, int type, int openNonSelected, int allowReload, int doNotFetch, int noProgress)
+{
+    doc_t ref;
+    char local[MAXP];
+    int mode = OPEN_REFCOPY;
+    if (!reference_of(handle, element, sourceRefPath, &ref)) return (unsigned int)ERR_NOTFOUND;
+    if (doNotFetch) local_path(&ref, local, sizeof local);
+    else if (fetch(&ref, &mode, local, sizeof local) != OK) return (unsigned int)ERR_OPEN;
+    widen(local, refPath, size);
+    return OK;
+}
+
+/* opens the reference (a sheet) as a document of its own, for write unless it is asked read-only or is out to another */
+unsigned int odmaClient_OpenReferenceAsNewDocumentW(intptr_t handle, uint64_t element, const WCHAR *refPath, int *readOnly)
+{
+    doc_t ref;
+    char id[64];
+    WCHAR odmaid[64], path[MAXP];
+    int mode = *readOnly ? OPEN_READONLY : OPEN_READORWRITE, ret;
+    if (!reference_of(handle, element, refPath, &ref)) return (unsigned int)ERR_NOTFOUND;
+    snprintf(id, sizeof id, PREFIX "%d", ref.id);
+    widen(id, odmaid, 64);
+    ret = odmaClient_documentOpenW(odmaid, path, MAXP, 1, &mode, 0);
+    *readOnly = mode == OPEN_READONLY;
+    return (unsigned int)ret;
+}
