@@ -6,7 +6,8 @@
  * ($DMS_WORKDIR, default $HOME/dms_work) as d<7-digit project id>/<file>, the folder names by which the plug-in
  * finds a local copy's DMS folder. Opening for write checks the document out (state=out, outuser=, outpath=);
  * saving copies the local file back; closing checks it in. The application's own document handles
- * (currentDocumentSetID) are kept in memory. Strings are UTF-16. Only the functions that the plug-in's jobs call.
+ * (currentDocumentSetID) are kept in memory. The selection dialog picks the ODMA id that $ODMA_SELECT names, else
+ * it is cancelled. Strings are UTF-16. Only the functions that the plug-ins' jobs call.
  */
 #include <ctype.h>
 #include <dirent.h>
@@ -801,4 +802,15 @@ unsigned int odmaClient_OpenReferenceAsNewDocumentW(intptr_t handle, uint64_t el
     ret = odmaClient_documentOpenW(odmaid, path, MAXP, 1, &mode, 0);
     *readOnly = mode == OPEN_READONLY;
     return (unsigned int)ret;
+}
+
+/* The client's document selection dialog, answered as the user would: it picks the document whose ODMA id
+ * $ODMA_SELECT names (the host's or test's choice) and opens it; without one the user cancels (ODMACL_Cancel). */
+unsigned int odmaClient_documentSelectAndOpenW(WCHAR *path, int size, int *mode, int type, const WCHAR *title, const WCHAR *filter)
+{
+    const char *choice = getenv("ODMA_SELECT");
+    WCHAR odmaid[MAXP];
+    if (!choice || !*choice) return 2;
+    widen(choice, odmaid, MAXP);
+    return (unsigned int)odmaClient_documentOpenW(odmaid, path, size, 1, mode, type);
 }
