@@ -2,10 +2,11 @@
 // CivilDataShortcut (089): does the CAD host's part. It builds its ribbon with the DMS tab of the loaded DMS menu,
 // opens the drawings it is given as the host with the DMS integration opens them (a DMS document by its ODMA id,
 // checked out through the DMS client's ODMA library, which hands it to the session file manager), loads the
-// plug-ins, starts them (IExtensionApplication), runs one command (default sfm, the session file manager palette),
-// prints the DMS ribbon tab and the palettes, closes the drawings (checked back in) and unloads the plug-ins.
-// Run with LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
-// Arguments: [--civil] [command] [drawing or ODMA id ...].
+// plug-ins, starts them (IExtensionApplication), runs one command (default sfm, the session file manager palette)
+// or clicks one of the ribbon's buttons (by id) and runs the commands it sends, prints the ribbon's panels and the
+// palettes, closes the drawings (checked back in) and unloads the plug-ins. Run with LD_LIBRARY_PATH=build/native
+// (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
+// Arguments: [--civil] [command or ribbon button id] [drawing or ODMA id ...].
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -69,29 +70,37 @@ namespace AutoCADHost
             var opened = drawings.Select(d => OpenDrawing(d)).Where(d => d != null).ToList();
             try
             {
-                MethodInfo method = types.SelectMany(t => Members(() => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
-                    .FirstOrDefault(m => Members(() => m.GetCustomAttributes<CommandMethodAttribute>().ToArray())
-                        .Any(a => string.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)));
-                if (method == null)
+                // a command, or a ribbon button that the user clicks (the commands it sends are run in turn)
+                RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
+                    .SelectMany(p => p.Source.Items).FirstOrDefault(i => i.Id == command);
+                if (button != null)
+                {
+                    Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
+                    int sent = active == null ? 0 : active.CommandLine.Count;
+                    ComponentManager.Execute(button);
+                    Console.WriteLine("clicked " + command);
+                    if (active != null)
+                        foreach (string line in active.CommandLine.Skip(sent).ToList())
+                            RunCommand(types, line.Trim());
+                }
+                else if (!RunCommand(types, command))
                 {
                     Console.Error.WriteLine("unknown command " + command);
                     return 1;
                 }
-                method.Invoke(null, null);
-                Console.WriteLine("ran " + command);
+                if (civil && CivilDataShortcut.DataShortcutCommands.CurrentProject != null)
+                    Console.WriteLine("data-shortcut project " + CivilDataShortcut.DataShortcutCommands.CurrentProject.Name + " in " +
+                                      CivilDataShortcut.DataShortcutCommands.CurrentProject.Folder);
 
                 foreach (RibbonTab tab in RibbonServices.RibbonPaletteSet.RibbonControl.Tabs)
                     foreach (RibbonPanel panel in tab.Panels)
                         Console.WriteLine("ribbon " + tab.Name + " / " + panel.Source.Title + (panel.IsEnabled ? "" : " (disabled)") + ": " +
-                                          string.Join(", ", panel.Source.Items.Select(i => (i.Text ?? "").Trim())));
+                                          string.Join(", ", panel.Source.Items.Where(i => !string.IsNullOrEmpty(i.Text)).Select(i => i.Text.Trim())));
                 var palettes = types.SelectMany(t => Members(() => t.GetFields(BindingFlags.Public | BindingFlags.Static)))
                     .Where(f => f.FieldType == typeof(PaletteSet)).Select(f => (PaletteSet)f.GetValue(null)).Where(p => p != null);
                 foreach (PaletteSet palette in palettes)
                     Console.WriteLine("palette " + palette.Name + (palette.Visible ? " shown" : " hidden") + ": " +
                                       string.Join(", ", palette.Palettes.Select(p => p.Value.GetType().Name)));
-                foreach (Document doc in AcCoreApp.DocumentManager)
-                    foreach (string line in doc.CommandLine)
-                        Console.WriteLine("command line of " + Path.GetFileName(doc.Name) + ": " + line.Trim());
                 return 0;
             }
             finally
@@ -100,6 +109,18 @@ namespace AutoCADHost
                     Console.WriteLine("closed " + doc.Name + (DocumentClose(doc.Window.Handle) == 0 ? "" : " (not checked in)"));
                 foreach (var app in apps) app.Terminate();
             }
+        }
+
+        static bool RunCommand(Type[] types, string command)
+        {
+            MethodInfo method = types.SelectMany(t => Members(() => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
+                .FirstOrDefault(m => Members(() => m.GetCustomAttributes<CommandMethodAttribute>().ToArray())
+                    .Any(a => string.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)));
+            if (method == null)
+                return false;
+            method.Invoke(null, null);
+            Console.WriteLine("ran " + command);
+            return true;
         }
 
         // The host opens a drawing; a DMS document (an ODMA id) the DMS integration first fetches and checks out,
