@@ -236,6 +236,7 @@ namespace Bentley.DSProjectEditor
         public App()
         {
             AppDomain.CurrentDomain.UnhandledException += new UnhandledExceptionEventHandler(CurrentDomain_UnhandledException);
+            CivilDataShortcut.WDManager.Dms = new CivilDmsProvider();
         }
 
         void CurrentDomain_UnhandledException(object sender, UnhandledExceptionEventArgs e)
