@@ -640,7 +640,7 @@ int odmaClient_odmaDocumentLockW(const WCHAR *odmaid, int flags)
 int odmaClient_documentLock(intptr_t handle, int flags)
 {
     doc_t d;
-    char local[MAXP], pp[MAXP];
+    char pp[MAXP];
     props_t p;
     open_t *o = by_handle(handle);
     if (!o || !find_doc(o->id, &d)) return ERR_NOTOPENED;
@@ -652,7 +652,6 @@ int odmaClient_documentLock(intptr_t handle, int flags)
     props_set(&p, "outpath", o->local);
     props_write(pp, &p);
     o->read_only = 0;
-    (void)local;
     return OK;
 }
 
