@@ -122,7 +122,7 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
-        public void TitleBlocks_TakeTheDocumentsProperties_AndGiveTheirsBackOnSave()
+        public void TitleBlocks_TakeTheDocumentsProperties()
         {
             string plan = Open(1, 0);
             var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
@@ -143,9 +143,6 @@ namespace ODMAManagedArx.Tests
             Assert.Equal("Plan.dwg", title.TextString);
             Assert.Equal("1:50", other.TextString);
 
-            title.TextString = "Ground floor plan";
-            Assert.True(updater.UpdateTitleblocks(plan, "::ODMA\\PWise\\1", TBUpdateType.UpdateDMS));
-            Assert.Contains("description=Ground floor plan", Props("Plan.dwg"));
             Assert.False(updater.UpdateTitleblocks(Path.Combine(_workdir, "none.dwg"), "::ODMA\\PWise\\1", TBUpdateType.UpdateDrawing));
         }
 
@@ -172,7 +169,7 @@ namespace ODMAManagedArx.Tests
     
 
         [Fact]
-        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_AndDetachedWhenRemoved()
+        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_GivesItsTitleBlockOnSave_AndIsDetachedWhenRemoved()
         {
             string local = Open(3, 0);
             SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, false);
@@ -195,6 +192,16 @@ namespace ODMAManagedArx.Tests
             Assert.Contains("ref." + sheetId + "=4", Props("Set.dst"));
             Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Sheet1.dwg",
                 sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
+
+            // on save the sheets' title blocks go back to their documents in the DMS
+            var sheetDoc = AcCoreApp.DocumentManager.Add(new Document(sheetFile));
+            var paper = (BlockTableRecord)((BlockTable)sheetDoc.Database.BlockTableId.GetObject(OpenMode.ForRead))[BlockTableRecord.PaperSpace].GetObject(OpenMode.ForWrite);
+            var block = new BlockReference { Name = "TITLEBLOCK" };
+            paper.AppendEntity(block);
+            block.AppendAttribute(new AttributeReference { Tag = "TITLE", TextString = "Ground floor" });
+            sheetSet.SetName("Set");
+            Assert.True(SheetSetMgr.Instance.updateTBsInDatabase("Set", TBUpdateType.UpdateDMS));
+            Assert.Contains("description=Ground floor", Props("Sheet1.dwg"));
 
             sheetSet.RemoveSheet(sheet);
             Assert.DoesNotContain("ref." + sheetId, Props("Set.dst"));
