@@ -37,8 +37,16 @@ namespace ODMAManagedArx.Tests
                 PackagePart part = package.CreatePart(new Uri("/_Shortcuts/ShortcutsHistory.xml", UriKind.Relative), "text/xml");
                 using (var writer = new StreamWriter(part.GetStream()))
                     writer.Write("<History><ShortProjectID uuid=\"" + ProjectId + "\" desc=\"road works\" /></History>");
+                // an alignment of Plan.dwg, under the path it had when it was made; the package refers to Plan.dwg as model 5
+                part = package.CreatePart(new Uri("/_Shortcuts/Alignments/Main_0f8fad5bd9cb469fa16570867728950e.xml", UriKind.Relative), "text/xml");
+                using (var writer = new StreamWriter(part.GetStream()))
+                    writer.Write("<ProjectInfo><Shortcuts><Shortcut name=\"x\"><Criteria><File name=\"C:\\old\\Plan.dwg\" ModelId=\"5\" />" +
+                                 "<Object name=\"Main\" type=\"AeccDbAlignment\" useName=\"-1\" useHandle=\"-1\" handleLow=\"4\" handleHigh=\"0\"" +
+                                 " parentHandleLow=\"0\" parentHandleHigh=\"0\" /></Criteria></Shortcut></Shortcuts></ProjectInfo>");
             }
-            File.WriteAllText(Path.Combine(project, ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=in\n");
+            File.WriteAllText(Path.Combine(project, ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=in\nref.5=1\n");
+            File.WriteAllText(Path.Combine(project, "Plan.dwg"), "plan");
+            File.WriteAllText(Path.Combine(project, ".docs", "Plan.dwg.props"), "id=1\nversion=1\nstate=in\n");
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", _root);
             Environment.SetEnvironmentVariable("DMS_WORKDIR", _workdir);
             Environment.SetEnvironmentVariable("ODMA_APPDATA", _root);
@@ -101,6 +109,50 @@ namespace ODMAManagedArx.Tests
         {
             RibbonTab tab = Start("AutoCAD");
             Assert.DoesNotContain(tab.Panels, p => p.Source.Title == CivilDataShortcut.LocalizedStrings.DSProject);
+        }
+
+        string Props(string name) => File.ReadAllText(Path.Combine(_root, "Project A", ".docs", name + ".props"));
+
+        DataShortcutProject OpenRoad()
+        {
+            Start("Civil 3D");
+            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\7");
+            DataShortcutCommands.OpenProject();
+            return DataShortcutCommands.CurrentProject;
+        }
+
+        [Fact]
+        public void DsRepair_FindsTheShortcutsSourceDrawingThroughItsDmsReference()
+        {
+            DataShortcutProject project = OpenRoad();
+            DataShortcutCommands.RepairReferences();
+            string plan = Path.Combine(_workdir, "d0000001", "Plan.dwg");
+            Assert.Equal(plan, project.Shortcuts.Single().Filename);
+            Assert.Equal("plan", File.ReadAllText(plan));
+        }
+
+        [Fact]
+        public void DsExport_ChecksTheRebuiltPackageIn()
+        {
+            DataShortcutProject project = OpenRoad();
+            Assert.Contains("state=out", Props("Road.CivilDSProj"));
+            DataShortcutCommands.ExportProject();
+            Assert.Contains("state=in", Props("Road.CivilDSProj"));
+            Assert.Equal(File.ReadAllBytes(project.PackageFileName), File.ReadAllBytes(Path.Combine(_root, "Project A", "Road.CivilDSProj")));
+        }
+
+        [Fact]
+        public void DsImport_PutsTheWorkingFoldersUnpackedProjectsIntoTheDms()
+        {
+            string folder = OpenRoad().WorkingDirectory.Folder;
+            Directory.CreateDirectory(Path.Combine(folder, "Bridge", "_Shortcuts"));
+            File.WriteAllText(Path.Combine(folder, "Bridge", "_Shortcuts", "ShortcutsHistory.xml"),
+                "<History><ShortProjectID uuid=\"Bridge-1f8fad5b-d9cb-469f-a165-70867728950e\" desc=\"\" /></History>");
+
+            DataShortcutCommands.ImportProjects();
+
+            Assert.True(File.Exists(Path.Combine(_root, "Project A", "Bridge.CivilDSProj")));
+            Assert.Contains("state=out", Props("Bridge.CivilDSProj"));
         }
     }
 }

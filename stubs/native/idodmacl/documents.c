@@ -346,6 +346,12 @@ int odmaClient_documentOpenW(const WCHAR *odmaid, WCHAR *path, int size, int sil
     char local[MAXP];
     int ret;
     if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
+    local_path(&d, local, sizeof local);
+    if (by_local(local)) {   /* already open: its local copy as it is */
+        widen(local, path, size);
+        s_current = (int)(by_local(local) - s_open);
+        return OK;
+    }
     ret = fetch(&d, mode, local, sizeof local);
     if (ret != OK) return ret;
     widen(local, path, size);
