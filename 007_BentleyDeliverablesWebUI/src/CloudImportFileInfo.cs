@@ -42,7 +42,7 @@ namespace Bentley.Deliverables.WebUI
             return new BoundDocumentId(
                 bindings
                 .FirstOrDefault(x =>
-                    x.BindingType == BRIRIBEX.Model.Enum.FileSourceType.ProjectWise
+                    x.BindingType == BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal
                     && Guid.TryParse(x.BindingUrl, out _))
             );
         }

@@ -4,16 +4,13 @@ namespace BRIRIBEX.Model.Enum
     {
         ConcreteDate = 1,
         DaysCountAfterIssue,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        FixedDate = ConcreteDate,
-        DueDate = ConcreteDate,
-        DATE = ConcreteDate,
-        Calendar = ConcreteDate,
-        Ditect = ConcreteDate,
-        DaysAfterIssue = DaysCountAfterIssue,
-        DaysCount = DaysCountAfterIssue,
-        OFFSET = DaysCountAfterIssue,
-        RelativeToLocalTime = ConcreteDate,
+        // Members callers name that no first-commit member is, each with a value of its own
+        FixedDate = 3,
+        DueDate = 4,
+        DATE = 5,
+        Calendar = 6,
+        Ditect = 7,
+        OFFSET = 8,
+        RelativeToLocalTime = 9
     }
 }

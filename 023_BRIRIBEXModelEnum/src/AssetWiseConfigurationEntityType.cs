@@ -6,9 +6,8 @@ namespace BRIRIBEX.Model.Enum
         Project = 1,
         IncomingRfi = 2,
         OutgoingRfi = 3,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        IncomingPackage = IncomingRfi,
-        OutgoingPackage = OutgoingRfi,
+        // Members callers name that no first-commit member is, each with a value of its own
+        IncomingPackage = 4,
+        OutgoingPackage = 5
     }
 }

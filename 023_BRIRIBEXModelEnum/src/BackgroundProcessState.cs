@@ -8,10 +8,9 @@ namespace BRIRIBEX.Model.Enum
         Done = 4,
         Success = 8,
         Canceled = 16,
-
-        // names that the transmittal service client (BTSTypes) uses
-        NotProcessed = Initial,
-        FinishedWithResult = Done,
-        ResultSuccessfully = Success
+        // Members callers name that no first-commit member is, each with a value of its own
+        NotProcessed = 32,
+        FinishedWithResult = 64,
+        ResultSuccessfully = 128
     }
 }

@@ -5,9 +5,8 @@ namespace BRIRIBEX.Model.Enum
         NotConfidential = 0,
         ConfidentialAccessible,
         ConfidentialNotAccessible,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Others = ConfidentialNotAccessible,
-        WithoutDocumentsAccess = ConfidentialNotAccessible,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Others = 3,
+        WithoutDocumentsAccess = 4
     }
 }

@@ -4,19 +4,19 @@ namespace BRIRIBEX.Model.Enum
     {
         None = 0,
 
-        NoOp = None,
-
-        Overwrite = 1
+        Overwrite = 1,
+        // Members callers name that no first-commit member is, each with a value of its own
+        NoOp = 2
     }
 
     public enum CopyActionMergeable
     {
         None = 0,
 
-        NoOp = None,
-
         Overwrite = 1,
 
-        Merge = 2
+        Merge = 2,
+        // Members callers name that no first-commit member is, each with a value of its own
+        NoOp = 3
     }
 }

@@ -7,12 +7,8 @@ namespace BRIRIBEX.Model.Enum
         ProjectWiseExternal = 2,
         DocumentServiceExternal = 3,
         Other = 21,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        ProjectWise = ProjectWiseExternal,
-        PW = ProjectWiseExternal,
-        BENTLEY_PROJECT_WISE = ProjectWiseExternal,
-        PackageFile = Internal,
-        BackOffice = 22,
+        // Members callers name that no first-commit member is, each with a value of its own
+        PackageFile = 23,
+        BackOffice = 22
     }
 }

@@ -6,12 +6,8 @@ namespace BRIRIBEX.Model.Enum
         FileName = 1,
         FileSize = 2,
         UploadTime = 3,
-
-        // names that the transmittal service client (BTSTypes) uses
-        NA = None,
-        CreationDate = UploadTime,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Filename = FileName,
+        // Members callers name that no first-commit member is, each with a value of its own
+        NA = 4,
+        CreationDate = 5
     }
 }

@@ -24,11 +24,10 @@ namespace BRIRIBEX.Model.Enum
         /// ответ (тело задачи) на запрос покрывного письма
         /// </summary>
         TaskResponse,
-
-        // names that the transmittal service client (BTSTypes) uses
-        Issue = StartIssue,
-        Status = CheckStatus,
-        Cancel = CancelIssuing,
-        Respond = TaskResponse
+        // Members callers name that no first-commit member is, each with a value of its own
+        Issue = 5,
+        Status = 6,
+        Cancel = 7,
+        Respond = 8
     }
 }

@@ -39,24 +39,22 @@ namespace BRIRIBEX.Model.Enum
         /// входящий пакет получен для рассмотрения
         /// </summary>
         ReceivedForReview,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12, H19).
-        Issuing = BeingIssued,
-        PackingIssuingInProgress = BeingIssued,
-        InProgress = BeingIssued,
-        Prepared = NotIssued,
-        Rejected = NotIssued,
-        Sent = SentForReview,
-        ReviewInProgress = SentForReview,
-        Received = ReceivedForReview,
-        ReviewIsBeingSent = ReceivedForReview,
-        RecalledFromReview = Recalled,
-        IssuedAndResponded = IssuedAndReacted,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Issuing = 36,
+        PackingIssuingInProgress = 37,
+        InProgress = 38,
+        Prepared = 39,
+        Rejected = 40,
+        Sent = 41,
+        ReviewInProgress = 42,
+        Received = 43,
+        ReviewIsBeingSent = 44,
+        RecalledFromReview = 45,
+        IssuedAndResponded = 46,
         Cancelled = 31,
         CLOSED = 32,
-        Closed = CLOSED,
         CODED = 33,
         Answered = 34,
-        Superseded = 35,
+        Superseded = 35
     }
 }

@@ -44,8 +44,7 @@ namespace BRIRIBEX.Model.Enum
         /// нет доступных получателей
         /// </summary>
         RecipientsValidation,
-
-	    // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-	    ConfirmFiles = WaitingForConfirmation,
+		// Members callers name that no first-commit member is, each with a value of its own
+		ConfirmFiles = 8
 	}
 }

@@ -13,9 +13,8 @@ namespace BRIRIBEX.Model.Enum
         PreliminaryRejected,
 
         PreliminarySent,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        // Members callers name that no first-commit member is, each with a value of its own
         FinalResponse = 7,
-        PreliminaryResponse = 8,
+        PreliminaryResponse = 8
     }
 }

@@ -5,10 +5,7 @@ namespace BRIRIBEX.Model.Enum
         CoverLetter = 0,
         PackageDocumentsFile = 1,
         PackageResponsesFile = 2,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        DocumentsFile = PackageDocumentsFile,
-        ResponseFile = PackageResponsesFile,
-        CodeFile = 3,
+        // Members callers name that no first-commit member is, each with a value of its own
+        CodeFile = 3
     }
 }

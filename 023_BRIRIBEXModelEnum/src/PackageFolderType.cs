@@ -6,13 +6,10 @@ namespace BRIRIBEX.Model.Enum
         UserCreated = 2,
         ReferencesRoot = 3,
         References = 4,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        ROOT = Root,
-        RootFolder = Root,
+        // Members callers name that no first-commit member is, each with a value of its own
         RfiRoot = 5,
         ORIGINALS = 6,
         RESPONSES = 7,
-        REPLIES = 8,
+        REPLIES = 8
     }
 }

@@ -8,10 +8,8 @@ namespace BRIRIBEX.Model.Enum
         RfiRecipientAnswerPropertyTemplateSet = 3,
         CorrPackagePropertyTemplateSet = 4,
         CorrResponsePropertyTemplateSet = 5,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Issuance = TransmittalDocumentPropertyTemplateSet,
-        Rfi = RfiPropertyTemplateSet,
-        RfiQuestion = 6,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Issuance = 7,
+        RfiQuestion = 6
     }
 }

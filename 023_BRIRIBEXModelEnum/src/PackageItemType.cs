@@ -5,11 +5,9 @@ namespace BRIRIBEX.Model.Enum
         Document = 1,
         Reference = 2,
         CoverLeter = 3,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        File = Document,
-        FILESET = Document,
-        FILEREFERENCE = Reference,
-        OBSOLETE = 4,
+        // Members callers name that no first-commit member is, each with a value of its own
+        File = 5,
+        FILESET = 6,
+        OBSOLETE = 4
     }
 }

@@ -4,10 +4,7 @@ namespace BRIRIBEX.Model.Enum
     {
         Accepted = 1,
         Rejected = 2,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Accept = Accepted,
-        Approve = Accepted,
-        Reject = Rejected,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Approve = 3
     }
 }

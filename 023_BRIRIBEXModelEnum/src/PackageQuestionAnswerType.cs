@@ -4,10 +4,9 @@ namespace BRIRIBEX.Model.Enum
     {
         Preliminary = 1,
         Normal = 2,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Private = Preliminary,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Private = 5,
         RFC = 3,
-        DirectComment = 4,
+        DirectComment = 4
     }
 }

@@ -5,8 +5,7 @@ namespace BRIRIBEX.Model.Enum
         High = 1,
         Medium = 2,
         Low = 3,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Normal = Medium,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Normal = 4
     }
 }

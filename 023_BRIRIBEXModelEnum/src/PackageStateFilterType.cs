@@ -14,13 +14,8 @@ namespace BRIRIBEX.Model.Enum
         /// Result will contain only not archived packages
         /// </summary>
         NotArchived = 2,
-        /// <summary>
-        /// Result will contain only current (not archived) packages
-        /// </summary>
-        Current = NotArchived,
-        /// <summary>
-        /// Result will contain archived and not archived packages
-        /// </summary>
+        // Members callers name that no first-commit member is, each with a value of its own
+        Current = 4,
         NoFilter = Archived | NotArchived
     }
 }

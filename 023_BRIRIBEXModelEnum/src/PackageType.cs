@@ -5,12 +5,8 @@ namespace BRIRIBEX.Model.Enum
         Transmittal = 1,
         RFI = 2,
         Correspondence = 3,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        TransmittalPackage = Transmittal,
-        RfiPackage = RFI,
-        CorrespondencePackage = Correspondence,
+        // Members callers name that no first-commit member is, each with a value of its own
         Incoming = 4,
-        DocumentRequest = 5,
+        DocumentRequest = 5
     }
 }

@@ -6,11 +6,8 @@ namespace BRIRIBEX.Model.Enum
         AssignedToMe = 2,
         AllWithArchived = 3,
         Completed = 4,
-
-        // names that the transmittal service client (BTSTypes) uses
-        ShowAll = AllExceptArchived,
-        ShowAssignedToMe = AssignedToMe,
-        ShowAllAll = AllWithArchived,
-        ShowCompleted = Completed
+        // Members callers name that no first-commit member is, each with a value of its own
+        ShowAll = 5,
+        ShowAllAll = 6
     }
 }

@@ -6,9 +6,8 @@ namespace BRIRIBEX.Model.Enum
         Overdue = 2,
         Rejected = 3,
         Cancelled = 4,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Expired = Overdue,
-        Deleted = 5,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Expired = 6,
+        Deleted = 5
     }
 }

@@ -8,8 +8,7 @@ namespace BRIRIBEX.Model.Enum
         Rejected = 3,
         Deleted = 4,
         AcceptedJoined = 5,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        PendingAccept = Pending,
+        // Members callers name that no first-commit member is, each with a value of its own
+        PendingAccept = 6
     }
 }

@@ -7,8 +7,7 @@ namespace BRIRIBEX.Model.Enum
         OutgoingRFI = 3,
         IncomingRFI = 4,
         OutgoingCorr = 5,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Package = Transmittal,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Package = 6
     }
 }

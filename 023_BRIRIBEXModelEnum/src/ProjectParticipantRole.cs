@@ -5,14 +5,11 @@ namespace BRIRIBEX.Model.Enum
         ProjectManager = 1,
         DocumentController = 2,
         TeamMember = 3,
-
-        // names that the transmittal service client (BTSTypes) uses
+        // Members callers name that no first-commit member is, each with a value of its own
         NotSet = 0,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Admin = ProjectManager,
-        ProjectOwner = ProjectManager,
-        ProjectParticipant = TeamMember,
-        RESTRICTED = 4,
+        Admin = 5,
+        ProjectOwner = 6,
+        ProjectParticipant = 7,
+        RESTRICTED = 4
     }
 }

@@ -4,13 +4,10 @@ namespace BRIRIBEX.Model.Enum
     {
         Responder = 1,
         Observer = 2,
-
-        // names that the transmittal service client (BTSTypes) uses
-        Internal = Responder,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Main = Responder,
-        Primary = Responder,
-        CC = Observer,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Internal = 3,
+        Main = 4,
+        Primary = 5,
+        CC = 6
     }
 }

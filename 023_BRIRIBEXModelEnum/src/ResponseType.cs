@@ -10,15 +10,14 @@ namespace BRIRIBEX.Model.Enum
         WillNotRespond = 5,
         CommentOnly = 6,
         NoResponseRequired = 7,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        ApprovedExceptNoted = ApprovedWithComments,
-        ApprovedExceptNotedResubmitRequired = ReviseResubmit,
-        RejectedToRevise = ReviseResubmit,
-        DeclinedtoRespond = WillNotRespond,
-        Comment = CommentOnly,
-        Commented = CommentOnly,
-        None = NoResponseRequired,
-        Acknowledgment = NoResponseRequired, // the name 047 and 104 use (H19)
+        // Members callers name that no first-commit member is, each with a value of its own
+        ApprovedExceptNoted = 8,
+        ApprovedExceptNotedResubmitRequired = 9,
+        RejectedToRevise = 10,
+        DeclinedtoRespond = 11,
+        Comment = 12,
+        Commented = 13,
+        None = 14,
+        Acknowledgment = 15
     }
 }

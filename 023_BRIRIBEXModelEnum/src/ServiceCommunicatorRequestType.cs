@@ -4,9 +4,8 @@ namespace BRIRIBEX.Model.Enum
     {
         CheckReact = 1,
         Cancel = 2,
-
-        // names that the transmittal service client (BTSTypes) uses
-        Respond = CheckReact,
-        CancelConversation = Cancel
+        // Members callers name that no first-commit member is, each with a value of its own
+        Respond = 3,
+        CancelConversation = 4
     }
 }

@@ -4,9 +4,8 @@ namespace BRIRIBEX.Model.Enum
     {
         Person = 1,
         System = 2,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Default = Person,
-        CloudSystemUser = System,
+        // Members callers name that no first-commit member is, each with a value of its own
+        Default = 3,
+        CloudSystemUser = 4
     }
 }

@@ -9,7 +9,7 @@ namespace CivilDataShortcut
         Undefined, Alignments, PipeNetworks, PressurePipeNetworks, Profiles, Surfaces, ViewframeGroups, Corridors, SampleLineGroups,
         // kinds the project editor (062) shows beside the shortcut types: the project node and other Civil objects
         CivilProject, Feature, Mass, MaterialList, SuperElevation, SubAssembly, CrossSection,
-        AlignmentShortcut, CorridorShortcut, SuperelevationAOR, MassHaulDiagram, MassHaulPushHaulLine, Model, Surface // 082 colours these
+        SuperelevationAOR, MassHaulDiagram, MassHaulPushHaulLine, Model // 082 colours these
     }
 
     public enum UseToMatch

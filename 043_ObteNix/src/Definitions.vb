@@ -100,14 +100,9 @@ Public Enum EnumMenu
 
 
     seperater = 18000
-
-    ' Names the menu handlers use for the entries above.
-    showPropertiesDlg = ShowProperty
-    ImpacAnalysis_All = impactAnalysis
-    CreateNewGroup = NewGroup
-    deleteBlock = delete
-    pasteBlock = paste
-    showLinkedDocumentsInViewer = showSelectionInNewWindow
+    ' Members callers name that no first-commit member is, each with a value of its own
+    ImpacAnalysis_All = 10111
+    showLinkedDocumentsInViewer = 17104
     endTestMode = 14005
 End Enum
 ''' <summary>
@@ -119,9 +114,9 @@ Public Enum EnumSelectMode
     SelectZoomIn
     SelectZoomOut
     SelectZoomWindow
-    ' The names the DMS client's designer pane (082) uses.
-    SelectNodes = SelectNormal
-    SelectWindow = SelectZoomWindow
+    ' Members callers name that no first-commit member is, each with a value of its own
+    SelectNodes = 5
+    SelectWindow = 6
 End Enum
 Friend Enum EnumMenuItemObject
     Blank
@@ -144,14 +139,11 @@ Public Enum EnumGraphMode
     ReadOnlyMode
     ViewOnlyMode
     OutlineMode
-
-    ' The ordinary design view (GraphMode 0), under the names some callers use.
-    DefaultView = DesignMode
-    Normal = DesignMode
-    ' The names the DMS client's designer pane (082) uses.
-    Edit = DesignMode
-    EditInView = DesignMode
-    Viewer = ViewOnlyMode
-    ' The requirement navigator of the add-ins (105) edits as the design view does.
-    Require = DesignMode
+    ' Members callers name that no first-commit member is, each with a value of its own
+    DefaultView = 9
+    Normal = 10
+    Edit = 11
+    EditInView = 12
+    Viewer = 13
+    Require = 14
 End Enum

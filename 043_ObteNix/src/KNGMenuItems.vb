@@ -417,7 +417,7 @@ Public Class KNGMenuItems
                 Else
                     Return True
                 End If
-            Case CInt(EnumMenu.showPropertiesDlg)
+            Case CInt(EnumMenu.ShowProperty)
                 Return True
             Case EnumMenu.impactAnalysis
                 If m_ObteNix.IsTesting Then
@@ -642,7 +642,7 @@ Public Class KNGMenuItems
             Select Case item.Key
                 ' These keys take no action here.
                 Case EnumMenu.addNodeLink, EnumMenu.transferOwnerShip, EnumMenu.CreateDesignMap, EnumMenu.openAssociatedDesignMap, EnumMenu.showSelectionInNewWindow
-                Case EnumMenu.showPropertiesDlg
+                Case EnumMenu.ShowProperty
                     m_ObteNix.DisplayPropertyPage(node, True)
                 Case EnumMenu.HideBlocks
                     m_ObteNix.EnforceHiddenSelectedBlocks()
@@ -1051,7 +1051,7 @@ Public Class KNGMenuItems
                 Return in_Selection.CanAssignToComponent
             Case EnumMenu.AssignToGroup 'FCR0125
                 Return in_Selection.CanAssignToGroup
-            Case EnumMenu.CreateNewGroup
+            Case EnumMenu.NewGroup
                 Return in_Selection.CanCreateNewGroup
             Case EnumMenu.showLinkedDocumentsInViewer  'FCR0066
                 ' Browser maps never offer the linked-document search.
@@ -1075,9 +1075,9 @@ Public Class KNGMenuItems
             Case EnumMenu.linkSelectedBlock
                 'FCR0066
                 m_ObteNix.LinkBlocks()
-            Case EnumMenu.deleteBlock
+            Case EnumMenu.delete
                 m_ObteNix.Selection.Remove()
-            Case EnumMenu.pasteBlock
+            Case EnumMenu.paste
                 m_ObteNix.Paste()
             Case CInt(EnumMenu.HideBlocks)
                 m_ObteNix.EnforceHiddenSelectedBlocks()
@@ -1089,7 +1089,7 @@ Public Class KNGMenuItems
                 m_ObteNix.AssignToComponent()
             Case EnumMenu.AssignToGroup
                 m_ObteNix.AssignToGroup()
-            Case EnumMenu.CreateNewGroup
+            Case EnumMenu.NewGroup
                 m_ObteNix.CreateNewGroup()
             Case EnumMenu.showLinkedDocumentsInViewer
                 m_ObteNix.ShowLinkedDocumentsInSearchResults(True)
@@ -1109,7 +1109,7 @@ Public Class KNGMenuItems
             Return False
         End If
         Select Case in_MenuItem.Key
-            Case CInt(EnumMenu.showPropertiesDlg)
+            Case CInt(EnumMenu.ShowProperty)
                 ' FLN_User_TestMode disable properties on comment blocks
                 If TypeOf in_Group Is KNGCommonPractices Then
                     Return False

@@ -933,7 +933,7 @@ Partial Public Class ObteNix
         If Not m_IsReadOnly And Not m_Document Is Nothing Then
             ' The map is marked Modified if it changed; otherwise it is marked Impacted.
             If m_DesignMapChanged = True Then
-                m_designMap.Status = KNDesignMap.LocalStatus.Modified
+                m_designMap.Status = KNDesignMap.LocalStatus.LocallyModified
             Else
                 m_designMap.Status = KNDesignMap.LocalStatus.Impacted
             End If
@@ -958,7 +958,7 @@ Partial Public Class ObteNix
     Public Sub Save(ByVal in_Name As String)
         If Not m_IsReadOnly And Not m_Document Is Nothing Then
             If m_DesignMapChanged = True Then
-                m_designMap.Status = KNDesignMap.LocalStatus.Modified
+                m_designMap.Status = KNDesignMap.LocalStatus.LocallyModified
             Else
                 m_designMap.Status = KNDesignMap.LocalStatus.Impacted
             End If

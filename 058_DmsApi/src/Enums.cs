@@ -13,8 +13,8 @@ namespace DmsApi
         UpdateServerCopy,
         Failed,
         LeaveCheckedOut,
-        // Other forms of the members above, as the callers write them
-        CheckInCancelled = Cancel
+        // Members callers name that no first-commit member is, each with a value of its own
+        CheckInCancelled = 6
     }
 
     [FlagsAttribute]
@@ -24,13 +24,13 @@ namespace DmsApi
         ForceLeaveCopy=1,
         ForceSilent=2,
         Default=3,
-        // Other forms of the members above, as the callers write them
-        Free = ForceCheckin,
-        CloseAndFree = ForceCheckin,
-        CloseAndReleaseFromLockServer = ForceCheckin,
-        CommitPendingChanges = ForceCheckin,
-        CloseWithRevert = ForceSilent,
-        KeepStorageCheckout = ForceLeaveCopy
+        // Members callers name that no first-commit member is, each with a value of its own
+        Free = 4,
+        CloseAndFree = 8,
+        CloseAndReleaseFromLockServer = 16,
+        CommitPendingChanges = 32,
+        CloseWithRevert = 64,
+        KeepStorageCheckout = 128
     }
 
     public enum DmsDialogResult
@@ -47,18 +47,12 @@ namespace DmsApi
         //with the local file being checked out can be restored after the 
         //"Select  Document" or "Select Folder" dialog.  
         Deferred,
-        // Other forms of the members above, as the callers write them
-        Ok = OK,
-        DmsDialogOk = OK,
-        DmsDialogResult_Ok = OK,
-        DMS_DLG_OK = OK,
-        DMS_DLG_CANCELLED = Cancel,
-        RESULT_CANCEL = Cancel,
-        Error = Failed,
-        SecondaryButtonClicked = Failed,
-        DefaultFileDialog = FromDisk,
-        DMS_DLG_BROWSE = FromDisk,
-        SwitchToDropbox = FromDisk
+        // Members callers name that no first-commit member is, each with a value of its own
+        Error = 6,
+        SecondaryButtonClicked = 7,
+        DefaultFileDialog = 8,
+        DMS_DLG_BROWSE = 9,
+        SwitchToDropbox = 10
     }
     [FlagsAttribute]
     public enum DocumentStates
@@ -83,9 +77,9 @@ namespace DmsApi
         NotUsed,
         UsedForRead,
         UsedForWrite,
-        // Other forms of the members above, as the callers write them
-        UsedByPartner = UsedForWrite,
-        InUseByPartner = UsedForWrite
+        // Members callers name that no first-commit member is, each with a value of its own
+        UsedByPartner = 3,
+        InUseByPartner = 4
     };
 
     [FlagsAttribute]
@@ -99,28 +93,21 @@ namespace DmsApi
         NoFetchIfOpened = 0x10,
         NoUpdateReferenceVersionsOnFetch = 0x20,
         NoProgressOnFetch = 0x40,
-        // Other forms of the members above, as the callers write them
-        Read = ReadOnly,
-        OpenForReadOnly = ReadOnly,
-        OpenMode_ReadOnly = ReadOnly,
-        OpenDocumentForceReadOnly = ReadOnly,
-        CopyReadOnly = ReadOnly,
-        Browse = ReadOnly,
-        ForReference = ReadOnly,
-        Attach = ReadOnly,
-        GET_ATTACH = ReadOnly,
-        Write = ReadWrite,
-        Edit = ReadWrite,
-        RW = ReadWrite,
-        OpenForWrite = ReadWrite,
-        Instance = ReadWrite,
-        ReadWriteNoSync = ReadWrite,
-        ReadWriteFreeIfCheckedOutByMe = ReadWrite,
-        Detach = Default,
-        CheckConsistency = Default,
-        Transient = Default,
-        ThrowIfDocumentAlreadyOpen = Default,
-        dmOpenNautolink = Default
+        // Members callers name that no first-commit member is, each with a value of its own
+        CopyReadOnly = 0x80,
+        Browse = 0x100,
+        ForReference = 0x200,
+        Attach = 0x400,
+        GET_ATTACH = 0x800,
+        Edit = 0x1000,
+        Instance = 0x2000,
+        ReadWriteNoSync = 0x4000,
+        ReadWriteFreeIfCheckedOutByMe = 0x8000,
+        Detach = 0x10000,
+        CheckConsistency = 0x20000,
+        Transient = 0x40000,
+        ThrowIfDocumentAlreadyOpen = 0x80000,
+        dmOpenNautolink = 0x100000
     }
 
     public delegate void OperationEventHandler(object sender, OperationContext e);
@@ -138,16 +125,16 @@ namespace DmsApi
         AttachmentShort = 8,
         AttachmentDepth1 = 9,
         OverlayShort = 10,
-        // Other forms of the members above, as the callers write them
-        Direct = Attachment,
-        FILE_RELATIVE = Attachment,
-        Reference = Attachment,
-        Drawing = Attachment,
-        StrongReference = Attachment,
-        Proxy = Overlay,
-        LOCATE = Overlay,
-        OdReferenceUser = Datalink,
-        OdReferenceDS = Datalink
+        // Members callers name that no first-commit member is, each with a value of its own
+        Direct = 11,
+        FILE_RELATIVE = 12,
+        Reference = 13,
+        Drawing = 14,
+        StrongReference = 15,
+        Proxy = 16,
+        LOCATE = 17,
+        OdReferenceUser = 18,
+        OdReferenceDS = 19
     }
 
     [FlagsAttribute]
@@ -157,23 +144,23 @@ namespace DmsApi
         DoNotFetchReferences = 0x1,
         NoProgressBarOnFetch = 0x2,
         NoUpdateReferenceVersionsOnFetch = 0x3,
-        // Other forms of the members above, as the callers write them
-        None = Default,
-        NONE = Default,
-        All = Default,
-        Copy = Default,
-        DownloadFile = Default,
-        CheckFileChanges = Default,
-        DoNotForceRefresh = Default,
-        DisplayDialog = Default,
-        SilentUpdate = Default,
-        OdUpdateSilent = Default,
-        NoLock = Default,
-        Force = Default,
-        ForceUpdate = Default,
-        OdOverwriteSilent = Default,
-        GETWRITE = Default,
-        MakeWritable = Default,
-        SetReadOnly = Default
+        // Members callers name that no first-commit member is, each with a value of its own
+        None = 0x4,
+        NONE = 0x8,
+        All = 0x10,
+        Copy = 0x20,
+        DownloadFile = 0x40,
+        CheckFileChanges = 0x80,
+        DoNotForceRefresh = 0x100,
+        DisplayDialog = 0x200,
+        SilentUpdate = 0x400,
+        OdUpdateSilent = 0x800,
+        NoLock = 0x1000,
+        Force = 0x2000,
+        ForceUpdate = 0x4000,
+        OdOverwriteSilent = 0x8000,
+        GETWRITE = 0x10000,
+        MakeWritable = 0x20000,
+        SetReadOnly = 0x40000
     }
 }

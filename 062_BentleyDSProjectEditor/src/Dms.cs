@@ -61,7 +61,7 @@ namespace Bentley.DSProjectEditor
 
             string fileName = Provider.DocumentInfo.GetFileName(e.DocumentOdmaid);
             OpenDocumentMode mode = OpenDocumentMode.CheckConsistency | OpenDocumentMode.Detach;
-            mode |= e.IsReadOnly ? OpenDocumentMode.Read : OpenDocumentMode.Instance;
+            mode |= e.IsReadOnly ? OpenDocumentMode.ReadOnly : OpenDocumentMode.Instance;
             if (fileName.EndsWith(".CivilDSProj"))
             {
                 var doc = Provider.Storage.OpenDetached(e.DocumentOdmaid, mode);

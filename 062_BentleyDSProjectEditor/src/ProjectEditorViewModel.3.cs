@@ -77,8 +77,8 @@ namespace Bentley.DSProjectEditor
                             {
                                 groupDocs.Add(odmaid);
                             }
-                            else if (Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, out localPath, out openedReadOnly) ||
-                                     Dms.Provider.Document.Open(odmaid, OpenDocumentMode.OpenForWrite, out localPath, out openedReadOnly))
+                            else if (Dms.Provider.Document.Open(odmaid, OpenDocumentMode.ReadWrite, out localPath, out openedReadOnly) ||
+                                     Dms.Provider.Document.Open(odmaid, OpenDocumentMode.ReadWrite, out localPath, out openedReadOnly))
                             {
                                 if (Dms.Provider.DocumentInfo.GetIsOutToMe(odmaid))
                                 {

@@ -265,7 +265,7 @@ namespace Bentley.DSProjectEditor
                         {
                             string error = "";
                             bool alreadyOpen = false;
-                            var ok = Dms.Provider.Document.Open(masterDocument, OpenDocumentMode.Write | OpenDocumentMode.ThrowIfDocumentAlreadyOpen, out error, out alreadyOpen);
+                            var ok = Dms.Provider.Document.Open(masterDocument, OpenDocumentMode.ReadWrite | OpenDocumentMode.ThrowIfDocumentAlreadyOpen, out error, out alreadyOpen);
                             if (ok && alreadyOpen == false)
                             {
                                 ok = Dms.Provider.Document.Lock(masterDocument);

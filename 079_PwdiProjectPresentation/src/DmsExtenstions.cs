@@ -61,7 +61,7 @@ namespace PwdiProjectPresentation
         public static Folder GetFolder(this ProjectFolder pi)
         {
             if (pi.MappedRepositoryFolder == null
-                || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise) return null;
+                || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return null;
             return new Folder(pi.MappedRepositoryFolder.RepositoryId, Dms.Provider);
         }
 
@@ -77,7 +77,7 @@ namespace PwdiProjectPresentation
         public static string GetPwFolderOdmaid(this ProjectFolder pi)
         {
             if (pi.MappedRepositoryFolder == null
-                || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise) return null;
+                || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return null;
             return pi.MappedRepositoryFolder.RepositoryId;
         }
 
@@ -122,7 +122,7 @@ namespace PwdiProjectPresentation
 
             if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem) return f.MappedRepositoryFolder.RepositoryId;
 
-            if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectWise)
+            if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
             {
                 var c = Dms.Provider.GetConnectionByFolder(f.MappedRepositoryFolder.RepositoryId);
 
@@ -166,7 +166,7 @@ namespace PwdiProjectPresentation
 
             if (pi.Document == null) return path;
 
-            if (pi.Document.Repository.RepositoryType == RepositoryType.ProjectWise)
+            if (pi.Document.Repository.RepositoryType == RepositoryType.PW)
             {
                 IConnection conn = null;
 
@@ -446,7 +446,7 @@ namespace PwdiProjectPresentation
             versionCreated = null;
 
             if (pf.MappedRepositoryFolder == null
-                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise) return null;
+                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return null;
 
             Dms.Provider.WriteInfo(string.Format("#Publishing: {0}", sourceFileName));
 
@@ -502,7 +502,7 @@ namespace PwdiProjectPresentation
                                             bool createVersion, bool unlock = true, string versionName = null)
         {
             if (pf.MappedRepositoryFolder == null
-                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise)
+                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW)
             {
                 versionCreated = null;
                 return null;
@@ -601,7 +601,7 @@ namespace PwdiProjectPresentation
                         return true;
                 }
             }
-            else if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectWise)
+            else if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
             {
                 var f = pf.GetFolder();
 
@@ -659,7 +659,7 @@ namespace PwdiProjectPresentation
             if (dialogParams.askAgainIfExists)
             {
                 var d = new FileOperationDialog();
-                d.ShowCreateVersion = pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectWise ||
+                d.ShowCreateVersion = pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW ||
                                       pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare;
                 d.fileName = Path.GetFileName(filePath);
                 d.dialogParams = dialogParams;

@@ -87,7 +87,7 @@ namespace Bentley.Deliverables.Gateway
                             }
                             var fileInstanceId = FileUploader.UploadAttachment(m_logScope, m_server, m_transmittalUri.BentleyConnectKey, datasource, attachment.PWAttachmentGuid, 209715200, m_progress, ref tempUploadPath);
                             attachment.FileInstanceId = fileInstanceId;
-                            state.FileBindingRequest.AddCreateRequest(fileInstanceId, attachment.PWAttachmentGuid.ToString(), FileSourceType.ProjectWise, true, attachment.PwSequenceNo);
+                            state.FileBindingRequest.AddCreateRequest(fileInstanceId, attachment.PWAttachmentGuid.ToString(), FileSourceType.ProjectWiseExternal, true, attachment.PwSequenceNo);
                         }
                         else if (attachment.FileInstanceId == Guid.Empty)
                         {

@@ -88,7 +88,7 @@ namespace Bentley.Deliverables.Gateway
                 }
                 else
                 {
-                    saveFileBindingsRequest.AddCreateRequest(fileBinding.FileId, fileBinding.ProjectWiseId.ToString(), Bts1.FileSourceType.ProjectWise, false, fileBinding.VersionNo);
+                    saveFileBindingsRequest.AddCreateRequest(fileBinding.FileId, fileBinding.ProjectWiseId.ToString(), Bts1.FileSourceType.ProjectWiseExternal, false, fileBinding.VersionNo);
                 }
             }
 
@@ -219,7 +219,7 @@ namespace Bentley.Deliverables.Gateway
             var resp = new PWDocumentDisplayInfo();
             var ts = new CancellationTokenSource();
             ts.CancelAfter(TimeSpan.FromMinutes(2));
-            var task = Task.Run(() => GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(logScope, documentId.ToString(), Bts1.FileSourceType.ProjectWise, revision, altDocId != Guid.Empty ? altDocId.ToString() : null, ts.Token), ts.Token);
+            var task = Task.Run(() => GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(logScope, documentId.ToString(), Bts1.FileSourceType.ProjectWiseExternal, revision, altDocId != Guid.Empty ? altDocId.ToString() : null, ts.Token), ts.Token);
             try
             {
                 task.Wait(ts.Token);

@@ -45,15 +45,15 @@ namespace Bentley.Deliverables.Gateway
                             infoList.AddRange(allIncoming.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetIncomingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Transmittal:
-                            var incomingTrasn = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.TransmittalPackage, stateFilter);
+                            var incomingTrasn = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.Transmittal, stateFilter);
                             infoList.AddRange(incomingTrasn.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetIncomingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.RFI:
-                            var incomingRFI = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.RfiPackage, stateFilter);
+                            var incomingRFI = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.RFI, stateFilter);
                             infoList.AddRange(incomingRFI.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetIncomingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Correspondence:
-                            var incomingCorrespondence = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.CorrespondencePackage, stateFilter);
+                            var incomingCorrespondence = m_wsgClient.Operations.GetIncomingPackageList(bcKey, packagesIds, PackageType.Correspondence, stateFilter);
                             infoList.AddRange(incomingCorrespondence.Packages.Where(package => IsKnownPackageType(package.Type)).Where(package => string.IsNullOrEmpty(typeName) || typeName == package.TypeName).Select(package => GetIncomingPackageInfo(bcKey, package)));
                             break;
                         default:
@@ -70,15 +70,15 @@ namespace Bentley.Deliverables.Gateway
                             infoList.AddRange(allDraft.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetDraftPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Transmittal:
-                            var draftTransn = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.TransmittalPackage);
+                            var draftTransn = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.Transmittal);
                             infoList.AddRange(draftTransn.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetDraftPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.RFI:
-                            var draftRFI = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.RfiPackage);
+                            var draftRFI = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.RFI);
                             infoList.AddRange(draftRFI.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetDraftPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Correspondence:
-                            var draftCorrespondence = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.CorrespondencePackage);
+                            var draftCorrespondence = m_wsgClient.Operations.GetDraftPackageList(bcKey, packagesIds, PackageType.Correspondence);
                             infoList.AddRange(draftCorrespondence.Packages.Where(package => IsKnownPackageType(package.Type)).Where(package => string.IsNullOrEmpty(typeName) || typeName == package.TypeName).Select(package => GetDraftPackageInfo(bcKey, package)));
                             break;
                         default:
@@ -95,15 +95,15 @@ namespace Bentley.Deliverables.Gateway
                             infoList.AddRange(allOutgoing.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetOutgoingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Transmittal:
-                            var outgoingTrasn = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.TransmittalPackage, stateFilter);
+                            var outgoingTrasn = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.Transmittal, stateFilter);
                             infoList.AddRange(outgoingTrasn.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetOutgoingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.RFI:
-                            var outgoingRFI = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.RfiPackage, stateFilter);
+                            var outgoingRFI = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.RFI, stateFilter);
                             infoList.AddRange(outgoingRFI.Packages.Where(package => IsKnownPackageType(package.Type)).Select(package => GetOutgoingPackageInfo(bcKey, package)));
                             break;
                         case ListFilterTypes.Correspondence:
-                            var outgoingCorrespondence = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.CorrespondencePackage, stateFilter);
+                            var outgoingCorrespondence = m_wsgClient.Operations.GetOutgoingPackageList(bcKey, packagesIds, PackageType.Correspondence, stateFilter);
                             infoList.AddRange(outgoingCorrespondence.Packages.Where(package => IsKnownPackageType(package.Type)).Where(package => string.IsNullOrEmpty(typeName) || typeName == package.TypeName).Select(package => GetOutgoingPackageInfo(bcKey, package)));
                             break;
                         default:
@@ -127,9 +127,9 @@ namespace Bentley.Deliverables.Gateway
         {
             switch (packageType)
             {
-                case PackageType.TransmittalPackage:
-                case PackageType.RfiPackage: 
-                case PackageType.CorrespondencePackage:
+                case PackageType.Transmittal:
+                case PackageType.RFI: 
+                case PackageType.Correspondence:
                     return true;
             }
             return false;
@@ -220,7 +220,7 @@ namespace Bentley.Deliverables.Gateway
             
             info.IsOverdue = IsPackageOverdue(info.TransmittalStatus, package);
 
-            if (package.Type == PackageType.RfiPackage)
+            if (package.Type == PackageType.RFI)
             {
                 info.RFIResponseOverdue = package.ResponseOverdue;
                 info.RFIResponseCycle = package.CurrentResponseCycle < 1 ? 1 : package.CurrentResponseCycle;
@@ -290,7 +290,7 @@ namespace Bentley.Deliverables.Gateway
             info.ResponseDueDaysAfterIssue = package.ResponseDueDaysAfterIssue;
             info.IsOwner = package.Owned;
 
-            if (package.Type == PackageType.TransmittalPackage)
+            if (package.Type == PackageType.Transmittal)
             {
                 info.IssueDate = package.PlannedIssueStatus.DueDate;
             }

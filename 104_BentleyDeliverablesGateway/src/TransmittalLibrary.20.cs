@@ -213,7 +213,7 @@ namespace Bentley.Deliverables.Gateway
                             }
                             Guid newFileId = FileUploader.UploadAttachment(logScope, this, repositoryId, ds, attach.PWAttachmentGuid, 209715200, null, ref localPath);
                             attach.FileInstanceId = newFileId;
-                            saveFileBindingsRequest.AddCreateRequest(newFileId, attach.PWAttachmentGuid.ToString(), BRIRIBEX.Model.Enum.FileSourceType.ProjectWise, true, attach.PwSequenceNo);
+                            saveFileBindingsRequest.AddCreateRequest(newFileId, attach.PWAttachmentGuid.ToString(), BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, true, attach.PwSequenceNo);
                         }
                         fileAttachmentsToAdd.Add(new AttachmentToAdd { FileId = attach.FileInstanceId });
                     }

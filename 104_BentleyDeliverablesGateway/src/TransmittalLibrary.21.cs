@@ -230,7 +230,7 @@ namespace Bentley.Deliverables.Gateway
         public IEnumerable<PWRFIResponse> RejectRFIAnswer(ILogContext logScope, PackageId rfiUri, Guid responseId, string comments, DateTime? newDueDate)
         {
             logScope.Log(@"Client.Operations.SendQuestionAnswerReactionV2 ({0}, {1})", rfiUri, responseId);
-            m_wsgClient.Operations.SendQuestionAnswerReactionV2(rfiUri.BentleyConnectKey, responseId, PackageQuestionAnswerReactionType.Reject, comments, newResponseDueDate: newDueDate);
+            m_wsgClient.Operations.SendQuestionAnswerReactionV2(rfiUri.BentleyConnectKey, responseId, PackageQuestionAnswerReactionType.Rejected, comments, newResponseDueDate: newDueDate);
 
             return GetOutgoingRFI(logScope, rfiUri).Responses;
         }
@@ -245,7 +245,7 @@ namespace Bentley.Deliverables.Gateway
         public IEnumerable<PWRFIResponse> AcceptRFIAnswer(ILogContext logScope, PackageId rfiUri, Guid responseId, string comments)
         {
             logScope.Log(@"Client.Operations.SendQuestionAnswerReactionV2 ({0}, {1})", rfiUri, responseId);
-            m_wsgClient.Operations.SendQuestionAnswerReactionV2(rfiUri.BentleyConnectKey, responseId, PackageQuestionAnswerReactionType.Accept, comments);
+            m_wsgClient.Operations.SendQuestionAnswerReactionV2(rfiUri.BentleyConnectKey, responseId, PackageQuestionAnswerReactionType.Accepted, comments);
 
             return GetOutgoingRFI(logScope, rfiUri).Responses;
         }

@@ -69,7 +69,7 @@ namespace Bentley.Deliverables.Gateway
                     PredefinedValues = p.PredefinedValues
                 })
             },
-                rfi => rfi.ForwardedFromIncomingRfiId == transmittalUri.Id && (rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.Answered || rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.Closed || rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.Superseded));
+                rfi => rfi.ForwardedFromIncomingRfiId == transmittalUri.Id && (rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.Answered || rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.CLOSED || rfi.IssueStatus == BRIRIBEX.Model.Enum.IssueStatus.Superseded));
 
             return partialRfis.Select(x =>
                 Bentley.Deliverables.Gateway.TransmittalTypes.PWForwardedRFIInfo.From(transmittalUri.BentleyConnectKey, logScope, x, null)

@@ -494,7 +494,7 @@ namespace BTSTypes
                     {
                         Id = packageId
                     },
-                    CompressType = BRIRIBEX.Model.Enum.CompressType.Documents
+                    CompressType = BRIRIBEX.Model.Enum.CompressType.PackageDocumentsFile
                 },
                 x => new { Id = x.Package.Id, CompressType = x.CompressType },
                 x => x.Package.Id,
@@ -511,7 +511,7 @@ namespace BTSTypes
                     {
                         Id = packageId
                     },
-                    CompressType = BRIRIBEX.Model.Enum.CompressType.Responses
+                    CompressType = BRIRIBEX.Model.Enum.CompressType.PackageResponsesFile
                 },
                 x => new { Id = x.Package.Id, CompressType = x.CompressType },
                 x => x.Package.Id,

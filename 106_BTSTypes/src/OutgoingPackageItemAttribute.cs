@@ -112,7 +112,7 @@ namespace BTSTypes
                         throw new InvalidCastException();
 
                     return (T)(object)Convert.ToDouble(Value, CultureInfo.InvariantCulture);
-                case AttributeDataType.Bool:
+                case AttributeDataType.Boolean:
                     if (type != typeof(bool))
                         throw new InvalidCastException();
 

@@ -53,8 +53,8 @@ namespace BTSTypes
         private readonly Dictionary<string, PackagesFilter> ClientFilterToServer = new Dictionary<string, PackagesFilter>
             {
                 {"showAll", PackagesFilter.ShowAll},
-                {"showAssignedToMe", PackagesFilter.ShowAssignedToMe},
-                {"showCompleted", PackagesFilter.ShowCompleted},
+                {"showAssignedToMe", PackagesFilter.AssignedToMe},
+                {"showCompleted", PackagesFilter.Completed},
                 {"showAllAll", PackagesFilter.ShowAllAll}
             };
 

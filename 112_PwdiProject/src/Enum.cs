@@ -4,12 +4,13 @@ namespace PwdiProject
     {
         DocumentToEnvironment = 1,
         ProjectToDocument = 2,
-        DocumentToEnvironmentMapping = DocumentToEnvironment,
-        PW = DocumentToEnvironment,
-        ProjectToDocumentMapping = ProjectToDocument,
-        RevitFile = ProjectToDocument,
-        Submittal = ProjectToDocument,
-        DocToEnv = DocumentToEnvironment, Environment = DocumentToEnvironment, EnvToProject = ProjectToDocument, Project = ProjectToDocument
+        // Members callers name that no first-commit member is, each with a value of its own
+        PW = 3,
+        RevitFile = 4,
+        Submittal = 5,
+        Environment = 6,
+        EnvToProject = 7,
+        Project = 8
     }
 
     public enum RepositoryType
@@ -19,28 +20,37 @@ namespace PwdiProject
         RevitServer = 3,
         A360 = 4,
         ProjectShare = 5,
-        LocalDrive = Local,
-        FileSystem = Local,
-        LocalFileSystem = Local,
-        WindowsFileSystem = Local,
-        LOCALDISK = Local,
-        Path = Local,
-        File = Local,
-        Folder = Local,
-        ProjectWise = PW,
-        Projectwise = PW,
-        BentleyProjectWise = PW,
-        Pw = PW,
-        PwWsg = PW,
-        Dms = PW,
-        RsDms = PW,
-        CW = PW,
-        SS4 = PW,
-        RealSite = PW,
-        A360Dms = A360,
-        ProjectShareWsg = ProjectShare,
-        ProjectShareCloud = ProjectShare,
-        FileBased = Local, UserLocal = Local, LocalCache = Local, Standard = Local, DMS = PW, Dgn = PW, Cws = PW, PwUrl = PW, SSCWIP = PW, Cloud = A360, CloudDocument = A360, PROJECTWISE_CLOUD = ProjectShare, ProjectExchange = ProjectShare, SwUrl = ProjectShare
+        // Members callers name that no first-commit member is, each with a value of its own
+        LocalDrive = 6,
+        FileSystem = 7,
+        LocalFileSystem = 8,
+        WindowsFileSystem = 9,
+        LOCALDISK = 10,
+        Path = 11,
+        File = 12,
+        Folder = 13,
+        PwWsg = 14,
+        Dms = 15,
+        RsDms = 16,
+        CW = 17,
+        SS4 = 18,
+        RealSite = 19,
+        ProjectShareWsg = 20,
+        ProjectShareCloud = 21,
+        FileBased = 22,
+        UserLocal = 23,
+        LocalCache = 24,
+        Standard = 25,
+        DMS = 26,
+        Dgn = 27,
+        Cws = 28,
+        PwUrl = 29,
+        SSCWIP = 30,
+        Cloud = 31,
+        CloudDocument = 32,
+        PROJECTWISE_CLOUD = 33,
+        ProjectExchange = 34,
+        SwUrl = 35
     }
 
     public enum Suitability
@@ -58,21 +68,7 @@ namespace PwdiProject
         A = 10,
         B = 11,
         C = 12,
-        AB = 13,
-        eUndefined = Undefined,
-        eS0 = SO,
-        eS1 = S1,
-        eS2 = S2,
-        eS3 = S3,
-        eS4 = S4,
-        eD1 = D1,
-        eD2 = D2,
-        eD3 = D3,
-        eD4 = D4,
-        eA = A,
-        eB = B,
-        eC = C,
-        eAB = AB
+        AB = 13
     }
 
     public enum Phase
@@ -82,7 +78,8 @@ namespace PwdiProject
         Shared = 2,
         Published = 3,
         Archive = 4,
-        ConstructionDocumentation = WorkInProgress
+        // Members callers name that no first-commit member is, each with a value of its own
+        ConstructionDocumentation = 5
     }
 
     public enum InformationType
@@ -97,18 +94,9 @@ namespace PwdiProject
         Specification,
         BillOfQuantity,
         StructurelCalculation,
-        eUndefined = Undefined,
-        eDrawing = Drawing,
-        eModel3D = Model3D,
-        eModel2D = Model2D,
-        eModelRender = ModelRender,
-        eVisualisation = Visualisation,
-        eScheduleOrTable = ScheduleOrTable,
-        eSpecification = Specification,
-        eBillOfQuantity = BillOfQuantity,
-        eStructureCalculation = StructurelCalculation,
-        Document = Model3D,
-        NativeContent = Model3D
+        // Members callers name that no first-commit member is, each with a value of its own
+        Document = 10,
+        NativeContent = 11
     }
 
     public enum Role
@@ -132,22 +120,7 @@ namespace PwdiProject
         Contractor = 17,
         Subcontractor = 18,
         Specialist_Designer = 19,
-        General = 20,
-        BuildingSurveyor = Building_Surveyor,
-        CivilEngineer = Civil_Engineer,
-        DrainageHighwaysEngineer = Drainage_Highways_Engineer,
-        ElectricalEngineer = Electrical_Engineer,
-        FacilitiesManager = Facilities_Manager,
-        GeographicalAndLandSurveyor = Geographical_and_Land_Surveyor,
-        HeatingAndVentilationDesigner = Heating_and_Ventilation_Designer,
-        InteriorDesigner = Interior_Designer,
-        LandscapeArchitect = Landscape_Architect,
-        MechanicalEngineer = Mechanical_Engineer,
-        PublicHealthEngineer = Public_Health_Engineer,
-        QuantitySurveyor = Quantity_Surveyor,
-        StructuralEngineer = Structural_Engineer,
-        TownAndCountryPlanner = Town_and_Country_Planner,
-        SpecialistDesigner = Specialist_Designer
+        General = 20
     }
 
     public enum DisciplineType
@@ -157,13 +130,7 @@ namespace PwdiProject
         Structure = 2,
         Mechanical = 3,
         Electrical = 4,
-        Other = 5,
-        eUndefined = Undefined,
-        eARCHITECTURE = Architecture,
-        eSTRUCTURE = Structure,
-        eMECHANICAL = Mechanical,
-        eELECTRICAL = Electrical,
-        eOTHER = Other
+        Other = 5
     }
 
     public enum Presentation
@@ -187,42 +154,46 @@ namespace PwdiProject
         ETransmitFolder = 6,
         FamilyPublishFolder = 7,
         FamilySourceFolder = 8,
-        _Undefined = Undefined,
-        Unspecified = Undefined,
-        Folder = Undefined,
-        VirtualFolders = Undefined,
-        eLocationsSet = Undefined,
-        WorkInProgress = WorkingFolder,
-        eWorking = WorkingFolder,
-        Design = WorkingFolder,
-        DesignSubfolder = WorkingFolder,
-        Main = WorkingFolder,
-        MainFiles = WorkingFolder,
-        LocalCache = WorkingFolder,
-        Linked = WorkingFolder,
-        Mapped = WorkingFolder,
-        DocRoot = WorkingFolder,
-        Root = WorkingFolder,
-        ProjectWiseFolder = WorkingFolder,
-        StorageFolder = WorkingFolder,
-        Publish = PublishFolder,
-        ePublish = PublishFolder,
-        BIM360_Publish = PublishFolder,
-        BIM360_Sheets = PublishFolder,
-        BySheetsFolder = PublishFolder,
-        DmsIncoming = PublishFolder,
-        Standards = StandardsFolder,
-        eStandards = StandardsFolder,
-        eBackup = BackupFolder,
-        _Content = ExternalContent,
-        eXrefExternal = ExternalContent,
-        Exchange = ExternalContent,
-        ETransmit = ETransmitFolder,
-        eETransmit = ETransmitFolder,
-        FamilyPublish = FamilyPublishFolder,
-        eFamilyPublish = FamilyPublishFolder,
-        ByShotGridFolder = FamilyPublishFolder,
-        eFamilySource = FamilySourceFolder,
-        Default = Undefined, DataCardFolder = Undefined, Spatial = Undefined, Cw = WorkingFolder, WORKING = WorkingFolder, Local = WorkingFolder, Document = WorkingFolder, Project = WorkingFolder, Models = WorkingFolder, MasterModels = WorkingFolder, ModelSource = WorkingFolder, Drawings = PublishFolder, Output = PublishFolder, Publications = PublishFolder, Renderings = PublishFolder, STANDARD = StandardsFolder, Attachments = ExternalContent, Families = FamilyPublishFolder
+        // Members callers name that no first-commit member is, each with a value of its own
+        Unspecified = 9,
+        Folder = 10,
+        VirtualFolders = 11,
+        eLocationsSet = 12,
+        WorkInProgress = 13,
+        Design = 14,
+        DesignSubfolder = 15,
+        Main = 16,
+        MainFiles = 17,
+        LocalCache = 18,
+        Linked = 19,
+        Mapped = 20,
+        DocRoot = 21,
+        Root = 22,
+        ProjectWiseFolder = 23,
+        StorageFolder = 24,
+        BIM360_Publish = 25,
+        BIM360_Sheets = 26,
+        BySheetsFolder = 27,
+        DmsIncoming = 28,
+        _Content = 29,
+        eXrefExternal = 30,
+        Exchange = 31,
+        ByShotGridFolder = 32,
+        Default = 33,
+        DataCardFolder = 34,
+        Spatial = 35,
+        Cw = 36,
+        Local = 37,
+        Document = 38,
+        Project = 39,
+        Models = 40,
+        MasterModels = 41,
+        ModelSource = 42,
+        Drawings = 43,
+        Output = 44,
+        Publications = 45,
+        Renderings = 46,
+        Attachments = 47,
+        Families = 48
     }
 }

@@ -59,18 +59,17 @@
         Right = 2
         Up = 3
         Down = 4
-        ' Names ObteNix uses: horizontal runs to the right, vertical downwards.
-        Horizontal = Right
-        HorizonalMode = Right
-        Horizontal_Inversed = Left
-        Vertical = Down
-        Vertical_Inversed = Up
-        Bottom = Down
-        ' Names the add-in's navigator (105) uses: the root at the left, right, top or bottom.
-        TOP_LEFT = Left
-        TOP_RIGHT = Right
-        LEFT_LEFT = Up
-        LEFT_RIGHT = Down
+        ' Members callers name that no first-commit member is, each with a value of its own
+        Horizontal = 5
+        HorizonalMode = 6
+        Horizontal_Inversed = 7
+        Vertical = 8
+        Vertical_Inversed = 9
+        Bottom = 10
+        TOP_LEFT = 11
+        TOP_RIGHT = 12
+        LEFT_LEFT = 13
+        LEFT_RIGHT = 14
     End Enum
 
     Public Property Orientation() As enumOrientation

@@ -47,11 +47,10 @@ Partial Public Class KNDesignMap
     Public Enum LocalStatus
         LocallyModified
         Committed
-        ' Names ObteNix uses: changed by editing or by an impact, and up to date or just registered.
-        Modified = LocallyModified
-        Impacted = LocallyModified
-        Latest = Committed
-        Registered = Committed
+        ' Members callers name that no first-commit member is, each with a value of its own
+        Impacted = 2
+        Latest = 3
+        Registered = 4
     End Enum
 
 #End Region

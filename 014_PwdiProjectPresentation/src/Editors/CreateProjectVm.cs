@@ -225,7 +225,7 @@ namespace PwdiProjectPresentation.Editors
                     }
                 }
 
-                if (Template != null && Template.Project != null && !Template.Project.Folders.Where(f => f.FolderRole == FolderRole.Standards && f.IsPwMapped).All(f => f.MappedRepositoryFolder.RepositoryId.GetDatasource() == projectDataSource))
+                if (Template != null && Template.Project != null && !Template.Project.Folders.Where(f => f.FolderRole == FolderRole.StandardsFolder && f.IsPwMapped).All(f => f.MappedRepositoryFolder.RepositoryId.GetDatasource() == projectDataSource))
                 {
                     CreateCopyOfStandardsFolder = false;
                     return false;
@@ -326,7 +326,7 @@ namespace PwdiProjectPresentation.Editors
                         ReadOnly = true,
                         Title = LocalizedStrings.CreateProjectVm_BrowseTemplateProjectCmdExecute_Select_template_project
                     };
-                    if (sd.ShowDialog() == DmsDialogResult.Ok)
+                    if (sd.ShowDialog() == DmsDialogResult.OK)
                     {
                         try
                         {
@@ -394,7 +394,7 @@ namespace PwdiProjectPresentation.Editors
                 {
                     try
                     {
-                        if (Template.Project.Folders.Any(f => f.FolderRole == FolderRole.Standards))
+                        if (Template.Project.Folders.Any(f => f.FolderRole == FolderRole.StandardsFolder))
                         {
                             PwFolder = null;
                             BrowseProjectFolderCmd.RaiseCanExecuteChanged();
@@ -471,7 +471,7 @@ namespace PwdiProjectPresentation.Editors
         {
             string odmaid = PwFolder != null ? PwFolder.OdmaId : "";
             DmsDialogResult res = Dms.Provider.UI.SelectFolder(LocalizedStrings.CreateProjectVm_BrowsePwFolderCmdExecute_Include_folder_to_the_project, true, false, ref odmaid, true);
-            if(res == DmsDialogResult.Ok)
+            if(res == DmsDialogResult.OK)
             {
                 PwFolder = new Folder(odmaid, Dms.Provider);
 
@@ -485,7 +485,7 @@ namespace PwdiProjectPresentation.Editors
             {
                 // Allow picking standards folder in case of no template
                 if(Template!=null)
-                     return !Template.Project.Folders.Any(f => f.FolderRole==FolderRole.Standards);
+                     return !Template.Project.Folders.Any(f => f.FolderRole==FolderRole.StandardsFolder);
                 return true;
             }
             return false;
@@ -579,7 +579,7 @@ namespace PwdiProjectPresentation.Editors
         {
             string odmaid = ProjectFolder != null ? ProjectFolder.OdmaId : "";
             DmsDialogResult res = Dms.Provider.UI.SelectFolder(LocalizedStrings.CreateProjectVm_BrowseProjectFolderCmdExecute_Select_folder_for_the_project, true, false, ref odmaid, true);
-            if (res == DmsDialogResult.Ok)
+            if (res == DmsDialogResult.OK)
             { 
                 ProjectFolder = new Folder(odmaid, Dms.Provider);
                 if(string.IsNullOrEmpty(ProjectName))

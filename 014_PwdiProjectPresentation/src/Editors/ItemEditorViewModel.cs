@@ -132,7 +132,7 @@ namespace PwdiProjectPresentation.Editors
                     : null;
 
                 string result;
-                if (Dms.Provider.UI.SelectDocument(LocalizedStrings.ItemEditorViewModel_BrowsePwCmdExecute_Select_document_to_link, null, parentPath, false, true, out bStatus, out result) == DmsDialogResult.RESULT_CANCEL)
+                if (Dms.Provider.UI.SelectDocument(LocalizedStrings.ItemEditorViewModel_BrowsePwCmdExecute_Select_document_to_link, null, parentPath, false, true, out bStatus, out result) == DmsDialogResult.Cancel)
                 {
                     return;
                 }

@@ -274,7 +274,7 @@ namespace PwdiProjectPresentation.Editors
             ProjectAttrSourceWindow.IsEnabled = false;
             string sel = null == WorkArea ? "" : WorkArea.ParentRepositoryId;
 
-            if (Dms.Provider.UI.SelectFolder(LocalizedStrings.FolderEditorViewModel_BrowsePwCmdExecute_Select_folder_to_link, true, false, ref sel, true) != DmsApi.DmsDialogResult.DmsDialogOk)
+            if (Dms.Provider.UI.SelectFolder(LocalizedStrings.FolderEditorViewModel_BrowsePwCmdExecute_Select_folder_to_link, true, false, ref sel, true) != DmsApi.DmsDialogResult.OK)
             {
                 ProjectAttrSourceWindow.IsEnabled = true;
                 return;

@@ -96,7 +96,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                     return;
                 }
 
-                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.ProjectWise)
+                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.PW)
                 {
                     IsRsMapped = true;
                     return;

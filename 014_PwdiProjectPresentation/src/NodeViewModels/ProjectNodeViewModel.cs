@@ -223,9 +223,9 @@ namespace PwdiProjectPresentation.NodeViewModels
                     // Set the default repository depending on the presentation settings.
                     if (role != FolderRole.Design && role != FolderRole.Working)
                     {
-                        RepositoryType rep = repositoryWhere ?? (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.ProjectWise : RepositoryType.CONNECT);
+                        RepositoryType rep = repositoryWhere ?? (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PW : RepositoryType.CONNECT);
                         fvm.Location = rep;
-                        if (rep == RepositoryType.ProjectWise)
+                        if (rep == RepositoryType.PW)
                         {
                             fvm.BrowsePwCmdExecute(null);
                             if (!fvm.IsPWMapped)
@@ -302,7 +302,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreatePwContentFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Content, RepositoryType.ProjectWise);
+            CreateFolder(FolderRole.Content, RepositoryType.PW);
         }
 
         public bool CreatePwContentFolderCmdCanExecute(object parameter)
@@ -334,7 +334,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreatePublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Publish);
+            CreateFolder(FolderRole.PublishFolder);
         }
 
         public bool CreatePublishFolderCmdCanExecute(object parameter)
@@ -344,7 +344,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreatePwPublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Publish, RepositoryType.ProjectWise);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.PW);
         }
 
         public bool CreatePwPublishFolderCmdCanExecute(object parameter)
@@ -354,7 +354,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateSharePublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Publish, RepositoryType.CONNECT);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.CONNECT);
         }
 
         public bool CreateSharePublishFolderCmdCanExecute(object parameter)
@@ -364,7 +364,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalPublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Publish, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.FileSystem);
         }
 
         public bool CreateLocalPublishFolderCmdCanExecute(object parameter)
@@ -385,7 +385,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreatePwFamilyPublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.PublishFamilies, RepositoryType.ProjectWise);
+            CreateFolder(FolderRole.PublishFamilies, RepositoryType.PW);
         }
 
         public bool CreatePwFamilyPublishFolderCmdCanExecute(object parameter)
@@ -417,7 +417,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateETransmitFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.ETransmit);
+            CreateFolder(FolderRole.ETransmitFolder);
         }
 
         public bool CreateETransmitFolderCmdCanExecute(object parameter)
@@ -427,7 +427,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreatePwETransmitFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.ProjectWise);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.PW);
         }
 
         public bool CreatePwETransmitFolderCmdCanExecute(object parameter)
@@ -437,7 +437,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateShareETransmitFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.CONNECT);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.CONNECT);
         }
 
         public bool CreateShareETransmitFolderCmdCanExecute(object parameter)
@@ -447,7 +447,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalETransmitFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.FileSystem);
         }
 
         public bool CreateLocalETransmitFolderCmdCanExecute(object parameter)

@@ -405,7 +405,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 return projStd;
 
             /* copy pw mapped folders */
-            var pwFolders = projStd.Folders.Where(f => f.FolderRole == FolderRole.Standards && f.IsPwMapped && f.MappedRepositoryFolder.RepositoryId.GetDatasource() == projectDocId.GetDatasource()).ToList();
+            var pwFolders = projStd.Folders.Where(f => f.FolderRole == FolderRole.StandardsFolder && f.IsPwMapped && f.MappedRepositoryFolder.RepositoryId.GetDatasource() == projectDocId.GetDatasource()).ToList();
             foreach (var f in pwFolders)
             {
                 string newFolder;
@@ -537,7 +537,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 standards = pwFolder;
             }
 
-            var pds = CreateIfNotExist(project, FolderRole.Standards, "Standards");
+            var pds = CreateIfNotExist(project, FolderRole.StandardsFolder, "Standards");
             pds.PopulateWithBoundContent = true;
             pds.MappedRepositoryFolder = new RepositoryObjectRef()
             {

@@ -69,7 +69,7 @@ namespace SolriLia
                     if (!IsConnected)
                     {
                         bool logged = true;
-                        PwdiProjectPresentationDms.Dms.Provider.Document.Open(Odmaid, DmsApi.OpenDocumentMode.OpenDocumentForceReadOnly, ref renameTo, ref logged);
+                        PwdiProjectPresentationDms.Dms.Provider.Document.Open(Odmaid, DmsApi.OpenDocumentMode.ReadOnly, ref renameTo, ref logged);
                     }
 
                     _document = new PwProjectDocument(DmsApi.Storage.DmsDocument.FromOdmaid(PwdiProjectPresentationDms.Dms.Provider, Odmaid));

@@ -735,7 +735,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             {
                 return;
             }
-            else if (DmsApi.DmsDialogResult.Ok == selectResult)
+            else if (DmsApi.DmsDialogResult.OK == selectResult)
             {
                 string localPath;
                 if (Dms.Provider.Document.UpdateLocalCopy(actualPath, DmsApi.UpdateDocumentFlags.Force, out localPath))

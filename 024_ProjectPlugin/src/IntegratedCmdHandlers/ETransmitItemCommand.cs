@@ -84,8 +84,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             Project = Application.Instance.ProjectDocument.Project,
                             AllowedFolderRoles = new List<FolderRole>
                             {
-                                FolderRole.STANDARD,
-                                FolderRole.WORKING
+                                FolderRole.StandardsFolder,
+                                FolderRole.WorkingFolder
                             }
                         }
                 };

@@ -33,7 +33,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 			{
 				if ( (_folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.LocalCache)
 					|| (_folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare)
-					|| (_folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.BentleyProjectWise))
+					|| (_folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW))
 				{
 					return !RenderDlgHook.HaveRenderedView;
 				}

@@ -28,7 +28,7 @@ namespace ProjectPlugin.IssuesResolution
 
             DmsDialogResult result = Dms.Provider.UI.SelectDocument(dialogTitle, filter, string.Empty, true, true,
                 ref multiple, out selection);
-            if (result == DmsDialogResult.DMS_DLG_CANCELLED)
+            if (result == DmsDialogResult.Cancel)
             {
                 return string.Empty;
             }
@@ -38,7 +38,7 @@ namespace ProjectPlugin.IssuesResolution
                     ? allowedExtenstions.Union(new[] {"*.*"}).ToList()
                     : allowedExtenstions);
             }
-            if (result == DmsDialogResult.DMS_DLG_OK)
+            if (result == DmsDialogResult.OK)
             {
                 string downloadedFilePath;
                 if (Dms.Provider.Document.UpdateLocalCopy(selection, UpdateDocumentFlags.NONE, out downloadedFilePath))
@@ -63,7 +63,7 @@ namespace ProjectPlugin.IssuesResolution
                 ref multiple, out selection);
 
             List<string> ret = new List<string>();
-            if (result == DmsDialogResult.DMS_DLG_CANCELLED)
+            if (result == DmsDialogResult.Cancel)
             {
                 return ret;
             }
@@ -72,7 +72,7 @@ namespace ProjectPlugin.IssuesResolution
             {
                 return base.SelectFiles(dialogTitle, fileTypeName, allowedExtenstions);
             }
-            if (result == DmsDialogResult.DMS_DLG_OK)
+            if (result == DmsDialogResult.OK)
             {
                 foreach (string sel  in selection)
                 {

@@ -35,7 +35,7 @@ namespace ProjectPlugin.ProjectEditors
                 AllSources = new ObservableCollection<IAttributeSource>();
             else
                 AllSources.Clear();
-            if (_mapping.Type == MappingType.DocToEnv)
+            if (_mapping.Type == MappingType.DocumentToEnvironment)
             {
                 if (_doc != null)
                 {
@@ -145,7 +145,7 @@ namespace ProjectPlugin.ProjectEditors
             _doc == null
                 ? _mapping.Type == MappingType.EnvToProject
                     ? LocalizedStrings.MappingViewModel_WarningText_No_Document_is_opened_to_be_used_as_target_for_mapping
-                    : _mapping.Type == MappingType.DocToEnv
+                    : _mapping.Type == MappingType.DocumentToEnvironment
                         ? LocalizedStrings.MappingViewModel_WarningText_No_Document_is_opened_to_be_used_as_source_for_mapping
                         : ""
                 : _mapping.Type == MappingType.EnvToProject && (_prj == null || string.IsNullOrEmpty(_prj.ConnectProjectId))
@@ -154,7 +154,7 @@ namespace ProjectPlugin.ProjectEditors
 
         public bool HaveWarning => _mapping.Type == MappingType.EnvToProject
             ? !string.IsNullOrEmpty(WarningText)
-            : _mapping.Type == MappingType.DocToEnv && (MappingItems == null || MappingItems.Count == 0)
+            : _mapping.Type == MappingType.DocumentToEnvironment && (MappingItems == null || MappingItems.Count == 0)
             && !string.IsNullOrEmpty(WarningText);
 
         public bool UpdateToObject()
@@ -316,7 +316,7 @@ namespace ProjectPlugin.ProjectEditors
             {
                 if (_targets == null)
                 {
-                    if (_mapping.Type == MappingType.DocToEnv)
+                    if (_mapping.Type == MappingType.DocumentToEnvironment)
                     {
                         _targets = PwAttrHelper.GetEnvironmentAttributeSources(((ISession)Utils.Dms.Provider).ActiveConnection);
                     }

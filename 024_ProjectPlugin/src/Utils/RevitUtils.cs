@@ -328,7 +328,7 @@ namespace ProjectPlugin.Utils
                     pi = projectDoc.Project.ItemsFlat.FirstOrDefault(itm => itm.Document != null &&
                                                                            itm.ParentFolder != null &&
                                                                            itm.ParentFolder.FolderRole == FolderRole.Project &&
-                                                                           itm.Document.Repository.RepositoryType == RepositoryType.ProjectWise &&
+                                                                           itm.Document.Repository.RepositoryType == RepositoryType.PW &&
                                                                            itm.Document.RepositoryId == odmaid);
                 }
             }

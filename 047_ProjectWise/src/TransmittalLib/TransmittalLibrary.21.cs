@@ -61,7 +61,7 @@ namespace TransmittalLib
                 {
                     var getBindingsRequest = WsgClient.FileBindings.CreateRequest(fileBinding.RepositoryId,
                                                  fileBinding.FileId, fileBinding.PWId.ToString(),
-                                                 BRIRIBEX.Model.Enum.FileSourceType.PW, false,
+                                                 BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, false,
                                                  fileBinding.VersionNo);
                     newFileBindings.Add(fileBinding.FileId, getBindingsRequest);
                 }

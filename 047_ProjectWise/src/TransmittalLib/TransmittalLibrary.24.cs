@@ -249,7 +249,7 @@ namespace TransmittalLib
         public IEnumerable<PWRFIResponse> RejectRFIAnswer(PackageId rfiUri, Guid responseId, string comments)
         {
             WsgClient.Operations.SendQuestionAnswerReaction(rfiUri.BentleyConnectKey, responseId,
-                PackageQuestionAnswerReactionType.Reject,
+                PackageQuestionAnswerReactionType.Rejected,
                 comments);
             var rfi = GetOutgoingRFI(rfiUri);
             return rfi.Responses;
@@ -258,7 +258,7 @@ namespace TransmittalLib
         public IEnumerable<PWRFIResponse> AcceptRFIAnswer(PackageId rfiUri, Guid responseId, string comments)
         {
             WsgClient.Operations.SendQuestionAnswerReaction(rfiUri.BentleyConnectKey, responseId,
-                PackageQuestionAnswerReactionType.Accept,
+                PackageQuestionAnswerReactionType.Accepted,
                 comments);
             var rfi = GetOutgoingRFI(rfiUri);
             return rfi.Responses;

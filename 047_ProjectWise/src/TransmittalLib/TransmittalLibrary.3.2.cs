@@ -34,7 +34,7 @@ namespace TransmittalLib
             cts.CancelAfter(TimeSpan.FromMinutes(2));
 
             var task = this.GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(documentId.ToString(),
-                BRIRIBEX.Model.Enum.FileSourceType.PW, revision, Guid.Empty != altDocId ? altDocId.ToString() : null, cts.Token);
+                BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, revision, Guid.Empty != altDocId ? altDocId.ToString() : null, cts.Token);
 
             try
             {

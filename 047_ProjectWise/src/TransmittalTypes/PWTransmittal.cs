@@ -180,11 +180,11 @@ namespace TransmittalTypes
       int id1 = 2;
       Dictionary<Guid, int> folderGuidToId = package.Folders.Where<OutgoingPackageFolder>((Func<OutgoingPackageFolder, bool>) (folder =>
       {
-        if (folder.Type != PackageFolderType.RootFolder)
+        if (folder.Type != PackageFolderType.Root)
           return folder.Type != PackageFolderType.Shared;
         return false;
       })).ToDictionary<OutgoingPackageFolder, Guid, int>((Func<OutgoingPackageFolder, Guid>) (folder => folder.Id), (Func<OutgoingPackageFolder, int>) (folder => id1++));
-      folderGuidToId[package.Folders.First<OutgoingPackageFolder>((Func<OutgoingPackageFolder, bool>) (x => x.Type == PackageFolderType.RootFolder)).Id] = 0;
+      folderGuidToId[package.Folders.First<OutgoingPackageFolder>((Func<OutgoingPackageFolder, bool>) (x => x.Type == PackageFolderType.Root)).Id] = 0;
       OutgoingPackageFolder packageFolder = package.Folders.FirstOrDefault<OutgoingPackageFolder>((Func<OutgoingPackageFolder, bool>) (x => x.Type == PackageFolderType.Shared));
       if (packageFolder != null)
         folderGuidToId[packageFolder.Id] = 1;
@@ -594,11 +594,11 @@ namespace TransmittalTypes
       int freeId = 2;
       Dictionary<Guid, int> folderGuidToId = package.Folders.Where<IncomingPackageFolder>((Func<IncomingPackageFolder, bool>) (folder =>
       {
-        if (folder.Type != PackageFolderType.RootFolder)
+        if (folder.Type != PackageFolderType.Root)
           return folder.Type != PackageFolderType.Shared;
         return false;
       })).ToDictionary<IncomingPackageFolder, Guid, int>((Func<IncomingPackageFolder, Guid>) (folder => folder.Id), (Func<IncomingPackageFolder, int>) (folder => freeId++));
-      folderGuidToId[package.Folders.First<IncomingPackageFolder>((Func<IncomingPackageFolder, bool>) (x => x.Type == PackageFolderType.RootFolder)).Id] = 0;
+      folderGuidToId[package.Folders.First<IncomingPackageFolder>((Func<IncomingPackageFolder, bool>) (x => x.Type == PackageFolderType.Root)).Id] = 0;
       IncomingPackageFolder packageFolder = package.Folders.FirstOrDefault<IncomingPackageFolder>((Func<IncomingPackageFolder, bool>) (x => x.Type == PackageFolderType.Shared));
       if (packageFolder != null)
         folderGuidToId[packageFolder.Id] = 1;

@@ -19,14 +19,14 @@ namespace PwdiProjectPresentation.Converters
                 switch( (FolderRole)value )
                 {
                 case FolderRole.eLocationsSet: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Locations_Set; }
-                case FolderRole.eWorking: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Working_Folder; }
-                case FolderRole.ePublish: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Publish_Folder; }
-                case FolderRole.eStandards: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Standards_Folder; }
-                case FolderRole.eBackup: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Backup_Folder; }
+                case FolderRole.WorkingFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Working_Folder; }
+                case FolderRole.PublishFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Publish_Folder; }
+                case FolderRole.StandardsFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Standards_Folder; }
+                case FolderRole.BackupFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Backup_Folder; }
                 case FolderRole.eXrefExternal: { return LocalizedStrings.FolderRoleToStringConverter_Convert_External_Content_Folder; }
-                case FolderRole.eETransmit: { return LocalizedStrings.FolderRoleToStringConverter_Convert_eTransmit_Folder; }
-                case FolderRole.eFamilyPublish: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Publish_Folder; }
-                case FolderRole.eFamilySource: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Source_Folder; }
+                case FolderRole.ETransmitFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_eTransmit_Folder; }
+                case FolderRole.FamilyPublishFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Publish_Folder; }
+                case FolderRole.FamilySourceFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Source_Folder; }
                 default:
                     break;
                 }
@@ -54,14 +54,14 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ( (FolderRole) value)
                 {
-                case FolderRole.eWorking: { return "/PwdiProjectPresentation;component/Images/Locations/folder16.png"; }
-                case FolderRole.ePublish: { return "/PwdiProjectPresentation;component/Images/Locations/Publish16.png"; }
-                case FolderRole.eStandards: { return "/PwdiProjectPresentation;component/Images/Locations/Standards16.png"; }
-                case FolderRole.eBackup: { return "/PwdiProjectPresentation;component/Images/Locations/Backup16.png"; }
+                case FolderRole.WorkingFolder: { return "/PwdiProjectPresentation;component/Images/Locations/folder16.png"; }
+                case FolderRole.PublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Publish16.png"; }
+                case FolderRole.StandardsFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Standards16.png"; }
+                case FolderRole.BackupFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Backup16.png"; }
                 case FolderRole.eXrefExternal: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent16.png"; }
-                case FolderRole.eETransmit: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit16.png"; }
-                case FolderRole.eFamilyPublish: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish16.png"; }
-                case FolderRole.eFamilySource: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource16.png"; }
+                case FolderRole.ETransmitFolder: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit16.png"; }
+                case FolderRole.FamilyPublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish16.png"; }
+                case FolderRole.FamilySourceFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource16.png"; }
                 default:
                     break;
                 }
@@ -91,14 +91,14 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ( (FolderRole) value)
                 {
-                case FolderRole.eWorking: { return "/PwdiProjectPresentation;component/Images/Locations/folder32.png"; }
-                case FolderRole.ePublish: { return "/PwdiProjectPresentation;component/Images/Locations/Publish32.png"; }
-                case FolderRole.eStandards: { return "/PwdiProjectPresentation;component/Images/Locations/Standards32.png"; }
-                case FolderRole.eBackup: { return "/PwdiProjectPresentation;component/Images/Locations/Backup32.png"; }
+                case FolderRole.WorkingFolder: { return "/PwdiProjectPresentation;component/Images/Locations/folder32.png"; }
+                case FolderRole.PublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Publish32.png"; }
+                case FolderRole.StandardsFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Standards32.png"; }
+                case FolderRole.BackupFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Backup32.png"; }
                 case FolderRole.eXrefExternal: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent32.png"; }
-                case FolderRole.eETransmit: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit32.png"; }
-                case FolderRole.eFamilyPublish: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish32.png"; }
-                case FolderRole.eFamilySource: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource32.png"; }
+                case FolderRole.ETransmitFolder: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit32.png"; }
+                case FolderRole.FamilyPublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish32.png"; }
+                case FolderRole.FamilySourceFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource32.png"; }
                 default:
                     break;
                 }
@@ -130,27 +130,27 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ((DisciplineType)value)
                 {
-                    case DisciplineType.eARCHITECTURE: 
+                    case DisciplineType.Architecture: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Architecture;
                     }
-                    case DisciplineType.eELECTRICAL: 
+                    case DisciplineType.Electrical: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Electrical;
                     }
-                    case DisciplineType.eMECHANICAL: 
+                    case DisciplineType.Mechanical: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Mechanical;
                     }
-                    case DisciplineType.eOTHER: 
+                    case DisciplineType.Other: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Other;
                     }
-                    case DisciplineType.eSTRUCTURE: 
+                    case DisciplineType.Structure: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Structure;
                     }
-                    case DisciplineType.eUndefined: 
+                    case DisciplineType.Undefined: 
                     {
                         return LocalizedStrings.EnumDesciplineTypeToStringConverter_Convert_Undefined;
                     }
@@ -184,43 +184,43 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ((InformationType)value)
                 {
-                    case InformationType.eBillOfQuantity: 
+                    case InformationType.BillOfQuantity: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_BillOfQuantity;
                     }
-                    case InformationType.eDrawing: 
+                    case InformationType.Drawing: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Drawing;
                     }
-                    case InformationType.eModel2D: 
+                    case InformationType.Model2D: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Model2D;
                     }
-                    case InformationType.eModel3D: 
+                    case InformationType.Model3D: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Model3D;
                     }
-                    case InformationType.eModelRender: 
+                    case InformationType.ModelRender: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_ModelRender;
                     }
-                    case InformationType.eScheduleOrTable: 
+                    case InformationType.ScheduleOrTable: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_ScheduleOrTable;
                     }
-                    case InformationType.eSpecification: 
+                    case InformationType.Specification: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Specification;
                     }
-                    case InformationType.eStructureCalculation: 
+                    case InformationType.StructurelCalculation: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_StructureCalculation;
                     }
-                    case InformationType.eUndefined: 
+                    case InformationType.Undefined: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Undefined;
                     }
-                    case InformationType.eVisualisation: 
+                    case InformationType.Visualisation: 
                     {
                         return LocalizedStrings.EnumInformationTypeToStringConverter_Convert_Visualisation;
                     }
@@ -309,11 +309,11 @@ namespace PwdiProjectPresentation.Converters
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Architect;
                     }
-                    case Role.BuildingSurveyor:
+                    case Role.Building_Surveyor:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Building_Surveyor;
                     }
-                    case Role.CivilEngineer:
+                    case Role.Civil_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Civil_Engineer;
                     }
@@ -325,15 +325,15 @@ namespace PwdiProjectPresentation.Converters
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Contractor;
                     }
-                    case Role.DrainageHighwaysEngineer:
+                    case Role.Drainage_Highways_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Drainage_Highways_Engineer;
                     }
-                    case Role.ElectricalEngineer:
+                    case Role.Electrical_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Electrical_Engineer;
                     }
-                    case Role.FacilitiesManager:
+                    case Role.Facilities_Manager:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Facilities_Manager;
                     }
@@ -341,39 +341,39 @@ namespace PwdiProjectPresentation.Converters
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_General;
                     }
-                    case Role.GeographicalAndLandSurveyor:
+                    case Role.Geographical_and_Land_Surveyor:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Geographical_and_Land_Surveyor;
                     }
-                    case Role.HeatingAndVentilationDesigner:
+                    case Role.Heating_and_Ventilation_Designer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Heating_and_Ventilation_Designer;
                     }
-                    case Role.InteriorDesigner:
+                    case Role.Interior_Designer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Interior_Designer;
                     }
-                    case Role.LandscapeArchitect:
+                    case Role.Landscape_Architect:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Landscape_Architect;
                     }
-                    case Role.MechanicalEngineer:
+                    case Role.Mechanical_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Mechanical_Engineer;
                     }
-                    case Role.PublicHealthEngineer:
+                    case Role.Public_Health_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Public_Health_Engineer;
                     }
-                    case Role.QuantitySurveyor:
+                    case Role.Quantity_Surveyor:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Quantity_Surveyor;
                     }
-                    case Role.SpecialistDesigner:
+                    case Role.Specialist_Designer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Specialist_Designer;
                     }
-                    case Role.StructuralEngineer:
+                    case Role.Structural_Engineer:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Structural_Engineer;
                     }
@@ -381,7 +381,7 @@ namespace PwdiProjectPresentation.Converters
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Subcontractor;
                     }
-                    case Role.TownAndCountryPlanner:
+                    case Role.Town_and_Country_Planner:
                     {
                         return LocalizedStrings.EnumRoleToStringConverter_Convert_Town_and_Country_Planner;
                     }
@@ -416,11 +416,11 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ((MappingType)value)
                 {
-                    case MappingType.DocumentToEnvironmentMapping:
+                    case MappingType.DocumentToEnvironment:
                     {
                         return LocalizedStrings.EnumMappingTypeToStringConverter_Convert_Document_to_Environment_Mapping;
                     }
-                    case MappingType.ProjectToDocumentMapping:
+                    case MappingType.ProjectToDocument:
                     {
                         return LocalizedStrings.EnumMappingTypeToStringConverter_Convert_Project_to_Document_Mapping;
                     }
@@ -454,59 +454,59 @@ namespace PwdiProjectPresentation.Converters
             {
                 switch ((PwdiProject.Suitability)value)
                 {
-                    case PwdiProject.Suitability.eUndefined:
+                    case PwdiProject.Suitability.Undefined:
                     {
                         return LocalizedStrings.EnumPhaseToStringConverter_Convert_Undefined;
                     }
-                    case PwdiProject.Suitability.eS0:
+                    case PwdiProject.Suitability.SO:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_SO;
                     }
-                    case PwdiProject.Suitability.eS1:
+                    case PwdiProject.Suitability.S1:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_S1;
                     }
-                    case PwdiProject.Suitability.eS2:
+                    case PwdiProject.Suitability.S2:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_S2;
                     }
-                    case PwdiProject.Suitability.eS3:
+                    case PwdiProject.Suitability.S3:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_S3;
                     }
-                    case PwdiProject.Suitability.eS4:
+                    case PwdiProject.Suitability.S4:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_S4;
                     }
-                    case PwdiProject.Suitability.eD1:
+                    case PwdiProject.Suitability.D1:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_D1;
                     }
-                    case PwdiProject.Suitability.eD2:
+                    case PwdiProject.Suitability.D2:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_D2;
                     }
-                    case PwdiProject.Suitability.eD3:
+                    case PwdiProject.Suitability.D3:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_D3;
                     }
-                    case PwdiProject.Suitability.eD4:
+                    case PwdiProject.Suitability.D4:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_D4;
                     }
-                    case PwdiProject.Suitability.eA:
+                    case PwdiProject.Suitability.A:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_A;
                     }
-                    case PwdiProject.Suitability.eB:
+                    case PwdiProject.Suitability.B:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_B;
                     }
-                    case PwdiProject.Suitability.eC:
+                    case PwdiProject.Suitability.C:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_C;
                     }
-                    case PwdiProject.Suitability.eAB:
+                    case PwdiProject.Suitability.AB:
                     {
                         return LocalizedStrings.EnumSuitabilityToStringConverter_Convert_AB;
                     }

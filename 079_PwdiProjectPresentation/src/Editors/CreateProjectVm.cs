@@ -256,7 +256,7 @@ namespace PwdiProjectPresentation.Editors
                 if (Template != null && Template.Project != null)
                 {
                     if (
-                        !Template.Project.Folders.Where(f => f.FolderRole == FolderRole.Standards && f.IsPwMapped).
+                        !Template.Project.Folders.Where(f => f.FolderRole == FolderRole.StandardsFolder && f.IsPwMapped).
                             All(f => f.MappedRepositoryFolder.RepositoryId.GetDatasource() == projectDataSource))
                     {
                         CreateCopyOfStandardsFolder = false;
@@ -459,7 +459,7 @@ namespace PwdiProjectPresentation.Editors
                 {
                     try
                     {
-                        if (Template.Project.Folders.Any(f => f.FolderRole == PwdiProject.FolderRole.Standards))
+                        if (Template.Project.Folders.Any(f => f.FolderRole == PwdiProject.FolderRole.StandardsFolder))
                         {
                             PwFolder = null;
                             BrowseProjectFolderCmd.RaiseCanExecuteChanged();
@@ -544,7 +544,7 @@ namespace PwdiProjectPresentation.Editors
             if (CreateEmptyProject)
                 return false;
 
-            return Template == null || !Template.Project.Folders.Any(f => f.FolderRole == PwdiProject.FolderRole.Standards); 
+            return Template == null || !Template.Project.Folders.Any(f => f.FolderRole == PwdiProject.FolderRole.StandardsFolder); 
         }
         
         public String ProjectWiseProjectName { get; set; }

@@ -152,7 +152,7 @@ namespace PwdiProjectPresentation.Editors
                     if (BrowseConnectCmdCanExecute(null))
                         BrowseConnectCmdExecute(null); 
                     break;
-                case RepositoryType.ProjectWise:
+                case RepositoryType.PW:
                     if (BrowsePwCmdCanExecute(null))
                         BrowsePwCmdExecute(null);
                     break;
@@ -191,7 +191,7 @@ namespace PwdiProjectPresentation.Editors
 
                         Folder.MappedRepositoryFolder = new RepositoryObjectRef
                         {
-                            Repository = new Repository { RepositoryType = RepositoryType.ProjectWise },
+                            Repository = new Repository { RepositoryType = RepositoryType.PW },
                             RepositoryId = rootId,
                             RepositoryPath =
                                 PwdiProjectPresentationDms.Dms.Provider.Folder.GetMoniker(rootId),
@@ -400,7 +400,7 @@ namespace PwdiProjectPresentation.Editors
             {
                 return Role == FolderRole.BIM360_Publish ||
                        Role == FolderRole.BIM360_Sheets ||
-                       Role == FolderRole.Publish ||
+                       Role == FolderRole.PublishFolder ||
                        Role == FolderRole.Design;
             }
         }   
@@ -417,7 +417,7 @@ namespace PwdiProjectPresentation.Editors
 
         public bool IsPWMapped => 
             (!IsMapped) ? false : 
-            (Folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectWise);
+            (Folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW);
 
         public bool IsProjectShareMapped =>
             (!IsMapped) ? false :
@@ -460,7 +460,7 @@ namespace PwdiProjectPresentation.Editors
                 _requiredMappingEnv = LocalizedStrings.FolderEditorViewModel_Folder__none_;
                 if (!IsMapped) return _requiredMappingEnv;
                 if (Folder.FolderRole == FolderRole.Design) return _requiredMappingEnv;
-                if (Folder.MappedRepositoryFolder != null && Folder.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise) return _requiredMappingEnv;
+                if (Folder.MappedRepositoryFolder != null && Folder.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return _requiredMappingEnv;
 
                 var conn = PwdiProjectPresentationDms.Dms.Provider.GetConnectionByFolder(Folder.GetFolder().OdmaId);
                 if (conn == null) return _requiredMappingEnv;
@@ -502,17 +502,17 @@ namespace PwdiProjectPresentation.Editors
         public bool IsPWPublishFolder =>
             (IsPWMapped) &&
             (Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets);
 
         public bool IsPwOrSharePublishFolder =>
             (IsPwOrShareMapped) &&
             (Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets);
 
         public bool CanHaveNameTemplate => Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets;
 
         public string MappingTooltip
@@ -598,7 +598,7 @@ namespace PwdiProjectPresentation.Editors
                         _locations.Add(RepositoryType.ProjectShare);
                     }
 
-                    _locations.Add(RepositoryType.ProjectWise);
+                    _locations.Add(RepositoryType.PW);
                     _locations.Add(RepositoryType.Local);
                 }
                 return _locations;
@@ -624,7 +624,7 @@ namespace PwdiProjectPresentation.Editors
                     }
                     if (IsPWMapped)
                     {
-                        _location = RepositoryType.ProjectWise;
+                        _location = RepositoryType.PW;
                     }
                 }
                 return _location;

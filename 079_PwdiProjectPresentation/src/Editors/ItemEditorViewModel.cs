@@ -156,7 +156,7 @@ namespace PwdiProjectPresentation.Editors
                     {
                         Repository = new Repository()
                         {
-                            RepositoryType = RepositoryType.ProjectWise,
+                            RepositoryType = RepositoryType.PW,
                         },
                         RepositoryId = id,
                         RepositoryPath = Dms.Provider.DocumentInfo.GetMoniker(id),
@@ -319,7 +319,7 @@ namespace PwdiProjectPresentation.Editors
                         BrowseConnectCmdExecute(null);
                     }
                     break;
-                case RepositoryType.ProjectWise:
+                case RepositoryType.PW:
                     if (BrowsePwCmdCanExecute(null))
                     {
                         BrowsePwCmdExecute(null);
@@ -346,7 +346,7 @@ namespace PwdiProjectPresentation.Editors
                     {
                         _locations.Add(RepositoryType.ProjectShare);
                     }
-                    _locations.Add(RepositoryType.ProjectWise);
+                    _locations.Add(RepositoryType.PW);
                     _locations.Add(RepositoryType.Path);
                 }
                 return _locations;
@@ -371,7 +371,7 @@ namespace PwdiProjectPresentation.Editors
 
                     if (IsPWMapped)
                     {
-                        _location = RepositoryType.ProjectWise;
+                        _location = RepositoryType.PW;
                     }
                 }
                 return _location;
@@ -394,7 +394,7 @@ namespace PwdiProjectPresentation.Editors
 
         public bool IsPWMapped
         {
-            get { return IsMapped && Item.Document.Repository.RepositoryType == RepositoryType.ProjectWise; }
+            get { return IsMapped && Item.Document.Repository.RepositoryType == RepositoryType.PW; }
         }
 
         public bool IsProjectShareMapped

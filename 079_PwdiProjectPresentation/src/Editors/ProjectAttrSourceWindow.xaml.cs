@@ -252,7 +252,7 @@ namespace PwdiProjectPresentation.Editors
             ProjectAttrSourceWindow.IsEnabled = false;
             string folderID = WorkArea != null ? WorkArea.ParentRepositoryId : "";
             var selString = Dms.Provider.UI.SelectFolder(LocalizedStrings.FolderEditorViewModel_BrowsePwCmdExecute_Select_folder_to_link, true, false, ref folderID, true);
-            if (selString != DmsApi.DmsDialogResult.DmsDialogResult_Ok)
+            if (selString != DmsApi.DmsDialogResult.OK)
             {
                 ProjectAttrSourceWindow.IsEnabled = true;
                 return;
@@ -275,7 +275,7 @@ namespace PwdiProjectPresentation.Editors
 
             WorkArea = new RepositoryObjectRef()
             {
-                Repository = new Repository() { RepositoryType = RepositoryType.Projectwise },
+                Repository = new Repository() { RepositoryType = RepositoryType.PW },
                 RepositoryId = folderID,
                 RepositoryPath = Dms.Provider.Folder.GetMoniker(folderID),
                 OriginalName = Name

@@ -105,7 +105,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                 {
                     IsRsMapped = true;
                 }
-                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.A360Dms)
+                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.A360)
                 {
                     IsA360Mapped = true;
                 }

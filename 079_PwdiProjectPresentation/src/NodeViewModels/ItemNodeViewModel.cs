@@ -89,7 +89,7 @@ namespace PwdiProjectPresentation.NodeViewModels
       if (Pitem.Document != null)
       {
         IsPwMapped = IsLocalMapped = IsRsMapped = IsA360Mapped = IsProjectShareMapped = false;
-        if (Pitem.Document.Repository.RepositoryType == RepositoryType.Pw)
+        if (Pitem.Document.Repository.RepositoryType == RepositoryType.PW)
         {
           IsPwMapped = true;
         }
@@ -354,7 +354,7 @@ namespace PwdiProjectPresentation.NodeViewModels
     {
       try
       {
-        if (Pitem.Document.Repository.RepositoryType == RepositoryType.Pw)
+        if (Pitem.Document.Repository.RepositoryType == RepositoryType.PW)
         {
           SyncWithObject();
           var moniker = PwdiProjectPresentationDms.Dms.Provider.DocumentInfo.GetMoniker(Pitem.Document.RepositoryId);
@@ -390,7 +390,7 @@ namespace PwdiProjectPresentation.NodeViewModels
     public bool DocumentPropertiesCmdCanExecute(object parameter)
     {
       return Pitem.Document != null && (
-               Pitem.Document.Repository.RepositoryType == RepositoryType.Pw ||
+               Pitem.Document.Repository.RepositoryType == RepositoryType.PW ||
                Pitem.Document.Repository.RepositoryType == RepositoryType.Local);
     }
 
@@ -398,7 +398,7 @@ namespace PwdiProjectPresentation.NodeViewModels
     {
       using (new ScopesLogger())
       {
-        if (Pitem.Document.Repository.RepositoryType == RepositoryType.Pw)
+        if (Pitem.Document.Repository.RepositoryType == RepositoryType.PW)
         {
           SyncWithObject();
           var res = PwdiProjectPresentationDms.Dms.Provider.UI.DocumentProperties(Pitem.Document.RepositoryId);
@@ -645,7 +645,7 @@ namespace PwdiProjectPresentation.NodeViewModels
           return false;
         }
         
-        if (Pitem.Document.Repository.RepositoryType != RepositoryType.Pw)
+        if (Pitem.Document.Repository.RepositoryType != RepositoryType.PW)
         {
           return false;
         }

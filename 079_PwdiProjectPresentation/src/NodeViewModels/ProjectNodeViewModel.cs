@@ -249,7 +249,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
             else
                 toRet = _root.Where(c => c is FolderNodeViewModel);
 
-            return CollectTopLevelFoldersIn(_root.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole == FolderRole._Undefined).SelectMany(c => c.Children), repositoryWhere).Concat(toRet);
+            return CollectTopLevelFoldersIn(_root.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole == FolderRole.Undefined).SelectMany(c => c.Children), repositoryWhere).Concat(toRet);
         }
 
         public void SynchonisePWFoldersCmdExecute(object parameter) {
@@ -363,7 +363,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
             return true;
         }
 
-        public void CreateFolder(FolderRole role = FolderRole._Undefined, RepositoryType? repositoryWhere = null) {
+        public void CreateFolder(FolderRole role = FolderRole.Undefined, RepositoryType? repositoryWhere = null) {
             using (new ScopesLogger()) {
                 using (var locker = new ProjectLocker(_ph.ProjectDocument)) {
                     if (!locker.Locked) {
@@ -380,7 +380,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                         ParameterProvider = _ph.ParameterProvider,
                     };
 
-                    if (role != FolderRole._Undefined && role != FolderRole.WorkInProgress) {
+                    if (role != FolderRole.Undefined && role != FolderRole.WorkInProgress) {
                         RepositoryType repositoryType = repositoryWhere != null ? (RepositoryType)repositoryWhere : (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PwWsg : RepositoryType.ProjectShareWsg);
 
                         vm.Location = repositoryType;
@@ -426,7 +426,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Undefined);
+            CreateFolder(FolderRole.Undefined);
         }
 
         public bool CloseCmdCanExecute(object parameter) {
@@ -474,7 +474,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.Publish);
+            CreateFolder(FolderRole.PublishFolder);
         }
 
         public bool CreatePublishFolderCmdCanExecute(object parameter) {
@@ -482,7 +482,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.Publish, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.PwWsg);
         }
 
         public bool CreatePwPublishFolderCmdCanExecute(object parameter) {
@@ -490,7 +490,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateSharePublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.Publish, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.ProjectShareWsg);
         }
 
         public bool CreateSharePublishFolderCmdCanExecute(object parameter) {
@@ -498,7 +498,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.Publish, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.LocalDrive);
         }
 
         public bool CreateLocalPublishFolderCmdCanExecute(object parameter) {
@@ -506,7 +506,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublish);
+            CreateFolder(FolderRole.FamilyPublishFolder);
         }
 
         public bool CreateFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -514,7 +514,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublish, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.PwWsg);
         }
 
         public bool CreatePwFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -522,7 +522,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublish, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.ProjectShareWsg);
         }
 
         public bool CreateShareFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -530,7 +530,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublish, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.LocalDrive);
         }
 
         public bool CreateLocalFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -538,7 +538,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmit);
+            CreateFolder(FolderRole.ETransmitFolder);
         }
 
         public bool CreateETransmitFolderCmdCanExecute(object parameter) {
@@ -546,7 +546,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.PwWsg);
         }
 
         public bool CreatePwETransmitFolderCmdCanExecute(object parameter) {
@@ -554,7 +554,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.ProjectShareWsg);
         }
 
         public bool CreateShareETransmitFolderCmdCanExecute(object parameter) {
@@ -562,7 +562,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmit, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.LocalDrive);
         }
 
         public bool CreateLocalETransmitFolderCmdCanExecute(object parameter) {
@@ -649,7 +649,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                     dlg.Folder = _ph.ProjectDocument.Document.AsDmsDocument().Folder;
 
                 var result = dlg.ShowDialog();
-                if (result == DmsDialogResult.Ok) {
+                if (result == DmsDialogResult.OK) {
                     _ph.ProjectDocument.Project.SaveAs(dlg.SavedDocument.ApplicationFilePath);
                     try {
                         var newDoc = new SolriLia.ProjectDocument(new PwProjectDocument(dlg.SavedDocument));

@@ -514,7 +514,7 @@ namespace PwdiProjectPresentation.ProjectEditors
             // copy standards
             if (copyStandards)
             {
-                foreach (var f in project.Folders.Where(f => f.FolderRole == FolderRole.Standards && f.IsPwMapped && OdmaidExctenstions.GetDatasource(f.MappedRepositoryFolder.RepositoryId) ==
+                foreach (var f in project.Folders.Where(f => f.FolderRole == FolderRole.StandardsFolder && f.IsPwMapped && OdmaidExctenstions.GetDatasource(f.MappedRepositoryFolder.RepositoryId) ==
                     OdmaidExctenstions.GetDatasource(projectDocId)).ToList())
                 {
                     string copiedId;
@@ -638,12 +638,12 @@ namespace PwdiProjectPresentation.ProjectEditors
                 }
             }
 
-            var standardsFolder = CreateIfNotExist(project, FolderRole.Standards, "Standards");
+            var standardsFolder = CreateIfNotExist(project, FolderRole.StandardsFolder, "Standards");
             standardsFolder.PopulateWithBoundContent = true;
             standardsFolder.MappedRepositoryFolder = new RepositoryObjectRef
             {
                 RepositoryId = folder.OdmaId,
-                Repository = new Repository { RepositoryType = RepositoryType.BentleyProjectWise },
+                Repository = new Repository { RepositoryType = RepositoryType.PW },
                 RepositoryPath = folder.Moniker,
                 OriginalName = folder.Name
             };

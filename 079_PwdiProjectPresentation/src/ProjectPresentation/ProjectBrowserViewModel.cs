@@ -441,7 +441,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             if (copyStandards)
             {
                 // copy standards
-                foreach (var std in projectClone.Folders.Where(f => f.FolderRole == FolderRole.Standards && f.IsPwMapped && projectDocId.GetDatasource() == f.MappedRepositoryFolder.RepositoryId.GetDatasource()).ToList())
+                foreach (var std in projectClone.Folders.Where(f => f.FolderRole == FolderRole.StandardsFolder && f.IsPwMapped && projectDocId.GetDatasource() == f.MappedRepositoryFolder.RepositoryId.GetDatasource()).ToList())
                 {
                     String id;
                     try
@@ -595,7 +595,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             }
 
             // standards folder
-            ProjectFolder standards = CreateIfNotExist(project, FolderRole.Standards, "Standards");
+            ProjectFolder standards = CreateIfNotExist(project, FolderRole.StandardsFolder, "Standards");
             standards.PopulateWithBoundContent = true;
             standards.MappedRepositoryFolder = new RepositoryObjectRef()
             {
@@ -950,7 +950,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                         }
                     }
 
-                    if (item.ParentFolder.FolderRole == FolderRole.Standards)
+                    if (item.ParentFolder.FolderRole == FolderRole.StandardsFolder)
                     {
                         if (item.IsActive && item.ParentFolder.UsesMappedLocalFolder)
                         {
@@ -967,7 +967,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
 
                 foreach (var item in ProjectDocument.Project.ItemsFlat.Where(it => it.Document != null && it.Document.Repository.RepositoryType == RepositoryType.File))
                 {
-                    if (item.ParentFolder.FolderRole == FolderRole.Standards)
+                    if (item.ParentFolder.FolderRole == FolderRole.StandardsFolder)
                     {
                         bool usable;
                         ProjectDocument.GetMappedPath(item, true, out usable);

@@ -92,7 +92,7 @@ namespace SolriLia
                         if (!IsConnected)
                         {
                             var readOnlyRqustedIgnored = true;
-                            Dms.Provider.Document.Open(_odmaid, OpenDocumentMode.OpenForReadOnly, out errorStr, out readOnlyRqustedIgnored);
+                            Dms.Provider.Document.Open(_odmaid, OpenDocumentMode.ReadOnly, out errorStr, out readOnlyRqustedIgnored);
                         }
                         _document = new PwProjectDocument(DmsDocument.FromOdmaid(Dms.Provider, _odmaid));
                     }
@@ -607,7 +607,7 @@ namespace SolriLia
             documentUpdated = false;
 
             string realPath;
-            var dms = pi.Document.Repository.RepositoryType == RepositoryType.ProjectWise;
+            var dms = pi.Document.Repository.RepositoryType == RepositoryType.PW;
 
             if (dms) //PW item
             {

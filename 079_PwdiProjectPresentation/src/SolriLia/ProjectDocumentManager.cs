@@ -113,7 +113,7 @@ namespace SolriLia
 
           if (!Dms.Provider.Document.Open(
           odmaId,
-          OpenDocumentMode.OpenMode_ReadOnly,
+          OpenDocumentMode.ReadOnly,
           out odmaPath,
           out isFamilyPackage))
           {

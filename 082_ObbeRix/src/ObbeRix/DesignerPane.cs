@@ -1167,10 +1167,10 @@ namespace ObbeRix {
                 if (null != ds) {
                     node.DisplayText = ds.Type.ToString() + " - " + ds.Name;
                     switch (ds.Type) {
-                        case CivilDataShortcut.DataShortcutType.AlignmentShortcut:
+                        case CivilDataShortcut.DataShortcutType.Alignments:
                             dmNode.DisplayProperty.BlockColor = Color.FromArgb(206, 250, 255);
                             break;
-                        case CivilDataShortcut.DataShortcutType.CorridorShortcut:
+                        case CivilDataShortcut.DataShortcutType.Corridors:
                             dmNode.DisplayProperty.BlockColor = Color.FromArgb(150, 171, 224);
                             break;
                         case CivilDataShortcut.DataShortcutType.SuperelevationAOR:
@@ -1185,7 +1185,7 @@ namespace ObbeRix {
                         case CivilDataShortcut.DataShortcutType.Model:
                             dmNode.DisplayProperty.BlockColor = Color.FromArgb(220, 220, 220);
                             break;
-                        case CivilDataShortcut.DataShortcutType.Surface:
+                        case CivilDataShortcut.DataShortcutType.Surfaces:
                             dmNode.DisplayProperty.BlockColor = Color.FromArgb(156, 175, 173);
                             break;
                         default:

@@ -1220,10 +1220,10 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 case PackageFileType.CodeFile:
                     uploadedType = Properties.Resources.FileType_CoverLetter;
                     break;
-                case PackageFileType.DocumentsFile:
+                case PackageFileType.PackageDocumentsFile:
                     uploadedType = Properties.Resources.FileType_PackageDocumentsFile;
                     break;
-                case PackageFileType.ResponseFile:
+                case PackageFileType.PackageResponsesFile:
                     uploadedType = Properties.Resources.FileType_PackageResponsesFile;
                     break;
                 default:

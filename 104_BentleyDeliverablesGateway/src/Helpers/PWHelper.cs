@@ -18,7 +18,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         {
             if (docId != Guid.Empty)
             {
-                return $"{FileSourceType.ProjectWise:D}_{docId}";
+                return $"{FileSourceType.ProjectWiseExternal:D}_{docId}";
             }
             return null;
         }
@@ -28,7 +28,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return Guid.Empty;
 
-            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
 
             return item?.Id ?? Guid.Empty;
         }
@@ -38,7 +38,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return Guid.Empty;
 
-            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
 
             return item?.Id ?? Guid.Empty;
         }
@@ -50,7 +50,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 return GetPWDocId(bindings);
             }
 
-            var expectedPrefix = $"{FileSourceType.ProjectWise:D}_";
+            var expectedPrefix = $"{FileSourceType.ProjectWiseExternal:D}_";
 
             if (externalId.StartsWith(expectedPrefix, StringComparison.OrdinalIgnoreCase)
                 && Guid.TryParse(externalId.Substring(expectedPrefix.Length), out Guid value))
@@ -76,7 +76,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return Guid.Empty;
 
-            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (item != null && Guid.TryParse(item.BindingUrl, out Guid value))
             {
                 return value;
@@ -89,7 +89,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return Guid.Empty;
 
-            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (item != null && Guid.TryParse(item.BindingUrl, out Guid value))
             {
                 return value;
@@ -102,7 +102,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return -1;
 
-            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            FileBinding item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             return GetPWDocSequence(item?.Revision);
         }
 
@@ -111,7 +111,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return -1;
 
-            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             return GetPWDocSequence(item?.Revision);
         }
 
@@ -120,7 +120,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (bindings == null)
                 return -1;
 
-            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+            var item = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             return GetPWDocSequence(item?.Revision);
         }
 

@@ -192,7 +192,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
             if (newItems != null)
             {
-                CreateUpdateFolders(newItems.First(x => x.ParentId == -1), PackageFolderType.ROOT, referencedFolders, x => string.IsNullOrEmpty(x.Uri),
+                CreateUpdateFolders(newItems.First(x => x.ParentId == -1), PackageFolderType.Root, referencedFolders, x => string.IsNullOrEmpty(x.Uri),
                                     (packageItem, folder) =>
                                     {
                                         var draftFolder = new DraftFolder
@@ -205,7 +205,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                         saveDraftRequest.Folders.Add(draftFolder);
                                         m_folderIdToGuid.Add(folder.Id, draftFolder.Id);
                                     });
-                CreateUpdateFolders(newItems.First(x => x.ParentId == -1), PackageFolderType.ROOT, referencedFolders, x => !string.IsNullOrEmpty(x.Uri),
+                CreateUpdateFolders(newItems.First(x => x.ParentId == -1), PackageFolderType.Root, referencedFolders, x => !string.IsNullOrEmpty(x.Uri),
                                     (packageItem, folder) => saveDraftRequest.FoldersToRename.Add(new DraftFolderToRename
                                     {
                                         Id = new Guid(folder.Uri),
@@ -248,7 +248,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                          var existingDoc = oldDocs.SingleOrDefault(d => d.Id == packageItem.Id);
                                          var itemToMove = new ItemToMove { Id = packageItem.Id };
                                          if (existingDoc != null && (existingDoc.DocumentType == PWTrDocType.Reference)
-                                              != (packageItem.Type == PackageItemType.FILEREFERENCE))
+                                              != (packageItem.Type == PackageItemType.Reference))
                                          {
                                              itemToMove.Type = packageItem.Type;
                                          }
@@ -297,7 +297,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                         var file = new File
                         {
                             Id = fileGuid,
-                            SourceType = FileSourceType.BENTLEY_PROJECT_WISE,
+                            SourceType = FileSourceType.ProjectWiseExternal,
                             Name = packageItem.File.Name,
                             Url = packageItem.File.Url,
                             Revision = packageItem.File.Revision
@@ -362,7 +362,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
         private OutgoingPackageAttribute[] CreateUpdateIgnoredDocuments(OutgoingPackageFolder[] outgoingPackageFolders, Dictionary<int, List<PWTrFolder>> referencedFolders, PWTrFolder[] folders, PWTrDocument[] newDocs, PackageId id, OutgoingPackageAttribute[] attributes, TransmittalPWAttribute[] viewColumns)
         {
-            var ignoredItemsAttr = attributes.FirstOrDefault(x => x.Name == "IgnoredItems" && x.DataType == AttributeDataType.STRING);
+            var ignoredItemsAttr = attributes.FirstOrDefault(x => x.Name == "IgnoredItems" && x.DataType == AttributeDataType.String);
             if (ignoredItemsAttr != null)
             {
                 m_logScope.Log("Client.OutgoingPackageAttributes.Delete ({0})", ignoredItemsAttr.Id);
@@ -380,7 +380,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             var referencedPackageFolders = this.BuildTree(outgoingPackageFolders, x => x.ParentFolder.Id, x => x.ParentFolder != null);
 
             var map = new Dictionary<int, Guid>(referencedFolders.Count);
-            GetMapFolderIntIdToGuid(referencedFolders, folders.Single(x => x.ParentId == -1).Id, referencedPackageFolders, outgoingPackageFolders.Single(x => x.ParentFolder == null && x.Type == PackageFolderType.ROOT), map);
+            GetMapFolderIntIdToGuid(referencedFolders, folders.Single(x => x.ParentId == -1).Id, referencedPackageFolders, outgoingPackageFolders.Single(x => x.ParentFolder == null && x.Type == PackageFolderType.Root), map);
             var documentMonikers = GetMonikers(ignoredItems);
 
             string ignoredItemsExternalIds = JsonConvert.SerializeObject(ignoredItems.Select(doc =>
@@ -390,7 +390,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     CreatePackageItemAttributes(viewColumns, doc).ToArray(),
                     folderIntId => map[folderIntId]
                 )), new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore });
-            var ignoredItemsAttribute = m_wsgClient.OutgoingPackageAttributes.Create(id.BentleyConnectKey, "IgnoredItems", AttributeDataType.STRING, ignoredItemsExternalIds, id.Id);
+            var ignoredItemsAttribute = m_wsgClient.OutgoingPackageAttributes.Create(id.BentleyConnectKey, "IgnoredItems", AttributeDataType.String, ignoredItemsExternalIds, id.Id);
             if (ignoredItemsAttr != null)
             {
                 ignoredItemsAttr.Value = ignoredItemsExternalIds;
@@ -645,7 +645,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (idsToTest != null && idsToTest.Any())
             {
                 string value = JsonConvert.SerializeObject(idsToTest);
-                m_wsgClient.OutgoingPackageAttributes.Create(packageId.BentleyConnectKey, "ForwardedItems", AttributeDataType.STRING, value, packageId.Id);
+                m_wsgClient.OutgoingPackageAttributes.Create(packageId.BentleyConnectKey, "ForwardedItems", AttributeDataType.String, value, packageId.Id);
             }
 
             m_logScope.Log("Client.OutgoingPackages.GetRequest ({0})", packageId);
@@ -864,7 +864,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return new OutgoingPackageItem
             {
                 Id = doc.Id,
-                Type = doc.DocumentType == PWTrDocType.Reference ? PackageItemType.FILEREFERENCE : PackageItemType.FILESET,
+                Type = doc.DocumentType == PWTrDocType.Reference ? PackageItemType.Reference : PackageItemType.FILESET,
                 Folder = new OutgoingPackageFolder { Id = getFolderGuid(doc.FolderId) },
                 File = file,
                 ExternalId = PWHelper.GetExternalDocId(doc.PwItemId),

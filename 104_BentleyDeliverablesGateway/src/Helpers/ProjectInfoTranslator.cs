@@ -84,7 +84,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             schema.Add(rfiDateAttribute);
             if (packageItemAttributeTemplatesSets != null)
             {
-                var rfiSet = packageItemAttributeTemplatesSets.SingleOrDefault(x => x.Type == PackageItemAttributeTemplatesSetType.Rfi);
+                var rfiSet = packageItemAttributeTemplatesSets.SingleOrDefault(x => x.Type == PackageItemAttributeTemplatesSetType.RfiPropertyTemplateSet);
                 if (rfiSet != null)
                 {
                     ret.AttributeSet = rfiSet.ItemAttributeTemplates.OrderBy(a => a.SequenceNumber)
@@ -266,7 +266,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             switch (issueStatus)
             {
                 case IssueStatus.Issued:
-                case IssueStatus.Closed:
+                case IssueStatus.CLOSED:
                 case IssueStatus.Cancelled: return false;
                 default: return true;
             }

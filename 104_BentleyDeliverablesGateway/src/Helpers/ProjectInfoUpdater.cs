@@ -245,7 +245,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     return FileSystemAttributeType.None;
 
                 case AttributeFileAssociation.FileName:
-                    return FileSystemAttributeType.Filename;
+                    return FileSystemAttributeType.FileName;
 
                 case AttributeFileAssociation.FileSize:
                     return FileSystemAttributeType.FileSize;

@@ -148,7 +148,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     if (null != (object)pwDoc)
                     {
                         pwAttachment.Id = FileUploader.UploadAttachment(logScope, m_server, repositoryId, datasource, pwAttachment.PWAttachmentGuid, 200 * 1024 * 1024, null, ref tmp);
-                        saveFileBindingsRequest.AddCreateRequest(pwAttachment.Id, pwAttachment.PWAttachmentGuid.ToString(), FileSourceType.PW, true, pwAttachment.PwSequenceNo);
+                        saveFileBindingsRequest.AddCreateRequest(pwAttachment.Id, pwAttachment.PWAttachmentGuid.ToString(), FileSourceType.ProjectWiseExternal, true, pwAttachment.PwSequenceNo);
                     }
                 }
 
@@ -404,7 +404,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             else 
             {
                 //use DaysAfterIssue
-                package.AcknowledgeDueActiveType = ActiveDueDateType.DaysAfterIssue;
+                package.AcknowledgeDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 package.AcknowledgeDueDaysAfterIssue = pwRFI.AcknowledgementDueDate.NumDays;
             }
 
@@ -417,7 +417,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             else 
             {
                 //use DaysAfterIssue
-                package.ResponseDueActiveType = ActiveDueDateType.DaysAfterIssue;
+                package.ResponseDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 package.ResponseDueDaysAfterIssue = pwRFI.ResponseDueDate.NumDays;
             }
 

@@ -25,7 +25,7 @@ namespace Bentley.Deliverables.Gateway.RefHealing
             {
                 folderPath.Push(folder.Name);
             }
-            if (folder.Type != BRIRIBEX.Model.Enum.PackageFolderType.RootFolder)
+            if (folder.Type != BRIRIBEX.Model.Enum.PackageFolderType.Root)
             {
                 // assuming a package structure, we're not gonna output root folder in path
                 folderPath.Push(folder.Name);
@@ -69,7 +69,7 @@ namespace Bentley.Deliverables.Gateway.RefHealing
             {
                 foreach (var item in folder.Items)
                 {
-                    if (item.OriginFile == null || item.OriginFile.SourceType != BRIRIBEX.Model.Enum.FileSourceType.ProjectWise)
+                    if (item.OriginFile == null || item.OriginFile.SourceType != BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal)
                         continue;
 
                     switch (item.Type)

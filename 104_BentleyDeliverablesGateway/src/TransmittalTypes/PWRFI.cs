@@ -520,7 +520,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             {
                 case AdvisoryAnswerStatus.Answered:
                     return PWAdvisoryAnswerStatus.Answered;
-                case AdvisoryAnswerStatus.PendingAdvisory:
+                case AdvisoryAnswerStatus.Pending:
                     return hasRequesterAnswered? PWAdvisoryAnswerStatus.NotRequired: PWAdvisoryAnswerStatus.Pending;
                 default:
                     throw new ArgumentOutOfRangeException(nameof(answerStatus));

@@ -12,15 +12,15 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
         public static PWViewColumnDataType Convert(AttributeDataType dataType, out PWRFIAttributeRole role) {
             role = PWRFIAttributeRole.Default;
             switch (dataType) {
-                case AttributeDataType.BooleanType:
+                case AttributeDataType.Boolean:
                     return PWViewColumnDataType.Boolean;
-                case AttributeDataType.DateTimeType:
+                case AttributeDataType.DateTime:
                     return PWViewColumnDataType.DateTime;
                 case AttributeDataType.DecimalType:
                     return PWViewColumnDataType.Decimal;
-                case AttributeDataType.IntegerType:
+                case AttributeDataType.Integer:
                     return PWViewColumnDataType.Integer;
-                case AttributeDataType.StringType:
+                case AttributeDataType.String:
                     return PWViewColumnDataType.String;
                 case AttributeDataType.BytesType:
                     return PWViewColumnDataType.IntegerSizeInBytes;

@@ -96,7 +96,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             BrowserVm = new BrowserVm
             {
               Project = Application.Instance.ProjectDocument.Project,
-              AllowedFolderRoles = new List<FolderRole> { FolderRole.Publish, FolderRole.Share }
+              AllowedFolderRoles = new List<FolderRole> { FolderRole.PublishFolder, FolderRole.Share }
             }
           };
 

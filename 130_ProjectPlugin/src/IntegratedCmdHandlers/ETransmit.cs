@@ -742,7 +742,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 			if (clickResult == DmsDialogResult.Cancel)
 				return;
 
-			if (clickResult == DmsDialogResult.Ok)
+			if (clickResult == DmsDialogResult.OK)
 			{
 				string localPath;
 				if (Dms.Provider.Document.UpdateLocalCopy(selectedDocument,UpdateDocumentFlags.DisplayDialog, out localPath))

@@ -210,7 +210,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             new BrowserVm
                             {
                                 Project = Application.Instance.ProjectDocument.Project,
-                                AllowedFolderRoles = new List<FolderRole> { FolderRole.Publish },
+                                AllowedFolderRoles = new List<FolderRole> { FolderRole.PublishFolder },
                                 CanOpenFromDisk = true,
                                 SelectedItemIsDestination = true,
                             }

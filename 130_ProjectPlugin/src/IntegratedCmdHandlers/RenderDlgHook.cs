@@ -76,7 +76,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             new PublishDialog(hWnd)
             {
               PublishVM =
-                  new PublishVM(Application.Instance.ProjectDocument.Project, PwdiProject.FolderRole.Publish)
+                  new PublishVM(Application.Instance.ProjectDocument.Project, PwdiProject.FolderRole.PublishFolder)
                   {
                     Name = Application.Instance.UIApp.ActiveUIDocument.ActiveView.GetFilenameForView(),
                     Types = types,

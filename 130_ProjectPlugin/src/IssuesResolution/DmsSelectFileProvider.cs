@@ -38,7 +38,7 @@ namespace ProjectPlugin.IssuesResolution
                     case DmsDialogResult.SwitchToDropbox:
                         return base.SelectFile(dialogTitle, fileTypeName, allowedExtenstions);
 
-                    case DmsDialogResult.Ok:
+                    case DmsDialogResult.OK:
                         var result = new List<string>();
                         foreach (var file in selectedFiles)
                         {

@@ -224,7 +224,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                                 }
                             }
 
-                            doc = Application.Instance.Storage.Open(itm.Document.RepositoryId, OpenDocumentMode.RW);
+                            doc = Application.Instance.Storage.Open(itm.Document.RepositoryId, OpenDocumentMode.ReadWrite);
                             if (null == doc)
                             {
                                 if (Provider.DocumentInfo.GetIsWritable(itm.Document.RepositoryId))

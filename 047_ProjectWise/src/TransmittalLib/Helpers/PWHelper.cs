@@ -16,7 +16,7 @@ namespace TransmittalLib.Helpers
     {
       if (docId == Guid.Empty)
         return null;
-      return string.Format("{0:D}_{1}", FileSourceType.ProjectWise, docId);
+      return string.Format("{0:D}_{1}", FileSourceType.ProjectWiseExternal, docId);
     }
 
     /// <summary>
@@ -26,7 +26,7 @@ namespace TransmittalLib.Helpers
     {
       if (bindings == null)
         return Guid.Empty;
-      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
       return pwDocBinding == null ? Guid.Empty : pwDocBinding.Id;
     }
 
@@ -44,7 +44,7 @@ namespace TransmittalLib.Helpers
         return Guid.Empty;
       }
 
-      var prefix = string.Format("{0:D}_", FileSourceType.ProjectWise);
+      var prefix = string.Format("{0:D}_", FileSourceType.ProjectWiseExternal);
       Guid externalDocId;
       if (externalId.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)
         && Guid.TryParse(externalId.Substring(prefix.Length), out externalDocId))
@@ -62,7 +62,7 @@ namespace TransmittalLib.Helpers
       if (bindings == null)
         return Guid.Empty;
 
-      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
       if (pwDocBinding != null)
       {
         Guid PwDocId;
@@ -82,7 +82,7 @@ namespace TransmittalLib.Helpers
       if (bindings == null)
         return -1;
 
-      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWise);
+      var pwDocBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
       return pwDocBinding == null ? -1 : GetPWDocSequence(pwDocBinding.Revision);
     }
 

@@ -563,7 +563,7 @@ namespace TransmittalLib.Helpers
 
             if (!pwTransmittal.AcknowledgementDueDate.Date.HasValue)
             {
-                ret.AcknowledgeDueActiveType  = ActiveDueDateType.DaysAfterIssue;
+                ret.AcknowledgeDueActiveType  = ActiveDueDateType.DaysCountAfterIssue;
                 ret.AcknowledgeDueDaysAfterIssue = pwTransmittal.AcknowledgementDueDate.NumDays;
             }
             else
@@ -574,7 +574,7 @@ namespace TransmittalLib.Helpers
 
             if (!pwTransmittal.ResponseDueDate.Date.HasValue)
             {
-                ret.ResponseDueActiveType = ActiveDueDateType.DaysAfterIssue;
+                ret.ResponseDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 ret.ResponseDueDaysAfterIssue = pwTransmittal.ResponseDueDate.NumDays;
             }
             else

@@ -131,7 +131,7 @@ namespace TransmittalLib.Helpers
           }
 
           attachment.ItemId = FileUploader.UploadAttachment(WsgClient, repositoryId, datasource, attachment.PWAttachmentGuid, ref datasourcePath);
-          WsgClient.FileBindings.Create(repositoryId, attachment.ItemId, attachment.PWAttachmentGuid.ToString(), FileSourceType.ProjectWise, true, attachment.PwSequenceNo);
+          WsgClient.FileBindings.Create(repositoryId, attachment.ItemId, attachment.PWAttachmentGuid.ToString(), FileSourceType.ProjectWiseExternal, true, attachment.PwSequenceNo);
         }
 
         DraftAttachmentToAdd att = new DraftAttachmentToAdd

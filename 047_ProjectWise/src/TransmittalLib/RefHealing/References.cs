@@ -75,7 +75,7 @@ namespace TransmittalLib.RefHealing
             {
                 foreach (var item in folder.Items)
                 {
-                    if (item.OriginFile != null && item.OriginFile.SourceType == FileSourceType.ProjectWise)
+                    if (item.OriginFile != null && item.OriginFile.SourceType == FileSourceType.ProjectWiseExternal)
                     {
                         switch (item.Type)
                         {

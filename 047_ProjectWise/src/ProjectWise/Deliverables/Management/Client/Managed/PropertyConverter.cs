@@ -32,7 +32,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                         result = new string[0];
                     }
                     break;
-                case AttributeDataType.STRING:
+                case AttributeDataType.String:
                 case AttributeDataType.HYPERLINK:
                 case AttributeDataType.PROJECTWISE_DOCUMENT_LINK:
                 case AttributeDataType.PROJECTWISE_DOCUMENT_LINK_NONOBJECT:     // removed, returns empty result for now

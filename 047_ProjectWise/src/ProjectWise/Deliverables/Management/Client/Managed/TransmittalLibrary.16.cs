@@ -29,7 +29,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
         public bool PrepareToImportPackage(ILogContext logScope, PackageId transmittalUri, string importFolderPath, Guid targetLocationId, bool isIncoming)
         {
             logScope.Log("Client.Operations.ImportPackageContents ({0})", transmittalUri);
-            var files = m_wsgClient.Operations.ImportPackageContents(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWise, targetLocationId.ToString());
+            var files = m_wsgClient.Operations.ImportPackageContents(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWiseExternal, targetLocationId.ToString());
             return null != files;
         }
 
@@ -47,7 +47,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
         public bool PrepareToImportResponses(ILogContext logScope, PackageId transmittalUri, string importFolderPath, Guid targetLocationId, bool isIncoming)
         {
             logScope.Log("Client.Operations.ImportPackageResponses ({0})", transmittalUri);
-            var files = m_wsgClient.Operations.ImportPackageResponses(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWise, targetLocationId.ToString());
+            var files = m_wsgClient.Operations.ImportPackageResponses(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWiseExternal, targetLocationId.ToString());
             return null != files;
         }
 
@@ -155,7 +155,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                     saveFileBindingsRequest.AddCreateRequest(
                         fileBinding.FileId,
                         fileBinding.ProjectWiseId.ToString(),
-                        FileSourceType.ProjectWise,
+                        FileSourceType.ProjectWiseExternal,
                         false, fileBinding.VersionNo);
                 }
                 else
@@ -269,7 +269,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
             var ct = ts.Token;
 
             ts.CancelAfter(TimeSpan.FromMinutes(2));
-            var operationsTask = Task.Run(() => GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(logScope, documentId.ToString(), FileSourceType.ProjectWise, revision, (altDocId != Guid.Empty) ? altDocId.ToString() : null, ct), ct);
+            var operationsTask = Task.Run(() => GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(logScope, documentId.ToString(), FileSourceType.ProjectWiseExternal, revision, (altDocId != Guid.Empty) ? altDocId.ToString() : null, ct), ct);
             try
             {
                 operationsTask.Wait(ct);

@@ -274,7 +274,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                             attachment.FileInstanceId = fileId;
 
                             createRequests.AddCreateRequest(fileId, attachment.PWAttachmentGuid.ToString(),
-                                BRIRIBEX.Model.Enum.FileSourceType.ProjectWise, true, attachment.PwSequenceNo);
+                                BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, true, attachment.PwSequenceNo);
                         }
 
                         attachmentsToAdd.Add(new TROpModel.AttachmentToAdd()
@@ -368,7 +368,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                                 var fileId = Helpers.FileUploader.UploadAttachment(logScope, m_wsgClient, transmittalUri.BentleyConnectKey, pwDatasource,
                                     attachment.PWAttachmentGuid, 200 * 1024 * 1024, ref uploadDirectory);
                                 attachment.FileInstanceId = fileId;
-                                createFileBindingsRequest.AddCreateRequest(fileId, attachment.PWAttachmentGuid.ToString(), BRIRIBEX.Model.Enum.FileSourceType.ProjectWise, true, attachment.PwSequenceNo);
+                                createFileBindingsRequest.AddCreateRequest(fileId, attachment.PWAttachmentGuid.ToString(), BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, true, attachment.PwSequenceNo);
                             }
                             else if (attachment.FileInstanceId == Guid.Empty)
                                 {

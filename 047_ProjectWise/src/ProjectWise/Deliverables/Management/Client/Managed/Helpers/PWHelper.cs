@@ -16,7 +16,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return null;
             }
 
-            return String.Format("{0:D}_{1}", FileSourceType.PW, docId);
+            return String.Format("{0:D}_{1}", FileSourceType.ProjectWiseExternal, docId);
         }
 
         internal static Guid GetPWBindingId(IEnumerable<FileBinding> bindings)
@@ -26,7 +26,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return Guid.Empty;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 return pwBinding.Id;
@@ -41,7 +41,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return Guid.Empty;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 return pwBinding.Id;
@@ -56,7 +56,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return GetPWDocId(bindings);
             }
 
-            String start = String.Format("{0:D}_", FileSourceType.PW);
+            String start = String.Format("{0:D}_", FileSourceType.ProjectWiseExternal);
             if (externalId.StartsWith(start, StringComparison.OrdinalIgnoreCase))
             {
                 if (Guid.TryParse(externalId.Substring(start.Length), out var id))
@@ -91,7 +91,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return Guid.Empty;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 if (Guid.TryParse(pwBinding.BindingUrl, out var id))
@@ -109,7 +109,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return Guid.Empty;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 if (Guid.TryParse(pwBinding.BindingUrl, out var id))
@@ -128,7 +128,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return -1;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 return GetPWDocSequence(pwBinding.Revision);
@@ -143,7 +143,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return -1;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 return GetPWDocSequence(pwBinding.Revision);
@@ -158,7 +158,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 return -1;
             }
 
-            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.PW);
+            var pwBinding = bindings.FirstOrDefault(x => x.BindingType == FileSourceType.ProjectWiseExternal);
             if (pwBinding != null)
             {
                 return GetPWDocSequence(pwBinding.Revision);

@@ -155,7 +155,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                                                                       attachment.PWAttachmentGuid,
                                                                       209715200, ref tempFolder);
                         saveFileBindingRequest.AddCreateRequest(attachment.Id, attachment.PWAttachmentGuid.ToString(),
-                                                                FileSourceType.ProjectWise,
+                                                                FileSourceType.ProjectWiseExternal,
                                                                 true, attachment.PwSequenceNo);
                     }
                 }
@@ -477,7 +477,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                       };
             if (!pwRFI.AcknowledgementDueDate.Date.HasValue)
             {
-                rfi.AcknowledgeDueActiveType = ActiveDueDateType.DaysAfterIssue;
+                rfi.AcknowledgeDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 rfi.AcknowledgeDueDaysAfterIssue = pwRFI.AcknowledgementDueDate.NumDays;
             }
             else
@@ -487,7 +487,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
             }
             if (!pwRFI.ResponseDueDate.Date.HasValue)
             {
-                rfi.ResponseDueActiveType = ActiveDueDateType.DaysAfterIssue;
+                rfi.ResponseDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 rfi.ResponseDueDaysAfterIssue = pwRFI.ResponseDueDate.NumDays;
             }
             else

@@ -273,7 +273,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
                     foreach (var ignoredItem in ignoredItems)
                     {
                         ignoredItem.Name = ignoredItem.File.Name;
-                        ignoredItem.OriginFile = new File {Url = ignoredItem.File.Url, SourceType = FileSourceType.ProjectWise, Revision = ignoredItem.File.Revision};
+                        ignoredItem.OriginFile = new File {Url = ignoredItem.File.Url, SourceType = FileSourceType.ProjectWiseExternal, Revision = ignoredItem.File.Revision};
                     }
 
                     PWTrDocument[] ignored = convert(ignoredItems).ToArray();
