@@ -54,8 +54,12 @@ namespace PwIntegrationProvider
             string file = Data.DocFile(documentOdmaid);
             if (file == null || !m_provider.IsLoggedIn) return false;
             Props p = DocProps(file);
-            bool wantWrite = (mode & OpenDocumentMode.ReadOnly) != OpenDocumentMode.ReadOnly;
+            const OpenDocumentMode readOnlyModes = OpenDocumentMode.ReadOnly | OpenDocumentMode.CopyReadOnly | OpenDocumentMode.Browse
+                | OpenDocumentMode.ForReference | OpenDocumentMode.Attach | OpenDocumentMode.GET_ATTACH;
+            bool wantWrite = (mode & readOnlyModes) == 0;
             string local = Data.LocalPath(file);
+            if ((mode & OpenDocumentMode.ThrowIfDocumentAlreadyOpen) != 0 && IsOutToMe(p) && File.Exists(local))
+                throw new InvalidOperationException("The document is already open: " + documentOdmaid);
             if (wantWrite && !IsOutToOther(p))
             {
                 if (!IsOutToMe(p) || !File.Exists(local)) Fetch(file);
@@ -77,12 +81,17 @@ namespace PwIntegrationProvider
             if (file == null) return false;
             Props p = DocProps(file);
             string local = Data.LocalPath(file);
+            // Revert and free give the checkout back and leave the server copy as it was; keeping the storage checkout
+            // leaves the document out and its local copy in place.
+            bool revert = (mode & (CloseDocumentMode.CloseWithRevert | CloseDocumentMode.Free | CloseDocumentMode.CloseAndFree)) != 0;
+            if ((mode & CloseDocumentMode.KeepStorageCheckout) != 0) return true;
             if (IsOutToMe(p))
             {
-                if (File.Exists(local)) File.Copy(local, file, true);
+                if (!revert && File.Exists(local)) File.Copy(local, file, true);
                 CheckIn(p);
             }
             if ((mode & CloseDocumentMode.ForceLeaveCopy) != CloseDocumentMode.ForceLeaveCopy && File.Exists(local)) File.Delete(local);
+            else if (revert && File.Exists(local)) Fetch(file);
             return true;
         }
 
