@@ -78,7 +78,7 @@ namespace PwdiProjectPresentation
 
 		public static DmsApi.Folder GetFolder(this ProjectFolder pi)
 		{
-			if (pi.MappedRepositoryFolder == null || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.Dms)
+			if (pi.MappedRepositoryFolder == null || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW)
 			{
 				return null;
 			}
@@ -98,7 +98,7 @@ namespace PwdiProjectPresentation
 
 		public static string GetPwFolderOdmaid(this ProjectFolder pi)
 		{
-			if (pi.MappedRepositoryFolder == null || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.Dms)
+			if (pi.MappedRepositoryFolder == null || pi.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW)
 			{
 				return null;
 			}
@@ -109,7 +109,7 @@ namespace PwdiProjectPresentation
 		public static string GetLocalFolder(this ProjectFolder f)
 		{
 			if (f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.RepositoryId != null &&
-				f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem)
+				f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local)
 			{
 				return f.MappedRepositoryFolder.RepositoryId;
 			}
@@ -142,11 +142,11 @@ namespace PwdiProjectPresentation
 		{
 			if (f.MappedRepositoryFolder == null || f.MappedRepositoryFolder.RepositoryId == null) return null;
 
-			if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem)
+			if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local)
 			{
 				return f.MappedRepositoryFolder.RepositoryId;
 			}
-			else if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Dms)
+			else if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
 			{
 				IConnection conn = PwdiProjectPresentationDms.Dms.Provider.GetConnectionByFolder(f.MappedRepositoryFolder.RepositoryId);
 				if (conn == null)
@@ -202,7 +202,7 @@ namespace PwdiProjectPresentation
 			{
 				return localPath;
 			}
-			if (pi.Document.Repository.RepositoryType == RepositoryType.Dms)
+			if (pi.Document.Repository.RepositoryType == RepositoryType.PW)
 			{
 				IConnection conn = null;
 				try
@@ -250,7 +250,7 @@ namespace PwdiProjectPresentation
 					localPath = PwdiProjectPresentationDms.Dms.Provider.PathFromOdmaId(pi.Document.RepositoryId);
 				}
 			}
-			else if (pi.Document.Repository.RepositoryType == RepositoryType.FileSystem)
+			else if (pi.Document.Repository.RepositoryType == RepositoryType.Local)
 			{
 				localPath = pi.Document.RepositoryPath;
 			}
@@ -474,7 +474,7 @@ namespace PwdiProjectPresentation
 		public static string PublishFile(this ProjectFolder pf, string sourceFileName, out string versionCreated, ref FileOperationDialogParams dialogParams, bool unlock = true, string versionName = null)
 		{
 			versionCreated = null;
-			if (pf.MappedRepositoryFolder == null || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.Dms)
+			if (pf.MappedRepositoryFolder == null || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW)
 			{
 				return null;
 			}
@@ -516,7 +516,7 @@ namespace PwdiProjectPresentation
 
 		public static string PublishFile(this ProjectFolder pf, string sourceFileName, out string versionCreated, bool createVersion, bool unlock = true, string versionName = null)
 		{
-			if (pf.MappedRepositoryFolder == null || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.Dms)
+			if (pf.MappedRepositoryFolder == null || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW)
 			{
 				versionCreated = null;
 				return null;
@@ -567,7 +567,7 @@ namespace PwdiProjectPresentation
 					}
 				}
 			}
-			else if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Dms)
+			else if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
 			{
 				DmsApi.Folder folder = pf.GetFolder();
 				if (folder == null)

@@ -85,7 +85,7 @@ namespace PwdiProjectPresentation
         {
             if (f.MappedRepositoryFolder != null
                 && f.MappedRepositoryFolder.RepositoryId != null
-                && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem)
+                && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local)
                 return f.MappedRepositoryFolder.RepositoryId;
             return null;
         }
@@ -120,7 +120,7 @@ namespace PwdiProjectPresentation
             if (f.MappedRepositoryFolder == null ||
                 f.MappedRepositoryFolder.RepositoryId == null) return null;
 
-            if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem) return f.MappedRepositoryFolder.RepositoryId;
+            if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local) return f.MappedRepositoryFolder.RepositoryId;
 
             if (f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
             {
@@ -207,7 +207,7 @@ namespace PwdiProjectPresentation
                     path = Dms.Provider.PathFromOdmaId(pi.Document.RepositoryId);
                 }
             }
-            else if (pi.Document.Repository.RepositoryType == RepositoryType.FileSystem)
+            else if (pi.Document.Repository.RepositoryType == RepositoryType.Local)
             {
                 path = pi.Document.RepositoryPath;
             }
@@ -545,7 +545,7 @@ namespace PwdiProjectPresentation
         public static string PublishFileToLocal(this ProjectFolder pf, string sourceFileName, ref FileOperationDialogParams dialogParams)
         {
             if (pf.MappedRepositoryFolder == null
-                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.FileSystem) return null;
+                || pf.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.Local) return null;
 
             Dms.Provider.WriteInfo(string.Format("#Publishing: {0}", sourceFileName));
 
@@ -617,7 +617,7 @@ namespace PwdiProjectPresentation
             }
             else
             {
-                if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.FileSystem)
+                if (pf.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local)
                 {
                     if (string.IsNullOrEmpty(fileName)) return false;
                     var path = pf.GetLocalPath();

@@ -237,7 +237,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                             if (!fvm.IsProjectShareMapped)
                                 return;
                         }
-                        else if (rep == RepositoryType.FileSystem)
+                        else if (rep == RepositoryType.Local)
                         {
                             fvm.BrowseLocalCmdExecute(null);
                             if (!fvm.IsMapped)
@@ -322,7 +322,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalContentFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.Content, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.Content, RepositoryType.Local);
         }
 
         public bool CreateLocalContentFolderCmdCanExecute(object parameter)
@@ -364,7 +364,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalPublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.PublishFolder, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.Local);
         }
 
         public bool CreateLocalPublishFolderCmdCanExecute(object parameter)
@@ -405,7 +405,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalFamilyPublishFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.PublishFamilies, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.PublishFamilies, RepositoryType.Local);
         }
 
         public bool CreateLocalFamilyPublishFolderCmdCanExecute(object parameter)
@@ -447,7 +447,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void CreateLocalETransmitFolderCmdExecute(object parameter)
         {
-            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.FileSystem);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.Local);
         }
 
         public bool CreateLocalETransmitFolderCmdCanExecute(object parameter)

@@ -469,7 +469,7 @@ namespace SolriLia
         private string GetItemLocalPath(ProjectItem pi, bool updateDocument, out bool documentUpdated)
         {
             documentUpdated = false;
-            var isDms = pi.Document.Repository.RepositoryType == RepositoryType.DMS;
+            var isDms = pi.Document.Repository.RepositoryType == RepositoryType.PW;
             string itemLocalPath;
             if (isDms)
             {

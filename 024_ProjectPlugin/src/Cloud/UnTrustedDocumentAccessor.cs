@@ -43,7 +43,7 @@ namespace ProjectPlugin.Cloud
 
         public A360DocumentAccessor(PwdiProject.ProjectItem pitem)
         {
-            if (pitem.Document.Repository.RepositoryType != PwdiProject.RepositoryType.Cloud)
+            if (pitem.Document.Repository.RepositoryType != PwdiProject.RepositoryType.A360)
                 return;
             try
             {

@@ -138,10 +138,10 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         var networkPath = RevitUtils.IsA360Path(filePath) ? filePath : DmsExtenstions.GetNetworkPathFromMappedDrivePath(filePath);
                         var id = networkPath;
                         var repositoryPath = networkPath;
-                        var repositoryType = RepositoryType.UserLocal;
+                        var repositoryType = RepositoryType.Local;
                         if (!string.IsNullOrEmpty(odmaId))
                         {
-                            repositoryType = RepositoryType.DMS;
+                            repositoryType = RepositoryType.PW;
                             id = odmaId;
                             repositoryPath = Dms.Provider.DocumentInfo.GetMoniker(odmaId);
                         }
@@ -162,12 +162,12 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             cloudDocId.ModelGuid = modelGuid;
                             cloudDocId.ProjectGuid = projectGuid;
                             id = cloudDocId.ToString();
-                            repositoryType = RepositoryType.Cloud;
+                            repositoryType = RepositoryType.A360;
                         }
 
                         var docName = System.IO.Path.GetFileName(filePath);
                         var name = docName;
-                        if (RepositoryType.DMS == repositoryType)
+                        if (RepositoryType.PW == repositoryType)
                             name = Dms.Provider.DocumentInfo.GetName(odmaId);
 
                         var pi = new ProjectItem()
@@ -181,7 +181,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 OriginalName = docName,
                             }
                         };
-                        if (repositoryType == RepositoryType.DMS)
+                        if (repositoryType == RepositoryType.PW)
                         {
                             pi.DmsVersion = Dms.Provider.DocumentInfo.GetVersion(id);
                             pi.Document.ActualVersionRepositoryId = Dms.Provider.DocumentInfo.GetOriginalDocument(id);

@@ -49,7 +49,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
         {
           filePath = ProjectItem.Document.RepositoryId;
         }
-        else if (ProjectItem.Document.Repository.RepositoryType == RepositoryType.Cloud)
+        else if (ProjectItem.Document.Repository.RepositoryType == RepositoryType.A360)
         {
           filePath = ProjectItem.Document.RepositoryId;
           if (string.IsNullOrEmpty(Application.Instance.UIApp.Application.LoginUserId))
@@ -83,7 +83,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             }
           }
         }
-        if (ProjectItem.Document.Repository.RepositoryType != RepositoryType.Cloud && string.IsNullOrEmpty(filePath))
+        if (ProjectItem.Document.Repository.RepositoryType != RepositoryType.A360 && string.IsNullOrEmpty(filePath))
         {
             Ump.Provider.MsgBox(string.Format(LocalizedStrings.DetachFromCentralCommand_Execute_No_FilePath, ProjectItem.Name),
             LocalizedStrings.DetachFromCentralCommand_Execute_Detach_from_central, MessageBoxButton.OK, MessageBoxImage.Hand);
@@ -124,7 +124,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             using (new InCommandState(Application.Instance.ProjectViewModel))
             {
               var accessor = (IDocumentAccessor) new GenericDocumentAccessor(filePath, "");
-              if (ProjectItem.Document.Repository.RepositoryType == RepositoryType.Cloud)
+              if (ProjectItem.Document.Repository.RepositoryType == RepositoryType.A360)
               {
                 accessor = new A360DocumentAccessor(ProjectItem);
                 if (!accessor.IsValid)

@@ -65,9 +65,9 @@ namespace PwdiProjectPresentation.Browsers
             {
                 if (Pitem.Document.Repository.RepositoryType == RepositoryType.PW)
                     IsPwMapped = true;
-                if (Pitem.Document.Repository.RepositoryType == RepositoryType.LOCALDISK)
+                if (Pitem.Document.Repository.RepositoryType == RepositoryType.Local)
                     IsLocalMapped = true;
-                if (Pitem.Document.Repository.RepositoryType == RepositoryType.CW)
+                if (Pitem.Document.Repository.RepositoryType == RepositoryType.ProjectShare)
                     IsProjectShareMapped = true;
                 if (model.OnlyMappedAllowed && !IsPwMapped && !IsLocalMapped && !IsProjectShareMapped)
                 {
@@ -118,9 +118,9 @@ namespace PwdiProjectPresentation.Browsers
             {
                 if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
                     IsPwMapped = true;
-                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.LOCALDISK)
+                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Local)
                     IsLocalMapped = true;
-                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.CW)
+                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare)
                     IsProjectShareMapped = true;
 
                 if (model.OnlyMappedAllowed && !IsPwMapped && !IsLocalMapped && !IsProjectShareMapped)

@@ -50,7 +50,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             try
             {
-                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.Dms)
+                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.PW)
                 {
                     var url = PwdiProjectPresentationDms.Dms.Provider.DocumentInfo.GetMoniker(Attachment.ProjectItem.Document.RepositoryId);
                     if (url != null)
@@ -61,7 +61,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                     return;
                 }
                 else if (Attachment.ProjectItem.Document.Repository.RepositoryType ==
-                         RepositoryType.ProjectShareCloud)
+                         RepositoryType.ProjectShare)
                 {
                     Process.Start(ProjectShareAPI.GetPortalFileUrl(Attachment.ProjectItem.ParentFolder.Project.ConnectProjectId, 
                         Attachment.ProjectItem.ParentFolder.MappedRepositoryFolder != null 
@@ -70,7 +70,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                         Attachment.ProjectItem.Document.RepositoryId));
                     return;
                 }
-                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.WindowsFileSystem)
+                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.Local)
                 {
                     var explorerArg = "/select, \"" + Attachment.ProjectItem.Document.RepositoryPath + "\"";
                     Process.Start("explorer.exe", explorerArg);
@@ -93,15 +93,15 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             if (Attachment.ProjectItem != null && Attachment.ProjectItem.Document != null)
             {
-                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.Dms)
+                if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.PW)
                 {
                     IsPwMapped = true;
                 }
-                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.WindowsFileSystem)
+                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.Local)
                 {
                     IsLocalMapped = true;
                 }
-                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.RsDms)
+                else if (Attachment.ProjectItem.Document.Repository.RepositoryType == RepositoryType.RevitServer)
                 {
                     IsRsMapped = true;
                 }
@@ -110,7 +110,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                     IsA360Mapped = true;
                 }
                 else if (Attachment.ProjectItem.Document.Repository.RepositoryType ==
-                         RepositoryType.ProjectShareCloud)
+                         RepositoryType.ProjectShare)
                 {
                     IsProjectShareMapped = true;
                 }

@@ -48,7 +48,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                 this.IsPwMapped = false;
                 this.IsLocalMapped = false;
                 this.IsProjectShareMapped = false;
-                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.SS4)
+                if (Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
                 {
                     this.IsPwMapped = true;
                 }
@@ -548,7 +548,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             get
             {
-                return Pfolder.MappedRepositoryFolder != null && Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.SS4;
+                return Pfolder.MappedRepositoryFolder != null && Pfolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW;
             }
         }
 

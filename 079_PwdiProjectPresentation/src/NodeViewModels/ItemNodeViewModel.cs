@@ -97,7 +97,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
           IsLocalMapped = true;
         }
-        else if (Pitem.Document.Repository.RepositoryType == RepositoryType.RealSite)
+        else if (Pitem.Document.Repository.RepositoryType == RepositoryType.RevitServer)
         {
           IsRsMapped = true;
         }

@@ -237,13 +237,13 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
             IEnumerable<BaseTreeNodeVm> toRet = new List<BaseTreeNodeVm>();
             if (repositoryWhere != null) {
-                if (repositoryWhere == RepositoryType.PwWsg)
+                if (repositoryWhere == RepositoryType.PW)
                     toRet = _root.Where(c => c.IsPwMapped && c is FolderNodeViewModel);
 
-                if (repositoryWhere == RepositoryType.ProjectShareWsg)
+                if (repositoryWhere == RepositoryType.ProjectShare)
                     toRet = _root.Where(c => c.IsProjectShareMapped && c is FolderNodeViewModel);
 
-                if (repositoryWhere == RepositoryType.LocalDrive)
+                if (repositoryWhere == RepositoryType.Local)
                     toRet = _root.Where(c => c.IsLocalMapped && c is FolderNodeViewModel);
             }
             else
@@ -253,7 +253,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void SynchonisePWFoldersCmdExecute(object parameter) {
-            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.PwWsg).Where(c => c.IsPwMapped);
+            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.PW).Where(c => c.IsPwMapped);
             if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
@@ -281,7 +281,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void SynchoniseShareFoldersCmdExecute(object parameter) {
-            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.ProjectShareWsg).Where(c => c.IsProjectShareMapped);
+            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.ProjectShare).Where(c => c.IsProjectShareMapped);
             if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
@@ -309,7 +309,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void SynchoniseFileSystemFoldersCmdExecute(object parameter) {
-            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.LocalDrive).Where(c => c.IsLocalMapped);
+            IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.Local).Where(c => c.IsLocalMapped);
             if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
@@ -381,23 +381,23 @@ namespace PwdiProjectPresentation.NodeViewModels {
                     };
 
                     if (role != FolderRole.Undefined && role != FolderRole.WorkInProgress) {
-                        RepositoryType repositoryType = repositoryWhere != null ? (RepositoryType)repositoryWhere : (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PwWsg : RepositoryType.ProjectShareWsg);
+                        RepositoryType repositoryType = repositoryWhere != null ? (RepositoryType)repositoryWhere : (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PW : RepositoryType.ProjectShare);
 
                         vm.Location = repositoryType;
 
-                        if (repositoryType == RepositoryType.PwWsg) {
+                        if (repositoryType == RepositoryType.PW) {
                             vm.BrowsePwCmdExecute(null);
 
                             if (!vm.IsPWMapped)
                                 return;
                         }
-                        else if (repositoryType == RepositoryType.ProjectShareWsg) {
+                        else if (repositoryType == RepositoryType.ProjectShare) {
                             vm.BrowseConnectCmdExecute(null);
 
                             if (!vm.IsProjectShareMapped)
                                 return;
                         }
-                        else if (repositoryType == RepositoryType.LocalDrive) {
+                        else if (repositoryType == RepositoryType.Local) {
                             vm.BrowseLocalCmdExecute(null);
 
                             if (!vm.IsMapped)
@@ -450,7 +450,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.PwWsg);
+            CreateFolder(FolderRole._Content, RepositoryType.PW);
         }
 
         public bool CreatePwContentFolderCmdCanExecute(object parameter) {
@@ -458,7 +458,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole._Content, RepositoryType.ProjectShare);
         }
 
         public bool CreateShareContentFolderCmdCanExecute(object parameter) {
@@ -466,7 +466,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole._Content, RepositoryType.Local);
         }
 
         public bool CreateLocalContentFolderCmdCanExecute(object parameter) {
@@ -482,7 +482,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.PublishFolder, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.PW);
         }
 
         public bool CreatePwPublishFolderCmdCanExecute(object parameter) {
@@ -490,7 +490,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateSharePublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.PublishFolder, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.ProjectShare);
         }
 
         public bool CreateSharePublishFolderCmdCanExecute(object parameter) {
@@ -498,7 +498,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.PublishFolder, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.PublishFolder, RepositoryType.Local);
         }
 
         public bool CreateLocalPublishFolderCmdCanExecute(object parameter) {
@@ -514,7 +514,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.PW);
         }
 
         public bool CreatePwFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -522,7 +522,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.ProjectShare);
         }
 
         public bool CreateShareFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -530,7 +530,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalFamilyPublishFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.FamilyPublishFolder, RepositoryType.Local);
         }
 
         public bool CreateLocalFamilyPublishFolderCmdCanExecute(object parameter) {
@@ -546,7 +546,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.PwWsg);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.PW);
         }
 
         public bool CreatePwETransmitFolderCmdCanExecute(object parameter) {
@@ -554,7 +554,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.ProjectShareWsg);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.ProjectShare);
         }
 
         public bool CreateShareETransmitFolderCmdCanExecute(object parameter) {
@@ -562,7 +562,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalETransmitFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.LocalDrive);
+            CreateFolder(FolderRole.ETransmitFolder, RepositoryType.Local);
         }
 
         public bool CreateLocalETransmitFolderCmdCanExecute(object parameter) {
@@ -590,8 +590,8 @@ namespace PwdiProjectPresentation.NodeViewModels {
             using (new ScopesLogger()) {
                 string id = Project.ConnectProjectId, name = Project.ConnectProjectName;
 
-                if (Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShareWsg) ||
-                    Project.ItemsFlat.Any(i => i.Document != null && i.Document.Repository.RepositoryType == RepositoryType.ProjectShareWsg)) {
+                if (Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare) ||
+                    Project.ItemsFlat.Any(i => i.Document != null && i.Document.Repository.RepositoryType == RepositoryType.ProjectShare)) {
                     Ump.Provider.MsgBox(LocalizedStrings.AssociationCannotBeChangedBecauseofPsBinding, LocalizedStrings.AssociateProject, MessageBoxButton.OK, MessageBoxImage.Hand);
                     return;
                 }
@@ -603,8 +603,8 @@ namespace PwdiProjectPresentation.NodeViewModels {
                     }
 
                     if (ConnectClient.Instance.ChooseProject(LocalizedStrings.SelectProjectToAssociate, 0, ref id, ref name)) {
-                        if (Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShareWsg) ||
-                      Project.ItemsFlat.Any(i => i.Document != null && i.Document.Repository.RepositoryType == RepositoryType.ProjectShareWsg)) {
+                        if (Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare) ||
+                      Project.ItemsFlat.Any(i => i.Document != null && i.Document.Repository.RepositoryType == RepositoryType.ProjectShare)) {
                             Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_CreateFolderCmdExecute_Cannot_lock_project, LocalizedStrings.AssociateProject, MessageBoxButton.OK, MessageBoxImage.Hand);
                             return;
                         }
@@ -627,7 +627,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
         public bool AssignConnectedProjectCmdCanExecute(object parameter) {
             if (_ph.ProjectDocument.IsProjectWiseHosted)
-                return !Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShareWsg);
+                return !Project.Folders.Any(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectShare);
 
             return false;
         }

@@ -593,7 +593,7 @@ namespace PwdiProjectPresentation.ProjectEditors
                 Type = InformationType.Document,
                 Document = new RepositoryObjectRef
                 {
-                    Repository = new Repository { RepositoryType = RepositoryType.LocalFileSystem },
+                    Repository = new Repository { RepositoryType = RepositoryType.Local },
                     RepositoryId = wipPath,
                     RepositoryPath = wipPath,
                     OriginalName = wipFile

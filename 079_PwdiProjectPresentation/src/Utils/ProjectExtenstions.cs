@@ -79,7 +79,7 @@ namespace PwdiProjectPresentation.Utils
                         MappedRepositoryFolder = new RepositoryObjectRef
                         {
                             RepositoryId = subfolder.OdmaId,
-                            Repository = new Repository { RepositoryType = RepositoryType.Dms },
+                            Repository = new Repository { RepositoryType = RepositoryType.PW },
                             RepositoryPath = subfolder.Moniker,
                             OriginalName = folderName
                         }
@@ -125,7 +125,7 @@ namespace PwdiProjectPresentation.Utils
                         Document = new RepositoryObjectRef
                         {
                             RepositoryId = doc.OdmaId,
-                            Repository = new Repository { RepositoryType = RepositoryType.Dms },
+                            Repository = new Repository { RepositoryType = RepositoryType.PW },
                             RepositoryPath = doc.Moniker,
                             OriginalName = doc.FileName,
                             ActualVersionRepositoryId = doc.OriginalDocOdmaid
@@ -635,7 +635,7 @@ namespace PwdiProjectPresentation.Utils
                     return BoundLocationState.NotAvailable;
                 return BoundLocationState.Available;
             }
-            if (projectFolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.Dms)
+            if (projectFolder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW)
             {
                 if (String.IsNullOrEmpty(PwdiProjectPresentationDms.Dms.Provider.Folder.GetMoniker(projectFolder.MappedRepositoryFolder.RepositoryId)))
                     return BoundLocationState.NotAvailable;
@@ -671,7 +671,7 @@ namespace PwdiProjectPresentation.Utils
 
                 return BoundLocationState.Available;
             }
-            if (projectItem.Document.Repository.RepositoryType == RepositoryType.Dms)
+            if (projectItem.Document.Repository.RepositoryType == RepositoryType.PW)
             {
                 if (String.IsNullOrEmpty(PwdiProjectPresentationDms.Dms.Provider.DocumentInfo.GetMoniker(projectItem.Document.RepositoryId)))
                     return BoundLocationState.NotAvailable;

@@ -156,7 +156,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     var type = RepositoryType.LocalOrNetwork;
                     if (!string.IsNullOrEmpty(odmaid))
                     {
-                        type = RepositoryType.Dms;
+                        type = RepositoryType.PW;
                         id = odmaid;
                         moniker = DocumentInfo.GetMoniker(odmaid);
                     }
@@ -187,7 +187,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             OriginalName = name
                        },
                     };
-                    if (type == RepositoryType.Dms)
+                    if (type == RepositoryType.PW)
                     {
                         item.DmsVersion = DocumentInfo.GetVersion(id);
                         item.Document.ActualVersionRepositoryId = DocumentInfo.GetOriginalDocument(id);

@@ -136,7 +136,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                 if (string.IsNullOrEmpty(localPath))
                     if (itm.Document is null ||
                         (itm.Document.Repository.RepositoryType != RepositoryType.Document &&
-                        itm.Document.Repository.RepositoryType != RepositoryType.Cloud))
+                        itm.Document.Repository.RepositoryType != RepositoryType.A360))
                     {
                         Message.Provider.MsgBox(string.Format(LocalizedStrings.OpenCommandPwdiHandler_WillStart_Cannot_resolve_path_for_selected_item, itm.Name), LocalizedStrings.OpenCommandPwdiHandler_WillStart_Open, MessageBoxButton.OK, MessageBoxImage.Error);
                         return false;
@@ -310,7 +310,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                             Message.Provider.MsgBox(LocalizedStrings.OpenCommandPwdiHandler_WillStart_Cannot_open_the_document_from_Revit_Server, LocalizedStrings.OpenCommandPwdiHandler_WillStart_Open, MessageBoxButton.OK, MessageBoxImage.Error);
                         }
                     }
-                    else if (itm.Document.Repository.RepositoryType == RepositoryType.Cloud)
+                    else if (itm.Document.Repository.RepositoryType == RepositoryType.A360)
                     {
                         try
                         {

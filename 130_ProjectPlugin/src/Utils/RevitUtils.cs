@@ -351,7 +351,7 @@ namespace ProjectPlugin.Utils
 
                     if (!String.IsNullOrEmpty(odmaid))
                         projectItem = projectDoc.Project.ItemsFlat.FirstOrDefault(
-                            itm => null != itm.Document && null != itm.ParentFolder && itm.ParentFolder.FolderRole == FolderRole.Main && itm.Document.Repository.RepositoryType == RepositoryType.Dms && itm.Document.RepositoryId == odmaid);
+                            itm => null != itm.Document && null != itm.ParentFolder && itm.ParentFolder.FolderRole == FolderRole.Main && itm.Document.Repository.RepositoryType == RepositoryType.PW && itm.Document.RepositoryId == odmaid);
                 }
             }
             
