@@ -44,5 +44,20 @@ namespace Bentley.Deliverables.Gateway.Tests
             Assert.Equal("Operation issue", records[1].Action);
             Assert.Contains("Ann", records[1].UserName);
         }
+
+        [Fact]
+        public void AnIssuedPackagesStatusIsWrittenByItsFirstCommitName()
+        {
+            var rows = new[]
+            {
+                Row(1, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":""IssuedAndReacted""}"),
+                Row(2, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":2}"),
+            };
+
+            DeliverablesServices.Start();
+            var records = AuditTrailCollector.CreateModel(new LogScope("tests").Start("audit"), rows, false, null).OrderBy(r => r.TimeStamp).ToList();
+
+            Assert.Equal(new[] { "IssuedAndReacted", "BeingIssued" }, records.Select(r => r.Details));
+        }
     }
 }
