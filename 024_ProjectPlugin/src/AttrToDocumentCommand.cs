@@ -20,7 +20,7 @@ namespace ProjectPlugin
 				var projectItem = RevitUtils.GetProjectItem(Application.Instance.UIApp.ActiveUIDocument.Document, false, false, false);
 				var prDoc = Application.Instance.ProjectDocument;
 
-				if (projectItem == null || projectItem.ParentFolder.FolderRole != FolderRole.Default)
+				if (projectItem == null || projectItem.ParentFolder.FolderRole != FolderRole.WorkingFolder)
 				{
 					PwdiProjectPresentation.Messages.Ump.Provider.WriteError(LocalizedStrings.AttrToDocumentCommand_Execute_Cannot_update_this_document, true);
 					return Result.Succeeded;

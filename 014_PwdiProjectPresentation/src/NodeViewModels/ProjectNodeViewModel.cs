@@ -200,7 +200,7 @@ namespace PwdiProjectPresentation.NodeViewModels
             base.UpdateContextMenu();
         }
 
-        public void CreateFolder(FolderRole role = FolderRole.Design, RepositoryType? repositoryWhere = null)
+        public void CreateFolder(FolderRole role = FolderRole.WorkingFolder, RepositoryType? repositoryWhere = null)
         {
             using (new ScopesLogger())
             {
@@ -221,7 +221,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                     };
 
                     // Set the default repository depending on the presentation settings.
-                    if (role != FolderRole.Design && role != FolderRole.Working)
+                    if (role != FolderRole.WorkingFolder && role != FolderRole.Working)
                     {
                         RepositoryType rep = repositoryWhere ?? (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PW : RepositoryType.CONNECT);
                         fvm.Location = rep;

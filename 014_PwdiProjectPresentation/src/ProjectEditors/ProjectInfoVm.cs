@@ -680,7 +680,7 @@ namespace PwdiProjectPresentation.ProjectEditors
 
         private void InitialiseWorkInProgress(Project project, string documentPath)
         {
-            var wipFolder = CreateIfNotExist(project, FolderRole.WorkInProgress, "Work in progress");
+            var wipFolder = CreateIfNotExist(project, FolderRole.WorkingFolder, "Work in progress");
             if (string.IsNullOrEmpty(documentPath))
                 return;
             var fileName = Path.GetFileName(documentPath);

@@ -470,7 +470,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
 
         private void InitialiseWorkInProgress(PwdiProject.Project project, string documentPath)
         {
-            ProjectFolder wip = CreateIfNotExist(project, FolderRole.Design, "Work in progress");
+            ProjectFolder wip = CreateIfNotExist(project, FolderRole.WorkingFolder, "Work in progress");
 
             if (string.IsNullOrEmpty(documentPath))
                 return;

@@ -23,7 +23,7 @@ namespace PwdiProjectPresentation.Converters
                 case FolderRole.PublishFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Publish_Folder; }
                 case FolderRole.StandardsFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Standards_Folder; }
                 case FolderRole.BackupFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Backup_Folder; }
-                case FolderRole.eXrefExternal: { return LocalizedStrings.FolderRoleToStringConverter_Convert_External_Content_Folder; }
+                case FolderRole.ExternalContent: { return LocalizedStrings.FolderRoleToStringConverter_Convert_External_Content_Folder; }
                 case FolderRole.ETransmitFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_eTransmit_Folder; }
                 case FolderRole.FamilyPublishFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Publish_Folder; }
                 case FolderRole.FamilySourceFolder: { return LocalizedStrings.FolderRoleToStringConverter_Convert_Family_Source_Folder; }
@@ -58,7 +58,7 @@ namespace PwdiProjectPresentation.Converters
                 case FolderRole.PublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Publish16.png"; }
                 case FolderRole.StandardsFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Standards16.png"; }
                 case FolderRole.BackupFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Backup16.png"; }
-                case FolderRole.eXrefExternal: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent16.png"; }
+                case FolderRole.ExternalContent: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent16.png"; }
                 case FolderRole.ETransmitFolder: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit16.png"; }
                 case FolderRole.FamilyPublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish16.png"; }
                 case FolderRole.FamilySourceFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource16.png"; }
@@ -95,7 +95,7 @@ namespace PwdiProjectPresentation.Converters
                 case FolderRole.PublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Publish32.png"; }
                 case FolderRole.StandardsFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Standards32.png"; }
                 case FolderRole.BackupFolder: { return "/PwdiProjectPresentation;component/Images/Locations/Backup32.png"; }
-                case FolderRole.eXrefExternal: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent32.png"; }
+                case FolderRole.ExternalContent: { return "/PwdiProjectPresentation;component/Images/Locations/XrefContent32.png"; }
                 case FolderRole.ETransmitFolder: { return "/PwdiProjectPresentation;component/Images/Locations/eTransmit32.png"; }
                 case FolderRole.FamilyPublishFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamPublish32.png"; }
                 case FolderRole.FamilySourceFolder: { return "/PwdiProjectPresentation;component/Images/Locations/FamSource32.png"; }

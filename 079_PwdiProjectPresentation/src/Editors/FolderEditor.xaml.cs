@@ -94,7 +94,7 @@ namespace PwdiProjectPresentation.Editors
         {
             get
             {
-                return (Folder.FolderRole != FolderRole.Design) && 
+                return (Folder.FolderRole != FolderRole.WorkingFolder) && 
                     ((Folder.ParentFolder == null) || (! Folder.ParentFolder.PopulateWithBoundContent)) &&
                     (CanChangeLocalCacheFolder) &&
                     ( ! Folder.Items.Any()) &&
@@ -401,7 +401,7 @@ namespace PwdiProjectPresentation.Editors
                 return Role == FolderRole.BIM360_Publish ||
                        Role == FolderRole.BIM360_Sheets ||
                        Role == FolderRole.PublishFolder ||
-                       Role == FolderRole.Design;
+                       Role == FolderRole.WorkingFolder;
             }
         }   
               
@@ -409,7 +409,7 @@ namespace PwdiProjectPresentation.Editors
         {
             get
             {
-                return (IsPWMapped && CanHaveMappingByRole) || Role == FolderRole.Design;
+                return (IsPWMapped && CanHaveMappingByRole) || Role == FolderRole.WorkingFolder;
             }
         }
 
@@ -427,7 +427,7 @@ namespace PwdiProjectPresentation.Editors
 
         public bool CanHaveLocalBinding => Folder.FolderRole == FolderRole.LocalCache;
 
-        public bool CanHaveBinding => Folder.FolderRole != FolderRole.Design && Folder.FolderRole != FolderRole.Undefined;
+        public bool CanHaveBinding => Folder.FolderRole != FolderRole.WorkingFolder && Folder.FolderRole != FolderRole.Undefined;
 
         public string MappedLocation
         {
@@ -459,7 +459,7 @@ namespace PwdiProjectPresentation.Editors
 
                 _requiredMappingEnv = LocalizedStrings.FolderEditorViewModel_Folder__none_;
                 if (!IsMapped) return _requiredMappingEnv;
-                if (Folder.FolderRole == FolderRole.Design) return _requiredMappingEnv;
+                if (Folder.FolderRole == FolderRole.WorkingFolder) return _requiredMappingEnv;
                 if (Folder.MappedRepositoryFolder != null && Folder.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return _requiredMappingEnv;
 
                 var conn = PwdiProjectPresentationDms.Dms.Provider.GetConnectionByFolder(Folder.GetFolder().OdmaId);
@@ -491,7 +491,7 @@ namespace PwdiProjectPresentation.Editors
             {
                 var mappings = new List<Mapping>();
                 mappings.Add(_noMappingSelected);
-                if (Folder.FolderRole == FolderRole.Design)
+                if (Folder.FolderRole == FolderRole.WorkingFolder)
                     mappings.AddRange(Project.Mappings.Where(m => m.Type == MappingType.RevitFile));
                 else
                     mappings.AddRange(Project.Mappings.Where(m => m.Type == MappingType.PW));
@@ -522,7 +522,7 @@ namespace PwdiProjectPresentation.Editors
                 if (IsPWPublishFolder)
                     return LocalizedStrings.Mapping_to_be_used_for_mata_data_initialisation_in_documents_published_to_this_folder;
 
-                return Role == FolderRole.Design ? LocalizedStrings.WorkingFolderMappingTooltip : LocalizedStrings.LocationMappingTooltip;
+                return Role == FolderRole.WorkingFolder ? LocalizedStrings.WorkingFolderMappingTooltip : LocalizedStrings.LocationMappingTooltip;
             }
         }
 

@@ -45,7 +45,7 @@ namespace PwdiProjectPresentation.Links
 
         public ManageLinksVm(ProjectItem wipItem)
         {
-            if (wipItem.ParentFolder == null || wipItem.ParentFolder.FolderRole != FolderRole.WorkInProgress)
+            if (wipItem.ParentFolder == null || wipItem.ParentFolder.FolderRole != FolderRole.WorkingFolder)
                 return;
 
             InitCommands();

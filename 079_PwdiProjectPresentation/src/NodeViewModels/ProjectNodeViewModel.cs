@@ -254,7 +254,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
         public void SynchonisePWFoldersCmdExecute(object parameter) {
             IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.PW).Where(c => c.IsPwMapped);
-            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
+            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkingFolder).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
             }
@@ -282,7 +282,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
         public void SynchoniseShareFoldersCmdExecute(object parameter) {
             IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.ProjectShare).Where(c => c.IsProjectShareMapped);
-            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
+            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkingFolder).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
             }
@@ -310,7 +310,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
         public void SynchoniseFileSystemFoldersCmdExecute(object parameter) {
             IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children, RepositoryType.Local).Where(c => c.IsLocalMapped);
-            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
+            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkingFolder).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
             }
@@ -336,12 +336,12 @@ namespace PwdiProjectPresentation.NodeViewModels {
 
         public void SynchoniseAllFoldersCmdExecute(object parameter) {
             IEnumerable<BaseTreeNodeVm> folders = CollectTopLevelFoldersIn(Children).Where(c => c.IsProjectShareMapped || c.IsPwMapped || c.IsLocalMapped);
-            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress).Count() == 0) {
+            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkingFolder).Count() == 0) {
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseNoFolders, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Hand);
                 return;
             }
 
-            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkInProgress && ((c as FolderNodeViewModel).IsPwMapped||(c as FolderNodeViewModel).IsProjectShareMapped)).Count() == 0 || 
+            if (folders.Where(c => c is FolderNodeViewModel && (c as FolderNodeViewModel).FolderRole != FolderRole.WorkingFolder && ((c as FolderNodeViewModel).IsPwMapped||(c as FolderNodeViewModel).IsProjectShareMapped)).Count() == 0 || 
                 Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SynchoniseFoldersQuestion, CmdSessionIds.ProjSyncMsgSessionId, LocalizedStrings.Synchronize_folders_session_ChkText, LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes) {
                 using (new InCommandState(_ph.ProjectBrowserViewModel)) {
                     using (var locker = new ProjectLocker(_ph.ProjectDocument)) {
@@ -380,7 +380,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                         ParameterProvider = _ph.ParameterProvider,
                     };
 
-                    if (role != FolderRole.Undefined && role != FolderRole.WorkInProgress) {
+                    if (role != FolderRole.Undefined && role != FolderRole.WorkingFolder) {
                         RepositoryType repositoryType = repositoryWhere != null ? (RepositoryType)repositoryWhere : (_ph.ProjectDocument.IsProjectWiseHosted ? RepositoryType.PW : RepositoryType.ProjectShare);
 
                         vm.Location = repositoryType;
@@ -405,7 +405,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                         }
                     }
 
-                    if (role == FolderRole.WorkInProgress)
+                    if (role == FolderRole.WorkingFolder)
                         projFolder.Name = "Work in progress";
 
                     FolderEditorWindow dlg = new FolderEditorWindow() {
@@ -434,7 +434,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateWorkingFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole.WorkInProgress);
+            CreateFolder(FolderRole.WorkingFolder);
         }
 
         public bool CreateWorkingFolderCmdCanExecute(object parameter) {
@@ -442,7 +442,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content);
+            CreateFolder(FolderRole.ExternalContent);
         }
 
         public bool CreateContentFolderCmdCanExecute(object parameter) {
@@ -450,7 +450,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreatePwContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.PW);
+            CreateFolder(FolderRole.ExternalContent, RepositoryType.PW);
         }
 
         public bool CreatePwContentFolderCmdCanExecute(object parameter) {
@@ -458,7 +458,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateShareContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.ProjectShare);
+            CreateFolder(FolderRole.ExternalContent, RepositoryType.ProjectShare);
         }
 
         public bool CreateShareContentFolderCmdCanExecute(object parameter) {
@@ -466,7 +466,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
         }
 
         public void CreateLocalContentFolderCmdExecute(object parameter) {
-            CreateFolder(FolderRole._Content, RepositoryType.Local);
+            CreateFolder(FolderRole.ExternalContent, RepositoryType.Local);
         }
 
         public bool CreateLocalContentFolderCmdCanExecute(object parameter) {

@@ -523,7 +523,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
 
         private void InitialiseWorkInProgress(Project project, String documentPath)
         {
-            var wip = CreateIfNotExist(project, FolderRole.WorkInProgress, "Work in progress");
+            var wip = CreateIfNotExist(project, FolderRole.WorkingFolder, "Work in progress");
             if (String.IsNullOrEmpty(documentPath)) return;
             var fileName = Path.GetFileName(documentPath);
             var linkedPath = documentPath.GetNetworkPathFromMappedDrivePath();
