@@ -4,12 +4,13 @@ namespace PwdiProject
     {
         DocumentToEnvironment = 1,
         ProjectToDocument = 2,
-        DocumentToEnvironmentMapping = DocumentToEnvironment,
-        PW = DocumentToEnvironment,
-        ProjectToDocumentMapping = ProjectToDocument,
-        RevitFile = ProjectToDocument,
-        Submittal = ProjectToDocument,
-        DocToEnv = DocumentToEnvironment, Environment = DocumentToEnvironment, EnvToProject = ProjectToDocument, Project = ProjectToDocument
+        // Members callers name that no first-commit member is, each with a value of its own
+        PW = 3,
+        RevitFile = 4,
+        Submittal = 5,
+        Environment = 6,
+        EnvToProject = 7,
+        Project = 8
     }
 
     public enum RepositoryType
@@ -19,28 +20,21 @@ namespace PwdiProject
         RevitServer = 3,
         A360 = 4,
         ProjectShare = 5,
-        LocalDrive = Local,
-        FileSystem = Local,
-        LocalFileSystem = Local,
-        WindowsFileSystem = Local,
-        LOCALDISK = Local,
-        Path = Local,
-        File = Local,
-        Folder = Local,
-        ProjectWise = PW,
-        Projectwise = PW,
-        BentleyProjectWise = PW,
-        Pw = PW,
-        PwWsg = PW,
-        Dms = PW,
-        RsDms = PW,
-        CW = PW,
-        SS4 = PW,
-        RealSite = PW,
-        A360Dms = A360,
-        ProjectShareWsg = ProjectShare,
-        ProjectShareCloud = ProjectShare,
-        FileBased = Local, UserLocal = Local, LocalCache = Local, Standard = Local, DMS = PW, Dgn = PW, Cws = PW, PwUrl = PW, SSCWIP = PW, Cloud = A360, CloudDocument = A360, PROJECTWISE_CLOUD = ProjectShare, ProjectExchange = ProjectShare, SwUrl = ProjectShare
+        // Members callers name that no first-commit member is, each with a value of its own
+        Path = 6,
+        File = 7,
+        Folder = 8,
+        FileBased = 9,
+        LocalCache = 10,
+        Standard = 11,
+        Dgn = 12,
+        Cws = 13,
+        PwUrl = 14,
+        SSCWIP = 15,
+        CloudDocument = 16,
+        PROJECTWISE_CLOUD = 17,
+        ProjectExchange = 18,
+        SwUrl = 19
     }
 
     public enum Suitability
@@ -58,21 +52,7 @@ namespace PwdiProject
         A = 10,
         B = 11,
         C = 12,
-        AB = 13,
-        eUndefined = Undefined,
-        eS0 = SO,
-        eS1 = S1,
-        eS2 = S2,
-        eS3 = S3,
-        eS4 = S4,
-        eD1 = D1,
-        eD2 = D2,
-        eD3 = D3,
-        eD4 = D4,
-        eA = A,
-        eB = B,
-        eC = C,
-        eAB = AB
+        AB = 13
     }
 
     public enum Phase
@@ -82,7 +62,8 @@ namespace PwdiProject
         Shared = 2,
         Published = 3,
         Archive = 4,
-        ConstructionDocumentation = WorkInProgress
+        // Members callers name that no first-commit member is, each with a value of its own
+        ConstructionDocumentation = 5
     }
 
     public enum InformationType
@@ -97,18 +78,9 @@ namespace PwdiProject
         Specification,
         BillOfQuantity,
         StructurelCalculation,
-        eUndefined = Undefined,
-        eDrawing = Drawing,
-        eModel3D = Model3D,
-        eModel2D = Model2D,
-        eModelRender = ModelRender,
-        eVisualisation = Visualisation,
-        eScheduleOrTable = ScheduleOrTable,
-        eSpecification = Specification,
-        eBillOfQuantity = BillOfQuantity,
-        eStructureCalculation = StructurelCalculation,
-        Document = Model3D,
-        NativeContent = Model3D
+        // Members callers name that no first-commit member is, each with a value of its own
+        Document = 10,
+        NativeContent = 11
     }
 
     public enum Role
@@ -132,22 +104,7 @@ namespace PwdiProject
         Contractor = 17,
         Subcontractor = 18,
         Specialist_Designer = 19,
-        General = 20,
-        BuildingSurveyor = Building_Surveyor,
-        CivilEngineer = Civil_Engineer,
-        DrainageHighwaysEngineer = Drainage_Highways_Engineer,
-        ElectricalEngineer = Electrical_Engineer,
-        FacilitiesManager = Facilities_Manager,
-        GeographicalAndLandSurveyor = Geographical_and_Land_Surveyor,
-        HeatingAndVentilationDesigner = Heating_and_Ventilation_Designer,
-        InteriorDesigner = Interior_Designer,
-        LandscapeArchitect = Landscape_Architect,
-        MechanicalEngineer = Mechanical_Engineer,
-        PublicHealthEngineer = Public_Health_Engineer,
-        QuantitySurveyor = Quantity_Surveyor,
-        StructuralEngineer = Structural_Engineer,
-        TownAndCountryPlanner = Town_and_Country_Planner,
-        SpecialistDesigner = Specialist_Designer
+        General = 20
     }
 
     public enum DisciplineType
@@ -157,13 +114,7 @@ namespace PwdiProject
         Structure = 2,
         Mechanical = 3,
         Electrical = 4,
-        Other = 5,
-        eUndefined = Undefined,
-        eARCHITECTURE = Architecture,
-        eSTRUCTURE = Structure,
-        eMECHANICAL = Mechanical,
-        eELECTRICAL = Electrical,
-        eOTHER = Other
+        Other = 5
     }
 
     public enum Presentation
@@ -187,42 +138,41 @@ namespace PwdiProject
         ETransmitFolder = 6,
         FamilyPublishFolder = 7,
         FamilySourceFolder = 8,
-        _Undefined = Undefined,
-        Unspecified = Undefined,
-        Folder = Undefined,
-        VirtualFolders = Undefined,
-        eLocationsSet = Undefined,
-        WorkInProgress = WorkingFolder,
-        eWorking = WorkingFolder,
-        Design = WorkingFolder,
-        DesignSubfolder = WorkingFolder,
-        Main = WorkingFolder,
-        MainFiles = WorkingFolder,
-        LocalCache = WorkingFolder,
-        Linked = WorkingFolder,
-        Mapped = WorkingFolder,
-        DocRoot = WorkingFolder,
-        Root = WorkingFolder,
-        ProjectWiseFolder = WorkingFolder,
-        StorageFolder = WorkingFolder,
-        Publish = PublishFolder,
-        ePublish = PublishFolder,
-        BIM360_Publish = PublishFolder,
-        BIM360_Sheets = PublishFolder,
-        BySheetsFolder = PublishFolder,
-        DmsIncoming = PublishFolder,
-        Standards = StandardsFolder,
-        eStandards = StandardsFolder,
-        eBackup = BackupFolder,
-        _Content = ExternalContent,
-        eXrefExternal = ExternalContent,
-        Exchange = ExternalContent,
-        ETransmit = ETransmitFolder,
-        eETransmit = ETransmitFolder,
-        FamilyPublish = FamilyPublishFolder,
-        eFamilyPublish = FamilyPublishFolder,
-        ByShotGridFolder = FamilyPublishFolder,
-        eFamilySource = FamilySourceFolder,
-        Default = Undefined, DataCardFolder = Undefined, Spatial = Undefined, Cw = WorkingFolder, WORKING = WorkingFolder, Local = WorkingFolder, Document = WorkingFolder, Project = WorkingFolder, Models = WorkingFolder, MasterModels = WorkingFolder, ModelSource = WorkingFolder, Drawings = PublishFolder, Output = PublishFolder, Publications = PublishFolder, Renderings = PublishFolder, STANDARD = StandardsFolder, Attachments = ExternalContent, Families = FamilyPublishFolder
+        // Members callers name that no first-commit member is, each with a value of its own
+        Unspecified = 9,
+        Folder = 10,
+        VirtualFolders = 11,
+        eLocationsSet = 12,
+        DesignSubfolder = 13,
+        Main = 14,
+        MainFiles = 15,
+        LocalCache = 16,
+        Linked = 17,
+        Mapped = 18,
+        DocRoot = 19,
+        Root = 20,
+        ProjectWiseFolder = 21,
+        StorageFolder = 22,
+        BIM360_Publish = 23,
+        BIM360_Sheets = 24,
+        BySheetsFolder = 25,
+        DmsIncoming = 26,
+        Exchange = 27,
+        ByShotGridFolder = 28,
+        DataCardFolder = 29,
+        Spatial = 30,
+        Cw = 31,
+        Local = 32,
+        Document = 33,
+        Project = 34,
+        Models = 35,
+        MasterModels = 36,
+        ModelSource = 37,
+        Drawings = 38,
+        Output = 39,
+        Publications = 40,
+        Renderings = 41,
+        Attachments = 42,
+        Families = 43
     }
 }

@@ -94,7 +94,7 @@ namespace PwdiProjectPresentation.Editors
         {
             get
             {
-                return (Folder.FolderRole != FolderRole.Design) && 
+                return (Folder.FolderRole != FolderRole.WorkingFolder) && 
                     ((Folder.ParentFolder == null) || (! Folder.ParentFolder.PopulateWithBoundContent)) &&
                     (CanChangeLocalCacheFolder) &&
                     ( ! Folder.Items.Any()) &&
@@ -152,7 +152,7 @@ namespace PwdiProjectPresentation.Editors
                     if (BrowseConnectCmdCanExecute(null))
                         BrowseConnectCmdExecute(null); 
                     break;
-                case RepositoryType.ProjectWise:
+                case RepositoryType.PW:
                     if (BrowsePwCmdCanExecute(null))
                         BrowsePwCmdExecute(null);
                     break;
@@ -191,7 +191,7 @@ namespace PwdiProjectPresentation.Editors
 
                         Folder.MappedRepositoryFolder = new RepositoryObjectRef
                         {
-                            Repository = new Repository { RepositoryType = RepositoryType.ProjectWise },
+                            Repository = new Repository { RepositoryType = RepositoryType.PW },
                             RepositoryId = rootId,
                             RepositoryPath =
                                 PwdiProjectPresentationDms.Dms.Provider.Folder.GetMoniker(rootId),
@@ -400,8 +400,8 @@ namespace PwdiProjectPresentation.Editors
             {
                 return Role == FolderRole.BIM360_Publish ||
                        Role == FolderRole.BIM360_Sheets ||
-                       Role == FolderRole.Publish ||
-                       Role == FolderRole.Design;
+                       Role == FolderRole.PublishFolder ||
+                       Role == FolderRole.WorkingFolder;
             }
         }   
               
@@ -409,7 +409,7 @@ namespace PwdiProjectPresentation.Editors
         {
             get
             {
-                return (IsPWMapped && CanHaveMappingByRole) || Role == FolderRole.Design;
+                return (IsPWMapped && CanHaveMappingByRole) || Role == FolderRole.WorkingFolder;
             }
         }
 
@@ -417,7 +417,7 @@ namespace PwdiProjectPresentation.Editors
 
         public bool IsPWMapped => 
             (!IsMapped) ? false : 
-            (Folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.ProjectWise);
+            (Folder.MappedRepositoryFolder.Repository.RepositoryType == RepositoryType.PW);
 
         public bool IsProjectShareMapped =>
             (!IsMapped) ? false :
@@ -427,7 +427,7 @@ namespace PwdiProjectPresentation.Editors
 
         public bool CanHaveLocalBinding => Folder.FolderRole == FolderRole.LocalCache;
 
-        public bool CanHaveBinding => Folder.FolderRole != FolderRole.Design && Folder.FolderRole != FolderRole.Undefined;
+        public bool CanHaveBinding => Folder.FolderRole != FolderRole.WorkingFolder && Folder.FolderRole != FolderRole.Undefined;
 
         public string MappedLocation
         {
@@ -459,8 +459,8 @@ namespace PwdiProjectPresentation.Editors
 
                 _requiredMappingEnv = LocalizedStrings.FolderEditorViewModel_Folder__none_;
                 if (!IsMapped) return _requiredMappingEnv;
-                if (Folder.FolderRole == FolderRole.Design) return _requiredMappingEnv;
-                if (Folder.MappedRepositoryFolder != null && Folder.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.ProjectWise) return _requiredMappingEnv;
+                if (Folder.FolderRole == FolderRole.WorkingFolder) return _requiredMappingEnv;
+                if (Folder.MappedRepositoryFolder != null && Folder.MappedRepositoryFolder.Repository.RepositoryType != RepositoryType.PW) return _requiredMappingEnv;
 
                 var conn = PwdiProjectPresentationDms.Dms.Provider.GetConnectionByFolder(Folder.GetFolder().OdmaId);
                 if (conn == null) return _requiredMappingEnv;
@@ -491,7 +491,7 @@ namespace PwdiProjectPresentation.Editors
             {
                 var mappings = new List<Mapping>();
                 mappings.Add(_noMappingSelected);
-                if (Folder.FolderRole == FolderRole.Design)
+                if (Folder.FolderRole == FolderRole.WorkingFolder)
                     mappings.AddRange(Project.Mappings.Where(m => m.Type == MappingType.RevitFile));
                 else
                     mappings.AddRange(Project.Mappings.Where(m => m.Type == MappingType.PW));
@@ -502,17 +502,17 @@ namespace PwdiProjectPresentation.Editors
         public bool IsPWPublishFolder =>
             (IsPWMapped) &&
             (Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets);
 
         public bool IsPwOrSharePublishFolder =>
             (IsPwOrShareMapped) &&
             (Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets);
 
         public bool CanHaveNameTemplate => Role == FolderRole.BIM360_Publish ||
-               Role == FolderRole.Publish ||
+               Role == FolderRole.PublishFolder ||
                Role == FolderRole.BIM360_Sheets;
 
         public string MappingTooltip
@@ -522,7 +522,7 @@ namespace PwdiProjectPresentation.Editors
                 if (IsPWPublishFolder)
                     return LocalizedStrings.Mapping_to_be_used_for_mata_data_initialisation_in_documents_published_to_this_folder;
 
-                return Role == FolderRole.Design ? LocalizedStrings.WorkingFolderMappingTooltip : LocalizedStrings.LocationMappingTooltip;
+                return Role == FolderRole.WorkingFolder ? LocalizedStrings.WorkingFolderMappingTooltip : LocalizedStrings.LocationMappingTooltip;
             }
         }
 
@@ -598,7 +598,7 @@ namespace PwdiProjectPresentation.Editors
                         _locations.Add(RepositoryType.ProjectShare);
                     }
 
-                    _locations.Add(RepositoryType.ProjectWise);
+                    _locations.Add(RepositoryType.PW);
                     _locations.Add(RepositoryType.Local);
                 }
                 return _locations;
@@ -624,7 +624,7 @@ namespace PwdiProjectPresentation.Editors
                     }
                     if (IsPWMapped)
                     {
-                        _location = RepositoryType.ProjectWise;
+                        _location = RepositoryType.PW;
                     }
                 }
                 return _location;
