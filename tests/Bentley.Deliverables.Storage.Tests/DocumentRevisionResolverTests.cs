@@ -31,10 +31,10 @@ namespace Bentley.Deliverables.Storage.Tests
             Directory.Delete(m_root, true);
         }
 
-        /// <summary>A document's GUID as the DMS client stand-in makes it from the ids.</summary>
+        /// <summary>A document's GUID as the DMS client stand-in makes it from its id.</summary>
         private static Guid DocumentGuid(int projectId, int documentId)
         {
-            return new Guid(documentId, 0, (short)projectId, (byte)'D', (byte)'M', (byte)'S', (byte)'D', (byte)'O', (byte)'C', 0, 0);
+            return new Guid(documentId, 0, 0, (byte)'D', (byte)'M', (byte)'S', (byte)'D', (byte)'O', (byte)'C', 0, 0);
         }
 
         [Fact]

@@ -27,7 +27,7 @@ namespace Bentley.Deliverables.Storage.Tests
 
         private static Guid DocumentGuid(int projectId, int documentId)
         {
-            return new Guid(documentId, 0, (short)projectId, (byte)'D', (byte)'M', (byte)'S', (byte)'D', (byte)'O', (byte)'C', 0, 0);
+            return new Guid(documentId, 0, 0, (byte)'D', (byte)'M', (byte)'S', (byte)'D', (byte)'O', (byte)'C', 0, 0);
         }
 
         [Fact]

@@ -101,15 +101,20 @@ namespace ProjectWise.Tests
 
                 Guid version = ds.Documents.NewVersion(memo);
                 Assert.NotEqual(memo.PersistentId, version);
-                Assert.Equal(2, ds.Documents.Select(site).Count(d => d.Name == "Memo"));
+                // the version is in the document's version chain, not listed as a document of its own
+                Assert.Single(ds.Documents.Select(site), d => d.Name == "Memo");
 
                 ds.Documents.MoveRename(memo, archive, "memo-old.txt");
                 Assert.True(File.Exists(Path.Combine(root, "Archive", "memo-old.txt")));
                 Assert.False(File.Exists(Path.Combine(root, "Site", "memo.txt")));
+                // found again by the id its caller holds, with its version beside it
+                Assert.Equal("memo-old.txt", ds.Documents.Select(memo).FileName);
+                Assert.Empty(Directory.GetFiles(Path.Combine(root, "Site"), "memo*"));
 
                 Document.Properties moved = ds.Documents.Select(archive).Single();
                 ds.Documents.Delete(moved.Id);
                 Assert.Empty(ds.Documents.Select(archive));
+                Assert.Empty(Directory.GetFiles(Path.Combine(root, "Archive")).Where(f => !Path.GetFileName(f).StartsWith(".")));
             }
         }
 

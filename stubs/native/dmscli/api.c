@@ -6,7 +6,7 @@
  * transport (069) asks for; beside dmscli.c and datasource.c, over the same folder-tree data source
  * (root $DMS_DATASOURCE; every folder with a ".project" file holding id= is a project; every other file in a project
  * is a document, its properties in <folder>/.docs/<file name>.props). GUIDs as in dmscli.c: a document's Data1 = its
- * id, Data2:Data3 = its project's id, Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
+ * id (kept when it moves), Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
  * deliverables.c: a version is a document of its own whose props hold original=<id> and versionno=. The data
  * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c to its
  * functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
@@ -157,13 +157,12 @@ static GUID project_guid(int id)
     return g;
 }
 
-static GUID document_guid(int id, int project_id)
+/* made from the document's id alone: a document keeps its GUID when it moves to another project */
+static GUID document_guid(int id)
 {
     GUID g;
     memset(&g, 0, sizeof g);
     g.d1 = (uint32_t)id;
-    g.d2 = (uint16_t)((uint32_t)project_id >> 16);
-    g.d3 = (uint16_t)(project_id & 0xFFFF);
     memcpy(g.d4, "DMSDOC", 6);
     return g;
 }
@@ -229,7 +228,7 @@ static list_t load(void)
                 if (!*props_get(&it->props, "state")) props_set(&it->props, "state", "in");
                 props_save(it->props_path, &it->props);
             }
-            it->guid = document_guid(it->id, it->project_id);
+            it->guid = document_guid(it->id);
             it->project_guid = project_guid(it->project_id);
         }
     }
@@ -551,7 +550,7 @@ const GUID *aaApi_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int
         if (propertyId == 48) return &it->project_guid;
         if (propertyId == 49) {   /* the original's GUID (empty for an original) */
             int original = atoi(props_get(&it->props, "original"));
-            ((buffer_t *)buffer)->original = original > 0 ? document_guid(original, it->project_id) : project_guid(0);
+            ((buffer_t *)buffer)->original = original > 0 ? document_guid(original) : project_guid(0);
             return &((buffer_t *)buffer)->original;
         }
         return NULL;
@@ -754,7 +753,8 @@ void *aaApi_GUIDSelectDocumentDataBufferByNameProp(const GUID *projectGuid, cons
     if (!project) fail(E_NOT_FOUND, "No such project.");
     for (int i = 0; project && i < l.n; ++i) {
         item_t *it = &l.items[i];
-        if (it->is_project || it->project_id != project->id) continue;
+        /* a version (deliverables.c) is listed through its document's version chain, not as a document */
+        if (it->is_project || it->project_id != project->id || atoi(props_get(&it->props, "original")) > 0) continue;
         const char *doc_name = *props_get(&it->props, "name") ? props_get(&it->props, "name") : it->file;
         if (like(it->file, f) && like(doc_name, n) && like(props_get(&it->props, "description"), d) && like(props_get(&it->props, "version"), v))
             add(&b->rows, it);
@@ -841,9 +841,29 @@ BOOL aaApi_GUIDCreateDocument(GUID *documentGuid, const GUID *projectGuid, int s
     if (itemType) set_number(&it.props, "itemtype", itemType);
     if (application) set_number(&it.props, "application", application);
     if (!props_save(it.props_path, &it.props)) return fail(E_FILE, "The document could not be written.");
-    if (documentGuid) *documentGuid = document_guid(id, project->id);
+    if (documentGuid) *documentGuid = document_guid(id);
     if (dsoId) *dsoId = 0;
     return 1;
+}
+
+/* the versions of a document (props "original=<id>", deliverables.c) go where it goes: into folder dir, or away with
+   it (dir NULL) */
+static void versions_of(int id, const char *dir)
+{
+    list_t l = load();
+    for (int i = 0; i < l.n; ++i) {
+        item_t *v = &l.items[i];
+        char from[MAXP], to[MAXP];
+        if (v->is_project || atoi(props_get(&v->props, "original")) != id) continue;
+        doc_path(v, from, sizeof from);
+        if (!dir) { remove(from); remove(v->props_path); continue; }
+        snprintf(to, sizeof to, "%s/%s", dir, v->file);
+        if (!strcmp(from, to) || !access(to, F_OK) || rename(from, to)) continue;
+        remove(v->props_path);
+        snprintf(to, sizeof to, "%s/.docs/%s.props", dir, v->file);
+        props_save(to, &v->props);
+    }
+    free(l.items);
 }
 
 BOOL aaApi_GUIDDeleteDocument(uint32_t datasource, const GUID *documentGuid)
@@ -858,6 +878,7 @@ BOOL aaApi_GUIDDeleteDocument(uint32_t datasource, const GUID *documentGuid)
     doc_path(it, path, sizeof path);
     ok = !remove(path);
     remove(it->props_path);
+    if (ok) versions_of(it->id, NULL);
     free(l.items);
     return ok ? 1 : fail(E_FILE, "The document's file could not be removed.");
 }
@@ -873,13 +894,11 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
     item_t *found = by_guid(&l, 0, sourceGuid);
     if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
     item_t it = *found;
-    int project_id = it.project_id;
     snprintf(dir, sizeof dir, "%s", it.folder);
     if (destFolder) {
         item_t *p = by_guid(&l, 1, destFolder);
         if (!p) { free(l.items); return fail(E_NOT_FOUND, "No such project."); }
         snprintf(dir, sizeof dir, "%s", p->folder);
-        project_id = p->id;
     }
     item_t *target = is_guid_empty(document) ? NULL : by_guid(&l, 0, document);
     if (target) {
@@ -889,7 +908,6 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
         remove(target_path);
         remove(target->props_path);
         snprintf(dir, sizeof dir, "%s", target->folder);
-        project_id = target->project_id;
     }
     free(l.items);
     if (out_to_other(&it)) return fail(E_ALREADY_IN_USE, "The document is checked out to another user.");
@@ -907,7 +925,8 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
     snprintf(props_to, sizeof props_to, "%s/.docs/%s", dir, strrchr(to, '/') + 1);
     strncat(props_to, ".props", sizeof props_to - strlen(props_to) - 1);
     if (!props_save(props_to, &it.props)) return fail(E_FILE, "The document could not be written.");
-    if (document) *document = document_guid(it.id, project_id);
+    versions_of(it.id, dir);
+    if (document) *document = document_guid(it.id);
     return 1;
 }
 
@@ -936,7 +955,7 @@ BOOL aaApi_GUIDNewDocumentVersion(uint32_t flags, const GUID *documentGuid, cons
     free(l.items);
     int version = aaApi_NewDocumentVersionFromFile(project_id, id, NULL, checkinFile);
     if (!version) return fail(E_FILE, "The new version could not be made.");
-    if (newGuid) *newGuid = document_guid(version, project_id);
+    if (newGuid) *newGuid = document_guid(version);
     return 1;
 }
 

@@ -3,7 +3,8 @@
  * that the package import's document storage calls, over the same folder-tree data source as dmscli.c
  * ($DMS_DATASOURCE; project folders with ".project", document properties in ".docs/<file>.props").
  *   - document data buffers: the selected documents with their properties (ids, name, file name, version,
- *     GUIDs as dmscli.c makes them, final status); a version of a document keeps "original=<id>" in its props;
+ *     GUIDs as dmscli.c makes them, final status, the user who has it out); a version of a document keeps
+ *     "original=<id>" in its props;
  *   - new projects (sub-folders), new documents and new versions (a copy of the given file);
  *   - applications and departments: "<root>/.applications" and "<root>/.departments", lines "id=name";
  *   - the user's numeric settings: "<root>/.usersettings", lines "<setting id>=<value>" (missing: 0);
@@ -24,7 +25,7 @@ typedef uint16_t WCHAR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 
 /* property ids of the document data buffer */
-enum { DB_ID = 1, DB_VERSIONNO = 2, DB_ORIGINAL = 18, DB_NAME = 20, DB_FILENAME = 21, DB_VERSION = 23, DB_PROJECT = 29,
+enum { DB_ID = 1, DB_VERSIONNO = 2, DB_OUT_TO_USER = 6, DB_ORIGINAL = 18, DB_IS_OUT_TO_ME = 19, DB_NAME = 20, DB_FILENAME = 21, DB_VERSION = 23, DB_PROJECT = 29,
        DB_FINAL = 35, DB_GUID = 47, DB_ORIGINAL_GUID = 49 };
 
 typedef struct { int n; char key[64][128]; char val[64][1024]; } kv_t;
@@ -102,7 +103,7 @@ static void to_utf8(const WCHAR *in, char *out, int size)
 
 /* ---------- the data source ---------- */
 
-typedef struct { int is_project, id, project_id, original, versionno, final; char folder[MAXP], file[512], name[512], version[128]; } entry_t;
+typedef struct { int is_project, id, project_id, original, versionno, final; char folder[MAXP], file[512], name[512], version[128], outuser[128]; } entry_t;
 typedef struct { int n, cap, max_doc, max_project; entry_t *e; } list_t;
 
 static void add(list_t *l, const entry_t *e)
@@ -150,6 +151,7 @@ static void walk(list_t *l, const char *folder, int project_id)
             snprintf(e.file, sizeof e.file, "%s", de->d_name);
             snprintf(e.name, sizeof e.name, "%s", *kv_get(&p, "name") ? kv_get(&p, "name") : de->d_name);
             snprintf(e.version, sizeof e.version, "%s", kv_get(&p, "version"));
+            if (!strcmp(kv_get(&p, "state"), "out")) snprintf(e.outuser, sizeof e.outuser, "%s", kv_get(&p, "outuser"));
             if (e.id > 0) add(l, &e);
         }
     }
@@ -170,17 +172,27 @@ static const entry_t *find_entry(const list_t *l, int is_project, int project_id
     return NULL;
 }
 
-static GUID doc_guid(int project_id, int id)
+/* a document's GUID, as dmscli.c makes it: Data1 = its id (a document keeps it when it moves), Data4 = "DMSDOC" */
+static GUID doc_guid(int id)
 {
     GUID g;
     memset(&g, 0, sizeof g);
     if (id <= 0) return g;
     g.d1 = (uint32_t)id;
-    g.d2 = (uint16_t)((uint32_t)project_id >> 16);
-    g.d3 = (uint16_t)(project_id & 0xFFFF);
     memcpy(g.d4, "DMSDOC", 6);
     return g;
 }
+
+/* a user's id, as dmscli.c makes it from the user name (0: none) */
+static int user_number(const char *name)
+{
+    uint32_t h = 5381;
+    if (!name || !*name) return 0;
+    while (*name) h = h * 33 + (unsigned char)*name++;
+    return (int)(h % 2000000000u) + 1;
+}
+
+static const char *user(void) { const char *u = getenv("DMS_USER"); return (u && *u) ? u : "user"; }
 
 /* ---------- document data buffers ----------
    (aaApi_DmsDataBuffer* in api.c hand the buffers made here to the deliverables_DmsDataBuffer* functions) */
@@ -244,6 +256,8 @@ int deliverables_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, i
     case DB_ORIGINAL: return b->rows[index].original;
     case DB_PROJECT: return b->rows[index].project_id;
     case DB_FINAL: return b->rows[index].final;
+    case DB_OUT_TO_USER: return user_number(b->rows[index].outuser);
+    case DB_IS_OUT_TO_ME: return *b->rows[index].outuser && !strcmp(b->rows[index].outuser, user());
     default: return 0;
     }
 }
@@ -266,8 +280,8 @@ const GUID *deliverables_DmsDataBufferGetGuidProperty(void *buffer, int property
 {
     buffer_t *b = buffer;
     if (!b || index < 0 || index >= b->n) return NULL;
-    if (propertyId == DB_GUID) b->guid = doc_guid(b->rows[index].project_id, b->rows[index].id);
-    else if (propertyId == DB_ORIGINAL_GUID) b->guid = doc_guid(b->rows[index].project_id, b->rows[index].original);
+    if (propertyId == DB_GUID) b->guid = doc_guid(b->rows[index].id);
+    else if (propertyId == DB_ORIGINAL_GUID) b->guid = doc_guid(b->rows[index].original);
     else return NULL;
     return &b->guid;
 }

@@ -4,7 +4,7 @@
  *   - every folder under the root is a project; its file ".project" holds id=<int> (and name=, description=);
  *   - every other file is a document; its properties are in <folder>/.docs/<file name>.props (id=, version=,
  *     state=in|out, outuser=, outpath=, description=, attr.<name>=).
- * A document's GUID is made from its ids: Data1 = document id, Data2:Data3 = project id, Data4 = "DMSDOC";
+ * A document's GUID is made from its id, which stays when it moves: Data1 = document id, Data4 = "DMSDOC";
  * a project's GUID: Data1 = project id, Data4 = "DMSPROJ". Local copies go to the working directory
  * ($DMS_WORKDIR, default $HOME/dms_work), below the document's folder path relative to the root.
  * Strings are UTF-16 (the callers pass CharSet.Unicode). Only the functions that built code calls.
@@ -221,7 +221,7 @@ static BOOL find(int is_project, int project_id, int id, item_t *out)
     scan_t s = scan();
     BOOL found = FALSE;
     for (int i = 0; i < s.n && !found; ++i)
-        if (s.items[i].is_project == is_project && s.items[i].id == id && (is_project || s.items[i].project_id == project_id)) {
+        if (s.items[i].is_project == is_project && s.items[i].id == id && (is_project || project_id <= 0 || s.items[i].project_id == project_id)) {
             *out = s.items[i];
             found = TRUE;
         }
@@ -234,12 +234,7 @@ static GUID make_guid(const item_t *it)
     GUID g;
     memset(&g, 0, sizeof g);
     g.d1 = (uint32_t)it->id;
-    if (it->is_project) memcpy(g.d4, "DMSPROJ", 7);
-    else {
-        g.d2 = (uint16_t)((uint32_t)it->project_id >> 16);
-        g.d3 = (uint16_t)(it->project_id & 0xFFFF);
-        memcpy(g.d4, "DMSDOC", 6);
-    }
+    memcpy(g.d4, it->is_project ? "DMSPROJ" : "DMSDOC", it->is_project ? 7 : 6);
     return g;
 }
 
@@ -251,7 +246,7 @@ static BOOL find_by_guid(int is_project, const GUID *g, item_t *out)
         return find(1, 0, (int)g->d1, out);
     }
     if (memcmp(g->d4, "DMSDOC\0\0", 8)) return FALSE;
-    return find(0, ((int)g->d2 << 16) | g->d3, (int)g->d1, out);
+    return find(0, 0, (int)g->d1, out);   /* a document by its id, in whichever project it is */
 }
 
 static void doc_path(const item_t *it, char *out, int size) { snprintf(out, size, "%s/%s", it->folder, it->file); }

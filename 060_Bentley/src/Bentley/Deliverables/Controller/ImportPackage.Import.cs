@@ -117,17 +117,21 @@ namespace Bentley.Deliverables.Controller
             bool wasCanceled = false;
             bool processSatellites = filesToCheckForSatellites.Count > 0;
 
-            using (var progress = m_importSource.CreateProgressControl(m_importSource.GetDownloadDialogTitle()) as IDisposable)
+            // every file skipped: nothing to download or import, and no progress to show
+            if (0 < toImport.Count)
             {
-                var handle = (IProgressControl)progress;
-                handle?.ShowProgress();
-                var fileUrlToPath = DownloadFiles(toImport, handle, &wasCanceled);
+                using (var progress = m_importSource.CreateProgressControl(m_importSource.GetDownloadDialogTitle()) as IDisposable)
+                {
+                    var handle = (IProgressControl)progress;
+                    handle?.ShowProgress();
+                    var fileUrlToPath = DownloadFiles(toImport, handle, &wasCanceled);
 
-                ImportFile(m_importSource, m_documentStorage, toImport, fileUrlToPath, attributeErrors, fileIdToPWGuid,
-                    &wasCanceled, handle, lockedFilesToSkip, finalFilesToSkip, &processSatellites);
+                    ImportFile(m_importSource, m_documentStorage, toImport, fileUrlToPath, attributeErrors, fileIdToPWGuid,
+                        &wasCanceled, handle, lockedFilesToSkip, finalFilesToSkip, &processSatellites);
 
-                importedFileNames.AddRange(toImport.Where(d => fileIdToPWGuid.ContainsKey(d.GetFileId())).Select(d => d.GetFileName()));
-                ScanReferences(m_importSource, m_documentStorage, handle, toImport, wasCanceled);
+                    importedFileNames.AddRange(toImport.Where(d => fileIdToPWGuid.ContainsKey(d.GetFileId())).Select(d => d.GetFileName()));
+                    ScanReferences(m_importSource, m_documentStorage, handle, toImport, wasCanceled);
+                }
             }
 
             if (!wasCanceled)
@@ -146,7 +150,8 @@ namespace Bentley.Deliverables.Controller
         private unsafe Dictionary<string, string> DownloadFiles(List<MergedImportInfo> docs, IProgressControl progress, bool* wasCanceled)
         {
             var fileUrlToPath = new Dictionary<string, string>();
-            var descriptors = docs.Select(d => d.GetFileDescriptor()).Where(d => null != d).ToList();
+            // the import source downloads each file under its name: the descriptor carries it as its Path
+            var descriptors = docs.Select(d => WithPath(d.GetFileDescriptor(), d.GetFileName())).Where(d => null != d).ToList();
             if (0 == descriptors.Count)
             {
                 return fileUrlToPath;
@@ -175,6 +180,15 @@ namespace Bentley.Deliverables.Controller
             }
             *wasCanceled |= null != progress && progress.WasCanceled();
             return fileUrlToPath;
+        }
+
+        private static FileDescriptor WithPath(FileDescriptor descriptor, string fileName)
+        {
+            if (null != descriptor && null == descriptor.Path)
+            {
+                descriptor.Path = fileName;
+            }
+            return descriptor;
         }
 
         static unsafe void ImportFile(IImportSource importSource, IDocumentStorage documentStorage, List<MergedImportInfo> docs,

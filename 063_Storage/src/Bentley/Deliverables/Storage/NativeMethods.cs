@@ -74,7 +74,9 @@ namespace Bentley.Deliverables.Storage
     {
         DocumentId = 1,
         VersionNo = 2,
+        OutToUserId = 6,
         OriginalId = 18,
+        IsOutToMe = 19,
         Name = 20,
         FileName = 21,
         Version = 23,

@@ -25,9 +25,12 @@ namespace Bentley.Deliverables.Storage
             m_originalGuid = ReadGuid(buffer, DocumentBufferProperty.OriginalGuid, i);
             m_isSatelliteMaster = false;
             m_isSatelliteChild = false;
+            // checked out (out to a user) by someone else: out for editing
+            bool outToOther = 0 != UnsafeNativeMethods.aaApi_DmsDataBufferGetNumericProperty(buffer, (int)DocumentBufferProperty.OutToUserId, i)
+                && 0 == UnsafeNativeMethods.aaApi_DmsDataBufferGetNumericProperty(buffer, (int)DocumentBufferProperty.IsOutToMe, i);
             m_lockedStatus = 0 != UnsafeNativeMethods.aaApi_DmsDataBufferGetNumericProperty(buffer, (int)DocumentBufferProperty.FinalStatus, i)
                 ? DocumentLockedStatus.FinalStatus
-                : DocumentLockedStatus.Unlocked;
+                : outToOther ? DocumentLockedStatus.OutForEditing : DocumentLockedStatus.Unlocked;
         }
 
         internal static unsafe string ReadString(void* buffer, DocumentBufferProperty property, int index)
