@@ -8,8 +8,8 @@
  * is a document, its properties in <folder>/.docs/<file name>.props). GUIDs as in dmscli.c: a document's Data1 = its
  * id (kept when it moves), Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
  * deliverables.c: a version is a document of its own whose props hold original=<id> and versionno=. The data
- * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c to its
- * functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
+ * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c and
+ * sql.c to their functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
  * the error log on, add a line to the file $DMS_ERROR_LOG names. Only the functions that built code calls.
  */
 #include <ctype.h>
@@ -36,6 +36,9 @@ int deliverables_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, i
 const WCHAR *deliverables_DmsDataBufferGetStringProperty(void *buffer, int propertyId, int index);
 const GUID *deliverables_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int index);
 void deliverables_DmsDataBufferFree(void *buffer);
+int sql_is_buffer(void *buffer);
+int sql_buffer_count(void *buffer);
+void sql_buffer_free(void *buffer);
 
 /* error ids (ProjectWise.ErrorCode) */
 enum { E_NOT_FOUND = 50000, E_NO_ACTIVE_DATASOURCE = 50045, E_INVALID_ARG = 58002, E_DUPLICATE_NAME = 58093,
@@ -350,6 +353,7 @@ void *aaApi_SelectUserDataBufferById(int userId)
 int aaApi_DmsDataBufferGetCount(void *buffer)
 {
     int type;
+    if (sql_is_buffer(buffer)) return sql_buffer_count(buffer);
     if (!mine(buffer)) return deliverables_DmsDataBufferGetCount(buffer);
     type = ((buffer_t *)buffer)->type;
     return type == BUF_COLUMN || type == BUF_USER ? ((buffer_t *)buffer)->ncols : ((buffer_t *)buffer)->rows.n;
@@ -357,6 +361,7 @@ int aaApi_DmsDataBufferGetCount(void *buffer)
 
 void aaApi_DmsDataBufferFree(void *buffer)
 {
+    if (sql_is_buffer(buffer)) { sql_buffer_free(buffer); return; }
     if (!mine(buffer)) { deliverables_DmsDataBufferFree(buffer); return; }
     free(((buffer_t *)buffer)->cols);
     free(((buffer_t *)buffer)->rows.items);
