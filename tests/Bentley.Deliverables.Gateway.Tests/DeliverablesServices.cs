@@ -75,8 +75,11 @@ namespace Bentley.Deliverables.Gateway.Tests
                       {""className"":""Proj_PckgSubtype"",""direction"":""forward"",""relatedInstance"":{""instanceId"":""aaaaaaaa-0000-0000-0000-000000000001"",""schemaName"":""BtsSchema"",""className"":""PckgSubtype"",""properties"":{""Name"":""Letter"",""PackageType"":3}}},
                       {""className"":""Proj_PckgSubtype"",""direction"":""forward"",""relatedInstance"":{""instanceId"":""aaaaaaaa-0000-0000-0000-000000000002"",""schemaName"":""BtsSchema"",""className"":""PckgSubtype"",""properties"":{""Name"":""Memo"",""PackageType"":3}}}]}]}");
             }
-            return Tuple.Create(404, "");
+            return Bts?.Invoke(r) ?? Tuple.Create(404, "");
         }
+
+        /// <summary>What a test's deliverables service answers besides the above (null: not found).</summary>
+        public static Func<LocalHttpServer.Request, Tuple<int, string>> Bts;
 
     }
 }

@@ -1,6 +1,6 @@
 /*
- * Stand-in for dmscli's SQL selects and project properties (aaApi_SqlSelectDataBuffer, aaApi_SqlSelectDataBufGet*,
- * aaApi_SelectProjectProperty, aaApi_GetProjectPropertyStringProperty), beside dmscli.c and api.c: the DMS server's
+ * Stand-in for dmscli's SQL statements and project properties (aaApi_SqlSelectDataBuffer, aaApi_SqlSelectDataBufGet*,
+ * aaApi_ExecuteSqlStatement, aaApi_SelectProjectProperty, aaApi_GetProjectPropertyStringProperty), beside dmscli.c and api.c: the DMS server's
  * database is the data source's file "<root>/.dms.db" (SQLite), which answers the SQL that the callers give.
  *   - dms_projprop (o_projguid, o_classguid, o_propid, o_stringval): the projects' properties, as the data source's
  *     administrator fills them (README); made empty where the file has none;
@@ -152,6 +152,19 @@ void *aaApi_SqlSelectDataBuffer(const WCHAR *statement, void *parameters)
     sqlite3_finalize(stmt);
     sqlite3_close(db);
     return b;
+}
+
+/* runs a statement that selects nothing (insert, update, delete, create) on the data source's database */
+int aaApi_ExecuteSqlStatement(const WCHAR *statement)
+{
+    char sql[16384];
+    sqlite3 *db = open_db();
+    if (!db) return 0;
+    utf16_to_utf8(statement, sql, sizeof sql);
+    int ok = sqlite3_exec(db, sql, NULL, NULL, NULL) == SQLITE_OK;
+    if (!ok) fail(sqlite3_errmsg(db));
+    sqlite3_close(db);
+    return ok;
 }
 
 int aaApi_SqlSelectDataBufGetColumnCount(void *buffer)
