@@ -55,7 +55,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                                                                                    uint topCount, 
                                                                                                    uint page)
         {
-            var basketFolders = await m_ebClient.BasketFolders.GetAsync().ConfigureAwait(false);
+            var basketFolders = await m_ebClient.BasketFolders.GetAsync(f => new { f, f.AllItemsInFolder }).ConfigureAwait(false);
 
             var ebObjects = basketFolders?.SelectMany(f => f.AllItemsInFolder.Where(item =>
             {
@@ -129,16 +129,18 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return ebObjects != null ? ProcessEbObjects(ebObjects, eBObjectType).Concat(unknownObjects).ToList() : unknownObjects.ToList();
         }
 
-        // The filter of the pick list: objects not yet chosen whose code or name holds the text typed.
+        // The filter of the pick list: objects not yet chosen whose code or name holds the text typed, in the forms the
+        // WSG filter supports (notin, like).
         private static Expression<Func<Eb.Client.Objects.BaseObject, bool>> ConstructFilterExpression(EbObjectClassType eBObjectType, string filterString, ICollection<int> existingIds)
         {
-            var excludedIds = existingIds ?? new List<int>();
+            var excludedIds = (existingIds ?? new List<int>()).ToList();
             if (string.IsNullOrEmpty(filterString))
             {
-                return o => !excludedIds.Contains(o.Id);
+                return o => WSGSharp.Filter.NotIn(o.Id, excludedIds);
             }
 
-            return o => !excludedIds.Contains(o.Id) && (o.Code.Contains(filterString) || o.Name.Contains(filterString));
+            var pattern = "%" + filterString + "%";
+            return o => WSGSharp.Filter.NotIn(o.Id, excludedIds) && (WSGSharp.Filter.Like(o.Code, pattern) || WSGSharp.Filter.Like(o.Name, pattern));
         }
 
         private async Task<IEnumerable<Eb.Client.Objects.BaseObject>> GetEbObjectsRawAsync(EbObjectClassType eBObjectType,
@@ -421,7 +423,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             }
 
             var uri = new Uri(configuration.GatewayURL);
-            var rootUrl = $"{uri.Scheme}://{uri.Host}";
+            var rootUrl = $"{uri.Scheme}://{uri.Authority}";
             for (int i = 0; i < uri.Segments.Length; i++)
             {
                 if (i + 1 < uri.Segments.Length && string.Compare(uri.Segments[i + 1], "Repositories/", StringComparison.OrdinalIgnoreCase) == 0)
