@@ -217,12 +217,36 @@ namespace ProjectWise
             {
                 Guid guid = doc.PersistentId;
                 void* result = null;
-                if (0 == aaApi_GUIDFetchDocumentFromServerExt(0, &guid, (int)flags, dir, null, 0, &result))
+                void* checkList = null;
+                int fetched;
+                if (null == locations)
+                {
+                    fetched = aaApi_GUIDFetchDocumentFromServerExt(0, &guid, (int)flags, dir, null, 0, &result);
+                }
+                else
+                {
+                    // fetched by its full name, the client hands back where the copy went: its check-out location set
+                    string name = Moniker.ToStrings(Moniker.CreateFrom(Datasource, new[] { doc }), Moniker.ResourceType.Document,
+                        Moniker.ConversionFlags.Default)[0];
+                    fixed (char* fullName = name)
+                    {
+                        fetched = aaApi_FetchDocumentFromServerExt3(0, (int)flags, 0, 0, fullName, dir, null, 0, &result, &checkList);
+                    }
+                }
+                if (0 == fetched)
                 {
                     throw new PwException();
                 }
                 try
                 {
+                    if (null != checkList)
+                    {
+                        var set = new CheckOutLocation.Buffer(checkList);
+                        for (uint i = 0; i < set.Length; ++i)
+                        {
+                            locations.Add(new CheckOutLocation.Properties(Datasource, set, i));
+                        }
+                    }
                     return null == result ? null : new string((char*)result);
                 }
                 finally
@@ -306,9 +330,15 @@ namespace ProjectWise
                     throw new PwException();
                 }
             }
-            if (null != version || null != comment)
+            if (null != version)
             {
-                Modify(new DocumentId(created), null, comment, null, null, null, null, null, null, null, null, version, null);
+                Modify(new DocumentId(created), null, null, null, null, null, null, null, null, null, null, version, null);
+            }
+            if (null != comment)
+            {
+                // the comment on the version's changes: an entry of the new version's audit trail
+                Datasource.AuditTrail.CreateAuditTrailRecord(Audit.AuditTrailType.Document, created, Audit.AuditTrailActions.DOC_VERSION,
+                    comment, 0, 0, null, null);
             }
             return created;
         }

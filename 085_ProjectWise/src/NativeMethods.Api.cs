@@ -94,6 +94,9 @@ namespace ProjectWise
         [DllImport(DmsCli, EntryPoint = "aaApi_GUIDSelectDocumentDataBufferByNameProp", CharSet = CharSet.Unicode), SuppressUnmanagedCodeSecurity]
         internal static extern void* aaApi_GUIDSelectDocumentDataBufferByNameProp(Guid* pProjectGuid, char* wPropertyName, char* wPropertyValue, char* wPropertyValue2, char* wPropertyValue3);
 
+        [DllImport(DmsCli, EntryPoint = "aaApi_FetchDocumentFromServerExt3", CharSet = CharSet.Unicode), SuppressUnmanagedCodeSecurity]
+        internal static extern int aaApi_FetchDocumentFromServerExt3(uint pCurDatasource, int lOperation, int lChecklistId, int lSecurity, char* wsFullFilenameToFetch, char* wsDestinationFolder, char* wsLocalFilename, int lVersionFlags, void** wsResultFilename, void** lCIdLink);
+
         [DllImport(DmsCli, EntryPoint = "aaApi_GUIDFetchDocumentFromServerExt", CharSet = CharSet.Unicode), SuppressUnmanagedCodeSecurity]
         internal static extern int aaApi_GUIDFetchDocumentFromServerExt(uint pCurDatasource, Guid* guidToFetch, int lOperation, char* wsDestinationFolder, char* wsLocalFilename, int lVersionFlags, void** wsResultFilename);
 

@@ -99,8 +99,11 @@ namespace ProjectWise.Tests
                 Assert.Equal(new[] { "alice", "2", memo.PersistentId.ToString(), "2", "description changed" },
                              record.Skip(1).Take(5));
 
-                Guid version = ds.Documents.NewVersion(memo);
+                Guid version = ds.Documents.NewVersion(memo, "reissued");
                 Assert.NotEqual(memo.PersistentId, version);
+                // the version's comment is an entry of its audit trail, not its description
+                Assert.Equal(new[] { version.ToString(), "1015", "reissued" }, File.ReadAllLines(Path.Combine(root, ".audittrail")).Last().Split('\t').Skip(3).Take(3));
+                Assert.NotEqual("reissued", ds.Documents.Select(new DocumentId(version)).Description);
                 // the version is in the document's version chain, not listed as a document of its own
                 Assert.Single(ds.Documents.Select(site), d => d.Name == "Memo");
 
@@ -115,6 +118,30 @@ namespace ProjectWise.Tests
                 ds.Documents.Delete(moved.Id);
                 Assert.Empty(ds.Documents.Select(archive));
                 Assert.Empty(Directory.GetFiles(Path.Combine(root, "Archive")).Where(f => !Path.GetFileName(f).StartsWith(".")));
+            }
+        }
+
+        [Fact]
+        public void ADownloadTellsWhereTheCopyWentAndAMovedDocumentIsFoundByItsId()
+        {
+            using (Datasource ds = Login())
+            {
+                ProjectId site = ds.Projects.SelectChilds().Single().Id;
+                DocumentId plan = ds.Documents.Select(site).Single().Id;
+                ProjectId roads = ds.Projects.SelectChilds(site).Single().Id;
+
+                string local = ds.Documents.Download(plan, out var locations);
+
+                CheckOutLocation.Properties location = locations.Single();
+                Assert.Equal(Path.Combine(work, "Site"), location.LocalDirectory);
+                Assert.Equal("Plan.dwg", location.LocalFileName);
+                Assert.Equal(local, Path.Combine(location.LocalDirectory, location.LocalFileName));
+                Assert.Equal(CheckOutLocation.Type.CheckedOut, location.CheckoutType);
+                Assert.Equal(plan.PersistentId, location.Document.PersistentId);
+
+                ds.Documents.MoveRename(plan, roads, null);
+                Assert.Equal("Ground floor", ds.Documents.Select(plan).Description);
+                Assert.True(File.Exists(Path.Combine(root, "Site", "Roads", "Plan.dwg")));
             }
         }
 

@@ -773,16 +773,9 @@ enum { FETCH_EXPORT = 1, FETCH_COPYOUT = 2 };
 
 /* copies the document to the destination folder (default: the working directory below the document's folder path
    relative to the root); a check-out marks it out to the user. *resultFilename: the local file (free with aaApi_Free) */
-BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *documentGuid, int operation, const WCHAR *destFolder,
-                                          const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename)
+static BOOL fetch(item_t it, int operation, const WCHAR *destFolder, const WCHAR *localFilename, WCHAR **resultFilename, char *path)
 {
-    char dest[MAXP], local[512], path[MAXP], src[MAXP];
-    (void)datasource; (void)versionFlags;
-    list_t l = load();
-    item_t *found = by_guid(&l, 0, documentGuid);
-    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
-    item_t it = *found;
-    free(l.items);
+    char dest[MAXP], local[512], src[MAXP];
     int checkout = (operation & 3) == 0;
     if (checkout && out_to_other(&it)) return fail(E_ALREADY_IN_USE, "The document is checked out to another user.");
     to_utf8(destFolder, dest, sizeof dest);
@@ -793,7 +786,7 @@ BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *docum
         else snprintf(dest, sizeof dest, "%s/dms_work", getenv("HOME") ? getenv("HOME") : "/tmp");
         strncat(dest, it.folder + strlen(root()), sizeof dest - strlen(dest) - 1);
     }
-    snprintf(path, sizeof path, "%s/%s", dest, *local ? local : it.file);
+    snprintf(path, MAXP, "%s/%s", dest, *local ? local : it.file);
     doc_path(&it, src, sizeof src);
     if (!copy_file(src, path)) return fail(E_FILE, "The document's file could not be copied.");
     if (checkout) {
@@ -806,6 +799,104 @@ BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *docum
     if (!props_save(it.props_path, &it.props)) return fail(E_FILE, "The document could not be written.");
     if (resultFilename) *resultFilename = to_utf16(path);
     return 1;
+}
+
+BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *documentGuid, int operation, const WCHAR *destFolder,
+                                          const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename)
+{
+    char path[MAXP];
+    (void)datasource; (void)versionFlags;
+    list_t l = load();
+    item_t *found = by_guid(&l, 0, documentGuid);
+    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
+    item_t it = *found;
+    free(l.items);
+    return fetch(it, operation, destFolder, localFilename, resultFilename, path);
+}
+
+/* a check-out location set: where fetched documents went (ProjectWise.CheckOutLocation.Buffer properties) */
+#define CHECKLIST_MAGIC 0x4C4B4843u   /* "CHKL" */
+typedef struct { uint32_t magic; item_t doc; int type; char local[MAXP]; } checklist_t;
+
+/* the document of a full name ("<folder>/<file>", absolute or below the root, as the monikers give it) fetched as
+   aaApi_GUIDFetchDocumentFromServerExt does; *checkList (when given) gets the set of its one location (free with
+   aaApi_FreeChklSet) */
+BOOL aaApi_FetchDocumentFromServerExt3(uint32_t datasource, int operation, int checklistId, int security, const WCHAR *fullFilename,
+                                       const WCHAR *destFolder, const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename,
+                                       void **checkList)
+{
+    char name[MAXP], path[MAXP];
+    item_t *found = NULL;
+    (void)datasource; (void)checklistId; (void)security; (void)versionFlags;
+    to_utf8(fullFilename, name, sizeof name);
+    list_t l = load();
+    for (int i = 0; i < l.n && !found && root(); ++i) {
+        char full[MAXP];
+        doc_path(&l.items[i], full, sizeof full);
+        if (!l.items[i].is_project && (!strcmp(full, name) || (!strncmp(full, root(), strlen(root())) && !strcmp(full + strlen(root()) + 1, name))))
+            found = &l.items[i];
+    }
+    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
+    item_t it = *found;
+    free(l.items);
+    if (!fetch(it, operation, destFolder, localFilename, resultFilename, path)) return 0;
+    if (checkList) {
+        static const int types[] = { 1, 2, 0, 0 };   /* CheckOutLocation.Type: checked out, exported, copied */
+        checklist_t *c = calloc(1, sizeof *c);
+        c->magic = CHECKLIST_MAGIC;
+        c->doc = it;
+        c->type = types[operation & 3];
+        snprintf(c->local, sizeof c->local, "%s", path);
+        *checkList = c;
+    }
+    return 1;
+}
+
+static checklist_t *checklist(void *set, int row)
+{
+    checklist_t *c = set;
+    if (!c || c->magic != CHECKLIST_MAGIC || row != 0) { fail(E_INVALID_ARG, "No such check-out location."); return NULL; }
+    return c;
+}
+
+int aaApi_GetChklSetItemCount(void *set) { return checklist(set, 0) ? 1 : -1; }
+BOOL aaApi_FreeChklSet(void *set) { if (!checklist(set, 0)) return 0; free(set); return 1; }
+
+int aaApi_GetChklSetNumericProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    if (!c) return 0;
+    switch (propertyId) {
+    case 1: return c->doc.project_id;
+    case 2: return c->doc.id;
+    case 4: return c->type;
+    }
+    return 0;
+}
+
+/* 10/13 the remote and local host (this machine), 11/12 the document's folder and file, 14/15 the local copy's, 16 the
+   document's version, 17 its mime type */
+const WCHAR *aaApi_GetChklSetStringProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    char value[MAXP] = "";
+    if (!c) return NULL;
+    switch (propertyId) {
+    case 10: case 13: gethostname(value, sizeof value); break;
+    case 11: snprintf(value, sizeof value, "%s", c->doc.folder); break;
+    case 12: snprintf(value, sizeof value, "%s", c->doc.file); break;
+    case 14: snprintf(value, sizeof value, "%.*s", (int)(strrchr(c->local, '/') - c->local), c->local); break;
+    case 15: snprintf(value, sizeof value, "%s", strrchr(c->local, '/') + 1); break;
+    case 16: snprintf(value, sizeof value, "%s", props_get(&c->doc.props, "version")); break;
+    case 17: snprintf(value, sizeof value, "%s", mime(c->doc.file)); break;
+    }
+    return text_result(value);
+}
+
+const GUID *aaApi_GetChklSetGuidProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    return c && propertyId == 20 ? &c->doc.guid : NULL;
 }
 
 /* a new document in a project: a copy of the source file (an empty file where none is given) under the file name
