@@ -17,6 +17,14 @@ namespace Bentley.Deliverables.Gateway.Tests
         /// <summary>The eB service: its documents that the query's filter (Id notin [...], Code/Name like '%text%') keeps.</summary>
         private static Tuple<int, string> Documents(LocalHttpServer.Request r)
         {
+            if (r.Path.Contains("/eB/BasketFolder!poly?"))
+            {
+                // the user's basket: a folder of documents and a tag, its related items with what the pick list shows
+                Assert.Contains("AllItemsInFolder-forward-EBBaseClass!poly.Code,AllItemsInFolder-forward-EBBaseClass!poly.Name", r.Path);
+                return Tuple.Create(200, @"{""instances"":[{""instanceId"":""9"",""schemaName"":""eB"",""className"":""BasketFolder"",""properties"":{""Name"":""Basket""},""relationshipInstances"":["
+                    + string.Join(",", new[] { "Document 3 D-3", "Tag 40 T-40", "Document 1 D-1" }.Select(i => i.Split(' ')).Select(i => @"{""className"":""AllItemsInFolder"",""direction"":""forward"",""relatedInstance"":{""instanceId"":"""
+                        + i[1] + @""",""schemaName"":""EB_ECPLUGIN_SCHEMA"",""className"":""EB_" + i[0] + @"_Item"",""properties"":{""Id"":" + i[1] + @",""Code"":""" + i[2] + @"""}}}")) + "]}]}");
+            }
             if (!r.Path.Contains("/eB/Document!poly?"))
             {
                 return Tuple.Create(404, "");
@@ -32,7 +40,7 @@ namespace Bentley.Deliverables.Gateway.Tests
         }
 
         [Fact]
-        public void ThePickListOffersTheDocumentsNotYetChosenThatHoldTheSearchText()
+        public void ThePickListOffersTheDocumentsNotYetChosenThatHoldTheSearchTextOrAreInTheBasket()
         {
             DeliverablesServices.Start();
             var library = TransmittalLibrary.GetInstance();
@@ -47,6 +55,9 @@ namespace Bentley.Deliverables.Gateway.Tests
                 Assert.Equal(new[] { "D-1", "D-3" }, all.Select(e => e.Code));
                 Assert.Equal(new[] { "D-1", "D-2" }, pumps.Select(e => e.Code));
                 Assert.All(eb.Requests, r => Assert.StartsWith("/ws/v2.5/Repositories/Bentley.eB--local,Plant/eB/Document!poly?", r.Path));
+
+                var basket = library.GetEBPropertyValueList(log, settings, PWRFIAttributeRole.EBDocument, true, null, new List<int> { 3 }, 10, 0);
+                Assert.Equal(new[] { "D-1" }, basket.Select(e => e.Code));
             }
         }
     }

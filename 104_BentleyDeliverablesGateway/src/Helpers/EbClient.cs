@@ -55,7 +55,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                                                                                    uint topCount, 
                                                                                                    uint page)
         {
-            var basketFolders = await m_ebClient.BasketFolders.GetAsync(f => new { f, f.AllItemsInFolder }).ConfigureAwait(false);
+            var basketFolders = await m_ebClient.BasketFolders.GetAsync(f => new { f, Items = f.AllItemsInFolder.Select(item => new { item.Id, item.Code, item.Name }) }).ConfigureAwait(false);
 
             var ebObjects = basketFolders?.SelectMany(f => f.AllItemsInFolder.Where(item =>
             {
