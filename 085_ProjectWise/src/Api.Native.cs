@@ -193,7 +193,7 @@ namespace ProjectWise
             {
                 Guid project = projectId.PersistentId;
                 Guid property = ConnectAssociationProperty;
-                int count = aaApi_SelectProjectProperty(&project, &property, 0);
+                int count = aaApi_SelectProjectProperty(&project, &property, ConnectAssociationPropertyId);
                 if (count <= 0)
                 {
                     return null;
@@ -203,8 +203,10 @@ namespace ProjectWise
             }
         }
 
-        /// <summary>The project property that holds the connected project's GUID.</summary>
-        internal static readonly Guid ConnectAssociationProperty = new Guid("7a1c9b5e-2f64-4d1e-9b1a-6c0d3e8f4a21");
+        /// <summary>The project property that holds the connected project's GUID: the one the deliverables library (104)
+        /// reads as the project's CONNECT key (class, property 4).</summary>
+        internal static readonly Guid ConnectAssociationProperty = new Guid("dd2c0aef-4df8-4a4a-a576-8cca385ad3e0");
+        internal const int ConnectAssociationPropertyId = 4;
     }
 
     public partial class Documents

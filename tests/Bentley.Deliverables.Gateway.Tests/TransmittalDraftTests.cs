@@ -40,6 +40,10 @@ namespace Bentley.Deliverables.Gateway.Tests
         {
             Assert.Equal(DeliverablesServices.ProjectKey, TransmittalLibrary.GetPortalProjectBcKey(3));
             Assert.Null(TransmittalLibrary.GetPortalProjectBcKey(4));
+            // the DMS API reads the same association
+            var ds = ProjectWise.Datasource.CreateFromActive();
+            Assert.Equal(Guid.Parse(DeliverablesServices.ProjectKey), ds.Projects.GetConnectAssociation(ds.Projects.MakeFromLocalId(3), null));
+            Assert.Null(ds.Projects.GetConnectAssociation(ds.Projects.MakeFromLocalId(4), null));
         }
 
         [Fact]
