@@ -6,10 +6,10 @@
  * transport (069) asks for; beside dmscli.c and datasource.c, over the same folder-tree data source
  * (root $DMS_DATASOURCE; every folder with a ".project" file holding id= is a project; every other file in a project
  * is a document, its properties in <folder>/.docs/<file name>.props). GUIDs as in dmscli.c: a document's Data1 = its
- * id, Data2:Data3 = its project's id, Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
+ * id (kept when it moves), Data4 = "DMSDOC"; a project's Data1 = its id, Data4 = "DMSPROJ". Versions as in
  * deliverables.c: a version is a document of its own whose props hold original=<id> and versionno=. The data
- * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c to its
- * functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
+ * buffers' functions (aaApi_DmsDataBuffer*) serve the buffers made here and hand those made in deliverables.c and
+ * sql.c to their functions. Strings are UTF-16. Failures record their error through aaApi_SetLastError and, where the thread turned
  * the error log on, add a line to the file $DMS_ERROR_LOG names. Only the functions that built code calls.
  */
 #include <ctype.h>
@@ -36,6 +36,9 @@ int deliverables_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, i
 const WCHAR *deliverables_DmsDataBufferGetStringProperty(void *buffer, int propertyId, int index);
 const GUID *deliverables_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int index);
 void deliverables_DmsDataBufferFree(void *buffer);
+int sql_is_buffer(void *buffer);
+int sql_buffer_count(void *buffer);
+void sql_buffer_free(void *buffer);
 
 /* error ids (ProjectWise.ErrorCode) */
 enum { E_NOT_FOUND = 50000, E_NO_ACTIVE_DATASOURCE = 50045, E_INVALID_ARG = 58002, E_DUPLICATE_NAME = 58093,
@@ -157,13 +160,12 @@ static GUID project_guid(int id)
     return g;
 }
 
-static GUID document_guid(int id, int project_id)
+/* made from the document's id alone: a document keeps its GUID when it moves to another project */
+static GUID document_guid(int id)
 {
     GUID g;
     memset(&g, 0, sizeof g);
     g.d1 = (uint32_t)id;
-    g.d2 = (uint16_t)((uint32_t)project_id >> 16);
-    g.d3 = (uint16_t)(project_id & 0xFFFF);
     memcpy(g.d4, "DMSDOC", 6);
     return g;
 }
@@ -229,7 +231,7 @@ static list_t load(void)
                 if (!*props_get(&it->props, "state")) props_set(&it->props, "state", "in");
                 props_save(it->props_path, &it->props);
             }
-            it->guid = document_guid(it->id, it->project_id);
+            it->guid = document_guid(it->id);
             it->project_guid = project_guid(it->project_id);
         }
     }
@@ -351,6 +353,7 @@ void *aaApi_SelectUserDataBufferById(int userId)
 int aaApi_DmsDataBufferGetCount(void *buffer)
 {
     int type;
+    if (sql_is_buffer(buffer)) return sql_buffer_count(buffer);
     if (!mine(buffer)) return deliverables_DmsDataBufferGetCount(buffer);
     type = ((buffer_t *)buffer)->type;
     return type == BUF_COLUMN || type == BUF_USER ? ((buffer_t *)buffer)->ncols : ((buffer_t *)buffer)->rows.n;
@@ -358,6 +361,7 @@ int aaApi_DmsDataBufferGetCount(void *buffer)
 
 void aaApi_DmsDataBufferFree(void *buffer)
 {
+    if (sql_is_buffer(buffer)) { sql_buffer_free(buffer); return; }
     if (!mine(buffer)) { deliverables_DmsDataBufferFree(buffer); return; }
     free(((buffer_t *)buffer)->cols);
     free(((buffer_t *)buffer)->rows.items);
@@ -551,7 +555,7 @@ const GUID *aaApi_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int
         if (propertyId == 48) return &it->project_guid;
         if (propertyId == 49) {   /* the original's GUID (empty for an original) */
             int original = atoi(props_get(&it->props, "original"));
-            ((buffer_t *)buffer)->original = original > 0 ? document_guid(original, it->project_id) : project_guid(0);
+            ((buffer_t *)buffer)->original = original > 0 ? document_guid(original) : project_guid(0);
             return &((buffer_t *)buffer)->original;
         }
         return NULL;
@@ -754,7 +758,8 @@ void *aaApi_GUIDSelectDocumentDataBufferByNameProp(const GUID *projectGuid, cons
     if (!project) fail(E_NOT_FOUND, "No such project.");
     for (int i = 0; project && i < l.n; ++i) {
         item_t *it = &l.items[i];
-        if (it->is_project || it->project_id != project->id) continue;
+        /* a version (deliverables.c) is listed through its document's version chain, not as a document */
+        if (it->is_project || it->project_id != project->id || atoi(props_get(&it->props, "original")) > 0) continue;
         const char *doc_name = *props_get(&it->props, "name") ? props_get(&it->props, "name") : it->file;
         if (like(it->file, f) && like(doc_name, n) && like(props_get(&it->props, "description"), d) && like(props_get(&it->props, "version"), v))
             add(&b->rows, it);
@@ -768,16 +773,9 @@ enum { FETCH_EXPORT = 1, FETCH_COPYOUT = 2 };
 
 /* copies the document to the destination folder (default: the working directory below the document's folder path
    relative to the root); a check-out marks it out to the user. *resultFilename: the local file (free with aaApi_Free) */
-BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *documentGuid, int operation, const WCHAR *destFolder,
-                                          const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename)
+static BOOL fetch(item_t it, int operation, const WCHAR *destFolder, const WCHAR *localFilename, WCHAR **resultFilename, char *path)
 {
-    char dest[MAXP], local[512], path[MAXP], src[MAXP];
-    (void)datasource; (void)versionFlags;
-    list_t l = load();
-    item_t *found = by_guid(&l, 0, documentGuid);
-    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
-    item_t it = *found;
-    free(l.items);
+    char dest[MAXP], local[512], src[MAXP];
     int checkout = (operation & 3) == 0;
     if (checkout && out_to_other(&it)) return fail(E_ALREADY_IN_USE, "The document is checked out to another user.");
     to_utf8(destFolder, dest, sizeof dest);
@@ -788,7 +786,7 @@ BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *docum
         else snprintf(dest, sizeof dest, "%s/dms_work", getenv("HOME") ? getenv("HOME") : "/tmp");
         strncat(dest, it.folder + strlen(root()), sizeof dest - strlen(dest) - 1);
     }
-    snprintf(path, sizeof path, "%s/%s", dest, *local ? local : it.file);
+    snprintf(path, MAXP, "%s/%s", dest, *local ? local : it.file);
     doc_path(&it, src, sizeof src);
     if (!copy_file(src, path)) return fail(E_FILE, "The document's file could not be copied.");
     if (checkout) {
@@ -801,6 +799,104 @@ BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *docum
     if (!props_save(it.props_path, &it.props)) return fail(E_FILE, "The document could not be written.");
     if (resultFilename) *resultFilename = to_utf16(path);
     return 1;
+}
+
+BOOL aaApi_GUIDFetchDocumentFromServerExt(uint32_t datasource, const GUID *documentGuid, int operation, const WCHAR *destFolder,
+                                          const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename)
+{
+    char path[MAXP];
+    (void)datasource; (void)versionFlags;
+    list_t l = load();
+    item_t *found = by_guid(&l, 0, documentGuid);
+    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
+    item_t it = *found;
+    free(l.items);
+    return fetch(it, operation, destFolder, localFilename, resultFilename, path);
+}
+
+/* a check-out location set: where fetched documents went (ProjectWise.CheckOutLocation.Buffer properties) */
+#define CHECKLIST_MAGIC 0x4C4B4843u   /* "CHKL" */
+typedef struct { uint32_t magic; item_t doc; int type; char local[MAXP]; } checklist_t;
+
+/* the document of a full name ("<folder>/<file>", absolute or below the root, as the monikers give it) fetched as
+   aaApi_GUIDFetchDocumentFromServerExt does; *checkList (when given) gets the set of its one location (free with
+   aaApi_FreeChklSet) */
+BOOL aaApi_FetchDocumentFromServerExt3(uint32_t datasource, int operation, int checklistId, int security, const WCHAR *fullFilename,
+                                       const WCHAR *destFolder, const WCHAR *localFilename, int versionFlags, WCHAR **resultFilename,
+                                       void **checkList)
+{
+    char name[MAXP], path[MAXP];
+    item_t *found = NULL;
+    (void)datasource; (void)checklistId; (void)security; (void)versionFlags;
+    to_utf8(fullFilename, name, sizeof name);
+    list_t l = load();
+    for (int i = 0; i < l.n && !found && root(); ++i) {
+        char full[MAXP];
+        doc_path(&l.items[i], full, sizeof full);
+        if (!l.items[i].is_project && (!strcmp(full, name) || (!strncmp(full, root(), strlen(root())) && !strcmp(full + strlen(root()) + 1, name))))
+            found = &l.items[i];
+    }
+    if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
+    item_t it = *found;
+    free(l.items);
+    if (!fetch(it, operation, destFolder, localFilename, resultFilename, path)) return 0;
+    if (checkList) {
+        static const int types[] = { 1, 2, 0, 0 };   /* CheckOutLocation.Type: checked out, exported, copied */
+        checklist_t *c = calloc(1, sizeof *c);
+        c->magic = CHECKLIST_MAGIC;
+        c->doc = it;
+        c->type = types[operation & 3];
+        snprintf(c->local, sizeof c->local, "%s", path);
+        *checkList = c;
+    }
+    return 1;
+}
+
+static checklist_t *checklist(void *set, int row)
+{
+    checklist_t *c = set;
+    if (!c || c->magic != CHECKLIST_MAGIC || row != 0) { fail(E_INVALID_ARG, "No such check-out location."); return NULL; }
+    return c;
+}
+
+int aaApi_GetChklSetItemCount(void *set) { return checklist(set, 0) ? 1 : -1; }
+BOOL aaApi_FreeChklSet(void *set) { if (!checklist(set, 0)) return 0; free(set); return 1; }
+
+int aaApi_GetChklSetNumericProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    if (!c) return 0;
+    switch (propertyId) {
+    case 1: return c->doc.project_id;
+    case 2: return c->doc.id;
+    case 4: return c->type;
+    }
+    return 0;
+}
+
+/* 10/13 the remote and local host (this machine), 11/12 the document's folder and file, 14/15 the local copy's, 16 the
+   document's version, 17 its mime type */
+const WCHAR *aaApi_GetChklSetStringProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    char value[MAXP] = "";
+    if (!c) return NULL;
+    switch (propertyId) {
+    case 10: case 13: gethostname(value, sizeof value); break;
+    case 11: snprintf(value, sizeof value, "%s", c->doc.folder); break;
+    case 12: snprintf(value, sizeof value, "%s", c->doc.file); break;
+    case 14: snprintf(value, sizeof value, "%.*s", (int)(strrchr(c->local, '/') - c->local), c->local); break;
+    case 15: snprintf(value, sizeof value, "%s", strrchr(c->local, '/') + 1); break;
+    case 16: snprintf(value, sizeof value, "%s", props_get(&c->doc.props, "version")); break;
+    case 17: snprintf(value, sizeof value, "%s", mime(c->doc.file)); break;
+    }
+    return text_result(value);
+}
+
+const GUID *aaApi_GetChklSetGuidProperty(void *set, int propertyId, int row)
+{
+    checklist_t *c = checklist(set, row);
+    return c && propertyId == 20 ? &c->doc.guid : NULL;
 }
 
 /* a new document in a project: a copy of the source file (an empty file where none is given) under the file name
@@ -841,9 +937,29 @@ BOOL aaApi_GUIDCreateDocument(GUID *documentGuid, const GUID *projectGuid, int s
     if (itemType) set_number(&it.props, "itemtype", itemType);
     if (application) set_number(&it.props, "application", application);
     if (!props_save(it.props_path, &it.props)) return fail(E_FILE, "The document could not be written.");
-    if (documentGuid) *documentGuid = document_guid(id, project->id);
+    if (documentGuid) *documentGuid = document_guid(id);
     if (dsoId) *dsoId = 0;
     return 1;
+}
+
+/* the versions of a document (props "original=<id>", deliverables.c) go where it goes: into folder dir, or away with
+   it (dir NULL) */
+static void versions_of(int id, const char *dir)
+{
+    list_t l = load();
+    for (int i = 0; i < l.n; ++i) {
+        item_t *v = &l.items[i];
+        char from[MAXP], to[MAXP];
+        if (v->is_project || atoi(props_get(&v->props, "original")) != id) continue;
+        doc_path(v, from, sizeof from);
+        if (!dir) { remove(from); remove(v->props_path); continue; }
+        snprintf(to, sizeof to, "%s/%s", dir, v->file);
+        if (!strcmp(from, to) || !access(to, F_OK) || rename(from, to)) continue;
+        remove(v->props_path);
+        snprintf(to, sizeof to, "%s/.docs/%s.props", dir, v->file);
+        props_save(to, &v->props);
+    }
+    free(l.items);
 }
 
 BOOL aaApi_GUIDDeleteDocument(uint32_t datasource, const GUID *documentGuid)
@@ -858,6 +974,7 @@ BOOL aaApi_GUIDDeleteDocument(uint32_t datasource, const GUID *documentGuid)
     doc_path(it, path, sizeof path);
     ok = !remove(path);
     remove(it->props_path);
+    if (ok) versions_of(it->id, NULL);
     free(l.items);
     return ok ? 1 : fail(E_FILE, "The document's file could not be removed.");
 }
@@ -873,13 +990,11 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
     item_t *found = by_guid(&l, 0, sourceGuid);
     if (!found) { free(l.items); return fail(E_NOT_FOUND, "No such document."); }
     item_t it = *found;
-    int project_id = it.project_id;
     snprintf(dir, sizeof dir, "%s", it.folder);
     if (destFolder) {
         item_t *p = by_guid(&l, 1, destFolder);
         if (!p) { free(l.items); return fail(E_NOT_FOUND, "No such project."); }
         snprintf(dir, sizeof dir, "%s", p->folder);
-        project_id = p->id;
     }
     item_t *target = is_guid_empty(document) ? NULL : by_guid(&l, 0, document);
     if (target) {
@@ -889,7 +1004,6 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
         remove(target_path);
         remove(target->props_path);
         snprintf(dir, sizeof dir, "%s", target->folder);
-        project_id = target->project_id;
     }
     free(l.items);
     if (out_to_other(&it)) return fail(E_ALREADY_IN_USE, "The document is checked out to another user.");
@@ -907,7 +1021,8 @@ BOOL aaApi_GUIDMoveDocument2(const GUID *sourceGuid, const GUID *destFolder, GUI
     snprintf(props_to, sizeof props_to, "%s/.docs/%s", dir, strrchr(to, '/') + 1);
     strncat(props_to, ".props", sizeof props_to - strlen(props_to) - 1);
     if (!props_save(props_to, &it.props)) return fail(E_FILE, "The document could not be written.");
-    if (document) *document = document_guid(it.id, project_id);
+    versions_of(it.id, dir);
+    if (document) *document = document_guid(it.id);
     return 1;
 }
 
@@ -936,7 +1051,7 @@ BOOL aaApi_GUIDNewDocumentVersion(uint32_t flags, const GUID *documentGuid, cons
     free(l.items);
     int version = aaApi_NewDocumentVersionFromFile(project_id, id, NULL, checkinFile);
     if (!version) return fail(E_FILE, "The new version could not be made.");
-    if (newGuid) *newGuid = document_guid(version, project_id);
+    if (newGuid) *newGuid = document_guid(version);
     return 1;
 }
 
