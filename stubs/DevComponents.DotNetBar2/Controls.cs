@@ -186,7 +186,7 @@ namespace DevComponents.DotNetBar
     }
 
     /// <summary>Tabs over panels: the selected tab's attached control is the one shown.</summary>
-    public class TabControl : Panel
+    public class TabControl : Panel, ISupportInitialize
     {
         TabItem m_selected;
 
@@ -234,6 +234,9 @@ namespace DevComponents.DotNetBar
         public event TabStripTabChangedEventHandler SelectedTabChanged;
 
         public void RecalcLayout() { }
+
+        public void BeginInit() { }
+        public void EndInit() { }
     }
 
     public class TabStrip : Panel
@@ -281,7 +284,7 @@ namespace DevComponents.DotNetBar
     }
 
     /// <summary>A bar of items (toolbar, docked window bar or context menu bar).</summary>
-    public partial class Bar : Control
+    public partial class Bar : Control, ISupportInitialize
     {
         public Bar() { Items = new SubItemsCollection(null); }
         public Bar(string text) : this() { Text = text; }
@@ -299,6 +302,9 @@ namespace DevComponents.DotNetBar
         public eDotNetBarStyle Style { get; set; }
 
         public void RecalcLayout() { }
+
+        public void BeginInit() { }
+        public void EndInit() { }
     }
 
     /// <summary>Bar that holds the context menus of other controls.</summary>
@@ -377,7 +383,7 @@ namespace DevComponents.DotNetBar
         public bool Cancel { get; set; }
     }
 
-    public class ExplorerBar : Panel
+    public class ExplorerBar : Panel, ISupportInitialize
     {
         public ExplorerBar()
         {
@@ -397,6 +403,9 @@ namespace DevComponents.DotNetBar
         public ColorScheme ColorScheme { get; } = new ColorScheme();
 
         public void RecalcLayout() { }
+
+        public void BeginInit() { }
+        public void EndInit() { }
     }
 
     public class ExpandableSplitter : Splitter

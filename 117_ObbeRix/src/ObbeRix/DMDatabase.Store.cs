@@ -42,6 +42,7 @@ namespace ObbeRix
                 if (null != parent) item.ProjectGuid = parent.ProjectGuid;
             }
             T.Containers.Add(item);
+            T.Save();
         }
 
         public void UpdateContainerNode(ContainerTreeNodeItem item)
@@ -50,6 +51,7 @@ namespace ObbeRix
             if (null == row) return;
             row.Name = item.Name;
             row.ParentID = item.ParentID;
+            T.Save();
         }
 
         /// <summary>Removes the entry and everything below it.</summary>
@@ -58,12 +60,14 @@ namespace ObbeRix
             foreach (ContainerTreeNodeItem child in T.Containers.Where(c => c.ParentID == item.ID).ToArray())
                 DeleteContainerNode(child);
             T.Containers.RemoveAll(c => c.ID == item.ID);
+            T.Save();
         }
 
         public void DeleteContainer(string projectGuid, string name)
         {
             foreach (ContainerTreeNodeItem top in T.Containers.Where(c => c.ProjectGuid == projectGuid && 0 == c.ParentID && c.Name == name).ToArray())
                 DeleteContainerNode(top);
+            T.Save();
         }
 
         public ContainerTreeNodeItem SelectContainerContentByID(int id)
@@ -113,6 +117,7 @@ namespace ObbeRix
         {
             item.ID = T.NextId();
             T.DesignMaps.Add(item);
+            T.Save();
         }
 
         public void UpdateDesignMap(DesignMapItem item)
@@ -123,6 +128,7 @@ namespace ObbeRix
             row.Name = item.Name;
             row.ProjectGuid = item.ProjectGuid;
             row.Type = item.Type;
+            T.Save();
         }
 
         /// <summary>Removes the map with its links and its node entries.</summary>
@@ -131,12 +137,14 @@ namespace ObbeRix
             T.DesignMaps.RemoveAll(m => m.ID == item.ID);
             T.MapLinks.RemoveAll(l => l.DesignMapID == item.ID);
             T.MapNodes.RemoveAll(n => n.DesignMapID == item.ID);
+            T.Save();
         }
 
         public void UpdateDesignMapAutoRoot(int designMapID, int nodeID)
         {
             foreach (DesignMapItem row in T.DesignMaps.Where(m => m.ID == designMapID))
                 row.AutomaticRoot = nodeID;
+            T.Save();
         }
 
         /// <summary>Stores the map's name and type and replaces its links and node entries with the item's.</summary>
@@ -168,6 +176,7 @@ namespace ObbeRix
                 if (null == node.InsertTime) node.InsertTime = DMTables.Now();
                 T.MapNodes.Add(node);
             }
+            T.Save();
         }
 
         public DesignMapItem[] SelectDesignMapsById(int id)
@@ -269,11 +278,13 @@ namespace ObbeRix
         public void InsertDesignMapLink(DesignMapLinkItem item)
         {
             T.MapLinks.Add(item);
+            T.Save();
         }
 
         public void DeleteDesignMapLink(DesignMapLinkItem item)
         {
             T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && l.FromNodeID == item.FromNodeID && l.ToNodeID == item.ToNodeID && l.TypeID == item.TypeID);
+            T.Save();
         }
 
         public DesignMapNodeItem[] SelectDesignMapNode(int designMapID, int nodeID)
@@ -290,12 +301,14 @@ namespace ObbeRix
         {
             if (null == item.InsertTime) item.InsertTime = DMTables.Now();
             T.MapNodes.Add(item);
+            T.Save();
         }
 
         public void DeleteDesignMapNode(DesignMapNodeItem item)
         {
             T.MapNodes.RemoveAll(n => n.DesignMapID == item.DesignMapID && n.NodeID == item.NodeID);
             T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && (l.FromNodeID == item.NodeID || l.ToNodeID == item.NodeID));
+            T.Save();
         }
 
         /// <summary>
@@ -344,11 +357,21 @@ namespace ObbeRix
 
         #region Nodes and revisions
 
+        /// <summary>A new node with its first revision (the one before NextRevision), its latest and active one.</summary>
         public void InsertDesignNode(DesignNodeItem item)
         {
             item.ID = T.NextId();
             if (null == item.InsertTime) item.InsertTime = DMTables.Now();
             T.Nodes.Add(item);
+            NodeRevisionItem first = new NodeRevisionItem();
+            first.ID = T.NextId();
+            first.NodeID = item.ID;
+            first.Revision = item.NextRevision - 1;
+            first.ChangeTime = item.InsertTime;
+            first.LatestRevision = 1;
+            first.ActiveRevision = 1;
+            T.Revisions.Add(first);
+            T.Save();
         }
 
         /// <summary>Removes the node, its revisions, its entries in maps and containers, and its links.</summary>
@@ -359,6 +382,7 @@ namespace ObbeRix
             T.MapNodes.RemoveAll(n => n.NodeID == item.ID);
             T.MapLinks.RemoveAll(l => l.FromNodeID == item.ID || l.ToNodeID == item.ID);
             T.Containers.RemoveAll(c => c.NodeID == item.ID);
+            T.Save();
         }
 
         public DesignNodeItem[] SelectDesignNodesByID(int nodeID)
@@ -369,16 +393,19 @@ namespace ObbeRix
         public void UpdateDesignNodeRevision(int nodeID, int revision)
         {
             foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.NextRevision = revision;
+            T.Save();
         }
 
         public void UpdateDesignNodeType(int nodeID, int typeID)
         {
             foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.TypeID = typeID;
+            T.Save();
         }
 
         public void UpdateDesignNodeMaster(int nodeID, int designMapID)
         {
             foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.MasterMapID = designMapID;
+            T.Save();
         }
 
         /// <summary>
@@ -390,6 +417,9 @@ namespace ObbeRix
         {
             item.ID = T.NextId();
             if (null == item.ChangeTime) item.ChangeTime = DMTables.Now();
+            // the server numbers the revision: the node's next one
+            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID && n.NextRevision > item.Revision))
+                item.Revision = node.NextRevision;
             if (null != item.LegacyObj)
             {
                 LegacyObjectItem legacy = T.LegacyObjects.FirstOrDefault(o => o.ID == item.LegacyObj.ID && 0 != o.ID);
@@ -411,6 +441,7 @@ namespace ObbeRix
                 node.StatusID = statusID;
                 if (node.NextRevision <= item.Revision) node.NextRevision = item.Revision + 1;
             }
+            T.Save();
         }
 
         /// <summary>The latest revision of each node becomes its active one.</summary>
@@ -423,11 +454,13 @@ namespace ObbeRix
                 foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == id)) rev.ActiveRevision = 0;
                 latest.ActiveRevision = 1;
             }
+            T.Save();
         }
 
         public void UpdateReviosionRTF(int nodeID, int revision, string rtf)
         {
             foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == nodeID && r.Revision == revision)) rev.FormatedText = rtf;
+            T.Save();
         }
 
         public CompleteNodeRevisionItem[] SelectNodeRevision(int nodeID, int revision)
@@ -479,11 +512,13 @@ namespace ObbeRix
         {
             item.ID = T.NextId();
             T.NodeParameters.Add(item);
+            T.Save();
         }
 
         public void UpdateNodeParameter(NodeParameterItem item)
         {
             foreach (NodeParameterItem row in T.NodeParameters.Where(p => p.ID == item.ID)) row.Name = item.Name;
+            T.Save();
         }
 
         #endregion
@@ -494,6 +529,7 @@ namespace ObbeRix
         {
             item.ID = T.NextId();
             T.NodeStatuses.Add(item);
+            T.Save();
         }
 
         public void UpdateNodeStatus(NodeStatusItem item)
@@ -503,11 +539,13 @@ namespace ObbeRix
                 row.Name = item.Name;
                 row.PictureName = item.PictureName;
             }
+            T.Save();
         }
 
         public void DeleteNodeStatus(int id)
         {
             T.NodeStatuses.RemoveAll(s => s.ID == id);
+            T.Save();
         }
 
         public NodeStatusItem[] SelectNodeStatuses()
@@ -524,12 +562,14 @@ namespace ObbeRix
         {
             item.ID = T.NextId();
             T.NodeTypes.Add(item);
+            T.Save();
         }
 
         public void UpdateNodeType(NodeTypeItem item)
         {
             int i = T.NodeTypes.FindIndex(t => t.ID == item.ID);
             if (i >= 0) T.NodeTypes[i] = item;
+            T.Save();
         }
 
         /// <summary>Removes the type with its default parameters.</summary>
@@ -537,6 +577,7 @@ namespace ObbeRix
         {
             T.NodeTypes.RemoveAll(t => t.ID == id);
             T.NodeDefaultParams.RemoveAll(p => p.NodeTypeID == id);
+            T.Save();
         }
 
         public NodeTypeItem[] SelectNodeTypes()
@@ -575,24 +616,28 @@ namespace ObbeRix
                     T.NodeDefaultParams.Add(item);
                 }
             }
+            T.Save();
         }
 
         public void DeleteNodeDefaultParams(NodeDefaultParamItem[] items)
         {
             foreach (NodeDefaultParamItem item in items ?? new NodeDefaultParamItem[0])
                 T.NodeDefaultParams.RemoveAll(p => p.ID == item.ID);
+            T.Save();
         }
 
         public void InsertLinkType(LinkTypeItem item)
         {
             item.ID = T.NextId();
             T.LinkTypes.Add(item);
+            T.Save();
         }
 
         public void UpdateLinkType(LinkTypeItem item)
         {
             int i = T.LinkTypes.FindIndex(t => t.ID == item.ID);
             if (i >= 0) T.LinkTypes[i] = item;
+            T.Save();
         }
 
         /// <summary>Removes the type with its attributes and the default link types that name it.</summary>
@@ -601,6 +646,7 @@ namespace ObbeRix
             T.LinkTypes.RemoveAll(t => t.ID == item.ID);
             T.LinkTypeAttributes.RemoveAll(a => a.LinkTypeID == item.ID);
             T.DefaultLinkTypes.RemoveAll(d => d.LinkTypeID == item.ID);
+            T.Save();
         }
 
         public LinkTypeItem[] SelectLinkTypes()
@@ -634,12 +680,14 @@ namespace ObbeRix
                     T.LinkTypeAttributes.Add(item);
                 }
             }
+            T.Save();
         }
 
         public void DeleteLinkTypeAttributes(LinkTypeAttributeItem[] items)
         {
             foreach (LinkTypeAttributeItem item in items ?? new LinkTypeAttributeItem[0])
                 T.LinkTypeAttributes.RemoveAll(a => a.ID == item.ID);
+            T.Save();
         }
 
         /// <summary>The link type for links between the two node types; an earlier one for the pair is replaced.</summary>
@@ -651,11 +699,13 @@ namespace ObbeRix
             item.ToNodeType = toNodeType;
             item.LinkTypeID = linkTypeID;
             T.DefaultLinkTypes.Add(item);
+            T.Save();
         }
 
         public void DeleteDefaultLinkType(int fromNodeType, int toNodeType)
         {
             T.DefaultLinkTypes.RemoveAll(d => d.FromNodeType == fromNodeType && d.ToNodeType == toNodeType);
+            T.Save();
         }
 
         public DefaulLinkTypeItem[] SelectDefaultLinkTypes()
@@ -672,6 +722,7 @@ namespace ObbeRix
             item.ID = T.NextId();
             T.LegacyObjectTypes.Add(item);
             SetLegacyObjectSetup(item.ID, item.SetupData);
+            T.Save();
         }
 
         public void UpdateLegacyObjectType(LegacyObjectTypeItem item)
@@ -680,6 +731,7 @@ namespace ObbeRix
             if (i < 0) return;
             T.LegacyObjectTypes[i] = item;
             SetLegacyObjectSetup(item.ID, item.SetupData);
+            T.Save();
         }
 
         /// <summary>Removes the type and the keyword actions that use it.</summary>
@@ -687,6 +739,7 @@ namespace ObbeRix
         {
             T.LegacyObjectTypes.RemoveAll(t => t.ID == id);
             T.KeywordActions.RemoveAll(a => a.LegacyObjTypeId == id);
+            T.Save();
         }
 
         public LegacyObjectTypeItem SelectLegacyObjectType(int id)
@@ -716,17 +769,20 @@ namespace ObbeRix
                 rows[i].RowNum = i;
             }
             type.SetupData = rows;
+            T.Save();
         }
 
         public void InsertKeywordAction(KeywordActionItem item)
         {
             DeleteKeywordAction(item);
             T.KeywordActions.Add(item);
+            T.Save();
         }
 
         public void DeleteKeywordAction(KeywordActionItem item)
         {
             T.KeywordActions.RemoveAll(a => a.KeywordId == item.KeywordId && a.TypeId == item.TypeId && a.LegacyObjTypeId == item.LegacyObjTypeId && a.EventType == item.EventType);
+            T.Save();
         }
 
         /// <summary>The actions set on a block type, link type or status, each with its legacy object type.</summary>
@@ -775,11 +831,13 @@ namespace ObbeRix
                 rev.LegacyObjectID = 0;
                 rev.LegacyObj = null;
             }
+            T.Save();
         }
 
         public void SetLegacyObjectLinkStatus(int id, string status)
         {
             foreach (LegacyObjectItem row in T.LegacyObjects.Where(o => o.ID == id)) row.LinkStatus = status;
+            T.Save();
         }
 
         static LegacyObjectComplItem MakeComplItem(LegacyObjectItem o)
@@ -810,6 +868,7 @@ namespace ObbeRix
             item.ID = T.NextId();
             if (null == item.ActionTime) item.ActionTime = DMTables.Now();
             T.LinkHistory.Add(item);
+            T.Save();
         }
 
         public LinkHistoryItem[] SelectLinkHistoryForNode(int nodeID)
@@ -829,6 +888,7 @@ namespace ObbeRix
             item.ObjectGuid = objectGuid;
             item.Scheme = scheme;
             T.NamingSchemes.Add(item);
+            T.Save();
         }
 
         public string GetNamingScheme(string objectGuid)
@@ -882,6 +942,7 @@ namespace ObbeRix
                     StoreAccess(copy);
                 }
             }
+            T.Save();
         }
 
         /// <summary>Removes the object's entries; recursively, on a project, also those of its design maps.</summary>
@@ -891,6 +952,7 @@ namespace ObbeRix
             if (!applyRecursively || DMAccessObjectType.dmObjProject != objectType) return;
             foreach (DesignMapItem map in T.DesignMaps.Where(m => GuidEquals(m.ProjectGuid, objectGuid)))
                 T.Access.RemoveAll(a => a.ObjectType == DMAccessObjectType.dmObjDesignMap && GuidEquals(map.GuidID, a.ObjectGuid));
+            T.Save();
         }
 
         static void StoreAccess(DMAccessItem item)
