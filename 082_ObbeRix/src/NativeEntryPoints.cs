@@ -186,6 +186,10 @@ internal static unsafe class PWUtil_Globals
 
     [DllImport("dmscli")]
     internal static extern void aaApi_Free(void* memory);
+
+    /// <summary>The DMS client's project chooser (its window library): the chosen project's id, -1 when cancelled.</summary>
+    [DllImport("dmawin", CharSet = CharSet.Unicode)]
+    internal static extern int aaApi_SelectProjectDlg(IntPtr parentWindow, string title, int projectId);
 }
 
 /// <summary>A native GUID (its layout is System.Guid's).</summary>

@@ -330,6 +330,13 @@ Public Class KNProject
 
     Public Function AddLocalDocument(ByVal in_path As String, ByVal in_name As String, ByVal in_user As KNUser) As KNDocument
         Dim lKNDocument As KNDocument = Nothing
+        ' The local file in_path\in_name becomes a document of this project, owned by in_user.
+        Dim l_newDoc As New KNDocument
+        l_newDoc.Name = in_name
+        l_newDoc.Path = System.IO.Path.Combine(in_path, in_name)
+        l_newDoc.OriginalPath = l_newDoc.Path
+        l_newDoc.OwnerID = in_user.ID
+        lKNDocument = AddDocument(l_newDoc)
         Return (lKNDocument)
     End Function
 

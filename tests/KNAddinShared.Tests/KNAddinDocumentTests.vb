@@ -43,6 +43,21 @@ Public Class KNAddinDocumentTests
         Assert.Equal(doc.ID, addinDoc.CurrentKNDocumentID)
         Assert.Equal("anna", addinDoc.CurrentUser)
         Assert.Equal("anna", addinDoc.Editor)
+        Assert.True(addinDoc.HasCheckedOut)
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentIsAddedToTheProjectTheUserChooses()
+        File.WriteAllText(Path.Combine(m_root, "notes.docx"), "draft")
+        Environment.SetEnvironmentVariable("DMS_SELECT_PROJECT", "1")
+        Try
+            Dim addinDoc As New KNAddinShared.KNAddinDocument()
+            Assert.True(addinDoc.AddDocument(m_root, "notes.docx"))
+            Assert.NotNull(addinDoc.CurrentKNDocumentID)
+            Assert.True(File.Exists(Path.Combine(m_root, "ds", "Plant", "notes.docx")))
+        Finally
+            Environment.SetEnvironmentVariable("DMS_SELECT_PROJECT", Nothing)
+        End Try
     End Sub
 
     <Fact>

@@ -88,7 +88,7 @@ namespace PWOfficeAddInImpl.Tests
             var show = powerPoint.Open.Single();
             Assert.Equal(Path.Combine(m_root, "work", "Project A", "Deck.pptx"), show.FullName);
             Assert.Equal(MsoTriState.msoFalse, show.ReadOnly);
-            Assert.Contains("<tab id=\"tabProjectWise\" label=\"DMS\">", connector.GetCustomUI("Microsoft.PowerPoint.Presentation"));
+            Assert.Contains("<tab idQ=\"pw:ProjectWiseTab\" label=\"DMS\">", connector.GetCustomUI("Microsoft.PowerPoint.Presentation"));
 
             powerPoint.Save(show, "p2");
             Assert.Equal("p2", File.ReadAllText(Path.Combine(m_source, "Deck.pptx")));
@@ -178,7 +178,7 @@ namespace PWOfficeAddInImpl.Tests
         public void RibbonHasTheDmsTabAndRecentDocuments()
         {
             string ribbon = m_connector.GetCustomUI("Microsoft.Word.Document");
-            Assert.Contains("<tab id=\"tabProjectWise\" label=\"DMS\">", ribbon);
+            Assert.Contains("<tab idQ=\"pw:ProjectWiseTab\" label=\"DMS\">", ribbon);
             Assert.Contains("onAction=\"OnAppOpenDoc\"", ribbon);
 
             OpenThroughDms();

@@ -425,6 +425,46 @@ namespace PWOfficeAddInImpl
                 if (null != comAddIn)
                     comAddIn.Object = m_integrator;
                 CommandHandling_SetDefault();
+                LoadCustomProcessors(officeApplication);
+            }
+        }
+
+        /// <summary>Where the add-ins that extend this one register their custom events processors: one value each, the processor's assembly-qualified type name.</summary>
+        public const string CustomProcessorsKey = @"Software\Bentley\PWOfficeAddIn\CustomEventsProcessors";
+
+        readonly List<PWOfficeAddIn.CustomEventsProcessorInt> m_customProcessors = new List<PWOfficeAddIn.CustomEventsProcessorInt>();
+
+        /// <summary>The registered custom events processors that took this application.</summary>
+        public IList<PWOfficeAddIn.CustomEventsProcessorInt> CustomProcessors
+        {
+            get { return m_customProcessors; }
+        }
+
+        void LoadCustomProcessors(object officeApplication)
+        {
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(CustomProcessorsKey))
+            {
+                if (null == key)
+                    return;
+                foreach (string name in key.GetValueNames())
+                {
+                    try
+                    {
+                        string typeName = (string)key.GetValue(name);
+                        // beside this add-in when the host's folder does not hold it
+                        Type type = Type.GetType(typeName) ?? Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(GetType().Assembly.Location),
+                            typeName.Substring(typeName.IndexOf(',') + 1).Trim() + ".dll")).GetType(typeName.Split(',')[0].Trim(), true);
+                        PWOfficeAddIn.CustomEventsProcessorInt processor = (PWOfficeAddIn.CustomEventsProcessorInt)Activator.CreateInstance(type);
+                        processor.Initialize(officeApplication, this);
+                        processor.SetResourceCulture(m_integrator.CurrentWinCultureCode);
+                        m_customProcessors.Add(processor);
+                    }
+                    catch (Exception ex)
+                    {
+                        // a processor of another application refuses this one
+                        ScopesLogger.WriteWarnException(ex, "EventsProcessor.LoadCustomProcessors, " + name + " not loaded");
+                    }
+                }
             }
         }
 

@@ -651,6 +651,8 @@ using System.Threading;
             {
                 m_integrator.SaveDocument(documentPath);
                 UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentSaved();
                 log.ContextInfo("Document saved: " + documentPath);
             }
         }
@@ -663,6 +665,8 @@ using System.Threading;
                 if (!string.IsNullOrEmpty(origDocumentPath) && m_integrator.IsProjectWiseDocument(origDocumentPath))
                     m_integrator.CloseDocument(origDocumentPath, 1); // 1 - hide frame window
                 UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentSavedAs();
                 log.ContextInfo("Document saved as: " + documentPath);
             }
         }
@@ -846,6 +850,8 @@ using System.Threading;
 
                 AddDocumentToPWMRU(filePath, workbook.Name, WorkbookIsReadOnly(workbook));
                 UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentOpened();
             }
         }
 
@@ -1229,6 +1235,8 @@ using System.Threading;
                 ribbonUI.InvalidateControl("PWMRUdynMenu");
 
                 m_parent.UpdateTitleblockRibbon();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.InvalidateRibbonCtls();
             }
         }
 

@@ -7,6 +7,7 @@ using System.Reflection;
 using System.Threading;
 using System.Drawing;
 using System.IO;
+using System.Linq;
 
 using System.Runtime.InteropServices.ComTypes;
 using System.Windows.Forms;
@@ -53,6 +54,8 @@ namespace PWOfficeAddInImpl
             using (new ScopesLogger())
             {
                 m_Ribbon = ribbon;
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.SetRibbonUI(ribbon);
             }
         }
 
@@ -274,39 +277,48 @@ namespace PWOfficeAddInImpl
             }
         }
 
+        // the ribbon controls of the custom events processors (EventsProcessor.CustomProcessors): each control is one
+        // processor's, which answers; the others leave it alone
+        System.Collections.Generic.IEnumerable<PWOfficeAddIn.CustomEventsProcessorInt> CustomProcessors
+        {
+            get { return null == m_eventProcessor ? new PWOfficeAddIn.CustomEventsProcessorInt[0] : m_eventProcessor.CustomProcessors; }
+        }
+
         public void OnAppCustomButtonClicked(IRibbonControl control)
         {
-            return;
+            foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                processor.OnRibbonButtonClick(control);
         }
 
         public int GetAppCustComboCount(IRibbonControl control)
         {
-            return 0;
+            return CustomProcessors.Select(p => p.GetRibbonComboCount(control)).DefaultIfEmpty(0).Max();
         }
 
         public int GetAppCustDropDownSelItemIdx(IRibbonControl control)
         {
-            return -1;
+            return CustomProcessors.Select(p => p.GetRibbonComboSelItem(control)).DefaultIfEmpty(-1).Max();
         }
 
         public string GetAppCustComboItemText(IRibbonControl control, int index)
         {
-            return "";
+            return CustomProcessors.Select(p => p.GetRibbonComboItemText(control, index)).FirstOrDefault(t => !string.IsNullOrEmpty(t)) ?? "";
         }
 
         public void OnAppCustDropDownChange(IRibbonControl control, string text, int index)
         {
-            return;
+            foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                processor.OnRibbonDropDownChange(control, text, index);
         }
 
         public bool GetAppCustomButtonEnabled(IRibbonControl control)
         {
-            return false;
+            return CustomProcessors.Any(p => p.GetRibbonButtonEnabled(control));
         }
 
         public string GetAppCustCtlSupertip(IRibbonControl control)
         {
-            return "";
+            return CustomProcessors.Select(p => p.GetRibbonCtlSupertipText(control)).FirstOrDefault(t => !string.IsNullOrEmpty(t)) ?? "";
         }
 
         public void OnMRUItemClick(IRibbonControl control)
@@ -343,9 +355,13 @@ namespace PWOfficeAddInImpl
         {
             using (new ScopesLogger())
             {
-                if (null != m_eventProcessor)
-                    return m_eventProcessor.CustomRibbonUI(ribbonID);
-                return "";
+                if (null == m_eventProcessor)
+                    return "";
+                // each custom events processor adds its own controls to the ribbon
+                string ribbonXml = m_eventProcessor.CustomRibbonUI(ribbonID);
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    ribbonXml = processor.GetCustomRibbonUI(ribbonID, ribbonXml);
+                return ribbonXml;
             }
         }
 

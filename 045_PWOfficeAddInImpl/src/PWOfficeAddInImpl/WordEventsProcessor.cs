@@ -322,6 +322,8 @@ namespace PWOfficeAddInImpl
             {
 			    m_integrator.SaveDocument(documentPath);
 			    UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentSaved();
                 scopesLogger.ContextInfo("Document saved: " + documentPath);
             }
         }
@@ -337,6 +339,8 @@ namespace PWOfficeAddInImpl
                         m_integrator.CloseDocument(origDocumentPath, (int)CloseFlags.NONE);
 
 			    UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentSavedAs();
                 scopesLogger.ContextInfo("Document saved as: " + documentPath);
             }
         }
@@ -613,6 +617,8 @@ namespace PWOfficeAddInImpl
 			    AddDocumentToPWMRU(filePath, document.Name, document.ReadOnly);
 
 			    UpdateRibbonCtls();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.OnDocumentOpened();
 
                 Marshal.ReleaseComObject(document);
             }
@@ -725,6 +731,8 @@ namespace PWOfficeAddInImpl
                 ribbon.InvalidateControl("InsertObjectFromPW");
 
                 m_parent.UpdateTitleblockRibbon();
+                foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
+                    processor.InvalidateRibbonCtls();
             }
 		}
 

@@ -60,6 +60,9 @@ namespace PWUtil
 			if (null != projectGuid)
 				doc.KnowledgeStoreID = IdOf(*projectGuid);
 			doc.RepositoryReference = doc.KnowledgeStoreID;
+			// checked out to the user in this computer's working directory: this machine holds it
+			if (0 != PWUtil_Globals.aaApi_DmsDataBufferGetNumericProperty(buffer, DOC_IS_OUT_TO_ME, index))
+				doc.CheckOutMachine = Environment.MachineName;
 			return doc;
 		}
 
@@ -136,7 +139,8 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_GetUserStringSetting(WORKING_DIRECTORY, value, 1024) ? new string(value) : null;
 		}
 
-		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID).</summary>
+		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID); the new
+		/// document stays checked out to the user who added it.</summary>
 		public unsafe int AddDocument(DranoTo.KNDocument in_doc)
 		{
 			if (null == in_doc)
@@ -155,7 +159,7 @@ namespace PWUtil
 			if (!PWUtil_Globals.aaApi_GetDocumentGUIDsByIds(1, ids, &guid))
 				return LastErrorCode();
 			in_doc.ID = IdOf(guid);
-			return 0;
+			return CheckOut(in_doc);
 		}
 
 		public int CheckIn(DranoTo.KNDocument in_doc, string in_comment, string in_rev)
@@ -317,10 +321,11 @@ namespace PWUtil
 			return PWDocItem.fromKNDocument(in_doc);
 		}
 
-		/// <summary>The DMS client's project selection dialog belongs to the client, which is not here: nothing is picked.</summary>
+		/// <summary>The DMS client's project chooser, opened on <paramref name="in_project"/>: the project chosen (null when cancelled).</summary>
 		public DranoTo.KNProject ShowSelectProjectDialog(bool in_allowCreate, DranoTo.KNProject in_project)
 		{
-			return null;
+			int chosen = PWUtil_Globals.aaApi_SelectProjectDlg(IntPtr.Zero, null, null != in_project ? in_project.FolderId : 0);
+			return ProjectById(chosen);
 		}
 
 		public DranoTo.KNProject GetDocumentProject(DranoTo.KNDocument in_document)
