@@ -57,7 +57,11 @@ namespace SharePointPlugin
             if (ids.Count == 0)
                 return new List<CAProperties>();
             string filter = Or(ids.Select(id => Condition("Eq", PluginConfigManager.uniqueId, "Guid", id)));
-            return QueryLibrary(PluginConfigManager.sharePointListName, filter, null, true);
+            List<CAProperties> items = QueryLibrary(PluginConfigManager.sharePointListName, filter, null, true);
+            // the files and folders themselves stand in the libraries that the mapping list names
+            foreach (string libraryName in GetAllProductLibraryMapping().Select(m => m.LibraryName).Where(n => !string.IsNullOrEmpty(n)).Distinct())
+                items.AddRange(QueryLibrary(libraryName, filter, null, true));
+            return items;
         }
 
         private List<CAProperties> GetDocumentLibraryRootFoldersList(string libraryName, string generation, string releaseLabel)

@@ -143,6 +143,24 @@ namespace SharePointPlugin.Tests
         }
 
         [Fact]
+        public void ItemsAreFoundByUniqueIdInTheLibrariesThatTheMappingNames()
+        {
+            using (var site = new Site())
+            {
+                site.Answer = (path, body) =>
+                    path.EndsWith("/lists/GetByTitle('ProductMapping')/GetItems") && !body.Contains("UniqueId") ? Site.Results(
+                        new { ID = 1, Attachments = false, Bentley_Product = "1001_MicroStation", AssetLibrary = "Assets", FileDirRef = "/sites/learn/Lists/ProductMapping" })
+                    : path.EndsWith("/lists/GetByTitle('Assets')/GetItems") ? Site.Results(Item(0, "Intro.pdf", "{F1000000-0000-0000-0000-000000000000}", "m1", "1", "pdf"))
+                    : (object)Site.Results();
+                var plugin = Start(site);
+
+                var found = plugin.getItemsByUniqueId(null, new List<string> { "f1000000-0000-0000-0000-000000000000" }).Single();
+
+                Assert.Equal(new[] { "Intro.pdf", "Assets" }, new[] { found.Title, found.LibraryName });
+            }
+        }
+
+        [Fact]
         public void RootFoldersOfADocumentLibraryAreAskedForTheProductRelease()
         {
             using (var site = new Site())
