@@ -2593,6 +2593,9 @@ Public Class KNClient
                 Return
             End If
 
+            ' The DranoTo web service at the address of the setting ZenteBex.
+            client = New NorteVo.ZenteBex()
+
         Catch ex As Exception
             dmDB = Nothing
         End Try

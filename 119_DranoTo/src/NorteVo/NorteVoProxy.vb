@@ -613,7 +613,7 @@ Namespace NorteVo
             End Set
         End Property
         
-        <System.Xml.Serialization.SoapElementAttribute(DataType:="base64Binary")>  _
+        <System.Xml.Serialization.SoapElementAttribute(DataType:="string")>  _
         Public Property displayText() As String
             Get
                 Return Me.displayTextField
@@ -632,7 +632,7 @@ Namespace NorteVo
             End Set
         End Property
         
-        <System.Xml.Serialization.SoapElementAttribute(DataType:="base64Binary")>  _
+        <System.Xml.Serialization.SoapElementAttribute(DataType:="string")>  _
         Public Property formattedDisplayText() As String
             Get
                 Return Me.formattedDisplayTextField
