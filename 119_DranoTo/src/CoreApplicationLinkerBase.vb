@@ -274,9 +274,9 @@ Public MustInherit Class CoreApplicationLinkerBase
             Exit Sub
         End If
 
-        ' Case-insensitive comparison of the joined path. For example, "C:\Dir" and "a.doc" match
-        ' "c:\dir\A.DOC".
-        If Not (UCase(in_path & "\" & in_fileName) = UCase(doc.GetLocalPath)) Then
+        ' Case-insensitive comparison of the joined path (joined with the system's separator). For
+        ' example, "C:\Dir" and "a.doc" match "c:\dir\A.DOC".
+        If Not (UCase(System.IO.Path.Combine(in_path, in_fileName)) = UCase(doc.GetLocalPath)) Then
             KNMsgBox("UnkownError") ' should never get here
             Exit Sub
         End If

@@ -63,23 +63,35 @@ Friend Class frmSelectContainer
             Me.cmdOK.Enabled = False
         End Set
     End Property
+    ''' <summary>
+    ''' The node chosen with OK: Mono clears a TreeView's selection when the dialog's window goes,
+    ''' before the caller reads the properties below.
+    ''' </summary>
+    Private m_chosenNode As System.Windows.Forms.TreeNode
+
+    Private ReadOnly Property ChosenNode() As System.Windows.Forms.TreeNode
+        Get
+            Return If(Me.TvwContainers.SelectedNode, m_chosenNode)
+        End Get
+    End Property
+
     Public ReadOnly Property Path() As String
 		Get
-            If Me.TvwContainers.SelectedNode Is Nothing Then
+            If Me.ChosenNode Is Nothing Then
                 Path = ""
             Else
-                Path = GetContainerPath(Me.TvwContainers.SelectedNode)
+                Path = GetContainerPath(Me.ChosenNode)
             End If
         End Get
     End Property
 	Public ReadOnly Property KNCContainer() As KNContainer
 		Get
-			Return GetContainerByNode(TvwContainers.SelectedNode)
+			Return GetContainerByNode(ChosenNode)
 		End Get
 	End Property
 	Public ReadOnly Property ContainerTreeNode() As KNContainerTreeNode
 		Get
-			Return GetContainerFolderByNode(TvwContainers.SelectedNode)
+			Return GetContainerFolderByNode(ChosenNode)
 		End Get
 	End Property
 
@@ -92,6 +104,7 @@ Friend Class frmSelectContainer
     ''' folder.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
+        m_chosenNode = Me.TvwContainers.SelectedNode
         Me.Visible = False
     End Sub
 

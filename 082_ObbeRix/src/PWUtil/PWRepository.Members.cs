@@ -449,10 +449,23 @@ namespace PWUtil
 			return target;
 		}
 
-		/// <summary>The DMS client's document search: the client is not here, so nothing is found.</summary>
+		/// <summary>The DMS client's document search over the documents of the map's blocks. Its window is not shown: the
+		/// user accepts the search as proposed (no further criteria), so every block document that the data source
+		/// holds is found, keyed by the block's document id.</summary>
 		public bool SearchDocumentsInDesignMap(DranoTo.KNDesignMap in_designMap, SortedList out_blockList)
 		{
-			return false;
+			if (null == in_designMap || null == out_blockList)
+				return false;
+			foreach (DranoTo.KNDesignMapNode mapNode in in_designMap.Nodes)
+			{
+				if (null == mapNode.KNNode || null == mapNode.KNNode.LegacyObject || null == mapNode.KNNode.LegacyObject.Document)
+					continue;
+				string id = mapNode.KNNode.LegacyObject.Document.ID;
+				DranoTo.KNDocument doc = GetDocument(id);
+				if (null != doc && !out_blockList.Contains(id))
+					out_blockList.Add(id, doc);
+			}
+			return true;
 		}
 
 		/// <summary>Shows documents in the DMS client's search results window (the client's part).</summary>
