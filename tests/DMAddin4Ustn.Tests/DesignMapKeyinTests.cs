@@ -92,6 +92,41 @@ namespace DMAddin4Ustn.Tests
             Assert.True(addIn.Keyin("dmaddin4ustn container"));
             Assert.True(addIn.Keyin("DMADDIN4USTN CREATEBLOCK"));
             Assert.True("" == m_dialogs, m_dialogs);
+
+            // started anew, the program finds the block in the container and on the project's design map
+            AppDomain restart = AppDomain.CreateDomain("restart", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                var session = (Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName);
+                Assert.Equal(new[] { "MKT.1 PUMP P-101\n50 m3/h\non the project's map" }, session.BlocksOf("1", "Design"));
+            }
+            finally
+            {
+                AppDomain.Unload(restart);
+            }
+        }
+
+        /// <summary>A new run of the program: nothing of the first one in memory.</summary>
+        public class Session : MarshalByRefObject
+        {
+            /// <summary>The blocks of the project's container: name, text and the design maps they stand on.</summary>
+            public string[] BlocksOf(string projectId, string container)
+            {
+                if (!new KNAddinShared.KNAddinDocument().InitializeUser())
+                    throw new InvalidOperationException("nobody signs in");
+                var sys = new KNSystem();
+                KNProject project = sys.Repository.GetProjectByID(projectId);
+                return project.GetContainer(container).GetNodes("", null).Cast<KNContainerTreeNode>()
+                    .Where(entry => !string.IsNullOrEmpty(entry.DesignNodeID))
+                    .Select(entry => sys.GetNodeCache().GetNode(entry.DesignNodeID, false, true))
+                    .Select(block =>
+                    {
+                        string id = block.ID;
+                        return block.ShortText + " " + block.DisplayText + "on " + string.Join(", ", sys.GetClient().GetDesignMapsForNode(ref id)
+                            .Select(map => map.Name == "SYSMAP." + project.ID ? "the project's map" : map.Name));
+                    })
+                    .ToArray();
+            }
         }
     }
 }
