@@ -10,6 +10,7 @@ using Xunit;
 
 namespace PWOfficeAddInImpl.Tests
 {
+    [Collection("one data source at a time")] // the tests set the process's DMS environment
     public class OfficeConnectorTests
     {
         class Control : IRibbonControl

@@ -1,0 +1,117 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using DranoTo;
+using Extensibility;
+using Microsoft.Office.Core;
+using Microsoft.Win32;
+using PWOfficeAddIn;
+using pwintegrator.Interop;
+using Xunit;
+
+namespace PWOfficeAddInImpl.Tests
+{
+    /// <summary>
+    /// The design-map add-in (051), registered as the Office add-in's custom events processor, in the stand-in Word:
+    /// its group joins the DMS tab and its buttons work on the DMS document that Word opens.
+    /// </summary>
+    [Collection("one data source at a time")]
+    public class DesignMapAddInTests : IDisposable
+    {
+        class Control : IRibbonControl
+        {
+            public string Id { get; set; }
+            public object Context { get; set; }
+            public string Tag { get { return ""; } }
+        }
+
+        class Ribbon : IRibbonUI
+        {
+            public void Invalidate() { }
+            public void InvalidateControl(string controlID) { }
+        }
+
+        readonly string m_root = Path.Combine(Path.GetTempPath(), "office-dm-" + Guid.NewGuid().ToString("N"));
+        readonly System.Windows.Forms.Timer m_user = new System.Windows.Forms.Timer { Interval = 50 };
+
+        public DesignMapAddInTests()
+        {
+            string installDir = KNSystem.GetEvsatorPath();
+            Directory.CreateDirectory(Path.Combine(installDir, "Linkers"));
+            File.Copy(Path.Combine(installDir, "ApplicationLinker.dll"), Path.Combine(installDir, "Linkers", "ApplicationLinker.dll"), true);
+            string project = Path.Combine(m_root, "ds", "Project A");
+            Directory.CreateDirectory(Path.Combine(project, ".docs"));
+            File.WriteAllText(Path.Combine(project, ".project"), "id=1\n");
+            File.WriteAllText(Path.Combine(project, "Spec.docx"), "v1");
+            File.WriteAllText(Path.Combine(project, ".docs", "Spec.docx.props"), "id=7\nstate=in\n");
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
+            Environment.SetEnvironmentVariable("DMS_USER", "ann");
+            // the installed design-map add-in registers its Word processor
+            using (RegistryKey key = Registry.CurrentUser.CreateSubKey(EventsProcessor.CustomProcessorsKey))
+                key.SetValue("DMAddin4Office.Word", "DMAddin4Office.WordConnect, DMAddin4Office");
+            // the user picks the first container of the chooser and accepts
+            m_user.Tick += (sender, e) =>
+            {
+                foreach (Form form in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "frmSelectContainer").ToArray())
+                {
+                    TreeView tree = (TreeView)form.Controls.Find("TvwContainers", true).Single();
+                    tree.SelectedNode = tree.Nodes[0].Nodes[0];
+                    ((Button)form.Controls.Find("cmdOK", true).Single()).PerformClick();
+                }
+            };
+            m_user.Start();
+        }
+
+        public void Dispose()
+        {
+            m_user.Dispose();
+            Registry.CurrentUser.DeleteSubKeyTree(EventsProcessor.CustomProcessorsKey);
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", null);
+            Environment.SetEnvironmentVariable("DMS_USER", null);
+            Directory.Delete(m_root, true);
+        }
+
+        [Fact]
+        public void TheDesignMapGroupWorksOnTheDocumentThatWordOpensFromTheDms()
+        {
+            // the administrator's setup: a block type for Word's linker and a container in the project
+            var sys = new KNSystem();
+            sys.InitializeClient();
+            var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
+            KNNodeType nodeType = sys.GetClient().AddNodeType(ref requirement);
+            var linkerType = new KNLegacyObjectType { Name = "WordLinker", ClassName = KNLegacyObjectType.CLASS_WORD_LINKER, Type = "Linker" };
+            linkerType.SetupData = nodeType.ID;
+            Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
+
+            var word = new WordApp();
+            var addIn = new AddIn();
+            var connector = new Office15Connector();
+            Array custom = new object[0];
+            connector.OnConnection(word, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
+            connector.OnStartupComplete(ref custom);
+            connector.OnLoad(new Ribbon());
+            string ribbon = connector.GetCustomUI("Microsoft.Word.Document");
+            Assert.Contains("<group idQ=\"pw:ObbeRixGrp\" label=\"Dependencies\">", ribbon);
+            Assert.True(ribbon.IndexOf("pw:ObbeRixGrp") > ribbon.IndexOf("<tab idQ=\"pw:ProjectWiseTab\""));
+
+            var createBlock = new Control { Id = "ObbeRix_createBlock" };
+            Assert.False(connector.GetAppCustomButtonEnabled(createBlock));
+            try { ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "7", false); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's document: no COM object here
+            Assert.True(connector.GetAppCustomButtonEnabled(createBlock));
+
+            var blockType = new Control { Id = "ObbeRix_block_type" };
+            Assert.Equal(1, connector.GetAppCustComboCount(blockType));
+            Assert.Equal("Requirement", connector.GetAppCustComboItemText(blockType, 0));
+            Assert.Equal(0, connector.GetAppCustDropDownSelItemIdx(blockType));
+
+            new PWUtil.PWRepository(sys).GetProjectByID("1").AddContainer("Design");
+            var container = new Control { Id = "ObbeRix_container_folder" };
+            connector.OnAppCustomButtonClicked(container);
+            Assert.Equal("Container folder: Design", connector.GetAppCustCtlSupertip(container));
+        }
+    }
+}
