@@ -38,6 +38,35 @@ namespace DMPWClient.Tests
         }
 
         [Fact]
+        public void AnExportedArchiveIsImportedIntoAnotherProjectWithItsFoldersAndTheNewIdsOfItsDocuments()
+        {
+            Directory.CreateDirectory(Path.Combine(m_root, "ds", "Plant", "Pumps"));
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "Pumps", ".project"), "id=2\nname=Pumps\n");
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "Pumps", "p101.txt"), "50 m3/h");
+            Directory.CreateDirectory(Path.Combine(m_root, "ds", "Copy"));
+            File.WriteAllText(Path.Combine(m_root, "ds", "Copy", ".project"), "id=3\nname=Copy\n");
+            PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());
+            DranoTo.KNDocument pump = repository.FindProjectDocumentByName(repository.GetProjectByID("2"), "p101.txt");
+            string archive = Path.Combine(m_root, "plant.dmx.aam");
+
+            Assert.True(repository.DoExport(new[] { repository.RepositoryDocFromKNDocument(pump) }, new[] { 2 }, 1, archive));
+            Assert.True(repository.DoImport(archive, 3, 0, true));
+
+            Assert.Equal("50 m3/h", File.ReadAllText(Path.Combine(m_root, "ds", "Copy", "Pumps", "p101.txt")));
+            DranoTo.KNDocument copy = repository.FindProjectDocumentByName(repository.FindProjectSubFolderByName(repository.GetProjectByID("3"), "Pumps"), "p101.txt");
+            Assert.Equal(new[] { "[Documents]", pump.ID + "=" + copy.ID }, File.ReadAllLines(Path.Combine(m_root, "plant.dmx.guid")));
+            Assert.Equal("", repository.GetEditOwner(copy));
+        }
+
+        [Fact]
+        public void AnArchiveThatCannotBeReadIsReported()
+        {
+            PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());
+            Assert.False(repository.DoImport(Path.Combine(m_root, "missing.aam"), 1, 0, true));
+            Assert.False(string.IsNullOrEmpty(repository.GetLastImpExpError()));
+        }
+
+        [Fact]
         public void ADocumentIsCheckedOutChangedCommittedAndCheckedIn()
         {
             PWUtil.PWRepository repository = new PWUtil.PWRepository(new DranoTo.KNSystem());

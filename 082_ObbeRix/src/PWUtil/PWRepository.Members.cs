@@ -1,6 +1,8 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.IO.Compression;
+using System.Text;
 using DranoTo;
 
 namespace PWUtil
@@ -141,7 +143,14 @@ namespace PWUtil
 
 		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID); the new
 		/// document stays checked out to the user who added it.</summary>
-		public unsafe int AddDocument(DranoTo.KNDocument in_doc)
+		public int AddDocument(DranoTo.KNDocument in_doc)
+		{
+			int result = AddNewDocument(in_doc);
+			return 0 == result ? CheckOut(in_doc) : result;
+		}
+
+		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID), checked in.</summary>
+		private unsafe int AddNewDocument(DranoTo.KNDocument in_doc)
 		{
 			if (null == in_doc)
 				return -1;
@@ -159,7 +168,7 @@ namespace PWUtil
 			if (!PWUtil_Globals.aaApi_GetDocumentGUIDsByIds(1, ids, &guid))
 				return LastErrorCode();
 			in_doc.ID = IdOf(guid);
-			return CheckOut(in_doc);
+			return 0;
 		}
 
 		public int CheckIn(DranoTo.KNDocument in_doc, string in_comment, string in_rev)
@@ -577,18 +586,107 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_CreateDocumentFromFile(in_pwProjId, name, name, "", in_fileName);
 		}
 
-		/// <summary>The DMS client's archive export is the client's part, which is not here.</summary>
+		/// <summary>The DMS client's archive export: a zip holding the folders below the root project (entries ending in
+		/// '/') and the documents' files in their folders, with the entry "documents" listing "id=entry" lines.</summary>
 		public bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrExportNotAvailable");
-			return false;
+			string copies = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			try
+			{
+				Directory.CreateDirectory(copies);
+				using (ZipArchive archive = ZipFile.Open(in_strExportFile, ZipArchiveMode.Create))
+				{
+					foreach (int folderId in in_aditionalFolders)
+						archive.CreateEntry(ArchiveFolder(in_rootProjectId, folderId));
+					StringBuilder documents = new StringBuilder();
+					foreach (DranoTo.RepositoryDoc doc in in_repositoryDocs)
+					{
+						string copy = GiveOutDocument(GetDocument(doc.ID), copies, null);
+						if (null == copy)
+							throw new IOException(doc.Name);
+						string entry = ArchiveFolder(in_rootProjectId, doc.FolderID) + Path.GetFileName(copy);
+						archive.CreateEntryFromFile(copy, entry);
+						documents.Append(doc.ID).Append('=').Append(entry).Append('\n');
+					}
+					using (StreamWriter writer = new StreamWriter(archive.CreateEntry("documents").Open()))
+						writer.Write(documents.ToString());
+				}
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+			finally
+			{
+				Directory.Delete(copies, true);
+			}
 		}
 
-		/// <summary>The DMS client's archive import is the client's part, which is not here.</summary>
+		/// <summary>The folder of the archive that stands for <paramref name="folderId"/> below the root project ("" for the root).</summary>
+		private string ArchiveFolder(int rootProjectId, int folderId)
+		{
+			DranoTo.KNProject[] chain = FindProjectChain(rootProjectId, folderId) ?? new DranoTo.KNProject[0];
+			StringBuilder path = new StringBuilder();
+			for (int i = 1; i < chain.Length; ++i)
+				path.Append(chain[i].Name).Append('/');
+			return path.ToString();
+		}
+
+		/// <summary>The DMS client's archive import into project <paramref name="projectId"/>: the archive's folders become
+		/// its sub-folders and, if asked, its documents new documents there; the new ids of the documents are written as
+		/// "old=new" lines after "[Documents]" to the archive's name with the extension .guid.</summary>
 		public bool DoImport(string importFile, int projectId, int storageId, bool importDocuments)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrImportNotAvailable");
-			return false;
+			string files = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			try
+			{
+				StringBuilder guidMap = new StringBuilder("[Documents]\n");
+				using (ZipArchive archive = ZipFile.OpenRead(importFile))
+				{
+					ZipArchiveEntry list = archive.GetEntry("documents");
+					string[] documents = new StreamReader(list.Open()).ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
+					foreach (ZipArchiveEntry entry in archive.Entries)
+					{
+						if (entry == list || (!importDocuments && !entry.FullName.EndsWith("/")))
+							continue;
+						int folderId = projectId;
+						string[] parts = entry.FullName.Split('/');
+						for (int i = 0; i < parts.Length - 1 && 0 < folderId; ++i)
+							folderId = PWUtil_Globals.aaApi_CreateSubProject(folderId, parts[i]);
+						if (0 >= folderId)
+							throw new IOException(entry.FullName);
+						if (entry.FullName.EndsWith("/"))
+							continue;
+						string file = Path.Combine(files, Guid.NewGuid().ToString("N"), entry.Name);
+						Directory.CreateDirectory(Path.GetDirectoryName(file));
+						entry.ExtractToFile(file);
+						DranoTo.KNDocument doc = new DranoTo.KNDocument();
+						doc.Path = file;
+						doc.KnowledgeStoreID = Convert.ToString(folderId);
+						if (0 != AddNewDocument(doc))
+							throw new IOException(entry.FullName);
+						foreach (string line in documents)
+						{
+							if (line.Substring(line.IndexOf('=') + 1) == entry.FullName)
+								guidMap.Append(line.Substring(0, line.IndexOf('='))).Append('=').Append(doc.ID).Append('\n');
+						}
+					}
+				}
+				File.WriteAllText(Path.ChangeExtension(importFile, ".guid"), guidMap.ToString());
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+			finally
+			{
+				if (Directory.Exists(files))
+					Directory.Delete(files, true);
+			}
 		}
 	}
 }
