@@ -1,4 +1,7 @@
 using System;
+using System.Runtime.Remoting;
+using System.Runtime.Remoting.Channels;
+using System.Runtime.Remoting.Channels.Ipc;
 using System.Windows.Forms;
 using DranoTo;
 
@@ -68,18 +71,38 @@ namespace UstnApplicationLinker
     }
 
     /// <summary>
-    /// Stands in for the MicroStation partner application, which cannot be had here: no design file
-    /// is open and nothing is selected, so the queries answer Nothing and the commands do nothing.
-    /// Inside MicroStation the add-in's provider takes its place (UstnLinker.Provider).
+    /// MicroStation, the partner application, as the linker sees it from another program (the DMS client, the
+    /// navigator): the provider that the MicroStation add-in publishes on its IPC port answers. While no MicroStation
+    /// runs, nothing is open there: the queries answer Nothing and the commands do nothing.
     /// </summary>
     public class PartnerApp : IAppCommunication
     {
-        public AppParameters GetParameters() { return null; }
-        public DocumentData GetDocument() { return null; }
-        public Parameters GetParametersByReference(string reference) { return null; }
-        public void ActivateLinkObject(LinkObjectID linkID) { }
-        public void CloseDocument(string documntPath) { }
-        public void HighlightObjects(LinkObjectID[] in_linkIDs) { }
+        /// <summary>The IPC port of the MicroStation add-in and the name under which it publishes its provider.</summary>
+        public const string PortName = "DMAddin4Ustn", ProviderName = "UstnProvider";
+
+        static PartnerApp()
+        {
+            ChannelServices.RegisterChannel(new IpcClientChannel(), false);
+        }
+
+        static T Ask<T>(Func<IAppCommunication, T> question)
+        {
+            try
+            {
+                return question((IAppCommunication)Activator.GetObject(typeof(IAppCommunication), "ipc://" + PortName + "/" + ProviderName));
+            }
+            catch (RemotingException)
+            {
+                return default(T);
+            }
+        }
+
+        public AppParameters GetParameters() { return Ask(partner => partner.GetParameters()); }
+        public DocumentData GetDocument() { return Ask(partner => partner.GetDocument()); }
+        public Parameters GetParametersByReference(string reference) { return Ask(partner => partner.GetParametersByReference(reference)); }
+        public void ActivateLinkObject(LinkObjectID linkID) { Ask(partner => { partner.ActivateLinkObject(linkID); return 0; }); }
+        public void CloseDocument(string documntPath) { Ask(partner => { partner.CloseDocument(documntPath); return 0; }); }
+        public void HighlightObjects(LinkObjectID[] in_linkIDs) { Ask(partner => { partner.HighlightObjects(in_linkIDs); return 0; }); }
     }
 
     /// <summary>Texts and messages of the linker.</summary>

@@ -40,6 +40,17 @@ namespace DMAddin4Ustn.Tests
         }
 
         [Fact]
+        public void TheLinkerOfAnotherProgramReachesMicroStationThroughTheAddInsPort()
+        {
+            ModelReference model = OpenDesignFile("/plant/pumps.dgn<Default>");
+            model.SelectElement(model.AddElement(new TextNodeElement(43, "PUMP P-102")), true);
+
+            var partner = new PartnerApp();
+            Assert.Equal("/plant/pumps.dgn", partner.GetDocument().FilePath);
+            Assert.Equal(UstnLinker.CreateReferenceFromParts("Default", "43", null), partner.GetParameters().Reference);
+        }
+
+        [Fact]
         public void AnElementsPropertiesBecomeParametersAndItsLinkIsHighlighted()
         {
             ModelReference model = OpenDesignFile("/plant/valves.dgn");

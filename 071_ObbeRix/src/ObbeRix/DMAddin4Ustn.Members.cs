@@ -1,5 +1,8 @@
 using System;
 using System.IO;
+using System.Runtime.Remoting;
+using System.Runtime.Remoting.Channels;
+using System.Runtime.Remoting.Channels.Ipc;
 
 using Bentley.Interop.MicroStationDGN;
 using KNAddinShared;
@@ -21,7 +24,14 @@ namespace ObbeRix
 		{
 			s_pDmAddin = this;
 			NewDesignFileEvent += new NewDesignFileEventHandler(OnFileChanged);
-			UstnLinker.Provider = new UstnProvider();
+			UstnProvider provider = new UstnProvider();
+			if (UstnLinker.Provider is UstnProvider)
+				RemotingServices.Disconnect((UstnProvider)UstnLinker.Provider);
+			UstnLinker.Provider = provider;
+			// the linkers of other programs (PartnerApp) reach it on the add-in's IPC port
+			if (null == ChannelServices.GetChannel(PartnerApp.PortName))
+				ChannelServices.RegisterChannel(new IpcServerChannel(PartnerApp.PortName, PartnerApp.PortName), false);
+			RemotingServices.Marshal(provider, PartnerApp.ProviderName);
 			return 0;
 		}
 
@@ -70,8 +80,14 @@ namespace ObbeRix
 	}
 }
 
-public partial class UstnProvider
+public partial class UstnProvider : MarshalByRefObject
 {
+	/// <summary>Published for as long as MicroStation runs.</summary>
+	public override object InitializeLifetimeService()
+	{
+		return null;
+	}
+
 	/// <summary>The active design file (Nothing when none is open).</summary>
 	public virtual DocumentData GetDocument()
 	{
