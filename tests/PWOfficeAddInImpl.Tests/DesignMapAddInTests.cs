@@ -19,19 +19,6 @@ namespace PWOfficeAddInImpl.Tests
     [Collection("one data source at a time")]
     public class DesignMapAddInTests : IDisposable
     {
-        class Control : IRibbonControl
-        {
-            public string Id { get; set; }
-            public object Context { get; set; }
-            public string Tag { get { return ""; } }
-        }
-
-        class Ribbon : IRibbonUI
-        {
-            public void Invalidate() { }
-            public void InvalidateControl(string controlID) { }
-        }
-
         readonly string m_root = Path.Combine(Path.GetTempPath(), "office-dm-" + Guid.NewGuid().ToString("N"));
         readonly System.Windows.Forms.Timer m_user = new System.Windows.Forms.Timer { Interval = 50 };
 
@@ -92,24 +79,24 @@ namespace PWOfficeAddInImpl.Tests
             Array custom = new object[0];
             connector.OnConnection(word, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
             connector.OnStartupComplete(ref custom);
-            connector.OnLoad(new Ribbon());
+            connector.OnLoad(new OfficeConnectorTests.Ribbon());
             string ribbon = connector.GetCustomUI("Microsoft.Word.Document");
             Assert.Contains("<group idQ=\"pw:ObbeRixGrp\" label=\"Dependencies\">", ribbon);
             Assert.True(ribbon.IndexOf("pw:ObbeRixGrp") > ribbon.IndexOf("<tab idQ=\"pw:ProjectWiseTab\""));
 
-            var createBlock = new Control { Id = "ObbeRix_createBlock" };
+            var createBlock = new OfficeConnectorTests.Control { Id = "ObbeRix_createBlock" };
             Assert.False(connector.GetAppCustomButtonEnabled(createBlock));
             try { ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "7", false); }
             catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's document: no COM object here
             Assert.True(connector.GetAppCustomButtonEnabled(createBlock));
 
-            var blockType = new Control { Id = "ObbeRix_block_type" };
+            var blockType = new OfficeConnectorTests.Control { Id = "ObbeRix_block_type" };
             Assert.Equal(1, connector.GetAppCustComboCount(blockType));
             Assert.Equal("Requirement", connector.GetAppCustComboItemText(blockType, 0));
             Assert.Equal(0, connector.GetAppCustDropDownSelItemIdx(blockType));
 
             new PWUtil.PWRepository(sys).GetProjectByID("1").AddContainer("Design");
-            var container = new Control { Id = "ObbeRix_container_folder" };
+            var container = new OfficeConnectorTests.Control { Id = "ObbeRix_container_folder" };
             connector.OnAppCustomButtonClicked(container);
             Assert.Equal("Container folder: Design", connector.GetAppCustCtlSupertip(container));
         }

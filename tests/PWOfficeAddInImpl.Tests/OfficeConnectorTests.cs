@@ -13,14 +13,14 @@ namespace PWOfficeAddInImpl.Tests
     [Collection("one data source at a time")] // the tests set the process's DMS environment
     public class OfficeConnectorTests
     {
-        class Control : IRibbonControl
+        internal class Control : IRibbonControl
         {
             public string Id { get; set; }
             public object Context { get; set; }
             public string Tag { get { return ""; } }
         }
 
-        class Ribbon : IRibbonUI
+        internal class Ribbon : IRibbonUI
         {
             public int Invalidated;
             public void Invalidate() { Invalidated++; }
