@@ -45,4 +45,27 @@ Public Class ObteNixTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ANewBlockPlacedOnADesignMapReadsBack()
+        Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
+        File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
+        Environment.SetEnvironmentVariable("DMS_USER", "anna")
+        Dim sys As New KNSystem()
+        sys.Repository = New PWUtil.PWRepository(sys)
+        sys.CurrentUser = sys.Repository.GetCurrentUser()
+        sys.InitializeClient()
+        Dim project As KNProject = sys.Repository.GetProjectByID("1")
+        Dim requirement As New DranoTo.NorteVo.NodeType With {.name = "Requirement", .allowedStatus = ""}
+        Dim nodeType As KNNodeType = sys.GetClient().AddNodeType(requirement)
+        Using graph As New Global.ObteNix.ObteNix()
+            graph.SetupKNSystem(sys)
+            graph.DesignMap = sys.GetClient().AddDesignMap(project.ID, "Pumps", Guid.NewGuid().ToString())
+            graph.GraphMode = Global.ObteNix.EnumGraphMode.DesignMode
+            graph.Show()
+            Dim block As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            Assert.NotNull(block)
+            Assert.NotNull(sys.GetNodeCache().GetNode(block.KNNode.ID, False, True))
+        End Using
+    End Sub
+
 End Class
