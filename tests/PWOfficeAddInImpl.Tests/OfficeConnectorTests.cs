@@ -10,16 +10,17 @@ using Xunit;
 
 namespace PWOfficeAddInImpl.Tests
 {
+    [Collection("one data source at a time")] // the tests set the process's DMS environment
     public class OfficeConnectorTests
     {
-        class Control : IRibbonControl
+        internal class Control : IRibbonControl
         {
             public string Id { get; set; }
             public object Context { get; set; }
             public string Tag { get { return ""; } }
         }
 
-        class Ribbon : IRibbonUI
+        internal class Ribbon : IRibbonUI
         {
             public int Invalidated;
             public void Invalidate() { Invalidated++; }
@@ -88,7 +89,7 @@ namespace PWOfficeAddInImpl.Tests
             var show = powerPoint.Open.Single();
             Assert.Equal(Path.Combine(m_root, "work", "Project A", "Deck.pptx"), show.FullName);
             Assert.Equal(MsoTriState.msoFalse, show.ReadOnly);
-            Assert.Contains("<tab id=\"tabProjectWise\" label=\"DMS\">", connector.GetCustomUI("Microsoft.PowerPoint.Presentation"));
+            Assert.Contains("<tab idQ=\"pw:ProjectWiseTab\" label=\"DMS\">", connector.GetCustomUI("Microsoft.PowerPoint.Presentation"));
 
             powerPoint.Save(show, "p2");
             Assert.Equal("p2", File.ReadAllText(Path.Combine(m_source, "Deck.pptx")));
@@ -178,7 +179,7 @@ namespace PWOfficeAddInImpl.Tests
         public void RibbonHasTheDmsTabAndRecentDocuments()
         {
             string ribbon = m_connector.GetCustomUI("Microsoft.Word.Document");
-            Assert.Contains("<tab id=\"tabProjectWise\" label=\"DMS\">", ribbon);
+            Assert.Contains("<tab idQ=\"pw:ProjectWiseTab\" label=\"DMS\">", ribbon);
             Assert.Contains("onAction=\"OnAppOpenDoc\"", ribbon);
 
             OpenThroughDms();

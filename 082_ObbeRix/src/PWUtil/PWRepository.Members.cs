@@ -1,6 +1,8 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.IO.Compression;
+using System.Text;
 using DranoTo;
 
 namespace PWUtil
@@ -60,6 +62,9 @@ namespace PWUtil
 			if (null != projectGuid)
 				doc.KnowledgeStoreID = IdOf(*projectGuid);
 			doc.RepositoryReference = doc.KnowledgeStoreID;
+			// checked out to the user in this computer's working directory: this machine holds it
+			if (0 != PWUtil_Globals.aaApi_DmsDataBufferGetNumericProperty(buffer, DOC_IS_OUT_TO_ME, index))
+				doc.CheckOutMachine = Environment.MachineName;
 			return doc;
 		}
 
@@ -136,8 +141,16 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_GetUserStringSetting(WORKING_DIRECTORY, value, 1024) ? new string(value) : null;
 		}
 
-		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID).</summary>
-		public unsafe int AddDocument(DranoTo.KNDocument in_doc)
+		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID); the new
+		/// document stays checked out to the user who added it.</summary>
+		public int AddDocument(DranoTo.KNDocument in_doc)
+		{
+			int result = AddNewDocument(in_doc);
+			return 0 == result ? CheckOut(in_doc) : result;
+		}
+
+		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID), checked in.</summary>
+		private unsafe int AddNewDocument(DranoTo.KNDocument in_doc)
 		{
 			if (null == in_doc)
 				return -1;
@@ -317,10 +330,11 @@ namespace PWUtil
 			return PWDocItem.fromKNDocument(in_doc);
 		}
 
-		/// <summary>The DMS client's project selection dialog belongs to the client, which is not here: nothing is picked.</summary>
+		/// <summary>The DMS client's project chooser, opened on <paramref name="in_project"/>: the project chosen (null when cancelled).</summary>
 		public DranoTo.KNProject ShowSelectProjectDialog(bool in_allowCreate, DranoTo.KNProject in_project)
 		{
-			return null;
+			int chosen = PWUtil_Globals.aaApi_SelectProjectDlg(IntPtr.Zero, null, null != in_project ? in_project.FolderId : 0);
+			return ProjectById(chosen);
 		}
 
 		public DranoTo.KNProject GetDocumentProject(DranoTo.KNDocument in_document)
@@ -444,10 +458,23 @@ namespace PWUtil
 			return target;
 		}
 
-		/// <summary>The DMS client's document search: the client is not here, so nothing is found.</summary>
+		/// <summary>The DMS client's document search over the documents of the map's blocks. Its window is not shown: the
+		/// user accepts the search as proposed (no further criteria), so every block document that the data source
+		/// holds is found, keyed by the block's document id.</summary>
 		public bool SearchDocumentsInDesignMap(DranoTo.KNDesignMap in_designMap, SortedList out_blockList)
 		{
-			return false;
+			if (null == in_designMap || null == out_blockList)
+				return false;
+			foreach (DranoTo.KNDesignMapNode mapNode in in_designMap.Nodes)
+			{
+				if (null == mapNode.KNNode || null == mapNode.KNNode.LegacyObject || null == mapNode.KNNode.LegacyObject.Document)
+					continue;
+				string id = mapNode.KNNode.LegacyObject.Document.ID;
+				DranoTo.KNDocument doc = GetDocument(id);
+				if (null != doc && !out_blockList.Contains(id))
+					out_blockList.Add(id, doc);
+			}
+			return true;
 		}
 
 		/// <summary>Shows documents in the DMS client's search results window (the client's part).</summary>
@@ -559,18 +586,107 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_CreateDocumentFromFile(in_pwProjId, name, name, "", in_fileName);
 		}
 
-		/// <summary>The DMS client's archive export is the client's part, which is not here.</summary>
+		/// <summary>The DMS client's archive export: a zip holding the folders below the root project (entries ending in
+		/// '/') and the documents' files in their folders, with the entry "documents" listing "id=entry" lines.</summary>
 		public bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrExportNotAvailable");
-			return false;
+			string copies = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			try
+			{
+				Directory.CreateDirectory(copies);
+				using (ZipArchive archive = ZipFile.Open(in_strExportFile, ZipArchiveMode.Create))
+				{
+					foreach (int folderId in in_aditionalFolders)
+						archive.CreateEntry(ArchiveFolder(in_rootProjectId, folderId));
+					StringBuilder documents = new StringBuilder();
+					foreach (DranoTo.RepositoryDoc doc in in_repositoryDocs)
+					{
+						string copy = GiveOutDocument(GetDocument(doc.ID), copies, null);
+						if (null == copy)
+							throw new IOException(doc.Name);
+						string entry = ArchiveFolder(in_rootProjectId, doc.FolderID) + Path.GetFileName(copy);
+						archive.CreateEntryFromFile(copy, entry);
+						documents.Append(doc.ID).Append('=').Append(entry).Append('\n');
+					}
+					using (StreamWriter writer = new StreamWriter(archive.CreateEntry("documents").Open()))
+						writer.Write(documents.ToString());
+				}
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+			finally
+			{
+				Directory.Delete(copies, true);
+			}
 		}
 
-		/// <summary>The DMS client's archive import is the client's part, which is not here.</summary>
+		/// <summary>The folder of the archive that stands for <paramref name="folderId"/> below the root project ("" for the root).</summary>
+		private string ArchiveFolder(int rootProjectId, int folderId)
+		{
+			DranoTo.KNProject[] chain = FindProjectChain(rootProjectId, folderId) ?? new DranoTo.KNProject[0];
+			StringBuilder path = new StringBuilder();
+			for (int i = 1; i < chain.Length; ++i)
+				path.Append(chain[i].Name).Append('/');
+			return path.ToString();
+		}
+
+		/// <summary>The DMS client's archive import into project <paramref name="projectId"/>: the archive's folders become
+		/// its sub-folders and, if asked, its documents new documents there; the new ids of the documents are written as
+		/// "old=new" lines after "[Documents]" to the archive's name with the extension .guid.</summary>
 		public bool DoImport(string importFile, int projectId, int storageId, bool importDocuments)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrImportNotAvailable");
-			return false;
+			string files = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			try
+			{
+				StringBuilder guidMap = new StringBuilder("[Documents]\n");
+				using (ZipArchive archive = ZipFile.OpenRead(importFile))
+				{
+					ZipArchiveEntry list = archive.GetEntry("documents");
+					string[] documents = new StreamReader(list.Open()).ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
+					foreach (ZipArchiveEntry entry in archive.Entries)
+					{
+						if (entry == list || (!importDocuments && !entry.FullName.EndsWith("/")))
+							continue;
+						int folderId = projectId;
+						string[] parts = entry.FullName.Split('/');
+						for (int i = 0; i < parts.Length - 1 && 0 < folderId; ++i)
+							folderId = PWUtil_Globals.aaApi_CreateSubProject(folderId, parts[i]);
+						if (0 >= folderId)
+							throw new IOException(entry.FullName);
+						if (entry.FullName.EndsWith("/"))
+							continue;
+						string file = Path.Combine(files, Guid.NewGuid().ToString("N"), entry.Name);
+						Directory.CreateDirectory(Path.GetDirectoryName(file));
+						entry.ExtractToFile(file);
+						DranoTo.KNDocument doc = new DranoTo.KNDocument();
+						doc.Path = file;
+						doc.KnowledgeStoreID = Convert.ToString(folderId);
+						if (0 != AddNewDocument(doc))
+							throw new IOException(entry.FullName);
+						foreach (string line in documents)
+						{
+							if (line.Substring(line.IndexOf('=') + 1) == entry.FullName)
+								guidMap.Append(line.Substring(0, line.IndexOf('='))).Append('=').Append(doc.ID).Append('\n');
+						}
+					}
+				}
+				File.WriteAllText(Path.ChangeExtension(importFile, ".guid"), guidMap.ToString());
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+			finally
+			{
+				if (Directory.Exists(files))
+					Directory.Delete(files, true);
+			}
 		}
 	}
 }
