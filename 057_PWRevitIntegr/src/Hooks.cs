@@ -1,10 +1,14 @@
-// The add-in's dialog hooks, managed (their native bodies stand in the decompiled Module1.cs, which stays out of the
-// build): each handler is a plain struct that the add-in holds by pointer, as it did; NativeHooks creates it and
-// installs a WinHooks (ProjectPlugin's CBT hook) that hands each activated window to the handler's dialog test.
+// The add-in's dialog hooks, managed, from the readable hook bodies of the decompiled Module1.cs (which stays out of
+// the build): each handler is a plain struct that the add-in holds by pointer, as it did. NativeHooks creates it; a
+// command about to show a host dialog hooks its handler (one at a time, the ones that live with the add-in aside): a
+// WinHooks (ProjectPlugin's CBT hook) hands each activated window to the handler's OnWindow, its dialog test (the
+// dialog's items) and what it does on that dialog; the status-bar hooks subclass their item of the host's
+// status bar (a WndProcHook) and run their command when it is clicked.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using ProjectPlugin.Utils;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace PWRevitIntegr.Core
 {
@@ -16,8 +20,17 @@ namespace PWRevitIntegr
     /// <summary>A native window (its handle).</summary>
     public struct HWND__ { public IntPtr Handle; }
 
-    /// <summary>What every hook handler holds: its kind and whether it has found its dialog.</summary>
-    public struct HookHandlerBase { public int Kind; public int Hooked; public IntPtr LastWindow; }
+    /// <summary>The hook handlers, by the dialog they look for.</summary>
+    public enum HookKind
+    {
+        SelectFamilyDlg = 1, CadReferenceAttach, FileDialog, Print, SaveToCentral, FileRVTRef, FileOpen, SaveOptions, RevitWnd,
+        StatusBarWorksets, StatusBarEditRequest, FileLoadGRP, ManageImages, FamilyTypes, ProjectParameters,
+        EditSharedParams, FillPatterns, PropertySet, EditingRequest, EditRequestMsg, ExportCADTab
+    }
+
+    /// <summary>What every hook handler holds: its kind, whether it has found its dialog and that dialog (the window
+    /// its command then works on).</summary>
+    public struct HookHandlerBase { public HookKind Kind; public int Hooked; public IntPtr Window; }
 
     public struct FileOpenHookHandler { public HookHandlerBase Base; }
     public struct SaveOptionsHookHandler { public HookHandlerBase Base; }
@@ -35,31 +48,110 @@ namespace PWRevitIntegr
     public struct PrintHookHandler { public HookHandlerBase Base; }
     public struct ExportIFCWPFHookHandler { public HookHandlerBase Base; }
 
-    /// <summary>Creates and frees the hook handlers; while one lives, a CBT hook on the host's UI thread records the
-    /// windows it activates.</summary>
+    /// <summary>Creates and frees the hook handlers and holds their behaviour: while a dialog handler is hooked, a CBT
+    /// hook on the host's UI thread hands it the windows activated there, until it has found its dialog.</summary>
     internal static unsafe class NativeHooks
     {
-        private class WindowRecorder : IHook
+        private const int SW_HIDE = 0;
+        private const uint WM_CHAR = 0x0102;
+        private const int IDC_FILE_NAME = 13006;
+
+        private static class NativeMethods
         {
-            public IntPtr Handler;
-            public WinHooks WinHook { get; set; }
-            public void ProcessWindow(IntPtr hWnd) { ((HookHandlerBase*)Handler)->LastWindow = hWnd; ((HookHandlerBase*)Handler)->Hooked = 1; }
+            [DllImport("user32.dll")]
+            public static extern bool IsWindow(IntPtr hWnd);
         }
 
-        private static readonly Dictionary<IntPtr, WinHooks> s_hooks = new Dictionary<IntPtr, WinHooks>();
+        private class DialogHook : IHook
+        {
+            public IntPtr Handler;
+            public bool Permanent;
+            public WinHooks WinHook { get; set; }
+            public void ProcessWindow(IntPtr hWnd) => OnWindow((HookHandlerBase*)Handler, hWnd);
+        }
 
-        internal static T* New<T>(int kind) where T : unmanaged
+        /// <summary>A status-bar item of the host's main window, subclassed: its messages go to the handler first.</summary>
+        private class StatusBarItemHook : WndProcHook
+        {
+            public IntPtr Handler;
+            public override IntPtr NewWndProc(IntPtr hWnd, uint msg, IntPtr wParam, IntPtr lParam) =>
+                OnMessage((HookHandlerBase*)Handler, msg) ? IntPtr.Zero : base.NewWndProc(hWnd, msg, wParam, lParam);
+        }
+
+        private static readonly Dictionary<IntPtr, DialogHook> s_hooks = new Dictionary<IntPtr, DialogHook>();
+        private static readonly Dictionary<IntPtr, StatusBarItemHook> s_statusBarHooks = new Dictionary<IntPtr, StatusBarItemHook>();
+
+        /// <summary>The dialog items by which each handler knows its dialog.</summary>
+        private static readonly Dictionary<HookKind, int[]> s_dialogItems = new Dictionary<HookKind, int[]>
+        {
+            { HookKind.SaveToCentral, new[] { 2290, 2815, 2323 } },
+            { HookKind.FileOpen, new[] { 3601, 2275, 2274 } },
+            { HookKind.FileLoadGRP, new[] { 2604, 2622, 2621 } },
+            { HookKind.ManageImages, new[] { 2092, 2895, 2892 } },
+            { HookKind.FamilyTypes, new[] { 2023, 2025 } },
+            { HookKind.ProjectParameters, new[] { 2137, 2581 } },
+            { HookKind.EditSharedParams, new[] { 2240, 2468, 2193 } },
+            { HookKind.FillPatterns, new[] { 2001 } },
+            { HookKind.PropertySet, new[] { 4029 } },
+            { HookKind.EditingRequest, new[] { 2168, 2658, 2657, 2659 } },
+            { HookKind.EditRequestMsg, new[] { 4060, 4061 } },
+        };
+
+        /// <summary>A handler; the ones that live with the add-in watch the host's windows from now on.</summary>
+        internal static T* New<T>(HookKind kind, bool permanent = false) where T : unmanaged
         {
             T* handler = (T*)Marshal.AllocHGlobal(sizeof(T));
             *handler = default(T);
             ((HookHandlerBase*)handler)->Kind = kind;
+            if (permanent)
+                Hook(handler, true);
+            return handler;
+        }
+
+        /// <summary>The handler looks for its dialog from now on, in place of the one that did (one at a time).</summary>
+        internal static void SetHook(void* handler)
+        {
+            ResetHooks();
+            Hook(handler, false);
+        }
+
+        private static void Hook(void* handler, bool permanent)
+        {
             try
             {
-                s_hooks[(IntPtr)handler] = new WinHooks(new WindowRecorder { Handler = (IntPtr)handler });
+                var hook = new DialogHook { Handler = (IntPtr)handler, Permanent = permanent };
+                new WinHooks(hook);
+                s_hooks[(IntPtr)handler] = hook;
             }
             catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException)
             {
                 // no Win32 window manager (Mono on Linux): the host's dialogs are not native windows here
+            }
+        }
+
+        /// <summary>A status-bar hook: its item (by its id) among the windows of the host's main window is subclassed.</summary>
+        private static T* NewStatusBarHook<T>(HookKind kind, IntPtr hMainWnd) where T : unmanaged
+        {
+            T* handler = (T*)Marshal.AllocHGlobal(sizeof(T));
+            *handler = default(T);
+            ((HookHandlerBase*)handler)->Kind = kind;
+            if (IntPtr.Zero == hMainWnd)
+                return handler;
+            try
+            {
+                foreach (IntPtr hChild in Win32.GetChildWindows(hMainWnd))
+                {
+                    IntPtr hItem = Win32.GetDlgItem(hChild, GetItemId((HookHandlerBase*)handler));
+                    if (IntPtr.Zero == hItem) continue;
+                    var hook = new StatusBarItemHook { Handler = (IntPtr)handler };
+                    hook.Attach(hItem);
+                    s_statusBarHooks[(IntPtr)handler] = hook;
+                    break;
+                }
+            }
+            catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException)
+            {
+                // no Win32 window manager (Mono on Linux)
             }
             return handler;
         }
@@ -67,23 +159,124 @@ namespace PWRevitIntegr
         internal static void Free(void* handler)
         {
             if (handler == null) return;
-            if (s_hooks.TryGetValue((IntPtr)handler, out WinHooks hook))
+            if (s_hooks.TryGetValue((IntPtr)handler, out DialogHook hook))
             {
-                hook.UnHook();
+                hook.WinHook.UnHook();
                 s_hooks.Remove((IntPtr)handler);
+            }
+            if (s_statusBarHooks.TryGetValue((IntPtr)handler, out StatusBarItemHook itemHook))
+            {
+                itemHook.Detach();
+                s_statusBarHooks.Remove((IntPtr)handler);
             }
             Marshal.FreeHGlobal((IntPtr)handler);
         }
 
-        internal static SelectFamilyDlgHookHandler* NewSelectFamilyDlgHook() => New<SelectFamilyDlgHookHandler>(1);
-        internal static CadReferenceAttachHookHandler* NewCadReferenceAttachHook() => New<CadReferenceAttachHookHandler>(2);
-        internal static FileDialogHookHandler* NewFileDialogHook() => New<FileDialogHookHandler>(3);
-        internal static PrintHookHandler* NewPrintHook() => New<PrintHookHandler>(4);
-        internal static SaveToCentralHookHandler* NewSaveToCentralHook() => New<SaveToCentralHookHandler>(5);
-        internal static FileRVTRefHookHandler* NewFileRVTRefHook() => New<FileRVTRefHookHandler>(6);
-        internal static FileOpenHookHandler* NewFileOpenHook() => New<FileOpenHookHandler>(7);
-        internal static SaveOptionsHookHandler* NewSaveOptionsHook() => New<SaveOptionsHookHandler>(8);
-        internal static RevitWndHookHandler* NewRevitWndHook() => New<RevitWndHookHandler>(9);
+        /// <summary>Unhooks the handler looking for its dialog now (the ones that live with the add-in stay).</summary>
+        internal static void ResetHooks()
+        {
+            foreach (var hook in new List<KeyValuePair<IntPtr, DialogHook>>(s_hooks))
+                if (!hook.Value.Permanent)
+                {
+                    hook.Value.WinHook.UnHook();
+                    s_hooks.Remove(hook.Key);
+                }
+            DS.Logger.WriteTrace("Hooks reset");
+        }
+
+        /// <summary>The handler takes its dialog: the window its command then works on.</summary>
+        private static void Attach(HookHandlerBase* self, IntPtr hWnd)
+        {
+            self->Window = hWnd;
+            self->Hooked = 1;
+        }
+
+        private static bool HasItems(IntPtr hWnd, int[] items)
+        {
+            foreach (int item in items)
+                if (IntPtr.Zero == Win32.GetDlgItem(hWnd, item))
+                    return false;
+            return true;
+        }
+
+        /// <summary>A file dialog handler's test: the file dialog of its own kind, any file dialog for the others.</summary>
+        internal static bool IsTargetDialog(HookHandlerBase* self, IntPtr hWnd) =>
+            !s_dialogItems.TryGetValue(self->Kind, out int[] items) || HasItems(hWnd, items);
+
+        /// <summary>An activated window: the handler tests whether it is its dialog and, if so, takes it (the Save to
+        /// Central dialog without its item 2290; the editing request message is answered OK).</summary>
+        internal static void OnWindow(HookHandlerBase* self, IntPtr hWnd)
+        {
+            switch (self->Kind)
+            {
+                case HookKind.ExportCADTab:
+                    Attach(self, hWnd);
+                    return;
+                case HookKind.FileDialog:
+                case HookKind.FileRVTRef:
+                case HookKind.FileOpen:
+                case HookKind.FileLoadGRP:
+                    // their OnWindow is native: they take the dialog their IsTargetDialog accepts, as the others do
+                    if (NativeMethods.IsWindow(hWnd) && IsTargetDialog(self, hWnd))
+                    {
+                        ResetHooks();
+                        Attach(self, hWnd);
+                    }
+                    return;
+            }
+            if (!s_dialogItems.TryGetValue(self->Kind, out int[] items))
+            {
+                // no readable body: the window activated is kept
+                Attach(self, hWnd);
+                return;
+            }
+            if (!NativeMethods.IsWindow(hWnd) || !HasItems(hWnd, items))
+                return;
+            if (HookKind.SaveToCentral == self->Kind)
+                Win32.NativeMethods.ShowWindow(Win32.GetDlgItem(hWnd, 2290), SW_HIDE);
+            ResetHooks();
+            if (HookKind.EditRequestMsg == self->Kind)
+                Win32.SendMessage(hWnd, Win32.WM_COMMAND, (IntPtr)Win32.IDOK, IntPtr.Zero);
+            else
+                Attach(self, hWnd);
+        }
+
+        /// <summary>Types a space into the file dialog's file name box.</summary>
+        internal static void SendSpaceToFileName(FileDialogHookHandler* self, IntPtr hWnd) =>
+            Win32.SendMessage(Win32.GetDlgItem(hWnd, IDC_FILE_NAME), WM_CHAR, (IntPtr)' ', IntPtr.Zero);
+
+        /// <summary>The status-bar item a status-bar hook subclasses.</summary>
+        internal static int GetItemId(HookHandlerBase* self) =>
+            HookKind.StatusBarWorksets == self->Kind ? 33460 : HookKind.StatusBarEditRequest == self->Kind ? 752 : -1;
+
+        /// <summary>A message to a status-bar item: a click (WM_LBUTTONUP) with the integration on runs the item's
+        /// command (Worksets, Editing Requests) in the add-in's place; the item does not see it then.</summary>
+        internal static bool OnMessage(HookHandlerBase* self, uint uMsg)
+        {
+            if (!DS.DocStorage.Instance.IntegrationEnabled)
+                return false;
+            if (Win32.WM_LBUTTONUP != uMsg)
+                return false;
+            RevitPlugin.Instance.CommandInProgress = true;
+            if (HookKind.StatusBarWorksets == self->Kind)
+                new Worksets().Execute();
+            else
+                new EditingRequests().Execute();
+            RevitPlugin.Instance.CommandInProgress = false;
+            return true;
+        }
+
+        internal static SelectFamilyDlgHookHandler* NewSelectFamilyDlgHook() => New<SelectFamilyDlgHookHandler>(HookKind.SelectFamilyDlg);
+        internal static CadReferenceAttachHookHandler* NewCadReferenceAttachHook() => New<CadReferenceAttachHookHandler>(HookKind.CadReferenceAttach);
+        internal static FileDialogHookHandler* NewFileDialogHook() => New<FileDialogHookHandler>(HookKind.FileDialog);
+        internal static PrintHookHandler* NewPrintHook() => New<PrintHookHandler>(HookKind.Print);
+        internal static SaveToCentralHookHandler* NewSaveToCentralHook() => New<SaveToCentralHookHandler>(HookKind.SaveToCentral);
+        internal static FileRVTRefHookHandler* NewFileRVTRefHook() => New<FileRVTRefHookHandler>(HookKind.FileRVTRef);
+        internal static FileOpenHookHandler* NewFileOpenHook() => New<FileOpenHookHandler>(HookKind.FileOpen, true);
+        internal static SaveOptionsHookHandler* NewSaveOptionsHook() => New<SaveOptionsHookHandler>(HookKind.SaveOptions, true);
+        internal static RevitWndHookHandler* NewRevitWndHook() => New<RevitWndHookHandler>(HookKind.RevitWnd, true);
+        internal static StatusBarWorksetsHook* NewStatusBarWorksetsHook(IntPtr hMainWnd) => NewStatusBarHook<StatusBarWorksetsHook>(HookKind.StatusBarWorksets, hMainWnd);
+        internal static StatusBarEditRequestHook* NewStatusBarEditRequestHook(IntPtr hMainWnd) => NewStatusBarHook<StatusBarEditRequestHook>(HookKind.StatusBarEditRequest, hMainWnd);
     }
 
     /// <summary>State of the host's main window that the hooks keep.</summary>
@@ -108,6 +301,7 @@ namespace PWRevitIntegr
         {
             if (hook == null)
                 hook = NativeHooks.NewSaveToCentralHook();
+            NativeHooks.SetHook(hook);
             return true;
         }
         private unsafe void DestroyCentralHook() { NativeHooks.Free(hook); hook = null; }

@@ -61,6 +61,8 @@ namespace PWRevitIntegr
             m_hFileOpenHook = NativeHooks.NewFileOpenHook();
             m_hSaveOptionsHook = NativeHooks.NewSaveOptionsHook();
             m_hRevitWndHook = NativeHooks.NewRevitWndHook();
+            m_hStatusBarWorksetsHook = NativeHooks.NewStatusBarWorksetsHook(m_pAppWindow.Handle);
+            m_hStatusBarEditRequestHook = NativeHooks.NewStatusBarEditRequestHook(m_pAppWindow.Handle);
 
             m_pRevitAPIContextSwitcher = ExternalEvent.Create(new RevitAPIContextSwitcher());
             m_pPostInitTimer.Change(Constants.POSTINIT_DELAY, Timeout.Infinite);
@@ -102,6 +104,8 @@ namespace PWRevitIntegr
             NativeHooks.Free(m_hFileOpenHook); m_hFileOpenHook = null;
             NativeHooks.Free(m_hSaveOptionsHook); m_hSaveOptionsHook = null;
             NativeHooks.Free(m_hRevitWndHook); m_hRevitWndHook = null;
+            NativeHooks.Free(m_hStatusBarWorksetsHook); m_hStatusBarWorksetsHook = null;
+            NativeHooks.Free(m_hStatusBarEditRequestHook); m_hStatusBarEditRequestHook = null;
             if (null != m_pRevitAPIContextSwitcher)
                 m_pRevitAPIContextSwitcher.Dispose();
             if (null != m_pLocalizationResolver)

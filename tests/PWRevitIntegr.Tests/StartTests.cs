@@ -7,7 +7,7 @@ using Xunit;
 
 namespace PWRevitIntegr.Tests
 {
-    public class AddInTests : IClassFixture<RevitSession>
+    public partial class AddInTests : IClassFixture<RevitSession>
     {
         readonly RevitSession _session;
         public AddInTests(RevitSession session) { _session = session; }

@@ -1,0 +1,128 @@
+/* Stand-in for the user32 calls with which the Revit add-in's dialog hooks (057 Hooks.cs, over ProjectPlugin's
+ * WinHooks) find and drive the host's dialogs: an in-memory table of windows (parent, dialog item id, visibility)
+ * and the thread's hooks; a CBT hook is called when a top-level window is shown (activated). No drawing, no
+ * message queue. Handles are table slots above WINDOW_BASE. */
+#include <stdint.h>
+
+#define MAX_WINDOWS 1024
+#define MAX_HOOKS 64
+#define WINDOW_BASE 0x10000
+#define WS_CHILD 0x40000000u
+#define WS_VISIBLE 0x10000000u
+#define WH_CBT 5
+#define HCBT_ACTIVATE 5
+
+typedef intptr_t (*HOOKPROC)(int code, uintptr_t wParam, intptr_t lParam);
+
+struct window { int used; uintptr_t parent; intptr_t id; uint32_t style; };
+struct hook { int used; int type; HOOKPROC proc; };
+
+static struct window windows[MAX_WINDOWS];
+static struct hook hooks[MAX_HOOKS];
+
+static struct window *find(uintptr_t hWnd)
+{
+    if (hWnd < WINDOW_BASE || hWnd - WINDOW_BASE >= MAX_WINDOWS || !windows[hWnd - WINDOW_BASE].used)
+        return 0;
+    return &windows[hWnd - WINDOW_BASE];
+}
+
+/* A child window's menu argument is its dialog item id. */
+uintptr_t CreateWindowExW(uint32_t exStyle, const uint16_t *className, const uint16_t *windowName, uint32_t style,
+                          int x, int y, int width, int height, uintptr_t parent, intptr_t menu, void *instance, void *param)
+{
+    int i;
+    if (parent && !find(parent))
+        return 0;
+    for (i = 0; i < MAX_WINDOWS; i++)
+        if (!windows[i].used) {
+            windows[i].used = 1;
+            windows[i].parent = parent;
+            windows[i].id = (style & WS_CHILD) ? menu : 0;
+            windows[i].style = style;
+            return WINDOW_BASE + i;
+        }
+    return 0;
+}
+
+int DestroyWindow(uintptr_t hWnd)
+{
+    int i;
+    struct window *w = find(hWnd);
+    if (!w)
+        return 0;
+    for (i = 0; i < MAX_WINDOWS; i++)
+        if (windows[i].used && windows[i].parent == hWnd)
+            DestroyWindow(WINDOW_BASE + i);
+    w->used = 0;
+    return 1;
+}
+
+int IsWindow(uintptr_t hWnd) { return find(hWnd) != 0; }
+
+/* Visible when it and all its parents have the visible style. */
+int IsWindowVisible(uintptr_t hWnd)
+{
+    struct window *w = find(hWnd);
+    for (; w; w = find(w->parent))
+        if (!(w->style & WS_VISIBLE))
+            return 0;
+        else if (!w->parent)
+            return 1;
+    return 0;
+}
+
+uintptr_t GetDlgItem(uintptr_t hDlg, int id)
+{
+    int i;
+    if (!find(hDlg))
+        return 0;
+    for (i = 0; i < MAX_WINDOWS; i++)
+        if (windows[i].used && windows[i].parent == hDlg && windows[i].id == id)
+            return WINDOW_BASE + i;
+    return 0;
+}
+
+/* SW_HIDE (0) hides, any other command shows; a top-level window shown is activated: the CBT hooks see it. */
+int ShowWindow(uintptr_t hWnd, int cmdShow)
+{
+    int i, wasVisible;
+    struct window *w = find(hWnd);
+    if (!w)
+        return 0;
+    wasVisible = (w->style & WS_VISIBLE) != 0;
+    if (cmdShow == 0)
+        w->style &= ~WS_VISIBLE;
+    else
+        w->style |= WS_VISIBLE;
+    if (cmdShow != 0 && !w->parent)
+        for (i = 0; i < MAX_HOOKS; i++)
+            if (hooks[i].used && hooks[i].type == WH_CBT)
+                hooks[i].proc(HCBT_ACTIVATE, hWnd, 0);
+    return wasVisible;
+}
+
+void *SetWindowsHookExA(int idHook, HOOKPROC proc, void *module, uint32_t threadId)
+{
+    int i;
+    for (i = 0; i < MAX_HOOKS; i++)
+        if (!hooks[i].used) {
+            hooks[i].used = 1;
+            hooks[i].type = idHook;
+            hooks[i].proc = proc;
+            return (void *)(intptr_t)(i + 1);
+        }
+    return 0;
+}
+
+int UnhookWindowsHookEx(void *hook)
+{
+    intptr_t i = (intptr_t)hook - 1;
+    if (i < 0 || i >= MAX_HOOKS || !hooks[i].used)
+        return 0;
+    hooks[i].used = 0;
+    return 1;
+}
+
+/* Every hook of the chain is called by ShowWindow in turn, so there is no next one to call here. */
+intptr_t CallNextHookEx(void *hook, int code, uintptr_t wParam, intptr_t lParam) { return 0; }
