@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using Bentley.Collections;
 using Bentley.EC.Persistence.Query;
-using Bentley.ECOM.EC;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
 using Bentley.ECOM.ProjectWiseProvider;
-using Bentley.ECOM.ProjectWise;
 
 namespace DMSServerExtension
 {

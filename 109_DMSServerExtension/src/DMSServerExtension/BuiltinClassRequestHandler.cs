@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Xml.Schema;
 
-using Bentley.ECOM.ECOMWs2;
 using Bentley.ECSystem.Extensibility;
 using Bentley.ECObjects.Schema;
 using Bentley.EC.Persistence.Query;

@@ -8,7 +8,6 @@ using Bentley.ECObjects.Schema;
 using Bentley.EC.Persistence.Query;
 using System.Runtime.InteropServices;
 using DmsUtility;
-using Bentley.ECOM.PWProvider.Shared;
 
 namespace DMSServerExtension
     {

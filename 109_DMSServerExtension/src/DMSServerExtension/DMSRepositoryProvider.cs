@@ -1,16 +1,12 @@
 using System;
 using System.Collections.Generic;
 using Bentley.ECSystem;
-using Bentley.ECSystem.Plugins;
 using Bentley.ECSystem.Extensibility;
 using Bentley.Exceptions;
 using Bentley.ECSystem.Session;
-using Bentley.ECSystem.PropertyGrid;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECSystem.Repository;
 using Bentley.EC.Persistence;
-using Bentley.PWProviders;
-using Bentley.ECSystem.Exceptions;
 using Bentley.Logging;
 using Bentley.ECObjects.Schema;
 using Bentley.Collections;

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Xml.Schema;
 using System.Reflection;
 
-using Bentley.ECOM.ECOMWs2;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Extensibility;
@@ -13,15 +12,9 @@ using Bentley.ECObjects;
 using Bentley.ECObjects.Schema;
 using Bentley.ECObjects.Instance;
 using Bentley.EC.Persistence.Operations;
-using Bentley.EC.Persistence.Base;
 using Bentley.EC.Persistence;
-using Bentley.ECSystem.Offline;
 using Bentley.Logging;
-using Bentley.Collections.Generic;
 using Bentley.EC.Presentation;
-using Bentley.EC.Presentation.Model;
-using Bentley.EC.Presentation.Model.Renditions;
-using Bentley.EC.Presentation.Model.SelectCriteria;
 
 using DmsUtility;
 

@@ -1,29 +1,20 @@
 using System.Collections.Generic;
 using System.IO;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Xml;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Configuration;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Operations;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.SQL;
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Exceptions;
 using VMNavigation = Bentley.EC.Presentation.Navigation;
-using VMItemKey = Bentley.EC.Presentation.ItemKey;
-using VMProperty = Bentley.EC.Presentation.Property;
-using VMPropertyGroup = Bentley.EC.Presentation.PropertyGroup;
 using VMView = Bentley.EC.Presentation.View;
-using VMInstance = Bentley.EC.Presentation.Instance;
 using Bentley.EC.Persistence.Operations;
 using DmsUtility;
 using Bentley.ECObjects.Schema;
 using Bentley.ECObjects;
 using Bentley.Collections;
-using Bentley.ECObjects.InfoModel;
-using Bentley.ECObjects.InfoModel.PropertySpecifier;
 
 
 namespace DMSServerExtension

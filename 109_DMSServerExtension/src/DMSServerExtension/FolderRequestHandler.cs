@@ -6,19 +6,15 @@ using Bentley.ECOM;
 using Bentley.ECOM.ProjectWiseProvider;
 
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Route;
-using Bentley.ECObjects.Base;
 using Bentley.ECObjects.Schema;
 
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Instance;
 
 using Bentley.ECSystem;
 using Bentley.ECSystem.Extensibility;
 using Bentley.ECSystem.Repository;
 using Bentley.EC.Persistence;
 
-using Bentley.ECOM.PWProvider;
 using Bentley.Logging;
 
 namespace DMSServerExtension

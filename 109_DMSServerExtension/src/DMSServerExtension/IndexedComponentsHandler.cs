@@ -1,18 +1,14 @@
 using System;
 
-using Server.V8;
 using DocGuid = System.Guid;
-using Bentley.ECOM.PWProvider.Server;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.EC.Persistence.Query;
 using Bentley.EC.Persistence;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
-using Bentley.Exceptions.UnderlyingExceptions;
 using DmsUtility;
 using System.Collections.Generic;
 using Bentley.Exceptions;
-using BENTLEY;
 
 namespace DMSServerExtension
 {

@@ -5,27 +5,15 @@ using System.Linq;
 using System.Runtime.InteropServices;
 
 using Bentley.Logging;
-using Bentley.Logging.LogSeverity;
-using Bentley.Exceptions.UnderlyingExceptions;
-using Server.V8;
 using DocGuid = System.Guid;
 using Bentley.ECObjects.Schema;
 using ECSchema = Bentley.ECObjects.Schema.ECSchema;
 using IECSchema = Bentley.ECObjects.Schema.IECSchema;
-using Bentley.ECObjects.XML;
-using Bentley.ECObjects.XML.ECInstanceXML;
-using Bentley.ECObjects.XML.Writer;
 using Bentley.ECSystem.Repository;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.DGN;
-using Bentley.ECObjects.DGN.XFMRGenerator;
 using Bentley.EC.Persistence.Query;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.QueryProviders;
 using Bentley.Collections;
-using Bentley.ECOM.PWProvider.Server;
-using Bentley.ECObjects.XML.Serialization;
-using DMSUtility;
 using DmsUtility;
 using _DMSBUFFER = Server.V8.DMSAPI._DMSBUFFER;
 

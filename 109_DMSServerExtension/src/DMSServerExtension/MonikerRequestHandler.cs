@@ -4,11 +4,9 @@ using Bentley.ECOM;
 using Bentley.ECOM.ProjectWiseProvider;
 
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Route;
 using Bentley.ECObjects.Schema;
 
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Instance;
 
 using Bentley.ECSystem;
 using Bentley.ECSystem.Extensibility;

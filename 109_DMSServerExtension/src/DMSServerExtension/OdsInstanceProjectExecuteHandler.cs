@@ -2,15 +2,12 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 
-using Server.V8;
 using DocGuid = System.Guid;
-using Bentley.Exceptions.UnderlyingExceptions;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Operations;
 using Bentley.ECObjects.Schema;
 using Bentley.ECObjects.Instance;
 using Bentley.ECSystem.Operations;
-using DocGuidCppClr = Bentley.ECOM.PWProvider.DocGuidCppClr;
 using ECProperty = Bentley.ECObjects.Schema.ECProperty;
 using ECClass = Bentley.ECObjects.Schema.ECClass;
 using DmsUtility;

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 
-using Server.V8;
 using DocGuid = System.Guid;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Query;
@@ -10,7 +9,6 @@ using Bentley.ECObjects.Schema;
 using Bentley.ECOM.ProjectWiseProvider;
 using ECProperty = Bentley.ECObjects.Schema.ECProperty;
 using ECClass = Bentley.ECObjects.Schema.ECClass;
-using DocGuidCppClr = Bentley.ECOM.PWProvider.DocGuidCppClr;
 using DmsUtility;
 
 namespace DMSServerExtension

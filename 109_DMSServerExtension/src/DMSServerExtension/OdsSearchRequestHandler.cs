@@ -1,9 +1,7 @@
 using System;
 using System.Linq;
 
-using Bentley.Exceptions.UnderlyingExceptions;
 using DmsUtility;
-using Server.V8;
 using DocGuid = System.Guid;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Query;
@@ -12,12 +10,8 @@ using Bentley.ECObjects.Schema;
 using ECSchema = Bentley.ECObjects.Schema.ECSchema;
 using ECProperty = Bentley.ECObjects.Schema.ECProperty;
 using ECClass = Bentley.ECObjects.Schema.ECClass;
-using Bentley.ECOM.PWProvider.Server;
 using Bentley.Logging;
-using MstnPw;
-using DMSUtility;
 using System.Runtime.InteropServices;
-using BentleyE = Bentley.ECSchema.CLRClasses.Managed;
 
 #pragma warning disable 618 // disable obsolete warning
 

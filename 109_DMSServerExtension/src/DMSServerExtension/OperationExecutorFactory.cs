@@ -1,16 +1,12 @@
 using System;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Xml;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Configuration;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.SQL;
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Exceptions;
 using Bentley.EC.Persistence.Operations;
 using DmsUtility;
-using Bentley.PW.PWOperationContext;
 
 
 namespace DMSServerExtension

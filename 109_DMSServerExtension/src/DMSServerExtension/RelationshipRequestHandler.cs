@@ -7,7 +7,6 @@ using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECObjects.Schema;
 using Bentley.ECObjects.Instance;
 using Bentley.EC.Persistence.Query;
-using Bentley.ECOM.PWProvider;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 

@@ -4,7 +4,6 @@ using Bentley.ECObjects.Instance;
 using Bentley.ECOM;
 using Bentley.ECSystem;
 using Bentley.ECOM.ProjectWiseProvider;
-using Bentley.EC.Persistence.SQL;
 using Bentley.EC.Persistence.Query;
 using Bentley.ECSystem.Operations;
 using Bentley.ECObjects.Schema;

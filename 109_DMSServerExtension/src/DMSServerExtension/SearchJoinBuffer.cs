@@ -1,7 +1,4 @@
 using System;
-using Microsoft.VisualC;
-using Microsoft.VisualC.RuntimeHelpers;
-using std;
 
 namespace DMSServerExtension
 {

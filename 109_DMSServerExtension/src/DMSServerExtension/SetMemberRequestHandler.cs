@@ -5,7 +5,6 @@ using Bentley.ECOM;
 using Bentley.ECOM.ProjectWiseProvider;
 
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Route;
 using Bentley.ECObjects.Schema;
 
 using Bentley.EC.Persistence.Query;
@@ -14,7 +13,6 @@ using Bentley.ECSystem;
 using Bentley.ECSystem.Extensibility;
 using Bentley.ECSystem.Repository;
 
-using Bentley.ECOM.PWProvider;
 using Bentley.EC.Persistence;
 
 namespace DMSServerExtension

@@ -11,16 +11,12 @@ using Bentley.EC.Persistence.Operations;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
-using Bentley.ECSystem.Localization;
 
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
-using Bentley.ECObjects.Schema.PropertyValueType;
 
-using Bentley.EC.PropertyCategories;
 
 using Bentley.ECOM.ProjectWiseProvider;
-using Bentley.ECOM.PWProviderForCpp;
 
 
 namespace DMSServerExtension

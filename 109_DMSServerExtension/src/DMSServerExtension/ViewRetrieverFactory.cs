@@ -1,25 +1,16 @@
 using System;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Xml;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Configuration;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.SQL;
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Exceptions;
 using VMNavigation = Bentley.EC.Presentation.Navigation;
-using VMItemKey = Bentley.EC.Presentation.ItemKey;
-using VMProperty = Bentley.EC.Presentation.Property;
-using VMPropertyGroup = Bentley.EC.Presentation.PropertyGroup;
 using VMView = Bentley.EC.Presentation.View;
-using VMInstance = Bentley.EC.Presentation.Instance;
-using VMRepository = Bentley.EC.Presentation.Repository;
 using Bentley.EC.Persistence.Operations;
 using DmsUtility;
 using Bentley.ECObjects.Schema;
 using Bentley.ECObjects;
-using Bentley.ECObjects.InfoModel.PropertySpecifier;
 
 namespace DMSServerExtension
 {

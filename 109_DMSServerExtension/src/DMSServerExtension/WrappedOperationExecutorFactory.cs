@@ -2,19 +2,15 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Xml;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Configuration;
 using Bentley.ECSystem.Operations;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.SQL;
 using Bentley.EC.Persistence.Query;
-using Bentley.EC.Persistence.Exceptions;
 using Bentley.EC.Persistence.Operations;
 using System.Collections;
 using DmsUtility;
-using Bentley.PW.PWOperationContext;
 using Bentley.ECSystem.Repository;
 
 namespace DMSServerExtension
