@@ -80,6 +80,24 @@ namespace Bentley.Collections
         {
             container.Remove(s_name);
         }
+
+        /// <summary>The value kept in a set of extended parameters (such as an instance's extended data).</summary>
+        public static bool TryGetFrom(IExtendedParameters parameters, out TValue value)
+        {
+            object stored = null;
+            value = parameters != null && parameters.TryGetValue(s_name, out stored) ? stored as TValue : null;
+            return value != null;
+        }
+
+        public static void SetIn(IExtendedParameters parameters, TValue value)
+        {
+            parameters[s_name] = value;
+        }
+
+        public static void RemoveFrom(IExtendedParameters parameters)
+        {
+            parameters.Remove(s_name);
+        }
     }
 
     /// <summary>A container of named values kept in a dictionary.</summary>

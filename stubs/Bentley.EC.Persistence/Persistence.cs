@@ -14,8 +14,29 @@ using Bentley.EC.Persistence.Query;
 
 namespace Bentley.EC.Persistence
 {
-    [Flags]
-    public enum LoadModifiers { None = 0, ExtendedPropertyValues = 1, IncludeStreamDescriptor = 2 }
+    /// <summary>What a load brings besides the instances: a set of flags.</summary>
+    public sealed class LoadModifiers
+    {
+        private readonly int m_flags;
+
+        private LoadModifiers(int flags)
+        {
+            m_flags = flags;
+        }
+
+        public static readonly LoadModifiers None = new LoadModifiers(0);
+        public static readonly LoadModifiers ExtendedPropertyValues = new LoadModifiers(1);
+        public static readonly LoadModifiers IncludeStreamDescriptor = new LoadModifiers(2);
+        public static readonly LoadModifiers Derived = new LoadModifiers(4);
+        public static readonly LoadModifiers Parent = new LoadModifiers(8);
+        public static readonly LoadModifiers PrepareAdditionalInstances = new LoadModifiers(16);
+
+        public static LoadModifiers operator |(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) | (b?.m_flags ?? 0));
+        public static LoadModifiers operator &(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) & (b?.m_flags ?? 0));
+        public static implicit operator int(LoadModifiers modifiers) => modifiers?.m_flags ?? 0;
+        public override bool Equals(object obj) => obj is LoadModifiers && ((LoadModifiers)obj).m_flags == m_flags;
+        public override int GetHashCode() => m_flags;
+    }
 
     [Flags]
     public enum WriteModifiers { None = 0 }
@@ -64,11 +85,11 @@ namespace Bentley.EC.Persistence
         }
     }
 
-    public class ChangeSet : List<IECInstance>
+    public partial class ChangeSet : List<IECInstance>
     {
     }
 
-    public class PersistenceServicePolicy : ServicePolicy
+    public partial class PersistenceServicePolicy : ServicePolicy
     {
         public PersistenceServicePolicy(ECPolicyEnforcement enforcement = ECPolicyEnforcement.MergeWithLowerPolicyEnforcement)
             : base(enforcement)
@@ -220,7 +241,7 @@ namespace Bentley.EC.Persistence
             return ExecuteQuery(connection, query, pageSize, LoadModifiers.None, extendedParameters);
         }
 
-        public virtual QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers = LoadModifiers.None, IExtendedParameters extendedParameters = null)
+        public virtual QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers = null, IExtendedParameters extendedParameters = null)
         {
             return Find(connection).ExecuteQuery(connection, query, pageSize, loadModifiers, extendedParameters);
         }
@@ -258,13 +279,13 @@ namespace Bentley.EC.Persistence.Operations
 {
     /// <summary>An operation that a persistence provider carries out on the instances of a query.</summary>
     [Serializable]
-    public abstract class PersistenceOperation : ECOperation
+    public abstract partial class PersistenceOperation : ECOperation
     {
     }
 
     /// <summary>Writes the instances' property values.</summary>
     [Serializable]
-    public class UpdateOperation : PersistenceOperation
+    public partial class UpdateOperation : PersistenceOperation
     {
     }
 

@@ -8,38 +8,76 @@ using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
 using Bentley.ECSystem;
 
-namespace Bentley.EC.Persistence
+namespace Bentley.EC.Persistence.Query
 {
-    using Bentley.EC.Persistence.Query;
+    public enum RelationalOperator
+    {
+        EQ, NE, LT, LE, GT, GE, LIKE, IN, ISNULL, ISNOTNULL, MatchesSimpleExpression, MatchesSearchPhrase,
+        Equal = EQ, Equals = EQ, OP_EQ = EQ,
+    }
+
+    public enum LogicalOperator { AND, OR, Or = OR, And = AND, LOGICAL_AND = AND, LOGICAL_OR = OR }
+
+    /// <summary>A relationship class, its direction and the class at its other end, as a query names them.</summary>
+    public class QueryRelatedClassSpecifier
+    {
+        public QueryRelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+        {
+            m_relationshipClass = relationshipClass;
+            Direction = direction;
+            m_relatedClass = relatedClass;
+        }
+
+        private readonly IECRelationshipClass m_relationshipClass;
+        private readonly IECClass m_relatedClass;
+
+        public virtual IECRelationshipClass RelationshipClass => m_relationshipClass;
+        public RelatedInstanceDirection Direction { get; }
+        public RelatedInstanceDirection RelatedDirection => Direction;
+        public virtual IECClass RelatedClass => m_relatedClass;
+        public bool IsRelatedPolyMorphic { get; set; } = true;
+        public bool IsRelationshipPolyMorphic { get; set; } = true;
+    }
+
+    /// <summary>The instances related through a relationship that a query selects with the instances found.</summary>
+    public class RelatedInstanceSelectCriteria : SelectCriteria
+    {
+        public RelatedInstanceSelectCriteria(QueryRelatedClassSpecifier relatedClassSpecifier, bool selectAllProperties)
+        {
+            RelatedClassSpecifier = relatedClassSpecifier;
+            SelectAllProperties = selectAllProperties;
+        }
+
+        public QueryRelatedClassSpecifier RelatedClassSpecifier { get; }
+        public SelectCriteria RelationshipInstanceSelectClause { get; set; }
+    }
 
     /// <summary>A relationship class and the class at its other end.</summary>
-    public class RelatedClassSpecifier
+    public class RelatedClassSpecifier : QueryRelatedClassSpecifier
     {
+        public RelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+            : base(relationshipClass, direction, relatedClass)
+        {
+            Schema = relationshipClass?.Schema;
+            RelationshipClassName = relationshipClass?.Name;
+            RelatedClassName = relatedClass?.Name;
+        }
+
         public RelatedClassSpecifier(IECSchema schema, object schemaContext, string relationshipClassName,
             RelatedInstanceDirection direction = RelatedInstanceDirection.Forward, string relatedClassName = null)
+            : base(null, direction, null)
         {
             Schema = schema;
             RelationshipClassName = relationshipClassName;
-            Direction = direction;
             RelatedClassName = relatedClassName;
         }
 
         public IECSchema Schema { get; }
         public string RelationshipClassName { get; }
-        public RelatedInstanceDirection Direction { get; }
         public string RelatedClassName { get; }
-        public IECRelationshipClass RelationshipClass => Schema?[RelationshipClassName] as IECRelationshipClass;
-        public RelatedInstanceDirection RelatedDirection => Direction;
-        public IECClass RelatedClass => RelatedClassName == null ? null : Schema?[RelatedClassName];
+        public override IECRelationshipClass RelationshipClass => base.RelationshipClass ?? Schema?[RelationshipClassName] as IECRelationshipClass;
+        public override IECClass RelatedClass => base.RelatedClass ?? (RelatedClassName == null ? null : Schema?[RelatedClassName]);
     }
-
-}
-
-namespace Bentley.EC.Persistence.Query
-{
-    public enum RelationalOperator { EQ, NE, LT, LE, GT, GE, LIKE, IN, ISNULL, ISNOTNULL }
-
-    public enum LogicalOperator { AND, OR, Or = OR }
 
     /// <summary>A class searched by a query.</summary>
     public class SearchClass
@@ -74,6 +112,7 @@ namespace Bentley.EC.Persistence.Query
         }
 
         public ECKey[] Keys { get; }
+        public ECKey[] ECKeySet => Keys;
     }
 
     /// <summary>The instance id is one of the ids given.</summary>
@@ -85,6 +124,7 @@ namespace Bentley.EC.Persistence.Query
         }
 
         public string[] InstanceIds { get; }
+        public string[] InstanceIdSet => InstanceIds;
     }
 
     /// <summary>A property compared with a value.</summary>
@@ -100,6 +140,12 @@ namespace Bentley.EC.Persistence.Query
         public RelationalOperator Operator { get; }
         public string PropertyName { get; }
         public object Value { get; }
+        /// <summary>The left side: the property's name.</summary>
+        public object LeftSide => PropertyName;
+        public string LeftSideString => PropertyName;
+        /// <summary>The right side: the value compared with.</summary>
+        public object RightSide => Value;
+        public string RightSideString => Value == null ? null : Convert.ToString(Value, System.Globalization.CultureInfo.InvariantCulture);
     }
 
     /// <summary>Instances related through a relationship to instances that meet the criteria.</summary>
@@ -112,6 +158,7 @@ namespace Bentley.EC.Persistence.Query
         }
 
         public RelatedClassSpecifier Related { get; }
+        public RelatedClassSpecifier RelatedClassSpecifier => Related;
         public WhereCriteria Criteria { get; }
         public WhereCriteria RelatedWhereCriteria => Criteria;
     }
@@ -138,6 +185,11 @@ namespace Bentley.EC.Persistence.Query
 
         public LogicalOperator GetLogicalOperatorBefore(int index) => m_operators[index];
 
+        public void SetLogicalOperatorBefore(int index, LogicalOperator logicalOperator)
+        {
+            m_operators[index] = logicalOperator;
+        }
+
         /// <summary>Sets the operator between criterion index and the next one.</summary>
         public void SetLogicalOperatorAfter(int index, LogicalOperator logicalOperator)
         {
@@ -155,6 +207,7 @@ namespace Bentley.EC.Persistence.Query
         public bool SelectAllProperties { get; set; }
         public List<string> SelectedProperties { get; } = new List<string>();
         public List<RelatedClassSpecifier> SelectedRelatedClasses { get; } = new List<RelatedClassSpecifier>();
+        public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; } = new List<RelatedInstanceSelectCriteria>();
     }
 
     public class OrderByItem
@@ -189,6 +242,8 @@ namespace Bentley.EC.Persistence.Query
         public SelectCriteria SelectClause { get; } = new SelectCriteria();
         public WhereCriteria WhereClause { get; set; } = new WhereCriteria();
         public OrderByCollection OrderBy { get; } = new OrderByCollection();
+        /// <summary>The most instances the query returns (0: no limit).</summary>
+        public int MaxResults { get; set; }
         public IExtendedParameters ExtendedData => m_extendedData;
         public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
     }
@@ -196,6 +251,21 @@ namespace Bentley.EC.Persistence.Query
     /// <summary>Builds queries.</summary>
     public static class QueryHelper
     {
+        /// <summary>Replaces "select all" by the properties of the searched classes.</summary>
+        public static void ExpandSelectAllCriteria(ECQuery query, bool includeInherited, bool clearSelectAll)
+        {
+            foreach (SearchClass searchClass in query.SearchClasses)
+            {
+                foreach (IECProperty property in searchClass.Class)
+                {
+                    if (!query.SelectClause.SelectedProperties.Contains(property.Name))
+                        query.SelectClause.SelectedProperties.Add(property.Name);
+                }
+            }
+            if (clearSelectAll)
+                query.SelectClause.SelectAllProperties = false;
+        }
+
         public static ECQuery CreateQuery(IECSchema schema, params string[] classNames)
         {
             return CreateQuery(schema, null, classNames);

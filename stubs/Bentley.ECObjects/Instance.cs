@@ -11,6 +11,10 @@ namespace Bentley.ECObjects.Instance
     public interface IECPropertyValue
     {
         IECProperty Property { get; }
+        /// <summary>The name by which the instance's indexer finds this value.</summary>
+        string AccessString { get; }
+        bool IsArray { get; }
+        void SetToNull();
         bool IsNull { get; }
         object NativeValue { get; set; }
         string StringValue { get; set; }
@@ -18,11 +22,44 @@ namespace Bentley.ECObjects.Instance
     }
 
     /// <summary>A value of an array property.</summary>
-    public interface IECArrayValue : IECPropertyValue
+    public interface IECArrayValue : IECPropertyValue, IEnumerable<IECPropertyValue>
     {
         int Count { get; }
         IECPropertyValue this[int index] { get; }
         IECPropertyValue GetPropertyValue(string accessor);
+        /// <summary>Appends a member and returns it.</summary>
+        IECPropertyValue Add();
+    }
+
+    /// <summary>The value of an array property: its members in order.</summary>
+    public class ECArrayValue : ECValue, IECArrayValue
+    {
+        private readonly List<IECPropertyValue> m_members = new List<IECPropertyValue>();
+
+        public ECArrayValue(IECProperty property) : base(property)
+        {
+        }
+
+        public override bool IsArray => true;
+        public int Count => m_members.Count;
+        public IECPropertyValue this[int index] => m_members[index];
+
+        public IECPropertyValue GetPropertyValue(string accessor)
+        {
+            int open = accessor.LastIndexOf('['), index;
+            return open >= 0 && int.TryParse(accessor.Substring(open + 1).TrimEnd(']'), out index) && index < m_members.Count ? m_members[index] : null;
+        }
+
+        public IECPropertyValue Add()
+        {
+            ECValue member = new ECValue(Property);
+            m_members.Add(member);
+            m_value = m_members;
+            return member;
+        }
+
+        public IEnumerator<IECPropertyValue> GetEnumerator() => m_members.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     /// <summary>A value of a struct property.</summary>
@@ -34,10 +71,30 @@ namespace Bentley.ECObjects.Instance
     public enum RelatedInstanceDirection { Forward, Backward, SourceToTarget = Forward, TargetToSource = Backward }
 
     /// <summary>The relationships of an instance to others.</summary>
-    public interface IECRelationshipInstanceCollection : IEnumerable
+    public interface IECRelationshipInstanceCollection : ICollection<IECRelationshipInstance>
     {
-        IEnumerable GetRelatedInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass);
-        IEnumerable GetRelationshipInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass);
+        IEnumerable<IECInstance> GetRelatedInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass);
+        IEnumerable<IECRelationshipInstance> GetRelationshipInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass);
+        /// <summary>Relates the owner to another instance (forward: the owner is the source).</summary>
+        void Add(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECInstance related, string relationshipInstanceId);
+    }
+
+    /// <summary>An instance of a relationship class: its source and target.</summary>
+    public interface IECRelationshipInstance : IECInstance
+    {
+        IECInstance Source { get; set; }
+        IECInstance Target { get; set; }
+    }
+
+    public class ECRelationshipInstance : ECInstance, IECRelationshipInstance, ICloneable
+    {
+        public ECRelationshipInstance(IECRelationshipClass relationshipClass) : base(relationshipClass)
+        {
+        }
+
+        public IECInstance Source { get; set; }
+        public IECInstance Target { get; set; }
+        public object Clone() => MemberwiseClone();
     }
 
     public interface IECInstance
@@ -49,6 +106,8 @@ namespace Bentley.ECObjects.Instance
         IECPropertyValue FindPropertyValue(string propertyName, bool includeNull, bool includeStructs, bool includeArrays);
         string GetAsString(string propertyName);
         IExtendedParameters ExtendedData { get; }
+        IExtendedParameters ExtendedDataValueSetter { get; }
+        void SetAsString(string propertyName, string value);
         IECRelationshipInstanceCollection GetRelationshipInstances();
     }
 
@@ -83,10 +142,19 @@ namespace Bentley.ECObjects.Instance
         }
 
         private readonly ExtendedParameters m_extendedData = new ExtendedParameters();
-        private readonly RelationshipInstances m_relationships = new RelationshipInstances();
+        private RelationshipInstances m_relationships;
 
         public IExtendedParameters ExtendedData => m_extendedData;
-        public IECRelationshipInstanceCollection GetRelationshipInstances() => m_relationships;
+        public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
+        public IECRelationshipInstanceCollection GetRelationshipInstances() => m_relationships ?? (m_relationships = new RelationshipInstances(this));
+
+        public void SetAsString(string propertyName, string value)
+        {
+            IECPropertyValue propertyValue = this[propertyName];
+            if (propertyValue == null)
+                throw new ECObjectsException("No property " + propertyName + " in class " + ClassDefinition.Name);
+            propertyValue.StringValue = value;
+        }
 
         /// <summary>The value of a property of the class, made on first use where null values are asked for.</summary>
         public IECPropertyValue FindPropertyValue(string propertyName, bool includeNull, bool includeStructs, bool includeArrays)
@@ -100,39 +168,43 @@ namespace Bentley.ECObjects.Instance
         /// <summary>Relates this instance to another through a relationship class.</summary>
         public void AddRelatedInstance(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECInstance related)
         {
-            m_relationships.Add(relationshipClass, direction, related);
+            GetRelationshipInstances().Add(relationshipClass, direction, related, null);
         }
 
-        private class RelationshipInstances : IECRelationshipInstanceCollection
+        private class RelationshipInstances : List<IECRelationshipInstance>, IECRelationshipInstanceCollection
         {
-            private readonly List<KeyValuePair<KeyValuePair<IECRelationshipClass, RelatedInstanceDirection>, IECInstance>> m_related =
-                new List<KeyValuePair<KeyValuePair<IECRelationshipClass, RelatedInstanceDirection>, IECInstance>>();
+            private readonly IECInstance m_owner;
 
-            public void Add(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECInstance related)
+            public RelationshipInstances(IECInstance owner)
             {
-                m_related.Add(new KeyValuePair<KeyValuePair<IECRelationshipClass, RelatedInstanceDirection>, IECInstance>(
-                    new KeyValuePair<IECRelationshipClass, RelatedInstanceDirection>(relationshipClass, direction), related));
+                m_owner = owner;
             }
 
-            public IEnumerable GetRelatedInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+            public void Add(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECInstance related, string relationshipInstanceId)
             {
-                foreach (var entry in m_related)
+                ECRelationshipInstance relationship = new ECRelationshipInstance(relationshipClass);
+                relationship.InstanceId = relationshipInstanceId;
+                relationship.Source = direction == RelatedInstanceDirection.Forward ? m_owner : related;
+                relationship.Target = direction == RelatedInstanceDirection.Forward ? related : m_owner;
+                Add(relationship);
+            }
+
+            public IEnumerable<IECRelationshipInstance> GetRelationshipInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+            {
+                foreach (IECRelationshipInstance relationship in this)
                 {
-                    if ((relationshipClass == null || entry.Key.Key == relationshipClass) && entry.Key.Value == direction
-                        && (relatedClass == null || entry.Value.ClassDefinition.Is(relatedClass)))
-                        yield return entry.Value;
+                    IECInstance other = direction == RelatedInstanceDirection.Forward ? (relationship.Source == m_owner ? relationship.Target : null)
+                        : (relationship.Target == m_owner ? relationship.Source : null);
+                    if (other != null && (relationshipClass == null || relationship.ClassDefinition.Is(relationshipClass))
+                        && (relatedClass == null || other.ClassDefinition.Is(relatedClass)))
+                        yield return relationship;
                 }
             }
 
-            public IEnumerable GetRelationshipInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+            public IEnumerable<IECInstance> GetRelatedInstances(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
             {
-                return GetRelatedInstances(relationshipClass, direction, relatedClass);
-            }
-
-            public IEnumerator GetEnumerator()
-            {
-                foreach (var entry in m_related)
-                    yield return entry.Value;
+                foreach (IECRelationshipInstance relationship in GetRelationshipInstances(relationshipClass, direction, relatedClass))
+                    yield return direction == RelatedInstanceDirection.Forward ? relationship.Target : relationship.Source;
             }
         }
 
@@ -155,12 +227,17 @@ namespace Bentley.ECObjects.Instance
 
         internal static IECPropertyValue Create(IECProperty property)
         {
+            if (property is ECArrayProperty)
+                return new ECArrayValue(property);
             if (property.Type == ECObjects.LongType)
                 return new ECLongValue(property);
             return new ECValue(property);
         }
 
         public IECProperty Property { get; }
+        public string AccessString => Property?.Name;
+        public virtual bool IsArray => false;
+        public void SetToNull() => m_value = null;
         public bool IsNull => m_value == null;
 
         public object NativeValue

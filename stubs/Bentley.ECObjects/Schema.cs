@@ -28,12 +28,18 @@ namespace Bentley.ECObjects.Schema
         IECType Type { get; }
         IECClass ClassDefinition { get; set; }
         IECInstance GetCustomAttributes(IECClass customAttributeClass);
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
         void SetCustomAttribute(IECInstance customAttribute);
     }
 
     public interface IECClass : IECNamed, IEnumerable<IECProperty>
     {
         IECSchema Schema { get; set; }
+        IECClass[] BaseClasses { get; }
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
+        void SetCustomAttribute(IECInstance customAttribute);
         IECProperty this[string propertyName] { get; }
         IECInstance CreateInstance();
         void Add(IECProperty property);
@@ -142,8 +148,24 @@ namespace Bentley.ECObjects.Schema
             m_properties.Add(property);
         }
 
-        public IECInstance CreateInstance() => new ECInstance(this);
+        public virtual IECInstance CreateInstance() => new ECInstance(this);
         public IECClass BaseClass { get; set; }
+        public IECClass[] BaseClasses => BaseClass == null ? new IECClass[0] : new[] { BaseClass };
+
+        private readonly Dictionary<string, IECInstance> m_customAttributes = new Dictionary<string, IECInstance>();
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
+        {
+            IECInstance instance;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
+        }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
+
+        public void SetCustomAttribute(IECInstance customAttribute)
+        {
+            m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
 
         /// <summary>Whether this class is the class given or derives from it.</summary>
         public bool Is(IECClass ecClass)
@@ -164,6 +186,8 @@ namespace Bentley.ECObjects.Schema
         public ECRelationshipClass(string name) : base(name)
         {
         }
+
+        public override IECInstance CreateInstance() => new ECRelationshipInstance(this);
     }
 
     public class ECProperty : IECProperty
@@ -180,15 +204,30 @@ namespace Bentley.ECObjects.Schema
         public IECType Type { get; }
         public IECClass ClassDefinition { get; set; }
 
-        public IECInstance GetCustomAttributes(IECClass customAttributeClass)
+        public IECInstance GetCustomAttributes(IECClass customAttributeClass) => GetCustomAttributes(customAttributeClass.Name);
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
         {
             IECInstance instance;
-            return m_customAttributes.TryGetValue(customAttributeClass.Name, out instance) ? instance : null;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
         }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
 
         public void SetCustomAttribute(IECInstance customAttribute)
         {
             m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
+    }
+}
+
+namespace Bentley.ECObjects.Schema
+{
+    /// <summary>A property whose value is an array of values of its type.</summary>
+    public class ECArrayProperty : ECProperty
+    {
+        public ECArrayProperty(string name, IECType type) : base(name, type)
+        {
         }
     }
 }
@@ -225,6 +264,23 @@ namespace Bentley.ECObjects
         {
             IECSchemaLocater locater = schemaContext as IECSchemaLocater;
             return locater == null ? null : locater.LocateSchema(schemaName, versionMajor, versionMinor, matchType);
+        }
+
+        /// <summary>A schema's full name: "Name.MM.mm".</summary>
+        public static string FormatFullSchemaName(string schemaName, int versionMajor, int versionMinor)
+        {
+            return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}.{1:00}.{2:00}", schemaName, versionMajor, versionMinor);
+        }
+
+        /// <summary>The primitive type of a name as schema files write it (string, int, long, boolean, double, dateTime).</summary>
+        public static IECType GetPrimitiveType(string name)
+        {
+            foreach (IECType type in new[] { StringType, LongType, IntegerType, BooleanType, DoubleType, DateTimeType })
+            {
+                if (string.Equals(type.Name, name, StringComparison.OrdinalIgnoreCase))
+                    return type;
+            }
+            return StringType;
         }
 
         public static readonly IECType StringType = new ECPrimitiveType("string", typeof(string));

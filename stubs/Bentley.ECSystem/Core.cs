@@ -8,16 +8,43 @@ using Bentley.Collections;
 
 namespace Bentley.ECSystem
 {
-    /// <summary>Identifies an instance by its id.</summary>
-    public abstract class ECKey
+    /// <summary>Identifies an instance by its class and id.</summary>
+    public class ECKey
     {
-        public abstract string ClassName { get; }
-        public abstract string InstanceId { get; }
+        private readonly string m_className;
+        private readonly string m_instanceId;
+
+        protected ECKey()
+        {
+        }
+
+        public ECKey(Bentley.ECObjects.Instance.IECInstance instance)
+        {
+            m_className = instance.ClassDefinition.Name;
+            m_instanceId = instance.InstanceId;
+        }
+
+        public virtual string ClassName => m_className;
+        public virtual string InstanceId => m_instanceId;
+
+        public override bool Equals(object obj)
+        {
+            ECKey other = obj as ECKey;
+            return other != null && other.GetType() == GetType() && other.ClassName == ClassName && other.InstanceId == InstanceId;
+        }
+
+        public override int GetHashCode() => (ClassName + ":" + InstanceId).GetHashCode();
     }
 
     /// <summary>Identifies an instance: type system, schema, class and instance id.</summary>
     public class ECTypedKey : ECKey
     {
+        /// <summary>The key of an instance of the EC object model.</summary>
+        public ECTypedKey(Bentley.ECObjects.Instance.IECInstance instance)
+            : this("ECObjects", instance.ClassDefinition.Schema?.Name, instance.ClassDefinition.Name, instance.InstanceId)
+        {
+        }
+
         public ECTypedKey(string typeSystem, string schemaName, string className, string instanceId)
         {
             TypeSystem = typeSystem;
@@ -143,6 +170,7 @@ namespace Bentley.ECSystem
 
     public enum ECPolicyEnforcement
     {
+        None,
         MergeWithLowerPolicyEnforcement,
         OverrideLowerPolicyEnforcement,
     }
@@ -176,6 +204,8 @@ namespace Bentley.ECSystem
             PolicyAssertion value;
             return m_assertions.TryGetValue(name, out value) ? value : null;
         }
+
+        public bool TryGetAssertionValue(string name, out PolicyAssertion value) => m_assertions.TryGetValue(name, out value);
 
         public void SetAssertionValue(string name, PolicyAssertion value)
         {
@@ -267,6 +297,41 @@ namespace Bentley.ECSystem.Extensibility
         public abstract int EventCode { get; }
     }
 
+    /// <summary>
+    /// The framework's event hooks: hands an event to each registered handler whose application types name it.
+    /// </summary>
+    public static class EventHookManager
+    {
+        private static readonly List<IEventHookHandler> s_handlers = new List<IEventHookHandler>();
+
+        /// <summary>Registers a handler, as the framework does for each [ECExtension] event hook handler it loads.</summary>
+        public static void RegisterHandler(IEventHookHandler handler)
+        {
+            lock (s_handlers)
+            {
+                if (!s_handlers.Contains(handler))
+                    s_handlers.Add(handler);
+            }
+        }
+
+        /// <summary>Raises an event; returns false where a handler ended it (when the caller allows that).</summary>
+        public static bool TriggerEvent(string application, int hookCode, object args, bool allowCancel)
+        {
+            IEventHookHandler[] handlers;
+            lock (s_handlers)
+                handlers = s_handlers.ToArray();
+            int returnCode = 0;
+            foreach (IEventHookHandler handler in handlers)
+            {
+                if (Array.IndexOf(handler.ApplicationTypes ?? new string[0], application) < 0)
+                    continue;
+                if (!handler.EventCallback(application, hookCode, args, ref returnCode) && allowCancel)
+                    return false;
+            }
+            return true;
+        }
+    }
+
     /// <summary>The hook codes that every application's events share.</summary>
     public enum EventHooks
     {
@@ -288,6 +353,8 @@ namespace Bentley.ECSystem.Operations
     [Serializable]
     public abstract class ECOperation
     {
+        /// <summary>Whether a provider that does not support the operation passes over it rather than failing.</summary>
+        public bool IgnoreIfNotSupported { get; set; }
     }
 
     /// <summary>Controls a batch of operations: whether it stops at the first error.</summary>
@@ -300,13 +367,67 @@ namespace Bentley.ECSystem.Operations
 
         public bool StopOnError { get; }
 
+        /// <summary>Whether a result is raised for the items that succeed too.</summary>
+        public bool RaiseOnSuccessResult { get; set; }
+
+        /// <summary>Set to end the batch at the next item.</summary>
+        public bool Canceled { get; set; }
+
         /// <summary>Raised with the result of each item of the batch.</summary>
         public event EventHandler<ExecutionResultAvailableEventArgs<T>> ExecutionResultAvailable;
 
         public void ReportResult(T item, Exception error)
         {
-            ExecutionResultAvailable?.Invoke(this, new ExecutionResultAvailableEventArgs<T>(new ExecutionResult<T>(item, error)));
+            RaiseExecutionResultAvailable(new ExecutionResult<T>(item, error));
         }
+
+        /// <summary>Hands a result to the listeners; a failure ends a batch that stops on errors.</summary>
+        public void RaiseExecutionResultAvailable(ExecutionResult<T> result)
+        {
+            ExecutionResultAvailable?.Invoke(this, new ExecutionResultAvailableEventArgs<T>(result));
+            if (result.Error != null && StopOnError)
+                throw new BatchExecutionTerminatedException(result.Error);
+        }
+
+        public void ThrowIfCanceled()
+        {
+            if (Canceled)
+                throw new BatchExecutionTerminatedException(null);
+        }
+    }
+
+    /// <summary>A batch that ended before its last item.</summary>
+    public class BatchExecutionTerminatedException : Exception
+    {
+        public BatchExecutionTerminatedException(Exception innerException)
+            : base("The batch execution was terminated", innerException)
+        {
+        }
+    }
+
+    /// <summary>The error of one operation of a sequence.</summary>
+    public class ExecutionError
+    {
+        public ExecutionError(int operationIndex, Exception exception)
+        {
+            OperationIndex = operationIndex;
+            Exception = exception;
+        }
+
+        public int OperationIndex { get; }
+        public Exception Exception { get; }
+    }
+
+    /// <summary>An operation of a sequence that a provider does not support.</summary>
+    public class OperationNotSupportedException : Exception
+    {
+        public OperationNotSupportedException(string message, IList<ECOperation> operationSequence, int operationIndex)
+            : base(message)
+        {
+            OperationIndex = operationIndex;
+        }
+
+        public int OperationIndex { get; }
     }
 
     /// <summary>The outcome for one item of a batch: the error, if it failed.</summary>
@@ -318,8 +439,28 @@ namespace Bentley.ECSystem.Operations
             Error = error;
         }
 
+        /// <summary>The success of the operations on an item, reported by a plug-in.</summary>
+        public ExecutionResult(IList<ECOperation> operations, T item, string pluginId)
+            : this(item, null)
+        {
+            Operations = operations;
+            PluginId = pluginId;
+        }
+
+        /// <summary>The failure of one operation of a sequence on an item, reported by a plug-in.</summary>
+        public ExecutionResult(IList<ECOperation> operations, T item, ExecutionError error, string pluginId)
+            : this(item, error?.Exception)
+        {
+            Operations = operations;
+            PluginId = pluginId;
+            ExecutionError = error;
+        }
+
         public T Item { get; }
         public Exception Error { get; }
+        public IList<ECOperation> Operations { get; }
+        public string PluginId { get; }
+        public ExecutionError ExecutionError { get; }
     }
 
     public class ExecutionResultAvailableEventArgs<T> : EventArgs

@@ -107,6 +107,7 @@ namespace Bentley.ECSystem.Repository
 
     public enum ConnectionState
     {
+        Undefined = -1,
         DoesNotExist,
         Open,
         Lost,

@@ -8,6 +8,7 @@ using Bentley.ECObjects.Instance;
 using Bentley.ECObjects;
 using Bentley.ECObjects.Schema;
 using Bentley.EC.Persistence;
+using Bentley.EC.Persistence.Query;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.EC.Presentation;

@@ -1,0 +1,112 @@
+// Stand-in for the schema reader of the maker's Bentley.ECObjects library (not served): reads a schema file
+// (<ECSchema schemaName= version=> with <ECClass>/<ECRelationshipClass typeName=>, <BaseClass>, <ECProperty> and
+// <ECArrayProperty propertyName= typeName=>, and <ECCustomAttributes> whose elements are custom attribute instances
+// holding one element per value, an array value as repeated elements).
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Xml;
+using Bentley.ECObjects.Instance;
+using Bentley.ECObjects.Schema;
+
+namespace Bentley.ECObjects.XML
+{
+    public class ECSchemaXmlStreamReader
+    {
+        private readonly Stream m_stream;
+
+        public ECSchemaXmlStreamReader(Stream stream)
+        {
+            m_stream = stream;
+        }
+
+        public IECSchema Deserialize()
+        {
+            XmlDocument document = new XmlDocument();
+            document.Load(m_stream);
+            XmlElement root = document.DocumentElement;
+            string[] version = (root.GetAttribute("version") ?? "1.0").Split('.');
+            ECSchema schema = new ECSchema(root.GetAttribute("schemaName"), int.Parse(version[0], CultureInfo.InvariantCulture),
+                version.Length > 1 ? int.Parse(version[1], CultureInfo.InvariantCulture) : 0);
+            Dictionary<ECClass, string> bases = new Dictionary<ECClass, string>();
+            foreach (XmlElement classElement in root.ChildNodes.OfType())
+            {
+                ECClass ecClass = classElement.LocalName == "ECRelationshipClass" ? new ECRelationshipClass(classElement.GetAttribute("typeName")) : new ECClass(classElement.GetAttribute("typeName"));
+                foreach (XmlElement child in classElement.ChildNodes.OfType())
+                {
+                    if (child.LocalName == "BaseClass")
+                        bases[ecClass] = child.InnerText.Trim();
+                    else if (child.LocalName == "ECProperty" || child.LocalName == "ECArrayProperty")
+                    {
+                        IECType type = ECObjects.GetPrimitiveType(child.GetAttribute("typeName"));
+                        ECProperty property = child.LocalName == "ECArrayProperty" ? new ECArrayProperty(child.GetAttribute("propertyName"), type) : new ECProperty(child.GetAttribute("propertyName"), type);
+                        ecClass.Add(property);
+                        foreach (IECInstance attribute in ReadCustomAttributes(child))
+                            property.SetCustomAttribute(attribute);
+                    }
+                }
+                foreach (IECInstance attribute in ReadCustomAttributes(classElement))
+                    ecClass.SetCustomAttribute(attribute);
+                schema.AddClass(ecClass);
+            }
+            foreach (KeyValuePair<ECClass, string> entry in bases)
+                entry.Key.BaseClass = schema[entry.Value];
+            return schema;
+        }
+
+        /// <summary>The custom attributes under an element: each a class of its own, a property per distinct child name.</summary>
+        private static IEnumerable<IECInstance> ReadCustomAttributes(XmlElement element)
+        {
+            foreach (XmlElement attributes in element.ChildNodes.OfType())
+            {
+                if (attributes.LocalName != "ECCustomAttributes")
+                    continue;
+                foreach (XmlElement attribute in attributes.ChildNodes.OfType())
+                {
+                    ECClass attributeClass = new ECClass(attribute.LocalName);
+                    Dictionary<string, List<string>> values = new Dictionary<string, List<string>>();
+                    foreach (XmlElement value in attribute.ChildNodes.OfType())
+                    {
+                        if (!values.ContainsKey(value.LocalName))
+                            values[value.LocalName] = new List<string>();
+                        values[value.LocalName].Add(value.InnerText);
+                    }
+                    foreach (KeyValuePair<string, List<string>> value in values)
+                    {
+                        bool isArray = value.Key.EndsWith("_ARRAY", StringComparison.Ordinal) || value.Value.Count > 1;
+                        attributeClass.Add(isArray ? new ECArrayProperty(value.Key, ECObjects.StringType) : new ECProperty(value.Key, ECObjects.StringType));
+                    }
+                    IECInstance instance = attributeClass.CreateInstance();
+                    foreach (KeyValuePair<string, List<string>> value in values)
+                    {
+                        IECPropertyValue propertyValue = instance[value.Key];
+                        IECArrayValue array = propertyValue as IECArrayValue;
+                        if (array == null)
+                            propertyValue.StringValue = value.Value[0];
+                        else
+                            foreach (string member in value.Value)
+                                array.Add().StringValue = member;
+                    }
+                    yield return instance;
+                }
+            }
+        }
+
+        public void Close()
+        {
+        }
+    }
+
+    internal static class XmlNodeListExtensions
+    {
+        public static IEnumerable<XmlElement> OfType(this XmlNodeList nodes)
+        {
+            foreach (XmlNode node in nodes)
+            {
+                if (node is XmlElement)
+                    yield return (XmlElement)node;
+            }
+        }
+    }
+}
