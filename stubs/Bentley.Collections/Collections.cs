@@ -5,8 +5,22 @@ using System.Collections.Generic;
 
 namespace Bentley.Collections
 {
+    /// <summary>Named values that can be read and removed.</summary>
+    public interface IReadAndRemoveNamedValues<T>
+    {
+        bool TryGetValueAs<TValue>(string key, out TValue value) where TValue : T;
+        bool Remove(string key);
+    }
+
+    /// <summary>Named values that can be added and set.</summary>
+    public interface IAddAndSetNamedValues<T>
+    {
+        T this[string key] { get; set; }
+        void Add(string key, T value);
+    }
+
     /// <summary>Optional named parameters handed along a call.</summary>
-    public interface IExtendedParameters : IDictionary<string, object>
+    public interface IExtendedParameters : IDictionary<string, object>, IReadAndRemoveNamedValues<object>, IAddAndSetNamedValues<object>
     {
         T GetValueAs<T>(string key, T defaultValue);
         bool TryGetValueAs<T>(string key, out T value);
@@ -30,6 +44,8 @@ namespace Bentley.Collections
             T value;
             return TryGetValueAs(key, out value) ? value : defaultValue;
         }
+
+        bool IReadAndRemoveNamedValues<object>.TryGetValueAs<TValue>(string key, out TValue value) => TryGetValueAs(key, out value);
 
         public bool TryGetValueAs<T>(string key, out T value)
         {

@@ -190,10 +190,10 @@ namespace Bentley.EC.Persistence
         }
 
         /// <summary>The schemas that the connection's provider knows, as a context to locate schemas in.</summary>
-        public virtual object GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Find(connection), connection);
+        public virtual IExtendedParameters GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Find(connection), connection);
 
         /// <summary>Finds a schema among those that a provider lists for a connection ("Name.MM.mm").</summary>
-        private class ProviderSchemaLocater : IECSchemaLocater
+        private class ProviderSchemaLocater : ExtendedParameters, IECSchemaLocater
         {
             private readonly PersistenceProvider m_provider;
             private readonly RepositoryConnection m_connection;

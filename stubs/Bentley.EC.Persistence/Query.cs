@@ -130,6 +130,12 @@ namespace Bentley.EC.Persistence.Query
     /// <summary>A property compared with a value.</summary>
     public class Expression : ExpressionBase
     {
+        /// <summary>The property is one of the values given.</summary>
+        public Expression(string propertyName, string[] values)
+            : this(RelationalOperator.IN, propertyName, values)
+        {
+        }
+
         public Expression(RelationalOperator op, string propertyName, object value)
         {
             Operator = op;
@@ -205,7 +211,7 @@ namespace Bentley.EC.Persistence.Query
     public class SelectCriteria
     {
         public bool SelectAllProperties { get; set; }
-        public List<string> SelectedProperties { get; } = new List<string>();
+        public List<IECProperty> SelectedProperties { get; } = new List<IECProperty>();
         public List<RelatedClassSpecifier> SelectedRelatedClasses { get; } = new List<RelatedClassSpecifier>();
         public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; } = new List<RelatedInstanceSelectCriteria>();
     }
@@ -258,8 +264,8 @@ namespace Bentley.EC.Persistence.Query
             {
                 foreach (IECProperty property in searchClass.Class)
                 {
-                    if (!query.SelectClause.SelectedProperties.Contains(property.Name))
-                        query.SelectClause.SelectedProperties.Add(property.Name);
+                    if (!query.SelectClause.SelectedProperties.Contains(property))
+                        query.SelectClause.SelectedProperties.Add(property);
                 }
             }
             if (clearSelectAll)
@@ -290,10 +296,27 @@ namespace Bentley.EC.Persistence.Query
             foreach (object name in propertyNames)
             {
                 if (name is string)
-                    query.SelectClause.SelectedProperties.Add((string)name);
+                    SelectProperty(query, (string)name);
                 else if (name is IEnumerable<string>)
-                    query.SelectClause.SelectedProperties.AddRange((IEnumerable<string>)name);
+                    foreach (string each in (IEnumerable<string>)name)
+                        SelectProperty(query, each);
             }
+        }
+
+        /// <summary>Selects the property of that name of the first searched class that has it.</summary>
+        public static void SelectProperty(ECQuery query, string propertyName)
+        {
+            foreach (SearchClass searchClass in query.SearchClasses)
+            {
+                IECProperty property = searchClass.Class[propertyName];
+                if (property != null)
+                {
+                    if (!query.SelectClause.SelectedProperties.Contains(property))
+                        query.SelectClause.SelectedProperties.Add(property);
+                    return;
+                }
+            }
+            throw new ArgumentException(string.Format("No searched class has a property {0}", propertyName));
         }
 
         public static void SelectRelatedProperties(ECQuery query, string relationshipClassName, RelatedInstanceDirection direction,
@@ -335,5 +358,13 @@ namespace Bentley.EC.Persistence.Query
             }
             query.WhereClause.Add(new RelatedCriterion(new RelatedClassSpecifier(schema, schemaContext, relationshipClassName, direction, relatedClassName), related));
         }
+    }
+}
+
+namespace Bentley.EC.Persistence.Query.Handlers
+{
+    /// <summary>A handler that answers a query for the instances of one class (plug-ins implement it).</summary>
+    public interface IQueryRequestHandler
+    {
     }
 }

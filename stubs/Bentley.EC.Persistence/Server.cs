@@ -142,12 +142,19 @@ namespace Bentley.EC.Persistence.Operations
     [Serializable]
     public class ManageLockOperation : PersistenceOperation
     {
-        public ManageLockOperation(bool releaseLock)
+        public ManageLockOperation(bool releaseLock, bool promotePrivateWorkingCopy = false, bool onlyExecuteIfLockHeld = false)
         {
             ReleaseLock = releaseLock;
+            PromotePrivateWorkingCopy = promotePrivateWorkingCopy;
+            OnlyExecuteIfLockHeld = onlyExecuteIfLockHeld;
         }
 
+        /// <summary>Frees the lock (checks the instance in).</summary>
         public bool ReleaseLock { get; }
+        /// <summary>Sends the local copy's changes to the repository.</summary>
+        public bool PromotePrivateWorkingCopy { get; }
+        /// <summary>Does nothing unless the instance holds a lock.</summary>
+        public bool OnlyExecuteIfLockHeld { get; }
     }
 
     /// <summary>Deletes the local copy of an instance's file.</summary>
@@ -198,18 +205,20 @@ namespace Bentley.EC.Persistence.FileSystemResource
         public DateTime LastUpdateTime { get; }
     }
 
+    public enum LockState { None, Locked }
+
     /// <summary>The lock an instance holds in its repository.</summary>
     [Serializable]
     public class LockDescriptor
     {
-        public LockDescriptor(string pluginId, bool locked)
+        public LockDescriptor(string pluginId, LockState currentState)
         {
             PluginId = pluginId;
-            Locked = locked;
+            CurrentState = currentState;
         }
 
         public string PluginId { get; }
-        public bool Locked { get; }
+        public LockState CurrentState { get; }
     }
 
     /// <summary>The local store of files retrieved from a repository: a working directory per connection.</summary>

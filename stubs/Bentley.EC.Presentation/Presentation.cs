@@ -200,6 +200,15 @@ namespace Bentley.EC.Presentation.Image
 
 namespace Bentley.EC.Presentation.View
 {
+    /// <summary>A view of an instance: its id, label, description and the content groups it shows.</summary>
+    public class ECView
+    {
+        public string Id { get; set; }
+        public string Label { get; set; }
+        public string Description { get; set; }
+        public List<Bentley.EC.Presentation.Content.ContentGroup> ContentGroups { get; } = new List<Bentley.EC.Presentation.Content.ContentGroup>();
+    }
+
     /// <summary>How a field is shown: its name, the property accessor it reads and its attributes.</summary>
     public class FieldDisplayInfo
     {

@@ -26,6 +26,8 @@ namespace Bentley.ECObjects.Instance
     {
         int Count { get; }
         IECPropertyValue this[int index] { get; }
+        /// <summary>A member or a member's member by access string: "[index]" or "[index].Member".</summary>
+        IECPropertyValue this[string accessString] { get; }
         IECPropertyValue GetPropertyValue(string accessor);
         /// <summary>Appends a member and returns it.</summary>
         IECPropertyValue Add();
@@ -44,10 +46,38 @@ namespace Bentley.ECObjects.Instance
         public int Count => m_members.Count;
         public IECPropertyValue this[int index] => m_members[index];
 
-        public IECPropertyValue GetPropertyValue(string accessor)
+        public IECPropertyValue this[string accessString]
         {
-            int open = accessor.LastIndexOf('['), index;
-            return open >= 0 && int.TryParse(accessor.Substring(open + 1).TrimEnd(']'), out index) && index < m_members.Count ? m_members[index] : null;
+            get
+            {
+                int dot = accessString.IndexOf('.', accessString.IndexOf(']') + 1);
+                return Element(dot < 0 ? accessString : accessString.Substring(0, dot), dot < 0 ? null : accessString.Substring(dot + 1));
+            }
+        }
+
+        public IECPropertyValue GetPropertyValue(string accessor) => this[accessor];
+
+        /// <summary>The member "[index]" (made, with those before it, where it is missing), or a member's member by the rest of the path.</summary>
+        internal IECPropertyValue Element(string indexPart, string rest)
+        {
+            int index = int.Parse(indexPart.Trim('[', ']'), System.Globalization.CultureInfo.InvariantCulture);
+            while (m_members.Count <= index)
+                Add();
+            if (rest == null)
+                return m_members[index];
+            ECStructValue member = m_members[index] as ECStructValue;
+            if (member == null)
+                m_members[index] = member = new ECStructValue(Property);
+            return AccessStrings.Resolve(member, rest);
+        }
+
+        /// <summary>Appends a struct member and returns it.</summary>
+        public ECStructValue AddStruct()
+        {
+            ECStructValue member = new ECStructValue(Property);
+            m_members.Add(member);
+            m_value = m_members;
+            return member;
         }
 
         public IECPropertyValue Add()
@@ -62,13 +92,68 @@ namespace Bentley.ECObjects.Instance
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    /// <summary>A value of a struct property.</summary>
+    /// <summary>A value of a struct property: named members, reached by access strings such as "A[0].B".</summary>
     public interface IECStructValue : IECPropertyValue
     {
-        IECPropertyValue this[string memberName] { get; }
+        IECPropertyValue this[string accessString] { get; }
+        string GetAsString(string accessString);
     }
 
-    public enum RelatedInstanceDirection { Forward, Backward, SourceToTarget = Forward, TargetToSource = Backward }
+    /// <summary>A struct value: its members made on first use.</summary>
+    public class ECStructValue : ECValue, IECStructValue
+    {
+        private readonly Dictionary<string, IECPropertyValue> m_members = new Dictionary<string, IECPropertyValue>();
+
+        public ECStructValue(IECProperty property) : base(property)
+        {
+            m_value = m_members;
+        }
+
+        /// <summary>The member an access string names ("Name", "Name[2]", "Name[2].Member"), made where it is missing.</summary>
+        public IECPropertyValue this[string accessString] => AccessStrings.Resolve(this, accessString);
+
+        public string GetAsString(string accessString) => this[accessString]?.StringValue;
+
+        internal IECPropertyValue Member(string name, bool isArray)
+        {
+            IECPropertyValue member;
+            if (!m_members.TryGetValue(name, out member))
+            {
+                member = isArray ? new ECArrayValue(null) : (IECPropertyValue)new ECValue(null);
+                m_members[name] = member;
+            }
+            return member;
+        }
+
+        internal void SetMember(string name, IECPropertyValue value) => m_members[name] = value;
+    }
+
+    /// <summary>Follows access strings through struct and array values.</summary>
+    internal static class AccessStrings
+    {
+        /// <summary>Resolves "segment(.segment)*" below a struct, each segment "Name" or "Name[index]".</summary>
+        public static IECPropertyValue Resolve(ECStructValue owner, string accessString)
+        {
+            int dot = accessString.IndexOf('.');
+            string segment = dot < 0 ? accessString : accessString.Substring(0, dot);
+            string rest = dot < 0 ? null : accessString.Substring(dot + 1);
+            int open = segment.IndexOf('[');
+            if (open < 0)
+            {
+                IECPropertyValue member = owner.Member(segment, false);
+                if (rest == null)
+                    return member;
+                ECStructValue nested = member as ECStructValue;
+                if (nested == null)
+                    owner.SetMember(segment, nested = new ECStructValue(member.Property));
+                return Resolve(nested, rest);
+            }
+            ECArrayValue array = owner.Member(segment.Substring(0, open), true) as ECArrayValue;
+            return array == null ? null : array.Element(segment.Substring(open), rest);
+        }
+    }
+
+    public enum RelatedInstanceDirection { Forward, Backward, SourceToTarget = Forward, TargetToSource = Backward, Reverse = Backward }
 
     /// <summary>The relationships of an instance to others.</summary>
     public interface IECRelationshipInstanceCollection : ICollection<IECRelationshipInstance>
@@ -128,6 +213,18 @@ namespace Bentley.ECObjects.Instance
         {
             get
             {
+                int path = propertyName.IndexOfAny(new[] { '.', '[' });
+                if (path > 0)
+                {
+                    IECPropertyValue top = this[propertyName.Substring(0, path)];
+                    if (propertyName[path] == '[')
+                    {
+                        int dot = propertyName.IndexOf('.', path);
+                        return (top as ECArrayValue)?.Element(dot < 0 ? propertyName.Substring(path) : propertyName.Substring(path, dot - path), dot < 0 ? null : propertyName.Substring(dot + 1));
+                    }
+                    ECStructValue structValue = top as ECStructValue;
+                    return structValue?[propertyName.Substring(path + 1)];
+                }
                 IECPropertyValue value;
                 if (!m_values.TryGetValue(propertyName, out value))
                 {
@@ -229,6 +326,8 @@ namespace Bentley.ECObjects.Instance
         {
             if (property is ECArrayProperty)
                 return new ECArrayValue(property);
+            if (property is ECStructProperty)
+                return new ECStructValue(property);
             if (property.Type == ECObjects.LongType)
                 return new ECLongValue(property);
             return new ECValue(property);

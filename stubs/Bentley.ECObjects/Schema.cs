@@ -49,6 +49,34 @@ namespace Bentley.ECObjects.Schema
     /// <summary>A class whose instances relate instances of other classes.</summary>
     public interface IECRelationshipClass : IECClass
     {
+        IECRelationshipConstraint Source { get; }
+        IECRelationshipConstraint Target { get; }
+    }
+
+    /// <summary>One end of a relationship class: the classes it takes, and its custom attributes.</summary>
+    public interface IECRelationshipConstraint
+    {
+        IList<IECClass> ConstraintClasses { get; }
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        void SetCustomAttribute(IECInstance customAttribute);
+    }
+
+    public class ECRelationshipConstraint : IECRelationshipConstraint
+    {
+        private readonly Dictionary<string, IECInstance> m_customAttributes = new Dictionary<string, IECInstance>();
+
+        public IList<IECClass> ConstraintClasses { get; } = new List<IECClass>();
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
+        {
+            IECInstance instance;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
+        }
+
+        public void SetCustomAttribute(IECInstance customAttribute)
+        {
+            m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
     }
 
     /// <summary>Makes names valid EC names.</summary>
@@ -187,6 +215,9 @@ namespace Bentley.ECObjects.Schema
         {
         }
 
+        public IECRelationshipConstraint Source { get; } = new ECRelationshipConstraint();
+        public IECRelationshipConstraint Target { get; } = new ECRelationshipConstraint();
+
         public override IECInstance CreateInstance() => new ECRelationshipInstance(this);
     }
 
@@ -223,6 +254,14 @@ namespace Bentley.ECObjects.Schema
 
 namespace Bentley.ECObjects.Schema
 {
+    /// <summary>A property whose value is a struct of named members.</summary>
+    public class ECStructProperty : ECProperty
+    {
+        public ECStructProperty(string name) : base(name, null)
+        {
+        }
+    }
+
     /// <summary>A property whose value is an array of values of its type.</summary>
     public class ECArrayProperty : ECProperty
     {

@@ -403,6 +403,11 @@ namespace Bentley.ECSystem.Operations
             : base("The batch execution was terminated", innerException)
         {
         }
+
+        public BatchExecutionTerminatedException(string message, Exception innerException)
+            : base(message, innerException)
+        {
+        }
     }
 
     /// <summary>The error of one operation of a sequence.</summary>

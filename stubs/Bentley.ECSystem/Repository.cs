@@ -97,6 +97,9 @@ namespace Bentley.ECSystem.Repository
         public RepositoryIdentifier RepositoryIdentifier { get; }
         public ConnectionInfo ConnectionInfo { get; }
         public string ConnectionID { get; }
+
+        /// <summary>The label of the user signed in: the connection's user name.</summary>
+        public string UserLabel => ConnectionInfo.GetField("username")?.Value;
         public IExtendedParameters ExtendedData => m_extendedData;
         public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
 

@@ -15,7 +15,7 @@ namespace Bentley.Exceptions
 
     /// <summary>A fault of the environment (missing file, schema, setting) rather than of the caller.</summary>
     [Serializable]
-    public class EnvironmentalException : Exception
+    public class EnvironmentalException : BaseException
     {
         public EnvironmentalException(string message = null, Exception innerException = null)
             : base(message, innerException)
@@ -29,7 +29,7 @@ namespace Bentley.Exceptions
     }
 
     /// <summary>A fault of the program itself (a broken assumption).</summary>
-    public class ProgrammerException : Exception
+    public class ProgrammerException : BaseException
     {
         public ProgrammerException(string message = null, Exception innerException = null)
             : base(message, innerException)
@@ -42,6 +42,21 @@ namespace Bentley.Exceptions
     {
         public OperationNotSupportedException(string message = null, Exception innerException = null)
             : base(message, innerException)
+        {
+        }
+    }
+
+    /// <summary>The base of the maker's exceptions.</summary>
+    [Serializable]
+    public class BaseException : Exception
+    {
+        public BaseException(string message = null, Exception innerException = null)
+            : base(message, innerException)
+        {
+        }
+
+        protected BaseException(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context)
+            : base(info, context)
         {
         }
     }

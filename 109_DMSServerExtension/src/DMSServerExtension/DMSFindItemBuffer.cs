@@ -6,7 +6,7 @@ namespace DMSServerExtension
     {
 
     [ECExtension]
-    public unsafe class DmsFindItemBuffer : IDmsBuffer, IDisposable
+    public unsafe partial class DmsFindItemBuffer : IDmsBuffer, IDisposable
         {
         #region private data members
 

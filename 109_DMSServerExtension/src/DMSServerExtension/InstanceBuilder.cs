@@ -15,7 +15,6 @@ using Bentley.EC.Persistence.Query;
 using Bentley.EC.Persistence;
 using Bentley.Collections;
 using DmsUtility;
-using _DMSBUFFER = Server.V8.DMSAPI._DMSBUFFER;
 
 namespace DMSServerExtension {
     public partial class InstanceBuilder {

@@ -1,8 +1,5 @@
 namespace DMSServerExtension
 {
-    using Microsoft.VisualC;
-    using Microsoft.VisualC.RuntimeHelpers;
-    using std;
     using System;
     using System.CodeDom.Compiler;
     using System.Runtime.CompilerServices;

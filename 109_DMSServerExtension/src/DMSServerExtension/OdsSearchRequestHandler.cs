@@ -27,7 +27,7 @@ namespace DMSServerExtension
     /// <remarks>
     /// See the decription for the <see cref="StoredSearchRequestHandler"/> for more information
     /// </remarks>
-    public class OdsSearchRequestHandler : DefaultRequestHandler
+    public partial class OdsSearchRequestHandler : DefaultRequestHandler
     {
         // user setting holding the folder in which saved queries are stored
         private const int SavedQueryParentSetting = 123;

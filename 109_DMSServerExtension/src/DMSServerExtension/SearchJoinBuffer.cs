@@ -2,9 +2,6 @@ using System;
 
 namespace DMSServerExtension
 {
-    using Microsoft.VisualC;
-    using Microsoft.VisualC.RuntimeHelpers;
-    using std;
     using System;
     using System.CodeDom.Compiler;
     using System.Runtime.CompilerServices;
@@ -14,7 +11,7 @@ namespace DMSServerExtension
     /// Helper class to enable searchjoin property query
     /// </summary>
     [ECExtension]
-    public unsafe class SearchJoinBuffer : IDmsBuffer, IDisposable
+    public unsafe partial class SearchJoinBuffer : IDmsBuffer, IDisposable
     {
         private fk* m_propIdToIndex;
         private _FINDDOC_RESULT* m_result;

@@ -204,7 +204,7 @@ namespace DMSServerExtension
         }
     }
     
-    public class ViewExecuteHandler : IOperationsExecutor
+    public partial class ViewExecuteHandler : IOperationsExecutor
     {
         private ExecutionData m_executionData;
 

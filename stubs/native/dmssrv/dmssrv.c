@@ -436,3 +436,17 @@ const WCHAR *dmsChklSetGetLocalSubDirectoryPart(void *set, int row)
 }
 
 void dmsChklSetFree(void *set) { free(set); }
+
+/* where a document's file is kept in the data source */
+int aaApi_GetDocumentStoragePath(int projectId, int documentId, WCHAR *path, int size)
+{
+    list_t l = load();
+    const entry_t *doc = find_entry(&l, 0, projectId, documentId);
+    char full[MAXP];
+    if (doc) {
+        snprintf(full, sizeof full, "%s/%s", doc->folder, doc->file);
+        to_utf16(full, path, size);
+    }
+    free(l.e);
+    return doc != NULL;
+}

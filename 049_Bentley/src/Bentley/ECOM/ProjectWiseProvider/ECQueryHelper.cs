@@ -50,10 +50,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
         public static void SelectProperties(ECQuery query, IEnumerable<string> propertyNames)
             {
             foreach (string propertyName in propertyNames)
-                {
-                if (!query.SelectClause.SelectedProperties.Contains(propertyName))
-                    query.SelectClause.SelectedProperties.Add(propertyName);
-                }
+                QueryHelper.SelectProperty(query, propertyName);
             }
 
         /// <summary>
