@@ -105,6 +105,13 @@ namespace Bentley.Collections
             return value != null;
         }
 
+        public static TValue GetFrom(IExtendedParameters parameters)
+        {
+            TValue value;
+            TryGetFrom(parameters, out value);
+            return value;
+        }
+
         public static void SetIn(IExtendedParameters parameters, TValue value)
         {
             parameters[s_name] = value;

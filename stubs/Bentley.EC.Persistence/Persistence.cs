@@ -30,6 +30,10 @@ namespace Bentley.EC.Persistence
         public static readonly LoadModifiers Derived = new LoadModifiers(4);
         public static readonly LoadModifiers Parent = new LoadModifiers(8);
         public static readonly LoadModifiers PrepareAdditionalInstances = new LoadModifiers(16);
+        /// <summary>The related search is applied at the closure of the relationship, recursively, or half-eagerly.</summary>
+        public static readonly LoadModifiers AtClosure = new LoadModifiers(32);
+        public static readonly LoadModifiers Recursively = new LoadModifiers(64);
+        public static readonly LoadModifiers SemiEager = new LoadModifiers(128);
 
         public static LoadModifiers operator |(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) | (b?.m_flags ?? 0));
         public static LoadModifiers operator &(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) & (b?.m_flags ?? 0));
@@ -83,6 +87,14 @@ namespace Bentley.EC.Persistence
             }
             table.Rows.Add(row);
         }
+    }
+
+    /// <summary>The modifiers of a related search, as the query handlers name them.</summary>
+    public static class RequestModifier
+    {
+        public static readonly LoadModifiers AtClosure = LoadModifiers.AtClosure;
+        public static readonly LoadModifiers Recursively = LoadModifiers.Recursively;
+        public static readonly LoadModifiers SemiEager = LoadModifiers.SemiEager;
     }
 
     public partial class ChangeSet : List<IECInstance>

@@ -42,13 +42,13 @@ namespace Bentley.EC.Persistence.Query
     /// <summary>The instances related through a relationship that a query selects with the instances found.</summary>
     public class RelatedInstanceSelectCriteria : SelectCriteria
     {
-        public RelatedInstanceSelectCriteria(QueryRelatedClassSpecifier relatedClassSpecifier, bool selectAllProperties)
+        public RelatedInstanceSelectCriteria(RelatedClassSpecifier relatedClassSpecifier, bool selectAllProperties)
         {
             RelatedClassSpecifier = relatedClassSpecifier;
             SelectAllProperties = selectAllProperties;
         }
 
-        public QueryRelatedClassSpecifier RelatedClassSpecifier { get; }
+        public RelatedClassSpecifier RelatedClassSpecifier { get; }
         public SelectCriteria RelationshipInstanceSelectClause { get; set; }
     }
 
@@ -104,9 +104,10 @@ namespace Bentley.EC.Persistence.Query
     }
 
     /// <summary>The instance is one of the keys given.</summary>
-    public class ECKeyExpression : ExpressionBase
+    public class ECKeyExpression : Expression
     {
         public ECKeyExpression(ECKey[] keys)
+            : base(RelationalOperator.IN, "ECInstanceId", Array.ConvertAll(keys ?? new ECKey[0], k => k.InstanceId))
         {
             Keys = keys ?? new ECKey[0];
         }
@@ -116,9 +117,10 @@ namespace Bentley.EC.Persistence.Query
     }
 
     /// <summary>The instance id is one of the ids given.</summary>
-    public class ECInstanceIdExpression : ExpressionBase
+    public class ECInstanceIdExpression : Expression
     {
         public ECInstanceIdExpression(params string[] instanceIds)
+            : base(RelationalOperator.IN, "ECInstanceId", instanceIds ?? new string[0])
         {
             InstanceIds = instanceIds ?? new string[0];
         }

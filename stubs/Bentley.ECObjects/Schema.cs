@@ -58,6 +58,7 @@ namespace Bentley.ECObjects.Schema
     {
         IList<IECClass> ConstraintClasses { get; }
         IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
         void SetCustomAttribute(IECInstance customAttribute);
     }
 
@@ -72,6 +73,8 @@ namespace Bentley.ECObjects.Schema
             IECInstance instance;
             return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
         }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
 
         public void SetCustomAttribute(IECInstance customAttribute)
         {

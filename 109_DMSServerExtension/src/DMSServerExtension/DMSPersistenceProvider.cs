@@ -144,7 +144,7 @@ namespace DMSServerExtension
         /// <returns>the ECPlugin</returns>
         public override Bentley.ECSystem.ECPluginIdentifier GetECPluginIdentifier(ECSession session)
         {
-            return Utility.GetECPluginIdentifier(session);
+            return Bentley.ECOM.ProjectWiseProvider.Utility.GetECPluginIdentifier(session);
         }
 
         /// <summary>

@@ -24,7 +24,7 @@ namespace DMSServerExtension
     /// Default request handler for IQueryProvider::ExecuteQuery calls.
     /// </summary>
     [ECExtension]    
-    public abstract class DefaultRequestHandler : IQueryRequestHandler
+    public abstract partial class DefaultRequestHandler : IQueryRequestHandler
     {                               
         protected QueryInformation m_requestData;
         protected RepositoryConnection m_connection;

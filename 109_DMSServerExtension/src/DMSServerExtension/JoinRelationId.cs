@@ -4,7 +4,7 @@ using Bentley.ECObjects.Instance;
 
 namespace DMSServerExtension
     {
-    public class JoinRelationId
+    public partial class JoinRelationId
         {
         private string relClass;
         private RelatedInstanceDirection direction;

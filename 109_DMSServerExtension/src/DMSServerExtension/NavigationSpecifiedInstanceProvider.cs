@@ -49,7 +49,7 @@ namespace DMSServerExtension
         }
     #endregion Public Interface
 
-    internal class MonikerJoinEntry : MonikerEntry
+    internal partial class MonikerJoinEntry : MonikerEntry
         {
         public IECInstance Instance;
         }

@@ -77,7 +77,7 @@ namespace DMSServerExtension
 	   public ECTypedKey MakeKey()
 	      {
 	      if (nodeType == OdsNode.DOCUMENTFOLDER)
-		 return new ECTypedKey (Utility.TYPESYSTEM_ECOBJECTS, "Bentley_DMS", "DMSFolder", projectId.ToString ());
+		 return new ECTypedKey (Bentley.EC.Persistence.Utility.TYPESYSTEM_ECOBJECTS, "Bentley_DMS", "DMSFolder", projectId.ToString ());
 	      else if (nodeType == OdsNode.FOLDER)
 		 {
 		 return new ECTypedKey ("pwgui", "ODSFolder", String.Format ("{0}/{1}/{2}/{3}/{4}/{5}/{6}", nodeType, ID, classId, instanceId, projectId, parentNodeClassId, parentNodeInstId));

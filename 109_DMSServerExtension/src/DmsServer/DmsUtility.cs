@@ -27,12 +27,6 @@ namespace DmsUtility
         public int ParentDepth { get; set; }
     }
 
-    /// <summary>The extension's logger.</summary>
-    public static class Log
-    {
-        public static readonly ILogger Logger = LoggerFactory.createLogger("DMSServerExtension");
-    }
-
     /// <summary>Helpers over the DMS server API.</summary>
     public static class Utilities
     {
@@ -136,7 +130,8 @@ namespace DmsUtility
     {
         public const int Id = 1;
         public const int ProjectId = 2;
-        public const int Guid = 3;
+        public const int ProjectGuid = 25;
+        public const int DocumentGuid = 47;
         public const int Name = 5;
         public const int Description = 6;
         public const int FileName = 8;
@@ -146,5 +141,14 @@ namespace DmsUtility
         public const int State = 12;
         public const int OutUser = 13;
         public const int ParentId = 22;
+    }
+}
+
+namespace DMSServerExtension
+{
+    /// <summary>The extension's logger.</summary>
+    public static class Log
+    {
+        public static readonly ILogger Logger = LoggerFactory.createLogger("DMSServerExtension");
     }
 }

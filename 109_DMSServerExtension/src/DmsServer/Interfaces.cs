@@ -24,7 +24,7 @@ namespace DMSServerExtension
     }
 
     /// <summary>Answers a query for the instances of one class.</summary>
-    public interface IQueryRequestHandler
+    public interface IQueryRequestHandler : Bentley.EC.Persistence.Query.Handlers.IQueryRequestHandler
     {
         ArrayListDataSupplier ExecuteQuery(WhereCriteria whereCriteria, ref int pTotalCount);
     }
@@ -49,16 +49,6 @@ namespace DMSServerExtension
     public interface IOperationsExecutorClassFactory
     {
         IOperationsExecutor Create(ExecutionData executionData);
-    }
-
-    /// <summary>How a related search is applied.</summary>
-    [System.Flags]
-    public enum RequestModifier
-    {
-        None = 0,
-        AtClosure = 1,
-        Recursively = 2,
-        SemiEager = 4,
     }
 
     /// <summary>What a query request carries down to the handlers of its classes.</summary>

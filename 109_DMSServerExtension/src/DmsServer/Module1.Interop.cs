@@ -38,6 +38,29 @@ internal static unsafe partial class Module1
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_CopyOutDocument(int projectId, int documentId, string workdir, char* outPath, int size);
     [DllImport(DmsServerApi)] internal static extern int aaApi_GetDocumentStoragePath(int projectId, int documentId, char* path, int size);
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_NewDocumentVersion(int projectId, int documentId, string version);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern _DMSBUFFER* aaApi_SelectTable(string table);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_GetNumericSetting(int settingId);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_SetNumericSetting(int settingId, int value);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_ChangeUserPassword(string oldPassword, string newPassword);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern _DMSBUFFER* aaApi_SelectTableFiltered(string table, string filter);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_TableReplaceRow(string table, string key, string line);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_CreateProject(int parentId, string name, string description);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_ModifyProject(int projectId, string name, string description);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_DeleteProject(int projectId);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_CreateDocument(int projectId, string fileName, string name, string description, string localFile);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_ModifyDocument(int projectId, int documentId, string name, string description);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_DeleteDocument(int projectId, int documentId);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern char* aaApi_GetDocumentAttribute(int projectId, int documentId, string attribute);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_SetDocumentAttribute(int projectId, int documentId, string attribute, string value);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_CheckOutDocument(int projectId, int documentId, string workdir, char* outPath, int size);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_CheckInDocument(int projectId, int documentId, string localFile, int release);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_RemoveDocumentFile(int projectId, int documentId);
+    [DllImport(DmsServerApi)] internal static extern void* aaOApi_FindClassPtrById(int classId);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern void* aaOApi_FindClassPtrByECName(string ecName);
+    [DllImport(DmsServerApi)] internal static extern int aaOApi_GetClassId(void* odsClass);
+    [DllImport(DmsServerApi)] internal static extern char* aaOApi_GetClassECName(void* odsClass);
+    [DllImport(DmsServerApi)] internal static extern void* aaOApi_HrchyGetFirstChildPtr(void* odsClass);
+    [DllImport(DmsServerApi)] internal static extern void* aaOApi_HrchyGetNextSiblingPtr(void* odsClass);
     [DllImport(DmsServerApi)] internal static extern void* dmsChklSetCreate();
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int dmsChklSetAdd(void* set, int projectId, int documentId, string localPath, int type);
     [DllImport(DmsServerApi)] internal static extern int dmsChklSetGetCount(void* set);
@@ -100,10 +123,14 @@ public struct dms_docid_stc
 }
 
 /// <summary>A column of an ODS custom view: the column it shows and how.</summary>
-public struct odscustomviewitem
+public unsafe struct odscustomviewitem
 {
     public int col;
     public int displayType;
+    /// <summary>The format of the category's name (ODS format: #attribute, @name or @"name").</summary>
+    public char* col1Formula;
+    /// <summary>For a category per instance: the ODS class whose related instances make the categories.</summary>
+    public int lRelatedClassId;
 }
 
 /// <summary>A GUID as the DMS server hands it between processes.</summary>

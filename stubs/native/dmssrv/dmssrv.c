@@ -12,14 +12,16 @@
 #include <stdlib.h>
 #include <string.h>
 #include <sys/stat.h>
+#include <unistd.h>
 
 typedef uint16_t WCHAR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 #define MAXP 4096
 
-/* the columns of the project and document buffers (the server extension's schema names them) */
-enum { COL_ID = 1, COL_PROJECT = 2, COL_GUID = 3, COL_NAME = 5, COL_DESC = 6, COL_FILE = 8, COL_VERSION = 9,
-       COL_VERSIONNO = 10, COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22 };
+/* the columns of the project and document buffers (the server extension's schema names them); a project's GUID is
+   column 25, a document's 47 */
+enum { COL_ID = 1, COL_PROJECT = 2, COL_NAME = 5, COL_DESC = 6, COL_FILE = 8, COL_VERSION = 9, COL_VERSIONNO = 10,
+       COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_DOCUMENT_GUID = 47 };
 
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
 
@@ -192,16 +194,25 @@ void aaApi_Uninitialize(void) { g_sessions = 0; }
 void aaApi_UninitializeLogging(void) { }
 
 /* opens a session on the data source named (its root folder's path or name; NULL: the one set); 0 when there is none */
+static const char *user_name(void);
+
+/* opens a session on the data source named (its root folder's path or name; NULL: the one set) for a user (NULL: the
+   server's own session); a user with a password in "<root>/.passwords" must give it; 0 when refused */
 intptr_t aaApi_Login(const WCHAR *datasource, const WCHAR *user, const WCHAR *password)
 {
-    char ds[MAXP];
+    char ds[MAXP], u[256], pw[256], path[MAXP];
     const char *r = root(), *base;
     struct stat st;
-    (void)user; (void)password;
+    kv_t p;
     if (!r || stat(r, &st) || !S_ISDIR(st.st_mode)) return 0;
     to_utf8(datasource, ds, sizeof ds);
     base = strrchr(r, '/') ? strrchr(r, '/') + 1 : r;
     if (*ds && strcmp(ds, r) && strcmp(ds, base)) return 0;
+    to_utf8(user, u, sizeof u);
+    to_utf8(password, pw, sizeof pw);
+    snprintf(path, sizeof path, "%s/.passwords", r);
+    kv_read(path, &p);
+    if (*u && *kv_get(&p, u) && strcmp(kv_get(&p, u), pw)) return 0;
     return ++g_sessions;
 }
 
@@ -218,7 +229,51 @@ int aaApi_GetDatasourceName(WCHAR *out, int size)
 
 /* ---------- data buffers of projects and documents ---------- */
 
-typedef struct { int n; entry_t *rows; WCHAR text[MAXP]; GUID guid; } buffer_t;
+/* a data buffer: rows of projects or documents, or rows of a table file (fields separated by tabs) */
+typedef struct { int n; entry_t *rows; char **lines; WCHAR text[MAXP]; GUID guid; } buffer_t;
+
+/* field column (1-based) of a table line, copied into out */
+static void field(const char *line, int column, char *out, int size)
+{
+    const char *start = line;
+    out[0] = 0;
+    for (int i = 1; i < column && start; ++i) { start = strchr(start, '\t'); if (start) ++start; }
+    if (!start) return;
+    snprintf(out, size, "%.*s", (int)strcspn(start, "\t\r\n"), start);
+}
+
+static int parse_guid(const char *text, GUID *g)
+{
+    unsigned int d[11];
+    memset(g, 0, sizeof *g);
+    if (sscanf(text, "%*[{]%8x-%4x-%4x-%2x%2x-%2x%2x%2x%2x%2x%2x", &d[0], &d[1], &d[2], &d[3], &d[4], &d[5], &d[6], &d[7], &d[8], &d[9], &d[10]) != 11
+        && sscanf(text, "%8x-%4x-%4x-%2x%2x-%2x%2x%2x%2x%2x%2x", &d[0], &d[1], &d[2], &d[3], &d[4], &d[5], &d[6], &d[7], &d[8], &d[9], &d[10]) != 11)
+        return 0;
+    g->d1 = d[0]; g->d2 = (uint16_t)d[1]; g->d3 = (uint16_t)d[2];
+    for (int i = 0; i < 8; ++i) g->d4[i] = (uint8_t)d[3 + i];
+    return 1;
+}
+
+/* the rows of the data source's table file "<root>/.<name>" (none where it is missing) */
+void *aaApi_SelectTable(const WCHAR *name)
+{
+    char table[256], path[MAXP], line[4096];
+    buffer_t *b = calloc(1, sizeof *b);
+    FILE *f;
+    int cap = 0;
+    to_utf8(name, table, sizeof table);
+    if (!root() || !*table || strchr(table, '/')) return b;
+    snprintf(path, sizeof path, "%s/.%s", root(), table);
+    if (!(f = fopen(path, "r"))) return b;
+    while (fgets(line, sizeof line, f)) {
+        line[strcspn(line, "\r\n")] = 0;
+        if (!*line) continue;
+        if (b->n == cap) { cap = cap ? cap * 2 : 16; b->lines = realloc(b->lines, sizeof(char *) * cap); }
+        b->lines[b->n++] = strdup(line);
+    }
+    fclose(f);
+    return b;
+}
 
 static buffer_t *select_rows(int is_project, int parent, int id)
 {
@@ -228,16 +283,17 @@ static buffer_t *select_rows(int is_project, int parent, int id)
     for (int i = 0; i < l.n; ++i) {
         const entry_t *e = &l.e[i];
         if (e->is_project != is_project) continue;
-        if (id > 0 ? e->id == id && (is_project || e->project_id == parent) : e->parent == parent) b->rows[b->n++] = *e;
+        if (id > 0 ? e->id == id && (is_project || parent < 0 || e->project_id == parent) : parent < 0 || e->parent == parent) b->rows[b->n++] = *e;
     }
     free(l.e);
     return b;
 }
 
-/* the sub-projects of project parentId (0: the top level), or only project projectId when it is above 0 */
+/* the sub-projects of project parentId (0: the top level; below 0: all projects), or only project projectId when it is
+   above 0 */
 void *aaApi_SelectProjectDataBuffer(int parentId, int projectId) { return select_rows(1, parentId, projectId); }
 
-/* the documents of project projectId, or only document documentId when it is above 0 */
+/* the documents of project projectId (below 0: of all projects), or only document documentId when it is above 0 */
 void *aaApi_SelectDocumentDataBuffer(int projectId, int documentId) { return select_rows(0, projectId, documentId); }
 
 int aaApi_DmsDataBufferGetCount(void *buffer) { return buffer ? ((buffer_t *)buffer)->n : -1; }
@@ -245,7 +301,9 @@ int aaApi_DmsDataBufferGetCount(void *buffer) { return buffer ? ((buffer_t *)buf
 int aaApi_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, int index)
 {
     buffer_t *b = buffer;
+    char text[1024];
     if (!b || index < 0 || index >= b->n) return 0;
+    if (b->lines) { field(b->lines[index], propertyId, text, sizeof text); return atoi(text); }
     switch (propertyId) {
     case COL_ID: return b->rows[index].id;
     case COL_PROJECT: return b->rows[index].project_id;
@@ -260,7 +318,9 @@ const WCHAR *aaApi_DmsDataBufferGetStringProperty(void *buffer, int propertyId, 
 {
     buffer_t *b = buffer;
     const char *s = NULL;
+    char text[1024];
     if (!b || index < 0 || index >= b->n) return NULL;
+    if (b->lines) { field(b->lines[index], propertyId, text, sizeof text); to_utf16(text, b->text, MAXP); return b->text; }
     switch (propertyId) {
     case COL_NAME: s = b->rows[index].name; break;
     case COL_DESC: s = b->rows[index].desc; break;
@@ -277,16 +337,31 @@ const WCHAR *aaApi_DmsDataBufferGetStringProperty(void *buffer, int propertyId, 
 const GUID *aaApi_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int index)
 {
     buffer_t *b = buffer;
-    if (!b || index < 0 || index >= b->n || propertyId != COL_GUID) return NULL;
+    char text[128];
+    if (!b || index < 0 || index >= b->n) return NULL;
+    if (b->lines) { field(b->lines[index], propertyId, text, sizeof text); return parse_guid(text, &b->guid) ? &b->guid : NULL; }
+    if (!b->rows[index].is_project && propertyId == COL_PROJECT_GUID) {
+        /* a document's project */
+        entry_t project;
+        memset(&project, 0, sizeof project);
+        project.is_project = 1;
+        project.id = b->rows[index].project_id;
+        b->guid = guid_of(&project);
+        return &b->guid;
+    }
+    if (propertyId != (b->rows[index].is_project ? COL_PROJECT_GUID : COL_DOCUMENT_GUID)) return NULL;
     b->guid = guid_of(&b->rows[index]);
     return &b->guid;
 }
 
 void aaApi_DmsDataBufferFree(void *buffer)
 {
-    if (!buffer) return;
-    free(((buffer_t *)buffer)->rows);
-    free(buffer);
+    buffer_t *b = buffer;
+    if (!b) return;
+    for (int i = 0; b->lines && i < b->n; ++i) free(b->lines[i]);
+    free(b->lines);
+    free(b->rows);
+    free(b);
 }
 
 /* ---------- files ---------- */
@@ -449,4 +524,398 @@ int aaApi_GetDocumentStoragePath(int projectId, int documentId, WCHAR *path, int
     }
     free(l.e);
     return doc != NULL;
+}
+
+/* ---------- settings ---------- */
+
+/* a numeric setting of the data source: "<root>/.usersettings", lines "<setting id>=<value>" (missing: 0) */
+int aaApi_GetNumericSetting(int settingId)
+{
+    char path[MAXP], key[32];
+    kv_t p;
+    if (!root()) return 0;
+    snprintf(path, sizeof path, "%s/.usersettings", root());
+    kv_read(path, &p);
+    snprintf(key, sizeof key, "%d", settingId);
+    return atoi(kv_get(&p, key));
+}
+
+/* ---------- the object data store's classes: "<root>/.odsclasses", lines "<id>\t<parent id>\t<name>\t<EC class name>" ---------- */
+
+typedef struct { int id, parent; char name[256], ecname[256]; } odsclass_t;
+static odsclass_t g_classes[512];
+static int g_class_count = -1;
+
+static void load_classes(void)
+{
+    char path[MAXP], line[1024], text[256];
+    FILE *f;
+    g_class_count = 0;
+    if (!root()) return;
+    snprintf(path, sizeof path, "%s/.odsclasses", root());
+    if (!(f = fopen(path, "r"))) return;
+    while (g_class_count < 512 && fgets(line, sizeof line, f)) {
+        odsclass_t *c = &g_classes[g_class_count];
+        line[strcspn(line, "\r\n")] = 0;
+        field(line, 1, text, sizeof text); c->id = atoi(text);
+        field(line, 2, text, sizeof text); c->parent = atoi(text);
+        field(line, 3, c->name, sizeof c->name);
+        field(line, 4, c->ecname, sizeof c->ecname);
+        if (c->id > 0) ++g_class_count;
+    }
+    fclose(f);
+}
+
+static odsclass_t *classes(int *count) { if (g_class_count < 0) load_classes(); *count = g_class_count; return g_classes; }
+
+void *aaOApi_FindClassPtrById(int classId)
+{
+    int n;
+    odsclass_t *c = classes(&n);
+    for (int i = 0; i < n; ++i) if (c[i].id == classId) return &c[i];
+    return NULL;
+}
+
+void *aaOApi_FindClassPtrByECName(const WCHAR *ecName)
+{
+    char name[256];
+    int n;
+    odsclass_t *c = classes(&n);
+    to_utf8(ecName, name, sizeof name);
+    for (int i = 0; i < n; ++i) if (!strcmp(c[i].ecname, name)) return &c[i];
+    return NULL;
+}
+
+int aaOApi_GetClassId(void *odsClass) { return odsClass ? ((odsclass_t *)odsClass)->id : 0; }
+
+static WCHAR g_class_text[256];
+const WCHAR *aaOApi_GetClassECName(void *odsClass)
+{
+    if (!odsClass || !*((odsclass_t *)odsClass)->ecname) return NULL;
+    to_utf16(((odsclass_t *)odsClass)->ecname, g_class_text, 256);
+    return g_class_text;
+}
+
+/* the first class whose parent is the class given, and the next class after a child with the same parent */
+void *aaOApi_HrchyGetFirstChildPtr(void *odsClass)
+{
+    int n;
+    odsclass_t *c = classes(&n);
+    if (!odsClass) return NULL;
+    for (int i = 0; i < n; ++i) if (c[i].parent == ((odsclass_t *)odsClass)->id) return &c[i];
+    return NULL;
+}
+
+void *aaOApi_HrchyGetNextSiblingPtr(void *odsClass)
+{
+    int n;
+    odsclass_t *c = classes(&n), *me = odsClass;
+    if (!me) return NULL;
+    for (odsclass_t *next = me + 1; next < c + n; ++next) if (next->parent == me->parent) return next;
+    return NULL;
+}
+
+/* ---------- changes: projects, documents, attributes, check-out and check-in ---------- */
+
+static const char *user_name(void) { const char *u = getenv("DMS_USER"); return u && *u ? u : "user"; }
+
+
+static int next_project_id(const list_t *l)
+{
+    int max = 0;
+    for (int i = 0; i < l->n; ++i) if (l->e[i].is_project && l->e[i].id > max) max = l->e[i].id;
+    return max + 1;
+}
+
+/* a new sub-folder of project parentId (0: the top level); returns its id, 0 on failure */
+int aaApi_CreateProject(int parentId, const WCHAR *name, const WCHAR *description)
+{
+    list_t l = load();
+    const entry_t *parent = parentId > 0 ? find_entry(&l, 1, 0, parentId) : NULL;
+    char n[512], d[1024], path[MAXP], pf[MAXP], num[32];
+    int id = next_project_id(&l);
+    kv_t p = { 0 };
+    to_utf8(name, n, sizeof n);
+    to_utf8(description, d, sizeof d);
+    if (!root() || !*n || strchr(n, '/') || (parentId > 0 && !parent)) { free(l.e); return 0; }
+    snprintf(path, sizeof path, "%s/%s", parent ? parent->folder : root(), n);
+    free(l.e);
+    if (mkdir(path, 0777)) return 0;
+    snprintf(pf, sizeof pf, "%s/.project", path);
+    snprintf(num, sizeof num, "%d", id);
+    kv_set(&p, "id", num);
+    kv_set(&p, "name", n);
+    kv_set(&p, "description", d);
+    return kv_write(pf, &p) ? id : 0;
+}
+
+/* changes a project's name and description (the folder keeps its name) */
+int aaApi_ModifyProject(int projectId, const WCHAR *name, const WCHAR *description)
+{
+    list_t l = load();
+    const entry_t *e = find_entry(&l, 1, 0, projectId);
+    char pf[MAXP], text[1024];
+    kv_t p;
+    if (!e) { free(l.e); return 0; }
+    snprintf(pf, sizeof pf, "%s/.project", e->folder);
+    free(l.e);
+    kv_read(pf, &p);
+    if (name) { to_utf8(name, text, sizeof text); kv_set(&p, "name", text); }
+    if (description) { to_utf8(description, text, sizeof text); kv_set(&p, "description", text); }
+    return kv_write(pf, &p);
+}
+
+static void remove_tree(const char *path)
+{
+    struct stat st;
+    if (lstat(path, &st)) return;
+    if (S_ISDIR(st.st_mode)) {
+        DIR *d = opendir(path);
+        struct dirent *de;
+        char child[MAXP];
+        while (d && (de = readdir(d))) {
+            if (!strcmp(de->d_name, ".") || !strcmp(de->d_name, "..")) continue;
+            snprintf(child, sizeof child, "%s/%s", path, de->d_name);
+            remove_tree(child);
+        }
+        if (d) closedir(d);
+        rmdir(path);
+    } else unlink(path);
+}
+
+/* deletes an empty project (one without documents or sub-projects) */
+int aaApi_DeleteProject(int projectId)
+{
+    list_t l = load();
+    const entry_t *e = find_entry(&l, 1, 0, projectId);
+    int ok = e != NULL;
+    for (int i = 0; ok && i < l.n; ++i) if (l.e[i].parent == projectId && !(l.e[i].is_project && l.e[i].id == projectId)) ok = 0;
+    if (ok) remove_tree(e->folder);
+    free(l.e);
+    return ok;
+}
+
+/* a new document of project projectId; its file a copy of localFile (NULL: an empty file); returns its id, 0 on failure */
+int aaApi_CreateDocument(int projectId, const WCHAR *fileName, const WCHAR *name, const WCHAR *description, const WCHAR *localFile)
+{
+    list_t l = load();
+    const entry_t *project = find_entry(&l, 1, 0, projectId);
+    char f[512], n[512], d[1024], lf[MAXP], path[MAXP], docs[MAXP], pp[MAXP], num[32];
+    int id = l.max_doc + 1;
+    kv_t p = { 0 };
+    struct stat st;
+    to_utf8(fileName, f, sizeof f);
+    to_utf8(name, n, sizeof n);
+    to_utf8(description, d, sizeof d);
+    to_utf8(localFile, lf, sizeof lf);
+    if (!project || !*f || strchr(f, '/')) { free(l.e); return 0; }
+    snprintf(path, sizeof path, "%s/%s", project->folder, f);
+    snprintf(docs, sizeof docs, "%s/.docs", project->folder);
+    free(l.e);
+    if (!stat(path, &st)) return 0;
+    if (*lf) { if (!copy(lf, path)) return 0; }
+    else { FILE *empty = fopen(path, "w"); if (!empty) return 0; fclose(empty); }
+    mkdir(docs, 0777);
+    snprintf(pp, sizeof pp, "%s/%s.props", docs, f);
+    snprintf(num, sizeof num, "%d", id);
+    kv_set(&p, "id", num);
+    kv_set(&p, "name", *n ? n : f);
+    kv_set(&p, "description", d);
+    kv_set(&p, "state", "in");
+    return kv_write(pp, &p) ? id : 0;
+}
+
+static int doc_props(int projectId, int documentId, char *props, int size, char *file, int fsize)
+{
+    list_t l = load();
+    const entry_t *e = find_entry(&l, 0, projectId, documentId);
+    if (e) {
+        snprintf(props, size, "%s/.docs/%s.props", e->folder, e->file);
+        if (file) snprintf(file, fsize, "%s/%s", e->folder, e->file);
+    }
+    free(l.e);
+    return e != NULL;
+}
+
+/* changes a document's name and description (NULL: unchanged) */
+int aaApi_ModifyDocument(int projectId, int documentId, const WCHAR *name, const WCHAR *description)
+{
+    char pp[MAXP], text[1024];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
+    kv_read(pp, &p);
+    if (name) { to_utf8(name, text, sizeof text); kv_set(&p, "name", text); }
+    if (description) { to_utf8(description, text, sizeof text); kv_set(&p, "description", text); }
+    return kv_write(pp, &p);
+}
+
+/* deletes a document that nobody has checked out: its file and its properties */
+int aaApi_DeleteDocument(int projectId, int documentId)
+{
+    char pp[MAXP], file[MAXP];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
+    kv_read(pp, &p);
+    if (!strcmp(kv_get(&p, "state"), "out")) return 0;
+    unlink(file);
+    unlink(pp);
+    return 1;
+}
+
+/* an attribute of a document ("attr.<name>" of its properties) */
+const WCHAR *aaApi_GetDocumentAttribute(int projectId, int documentId, const WCHAR *attribute)
+{
+    static WCHAR value[1024];
+    char pp[MAXP], key[300], a[256];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return NULL;
+    kv_read(pp, &p);
+    to_utf8(attribute, a, sizeof a);
+    snprintf(key, sizeof key, "attr.%s", a);
+    to_utf16(kv_get(&p, key), value, 1024);
+    return value;
+}
+
+int aaApi_SetDocumentAttribute(int projectId, int documentId, const WCHAR *attribute, const WCHAR *text)
+{
+    char pp[MAXP], key[300], a[256], v[1024];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
+    kv_read(pp, &p);
+    to_utf8(attribute, a, sizeof a);
+    to_utf8(text, v, sizeof v);
+    snprintf(key, sizeof key, "attr.%s", a);
+    kv_set(&p, key, v);
+    return kv_write(pp, &p);
+}
+
+/* checks a document out to the user signed in: its copy in directory workdir (path in outPath); fails where another
+   user holds it */
+int aaApi_CheckOutDocument(int projectId, int documentId, const WCHAR *workdir, WCHAR *outPath, int size)
+{
+    char pp[MAXP], local[MAXP];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
+    kv_read(pp, &p);
+    if (!strcmp(kv_get(&p, "state"), "out") && strcmp(kv_get(&p, "outuser"), user_name())) return 0;
+    if (!aaApi_CopyOutDocument(projectId, documentId, workdir, outPath, size)) return 0;
+    to_utf8(outPath, local, sizeof local);
+    kv_set(&p, "state", "out");
+    kv_set(&p, "outuser", user_name());
+    kv_set(&p, "outpath", local);
+    return kv_write(pp, &p);
+}
+
+/* sends the local copy's content back (localFile NULL: the path of the check-out) and, with release, checks it in */
+int aaApi_CheckInDocument(int projectId, int documentId, const WCHAR *localFile, int release)
+{
+    char pp[MAXP], file[MAXP], lf[MAXP];
+    kv_t p;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
+    kv_read(pp, &p);
+    if (strcmp(kv_get(&p, "state"), "out") || strcmp(kv_get(&p, "outuser"), user_name())) return 0;
+    to_utf8(localFile, lf, sizeof lf);
+    if (!*lf) snprintf(lf, sizeof lf, "%s", kv_get(&p, "outpath"));
+    if (*lf && strcmp(lf, file) && !copy(lf, file)) return 0;
+    if (release) { kv_set(&p, "state", "in"); kv_set(&p, "outuser", ""); kv_set(&p, "outpath", ""); }
+    return kv_write(pp, &p);
+}
+
+/* removes a document's file from the data source (the document stays, with an empty file) */
+int aaApi_RemoveDocumentFile(int projectId, int documentId)
+{
+    char pp[MAXP], file[MAXP];
+    FILE *f;
+    if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
+    f = fopen(file, "w");
+    return f && fclose(f) == 0;
+}
+
+/* replaces the row of table "<root>/.<name>" that starts with key (fields before it), appends line where there is
+   none; a NULL line deletes the row */
+int aaApi_TableReplaceRow(const WCHAR *name, const WCHAR *key, const WCHAR *line)
+{
+    char table[256], k[1024], l[4096], path[MAXP], tmp[MAXP], row[4096];
+    FILE *in, *out;
+    int replaced = 0;
+    to_utf8(name, table, sizeof table);
+    to_utf8(key, k, sizeof k);
+    to_utf8(line, l, sizeof l);
+    if (!root() || !*table || strchr(table, '/') || !*k) return 0;
+    snprintf(path, sizeof path, "%s/.%s", root(), table);
+    snprintf(tmp, sizeof tmp, "%s.tmp", path);
+    if (!(out = fopen(tmp, "w"))) return 0;
+    if ((in = fopen(path, "r"))) {
+        while (fgets(row, sizeof row, in)) {
+            row[strcspn(row, "\r\n")] = 0;
+            if (!strncmp(row, k, strlen(k)) && (row[strlen(k)] == '\t' || row[strlen(k)] == 0)) {
+                if (line && !replaced) fprintf(out, "%s\n", l);
+                replaced = 1;
+            } else if (*row) fprintf(out, "%s\n", row);
+        }
+        fclose(in);
+    }
+    if (line && !replaced) fprintf(out, "%s\n", l);
+    if (fclose(out) || rename(tmp, path)) return 0;
+    return line ? 1 : replaced;
+}
+
+/* the rows of table "<root>/.<name>" that pass a filter: "<column>=<value>,<value>;<column>=..." (every listed column
+   must hold one of its values; NULL or empty: all rows) */
+void *aaApi_SelectTableFiltered(const WCHAR *name, const WCHAR *filter)
+{
+    buffer_t *b = aaApi_SelectTable(name);
+    char spec[4096], value[1024];
+    int kept = 0;
+    to_utf8(filter, spec, sizeof spec);
+    if (!*spec) return b;
+    for (int i = 0; i < b->n; ++i) {
+        int pass = 1;
+        char copy_spec[4096], *clause, *save = NULL;
+        snprintf(copy_spec, sizeof copy_spec, "%s", spec);
+        for (clause = strtok_r(copy_spec, ";", &save); clause && pass; clause = strtok_r(NULL, ";", &save)) {
+            char *eq = strchr(clause, '='), *v, *save2 = NULL;
+            int any = 0;
+            if (!eq) continue;
+            *eq = 0;
+            field(b->lines[i], atoi(clause), value, sizeof value);
+            for (v = strtok_r(eq + 1, ",", &save2); v; v = strtok_r(NULL, ",", &save2))
+                if (!strcmp(v, value)) any = 1;
+            pass = any;
+        }
+        if (pass) b->lines[kept++] = b->lines[i];
+        else free(b->lines[i]);
+    }
+    b->n = kept;
+    return b;
+}
+
+/* sets a numeric setting of the data source ("<root>/.usersettings") */
+int aaApi_SetNumericSetting(int settingId, int value)
+{
+    char path[MAXP], key[32], num[32];
+    kv_t p;
+    if (!root()) return 0;
+    snprintf(path, sizeof path, "%s/.usersettings", root());
+    kv_read(path, &p);
+    snprintf(key, sizeof key, "%d", settingId);
+    snprintf(num, sizeof num, "%d", value);
+    kv_set(&p, key, num);
+    return kv_write(path, &p);
+}
+
+/* changes the password of the user signed in: "<root>/.passwords", lines "<user>=<password>"; the old one must fit
+   where one is set */
+int aaApi_ChangeUserPassword(const WCHAR *oldPassword, const WCHAR *newPassword)
+{
+    char path[MAXP], o[256], n[256];
+    kv_t p;
+    if (!root()) return 0;
+    snprintf(path, sizeof path, "%s/.passwords", root());
+    kv_read(path, &p);
+    to_utf8(oldPassword, o, sizeof o);
+    to_utf8(newPassword, n, sizeof n);
+    if (strcmp(kv_get(&p, user_name()), o)) return 0;
+    kv_set(&p, user_name(), n);
+    return kv_write(path, &p);
 }

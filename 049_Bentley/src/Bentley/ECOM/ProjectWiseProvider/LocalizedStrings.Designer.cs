@@ -602,6 +602,30 @@ namespace Bentley.ECOM.ProjectWiseProvider {
             }
         }
         
+        internal static string CredentialField_UserName {
+            get {
+                return ResourceManager.GetString("CredentialField_UserName", resourceCulture);
+            }
+        }
+        
+        internal static string CredentialField_Password {
+            get {
+                return ResourceManager.GetString("CredentialField_Password", resourceCulture);
+            }
+        }
+        
+        internal static string CredentialField_Admin {
+            get {
+                return ResourceManager.GetString("CredentialField_Admin", resourceCulture);
+            }
+        }
+        
+        internal static string CredentialField_ImsUserId {
+            get {
+                return ResourceManager.GetString("CredentialField_ImsUserId", resourceCulture);
+            }
+        }
+        
         internal static string Yes {
             get {
                 return ResourceManager.GetString("Yes", resourceCulture);

@@ -110,6 +110,9 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 }
             return GetConnectionState(connection);
             }
+        /// <summary>The state of a connection that this provider opened and has not closed.</summary>
+        public const ConnectionState Opened = ConnectionState.Open;
+
         public static ConnectionState GetConnectionState(RepositoryConnection connection)
             {
             return GetCachedState(connection);
