@@ -329,7 +329,10 @@ namespace Bentley.EC.Persistence.FileSystemResource
     /// <summary>Fetches the files behind instances through the persistence service.</summary>
     public static class FileOperationHelper
     {
-        /// <summary>Retrieves the instance's file to a local copy and returns its path (null where it has none).</summary>
+        /// <summary>
+        /// Retrieves the instance's file to a local copy and returns its path: below the working directory where the
+        /// provider recorded it in the instance, else where the operation says (null where it has none).
+        /// </summary>
         public static string Retrieve(RepositoryConnection connection, IECInstance instance)
         {
             RetrieveBackingFileOperation operation = new RetrieveBackingFileOperation();
@@ -339,6 +342,9 @@ namespace Bentley.EC.Persistence.FileSystemResource
                 PersistenceServiceFactory.GetService().ExecuteOperations(connection, container, null, new ECOperation[] { operation },
                     LoadModifiers.None, WriteModifiers.None, new BatchExecutionController<IECInstance>(true), null);
             }
+            FileBackedDescriptor descriptor;
+            if (NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.TryGetFrom(instance.ExtendedData, out descriptor))
+                return System.IO.Path.Combine(new FileResourceManager(connection).WorkingDirectory, descriptor.RelativePath);
             return operation.LocalPath;
         }
     }

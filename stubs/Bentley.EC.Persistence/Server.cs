@@ -245,18 +245,15 @@ namespace Bentley.EC.Persistence.FileSystemResource
         public void PurgeBackups(IECInstance instance)
         {
             FileBackedDescriptor descriptor;
-            if (!NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.TryGetFrom(instance.ExtendedData, out descriptor))
-                return;
-            string backup = Path.Combine(WorkingDirectory, descriptor.RelativePath) + "~";
-            if (File.Exists(backup))
-                File.Delete(backup);
+            if (NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.TryGetFrom(instance.ExtendedData, out descriptor))
+                Purge(Path.Combine(WorkingDirectory, descriptor.RelativePath));
         }
 
-        /// <summary>Deletes a local file.</summary>
+        /// <summary>Drops what the store keeps beside a local file (its backup copy, name~); the file stays.</summary>
         public static void Purge(string fullPath)
         {
-            if (File.Exists(fullPath))
-                File.Delete(fullPath);
+            if (File.Exists(fullPath + "~"))
+                File.Delete(fullPath + "~");
         }
     }
 }

@@ -1,7 +1,8 @@
 // Stand-in for the schema reader of the maker's Bentley.ECObjects library (not served): reads a schema file
 // (<ECSchema schemaName= version=> with <ECClass>/<ECRelationshipClass typeName=>, <BaseClass>, <ECProperty> and
-// <ECArrayProperty propertyName= typeName=>, and <ECCustomAttributes> whose elements are custom attribute instances
-// holding one element per value, an array value as repeated elements).
+// <ECArrayProperty propertyName= typeName=>, a relationship's <Source> and <Target> with their <Class class=>, and
+// <ECCustomAttributes> whose elements are custom attribute instances holding one element per value, an array value as
+// repeated elements).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -30,6 +31,7 @@ namespace Bentley.ECObjects.XML
             ECSchema schema = new ECSchema(root.GetAttribute("schemaName"), int.Parse(version[0], CultureInfo.InvariantCulture),
                 version.Length > 1 ? int.Parse(version[1], CultureInfo.InvariantCulture) : 0);
             Dictionary<ECClass, string> bases = new Dictionary<ECClass, string>();
+            List<KeyValuePair<IECRelationshipConstraint, string>> constraints = new List<KeyValuePair<IECRelationshipConstraint, string>>();
             foreach (XmlElement classElement in root.ChildNodes.OfType())
             {
                 ECClass ecClass = classElement.LocalName == "ECRelationshipClass" ? new ECRelationshipClass(classElement.GetAttribute("typeName")) : new ECClass(classElement.GetAttribute("typeName"));
@@ -37,6 +39,17 @@ namespace Bentley.ECObjects.XML
                 {
                     if (child.LocalName == "BaseClass")
                         bases[ecClass] = child.InnerText.Trim();
+                    else if ((child.LocalName == "Source" || child.LocalName == "Target") && ecClass is ECRelationshipClass)
+                    {
+                        IECRelationshipConstraint constraint = child.LocalName == "Source" ? ((ECRelationshipClass)ecClass).Source : ((ECRelationshipClass)ecClass).Target;
+                        foreach (IECInstance attribute in ReadCustomAttributes(child))
+                            constraint.SetCustomAttribute(attribute);
+                        foreach (XmlElement constraintClass in child.ChildNodes.OfType())
+                        {
+                            if (constraintClass.LocalName == "Class")
+                                constraints.Add(new KeyValuePair<IECRelationshipConstraint, string>(constraint, constraintClass.GetAttribute("class")));
+                        }
+                    }
                     else if (child.LocalName == "ECProperty" || child.LocalName == "ECArrayProperty")
                     {
                         IECType type = ECObjects.GetPrimitiveType(child.GetAttribute("typeName"));
@@ -52,6 +65,8 @@ namespace Bentley.ECObjects.XML
             }
             foreach (KeyValuePair<ECClass, string> entry in bases)
                 entry.Key.BaseClass = schema[entry.Value];
+            foreach (KeyValuePair<IECRelationshipConstraint, string> entry in constraints)
+                entry.Key.ConstraintClasses.Add(schema[entry.Value]);
             return schema;
         }
 

@@ -188,8 +188,8 @@ namespace DMSServerExtension
         {
             string relativePath = GetRelativeDocumentPath(m_connection, instance);
             ResourceManager.PurgeBackups(instance);
-            if (null != relativePath)
-                FileResourceManager.Purge(Path.Combine(ResourceManager.WorkingDirectory, relativePath));
+            if (null != relativePath && File.Exists(Path.Combine(ResourceManager.WorkingDirectory, relativePath)))
+                File.Delete(Path.Combine(ResourceManager.WorkingDirectory, relativePath));
             NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.RemoveFrom(instance.ExtendedData);
         }
 

@@ -41,6 +41,7 @@ internal static unsafe partial class Module1
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern _DMSBUFFER* aaApi_SelectTable(string table);
     [DllImport(DmsServerApi)] internal static extern int aaApi_GetNumericSetting(int settingId);
     [DllImport(DmsServerApi)] internal static extern int aaApi_SetNumericSetting(int settingId, int value);
+    [DllImport(DmsServerApi)] internal static extern int aaApi_GetStringSetting(int settingId, char* text, int size);
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_ChangeUserPassword(string oldPassword, string newPassword);
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern _DMSBUFFER* aaApi_SelectTableFiltered(string table, string filter);
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_TableReplaceRow(string table, string key, string line);

@@ -75,8 +75,8 @@ namespace DMSServerExtension
 
     public partial class BuiltinClassRequestHandler
     {
-        /// <summary>The settings instance: each property with a DMS_BUFFERCOLUMNID reads the numeric setting of that id.</summary>
-        private ArrayListDataSupplier QuerySettings(Dictionary<JoinRelationId, ArrayListDataSupplier> relatedInstances)
+        /// <summary>The settings instance: each property with a DMS_BUFFERCOLUMNID reads the setting of that id (text or number by its type).</summary>
+        private unsafe ArrayListDataSupplier QuerySettings(Dictionary<JoinRelationId, ArrayListDataSupplier> relatedInstances)
         {
             IECInstance settings = m_classInfo.CreateInstance();
             settings.InstanceId = m_classInfo.Name;
@@ -85,11 +85,18 @@ namespace DMSServerExtension
                 IECInstance column = property.GetCustomAttributes("DMS_BUFFERCOLUMNID");
                 if (null == column || column.GetPropertyValue("VALUE") == null)
                     continue;
-                int value = Module1.aaApi_GetNumericSetting(column.GetPropertyValue("VALUE").IntValue);
+                int settingId = column.GetPropertyValue("VALUE").IntValue;
+                if (property.Type == Bentley.ECObjects.ECObjects.StringType)
+                {
+                    char[] text = new char[4096];
+                    fixed (char* buffer = text)
+                        if (0 != Module1.aaApi_GetStringSetting(settingId, buffer, text.Length) && 0 != *buffer)
+                            settings[property.Name].StringValue = new string(buffer);
+                    continue;
+                }
+                int value = Module1.aaApi_GetNumericSetting(settingId);
                 if (property.Type == Bentley.ECObjects.ECObjects.BooleanType)
                     settings[property.Name].NativeValue = 0 != value;
-                else if (property.Type == Bentley.ECObjects.ECObjects.StringType)
-                    settings[property.Name].StringValue = value.ToString(CultureInfo.InvariantCulture);
                 else
                     settings[property.Name].NativeValue = value;
             }

@@ -919,3 +919,16 @@ int aaApi_ChangeUserPassword(const WCHAR *oldPassword, const WCHAR *newPassword)
     kv_set(&p, user_name(), n);
     return kv_write(path, &p);
 }
+
+/* a text setting of the data source ("<root>/.usersettings", "<setting id>=<text>"); empty where unset */
+int aaApi_GetStringSetting(int settingId, WCHAR *out, int size)
+{
+    char path[MAXP], key[32];
+    kv_t p;
+    if (!root() || !out) return 0;
+    snprintf(path, sizeof path, "%s/.usersettings", root());
+    kv_read(path, &p);
+    snprintf(key, sizeof key, "%d", settingId);
+    to_utf16(kv_get(&p, key), out, size);
+    return 1;
+}
