@@ -1,6 +1,5 @@
 using System;
 using Bentley.ECObjects.Instance;
-using Bentley.ECObjects.Query;
 using Bentley.ECObjects.Schema;
 using Bentley.ECOM.ProjectWiseProvider;
 using DMSServerExtension;

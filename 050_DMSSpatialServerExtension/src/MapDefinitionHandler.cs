@@ -4,7 +4,6 @@ using Bentley.ECObjects.Schema;
 using Bentley.ECOM.ProjectWiseProvider;
 using DMSServerExtension;
 using Bentley.EC.Persistence;
-using Bentley.ECObjects.Instance.Query;
 
 namespace DMSSpatialServerExtension
     {

@@ -1,5 +1,4 @@
 using System;
-using Microsoft.VisualC;
 using Bentley.Collections;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
@@ -11,7 +10,6 @@ using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Operations;
 using Bentley.Exceptions;
 using Bentley.EC.Persistence.Query;
-using Bentley.ECObjects.XY;
 using DMSServerExtension;
 
 namespace DMSSpatialServerExtension

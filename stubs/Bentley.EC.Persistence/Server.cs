@@ -94,6 +94,55 @@ namespace Bentley.EC.Persistence
         }
     }
 
+    /// <summary>Where a retrieved file of an instance lies: its plug-in, its path below the working directory, and when the repository's copy was last changed.</summary>
+    [Serializable]
+    public class FileBackedDescriptor
+    {
+        public FileBackedDescriptor(string pluginId, string relativePath, DateTime lastUpdateTime)
+        {
+            PluginId = pluginId;
+            RelativePath = relativePath;
+            LastUpdateTime = lastUpdateTime;
+        }
+
+        public string PluginId { get; }
+        public string RelativePath { get; }
+        public DateTime LastUpdateTime { get; }
+    }
+
+    /// <summary>A stream from which a retrieved file of an instance is read.</summary>
+    public class StreamBackedDescriptor
+    {
+        public StreamBackedDescriptor(Stream stream, string fileName, long size, DateTime lastUpdateTime)
+        {
+            Stream = stream;
+            FileName = fileName;
+            Size = size;
+            LastUpdateTime = lastUpdateTime;
+        }
+
+        public Stream Stream { get; }
+        public string FileName { get; }
+        public long Size { get; }
+        public DateTime LastUpdateTime { get; }
+    }
+
+    public enum LockState { None, Locked }
+
+    /// <summary>The lock an instance holds in its repository.</summary>
+    [Serializable]
+    public class LockDescriptor
+    {
+        public LockDescriptor(string pluginId, LockState currentState)
+        {
+            PluginId = pluginId;
+            CurrentState = currentState;
+        }
+
+        public string PluginId { get; }
+        public LockState CurrentState { get; }
+    }
+
     /// <summary>The names the framework gives to its own members.</summary>
     public static class Constants
     {
@@ -172,55 +221,6 @@ namespace Bentley.EC.Persistence.Operations
 
 namespace Bentley.EC.Persistence.FileSystemResource
 {
-    /// <summary>Where a retrieved file of an instance lies: its plug-in, its path below the working directory, and when the repository's copy was last changed.</summary>
-    [Serializable]
-    public class FileBackedDescriptor
-    {
-        public FileBackedDescriptor(string pluginId, string relativePath, DateTime lastUpdateTime)
-        {
-            PluginId = pluginId;
-            RelativePath = relativePath;
-            LastUpdateTime = lastUpdateTime;
-        }
-
-        public string PluginId { get; }
-        public string RelativePath { get; }
-        public DateTime LastUpdateTime { get; }
-    }
-
-    /// <summary>A stream from which a retrieved file of an instance is read.</summary>
-    public class StreamBackedDescriptor
-    {
-        public StreamBackedDescriptor(Stream stream, string fileName, long size, DateTime lastUpdateTime)
-        {
-            Stream = stream;
-            FileName = fileName;
-            Size = size;
-            LastUpdateTime = lastUpdateTime;
-        }
-
-        public Stream Stream { get; }
-        public string FileName { get; }
-        public long Size { get; }
-        public DateTime LastUpdateTime { get; }
-    }
-
-    public enum LockState { None, Locked }
-
-    /// <summary>The lock an instance holds in its repository.</summary>
-    [Serializable]
-    public class LockDescriptor
-    {
-        public LockDescriptor(string pluginId, LockState currentState)
-        {
-            PluginId = pluginId;
-            CurrentState = currentState;
-        }
-
-        public string PluginId { get; }
-        public LockState CurrentState { get; }
-    }
-
     /// <summary>The local store of files retrieved from a repository: a working directory per connection.</summary>
     public class FileResourceManager
     {

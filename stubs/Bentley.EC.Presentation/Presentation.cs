@@ -14,6 +14,7 @@ using Bentley.EC.Persistence.Query;
 using Bentley.EC.Presentation.Content;
 using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.Navigation;
+using Bentley.EC.Presentation.View;
 
 namespace Bentley.EC.Presentation
 {
@@ -97,7 +98,7 @@ namespace Bentley.EC.Presentation.Navigation
     /// <summary>Maps navigation nodes to rows: the key, label and description of each node.</summary>
     public class NavNodeViewMapper : Bentley.EC.Presentation.Content.IElementToDatasetMapper
     {
-        public void AddElementToDataset(RepositoryConnection connection, Bentley.EC.Presentation.Content.ContentGroup contentGroup, object element, DataSet dataSet)
+        public void AddElementToDataset(RepositoryConnection connection, Bentley.EC.Presentation.View.ContentGroup contentGroup, object element, DataSet dataSet)
         {
             NavNode node = (NavNode)element;
             DataTable table = dataSet.Tables.Contains("NavNodes") ? dataSet.Tables["NavNodes"] : dataSet.Tables.Add("NavNodes");
@@ -200,13 +201,23 @@ namespace Bentley.EC.Presentation.Image
 
 namespace Bentley.EC.Presentation.View
 {
+    /// <summary>A group of content: its queries and the fields shown.</summary>
+    public class ContentGroup
+    {
+        public string Name { get; set; }
+        public string DisplayType { get; set; }
+        public List<ECQuery> Queries { get; } = new List<ECQuery>();
+        public List<FieldDisplayInfo> FieldDisplayInfos { get; } = new List<FieldDisplayInfo>();
+        public Hashtable CustomAttributes { get; } = new Hashtable();
+    }
+
     /// <summary>A view of an instance: its id, label, description and the content groups it shows.</summary>
     public class ECView
     {
         public string Id { get; set; }
         public string Label { get; set; }
         public string Description { get; set; }
-        public List<Bentley.EC.Presentation.Content.ContentGroup> ContentGroups { get; } = new List<Bentley.EC.Presentation.Content.ContentGroup>();
+        public List<ContentGroup> ContentGroups { get; } = new List<ContentGroup>();
     }
 
     /// <summary>How a field is shown: its name, the property accessor it reads and its attributes.</summary>
@@ -224,16 +235,6 @@ namespace Bentley.EC.Presentation.View
 namespace Bentley.EC.Presentation.Content
 {
     using Bentley.EC.Presentation.View;
-
-    /// <summary>A group of content: its queries and the fields shown.</summary>
-    public class ContentGroup
-    {
-        public string Name { get; set; }
-        public string DisplayType { get; set; }
-        public List<ECQuery> Queries { get; } = new List<ECQuery>();
-        public List<FieldDisplayInfo> FieldDisplayInfos { get; } = new List<FieldDisplayInfo>();
-        public Hashtable CustomAttributes { get; } = new Hashtable();
-    }
 
     /// <summary>The events of the content service.</summary>
     public static class ContentEvent
@@ -299,6 +300,13 @@ namespace Bentley.EC.Plugin
         public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
         public abstract ECImage GetImage(RepositoryConnection connection, ImageKey imageKey, IExtendedParameters extendedParameters);
         public abstract ImageKey GetKeyFromClass(RepositoryConnection connection, IECClass ecClass, Size size, IExtendedParameters extendedParameters);
+    }
+
+    /// <summary>The base of a plug-in's view provider: fills the view of a navigation node (null: the root).</summary>
+    public abstract class ViewProvider
+    {
+        public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
+        public abstract void GetView(RepositoryConnection connection, ECView ecView, NavNode navNode, string[] requiredFields, IExtendedParameters extendedParameters);
     }
 
     /// <summary>The base of a plug-in's content provider.</summary>

@@ -281,6 +281,10 @@ namespace Bentley.ECSystem.Extensibility
     [AttributeUsage(AttributeTargets.Class, Inherited = false)]
     public class ECExtensionAttribute : Attribute
     {
+        /// <summary>The extension's name, version, and the interfaces that the framework dispatches to it.</summary>
+        public string Name { get; set; }
+        public double Version { get; set; }
+        public string[] DispatcherImplementedInterfaces { get; set; }
     }
 
     /// <summary>A class that the framework calls back on the events of the applications it names.</summary>

@@ -60,4 +60,10 @@ namespace Bentley.Exceptions
         {
         }
     }
+
+    public static class ExceptionExtensions
+    {
+        /// <summary>The exception as the throwing policy hands it back to be thrown.</summary>
+        public static Exception Apply(this Exception exception) => ThrowingPolicy.Apply(exception);
+    }
 }

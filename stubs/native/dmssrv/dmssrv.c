@@ -932,3 +932,8 @@ int aaApi_GetStringSetting(int settingId, WCHAR *out, int size)
     to_utf16(kv_get(&p, key), out, size);
     return 1;
 }
+
+/* ---------- spatial: the data source's type ("<root>/.usersettings" setting 300: 1 spatial, 2 extended) ---------- */
+
+/* the data source's spatial type: 0 where it is not spatially enabled */
+int aaApi_GetDatasourceSpatialType(void) { return aaApi_GetNumericSetting(300); }
