@@ -6,6 +6,7 @@ using Bentley.ECObjects;
 using Bentley.ECSystem.Extensibility;
 using Bentley.EC.Presentation.View;
 using Bentley.EC.Presentation.Navigation;
+using Bentley.EC.Presentation;
 using DMSServerExtension;
 using Bentley.EC.Persistence.Query;
 using System.Globalization;
@@ -75,7 +76,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
             DMSRepositoryProvider repositoryProvider = new DMSRepositoryProviderInt ();
             if (repositoryProvider.GetState (GetViewData.Connection, null) != RepositoryState.Open)
                 {
-                throw ThrowingPolicy.Apply (new Bentley.ECSystem.Repository.ClosedRepositoryException (GetViewData.Connection.Session, GetViewData.Connection.RepositoryIdentifier));
+                throw Bentley.Exceptions.ThrowingPolicy.Apply (new Bentley.ECSystem.Repository.ClosedRepositoryException (GetViewData.Connection.Session, GetViewData.Connection.RepositoryIdentifier));
                 }
 
             string [] classIncCriteria = null;

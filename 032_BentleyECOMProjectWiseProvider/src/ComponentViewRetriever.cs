@@ -256,7 +256,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 Bentley.EC.Presentation.View.FieldDisplayInfo fieldInfo = new Bentley.EC.Presentation.View.FieldDisplayInfo();
                 fieldInfo.Name = "Name";
                 fieldInfo.Label = "Name";
-                fieldInfo.PropertyAccessorSyntax = Bentley.EC.Presentation.PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
+                fieldInfo.PropertyAccessorSyntax = PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
                 fieldInfo.PropertyAccessor = ODSApi.GetClassECFormatStr (connection, kvp.Key);
                 fieldInfo.Visible = true;
                 fieldList.Add (fieldInfo);
@@ -346,14 +346,14 @@ namespace Bentley.ECOM.ProjectWiseProvider
             Bentley.EC.Presentation.View.FieldDisplayInfo fieldInfoName = new Bentley.EC.Presentation.View.FieldDisplayInfo();
             fieldInfoName.Name = "Name";
             fieldInfoName.Label = "Name";
-            fieldInfoName.PropertyAccessorSyntax = Bentley.EC.Presentation.PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
+            fieldInfoName.PropertyAccessorSyntax = PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
             fieldInfoName.PropertyAccessor = ODSApi.OdsToECFormatString (connection, customView.tchName);
             fieldInfoName.Visible = true;
 
             Bentley.EC.Presentation.View.FieldDisplayInfo fieldInfoValue = new Bentley.EC.Presentation.View.FieldDisplayInfo();
             fieldInfoValue.Name = "Value";
             fieldInfoValue.Label = "Value";
-            fieldInfoValue.PropertyAccessorSyntax = Bentley.EC.Presentation.PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
+            fieldInfoValue.PropertyAccessorSyntax = PWElementToDatasetMapper.ACCESSORSYNTAX_ECFORMATSTRING;    // set it to ecFormatting: it is safe enough to say the navigation property is being read
             fieldInfoValue.PropertyAccessor = ODSApi.OdsToECFormatString (connection, customView.tchValue);
             fieldInfoValue.Visible = true;
 

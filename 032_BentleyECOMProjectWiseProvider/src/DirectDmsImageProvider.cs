@@ -5,8 +5,6 @@ using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.ECObjects.Instance;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.Management;
-using Bentley.EC.Persistence.Sorting;
 using Bentley.EC.Persistence.Query;
 using Bentley.EC.Plugin;
 using Bentley.EC.AbstractUI;
@@ -14,9 +12,8 @@ using Bentley.EC.Presentation.Navigation;
 using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.View;
 using Bentley.Collections;
-using Bentley.Platform;
 using Bentley.Exceptions;
-using Bentley.ECOM.ProjectWiseProvider.DMSServerExtension;
+using DMSServerExtension;
 using ECNavigation = Bentley.EC.Presentation.Navigation.NavNode;
 
 namespace Bentley.ECOM.ProjectWiseProvider
@@ -77,7 +74,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                             break;
                         }
 
-                    image = PWImageProvider.GetEmbeddedImage(resourceName, imageKey.Size, ref suggestedFileName);
+                    image = PWImageProvider.GetEmbeddedImage(resourceName, imageKey.Size, out suggestedFileName);
                     isDefault = true;
                     }
 

@@ -2,8 +2,6 @@ using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.ECObjects.Instance;
 using Bentley.EC.Persistence;
-using Bentley.EC.Persistence.Management;
-using Bentley.EC.Persistence.Sorting;
 using Bentley.EC.Persistence.Query;
 using Bentley.EC.Plugin;
 using Bentley.EC.AbstractUI;
@@ -11,9 +9,8 @@ using Bentley.EC.Presentation.Navigation;
 using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.View;
 using Bentley.Collections;
-using Bentley.Platform;
-using Bentley.ECOM.ProjectWiseProvider.DMSServerExtension;
-using Bentley.ECOM.ProjectWiseProvider.DmsUtility;
+using DMSServerExtension;
+using DmsUtility;
 using ECNavigation = Bentley.EC.Presentation.Navigation.NavNode;
 
 namespace Bentley.ECOM.ProjectWiseProvider

@@ -2,7 +2,7 @@ using System.Drawing;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.Collections;
-using Bentley.ECOM.ProjectWiseProvider.DMSServerExtension;
+using DMSServerExtension;
 
 namespace Bentley.ECOM.ProjectWiseProvider
     {

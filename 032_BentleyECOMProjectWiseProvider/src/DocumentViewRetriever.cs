@@ -9,13 +9,11 @@ namespace Bentley.ECOM.ProjectWiseProvider
     using Bentley.ECObjects.Schema;
     using Bentley.ECObjects.UI;
     using Bentley.EC.AbstractUI;
-    using Bentley.EC.Framework;
     using Bentley.EC.Persistence;
     using Bentley.EC.Persistence.Query;
     using Bentley.EC.Presentation;
     using Bentley.EC.Presentation.Navigation;
     using Bentley.EC.Presentation.View;
-    using Bentley.ECOM.ProjectWiseProvider.Common;
     using Bentley.ECSystem;
     using Bentley.ECSystem.Repository;
     using Bentley.Exceptions;
@@ -1224,7 +1222,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                             DocumentCodeMarker isCodeMarker = default(DocumentCodeMarker);
                             Utility.TryParseDocumentAttributeSheetKey
                             (
-                                relatedEnvId, ref envId, ref intId, ref ctxId, ref isCodeMarker
+                                relatedEnvId, out envId, out intId, out ctxId, out isCodeMarker
                             );
                             if (DocumentCodeMarker.OnlyDocCodeMarker == isCodeMarker)
                             {

@@ -17,7 +17,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
     /// <summary>
     /// This class contains all the internal methods involved in modifying and filtering the Naviagation View FieldDisplayInfo structures
     /// </summary>
-    class FieldDisplayInfoHelper
+    partial class FieldDisplayInfoHelper
     {
         internal const string KEY_SYSTEM_FIELD = "IsSystemProperty";
 

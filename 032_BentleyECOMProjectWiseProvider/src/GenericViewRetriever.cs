@@ -104,8 +104,8 @@ namespace Bentley.ECOM.ProjectWiseProvider
 
             PersistenceService service = PersistenceServiceFactory.GetService();
             object context = service.GetSchemaContext(connection);
-            IECSchema schema = ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
-            IECSchema dynamicSchema = ECObjects.LocateSchema("Bentley_DMS_Dynamic", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
+            IECSchema schema = Bentley.ECObjects.ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
+            IECSchema dynamicSchema = Bentley.ECObjects.ECObjects.LocateSchema("Bentley_DMS_Dynamic", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
 
             IECClass documentClass = schema.GetClass("DMSDocument");
             IECClass folderClass = schema.GetClass("DMSFolder");
@@ -470,7 +470,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
 
             PersistenceService service = PersistenceServiceFactory.GetService();
             object context = service.GetSchemaContext(connection);
-            IECSchema schema = ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
+            IECSchema schema = Bentley.ECObjects.ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
 
             AddRequiredProperties(infos);
             FieldDisplayInfoHelper.AddNavNodeField(infos, navNode);
@@ -594,7 +594,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
 
             PersistenceService service = PersistenceServiceFactory.GetService();
             object context = service.GetSchemaContext(connection);
-            IECSchema schema = ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
+            IECSchema schema = Bentley.ECObjects.ECObjects.LocateSchema("Bentley_DMS", 1, 0, SchemaMatchType.LatestReadCompatible, null, context);
 
             AddRequiredProperties(infos);
 

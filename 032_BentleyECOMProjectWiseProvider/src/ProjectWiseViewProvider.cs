@@ -4,17 +4,10 @@ using Bentley.EC.Plugin;
 using Bentley.EC.Presentation;
 using Bentley.EC.Presentation.View;
 using Bentley.ECSystem;
-using Bentley.ECSystem.Filters;
 using Bentley.ECSystem.Repository;
-using Bentley.ECSystem.Schema;
-using Bentley.ECSystem.Auth;
 using Bentley.ECSystem.Extensibility;
-using Bentley.Platform;
 using Bentley.EC.AbstractUI;
-using DMSServerExtension.Helper;
-using Bentley.EC.Presentation.Interop;
 using Bentley.EC.Presentation.Navigation;
-using Bentley.EC.Presentation.ViewGraph;
 using DMSServerExtension;
 
 namespace Bentley.ECOM.ProjectWiseProvider

@@ -68,6 +68,15 @@ namespace Bentley.EC.Persistence
         {
         }
 
+        /// <summary>The results of the query given.</summary>
+        public QueryResults(object owner, int count, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
+            : this(owner, count, pageSize, supplier)
+        {
+            Query = query;
+        }
+
+        public ECQuery Query { get; }
+
         /// <summary>Adds an instance as a row of the table named after its class, a column per property value.</summary>
         public static void AddElementToDataset(ECQuery query, IECInstance instance, DataSet dataSet)
         {
@@ -266,6 +275,11 @@ namespace Bentley.EC.Persistence
         public virtual void ExecuteOperations(RepositoryConnection connection, ECQuery query, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
             Find(connection).ExecuteOperations(connection, query, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+        }
+
+        public void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController)
+        {
+            ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, null);
         }
 
         public virtual void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)

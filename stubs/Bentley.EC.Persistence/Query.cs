@@ -18,25 +18,38 @@ namespace Bentley.EC.Persistence.Query
 
     public enum LogicalOperator { AND, OR, Or = OR, And = AND, LOGICAL_AND = AND, LOGICAL_OR = OR }
 
-    /// <summary>A relationship class, its direction and the class at its other end, as a query names them.</summary>
+    /// <summary>
+    /// A relationship class, its direction and the class at its other end, as the query model of another version names
+    /// them: it converts to and from RelatedClassSpecifier.
+    /// </summary>
     public class QueryRelatedClassSpecifier
     {
-        public QueryRelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+        /// <summary>The relationship and related class named in a schema.</summary>
+        public QueryRelatedClassSpecifier(IECSchema schema, object schemaContext, string relationshipClassName, RelatedInstanceDirection direction, string relatedClassName)
+            : this(schema?[relationshipClassName] as IECRelationshipClass, direction, null == relatedClassName ? null : schema?[relatedClassName])
         {
-            m_relationshipClass = relationshipClass;
-            Direction = direction;
-            m_relatedClass = relatedClass;
         }
 
-        private readonly IECRelationshipClass m_relationshipClass;
-        private readonly IECClass m_relatedClass;
+        public QueryRelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
+        {
+            RelationshipClass = relationshipClass;
+            RelatedDirection = direction;
+            RelatedClass = relatedClass;
+        }
 
-        public virtual IECRelationshipClass RelationshipClass => m_relationshipClass;
-        public RelatedInstanceDirection Direction { get; }
-        public RelatedInstanceDirection RelatedDirection => Direction;
-        public virtual IECClass RelatedClass => m_relatedClass;
+        public IECRelationshipClass RelationshipClass { get; }
+        public RelatedInstanceDirection RelatedDirection { get; }
+        public IECClass RelatedClass { get; }
         public bool IsRelatedPolyMorphic { get; set; } = true;
         public bool IsRelationshipPolyMorphic { get; set; } = true;
+
+        public static implicit operator RelatedClassSpecifier(QueryRelatedClassSpecifier specifier) =>
+            null == specifier ? null : new RelatedClassSpecifier(specifier.RelationshipClass, specifier.RelatedDirection, specifier.RelatedClass)
+            { IsRelatedPolyMorphic = specifier.IsRelatedPolyMorphic, IsRelationshipPolyMorphic = specifier.IsRelationshipPolyMorphic };
+
+        public static implicit operator QueryRelatedClassSpecifier(RelatedClassSpecifier specifier) =>
+            null == specifier ? null : new QueryRelatedClassSpecifier(specifier.RelationshipClass, specifier.RelatedDirection, specifier.RelatedClass)
+            { IsRelatedPolyMorphic = specifier.IsRelatedPolyMorphic, IsRelationshipPolyMorphic = specifier.IsRelationshipPolyMorphic };
     }
 
     /// <summary>The instances related through a relationship that a query selects with the instances found.</summary>
@@ -48,16 +61,28 @@ namespace Bentley.EC.Persistence.Query
             SelectAllProperties = selectAllProperties;
         }
 
+        /// <summary>The related instances with the properties given.</summary>
+        public RelatedInstanceSelectCriteria(RelatedClassSpecifier relatedClassSpecifier, IEnumerable<IECProperty> properties)
+            : this(relatedClassSpecifier, false)
+        {
+            SelectedProperties.AddRange(properties);
+        }
+
         public RelatedClassSpecifier RelatedClassSpecifier { get; }
         public SelectCriteria RelationshipInstanceSelectClause { get; set; }
     }
 
     /// <summary>A relationship class and the class at its other end.</summary>
-    public class RelatedClassSpecifier : QueryRelatedClassSpecifier
+    public class RelatedClassSpecifier
     {
+        private readonly IECRelationshipClass m_relationshipClass;
+        private readonly IECClass m_relatedClass;
+
         public RelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection direction, IECClass relatedClass)
-            : base(relationshipClass, direction, relatedClass)
         {
+            m_relationshipClass = relationshipClass;
+            m_relatedClass = relatedClass;
+            Direction = direction;
             Schema = relationshipClass?.Schema;
             RelationshipClassName = relationshipClass?.Name;
             RelatedClassName = relatedClass?.Name;
@@ -65,8 +90,8 @@ namespace Bentley.EC.Persistence.Query
 
         public RelatedClassSpecifier(IECSchema schema, object schemaContext, string relationshipClassName,
             RelatedInstanceDirection direction = RelatedInstanceDirection.Forward, string relatedClassName = null)
-            : base(null, direction, null)
         {
+            Direction = direction;
             Schema = schema;
             RelationshipClassName = relationshipClassName;
             RelatedClassName = relatedClassName;
@@ -75,8 +100,18 @@ namespace Bentley.EC.Persistence.Query
         public IECSchema Schema { get; }
         public string RelationshipClassName { get; }
         public string RelatedClassName { get; }
-        public override IECRelationshipClass RelationshipClass => base.RelationshipClass ?? Schema?[RelationshipClassName] as IECRelationshipClass;
-        public override IECClass RelatedClass => base.RelatedClass ?? (RelatedClassName == null ? null : Schema?[RelatedClassName]);
+        /// <summary>A step of a related property accessor: "relationship:direction:class" (direction 0 forward, 1 backward).</summary>
+        public static string FormatString(string relationshipClassName, RelatedInstanceDirection direction, string relatedClassName)
+        {
+            return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}:{1}:{2}", relationshipClassName, (int)direction, relatedClassName);
+        }
+
+        public RelatedInstanceDirection Direction { get; }
+        public RelatedInstanceDirection RelatedDirection => Direction;
+        public bool IsRelatedPolyMorphic { get; set; } = true;
+        public bool IsRelationshipPolyMorphic { get; set; } = true;
+        public IECRelationshipClass RelationshipClass => m_relationshipClass ?? Schema?[RelationshipClassName] as IECRelationshipClass;
+        public IECClass RelatedClass => m_relatedClass ?? (RelatedClassName == null ? null : Schema?[RelatedClassName]);
     }
 
     /// <summary>A class searched by a query.</summary>
@@ -106,7 +141,7 @@ namespace Bentley.EC.Persistence.Query
     /// <summary>The instance is one of the keys given.</summary>
     public class ECKeyExpression : Expression
     {
-        public ECKeyExpression(ECKey[] keys)
+        public ECKeyExpression(params ECKey[] keys)
             : base(RelationalOperator.IN, "ECInstanceId", Array.ConvertAll(keys ?? new ECKey[0], k => k.InstanceId))
         {
             Keys = keys ?? new ECKey[0];
@@ -193,6 +228,36 @@ namespace Bentley.EC.Persistence.Query
 
         public LogicalOperator GetLogicalOperatorBefore(int index) => m_operators[index];
 
+        private readonly ExtendedParameters m_extendedData = new ExtendedParameters();
+        public IExtendedParameters ExtendedData => m_extendedData;
+        public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
+
+        /// <summary>
+        /// Instances related along an accessor path ("relationship:direction:class" steps joined by '.') to ones that
+        /// meet the criteria: a related criterion per step, the criteria at the last.
+        /// </summary>
+        public RelatedCriterion WhereRelatedAccessorExpressions(IECSchema schema, string relatedAccessor, params WhereCriterion[] criteria)
+        {
+            string[] steps = relatedAccessor.Split('.');
+            WhereCriteria innermost = new WhereCriteria();
+            foreach (WhereCriterion criterion in criteria)
+                innermost.Add(criterion);
+            WhereCriteria current = innermost;
+            RelatedCriterion related = null;
+            for (int i = steps.Length - 1; i >= 0; i--)
+            {
+                string[] step = steps[i].Split(':');
+                related = new RelatedCriterion(new RelatedClassSpecifier(schema, null, step[0], (RelatedInstanceDirection)int.Parse(step[1], System.Globalization.CultureInfo.InvariantCulture), step[2]), current);
+                if (i > 0)
+                {
+                    current = new WhereCriteria();
+                    current.Add(related);
+                }
+            }
+            Add(related);
+            return related;
+        }
+
         public void SetLogicalOperatorBefore(int index, LogicalOperator logicalOperator)
         {
             m_operators[index] = logicalOperator;
@@ -209,13 +274,18 @@ namespace Bentley.EC.Persistence.Query
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
+    /// <summary>What a query selects: properties only, no related instances.</summary>
+    public class PropertyOnlySelectCriteria : SelectCriteria
+    {
+    }
+
     /// <summary>What a query selects.</summary>
     public class SelectCriteria
     {
         public bool SelectAllProperties { get; set; }
         public List<IECProperty> SelectedProperties { get; } = new List<IECProperty>();
         public List<RelatedClassSpecifier> SelectedRelatedClasses { get; } = new List<RelatedClassSpecifier>();
-        public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; } = new List<RelatedInstanceSelectCriteria>();
+        public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; set; } = new List<RelatedInstanceSelectCriteria>();
     }
 
     public class OrderByItem
@@ -228,6 +298,9 @@ namespace Bentley.EC.Persistence.Query
 
         public string PropertyName { get; }
         public bool Ascending { get; }
+        /// <summary>The property accessor sorted by, and its order.</summary>
+        public string PropertyAccessor => PropertyName;
+        public bool SortAscending => Ascending;
     }
 
     public class OrderByCollection : List<OrderByItem>
@@ -252,6 +325,42 @@ namespace Bentley.EC.Persistence.Query
         public OrderByCollection OrderBy { get; } = new OrderByCollection();
         /// <summary>The most instances the query returns (0: no limit).</summary>
         public int MaxResults { get; set; }
+
+        /// <summary>The classes searched.</summary>
+        public IEnumerable<IECClass> Classes
+        {
+            get
+            {
+                foreach (SearchClass searchClass in SearchClasses)
+                    yield return searchClass.Class;
+            }
+        }
+
+        /// <summary>Selects the searched classes' properties of these names.</summary>
+        public void SelectProperties(params string[] propertyNames)
+        {
+            foreach (string name in propertyNames)
+                QueryHelper.SelectProperty(this, name);
+        }
+
+        /// <summary>Adds criteria to the where clause (joined by AND).</summary>
+        public void WhereExpressions(params WhereCriterion[] criteria)
+        {
+            foreach (WhereCriterion criterion in criteria)
+                WhereClause.Add(criterion);
+        }
+
+        /// <summary>Selects instances related through a relationship (or a path of "relationship:direction:class" steps) with their properties.</summary>
+        public void SelectRelatedProperties(string relationshipClassName, RelatedInstanceDirection direction, string relatedClassName, string[] propertyNames)
+        {
+            QueryHelper.SelectRelatedProperties(this, relationshipClassName, direction, relatedClassName, propertyNames);
+        }
+
+        public void SelectRelatedProperties(string relatedAccessor, string[] propertyNames)
+        {
+            string[] step = relatedAccessor.Split('.')[0].Split(':');
+            QueryHelper.SelectRelatedProperties(this, step[0], (RelatedInstanceDirection)int.Parse(step[1], System.Globalization.CultureInfo.InvariantCulture), step[2], propertyNames);
+        }
         public IExtendedParameters ExtendedData => m_extendedData;
         public IExtendedParameters ExtendedDataValueSetter => m_extendedData;
     }
@@ -325,12 +434,73 @@ namespace Bentley.EC.Persistence.Query
             string relatedClassName, params string[] propertyNames)
         {
             IECSchema schema = query.SearchClasses.Count > 0 ? query.SearchClasses[0].Class.Schema : null;
-            query.SelectClause.SelectedRelatedClasses.Add(new RelatedClassSpecifier(schema, null, relationshipClassName, direction, relatedClassName));
+            SelectRelatedProperties(query, schema, relationshipClassName, direction, relatedClassName, propertyNames);
+        }
+
+        /// <summary>Selects the instances related through a relationship of the schema, with the properties named.</summary>
+        public static void SelectRelatedProperties(ECQuery query, IECSchema schema, string relationshipClassName, RelatedInstanceDirection direction,
+            string relatedClassName, params string[] propertyNames)
+        {
+            RelatedClassSpecifier related = new RelatedClassSpecifier(schema, null, relationshipClassName, direction, relatedClassName);
+            query.SelectClause.SelectedRelatedClasses.Add(related);
+            if (null == related.RelationshipClass || null == related.RelatedClass)
+                return;
+            RelatedInstanceSelectCriteria select = new RelatedInstanceSelectCriteria(related, 0 == (propertyNames ?? new string[0]).Length);
+            foreach (string name in propertyNames ?? new string[0])
+            {
+                IECProperty property = related.RelatedClass[name];
+                if (null != property)
+                    select.SelectedProperties.Add(property);
+            }
+            query.SelectClause.SelectedRelatedInstances.Add(select);
+        }
+
+        /// <summary>Instances related along an accessor path to ones whose properties meet the (property, operator, value) conditions.</summary>
+        public static void WhereRelatedAccessorPropertyExpressions(ECQuery query, IECSchema schema, string relatedAccessor, object[] conditions)
+        {
+            WhereCriteria related = new WhereCriteria();
+            LogicalOperator logicalOperator = LogicalOperator.AND;
+            List<WhereCriterion> expressions = new List<WhereCriterion>();
+            for (int i = 0; i < conditions.Length; i++)
+            {
+                if (conditions[i] is LogicalOperator)
+                    continue;
+                expressions.Add(new Expression((RelationalOperator)conditions[i + 1], (string)conditions[i], conditions[i + 2]));
+                i += 2;
+            }
+            query.WhereClause.WhereRelatedAccessorExpressions(schema, relatedAccessor, expressions.ToArray());
         }
 
         public static void WherePropertyExpressions(ECQuery query, string propertyName, RelationalOperator op, object value)
         {
             query.WhereClause.Add(new Expression(op, propertyName, value));
+        }
+
+        /// <summary>Adds (property, operator, value) conditions, a logical operator between two of them.</summary>
+        public static void WherePropertyExpressions(ECQuery query, params object[] conditions)
+        {
+            LogicalOperator logicalOperator = LogicalOperator.AND;
+            for (int i = 0; i < conditions.Length; i++)
+            {
+                if (conditions[i] is LogicalOperator)
+                {
+                    logicalOperator = (LogicalOperator)conditions[i];
+                    continue;
+                }
+                query.WhereClause.Add(new Expression((RelationalOperator)conditions[i + 1], (string)conditions[i], conditions[i + 2]), logicalOperator);
+                i += 2;
+            }
+        }
+
+        /// <summary>Selects the instances that a related accessor ("relationship:direction:class") reaches, with the properties named.</summary>
+        public static void SelectRelatedProperties(ECQuery query, object schemaContext, string relatedAccessor, string[] propertyNames)
+        {
+            query.SelectRelatedProperties(relatedAccessor, propertyNames);
+        }
+
+        public static void WherePropertyExpressions(ECQuery query, WhereCriterion[] expressions)
+        {
+            WherePropertyExpressions(query, (IEnumerable<WhereCriterion>)expressions);
         }
 
         public static void WherePropertyExpressions(ECQuery query, IEnumerable<WhereCriterion> expressions)

@@ -22,19 +22,51 @@ namespace Bentley.EC.Presentation
     {
         /// <summary>The syntax of a field's property accessor: an EC expression.</summary>
         public const string ACCESSORSYNTAX_ECEXPRESSION = "ECExpression";
+
+        /// <summary>How a content group is shown.</summary>
+        public const string DISPLAYTYPE_COMBOBOX = "ComboBox";
+        public const string DISPLAYTYPE_FLEXIBLELIST = "FlexibleList";
+        public const string DISPLAYTYPE_PROPERTYPANE = "PropertyPane";
+        public const string DISPLAYTYPE_TABS = "Tabs";
+        public const string DISPLAYTYPE_VERTICALFLOW = "VerticalFlow";
+
+        /// <summary>The attribute of a field that shows an image: the moniker of the image.</summary>
+        public const string FIELDATTRIBUTE_IMAGEMONIKER = "ImageMoniker";
+    }
+
+
+    /// <summary>The key of a navigation node: a typed key that the presentation layer hands around.</summary>
+    public class PresentationKey : ECTypedKey
+    {
+        public PresentationKey(ECTypedKey key)
+            : base(key.TypeSystem, key.SchemaName, key.ClassName, key.InstanceId)
+        {
+        }
+    }
+
+    /// <summary>Helpers of the presentation layer.</summary>
+    public static class Utility
+    {
+        /// <summary>Restricts criteria to the instances of a folder (their DocumentParent is the folder the criterion names).</summary>
+        public static void AddFolderViewCriteria(Bentley.EC.Persistence.Query.WhereCriteria criteria, Bentley.ECObjects.Schema.IECSchema schema, WhereCriterion folderCriterion)
+        {
+            WhereCriteria folder = new WhereCriteria();
+            folder.Add(folderCriterion);
+            criteria.Add(new RelatedCriterion(new RelatedClassSpecifier(schema, null, "DocumentParent", Bentley.ECObjects.Instance.RelatedInstanceDirection.Forward, "DMSFolder"), folder));
+        }
     }
 }
 
 namespace Bentley.EC.Presentation.Navigation
 {
     /// <summary>A node of the navigation tree: the key of what it shows, its label and images.</summary>
-    public class NavNode
+    public class NavNode : Bentley.EC.AbstractUI.AUIDisplayItem
     {
         private readonly ExtendedParameters m_extendedData = new ExtendedParameters();
 
         public NavNode(ECTypedKey key)
+            : base(key as PresentationKey ?? new PresentationKey(key))
         {
-            Key = key;
         }
 
         public NavNode(string typeSystem, string schemaName, string className, string instanceId)
@@ -47,7 +79,6 @@ namespace Bentley.EC.Presentation.Navigation
         {
         }
 
-        public ECTypedKey Key { get; }
         public string Label { get; set; }
         public string Description { get; set; }
         public string CollapsedImageID { get; set; }
@@ -205,9 +236,12 @@ namespace Bentley.EC.Presentation.View
     public class ContentGroup
     {
         public string Name { get; set; }
+        public string Label { get; set; }
         public string DisplayType { get; set; }
-        public List<ECQuery> Queries { get; } = new List<ECQuery>();
-        public List<FieldDisplayInfo> FieldDisplayInfos { get; } = new List<FieldDisplayInfo>();
+        public List<ECQuery> Queries { get; set; } = new List<ECQuery>();
+        public List<FieldDisplayInfo> FieldDisplayInfos { get; set; } = new List<FieldDisplayInfo>();
+        /// <summary>The groups shown inside this one (tabs, flows).</summary>
+        public List<ContentGroup> ContentGroups { get; set; } = new List<ContentGroup>();
         public Hashtable CustomAttributes { get; } = new Hashtable();
     }
 
@@ -217,17 +251,53 @@ namespace Bentley.EC.Presentation.View
         public string Id { get; set; }
         public string Label { get; set; }
         public string Description { get; set; }
-        public List<ContentGroup> ContentGroups { get; } = new List<ContentGroup>();
+        public List<ContentGroup> ContentGroups { get; set; } = new List<ContentGroup>();
     }
 
-    /// <summary>How a field is shown: its name, the property accessor it reads and its attributes.</summary>
+    public enum ECAlign { Left, Right, Center }
+
+    /// <summary>How a field is shown: its name, label, the property accessor it reads, its type, size and attributes.</summary>
     public class FieldDisplayInfo
     {
+        /// <summary>The custom attribute that holds a field's default value.</summary>
+        public const string DEFAULT_VALUE = "DefaultValue";
+
+        public FieldDisplayInfo()
+        {
+        }
+
+        public FieldDisplayInfo(string name, string label, bool visible, bool readOnly, string propertyAccessor, string propertyAccessorSyntax, Type type)
+        {
+            Name = name;
+            Label = label;
+            Visible = visible;
+            ReadOnly = readOnly;
+            PropertyAccessor = propertyAccessor;
+            PropertyAccessorSyntax = propertyAccessorSyntax;
+            Type = type;
+        }
+
+        /// <summary>A field that shows the image its moniker names.</summary>
+        public static FieldDisplayInfo CreateImageField(string name, string label = null, string imageMoniker = null)
+        {
+            FieldDisplayInfo field = new FieldDisplayInfo(name, label, true, true, null, null, typeof(System.Drawing.Image));
+            field.CustomAttributes[PresentationConstants.FIELDATTRIBUTE_IMAGEMONIKER] = imageMoniker ?? name;
+            return field;
+        }
+
         public string Name { get; set; }
+        public string Label { get; set; }
+        public bool Visible { get; set; }
+        public bool ReadOnly { get; set; }
+        public Type Type { get; set; }
+        public int Width { get; set; }
+        public ECAlign Align { get; set; }
         public string PropertyAccessor { get; set; }
         public string PropertyAccessorSyntax { get; set; }
+        public bool IsImageField => CustomAttributes.ContainsKey(PresentationConstants.FIELDATTRIBUTE_IMAGEMONIKER);
         public Hashtable CustomAttributes { get; } = new Hashtable();
-        public Dictionary<string, FieldDisplayInfo> FieldDisplayInfoTable { get; } = new Dictionary<string, FieldDisplayInfo>();
+        /// <summary>The field of each class, where the classes of a group show it from different properties.</summary>
+        public Hashtable FieldDisplayInfoTable { get; } = new Hashtable();
     }
 
 }
@@ -315,5 +385,41 @@ namespace Bentley.EC.Plugin
         public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
         public abstract int GetContents(RepositoryConnection connection, IList<ContentProviderPageableContainer> resultContainers,
             ContentGroup contentGroup, NavNode navNode, int pageSize, IExtendedParameters extendedParameters);
+    }
+}
+
+namespace Bentley.EC.AbstractUI
+{
+    using Bentley.EC.Presentation.View;
+
+    /// <summary>A field whose value is chosen among the instances a query finds (a relationship that the user changes).</summary>
+    public static class RelationshipModifierField
+    {
+        public const string QueryAttribute = "RelationshipModifierQuery";
+        public const string AllowNullAttribute = "RelationshipModifierAllowNull";
+
+        public static void SetRelationshipModifierField(RepositoryConnection connection, FieldDisplayInfo field, ECQuery choices, bool allowNull)
+        {
+            field.CustomAttributes[QueryAttribute] = choices;
+            field.CustomAttributes[AllowNullAttribute] = allowNull;
+        }
+    }
+
+    /// <summary>An item that an abstract UI shows: a navigation node with its key.</summary>
+    public class AUIDisplayItem
+    {
+        public AUIDisplayItem(Bentley.EC.Presentation.PresentationKey key)
+        {
+            Key = key;
+        }
+
+        public Bentley.EC.Presentation.PresentationKey Key { get; }
+    }
+
+    /// <summary>The display types of views, as the view providers name them.</summary>
+    public static class PresentationViewTypes
+    {
+        public const string FlexibleList = Bentley.EC.Presentation.PresentationConstants.DISPLAYTYPE_FLEXIBLELIST;
+        public const string PropertyPane = Bentley.EC.Presentation.PresentationConstants.DISPLAYTYPE_PROPERTYPANE;
     }
 }

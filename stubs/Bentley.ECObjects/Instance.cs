@@ -380,3 +380,39 @@ namespace Bentley.ECObjects.Instance
         }
     }
 }
+
+namespace Bentley.ECObjects.Instance
+{
+    using Bentley.ECObjects.Schema;
+
+    /// <summary>Follows relationships of instances.</summary>
+    public static class ECRelationshipUtility
+    {
+        /// <summary>
+        /// The value that an accessor reaches: "relationship:direction:class" steps joined by '.', then the property
+        /// (null where an instance on the way is not related).
+        /// </summary>
+        public static IECPropertyValue GetRelatedPropertyValue(IECInstance instance, string accessor, object schemaContext)
+        {
+            string[] steps = accessor.Split('.');
+            IECInstance current = instance;
+            for (int i = 0; i < steps.Length - 1 && null != current; i++)
+            {
+                string[] step = steps[i].Split(':');
+                IECRelationshipClass relationship = current.ClassDefinition.Schema?[step[0]] as IECRelationshipClass;
+                RelatedInstanceDirection direction = (RelatedInstanceDirection)int.Parse(step[1], System.Globalization.CultureInfo.InvariantCulture);
+                IECInstance next = null;
+                foreach (IECInstance related in current.GetRelationshipInstances().GetRelatedInstances(relationship, direction, null))
+                {
+                    if (related.ClassDefinition.Name == step[2])
+                    {
+                        next = related;
+                        break;
+                    }
+                }
+                current = next;
+            }
+            return null == current ? null : current.GetPropertyValue(steps[steps.Length - 1]);
+        }
+    }
+}

@@ -36,6 +36,7 @@ namespace Bentley.ECObjects.Schema
     public interface IECClass : IECNamed, IEnumerable<IECProperty>
     {
         IECSchema Schema { get; set; }
+        string DisplayLabel { get; }
         IECClass[] BaseClasses { get; }
         IECInstance GetCustomAttributes(string customAttributeClassName);
         bool IsDefined(string customAttributeClassName);
@@ -85,6 +86,17 @@ namespace Bentley.ECObjects.Schema
     /// <summary>Makes names valid EC names.</summary>
     public static class ECNameValidation
     {
+        /// <summary>Turns each __xHHHH__ of an encoded name back into its character.</summary>
+        public static bool DecodeFromValidName(ref string name)
+        {
+            if (string.IsNullOrEmpty(name))
+                return false;
+            string decoded = System.Text.RegularExpressions.Regex.Replace(name, "__x([0-9A-Fa-f]{4})__", m => ((char)Convert.ToInt32(m.Groups[1].Value, 16)).ToString());
+            bool changed = decoded != name;
+            name = decoded;
+            return changed;
+        }
+
         /// <summary>Replaces each character that a name may not hold by __xHHHH__.</summary>
         public static bool EncodeToValidName(ref string name)
         {
@@ -180,6 +192,16 @@ namespace Bentley.ECObjects.Schema
         }
 
         public virtual IECInstance CreateInstance() => new ECInstance(this);
+        /// <summary>The label shown for the class: its name decoded.</summary>
+        public string DisplayLabel
+        {
+            get
+            {
+                string label = Name;
+                ECNameValidation.DecodeFromValidName(ref label);
+                return label;
+            }
+        }
         public IECClass BaseClass { get; set; }
         public IECClass[] BaseClasses => BaseClass == null ? new IECClass[0] : new[] { BaseClass };
 

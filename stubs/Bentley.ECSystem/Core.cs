@@ -5,37 +5,10 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using Bentley.Collections;
+using Bentley.ECObjects.Instance;
 
 namespace Bentley.ECSystem
 {
-    /// <summary>Identifies an instance by its class and id.</summary>
-    public class ECKey
-    {
-        private readonly string m_className;
-        private readonly string m_instanceId;
-
-        protected ECKey()
-        {
-        }
-
-        public ECKey(Bentley.ECObjects.Instance.IECInstance instance)
-        {
-            m_className = instance.ClassDefinition.Name;
-            m_instanceId = instance.InstanceId;
-        }
-
-        public virtual string ClassName => m_className;
-        public virtual string InstanceId => m_instanceId;
-
-        public override bool Equals(object obj)
-        {
-            ECKey other = obj as ECKey;
-            return other != null && other.GetType() == GetType() && other.ClassName == ClassName && other.InstanceId == InstanceId;
-        }
-
-        public override int GetHashCode() => (ClassName + ":" + InstanceId).GetHashCode();
-    }
-
     /// <summary>Identifies an instance: type system, schema, class and instance id.</summary>
     public class ECTypedKey : ECKey
     {
@@ -223,6 +196,37 @@ namespace Bentley.ECSystem
                     m_assertions[assertion.Key] = assertion.Value;
             }
         }
+    }
+}
+
+namespace Bentley.ECObjects.Instance
+{
+    /// <summary>Identifies an instance by its class and id.</summary>
+    public class ECKey
+    {
+        private readonly string m_className;
+        private readonly string m_instanceId;
+
+        protected ECKey()
+        {
+        }
+
+        public ECKey(IECInstance instance)
+        {
+            m_className = instance.ClassDefinition.Name;
+            m_instanceId = instance.InstanceId;
+        }
+
+        public virtual string ClassName => m_className;
+        public virtual string InstanceId => m_instanceId;
+
+        public override bool Equals(object obj)
+        {
+            ECKey other = obj as ECKey;
+            return other != null && other.GetType() == GetType() && other.ClassName == ClassName && other.InstanceId == InstanceId;
+        }
+
+        public override int GetHashCode() => (ClassName + ":" + InstanceId).GetHashCode();
     }
 }
 

@@ -116,6 +116,12 @@ namespace Bentley.ECSystem.Repository
         Lost,
     }
 
+    /// <summary>The states of a repository, as the view providers compare a connection's state with them.</summary>
+    public static class RepositoryState
+    {
+        public const ConnectionState Open = ConnectionState.Open;
+    }
+
     public class RepositoryConnectionServicePolicy : ServicePolicy
     {
         public RepositoryConnectionServicePolicy(ECPolicyEnforcement enforcement = ECPolicyEnforcement.MergeWithLowerPolicyEnforcement)
@@ -269,6 +275,11 @@ namespace Bentley.ECSystem.Repository
         }
 
         public ClosedRepositoryException(string message) : base(message)
+        {
+        }
+
+        public ClosedRepositoryException(ECSession session, RepositoryIdentifier repository)
+            : this(session, repository, null)
         {
         }
 

@@ -5,7 +5,10 @@ using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
+using DMSServerExtension.Tests;
 using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace Bentley.ECOM.ProjectWiseProvider.Tests
 {
@@ -38,43 +41,29 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
 
     public class RepositoryProviderTests
     {
-        /// <summary>A provider as a DMS plug-in derives it: opening a connection registers it with the base.</summary>
-        internal class TestRepositoryProvider : PWRepositoryProvider
-        {
-            public override RepositoryConnection Open(ECSession session, string location, ConnectionInfo connectionInfo, IExtendedParameters extendedParameters)
-            {
-                RepositoryConnection connection = new RepositoryConnection(session, new RepositoryIdentifier(GetECPluginIdentifier(session).ECPluginID, location), connectionInfo);
-                OnConnectionOpened(session, connection);
-                return connection;
-            }
-
-            public override void Close(RepositoryConnection connection, IExtendedParameters extendedParameters) => OnConnectionClosed(connection);
-            public override ConnectionFormatInfo GetConnectionFormat(ECSession session, bool includeValues, IExtendedParameters extendedParameters) => new ConnectionFormatInfo();
-            public override RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters extendedParameters) => null;
-            public override ICollection<RepositoryIdentifier> GetKnownRepositories(ECSession session, IExtendedParameters extendedParameters) => new List<RepositoryIdentifier>();
-        }
-
         [Fact]
         public void Connections_AreKeptPerSession_AndClosedWhenTheSessionCloses()
         {
-            TestRepositoryProvider provider = new TestRepositoryProvider();
-            RepositoryConnectionService.RegisterProvider(provider);
-            ECSession session = new ECSession();
-            ECSession other = new ECSession();
+            using (DataSource ds = new DataSource())
+            {
+                DMSServerExtension.DMSRepositoryProviderInt provider = new DMSServerExtension.DMSRepositoryProviderInt();
+                ECSession session = new ECSession();
+                ECSession other = new ECSession();
 
-            RepositoryConnection first = provider.Open(session, "server:ds1", new ConnectionInfo(), null);
-            RepositoryConnection second = provider.Open(session, "server:ds2", new ConnectionInfo(), null);
+                RepositoryConnection first = provider.Open(session, "ds", new ConnectionInfo(), null);
+                RepositoryConnection second = provider.Open(session, "ds", new ConnectionInfo(), null);
 
-            Assert.Equal(ConnectionState.Open, provider.GetState(first, null));
-            Assert.Equal(2, provider.GetOpenConnections(session, null).Count);
-            Assert.Single(provider.GetOpenConnections(session, second.RepositoryIdentifier, null));
-            Assert.Null(provider.GetOpenConnections(other, null));
+                Assert.Equal(ConnectionState.Open, provider.GetState(first, null));
+                Assert.Equal(2, provider.GetOpenConnections(session, null).Count);
+                Assert.Equal(2, provider.GetOpenConnections(session, second.RepositoryIdentifier, null).Count);
+                Assert.Null(provider.GetOpenConnections(other, null));
 
-            int returnCode = 0;
-            Assert.True(provider.EventCallback(SessionEvent.APPLICATION, SessionEvent.SESSIONCLOSING, new SessionClosingEvent(session), ref returnCode));
+                int returnCode = 0;
+                Assert.True(provider.EventCallback(SessionEvent.APPLICATION, SessionEvent.SESSIONCLOSING, new SessionClosingEvent(session), ref returnCode));
 
-            Assert.Equal(ConnectionState.DoesNotExist, provider.GetState(first, null));
-            Assert.Empty(provider.GetOpenConnections(session, null));
+                Assert.Equal(ConnectionState.DoesNotExist, provider.GetState(first, null));
+                Assert.Empty(provider.GetOpenConnections(session, null));
+            }
         }
     }
 }
@@ -86,88 +75,19 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
     using Bentley.ECObjects.Instance;
     using Bentley.ECObjects.Schema;
 
-    /// <summary>
-    /// Plays the DMS persistence provider that the framework loads for the provider's plug-in id: one
-    /// DMSDatasourceSettings row, and three documents for any document query (it reports a truncated count of 10).
-    /// </summary>
-    internal class TestDmsPersistenceProvider : PersistenceProvider
-    {
-        private static readonly object s_lock = new object();
-        private static TestDmsPersistenceProvider s_instance;
-        private readonly ECSchema m_schema = new ECSchema("Bentley_DMS", 1, 0);
-
-        public static void EnsureLoaded()
-        {
-            lock (s_lock)
-            {
-                if (s_instance == null)
-                {
-                    s_instance = new TestDmsPersistenceProvider();
-                    PersistenceService.RegisterProvider(s_instance);
-                }
-            }
-        }
-
-        private TestDmsPersistenceProvider()
-        {
-            ECClass settings = new ECClass("DMSDatasourceSettings");
-            settings.Add(new ECProperty("DisplayComponents", Bentley.ECObjects.ECObjects.IntegerType));
-            settings.Add(new ECProperty("AuditExport", Bentley.ECObjects.ECObjects.IntegerType));
-            settings.Add(new ECProperty("DefaultPublisherServer", Bentley.ECObjects.ECObjects.StringType));
-            m_schema.AddClass(settings);
-            ECClass document = new ECClass("DMSDocument");
-            document.Add(new ECProperty("Name", Bentley.ECObjects.ECObjects.StringType));
-            m_schema.AddClass(document);
-        }
-
-        public static IECSchema DmsSchema => s_instance.m_schema;
-
-        public override ECPluginIdentifier GetECPluginIdentifier(ECSession session) => new ECPluginIdentifier("Bentley.ECOM.ProjectWiseProvider", "test");
-        public override string[] GetLocalSchemaNames(RepositoryConnection connection) => new[] { m_schema.FullName };
-        public override IECSchema GetSchema(RepositoryConnection connection, string schemaFullName) => m_schema;
-
-        public override QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers, IExtendedParameters extendedParameters)
-        {
-            List<IECInstance> rows = new List<IECInstance>();
-            IECClass searched = query.SearchClasses[0].Class;
-            if (searched.Name == "DMSDatasourceSettings")
-            {
-                IECInstance row = searched.CreateInstance();
-                row["DisplayComponents"].NativeValue = 1;
-                row["AuditExport"].NativeValue = 0;
-                row["DefaultPublisherServer"].StringValue = "publisher:8080";
-                rows.Add(row);
-            }
-            else
-            {
-                for (int i = 1; i <= 3; i++)
-                {
-                    IECInstance row = searched.CreateInstance();
-                    row.InstanceId = "1_" + i;
-                    row["Name"].StringValue = "doc" + i;
-                    rows.Add(row);
-                }
-                if (extendedParameters != null)
-                    extendedParameters["TruncatedCount"] = 10;
-            }
-            return new QueryResults(connection, rows.Count, pageSize, new ForwardCursorDataSupplier<IECInstance>(rows));
-        }
-    }
-
     public class DatasourceSettingsTests
     {
         [Fact]
         public void DatasourceSettings_ReadFlagsAndTextFromTheDatasource()
         {
-            TestDmsPersistenceProvider.EnsureLoaded();
-            RepositoryConnection connection = new RepositoryConnection(new ECSession(),
-                new RepositoryIdentifier("Bentley.ECOM.ProjectWiseProvider", "server:settings-test"), new ConnectionInfo());
+            using (DataSource ds = new DataSource())
+            {
+                DatasourceSettings settings = DatasourceSettings.GetInstance(ds.Connection);
 
-            DatasourceSettings settings = DatasourceSettings.GetInstance(connection);
-
-            Assert.True(settings.DisplayComponents);
-            Assert.False(settings.AuditExport);
-            Assert.Equal("publisher:8080", settings.DefaultPublisherServer);
+                Assert.True(settings.DisplayComponents);
+                Assert.False(settings.AuditExport);
+                Assert.Equal("publisher:8080", settings.DefaultPublisherServer);
+            }
         }
     }
 }
@@ -177,31 +97,36 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
     using Bentley.EC.Persistence.Query;
     using Bentley.EC.Presentation.Content;
     using Bentley.EC.Presentation.Navigation;
+    using Bentley.EC.Presentation.View;
+    using Bentley.ECObjects.Instance;
+    using DMSServerExtension.Tests;
 
     public class ContentProviderTests
     {
         [Fact]
         public void GetContents_RunsTheGroupsQueries_AndHandsOnTheTruncatedCount()
         {
-            TestDmsPersistenceProvider.EnsureLoaded();
-            RepositoryProviderTests.TestRepositoryProvider repositories = new RepositoryProviderTests.TestRepositoryProvider();
-            RepositoryConnectionService.RegisterProvider(repositories);
-            RepositoryConnection connection = repositories.Open(new ECSession(), "server:content-test", new ConnectionInfo(), null);
-            ContentGroup group = new ContentGroup { DisplayType = "Grid" };
-            group.Queries.Add(QueryHelper.CreateQuery(TestDmsPersistenceProvider.DmsSchema, "DMSDocument"));
-            List<ContentProviderPageableContainer> containers = new List<ContentProviderPageableContainer>();
+            using (DataSource ds = new DataSource())
+            {
+                ContentGroup group = new ContentGroup { DisplayType = "Grid" };
+                ECQuery documents = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+                ECQueryHelper.WhereRelatedExpressions(documents.WhereClause, ds.Schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
+                documents.MaxResults = 1;
+                group.Queries.Add(documents);
+                List<ContentProviderPageableContainer> containers = new List<ContentProviderPageableContainer>();
 
-            int count = new ProjectWiseContentProvider().GetContents(connection, containers, group, new NavNode("pwgui", "DMSFolder", "5"), 50, null);
+                int count = new ProjectWiseContentProvider().GetContents(ds.Connection, containers, group, new NavNode("pwgui", "DMSFolder", "1"), 50, null);
 
-            Assert.Equal(3, count);
-            ContentProviderPageableContainer container = Assert.Single(containers);
-            Assert.Equal(3, container.Count);
-            Assert.Equal(typeof(PWElementToDatasetMapper).FullName, container.MapperTypeName);
-            Assert.Equal(10, group.CustomAttributes["TruncatedCount"]);
+                Assert.Equal(1, count);
+                ContentProviderPageableContainer container = Assert.Single(containers);
+                Assert.Equal(1, container.Count);
+                Assert.Equal(typeof(PWElementToDatasetMapper).FullName, container.MapperTypeName);
+                Assert.Equal(2, group.CustomAttributes["TruncatedCount"]);
 
-            // a node of another provider gets no content
-            Assert.Equal(0, new ProjectWiseContentProvider().GetContents(connection, new List<ContentProviderPageableContainer>(), group,
-                new NavNode("other", "Folder", "5"), 50, null));
+                // a node of another provider gets no content
+                Assert.Equal(0, new ProjectWiseContentProvider().GetContents(ds.Connection, new List<ContentProviderPageableContainer>(), group,
+                    new NavNode("other", "Folder", "1"), 50, null));
+            }
         }
     }
 }
@@ -209,6 +134,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
 namespace Bentley.ECOM.ProjectWiseProvider.Tests
 {
     using System.Data;
+    using DMSServerExtension.Tests;
     using Bentley.EC.Presentation;
     using Bentley.EC.Presentation.Content;
     using Bentley.EC.Presentation.View;
@@ -219,13 +145,13 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
         [Fact]
         public void AddElementToDataset_WritesARowOfTheGroupsFields()
         {
-            TestDmsPersistenceProvider.EnsureLoaded();
-            RepositoryConnection connection = new RepositoryConnection(new ECSession(),
-                new RepositoryIdentifier("Bentley.ECOM.ProjectWiseProvider", "server:mapper-test"), new ConnectionInfo());
+            using (DataSource ds = new DataSource())
+            {
+            RepositoryConnection connection = ds.Connection;
             ContentGroup group = new ContentGroup();
             group.FieldDisplayInfos.Add(new FieldDisplayInfo { Name = "ECSYSTEM_KEY" });
             group.FieldDisplayInfos.Add(new FieldDisplayInfo { Name = "Name", PropertyAccessor = "Name", PropertyAccessorSyntax = PresentationConstants.ACCESSORSYNTAX_ECEXPRESSION });
-            IECInstance document = TestDmsPersistenceProvider.DmsSchema["DMSDocument"].CreateInstance();
+            IECInstance document = ds.Schema["DMSDocument"].CreateInstance();
             document.InstanceId = "3_17";
             document["Name"].StringValue = "plan.dgn";
             DataSet dataSet = new DataSet();
@@ -235,6 +161,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.Tests
             DataRow row = Assert.Single(dataSet.Tables["PWQueryResults"].Rows.Cast<DataRow>());
             Assert.Equal("plan.dgn", row["Name"]);
             Assert.Equal("3_17", ((ECTypedKey)row["ECSYSTEM_KEY"]).InstanceId);
+            }
         }
     }
 }

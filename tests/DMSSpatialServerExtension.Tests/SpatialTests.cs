@@ -15,6 +15,7 @@ using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
 using DMSServerExtension;
 using DMSSpatialServerExtension;
+using DMSServerExtension.Tests;
 using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -22,63 +23,29 @@ using Xunit;
 namespace DMSSpatialServerExtension.Tests
 {
     /// <summary>
-    /// A copy of the test data source: Plans (with a map definition whose file is the document sitemap.xml, and site.dgn
-    /// with a spatial location) and Specs (without one); the server extension and the spatial extension loaded as the
-    /// EC framework loads them, the spatial one first so that it hears the class factory load.
+    /// On a copy of this project's data source: Plans (with a map definition whose file is the document sitemap.xml, and
+    /// site.dgn with a spatial location) and Specs (without one); the spatial extension is loaded first, so that it
+    /// hears the class factory load.
     /// </summary>
-    public sealed class SpatialDataSource : IDisposable
+    public class SpatialTests
     {
-        private readonly string m_home = Path.Combine(Path.GetTempPath(), "dmsspatial-" + Guid.NewGuid().ToString("N"));
-
-        public SpatialDataSource()
-        {
-            string root = Path.Combine(m_home, "ds");
-            Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datasource"), root);
-            Environment.SetEnvironmentVariable("DMS_DATASOURCE", root);
-            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_home, "work"));
-            ExtensionDirectory.Load(typeof(SpatialExtension).Assembly);
-            ExtensionDirectory.Load(typeof(DMSPersistenceProvider).Assembly);
-            ConnectionInfo info = new ConnectionInfo();
-            info.SetField("username", "user");
-            Connection = RepositoryConnectionServiceFactory.GetService().Open(new ECSession(), new DMSRepositoryProviderInt().GetECPluginIdentifier(null).ECPluginID, "ds", info, null);
-            Schema = PersistenceServiceFactory.GetService().LocateSchema(Connection, "Bentley_DMS", 1, 0, SchemaMatchType.Exact);
-        }
-
-        public RepositoryConnection Connection { get; }
-        public IECSchema Schema { get; }
-
-        private static void Copy(string from, string to)
-        {
-            Directory.CreateDirectory(to);
-            foreach (string file in Directory.GetFiles(from))
-                File.Copy(file, Path.Combine(to, Path.GetFileName(file)));
-            foreach (string folder in Directory.GetDirectories(from))
-                Copy(folder, Path.Combine(to, Path.GetFileName(folder)));
-        }
+        private static DataSource Spatial() => new DataSource(typeof(SpatialExtension).Assembly);
 
         /// <summary>The map definitions of a folder, as the spatial handlers answer them.</summary>
-        public IECInstance[] MapDefinitionsOf(string folderId)
+        private static IECInstance[] MapDefinitionsOf(DataSource ds, string folderId)
         {
-            ECQuery query = QueryHelper.CreateQuery(Schema, "DMSMapDefinition");
-            ECQueryHelper.WhereRelatedExpressions(query.WhereClause, Schema, "FolderBackground", RelatedInstanceDirection.Backward, "DMSFolder", new ECInstanceIdExpression(folderId));
-            using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(Connection, query, -1))
+            ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSMapDefinition");
+            ECQueryHelper.WhereRelatedExpressions(query.WhereClause, ds.Schema, "FolderBackground", RelatedInstanceDirection.Backward, "DMSFolder", new ECInstanceIdExpression(folderId));
+            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
                 return results.ToArray();
         }
 
-        public void Dispose()
-        {
-            Directory.Delete(m_home, true);
-        }
-    }
-
-    public class SpatialTests
-    {
         [Fact]
         public void AFolderWithAMapDefinition_GivesItAndItsFile()
         {
-            using (SpatialDataSource ds = new SpatialDataSource())
+            using (DataSource ds = Spatial())
             {
-                IECInstance map = Assert.Single(ds.MapDefinitionsOf("1"));
+                IECInstance map = Assert.Single(MapDefinitionsOf(ds, "1"));
 
                 Assert.Equal("7", map.InstanceId);
                 Assert.Equal("Site map", map.GetAsString("Name"));
@@ -90,14 +57,14 @@ namespace DMSSpatialServerExtension.Tests
         [Fact]
         public void AFolderWithoutAMapDefinition_GivesNone()
         {
-            using (SpatialDataSource ds = new SpatialDataSource())
-                Assert.Empty(ds.MapDefinitionsOf("2"));
+            using (DataSource ds = Spatial())
+                Assert.Empty(MapDefinitionsOf(ds, "2"));
         }
 
         [Fact]
         public void RetrievingTheSpatialLocation_OfADocument()
         {
-            using (SpatialDataSource ds = new SpatialDataSource())
+            using (DataSource ds = Spatial())
             {
                 IECInstance site = ds.Schema["DMSDocument"].CreateInstance();
                 site.InstanceId = "1_2";

@@ -16,7 +16,7 @@ using Bentley.Collections;
 
 namespace DMSServerExtension
 {
-    public class OdsNode
+    public partial class OdsNode
 	   {
 	   public static int INVALID = -1;
 	   public static int DEFINITION = 0; 
@@ -71,6 +71,7 @@ namespace DMSServerExtension
 	   ///------------------------------------------------------------------------------------	
 	   public string Label
 	      {
+	      get { return label; }
 	      set { label = value; }
 	      }
 	   ///------------------------------------------------------------------------------------

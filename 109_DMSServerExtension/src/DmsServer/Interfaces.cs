@@ -10,6 +10,9 @@ using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
 
+// The in-DMS providers (032) call the DMS server API through the declarations of Module1.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Bentley.ECOM.ProjectWiseProvider.OnDms")]
+
 namespace DMSServerExtension
 {
     /// <summary>A result buffer of the DMS server API: rows of numbered columns.</summary>

@@ -62,6 +62,7 @@ internal static unsafe partial class Module1
     [DllImport(DmsServerApi)] internal static extern char* aaOApi_GetClassECName(void* odsClass);
     [DllImport(DmsServerApi)] internal static extern void* aaOApi_HrchyGetFirstChildPtr(void* odsClass);
     [DllImport(DmsServerApi)] internal static extern void* aaOApi_HrchyGetNextSiblingPtr(void* odsClass);
+    [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int aaApi_GetIconFile(string name, char* path, int size);
     [DllImport(DmsServerApi)] internal static extern void* dmsChklSetCreate();
     [DllImport(DmsServerApi, CharSet = CharSet.Unicode)] internal static extern int dmsChklSetAdd(void* set, int projectId, int documentId, string localPath, int type);
     [DllImport(DmsServerApi)] internal static extern int dmsChklSetGetCount(void* set);

@@ -937,3 +937,16 @@ int aaApi_GetStringSetting(int settingId, WCHAR *out, int size)
 
 /* the data source's spatial type: 0 where it is not spatially enabled */
 int aaApi_GetDatasourceSpatialType(void) { return aaApi_GetNumericSetting(300); }
+
+/* the data source's picture of a name: "<root>/.icons/<name>.png" (its path in out; 0 where there is none) */
+int aaApi_GetIconFile(const WCHAR *name, WCHAR *out, int size)
+{
+    char n[256], path[MAXP];
+    struct stat st;
+    to_utf8(name, n, sizeof n);
+    if (!root() || !*n || strchr(n, '/')) return 0;
+    snprintf(path, sizeof path, "%s/.icons/%s.png", root(), n);
+    if (stat(path, &st)) return 0;
+    to_utf16(path, out, size);
+    return 1;
+}

@@ -57,6 +57,12 @@ namespace Bentley.ECOM.ProjectWiseProvider
         /// Adds to the criteria: related through the relationship class, in the direction given, to an instance of
         /// the related class that meets all the related criteria. Returns the criterion added.
         /// </summary>
+        /// <summary>Instances related along an accessor path ("relationship:direction:class" steps joined by '.') to ones that meet the criteria.</summary>
+        public static RelatedCriterion WhereRelatedAccessorExpressions(WhereCriteria criteria, IECSchema schema, string relatedAccessor, params WhereCriterion[] relatedCriteria)
+            {
+            return criteria.WhereRelatedAccessorExpressions(schema, relatedAccessor, relatedCriteria);
+            }
+
         public static RelatedCriterion WhereRelatedExpressions(WhereCriteria criteria, IECSchema schema, string relationshipClassName,
             RelatedInstanceDirection direction, string relatedClassName, params WhereCriterion[] relatedCriteria)
             {
