@@ -5,7 +5,7 @@ using System.Security;
 
 internal class NativeMethods
 {
-    [DllImport("", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
+    [DllImport("dmscli", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
     [
         MethodImpl(
             MethodImplOptions.Unmanaged

@@ -160,6 +160,12 @@ namespace Bentley.EC.Persistence
             throw new NotSupportedException();
         }
 
+        public virtual void UpdateSchema(RepositoryConnection connection, Bentley.ECObjects.Transformation.SchemaGraphNodeDictionary schemaGraph,
+            Bentley.ECObjects.Transformation.SchemaMapCollection schemaMaps, bool deleteSchemasMarkedForDeletion, IExtendedParameters extendedParameters)
+        {
+            throw new NotSupportedException();
+        }
+
         public virtual void GetProviderPolicy(PersistenceServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
         {
         }
@@ -199,19 +205,55 @@ namespace Bentley.EC.Persistence
                 s_providers.Add(provider);
         }
 
-        protected static PersistenceProvider Find(RepositoryConnection connection)
+        protected static PersistenceProvider Find(RepositoryConnection connection) => Find(s_providers, connection);
+
+        /// <summary>The provider of the connection's plug-in among those given.</summary>
+        protected static PersistenceProvider Find(List<PersistenceProvider> providers, RepositoryConnection connection)
         {
-            lock (s_providers)
+            lock (providers)
             {
-                PersistenceProvider provider = s_providers.Find(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
+                PersistenceProvider provider = providers.Find(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
                 if (provider == null)
                     throw new InvalidOperationException("No persistence provider for " + connection.RepositoryIdentifier.ECPluginID);
                 return provider;
             }
         }
 
+        private static readonly List<PersistenceProvider> s_serverProviders = new List<PersistenceProvider>();
+
+        /// <summary>Loads a provider into the DMS server's EC host, which the client reaches through PersistenceServiceProxy.</summary>
+        public static void RegisterServerProvider(PersistenceProvider provider)
+        {
+            lock (s_serverProviders)
+                s_serverProviders.Add(provider);
+        }
+
+        /// <summary>The provider that serves a connection: one of this host's.</summary>
+        protected virtual PersistenceProvider Provider(RepositoryConnection connection) => Find(connection);
+
+        internal static PersistenceProvider ServerProvider(RepositoryConnection connection) => Find(s_serverProviders, connection);
+
+        public virtual void ImportSchema(RepositoryConnection connection, string pluginId, IECSchema schema, IExtendedParameters extendedParameters)
+        {
+            Provider(connection).ImportSchema(connection, schema, extendedParameters);
+        }
+
+        public virtual void UpdateSchema(RepositoryConnection connection, string pluginId, Bentley.ECObjects.Transformation.SchemaGraphNodeDictionary schemaGraph,
+            Bentley.ECObjects.Transformation.SchemaMapCollection schemaMaps, bool deleteSchemasMarkedForDeletion, IExtendedParameters extendedParameters)
+        {
+            Provider(connection).UpdateSchema(connection, schemaGraph, schemaMaps, deleteSchemasMarkedForDeletion, extendedParameters);
+        }
+
+        /// <summary>The policy of a class: the assertions asked for, as the connection's provider answers them.</summary>
+        public virtual PersistenceServicePolicy GetClassPolicy(RepositoryConnection connection, IECClass ecClass, IExtendedParameters extendedParameters, string[] policyAssertions)
+        {
+            PersistenceServicePolicy policy = new PersistenceServicePolicy(ECPolicyEnforcement.None);
+            Provider(connection).GetClassPolicy(policy, connection, ecClass, policyAssertions, extendedParameters);
+            return policy;
+        }
+
         /// <summary>The schemas that the connection's provider knows, as a context to locate schemas in.</summary>
-        public virtual IExtendedParameters GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Find(connection), connection);
+        public virtual IExtendedParameters GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Provider(connection), connection);
 
         /// <summary>Finds a schema among those that a provider lists for a connection ("Name.MM.mm").</summary>
         private class ProviderSchemaLocater : ExtendedParameters, IECSchemaLocater
@@ -247,10 +289,10 @@ namespace Bentley.EC.Persistence
 
         public virtual IECSchema LocateSchema(RepositoryConnection connection, string schemaFullName, SchemaMatchType matchType)
         {
-            return Find(connection).GetSchema(connection, schemaFullName);
+            return Provider(connection).GetSchema(connection, schemaFullName);
         }
 
-        public virtual string[] GetSchemaFullNames(RepositoryConnection connection) => Find(connection).GetLocalSchemaNames(connection);
+        public virtual string[] GetSchemaFullNames(RepositoryConnection connection) => Provider(connection).GetLocalSchemaNames(connection);
 
         public QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query)
         {
@@ -264,17 +306,17 @@ namespace Bentley.EC.Persistence
 
         public virtual QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers = null, IExtendedParameters extendedParameters = null)
         {
-            return Find(connection).ExecuteQuery(connection, query, pageSize, loadModifiers, extendedParameters);
+            return Provider(connection).ExecuteQuery(connection, query, pageSize, loadModifiers, extendedParameters);
         }
 
         public virtual ICollection<QueryResults> ExecuteQueries(RepositoryConnection connection, IEnumerable<ECQuery> queries, int pageSize, LoadModifiers loadModifiers, IExtendedParameters extendedParameters)
         {
-            return Find(connection).ExecuteQueries(connection, queries, pageSize, loadModifiers, extendedParameters);
+            return Provider(connection).ExecuteQueries(connection, queries, pageSize, loadModifiers, extendedParameters);
         }
 
         public virtual void ExecuteOperations(RepositoryConnection connection, ECQuery query, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).ExecuteOperations(connection, query, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+            Provider(connection).ExecuteOperations(connection, query, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
         }
 
         public void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController)
@@ -284,13 +326,22 @@ namespace Bentley.EC.Persistence
 
         public virtual void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+            Provider(connection).ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
         }
 
         public virtual void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, WriteModifiers writeModifiers, IList<ECOperation> preCommitSequence, IList<ECOperation> postCommitSequence, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).CommitChangeSet(connection, changeSet, comments, writeModifiers, preCommitSequence, postCommitSequence, batchExecutionController, extendedParameters);
+            Provider(connection).CommitChangeSet(connection, changeSet, comments, writeModifiers, preCommitSequence, postCommitSequence, batchExecutionController, extendedParameters);
         }
+    }
+
+    /// <summary>
+    /// The client's proxy of the DMS server's persistence service: routes each call to the provider that the server's EC
+    /// host loaded for the connection's plug-in (the server runs in this process).
+    /// </summary>
+    public class PersistenceServiceProxy : PersistenceService
+    {
+        protected override PersistenceProvider Provider(RepositoryConnection connection) => ServerProvider(connection);
     }
 
     public static class PersistenceServiceFactory

@@ -142,12 +142,6 @@ namespace Bentley.EC.Persistence
         public string PluginId { get; }
         public LockState CurrentState { get; }
     }
-
-    /// <summary>The names the framework gives to its own members.</summary>
-    public static class Constants
-    {
-        public const string PLUGIN_ID = "Bentley.ECOM.ProjectWiseProvider";
-    }
 }
 
 namespace Bentley.EC.Persistence.Operations

@@ -17,6 +17,23 @@ namespace Bentley.ECSystem.Extensibility
     {
         private static readonly List<Assembly> s_loaded = new List<Assembly>();
 
+        /// <summary>
+        /// Loads the extensions of an assembly into the DMS server's EC host: its repository connection and persistence
+        /// providers, which a client reaches through the remote service proxies.
+        /// </summary>
+        public static void LoadIntoServerHost(Assembly assembly)
+        {
+            foreach (Type type in assembly.GetTypes())
+            {
+                if (!type.IsPublic || type.IsAbstract || null == type.GetConstructor(Type.EmptyTypes) || !type.IsDefined(typeof(ECExtensionAttribute), false))
+                    continue;
+                if (typeof(RepositoryConnectionProvider).IsAssignableFrom(type))
+                    RepositoryConnectionService.RegisterServerProvider((RepositoryConnectionProvider)Activator.CreateInstance(type));
+                else if (typeof(PersistenceProvider).IsAssignableFrom(type))
+                    PersistenceService.RegisterServerProvider((PersistenceProvider)Activator.CreateInstance(type));
+            }
+        }
+
         /// <summary>Loads the extensions of an assembly (once); returns the objects made.</summary>
         public static IList<object> Load(Assembly assembly)
         {

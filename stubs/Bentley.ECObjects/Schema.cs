@@ -355,3 +355,18 @@ namespace Bentley.ECObjects
         public static readonly IECType DateTimeType = new ECPrimitiveType("dateTime", typeof(DateTime));
     }
 }
+
+namespace Bentley.ECObjects.Transformation
+{
+    using Bentley.ECObjects.Schema;
+
+    /// <summary>The schemas of a schema update, by full name, with those they reference.</summary>
+    public class SchemaGraphNodeDictionary : System.Collections.Generic.Dictionary<string, IECSchema>
+    {
+    }
+
+    /// <summary>The maps from the schemas in a repository to those of a schema update.</summary>
+    public class SchemaMapCollection : System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<IECSchema, IECSchema>>
+    {
+    }
+}

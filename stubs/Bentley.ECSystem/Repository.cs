@@ -93,6 +93,22 @@ namespace Bentley.ECSystem.Repository
             ConnectionID = Guid.NewGuid().ToString();
         }
 
+        /// <summary>The connection as another process receives it: the same id, none of this side's extended data.</summary>
+        internal RepositoryConnection CopyAcrossProcesses()
+        {
+            return new RepositoryConnection(Session, RepositoryIdentifier, new ConnectionInfo { Fields = ConnectionInfo.Fields }, ConnectionID);
+        }
+
+        private RepositoryConnection(ECSession session, RepositoryIdentifier repositoryIdentifier, ConnectionInfo connectionInfo, string connectionId)
+            : this(session, repositoryIdentifier, connectionInfo)
+        {
+            ConnectionID = connectionId;
+        }
+
+        /// <summary>Connections are one where their ids are (a connection and its copy in another process).</summary>
+        public override bool Equals(object obj) => obj is RepositoryConnection && ((RepositoryConnection)obj).ConnectionID == ConnectionID;
+        public override int GetHashCode() => ConnectionID.GetHashCode();
+
         public ECSession Session { get; }
         public RepositoryIdentifier RepositoryIdentifier { get; }
         public ConnectionInfo ConnectionInfo { get; }
@@ -228,11 +244,26 @@ namespace Bentley.ECSystem.Repository
                 s_providers.Add(provider);
         }
 
-        private static RepositoryConnectionProvider Find(ECSession session, string ecPluginId)
+        private static readonly List<RepositoryConnectionProvider> s_serverProviders = new List<RepositoryConnectionProvider>();
+
+        /// <summary>Loads a provider into the DMS server's EC host, which the client reaches through RepositoryConnectionRemoteServiceProxy.</summary>
+        public static void RegisterServerProvider(RepositoryConnectionProvider provider)
         {
-            lock (s_providers)
+            lock (s_serverProviders)
+                s_serverProviders.Add(provider);
+        }
+
+        /// <summary>The providers of this host.</summary>
+        protected virtual List<RepositoryConnectionProvider> Providers => s_providers;
+
+        internal static List<RepositoryConnectionProvider> ServerProviders => s_serverProviders;
+
+        private RepositoryConnectionProvider Find(ECSession session, string ecPluginId)
+        {
+            List<RepositoryConnectionProvider> providers = Providers;
+            lock (providers)
             {
-                RepositoryConnectionProvider provider = s_providers.Find(p => p.GetECPluginIdentifier(session).ECPluginID == ecPluginId);
+                RepositoryConnectionProvider provider = providers.Find(p => p.GetECPluginIdentifier(session).ECPluginID == ecPluginId);
                 if (provider == null)
                     throw new InvalidOperationException("No repository connection provider for " + ecPluginId);
                 return provider;
@@ -257,6 +288,21 @@ namespace Bentley.ECSystem.Repository
         public virtual ICollection<RepositoryConnection> GetOpenConnections(ECSession session, string ecPluginId, IExtendedParameters extendedParameters)
         {
             return Find(session, ecPluginId).GetOpenConnections(session, extendedParameters) ?? new List<RepositoryConnection>();
+        }
+    }
+
+    /// <summary>
+    /// The client's proxy of the DMS server's connection service: routes each call to the provider that the server's EC
+    /// host loaded for the plug-in (the server runs in this process).
+    /// </summary>
+    public class RepositoryConnectionRemoteServiceProxy : RepositoryConnectionService
+    {
+        protected override List<RepositoryConnectionProvider> Providers => ServerProviders;
+
+        /// <summary>Opens the connection in the server, and hands back its copy as the client receives it.</summary>
+        public override RepositoryConnection Open(ECSession session, string ecPluginId, string location, ConnectionInfo connectionInfo, IExtendedParameters extendedParameters)
+        {
+            return base.Open(session, ecPluginId, location, connectionInfo, extendedParameters).CopyAcrossProcesses();
         }
     }
 

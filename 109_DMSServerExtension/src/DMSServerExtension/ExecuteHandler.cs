@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 
-using Constants = Bentley.EC.Persistence.Constants;
 
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.FileSystemResource;

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 
-using Constants = Bentley.EC.Persistence.Constants;
 
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.FileSystemResource;

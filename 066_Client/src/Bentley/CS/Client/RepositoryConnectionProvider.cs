@@ -3,9 +3,7 @@ using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
 using Bentley.ECSystem;
-using Bentley.ECSystem.Administration;
 using Bentley.ECSystem.Extensibility;
-using Bentley.ECSystem.Query;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
 
@@ -32,7 +30,7 @@ namespace Bentley.CS.Client
         private Dictionary<string, RepositoryConnection> m_remoteConnectionsHash;
 
         [DllImport("dmscli.dll")]
-        private static extern bool aaApi_SetCurrentSession2(IntPtr session);
+        private static extern bool aaApi_SetCurrentSession2(ulong session);
 
         private Dictionary<string, Pair<RepositoryConnection, RepositoryConnectionService>> ConnectionsHash
         {
