@@ -86,11 +86,8 @@ namespace Bentley.ECOM.ProjectWiseProvider
         /// <summary>When a document's thumbnail last changed: the time of its picture (null where it has none).</summary>
         public static string GetThumbnailTimestamp(RepositoryConnection connection, string documentGuid)
         {
-            Image thumbnail = ODSApi.IconFile("thumb_" + documentGuid);
-            if (null == thumbnail)
-                return null;
-            thumbnail.Dispose();
-            return DmsCache.Get(connection).DocumentGeneration.ToString(CultureInfo.InvariantCulture);
+            string path = ODSApi.IconPath("thumb_" + documentGuid);
+            return null == path ? null : System.IO.File.GetLastWriteTimeUtc(path).Ticks.ToString(CultureInfo.InvariantCulture);
         }
     }
 

@@ -164,8 +164,23 @@ namespace DMSServerExtension
             return components;
         }
 
-        /// <summary>The EC format string that labels the instances of an ODS class: their Name.</summary>
-        public static string GetClassECFormatStr(RepositoryConnection connection, int classId) => "{Name}";
+        /// <summary>
+        /// The EC format string that labels the instances of an ODS class: the label format of its row of the table
+        /// "odsclasses" (column 5, an ODS format), else their Name.
+        /// </summary>
+        public static unsafe string GetClassECFormatStr(RepositoryConnection connection, int classId)
+        {
+            _DMSBUFFER* rows = Module1.aaApi_SelectTableFiltered("odsclasses", "1=" + classId.ToString(CultureInfo.InvariantCulture));
+            try
+            {
+                string format = Module1.aaApi_DmsDataBufferGetCount(rows) > 0 ? new string(Module1.aaApi_DmsDataBufferGetStringProperty(rows, 5, 0)) : null;
+                return string.IsNullOrEmpty(format) ? "{Name}" : OdsToECFormatString(connection, format);
+            }
+            finally
+            {
+                Module1.aaApi_DmsDataBufferFree(rows);
+            }
+        }
 
         /// <summary>An ODS format (#n, @name, @"name") as an EC format string ({name}).</summary>
         public static string OdsToECFormatString(RepositoryConnection connection, string odsFormat)
@@ -181,11 +196,18 @@ namespace DMSServerExtension
         public static Image GetFolderImage(RepositoryConnection connection, int folderId) => IconFile("odsfolder_" + folderId.ToString(CultureInfo.InvariantCulture));
 
         /// <summary>The data source's picture of that name, null where it has none.</summary>
-        internal static unsafe Image IconFile(string name)
+        internal static Image IconFile(string name)
+        {
+            string path = IconPath(name);
+            return null == path ? null : Image.FromFile(path);
+        }
+
+        /// <summary>Where the data source keeps its picture of that name, null where it has none.</summary>
+        internal static unsafe string IconPath(string name)
         {
             char[] path = new char[4096];
             fixed (char* buffer = path)
-                return 0 == Module1.aaApi_GetIconFile(name, buffer, path.Length) ? null : Image.FromFile(new string(buffer));
+                return 0 == Module1.aaApi_GetIconFile(name, buffer, path.Length) ? null : new string(buffer);
         }
     }
 }
