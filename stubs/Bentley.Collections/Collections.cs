@@ -5,8 +5,22 @@ using System.Collections.Generic;
 
 namespace Bentley.Collections
 {
+    /// <summary>Named values that can be read and removed.</summary>
+    public interface IReadAndRemoveNamedValues<T>
+    {
+        bool TryGetValueAs<TValue>(string key, out TValue value) where TValue : T;
+        bool Remove(string key);
+    }
+
+    /// <summary>Named values that can be added and set.</summary>
+    public interface IAddAndSetNamedValues<T>
+    {
+        T this[string key] { get; set; }
+        void Add(string key, T value);
+    }
+
     /// <summary>Optional named parameters handed along a call.</summary>
-    public interface IExtendedParameters : IDictionary<string, object>
+    public interface IExtendedParameters : IDictionary<string, object>, IReadAndRemoveNamedValues<object>, IAddAndSetNamedValues<object>
     {
         T GetValueAs<T>(string key, T defaultValue);
         bool TryGetValueAs<T>(string key, out T value);
@@ -30,6 +44,8 @@ namespace Bentley.Collections
             T value;
             return TryGetValueAs(key, out value) ? value : defaultValue;
         }
+
+        bool IReadAndRemoveNamedValues<object>.TryGetValueAs<TValue>(string key, out TValue value) => TryGetValueAs(key, out value);
 
         public bool TryGetValueAs<T>(string key, out T value)
         {
@@ -79,6 +95,31 @@ namespace Bentley.Collections
         public static void RemoveFrom(INamedValueContainer container)
         {
             container.Remove(s_name);
+        }
+
+        /// <summary>The value kept in a set of extended parameters (such as an instance's extended data).</summary>
+        public static bool TryGetFrom(IExtendedParameters parameters, out TValue value)
+        {
+            object stored = null;
+            value = parameters != null && parameters.TryGetValue(s_name, out stored) ? stored as TValue : null;
+            return value != null;
+        }
+
+        public static TValue GetFrom(IExtendedParameters parameters)
+        {
+            TValue value;
+            TryGetFrom(parameters, out value);
+            return value;
+        }
+
+        public static void SetIn(IExtendedParameters parameters, TValue value)
+        {
+            parameters[s_name] = value;
+        }
+
+        public static void RemoveFrom(IExtendedParameters parameters)
+        {
+            parameters.Remove(s_name);
         }
     }
 

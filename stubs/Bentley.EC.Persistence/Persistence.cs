@@ -14,8 +14,33 @@ using Bentley.EC.Persistence.Query;
 
 namespace Bentley.EC.Persistence
 {
-    [Flags]
-    public enum LoadModifiers { None = 0, ExtendedPropertyValues = 1, IncludeStreamDescriptor = 2 }
+    /// <summary>What a load brings besides the instances: a set of flags.</summary>
+    public sealed class LoadModifiers
+    {
+        private readonly int m_flags;
+
+        private LoadModifiers(int flags)
+        {
+            m_flags = flags;
+        }
+
+        public static readonly LoadModifiers None = new LoadModifiers(0);
+        public static readonly LoadModifiers ExtendedPropertyValues = new LoadModifiers(1);
+        public static readonly LoadModifiers IncludeStreamDescriptor = new LoadModifiers(2);
+        public static readonly LoadModifiers Derived = new LoadModifiers(4);
+        public static readonly LoadModifiers Parent = new LoadModifiers(8);
+        public static readonly LoadModifiers PrepareAdditionalInstances = new LoadModifiers(16);
+        /// <summary>The related search is applied at the closure of the relationship, recursively, or half-eagerly.</summary>
+        public static readonly LoadModifiers AtClosure = new LoadModifiers(32);
+        public static readonly LoadModifiers Recursively = new LoadModifiers(64);
+        public static readonly LoadModifiers SemiEager = new LoadModifiers(128);
+
+        public static LoadModifiers operator |(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) | (b?.m_flags ?? 0));
+        public static LoadModifiers operator &(LoadModifiers a, LoadModifiers b) => new LoadModifiers((a?.m_flags ?? 0) & (b?.m_flags ?? 0));
+        public static implicit operator int(LoadModifiers modifiers) => modifiers?.m_flags ?? 0;
+        public override bool Equals(object obj) => obj is LoadModifiers && ((LoadModifiers)obj).m_flags == m_flags;
+        public override int GetHashCode() => m_flags;
+    }
 
     [Flags]
     public enum WriteModifiers { None = 0 }
@@ -43,6 +68,15 @@ namespace Bentley.EC.Persistence
         {
         }
 
+        /// <summary>The results of the query given.</summary>
+        public QueryResults(object owner, int count, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
+            : this(owner, count, pageSize, supplier)
+        {
+            Query = query;
+        }
+
+        public ECQuery Query { get; }
+
         /// <summary>Adds an instance as a row of the table named after its class, a column per property value.</summary>
         public static void AddElementToDataset(ECQuery query, IECInstance instance, DataSet dataSet)
         {
@@ -64,11 +98,19 @@ namespace Bentley.EC.Persistence
         }
     }
 
-    public class ChangeSet : List<IECInstance>
+    /// <summary>The modifiers of a related search, as the query handlers name them.</summary>
+    public static class RequestModifier
+    {
+        public static readonly LoadModifiers AtClosure = LoadModifiers.AtClosure;
+        public static readonly LoadModifiers Recursively = LoadModifiers.Recursively;
+        public static readonly LoadModifiers SemiEager = LoadModifiers.SemiEager;
+    }
+
+    public partial class ChangeSet : List<IECInstance>
     {
     }
 
-    public class PersistenceServicePolicy : ServicePolicy
+    public partial class PersistenceServicePolicy : ServicePolicy
     {
         public PersistenceServicePolicy(ECPolicyEnforcement enforcement = ECPolicyEnforcement.MergeWithLowerPolicyEnforcement)
             : base(enforcement)
@@ -118,6 +160,12 @@ namespace Bentley.EC.Persistence
             throw new NotSupportedException();
         }
 
+        public virtual void UpdateSchema(RepositoryConnection connection, Bentley.ECObjects.Transformation.SchemaGraphNodeDictionary schemaGraph,
+            Bentley.ECObjects.Transformation.SchemaMapCollection schemaMaps, bool deleteSchemasMarkedForDeletion, IExtendedParameters extendedParameters)
+        {
+            throw new NotSupportedException();
+        }
+
         public virtual void GetProviderPolicy(PersistenceServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
         {
         }
@@ -157,22 +205,58 @@ namespace Bentley.EC.Persistence
                 s_providers.Add(provider);
         }
 
-        protected static PersistenceProvider Find(RepositoryConnection connection)
+        protected static PersistenceProvider Find(RepositoryConnection connection) => Find(s_providers, connection);
+
+        /// <summary>The provider of the connection's plug-in among those given.</summary>
+        protected static PersistenceProvider Find(List<PersistenceProvider> providers, RepositoryConnection connection)
         {
-            lock (s_providers)
+            lock (providers)
             {
-                PersistenceProvider provider = s_providers.Find(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
+                PersistenceProvider provider = providers.Find(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
                 if (provider == null)
                     throw new InvalidOperationException("No persistence provider for " + connection.RepositoryIdentifier.ECPluginID);
                 return provider;
             }
         }
 
+        private static readonly List<PersistenceProvider> s_serverProviders = new List<PersistenceProvider>();
+
+        /// <summary>Loads a provider into the DMS server's EC host, which the client reaches through PersistenceServiceProxy.</summary>
+        public static void RegisterServerProvider(PersistenceProvider provider)
+        {
+            lock (s_serverProviders)
+                s_serverProviders.Add(provider);
+        }
+
+        /// <summary>The provider that serves a connection: one of this host's.</summary>
+        protected virtual PersistenceProvider Provider(RepositoryConnection connection) => Find(connection);
+
+        internal static PersistenceProvider ServerProvider(RepositoryConnection connection) => Find(s_serverProviders, connection);
+
+        public virtual void ImportSchema(RepositoryConnection connection, string pluginId, IECSchema schema, IExtendedParameters extendedParameters)
+        {
+            Provider(connection).ImportSchema(connection, schema, extendedParameters);
+        }
+
+        public virtual void UpdateSchema(RepositoryConnection connection, string pluginId, Bentley.ECObjects.Transformation.SchemaGraphNodeDictionary schemaGraph,
+            Bentley.ECObjects.Transformation.SchemaMapCollection schemaMaps, bool deleteSchemasMarkedForDeletion, IExtendedParameters extendedParameters)
+        {
+            Provider(connection).UpdateSchema(connection, schemaGraph, schemaMaps, deleteSchemasMarkedForDeletion, extendedParameters);
+        }
+
+        /// <summary>The policy of a class: the assertions asked for, as the connection's provider answers them.</summary>
+        public virtual PersistenceServicePolicy GetClassPolicy(RepositoryConnection connection, IECClass ecClass, IExtendedParameters extendedParameters, string[] policyAssertions)
+        {
+            PersistenceServicePolicy policy = new PersistenceServicePolicy(ECPolicyEnforcement.None);
+            Provider(connection).GetClassPolicy(policy, connection, ecClass, policyAssertions, extendedParameters);
+            return policy;
+        }
+
         /// <summary>The schemas that the connection's provider knows, as a context to locate schemas in.</summary>
-        public virtual object GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Find(connection), connection);
+        public virtual IExtendedParameters GetSchemaContext(RepositoryConnection connection) => new ProviderSchemaLocater(Provider(connection), connection);
 
         /// <summary>Finds a schema among those that a provider lists for a connection ("Name.MM.mm").</summary>
-        private class ProviderSchemaLocater : IECSchemaLocater
+        private class ProviderSchemaLocater : ExtendedParameters, IECSchemaLocater
         {
             private readonly PersistenceProvider m_provider;
             private readonly RepositoryConnection m_connection;
@@ -205,10 +289,10 @@ namespace Bentley.EC.Persistence
 
         public virtual IECSchema LocateSchema(RepositoryConnection connection, string schemaFullName, SchemaMatchType matchType)
         {
-            return Find(connection).GetSchema(connection, schemaFullName);
+            return Provider(connection).GetSchema(connection, schemaFullName);
         }
 
-        public virtual string[] GetSchemaFullNames(RepositoryConnection connection) => Find(connection).GetLocalSchemaNames(connection);
+        public virtual string[] GetSchemaFullNames(RepositoryConnection connection) => Provider(connection).GetLocalSchemaNames(connection);
 
         public QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query)
         {
@@ -220,30 +304,44 @@ namespace Bentley.EC.Persistence
             return ExecuteQuery(connection, query, pageSize, LoadModifiers.None, extendedParameters);
         }
 
-        public virtual QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers = LoadModifiers.None, IExtendedParameters extendedParameters = null)
+        public virtual QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers = null, IExtendedParameters extendedParameters = null)
         {
-            return Find(connection).ExecuteQuery(connection, query, pageSize, loadModifiers, extendedParameters);
+            return Provider(connection).ExecuteQuery(connection, query, pageSize, loadModifiers, extendedParameters);
         }
 
         public virtual ICollection<QueryResults> ExecuteQueries(RepositoryConnection connection, IEnumerable<ECQuery> queries, int pageSize, LoadModifiers loadModifiers, IExtendedParameters extendedParameters)
         {
-            return Find(connection).ExecuteQueries(connection, queries, pageSize, loadModifiers, extendedParameters);
+            return Provider(connection).ExecuteQueries(connection, queries, pageSize, loadModifiers, extendedParameters);
         }
 
         public virtual void ExecuteOperations(RepositoryConnection connection, ECQuery query, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).ExecuteOperations(connection, query, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+            Provider(connection).ExecuteOperations(connection, query, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+        }
+
+        public void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController)
+        {
+            ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, null);
         }
 
         public virtual void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
+            Provider(connection).ExecuteOperations(connection, container, comments, operationSequence, loadModifiers, writeModifiers, batchExecutionController, extendedParameters);
         }
 
         public virtual void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, WriteModifiers writeModifiers, IList<ECOperation> preCommitSequence, IList<ECOperation> postCommitSequence, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters)
         {
-            Find(connection).CommitChangeSet(connection, changeSet, comments, writeModifiers, preCommitSequence, postCommitSequence, batchExecutionController, extendedParameters);
+            Provider(connection).CommitChangeSet(connection, changeSet, comments, writeModifiers, preCommitSequence, postCommitSequence, batchExecutionController, extendedParameters);
         }
+    }
+
+    /// <summary>
+    /// The client's proxy of the DMS server's persistence service: routes each call to the provider that the server's EC
+    /// host loaded for the connection's plug-in (the server runs in this process).
+    /// </summary>
+    public class PersistenceServiceProxy : PersistenceService
+    {
+        protected override PersistenceProvider Provider(RepositoryConnection connection) => ServerProvider(connection);
     }
 
     public static class PersistenceServiceFactory
@@ -258,13 +356,13 @@ namespace Bentley.EC.Persistence.Operations
 {
     /// <summary>An operation that a persistence provider carries out on the instances of a query.</summary>
     [Serializable]
-    public abstract class PersistenceOperation : ECOperation
+    public abstract partial class PersistenceOperation : ECOperation
     {
     }
 
     /// <summary>Writes the instances' property values.</summary>
     [Serializable]
-    public class UpdateOperation : PersistenceOperation
+    public partial class UpdateOperation : PersistenceOperation
     {
     }
 
@@ -296,7 +394,10 @@ namespace Bentley.EC.Persistence.FileSystemResource
     /// <summary>Fetches the files behind instances through the persistence service.</summary>
     public static class FileOperationHelper
     {
-        /// <summary>Retrieves the instance's file to a local copy and returns its path (null where it has none).</summary>
+        /// <summary>
+        /// Retrieves the instance's file to a local copy and returns its path: below the working directory where the
+        /// provider recorded it in the instance, else where the operation says (null where it has none).
+        /// </summary>
         public static string Retrieve(RepositoryConnection connection, IECInstance instance)
         {
             RetrieveBackingFileOperation operation = new RetrieveBackingFileOperation();
@@ -306,6 +407,9 @@ namespace Bentley.EC.Persistence.FileSystemResource
                 PersistenceServiceFactory.GetService().ExecuteOperations(connection, container, null, new ECOperation[] { operation },
                     LoadModifiers.None, WriteModifiers.None, new BatchExecutionController<IECInstance>(true), null);
             }
+            FileBackedDescriptor descriptor;
+            if (NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.TryGetFrom(instance.ExtendedData, out descriptor))
+                return System.IO.Path.Combine(new FileResourceManager(connection).WorkingDirectory, descriptor.RelativePath);
             return operation.LocalPath;
         }
     }

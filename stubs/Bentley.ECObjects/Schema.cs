@@ -28,12 +28,19 @@ namespace Bentley.ECObjects.Schema
         IECType Type { get; }
         IECClass ClassDefinition { get; set; }
         IECInstance GetCustomAttributes(IECClass customAttributeClass);
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
         void SetCustomAttribute(IECInstance customAttribute);
     }
 
     public interface IECClass : IECNamed, IEnumerable<IECProperty>
     {
         IECSchema Schema { get; set; }
+        string DisplayLabel { get; }
+        IECClass[] BaseClasses { get; }
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
+        void SetCustomAttribute(IECInstance customAttribute);
         IECProperty this[string propertyName] { get; }
         IECInstance CreateInstance();
         void Add(IECProperty property);
@@ -43,11 +50,53 @@ namespace Bentley.ECObjects.Schema
     /// <summary>A class whose instances relate instances of other classes.</summary>
     public interface IECRelationshipClass : IECClass
     {
+        IECRelationshipConstraint Source { get; }
+        IECRelationshipConstraint Target { get; }
+    }
+
+    /// <summary>One end of a relationship class: the classes it takes, and its custom attributes.</summary>
+    public interface IECRelationshipConstraint
+    {
+        IList<IECClass> ConstraintClasses { get; }
+        IECInstance GetCustomAttributes(string customAttributeClassName);
+        bool IsDefined(string customAttributeClassName);
+        void SetCustomAttribute(IECInstance customAttribute);
+    }
+
+    public class ECRelationshipConstraint : IECRelationshipConstraint
+    {
+        private readonly Dictionary<string, IECInstance> m_customAttributes = new Dictionary<string, IECInstance>();
+
+        public IList<IECClass> ConstraintClasses { get; } = new List<IECClass>();
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
+        {
+            IECInstance instance;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
+        }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
+
+        public void SetCustomAttribute(IECInstance customAttribute)
+        {
+            m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
     }
 
     /// <summary>Makes names valid EC names.</summary>
     public static class ECNameValidation
     {
+        /// <summary>Turns each __xHHHH__ of an encoded name back into its character.</summary>
+        public static bool DecodeFromValidName(ref string name)
+        {
+            if (string.IsNullOrEmpty(name))
+                return false;
+            string decoded = System.Text.RegularExpressions.Regex.Replace(name, "__x([0-9A-Fa-f]{4})__", m => ((char)Convert.ToInt32(m.Groups[1].Value, 16)).ToString());
+            bool changed = decoded != name;
+            name = decoded;
+            return changed;
+        }
+
         /// <summary>Replaces each character that a name may not hold by __xHHHH__.</summary>
         public static bool EncodeToValidName(ref string name)
         {
@@ -142,8 +191,34 @@ namespace Bentley.ECObjects.Schema
             m_properties.Add(property);
         }
 
-        public IECInstance CreateInstance() => new ECInstance(this);
+        public virtual IECInstance CreateInstance() => new ECInstance(this);
+        /// <summary>The label shown for the class: its name decoded.</summary>
+        public string DisplayLabel
+        {
+            get
+            {
+                string label = Name;
+                ECNameValidation.DecodeFromValidName(ref label);
+                return label;
+            }
+        }
         public IECClass BaseClass { get; set; }
+        public IECClass[] BaseClasses => BaseClass == null ? new IECClass[0] : new[] { BaseClass };
+
+        private readonly Dictionary<string, IECInstance> m_customAttributes = new Dictionary<string, IECInstance>();
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
+        {
+            IECInstance instance;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
+        }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
+
+        public void SetCustomAttribute(IECInstance customAttribute)
+        {
+            m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
 
         /// <summary>Whether this class is the class given or derives from it.</summary>
         public bool Is(IECClass ecClass)
@@ -164,6 +239,11 @@ namespace Bentley.ECObjects.Schema
         public ECRelationshipClass(string name) : base(name)
         {
         }
+
+        public IECRelationshipConstraint Source { get; } = new ECRelationshipConstraint();
+        public IECRelationshipConstraint Target { get; } = new ECRelationshipConstraint();
+
+        public override IECInstance CreateInstance() => new ECRelationshipInstance(this);
     }
 
     public class ECProperty : IECProperty
@@ -180,15 +260,38 @@ namespace Bentley.ECObjects.Schema
         public IECType Type { get; }
         public IECClass ClassDefinition { get; set; }
 
-        public IECInstance GetCustomAttributes(IECClass customAttributeClass)
+        public IECInstance GetCustomAttributes(IECClass customAttributeClass) => GetCustomAttributes(customAttributeClass.Name);
+
+        public IECInstance GetCustomAttributes(string customAttributeClassName)
         {
             IECInstance instance;
-            return m_customAttributes.TryGetValue(customAttributeClass.Name, out instance) ? instance : null;
+            return m_customAttributes.TryGetValue(customAttributeClassName, out instance) ? instance : null;
         }
+
+        public bool IsDefined(string customAttributeClassName) => m_customAttributes.ContainsKey(customAttributeClassName);
 
         public void SetCustomAttribute(IECInstance customAttribute)
         {
             m_customAttributes[customAttribute.ClassDefinition.Name] = customAttribute;
+        }
+    }
+}
+
+namespace Bentley.ECObjects.Schema
+{
+    /// <summary>A property whose value is a struct of named members.</summary>
+    public class ECStructProperty : ECProperty
+    {
+        public ECStructProperty(string name) : base(name, null)
+        {
+        }
+    }
+
+    /// <summary>A property whose value is an array of values of its type.</summary>
+    public class ECArrayProperty : ECProperty
+    {
+        public ECArrayProperty(string name, IECType type) : base(name, type)
+        {
         }
     }
 }
@@ -227,11 +330,43 @@ namespace Bentley.ECObjects
             return locater == null ? null : locater.LocateSchema(schemaName, versionMajor, versionMinor, matchType);
         }
 
+        /// <summary>A schema's full name: "Name.MM.mm".</summary>
+        public static string FormatFullSchemaName(string schemaName, int versionMajor, int versionMinor)
+        {
+            return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}.{1:00}.{2:00}", schemaName, versionMajor, versionMinor);
+        }
+
+        /// <summary>The primitive type of a name as schema files write it (string, int, long, boolean, double, dateTime).</summary>
+        public static IECType GetPrimitiveType(string name)
+        {
+            foreach (IECType type in new[] { StringType, LongType, IntegerType, BooleanType, DoubleType, DateTimeType })
+            {
+                if (string.Equals(type.Name, name, StringComparison.OrdinalIgnoreCase))
+                    return type;
+            }
+            return StringType;
+        }
+
         public static readonly IECType StringType = new ECPrimitiveType("string", typeof(string));
         public static readonly IECType LongType = new ECPrimitiveType("long", typeof(long));
         public static readonly IECType IntegerType = new ECPrimitiveType("int", typeof(int));
         public static readonly IECType BooleanType = new ECPrimitiveType("boolean", typeof(bool));
         public static readonly IECType DoubleType = new ECPrimitiveType("double", typeof(double));
         public static readonly IECType DateTimeType = new ECPrimitiveType("dateTime", typeof(DateTime));
+    }
+}
+
+namespace Bentley.ECObjects.Transformation
+{
+    using Bentley.ECObjects.Schema;
+
+    /// <summary>The schemas of a schema update, by full name, with those they reference.</summary>
+    public class SchemaGraphNodeDictionary : System.Collections.Generic.Dictionary<string, IECSchema>
+    {
+    }
+
+    /// <summary>The maps from the schemas in a repository to those of a schema update.</summary>
+    public class SchemaMapCollection : System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<IECSchema, IECSchema>>
+    {
     }
 }

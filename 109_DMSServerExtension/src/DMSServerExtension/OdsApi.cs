@@ -4,14 +4,11 @@ using System.IO;
 using Bentley.EC.Persistence;
 using Bentley.ECSystem;
 using Bentley.EC.Persistence.Query;
-using Bentley.ECSystem.Exceptions;
 using Bentley.ECSystem.Repository;
 using System.Text.RegularExpressions;
 using Bentley.ECOM.ProjectWiseProvider;
-using Bentley.ECOM.ProjectWiseProvider.Items;
 using Bentley.ECObjects.Schema;
 using Bentley.ECSystem.Session;
-using Bentley.EC.Persistence.Queryable;
 using System.Threading;
 using Bentley.ECSystem.Extensibility;
 using Bentley.ECObjects.Instance;
@@ -19,7 +16,7 @@ using Bentley.Collections;
 
 namespace DMSServerExtension
 {
-    public class OdsNode
+    public partial class OdsNode
 	   {
 	   public static int INVALID = -1;
 	   public static int DEFINITION = 0; 
@@ -74,13 +71,14 @@ namespace DMSServerExtension
 	   ///------------------------------------------------------------------------------------	
 	   public string Label
 	      {
+	      get { return label; }
 	      set { label = value; }
 	      }
 	   ///------------------------------------------------------------------------------------
 	   public ECTypedKey MakeKey()
 	      {
 	      if (nodeType == OdsNode.DOCUMENTFOLDER)
-		 return new ECTypedKey (Utility.TYPESYSTEM_ECOBJECTS, "Bentley_DMS", "DMSFolder", projectId.ToString ());
+		 return new ECTypedKey (Bentley.EC.Persistence.Utility.TYPESYSTEM_ECOBJECTS, "Bentley_DMS", "DMSFolder", projectId.ToString ());
 	      else if (nodeType == OdsNode.FOLDER)
 		 {
 		 return new ECTypedKey ("pwgui", "ODSFolder", String.Format ("{0}/{1}/{2}/{3}/{4}/{5}/{6}", nodeType, ID, classId, instanceId, projectId, parentNodeClassId, parentNodeInstId));

@@ -50,16 +50,19 @@ namespace Bentley.ECOM.ProjectWiseProvider
         public static void SelectProperties(ECQuery query, IEnumerable<string> propertyNames)
             {
             foreach (string propertyName in propertyNames)
-                {
-                if (!query.SelectClause.SelectedProperties.Contains(propertyName))
-                    query.SelectClause.SelectedProperties.Add(propertyName);
-                }
+                QueryHelper.SelectProperty(query, propertyName);
             }
 
         /// <summary>
         /// Adds to the criteria: related through the relationship class, in the direction given, to an instance of
         /// the related class that meets all the related criteria. Returns the criterion added.
         /// </summary>
+        /// <summary>Instances related along an accessor path ("relationship:direction:class" steps joined by '.') to ones that meet the criteria.</summary>
+        public static RelatedCriterion WhereRelatedAccessorExpressions(WhereCriteria criteria, IECSchema schema, string relatedAccessor, params WhereCriterion[] relatedCriteria)
+            {
+            return criteria.WhereRelatedAccessorExpressions(schema, relatedAccessor, relatedCriteria);
+            }
+
         public static RelatedCriterion WhereRelatedExpressions(WhereCriteria criteria, IECSchema schema, string relationshipClassName,
             RelatedInstanceDirection direction, string relatedClassName, params WhereCriterion[] relatedCriteria)
             {
