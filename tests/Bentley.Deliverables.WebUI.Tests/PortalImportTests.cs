@@ -58,7 +58,7 @@ namespace Bentley.Deliverables.WebUI.Tests
             if (boundDocumentId > 0)
             {
                 var guid = new Guid(boundDocumentId, 0, 0, (byte)'D', (byte)'M', (byte)'S', (byte)'D', (byte)'O', (byte)'C', 0, 0);
-                bindings.Add(new PackageAttachmentBinding { BindingId = Guid.NewGuid(), BindingType = FileSourceType.ProjectWise, BindingUrl = guid.ToString() });
+                bindings.Add(new PackageAttachmentBinding { BindingId = Guid.NewGuid(), BindingType = FileSourceType.ProjectWiseExternal, BindingUrl = guid.ToString() });
             }
             return new PackageAttachment { Uri = m_blobUri + path.Substring(1) + "?sig=test", FileName = name, FileSize = content.Length, FileId = Guid.NewGuid(), Bindings = bindings };
         }
