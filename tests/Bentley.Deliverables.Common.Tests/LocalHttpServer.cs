@@ -65,7 +65,9 @@ namespace Bentley.Deliverables.Tests
                 catch (Exception e) { answer = Tuple.Create(500, e.Message); }
                 var bytes = Encoding.UTF8.GetBytes(answer.Item2);
                 context.Response.StatusCode = answer.Item1;
-                context.Response.ContentType = "application/json";
+                // an answer to a batch of requests is a multipart body that starts with its boundary
+                context.Response.ContentType = answer.Item2.StartsWith("--")
+                    ? "multipart/mixed; boundary=" + answer.Item2.Substring(2, answer.Item2.IndexOf('\r') - 2) : "application/json";
                 context.Response.ContentLength64 = bytes.Length;
                 context.Response.OutputStream.Write(bytes, 0, bytes.Length);
                 context.Response.Close();

@@ -2,6 +2,8 @@ using System;
 using System.IO;
 using System.Linq;
 using Bentley.Deliverables.Tests;
+using Bentley.Deliverables.Gateway.TransmittalTypes;
+using BRIRIBEX.Model.Enum;
 using Xunit;
 
 namespace Bentley.Deliverables.Gateway.Tests
@@ -31,7 +33,6 @@ namespace Bentley.Deliverables.Gateway.Tests
 
         public void Dispose()
         {
-            DeliverablesServices.Bts = null;
             Directory.Delete(m_root, true);
         }
 
@@ -47,20 +48,30 @@ namespace Bentley.Deliverables.Gateway.Tests
         }
 
         [Fact]
-        public void ADraftIsIssuedOnTheDeliverablesService()
+        public void ADraftWithTwoRecipientsIsCreatedThenIssued()
         {
-            var server = DeliverablesServices.Start();
-            var draftId = Guid.NewGuid();
-            DeliverablesServices.Bts = r => r.Method == "POST" && r.Path.EndsWith("/BtsSchema/Issue")
-                ? Tuple.Create(201, @"{""changedInstance"":{""change"":""Created"",""instanceAfterChange"":{""instanceId"":""" + Guid.NewGuid() + @""",""schemaName"":""BtsSchema"",""className"":""Issue"",""properties"":{},
-                    ""relationshipInstances"":[{""className"":""Issue_Resp"",""direction"":""forward"",""relatedInstance"":{""instanceId"":""" + Guid.NewGuid() + @""",""schemaName"":""BtsSchema"",""className"":""IssueResp"",""properties"":{""Tasks"":[]}}}]}}}")
-                : null;
+            DeliverablesServices.Start();
+            var library = TransmittalLibrary.GetInstance();
+            var log = new LogScope("tests").Start("transmittal");
+            var purpose = new TransmittalPurpose { Id = Guid.NewGuid() };
+            var draft = new PWDraftTransmittal(DeliverablesServices.ProjectKey, "Pump station drawings", purpose,
+                new PWScheduleEntry(null, null, 0), new PWScheduleEntry(null, null, 5), new PWScheduleEntry(null, null, 10), 0);
+            draft.SetFolders(new[] { new PWTrFolder { Id = 0, ParentId = -1, Name = "Pump station drawings" }, new PWTrFolder { Id = 2, ParentId = 0, Name = "Drawings" } });
+            draft.SetRecipients(new[] { "ann@example.test", "bob@example.test" }.Select(email => new PWTrRecipient
+                { Person = new PWTrExternalPerson(email, null, null, true) { Membership = new PWTrOrgMember[0] }, NeedsToAcknowledge = true }).ToArray());
 
-            TransmittalLibrary.GetInstance().IssueTransmittal(new LogScope("tests").Start("issue"), PackageId.Create(TransmittalLibrary.GetPortalProjectBcKey(3), draftId));
+            var created = library.AddTransmittalDraft(log, 3, draft);
 
-            var issue = server.Requests.Single(r => r.Path.EndsWith("/BtsSchema/Issue"));
-            Assert.StartsWith("/bts/v2.4/Repositories/" + DeliverablesServices.ProjectKey + "/", issue.Path);
-            Assert.Contains(draftId.ToString(), issue.Body);
+            Assert.Equal(new[] { "ann@example.test", "bob@example.test" }, created.Recipients.Select(r => r.Person.Email));
+            Assert.Equal(new[] { "Pump station drawings", "Drawings" }, created.GetFolders().Select(f => f.Name));
+            Assert.Equal(purpose.Id, created.Purpose.Id);
+            Assert.Equal(TransmittalStatuses.Draft, created.TransmittalStatus);
+            var stored = DeliverablesServices.Stored[created.Id.ToString()];
+            Assert.Equal(IssueStatus.NotIssued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
+
+            library.IssueTransmittal(log, PackageId.Create(TransmittalLibrary.GetPortalProjectBcKey(3), created.Id.Value));
+
+            Assert.Equal(IssueStatus.BeingIssued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
         }
     }
 }

@@ -54,7 +54,27 @@ namespace Bentley.Deliverables.Gateway.Connection.PackageData
 
         private static ISingleItemRequestMessage<BTSTypes.OutgoingPackage> GetDraftPackageRequest(BTSTypes.Repository repo, PackageId id)
         {
-            return repo.OutgoingPackages.GetRequest(id.BentleyConnectKey, id.Id);
+            // The draft with the related items that its readers use: its attributes, folders, items and their files,
+            // the item attribute templates, the purpose and its responses, the distribution matrix row.
+            return repo.OutgoingPackages.GetRequest(id.BentleyConnectKey, id.Id, x => new
+            {
+                x,
+                x.Attributes,
+                x.PackageItemAttributeTemplates,
+                x.PossibleResponses,
+                x.CoverLetterTemplate,
+                PurposeTemplate = new { x.PurposeTemplate, x.PurposeTemplate.Name, Responses = x.PurposeTemplate.Responses.Select(r => r) },
+                DxMatrixRow = new { x.DxMatrixRow, x.DxMatrixRow.Matrix.File.Name },
+                Folders = x.Folders.Select(f => new { f, f.ParentFolder }),
+                Items = x.Items.Select(i => new
+                {
+                    i,
+                    i.Folder,
+                    OriginFile = new { i.OriginFile, i.OriginFile.Revision },
+                    File = new { i.File, i.File.Name, i.File.Url, Bindings = i.File.Bindings.Select(b => b) },
+                    Attributes = i.Attributes.Select(a => new { a, a.PackageItemAttributeTemplate }),
+                }),
+            });
         }
 
         private static ISingleItemRequestMessage<BTSTypes.OutgoingPackage> GetDraftPackageRelatedUserDataRequest(BTSTypes.Repository repo, PackageId id)
