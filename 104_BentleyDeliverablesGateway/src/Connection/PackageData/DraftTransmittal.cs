@@ -59,9 +59,9 @@ namespace Bentley.Deliverables.Gateway.Connection.PackageData
             return repo.OutgoingPackages.GetRequest(id.BentleyConnectKey, id.Id, x => new
             {
                 x,
-                x.Attributes,
-                x.PackageItemAttributeTemplates,
-                x.PossibleResponses,
+                Attributes = x.Attributes.Select(a => a),
+                PackageItemAttributeTemplates = x.PackageItemAttributeTemplates.Select(t => t),
+                PossibleResponses = x.PossibleResponses.Select(r => r),
                 x.CoverLetterTemplate,
                 PurposeTemplate = new { x.PurposeTemplate, x.PurposeTemplate.Name, Responses = x.PurposeTemplate.Responses.Select(r => r) },
                 DxMatrixRow = new { x.DxMatrixRow, x.DxMatrixRow.Matrix.File.Name },
