@@ -90,8 +90,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.Tests
             try
             {
                 // the native half fills the selected item: a folder of the DMS project 5
-                var item = new PortalPreviewTab.SelectedItem();
-                typeof(PortalPreviewTab.SelectedItem).GetField("m_folderId", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(item, 5);
+                var item = new PortalPreviewTab.SelectedItem(ISelectedItem.Type.Folder, 0, 5, 0);
                 Assert.False(item.IsInConnectedProject());
 
                 // the DMS project's GUID as the DMS client makes it, associated with a CONNECT project

@@ -1,3 +1,5 @@
 using System.Runtime.CompilerServices;
 
 [assembly: InternalsVisibleTo("Bentley.ProjectWise.ConnectIntegration.Tests")]
+// the DMS client example host plays the native half of the assembly, which created these classes
+[assembly: InternalsVisibleTo("DmsClientHost")]
