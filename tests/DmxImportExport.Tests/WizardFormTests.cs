@@ -23,6 +23,7 @@ namespace DmxImportExport.Tests
                 wizard.Show();
                 Assert.Equal("Export Landmark Data", wizard.Text);
                 Assert.False(wizard.btnPrew.Enabled);
+                Assert.True(wizard.btnCancel.Right <= wizard.btnCancel.Parent.ClientSize.Width, "Cancel lies within the window");
 
                 processor.m_strTargetFilename = "";
                 wizard.btnNext.PerformClick();
