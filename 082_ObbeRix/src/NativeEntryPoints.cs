@@ -163,6 +163,12 @@ internal static unsafe class PWUtil_Globals
     [DllImport("dmscli", CharSet = CharSet.Unicode)]
     internal static extern int aaApi_CreateDocumentFromFile(int projectId, string fileName, string name, string version, string localFile);
 
+    [DllImport("dmscli", CharSet = CharSet.Unicode)]
+    internal static extern bool aaApi_GetProjectNamePath2(int projectId, bool useDescription, char separator, char* buffer, int bufferLength);
+
+    [DllImport("dmscli", CharSet = CharSet.Unicode)]
+    internal static extern int aaApi_CreateSubProject(int parentId, string name);
+
     [DllImport("dmscli")]
     internal static extern bool aaApi_GetDocumentGUIDsByIds(int count, int* ids, Guid* guids);
 
@@ -184,7 +190,7 @@ internal static unsafe class PWUtil_Globals
     [DllImport("dmscli", CharSet = CharSet.Unicode)]
     internal static extern bool aaApi_GetUserStringSetting(int param, char* value, int length);
 
-    [DllImport("dmscli")]
+    [DllImport("dmsgen")]
     internal static extern void aaApi_Free(void* memory);
 }
 

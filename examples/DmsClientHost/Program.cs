@@ -2,7 +2,8 @@
 // opens a session on the rendsvccli2 stand-in, submits a few rendition jobs to it, hands the session to the monitor,
 // starts it and waits for its window to close (its thread is a background one: the process then ends).
 // "preview <folder id>": the CONNECT preview tabs of a selected folder (PreviewPaneHost.cs);
-// "properties <project id> [<CONNECT project GUID>|none [ok|cancel]]": a project's CONNECT page (ProjectPropertyPage.cs).
+// "properties <project id> [<CONNECT project GUID>|none [ok|cancel]]": a project's CONNECT page (ProjectPropertyPage.cs);
+// "export <folder id>", "import <folder id>": the landmark data wizards (LandmarkDataMenu.cs).
 using System;
 using System.IO;
 using System.Threading;
@@ -19,6 +20,14 @@ static class Program
             PreviewPaneHost.LoadPlugins();
             foreach (var tab in PreviewPaneHost.SelectFolder(int.Parse(args[1])))
                 Console.WriteLine("{0}: {1}", tab.Key, tab.Value != null ? tab.Value.ToString() : "(no page: nobody is signed in)");
+            return;
+        }
+        if (args.Length > 1 && (args[0] == "export" || args[0] == "import"))
+        {
+            if (args[0] == "export")
+                LandmarkDataMenu.Export(LandmarkDataMenu.Connect(), int.Parse(args[1]));
+            else
+                LandmarkDataMenu.Import(LandmarkDataMenu.Connect(), int.Parse(args[1]));
             return;
         }
         if (args.Length > 1 && args[0] == "properties")

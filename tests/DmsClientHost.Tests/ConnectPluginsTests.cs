@@ -8,6 +8,7 @@ namespace DmsClientHost.Tests
 {
     // The CONNECT plug-ins (080, 015, 088) as the DMS client example host drives them, over the DMS client's native
     // stand-in (LD_LIBRARY_PATH=build/native) and a data source of its own with one project folder, id 5.
+    [Collection("data source")]   // the tests of the host set the process's DMS_DATASOURCE: one at a time
     public class ConnectPluginsTests : IDisposable
     {
         readonly string m_datasource = Path.Combine(Path.GetTempPath(), "dmsclienthost-" + Guid.NewGuid());

@@ -63,16 +63,11 @@ namespace PWUtil
         {
             get
             {
-                Guid guid = (Guid)m_docGuid;
-                IntPtr moniker;
-                if (!PWUtil_Globals.aaApi_GetDocumentMonikersByGuids(1, ref guid, out moniker))
+                string name = StringProperty(DOC_FILENAME);
+                char* folderPath = stackalloc char[1024];
+                if (null == name || !PWUtil_Globals.aaApi_GetProjectNamePath2(FolderID, false, '\\', folderPath, 1024))
                     return null;
-                char** strings;
-                if (!PWUtil_Globals.aaApi_MonikersToStrings(1, ref moniker, out strings, 3))
-                    return null;
-                string path = new string(strings[0]);
-                PWUtil_Globals.aaApi_Free(strings);
-                return path.Replace('/', '\\');
+                return new string(folderPath) + "\\" + name;
             }
         }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.IO.Compression;
 using DranoTo;
 
 namespace PWUtil
@@ -403,8 +404,34 @@ namespace PWUtil
 		/// <summary>Loads the design maps (the compound documents) of the project, and of its sub-projects if asked.</summary>
 		public void SetProjectKDMs(DranoTo.KNProject in_project, bool in_incloodeSubProjets)
 		{
-			if (null != in_project)
-				in_project.GetDocumentsForFolder(in_project.ID, true, in_incloodeSubProjets);
+			DranoTo.KNProject project = (null != in_project) ? GetProjectByID(in_project.ID) : null;
+			if (null == project)
+				return;
+			if (null == in_project.Documents)
+				in_project.Documents = new ArrayList();
+			IntPtr buffer = PWUtil_Globals.aaApi_SelectDocumentDataBuffer(project.FolderId, 0);
+			if (IntPtr.Zero != buffer)
+			{
+				for (int i = 0; i < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer); i++)
+				{
+					// a design map is a document that the DM database holds a map of
+					DranoTo.KNDocument doc = CreateKNDocumentFromBuffer(buffer, i);
+					if (null != doc && null != m_knSystem.GetClient().GetDesignMapByURI(doc.ID))
+					{
+						doc.DocumentType = "DesignMap";
+						in_project.Documents.Add(doc);
+					}
+				}
+				PWUtil_Globals.aaApi_DmsDataBufferFree(buffer);
+			}
+			if (in_incloodeSubProjets)
+			{
+				foreach (DranoTo.KNProject sub in ProjectsOfBuffer(PWUtil_Globals.aaApi_SelectProjectDataBuffer(project.FolderId)))
+				{
+					sub.Documents = in_project.Documents;
+					SetProjectKDMs(sub, true);
+				}
+			}
 		}
 
 		/// <summary>The id of the top-level folder above the project.</summary>
@@ -559,18 +586,126 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_CreateDocumentFromFile(in_pwProjId, name, name, "", in_fileName);
 		}
 
-		/// <summary>The DMS client's archive export is the client's part, which is not here.</summary>
-		public bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
+		/// <summary>The folders' names from the root project down to the folder, '\\'-separated ("" for the root; null
+		/// where the folder is not below the root).</summary>
+		private string RelativeFolderPath(int in_rootProjectId, int in_folderId)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrExportNotAvailable");
-			return false;
+			DranoTo.KNProject[] chain = FindProjectChain(in_rootProjectId, in_folderId);
+			if (null == chain)
+				return null;
+			string[] names = new string[chain.Length - 1];
+			for (int i = 1; i < chain.Length; i++)
+				names[i - 1] = chain[i].Name;
+			return String.Join("\\", names);
 		}
 
-		/// <summary>The DMS client's archive import is the client's part, which is not here.</summary>
+		/// <summary>Writes the archive of the documents and folders below the root project: an archive (zip) whose
+		/// "commands" entry lists the folders ("folder &lt;path&gt;") and documents ("document &lt;GUID&gt;|&lt;folder path&gt;|&lt;name&gt;"),
+		/// paths relative to the root, and whose "files/&lt;GUID&gt;" entries hold the documents' files.</summary>
+		public unsafe bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
+		{
+			m_lastImpExpErrorMsg = null;
+			try
+			{
+				using (ZipArchive archive = ZipFile.Open(in_strExportFile, ZipArchiveMode.Create))
+				{
+					StringWriter commands = new StringWriter();
+					foreach (int folderId in in_aditionalFolders)
+					{
+						string folder = RelativeFolderPath(in_rootProjectId, folderId);
+						if (!String.IsNullOrEmpty(folder))
+							commands.WriteLine("folder " + folder);
+					}
+					char* fileName = stackalloc char[1024];
+					foreach (DranoTo.RepositoryDoc doc in in_repositoryDocs)
+					{
+						Guid guid = new Guid(doc.ID);
+						string folder = RelativeFolderPath(in_rootProjectId, doc.FolderID);
+						if (null == folder || !PWUtil_Globals.aaApi_GUIDCopyOutDocument(ref guid, null, fileName, 1024))
+						{
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
+						}
+						archive.CreateEntryFromFile(new string(fileName), "files/" + IdOf(guid));
+						commands.WriteLine("document " + IdOf(guid) + "|" + folder + "|" + doc.Name);
+					}
+					using (StreamWriter writer = new StreamWriter(archive.CreateEntry("commands").Open()))
+						writer.Write(commands.ToString());
+				}
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+		}
+
+		/// <summary>The sub-folder of the project, made where it is missing; 0 where it cannot be made.</summary>
+		private int SubFolder(int in_projectId, string in_path)
+		{
+			int folderId = in_projectId;
+			foreach (string name in in_path.Split(new char[] { '\\' }, StringSplitOptions.RemoveEmptyEntries))
+			{
+				DranoTo.KNProject sub = FindProjectSubFolderByName(ProjectById(folderId), name);
+				folderId = (null != sub) ? sub.FolderId : PWUtil_Globals.aaApi_CreateSubProject(folderId, name);
+				if (0 >= folderId)
+					return 0;
+			}
+			return folderId;
+		}
+
+		/// <summary>Runs an archive that DoExport wrote into the project: makes its folders and, where asked, its
+		/// documents, and writes the GUID map beside it (&lt;archive less ".aam"&gt;.guid: "[Documents]", then
+		/// "&lt;archived GUID&gt;=&lt;new GUID&gt;" lines).</summary>
 		public bool DoImport(string importFile, int projectId, int storageId, bool importDocuments)
 		{
-			m_lastImpExpErrorMsg = ObbeRix.DMPWClient.LocalizedResourceManager().GetLocalizedString("ErrImportNotAvailable");
-			return false;
+			m_lastImpExpErrorMsg = null;
+			string extracted = Path.Combine(Path.GetTempPath(), "dmsimport-" + Guid.NewGuid().ToString("N"));
+			try
+			{
+				StringWriter guidMap = new StringWriter();
+				guidMap.WriteLine("[Documents]");
+				using (ZipArchive archive = ZipFile.OpenRead(importFile))
+				using (StreamReader commands = new StreamReader(archive.GetEntry("commands").Open()))
+				{
+					for (string line = commands.ReadLine(); null != line; line = commands.ReadLine())
+					{
+						if (line.StartsWith("folder ") && 0 == SubFolder(projectId, line.Substring(7)))
+						{
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
+						}
+						if (!line.StartsWith("document ") || !importDocuments)
+							continue;
+						string[] fields = line.Substring(9).Split('|');
+						int folderId = SubFolder(projectId, fields[1]);
+						string file = Path.Combine(extracted, fields[0], fields[2]);
+						Directory.CreateDirectory(Path.GetDirectoryName(file));
+						archive.GetEntry("files/" + fields[0]).ExtractToFile(file);
+						DranoTo.KNDocument doc = (0 < folderId && 0 < PWUtil_Globals.aaApi_CreateDocumentFromFile(folderId, fields[2], fields[2], "", file))
+							? FindProjectDocumentByName(ProjectById(folderId), fields[2]) : null;
+						if (null == doc)
+						{
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
+						}
+						guidMap.WriteLine(fields[0] + "=" + doc.ID);
+					}
+				}
+				File.WriteAllText(Path.ChangeExtension(importFile, null) + ".guid", guidMap.ToString());
+				return true;
+			}
+			catch (Exception ex)
+			{
+				m_lastImpExpErrorMsg = ex.Message;
+				return false;
+			}
+			finally
+			{
+				if (Directory.Exists(extracted))
+					Directory.Delete(extracted, true);
+			}
 		}
 	}
 }

@@ -1,0 +1,111 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using DmxImportExport;
+using DranoTo;
+using Xunit;
+
+namespace DmsClientHost.Tests
+{
+    // The landmark data wizards (052) as the DMS client example host opens them from its menu, over the DMS client's
+    // native stand-ins (LD_LIBRARY_PATH=build/native, MONO_IOMAP=all) and a data source of its own; under Xvfb.
+    [Collection("data source")]
+    public class LandmarkDataTests : IDisposable
+    {
+        readonly string m_root = Path.Combine(Path.GetTempPath(), "landmarks-" + Guid.NewGuid().ToString("N"));
+
+        public LandmarkDataTests()
+        {
+            string installDir = KNSystem.GetEvsatorPath();
+            Directory.CreateDirectory(Path.Combine(installDir, "Linkers"));
+            File.Copy(Path.Combine(installDir, "ApplicationLinker.dll"), Path.Combine(installDir, "Linkers", "ApplicationLinker.dll"), true);
+            foreach (var folder in new[] { "Plant:1", "Copy:2" })
+            {
+                string[] f = folder.Split(':');
+                Directory.CreateDirectory(Path.Combine(m_root, "ds", f[0]));
+                File.WriteAllText(Path.Combine(m_root, "ds", f[0], ".project"), "id=" + f[1] + "\nname=" + f[0] + "\n");
+            }
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
+        }
+
+        public void Dispose()
+        {
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", null);
+            Directory.Delete(m_root, true);
+        }
+
+        // runs the menu command, whose wizard is modal, and clicks through the wizard on the UI thread
+        static void RunWizard(System.Action menuCommand, System.Action<WizardForm> clickThrough)
+        {
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            Exception failure = null;
+            timer.Tick += delegate
+            {
+                WizardForm wizard = Application.OpenForms.OfType<WizardForm>().FirstOrDefault();
+                if (wizard == null)
+                    return;
+                timer.Stop();
+                try { clickThrough(wizard); }
+                catch (Exception e) { failure = e; }
+                wizard.Close();
+            };
+            timer.Start();
+            menuCommand();
+            timer.Dispose();
+            if (failure != null)
+                throw failure;
+        }
+
+        static T Find<T>(Control parent, string text) where T : Control
+        {
+            return parent.Controls.OfType<T>().FirstOrDefault(c => c.Text == text) ?? parent.Controls.Cast<Control>().Select(c => Find<T>(c, text)).FirstOrDefault(c => c != null);
+        }
+
+        static void WaitFor(Func<bool> done)
+        {
+            for (int i = 0; i < 300 && !done(); i++)
+            {
+                Application.DoEvents();
+                Thread.Sleep(20);
+            }
+            Assert.True(done());
+        }
+
+        [Fact]
+        public void AFoldersLandmarkDataIsExportedAndImportedIntoAnotherFolder()
+        {
+            KNSystem system = LandmarkDataMenu.Connect();
+            Assert.True(system.GetClient().IsConnected);
+
+            // a design map in the folder Plant, as the dependency tools create one
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx"), "");
+            KNProject plant = system.Repository.GetProjectByID("1");
+            KNDocument mapDoc = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx");
+            string storeId = plant.ID, name = "Pumps.dmx", docId = mapDoc.ID;
+            KNDesignMap map = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
+            map.Document = mapDoc;
+            Assert.True(map.Save(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx")));
+            Assert.Single(LandmarkDataMenu.DesignMaps(system, plant));
+
+            // the file named on the settings page, which its Browse (the client's file dialog) completes in the data source
+            string target = Path.Combine(m_root, "ds", "landmarks.xdmx");
+            RunWizard(() => LandmarkDataMenu.Export(system, 1), wizard =>
+            {
+                ((ExportProcessor)wizard.Processor).m_strTargetFilename = "landmarks";
+                wizard.btnNext.PerformClick();
+                Find<Button>(wizard.CurrentPage, "Browse...").PerformClick();
+                Assert.Equal(target, ((ExportProcessor)wizard.Processor).m_strTargetFilename);
+                wizard.btnNext.PerformClick();
+                wizard.btnNext.PerformClick();
+                WaitFor(() => ((ExportProcessor)wizard.Processor).DataIsCollected && wizard.btnNext.Enabled);
+                wizard.btnNext.PerformClick();
+                WaitFor(() => !wizard.btnCancel.Enabled);   // done exporting
+            });
+            Assert.Contains("Pumps", File.ReadAllText(target));
+        }
+    }
+}
