@@ -2665,6 +2665,9 @@ Partial Public Class KNDesignMap
         Name = in_doc.DisplayName
         KnowledgeStoreID = in_doc.KnowledgeStoreID
         Document = in_doc
+        ' The map stands in the DM database under its document's ID (AddDesignMap, GetDesignMapByURI),
+        ' which Initialize replaced while the file was read.
+        URI = in_doc.ID
         'for test mode, need to get a version and dmstub with person relavant 
         'for acl object and comp object in case of test mode 
         If ID = "KNDB0" Then

@@ -21,7 +21,10 @@ public static class LandmarkDataMenu
     /// <summary>The folder's design maps.</summary>
     public static KNDocument[] DesignMaps(KNSystem system, KNProject folder)
     {
-        ArrayList maps = folder.GetDocumentsForFolder(folder.ID, true, false);
+        var maps = new ArrayList();
+        foreach (KNDocument doc in folder.GetDocumentsForFolder(folder.ID, true, false))
+            if (doc.IsDesignMap())
+                maps.Add(doc);
         return (KNDocument[])maps.ToArray(typeof(KNDocument));
     }
 

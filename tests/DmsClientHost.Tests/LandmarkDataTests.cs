@@ -38,10 +38,12 @@ namespace DmsClientHost.Tests
             Directory.Delete(m_root, true);
         }
 
-        // runs the menu command, whose wizard is modal, and clicks through the wizard on the UI thread
+        // runs the menu command, whose wizard is modal, and clicks through the wizard on the UI thread; a message box
+        // that the wizard opens fails the test (it is closed, so that the test ends)
         static void RunWizard(System.Action menuCommand, System.Action<WizardForm> clickThrough)
         {
             var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            var watch = new System.Windows.Forms.Timer { Interval = 200 };
             Exception failure = null;
             timer.Tick += delegate
             {
@@ -50,19 +52,29 @@ namespace DmsClientHost.Tests
                     return;
                 timer.Stop();
                 try { clickThrough(wizard); }
-                catch (Exception e) { failure = e; }
+                catch (Exception e) { failure = failure ?? e; }
                 wizard.Close();
             };
+            watch.Tick += delegate
+            {
+                foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => !(f is WizardForm)).ToArray())
+                {
+                    failure = failure ?? new Exception("The wizard said: " + string.Join(" ", box.Controls.Cast<Control>().Select(c => c.Text)));
+                    box.Close();
+                }
+            };
             timer.Start();
+            watch.Start();
             menuCommand();
             timer.Dispose();
+            watch.Dispose();
             if (failure != null)
                 throw failure;
         }
 
-        static T Find<T>(Control parent, string text) where T : Control
+        static void Click(WizardForm wizard, string button)
         {
-            return parent.Controls.OfType<T>().FirstOrDefault(c => c.Text == text) ?? parent.Controls.Cast<Control>().Select(c => Find<T>(c, text)).FirstOrDefault(c => c != null);
+            ((Button)wizard.CurrentPage.Controls.Find(button, true)[0]).PerformClick();
         }
 
         static void WaitFor(Func<bool> done)
@@ -97,7 +109,7 @@ namespace DmsClientHost.Tests
             {
                 ((ExportProcessor)wizard.Processor).m_strTargetFilename = "landmarks";
                 wizard.btnNext.PerformClick();
-                Find<Button>(wizard.CurrentPage, "Browse...").PerformClick();
+                Click(wizard, "btnBrowse");
                 Assert.Equal(target, ((ExportProcessor)wizard.Processor).m_strTargetFilename);
                 wizard.btnNext.PerformClick();
                 wizard.btnNext.PerformClick();
@@ -106,6 +118,22 @@ namespace DmsClientHost.Tests
                 WaitFor(() => !wizard.btnCancel.Enabled);   // done exporting
             });
             Assert.Contains("Pumps", File.ReadAllText(target));
+
+            // into the folder Copy: the map becomes a design map there, with the folder's archived documents
+            RunWizard(() => LandmarkDataMenu.Import(system, 2), wizard =>
+            {
+                ((ImportProcessor)wizard.Processor).m_filePath = "landmarks";
+                wizard.btnNext.PerformClick();
+                Click(wizard, "btnBrowseImportFile");
+                Assert.Equal(target, ((ImportProcessor)wizard.Processor).m_filePath);
+                wizard.btnNext.PerformClick();
+                WaitFor(() => !wizard.btnCancel.Enabled);   // done importing
+            });
+            KNProject copy = system.Repository.GetProjectByID("2");
+            KNDocument imported = LandmarkDataMenu.DesignMaps(system, copy).Single();
+            Assert.NotEqual(mapDoc.ID, imported.ID);
+            Assert.Equal(0, system.Repository.GetLatestVersion(imported, true));
+            Assert.Equal(KNDesignMapLoadStatus.Valid, new KNDesignMap().LoadAntTestStatus(imported));
         }
     }
 }

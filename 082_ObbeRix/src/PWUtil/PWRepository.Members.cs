@@ -137,12 +137,13 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_GetUserStringSetting(WORKING_DIRECTORY, value, 1024) ? new string(value) : null;
 		}
 
-		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID).</summary>
+		/// <summary>Adds the document's local file (Path, else OriginalPath, else its local path) to its project
+		/// (KnowledgeStoreID), checked out to the user.</summary>
 		public unsafe int AddDocument(DranoTo.KNDocument in_doc)
 		{
 			if (null == in_doc)
 				return -1;
-			string localFile = File.Exists(in_doc.Path ?? "") ? in_doc.Path : in_doc.OriginalPath;
+			string localFile = File.Exists(in_doc.Path ?? "") ? in_doc.Path : File.Exists(in_doc.OriginalPath ?? "") ? in_doc.OriginalPath : in_doc.GetLocalPath();
 			DranoTo.KNProject project = GetProjectByID(in_doc.KnowledgeStoreID);
 			if (null == project || String.IsNullOrEmpty(localFile) || !File.Exists(localFile))
 				return -1;
@@ -156,7 +157,8 @@ namespace PWUtil
 			if (!PWUtil_Globals.aaApi_GetDocumentGUIDsByIds(1, ids, &guid))
 				return LastErrorCode();
 			in_doc.ID = IdOf(guid);
-			return 0;
+			// the new document stays out to the user: its callers commit their content into it next
+			return CheckOut(in_doc);
 		}
 
 		public int CheckIn(DranoTo.KNDocument in_doc, string in_comment, string in_rev)
@@ -232,10 +234,27 @@ namespace PWUtil
 		public unsafe string GetDocumentLocalPath(DranoTo.KNDocument in_doc)
 		{
 			Guid guid;
+			if (null != in_doc && !TryGuid(in_doc.ID, out guid))
+				return NewDocumentLocalPath(in_doc);
 			if (null == in_doc || !TryGuid(in_doc.ID, out guid))
 				return null;
 			char* fileName = stackalloc char[1024];
 			return PWUtil_Globals.aaApi_GUIDGetDocumentFileName(ref guid, fileName, 1024) ? new string(fileName) : null;
+		}
+
+		/// <summary>Where a document not yet in the repository has its local file: its project's folder in the
+		/// working directory (made where missing), under the document's name.</summary>
+		private unsafe string NewDocumentLocalPath(DranoTo.KNDocument in_doc)
+		{
+			DranoTo.KNProject project = GetProjectByID(in_doc.KnowledgeStoreID);
+			char* namePath = stackalloc char[1024];
+			string workDir = WorkingDirectory();
+			if (null == project || String.IsNullOrEmpty(workDir) || String.IsNullOrEmpty(in_doc.Name)
+				|| !PWUtil_Globals.aaApi_GetProjectNamePath2(project.FolderId, false, '/', namePath, 1024))
+				return null;
+			string folder = Path.Combine(workDir, new string(namePath));
+			Directory.CreateDirectory(folder);
+			return Path.Combine(folder, in_doc.Name);
 		}
 
 		/// <summary>The name of the user the document is checked out to ("" when it is checked in).</summary>
@@ -342,6 +361,14 @@ namespace PWUtil
 			return 0;
 		}
 
+		/// <summary>The document, its type a design map where the DM database holds a map of it.</summary>
+		private DranoTo.KNDocument MarkDesignMap(DranoTo.KNDocument in_doc)
+		{
+			if (null != in_doc && null != m_knSystem.GetClient().GetDesignMapByURI(in_doc.ID))
+				in_doc.DocumentType = "DesignMap";
+			return in_doc;
+		}
+
 		public DranoTo.KNDocument GetDocument(string in_docID)
 		{
 			Guid guid;
@@ -350,7 +377,7 @@ namespace PWUtil
 			IntPtr buffer = PWUtil_Globals.aaApi_GUIDSelectDocumentDataBuffer(ref guid);
 			if (IntPtr.Zero == buffer)
 				return null;
-			DranoTo.KNDocument doc = (0 < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer)) ? CreateKNDocumentFromBuffer(buffer, 0) : null;
+			DranoTo.KNDocument doc = (0 < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer)) ? MarkDesignMap(CreateKNDocumentFromBuffer(buffer, 0)) : null;
 			PWUtil_Globals.aaApi_DmsDataBufferFree(buffer);
 			return doc;
 		}
@@ -401,7 +428,7 @@ namespace PWUtil
 			return null;
 		}
 
-		/// <summary>Loads the design maps (the compound documents) of the project, and of its sub-projects if asked.</summary>
+		/// <summary>Loads the documents of the project, and of its sub-projects if asked; its design maps marked as such.</summary>
 		public void SetProjectKDMs(DranoTo.KNProject in_project, bool in_incloodeSubProjets)
 		{
 			DranoTo.KNProject project = (null != in_project) ? GetProjectByID(in_project.ID) : null;
@@ -414,13 +441,9 @@ namespace PWUtil
 			{
 				for (int i = 0; i < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer); i++)
 				{
-					// a design map is a document that the DM database holds a map of
-					DranoTo.KNDocument doc = CreateKNDocumentFromBuffer(buffer, i);
-					if (null != doc && null != m_knSystem.GetClient().GetDesignMapByURI(doc.ID))
-					{
-						doc.DocumentType = "DesignMap";
+					DranoTo.KNDocument doc = MarkDesignMap(CreateKNDocumentFromBuffer(buffer, i));
+					if (null != doc)
 						in_project.Documents.Add(doc);
-					}
 				}
 				PWUtil_Globals.aaApi_DmsDataBufferFree(buffer);
 			}

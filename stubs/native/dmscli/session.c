@@ -1,7 +1,8 @@
 /*
  * More of the DMS client's API over the folder-tree data source, for the landmark data export and import (052): the
  * current session (the data source has one, 1, while its root exists; aaApi_GetCurrentSession2 is in dmscli.c) and
- * whether the user signed in ($DMS_USER, default "user") administers it: named on a line of "<root>/.administrators".
+ * whether the user signed in ($DMS_USER, default "user") administers it: named on a line of "<root>/.administrators";
+ * pushing a document's local copy to the server (checked in where it was out to the user; the copy deleted where asked).
  */
 #include <stdio.h>
 #include <stdlib.h>
@@ -45,4 +46,32 @@ int aaApi_IsCurrentUserAdmin(void)
     }
     fclose(f);
     return admin;
+}
+
+int aaApi_GUIDGetDocumentFileName(const void *documentGuid, uint16_t *fileName, int bufferSize);
+int aaApi_GUIDChangeDocumentFile(const void *documentGuid, const uint16_t *newFile);
+int aaApi_GUIDCheckInDocument(const void *documentGuid);
+
+#define AADMS_DOCPUSH_DELETE_FILES 0x0004
+
+/* sends the user's local copy of the document to the server (a document checked out to the user is checked in with
+   it: the local work ends), and deletes the copy where asked */
+int aaApi_GUIDPushDocumentToServer(uint32_t flags, const void *documentGuid, const uint16_t *comment)
+{
+    uint16_t local[4096];
+    char path[4096];
+    struct stat st;
+    (void)comment;
+    if (!aaApi_GUIDGetDocumentFileName(documentGuid, local, 4096)) return 0;
+    utf16_to_utf8(local, path, sizeof path);
+    if (stat(path, &st) != 0) {
+        fail(50006, "The document has no local copy to push.");
+        return 0;
+    }
+    if (!aaApi_GUIDCheckInDocument(documentGuid) && !aaApi_GUIDChangeDocumentFile(documentGuid, local)) return 0;
+    if ((flags & AADMS_DOCPUSH_DELETE_FILES) && remove(path) != 0) {
+        fail(50007, "The local copy could not be deleted.");
+        return 0;
+    }
+    return 1;
 }
