@@ -59,7 +59,9 @@ namespace DmsClientHost.Tests
             {
                 foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => !(f is WizardForm)).ToArray())
                 {
-                    failure = failure ?? new Exception("The wizard said: " + string.Join(" ", box.Controls.Cast<Control>().Select(c => c.Text)));
+                    // Mono's message box keeps its text in a field of its own
+                    var text = box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+                    failure = failure ?? new Exception("The wizard said: " + (text != null ? text.GetValue(box) : box.Text));
                     box.Close();
                 }
             };
@@ -134,6 +136,20 @@ namespace DmsClientHost.Tests
             Assert.NotEqual(mapDoc.ID, imported.ID);
             Assert.Equal(0, system.Repository.GetLatestVersion(imported, true));
             Assert.Equal(KNDesignMapLoadStatus.Valid, new KNDesignMap().LoadAntTestStatus(imported));
+        }
+
+        [Fact]
+        public void AFolderWithoutDesignMapsIsNotExported()
+        {
+            KNSystem system = LandmarkDataMenu.Connect();
+            Exception said = Assert.Throws<Exception>(() => RunWizard(() => LandmarkDataMenu.Export(system, 2), wizard =>
+            {
+                ((ExportProcessor)wizard.Processor).m_strTargetFilename = Path.Combine(m_root, "empty.xdmx");
+                wizard.btnNext.PerformClick();
+                wizard.btnNext.PerformClick();
+                WaitFor(() => !wizard.Visible);
+            }));
+            Assert.Contains("There is no dependency map to export.", said.Message);
         }
     }
 }

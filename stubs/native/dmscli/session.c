@@ -2,7 +2,8 @@
  * More of the DMS client's API over the folder-tree data source, for the landmark data export and import (052): the
  * current session (the data source has one, 1, while its root exists; aaApi_GetCurrentSession2 is in dmscli.c) and
  * whether the user signed in ($DMS_USER, default "user") administers it: named on a line of "<root>/.administrators";
- * pushing a document's local copy to the server (checked in where it was out to the user; the copy deleted where asked).
+ * pushing a document's local copy to the server (checked in where it was out to the user; the copy deleted where asked);
+ * a new folder (aaApi_CreateProject).
  */
 #include <stdio.h>
 #include <stdlib.h>
@@ -74,4 +75,19 @@ int aaApi_GUIDPushDocumentToServer(uint32_t flags, const void *documentGuid, con
         return 0;
     }
     return 1;
+}
+
+int aaApi_CreateSubProject(int parentId, const uint16_t *name);
+
+/* a new folder (project) under the parent (deliverables.c makes it; storage, manager, type, workflow, workspace and
+   access settings are not kept by the data source); *projectId gets its id */
+int aaApi_CreateProject(int *projectId, int parentId, int storageId, int managerId, int type, int workflowId,
+                        int workspaceProfileId, int accessFromProject, const uint16_t *name, const uint16_t *description)
+{
+    (void)storageId; (void)managerId; (void)type; (void)workflowId; (void)workspaceProfileId; (void)accessFromProject;
+    (void)description;
+    int id = aaApi_CreateSubProject(parentId, name);
+    if (projectId) *projectId = id;
+    if (!id) fail(50008, "The folder could not be made.");
+    return id != 0;
 }
