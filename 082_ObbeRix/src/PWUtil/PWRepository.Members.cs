@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.IO;
 using System.IO.Compression;
-using System.Text;
 using DranoTo;
 
 namespace PWUtil
@@ -141,20 +140,13 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_GetUserStringSetting(WORKING_DIRECTORY, value, 1024) ? new string(value) : null;
 		}
 
-		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID); the new
-		/// document stays checked out to the user who added it.</summary>
-		public int AddDocument(DranoTo.KNDocument in_doc)
-		{
-			int result = AddNewDocument(in_doc);
-			return 0 == result ? CheckOut(in_doc) : result;
-		}
-
-		/// <summary>Adds the document's local file (Path, else OriginalPath) to its project (KnowledgeStoreID), checked in.</summary>
-		private unsafe int AddNewDocument(DranoTo.KNDocument in_doc)
+		/// <summary>Adds the document's local file (Path, else OriginalPath, else its local path) to its project
+		/// (KnowledgeStoreID), checked out to the user.</summary>
+		public unsafe int AddDocument(DranoTo.KNDocument in_doc)
 		{
 			if (null == in_doc)
 				return -1;
-			string localFile = File.Exists(in_doc.Path ?? "") ? in_doc.Path : in_doc.OriginalPath;
+			string localFile = File.Exists(in_doc.Path ?? "") ? in_doc.Path : File.Exists(in_doc.OriginalPath ?? "") ? in_doc.OriginalPath : in_doc.GetLocalPath();
 			DranoTo.KNProject project = GetProjectByID(in_doc.KnowledgeStoreID);
 			if (null == project || String.IsNullOrEmpty(localFile) || !File.Exists(localFile))
 				return -1;
@@ -168,7 +160,8 @@ namespace PWUtil
 			if (!PWUtil_Globals.aaApi_GetDocumentGUIDsByIds(1, ids, &guid))
 				return LastErrorCode();
 			in_doc.ID = IdOf(guid);
-			return 0;
+			// the new document stays out to the user: its callers commit their content into it next
+			return CheckOut(in_doc);
 		}
 
 		public int CheckIn(DranoTo.KNDocument in_doc, string in_comment, string in_rev)
@@ -244,10 +237,27 @@ namespace PWUtil
 		public unsafe string GetDocumentLocalPath(DranoTo.KNDocument in_doc)
 		{
 			Guid guid;
+			if (null != in_doc && !TryGuid(in_doc.ID, out guid))
+				return NewDocumentLocalPath(in_doc);
 			if (null == in_doc || !TryGuid(in_doc.ID, out guid))
 				return null;
 			char* fileName = stackalloc char[1024];
 			return PWUtil_Globals.aaApi_GUIDGetDocumentFileName(ref guid, fileName, 1024) ? new string(fileName) : null;
+		}
+
+		/// <summary>Where a document not yet in the repository has its local file: its project's folder in the
+		/// working directory (made where missing), under the document's name.</summary>
+		private unsafe string NewDocumentLocalPath(DranoTo.KNDocument in_doc)
+		{
+			DranoTo.KNProject project = GetProjectByID(in_doc.KnowledgeStoreID);
+			char* namePath = stackalloc char[1024];
+			string workDir = WorkingDirectory();
+			if (null == project || String.IsNullOrEmpty(workDir) || String.IsNullOrEmpty(in_doc.Name)
+				|| !PWUtil_Globals.aaApi_GetProjectNamePath2(project.FolderId, false, '/', namePath, 1024))
+				return null;
+			string folder = Path.Combine(workDir, new string(namePath));
+			Directory.CreateDirectory(folder);
+			return Path.Combine(folder, in_doc.Name);
 		}
 
 		/// <summary>The name of the user the document is checked out to ("" when it is checked in).</summary>
@@ -355,6 +365,14 @@ namespace PWUtil
 			return 0;
 		}
 
+		/// <summary>The document, its type a design map where the DM database holds a map of it.</summary>
+		private DranoTo.KNDocument MarkDesignMap(DranoTo.KNDocument in_doc)
+		{
+			if (null != in_doc && null != m_knSystem.GetClient().GetDesignMapByURI(in_doc.ID))
+				in_doc.DocumentType = "DesignMap";
+			return in_doc;
+		}
+
 		public DranoTo.KNDocument GetDocument(string in_docID)
 		{
 			Guid guid;
@@ -363,7 +381,7 @@ namespace PWUtil
 			IntPtr buffer = PWUtil_Globals.aaApi_GUIDSelectDocumentDataBuffer(ref guid);
 			if (IntPtr.Zero == buffer)
 				return null;
-			DranoTo.KNDocument doc = (0 < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer)) ? CreateKNDocumentFromBuffer(buffer, 0) : null;
+			DranoTo.KNDocument doc = (0 < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer)) ? MarkDesignMap(CreateKNDocumentFromBuffer(buffer, 0)) : null;
 			PWUtil_Globals.aaApi_DmsDataBufferFree(buffer);
 			return doc;
 		}
@@ -414,11 +432,33 @@ namespace PWUtil
 			return null;
 		}
 
-		/// <summary>Loads the design maps (the compound documents) of the project, and of its sub-projects if asked.</summary>
+		/// <summary>Loads the documents of the project, and of its sub-projects if asked; its design maps marked as such.</summary>
 		public void SetProjectKDMs(DranoTo.KNProject in_project, bool in_incloodeSubProjets)
 		{
-			if (null != in_project)
-				in_project.GetDocumentsForFolder(in_project.ID, true, in_incloodeSubProjets);
+			DranoTo.KNProject project = (null != in_project) ? GetProjectByID(in_project.ID) : null;
+			if (null == project)
+				return;
+			if (null == in_project.Documents)
+				in_project.Documents = new ArrayList();
+			IntPtr buffer = PWUtil_Globals.aaApi_SelectDocumentDataBuffer(project.FolderId, 0);
+			if (IntPtr.Zero != buffer)
+			{
+				for (int i = 0; i < PWUtil_Globals.aaApi_DmsDataBufferGetCount(buffer); i++)
+				{
+					DranoTo.KNDocument doc = MarkDesignMap(CreateKNDocumentFromBuffer(buffer, i));
+					if (null != doc)
+						in_project.Documents.Add(doc);
+				}
+				PWUtil_Globals.aaApi_DmsDataBufferFree(buffer);
+			}
+			if (in_incloodeSubProjets)
+			{
+				foreach (DranoTo.KNProject sub in ProjectsOfBuffer(PWUtil_Globals.aaApi_SelectProjectDataBuffer(project.FolderId)))
+				{
+					sub.Documents = in_project.Documents;
+					SetProjectKDMs(sub, true);
+				}
+			}
 		}
 
 		/// <summary>The id of the top-level folder above the project.</summary>
@@ -586,30 +626,51 @@ namespace PWUtil
 			return PWUtil_Globals.aaApi_CreateDocumentFromFile(in_pwProjId, name, name, "", in_fileName);
 		}
 
-		/// <summary>The DMS client's archive export: a zip holding the folders below the root project (entries ending in
-		/// '/') and the documents' files in their folders, with the entry "documents" listing "id=entry" lines.</summary>
-		public bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
+		/// <summary>The folders' names from the root project down to the folder, '\\'-separated ("" for the root; null
+		/// where the folder is not below the root).</summary>
+		private string RelativeFolderPath(int in_rootProjectId, int in_folderId)
 		{
-			string copies = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			DranoTo.KNProject[] chain = FindProjectChain(in_rootProjectId, in_folderId);
+			if (null == chain)
+				return null;
+			string[] names = new string[chain.Length - 1];
+			for (int i = 1; i < chain.Length; i++)
+				names[i - 1] = chain[i].Name;
+			return String.Join("\\", names);
+		}
+
+		/// <summary>Writes the archive of the documents and folders below the root project: an archive (zip) whose
+		/// "commands" entry lists the folders ("folder &lt;path&gt;") and documents ("document &lt;GUID&gt;|&lt;folder path&gt;|&lt;name&gt;"),
+		/// paths relative to the root, and whose "files/&lt;GUID&gt;" entries hold the documents' files.</summary>
+		public unsafe bool DoExport(IEnumerable in_repositoryDocs, IEnumerable in_aditionalFolders, int in_rootProjectId, string in_strExportFile)
+		{
+			m_lastImpExpErrorMsg = null;
 			try
 			{
-				Directory.CreateDirectory(copies);
 				using (ZipArchive archive = ZipFile.Open(in_strExportFile, ZipArchiveMode.Create))
 				{
+					StringWriter commands = new StringWriter();
 					foreach (int folderId in in_aditionalFolders)
-						archive.CreateEntry(ArchiveFolder(in_rootProjectId, folderId));
-					StringBuilder documents = new StringBuilder();
+					{
+						string folder = RelativeFolderPath(in_rootProjectId, folderId);
+						if (!String.IsNullOrEmpty(folder))
+							commands.WriteLine("folder " + folder);
+					}
+					char* fileName = stackalloc char[1024];
 					foreach (DranoTo.RepositoryDoc doc in in_repositoryDocs)
 					{
-						string copy = GiveOutDocument(GetDocument(doc.ID), copies, null);
-						if (null == copy)
-							throw new IOException(doc.Name);
-						string entry = ArchiveFolder(in_rootProjectId, doc.FolderID) + Path.GetFileName(copy);
-						archive.CreateEntryFromFile(copy, entry);
-						documents.Append(doc.ID).Append('=').Append(entry).Append('\n');
+						Guid guid = new Guid(doc.ID);
+						string folder = RelativeFolderPath(in_rootProjectId, doc.FolderID);
+						if (null == folder || !PWUtil_Globals.aaApi_GUIDCopyOutDocument(ref guid, null, fileName, 1024))
+						{
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
+						}
+						archive.CreateEntryFromFile(new string(fileName), "files/" + IdOf(guid));
+						commands.WriteLine("document " + IdOf(guid) + "|" + folder + "|" + doc.Name);
 					}
-					using (StreamWriter writer = new StreamWriter(archive.CreateEntry("documents").Open()))
-						writer.Write(documents.ToString());
+					using (StreamWriter writer = new StreamWriter(archive.CreateEntry("commands").Open()))
+						writer.Write(commands.ToString());
 				}
 				return true;
 			}
@@ -618,63 +679,61 @@ namespace PWUtil
 				m_lastImpExpErrorMsg = ex.Message;
 				return false;
 			}
-			finally
-			{
-				Directory.Delete(copies, true);
-			}
 		}
 
-		/// <summary>The folder of the archive that stands for <paramref name="folderId"/> below the root project ("" for the root).</summary>
-		private string ArchiveFolder(int rootProjectId, int folderId)
+		/// <summary>The sub-folder of the project, made where it is missing; 0 where it cannot be made.</summary>
+		private int SubFolder(int in_projectId, string in_path)
 		{
-			DranoTo.KNProject[] chain = FindProjectChain(rootProjectId, folderId) ?? new DranoTo.KNProject[0];
-			StringBuilder path = new StringBuilder();
-			for (int i = 1; i < chain.Length; ++i)
-				path.Append(chain[i].Name).Append('/');
-			return path.ToString();
+			int folderId = in_projectId;
+			foreach (string name in in_path.Split(new char[] { '\\' }, StringSplitOptions.RemoveEmptyEntries))
+			{
+				DranoTo.KNProject sub = FindProjectSubFolderByName(ProjectById(folderId), name);
+				folderId = (null != sub) ? sub.FolderId : PWUtil_Globals.aaApi_CreateSubProject(folderId, name);
+				if (0 >= folderId)
+					return 0;
+			}
+			return folderId;
 		}
 
-		/// <summary>The DMS client's archive import into project <paramref name="projectId"/>: the archive's folders become
-		/// its sub-folders and, if asked, its documents new documents there; the new ids of the documents are written as
-		/// "old=new" lines after "[Documents]" to the archive's name with the extension .guid.</summary>
+		/// <summary>Runs an archive that DoExport wrote into the project: makes its folders and, where asked, its
+		/// documents, and writes the GUID map beside it (&lt;archive less ".aam"&gt;.guid: "[Documents]", then
+		/// "&lt;archived GUID&gt;=&lt;new GUID&gt;" lines).</summary>
 		public bool DoImport(string importFile, int projectId, int storageId, bool importDocuments)
 		{
-			string files = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+			m_lastImpExpErrorMsg = null;
+			string extracted = Path.Combine(Path.GetTempPath(), "dmsimport-" + Guid.NewGuid().ToString("N"));
 			try
 			{
-				StringBuilder guidMap = new StringBuilder("[Documents]\n");
+				StringWriter guidMap = new StringWriter();
+				guidMap.WriteLine("[Documents]");
 				using (ZipArchive archive = ZipFile.OpenRead(importFile))
+				using (StreamReader commands = new StreamReader(archive.GetEntry("commands").Open()))
 				{
-					ZipArchiveEntry list = archive.GetEntry("documents");
-					string[] documents = new StreamReader(list.Open()).ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
-					foreach (ZipArchiveEntry entry in archive.Entries)
+					for (string line = commands.ReadLine(); null != line; line = commands.ReadLine())
 					{
-						if (entry == list || (!importDocuments && !entry.FullName.EndsWith("/")))
-							continue;
-						int folderId = projectId;
-						string[] parts = entry.FullName.Split('/');
-						for (int i = 0; i < parts.Length - 1 && 0 < folderId; ++i)
-							folderId = PWUtil_Globals.aaApi_CreateSubProject(folderId, parts[i]);
-						if (0 >= folderId)
-							throw new IOException(entry.FullName);
-						if (entry.FullName.EndsWith("/"))
-							continue;
-						string file = Path.Combine(files, Guid.NewGuid().ToString("N"), entry.Name);
-						Directory.CreateDirectory(Path.GetDirectoryName(file));
-						entry.ExtractToFile(file);
-						DranoTo.KNDocument doc = new DranoTo.KNDocument();
-						doc.Path = file;
-						doc.KnowledgeStoreID = Convert.ToString(folderId);
-						if (0 != AddNewDocument(doc))
-							throw new IOException(entry.FullName);
-						foreach (string line in documents)
+						if (line.StartsWith("folder ") && 0 == SubFolder(projectId, line.Substring(7)))
 						{
-							if (line.Substring(line.IndexOf('=') + 1) == entry.FullName)
-								guidMap.Append(line.Substring(0, line.IndexOf('='))).Append('=').Append(doc.ID).Append('\n');
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
 						}
+						if (!line.StartsWith("document ") || !importDocuments)
+							continue;
+						string[] fields = line.Substring(9).Split('|');
+						int folderId = SubFolder(projectId, fields[1]);
+						string file = Path.Combine(extracted, fields[0], fields[2]);
+						Directory.CreateDirectory(Path.GetDirectoryName(file));
+						archive.GetEntry("files/" + fields[0]).ExtractToFile(file);
+						DranoTo.KNDocument doc = (0 < folderId && 0 < PWUtil_Globals.aaApi_CreateDocumentFromFile(folderId, fields[2], fields[2], "", file))
+							? FindProjectDocumentByName(ProjectById(folderId), fields[2]) : null;
+						if (null == doc)
+						{
+							m_lastImpExpErrorMsg = GetLastError();
+							return false;
+						}
+						guidMap.WriteLine(fields[0] + "=" + doc.ID);
 					}
 				}
-				File.WriteAllText(Path.ChangeExtension(importFile, ".guid"), guidMap.ToString());
+				File.WriteAllText(Path.ChangeExtension(importFile, null) + ".guid", guidMap.ToString());
 				return true;
 			}
 			catch (Exception ex)
@@ -684,8 +743,8 @@ namespace PWUtil
 			}
 			finally
 			{
-				if (Directory.Exists(files))
-					Directory.Delete(files, true);
+				if (Directory.Exists(extracted))
+					Directory.Delete(extracted, true);
 			}
 		}
 	}
