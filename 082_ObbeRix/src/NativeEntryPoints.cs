@@ -190,12 +190,8 @@ internal static unsafe class PWUtil_Globals
     [DllImport("dmscli", CharSet = CharSet.Unicode)]
     internal static extern bool aaApi_GetUserStringSetting(int param, char* value, int length);
 
-    [DllImport("dmsgen")]
+    [DllImport("dmscli")]
     internal static extern void aaApi_Free(void* memory);
-
-    /// <summary>The sub-folder <paramref name="name"/> of a project (made where it is missing): its id, 0 on failure.</summary>
-    [DllImport("dmscli", CharSet = CharSet.Unicode)]
-    internal static extern int aaApi_CreateSubProject(int parentId, string name);
 
     /// <summary>The DMS client's project chooser (its window library): the chosen project's id, -1 when cancelled.</summary>
     [DllImport("dmawin", CharSet = CharSet.Unicode)]
