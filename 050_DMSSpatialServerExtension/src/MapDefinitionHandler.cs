@@ -20,7 +20,7 @@ namespace DMSSpatialServerExtension
             var relatedClasses = ResolveJoins(whereCriteria);
             if ((null != relatedClasses) && (relatedClasses.Count > 0))
                 {
-                var folderBkgJoin = new JoinRelationId ("FolderBackground", RelatedInstanceDirection.Backward);
+                var folderBkgJoin = new JoinRelationId ("FolderBackground", RelatedInstanceDirection.Forward);
                 if (relatedClasses.ContainsKey(folderBkgJoin))
                     {
                     var id = DmsBufferRequestHandler.GetJoinInstanceID (relatedClasses[folderBkgJoin]);

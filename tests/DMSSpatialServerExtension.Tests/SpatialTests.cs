@@ -31,34 +31,33 @@ namespace DMSSpatialServerExtension.Tests
     {
         private static DataSource Spatial() => new DataSource(typeof(SpatialExtension).Assembly);
 
-        /// <summary>The map definitions of a folder, as the spatial handlers answer them.</summary>
-        private static IECInstance[] MapDefinitionsOf(DataSource ds, string folderId)
+        /// <summary>The spatial provider's map definition of a folder, as it loads it through the spatial handlers.</summary>
+        private static MapDefinition MapDefinitionOf(DataSource ds, string folderId)
         {
-            ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSMapDefinition");
-            ECQueryHelper.WhereRelatedExpressions(query.WhereClause, ds.Schema, "FolderBackground", RelatedInstanceDirection.Backward, "DMSFolder", new ECInstanceIdExpression(folderId));
-            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
-                return results.ToArray();
+            MapDefinition map = new MapDefinition();
+            map.Load(ds.Connection, folderId);
+            return map;
         }
 
         [Fact]
-        public void AFolderWithAMapDefinition_GivesItAndItsFile()
+        public void AFolderWithAMapDefinition_LoadsItFromItsFile()
         {
             using (DataSource ds = Spatial())
             {
-                IECInstance map = Assert.Single(MapDefinitionsOf(ds, "1"));
+                MapDefinition map = MapDefinitionOf(ds, "1");
 
-                Assert.Equal("7", map.InstanceId);
-                Assert.Equal("Site map", map.GetAsString("Name"));
-                Assert.Equal(7, map.ExtendedData["ID"]);
-                Assert.Equal("<MapDefinition version=\"08.11\"><Maps/></MapDefinition>\n", File.ReadAllText(FileOperationHelper.Retrieve(ds.Connection, map)));
+                Assert.True(map.IsBasicSpatialMap);
+                Assert.Equal("7", map.Document.DocumentElement.GetAttribute(MapDefinition.s_mapIDAttr));
+                Assert.Equal("08.11", map.Version);
+                Assert.Equal("<MapDefinition version=\"08.11\" ID=\"7\"><Maps /></MapDefinition>", map.Document.OuterXml);
             }
         }
 
         [Fact]
-        public void AFolderWithoutAMapDefinition_GivesNone()
+        public void AFolderWithoutAMapDefinition_LoadsNone()
         {
             using (DataSource ds = Spatial())
-                Assert.Empty(MapDefinitionsOf(ds, "2"));
+                Assert.False(MapDefinitionOf(ds, "2").IsBasicSpatialMap);
         }
 
         [Fact]
