@@ -239,7 +239,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
 
     internal partial class FolderViewRetriever
     {
-        /// <summary>A list of a folder's sub-folders and documents with their names and descriptions.</summary>
+        /// <summary>A list of a folder's sub-folders and documents with their names and descriptions, and the columns of the folder's view.</summary>
         private ContentGroup GetFolderListView(NavNode navNode, string[] classIdsIn, string[] classIdsEx, string displayType)
         {
             RepositoryConnection connection = GetViewData.Connection;
@@ -247,6 +247,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
             List<FieldDisplayInfo> fieldDisplayInfos = new List<FieldDisplayInfo>();
             AddRequiredProperties(fieldDisplayInfos);
             ContentGroup group = new ContentGroup { Name = "FolderList", Label = "Folder List", DisplayType = displayType, Queries = new List<ECQuery>() };
+            group.CustomAttributes["PWViewInstanceId"] = GetViewDisplayInfo(connection, schema, Utility.GetViewCriteria(schema, navNode.Key), fieldDisplayInfos).CurrentViewId;
             foreach (string[] child in new[] { new[] { "DMSFolder", "FolderParent" }, new[] { "DMSDocument", "DocumentParent" } })
             {
                 ECQuery query = QueryHelper.CreateQuery(schema, child[0]);

@@ -44,7 +44,8 @@ namespace Bentley.ECObjects.Instance
 
         public override bool IsArray => true;
         public int Count => m_members.Count;
-        public IECPropertyValue this[int index] => m_members[index];
+        /// <summary>The member at the index (made, with those before it, where it is missing).</summary>
+        public IECPropertyValue this[int index] => Element("[" + index.ToString(System.Globalization.CultureInfo.InvariantCulture) + "]", null);
 
         public IECPropertyValue this[string accessString]
         {
@@ -80,9 +81,10 @@ namespace Bentley.ECObjects.Instance
             return member;
         }
 
+        /// <summary>Appends a member (a struct where the array's property holds structs) and returns it.</summary>
         public IECPropertyValue Add()
         {
-            ECValue member = new ECValue(Property);
+            ECValue member = Property is ECArrayProperty && null == Property.Type ? new ECStructValue(Property) : new ECValue(Property);
             m_members.Add(member);
             m_value = m_members;
             return member;

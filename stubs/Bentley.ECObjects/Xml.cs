@@ -1,12 +1,13 @@
 // Stand-in for the schema reader of the maker's Bentley.ECObjects library (not served): reads a schema file
 // (<ECSchema schemaName= version=> with <ECClass>/<ECRelationshipClass typeName=>, <BaseClass>, <ECProperty> and
-// <ECArrayProperty propertyName= typeName=>, a relationship's <Source> and <Target> with their <Class class=>, and
+// <ECArrayProperty propertyName= typeName= [isStruct="True"]>, a relationship's <Source> and <Target> with their <Class class=>, and
 // <ECCustomAttributes> whose elements are custom attribute instances holding one element per value, an array value as
-// repeated elements).
+// repeated elements or under a name ending in "Array", a struct value as an element holding elements).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Xml;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
@@ -52,7 +53,7 @@ namespace Bentley.ECObjects.XML
                     }
                     else if (child.LocalName == "ECProperty" || child.LocalName == "ECArrayProperty")
                     {
-                        IECType type = ECObjects.GetPrimitiveType(child.GetAttribute("typeName"));
+                        IECType type = child.GetAttribute("isStruct") == "True" ? null : ECObjects.GetPrimitiveType(child.GetAttribute("typeName"));
                         ECProperty property = child.LocalName == "ECArrayProperty" ? new ECArrayProperty(child.GetAttribute("propertyName"), type) : new ECProperty(child.GetAttribute("propertyName"), type);
                         ecClass.Add(property);
                         foreach (IECInstance attribute in ReadCustomAttributes(child))
@@ -80,33 +81,49 @@ namespace Bentley.ECObjects.XML
                 foreach (XmlElement attribute in attributes.ChildNodes.OfType())
                 {
                     ECClass attributeClass = new ECClass(attribute.LocalName);
-                    Dictionary<string, List<string>> values = new Dictionary<string, List<string>>();
-                    foreach (XmlElement value in attribute.ChildNodes.OfType())
+                    foreach (string name in attribute.ChildNodes.OfType().Select(e => e.LocalName).Distinct())
                     {
-                        if (!values.ContainsKey(value.LocalName))
-                            values[value.LocalName] = new List<string>();
-                        values[value.LocalName].Add(value.InnerText);
-                    }
-                    foreach (KeyValuePair<string, List<string>> value in values)
-                    {
-                        bool isArray = value.Key.EndsWith("_ARRAY", StringComparison.Ordinal) || value.Value.Count > 1;
-                        attributeClass.Add(isArray ? new ECArrayProperty(value.Key, ECObjects.StringType) : new ECProperty(value.Key, ECObjects.StringType));
+                        attributeClass.Add(IsArray(attribute, name) ? new ECArrayProperty(name, ECObjects.StringType)
+                            : HasElements(First(attribute, name)) ? new ECStructProperty(name) : new ECProperty(name, ECObjects.StringType));
                     }
                     IECInstance instance = attributeClass.CreateInstance();
-                    foreach (KeyValuePair<string, List<string>> value in values)
-                    {
-                        IECPropertyValue propertyValue = instance[value.Key];
-                        IECArrayValue array = propertyValue as IECArrayValue;
-                        if (array == null)
-                            propertyValue.StringValue = value.Value[0];
-                        else
-                            foreach (string member in value.Value)
-                                array.Add().StringValue = member;
-                    }
+                    Fill(name => instance[name], attribute);
                     yield return instance;
                 }
             }
         }
+
+        /// <summary>
+        /// Sets the values under an element into the members that the function gives by name: an element with elements
+        /// below it a struct, a name repeated or ending in "_ARRAY" or "Array" an array, else a text.
+        /// </summary>
+        private static void Fill(Func<string, IECPropertyValue> member, XmlElement element)
+        {
+            foreach (XmlElement value in element.ChildNodes.OfType())
+            {
+                IECPropertyValue target = member(value.LocalName);
+                ECArrayValue array = target as ECArrayValue;
+                if (array != null)
+                    target = HasElements(value) ? array.AddStruct() : array.Add();
+                ECStructValue structValue = target as ECStructValue;
+                if (structValue == null)
+                    target.StringValue = value.InnerText;
+                else
+                    Fill(name =>
+                    {
+                        if (!IsArray(value, name) && HasElements(First(value, name)) && !(structValue[name] is ECStructValue))
+                            structValue.SetMember(name, new ECStructValue(null));
+                        return structValue.Member(name, IsArray(value, name));
+                    }, value);
+            }
+        }
+
+        private static bool IsArray(XmlElement parent, string name) =>
+            name.EndsWith("_ARRAY", StringComparison.Ordinal) || name.EndsWith("Array", StringComparison.Ordinal) || parent.ChildNodes.OfType().Count(e => e.LocalName == name) > 1;
+
+        private static bool HasElements(XmlElement element) => element.ChildNodes.OfType().Any();
+
+        private static XmlElement First(XmlElement parent, string name) => parent.ChildNodes.OfType().First(e => e.LocalName == name);
 
         public void Close()
         {

@@ -185,7 +185,8 @@ namespace DMSServerExtension
     {
         /// <summary>
         /// An instance of the class from a row of a buffer: its id from the class's key columns, and each selected
-        /// property (all where the criteria select all or none is named) from the column its DMS_BUFFERCOLUMNID names.
+        /// property (all where the criteria select all or none is named) from the column its DMS_BUFFERCOLUMNID names; a
+        /// view column whole, with the properties that it shows mapped from its type and name.
         /// </summary>
         public static unsafe IECInstance CreateInstance(RepositoryConnection connection, DMSSession dmsSession, IDmsBuffer buffer, int iIndex, IECClass classInfo,
             SelectCriteria selectCriteria, IExtendedParameters operationContextData, LoadModifiers modifiers)
@@ -193,7 +194,8 @@ namespace DMSServerExtension
             ClassCustomAttributeCache cache = ClassCustomAttributeCache.GetCachedClass(classInfo);
             IECInstance instance = classInfo.CreateInstance();
             instance.InstanceId = cache.CreateInstanceId(dmsSession.Handle, buffer, iIndex);
-            IEnumerable<IECProperty> properties = null == selectCriteria || selectCriteria.SelectAllProperties || 0 == selectCriteria.SelectedProperties.Count
+            bool isViewColumn = "DMSViewColumn" == classInfo.Name;
+            IEnumerable<IECProperty> properties = isViewColumn || null == selectCriteria || selectCriteria.SelectAllProperties || 0 == selectCriteria.SelectedProperties.Count
                 ? (IEnumerable<IECProperty>)classInfo : selectCriteria.SelectedProperties;
             foreach (IECProperty property in properties)
             {
@@ -230,6 +232,8 @@ namespace DMSServerExtension
                         break;
                 }
             }
+            if (isViewColumn)
+                ViewMapper.MapColumn(connection, dmsSession, instance);
             return instance;
         }
 
@@ -258,12 +262,14 @@ namespace DMSServerExtension
     {
         /// <summary>
         /// Fills a view column's mapped properties from its Type and Name: environment columns (Type "Environment", the
-        /// environment's id in FieldContext), file properties (Type "FileProperty"), else the schema's column mapping.
+        /// environment's id in FieldContext), file properties (Type "FileProperty"), else the schema's column mapping; its
+        /// field's name (the mapping's, else the column's FieldName) as extended data "Name".
         /// </summary>
         internal static void MapColumn(RepositoryConnection connection, DMSSession dmsSession, IECInstance column)
         {
             string type = column.GetAsString("Type") ?? "";
             string name = column.GetAsString("Name") ?? "";
+            column.ExtendedDataValueSetter["Name"] = column.GetAsString("FieldName") ?? name;
             if ("Environment" == type)
                 SetEnvironmentViewColumnMappedPropertyArray(connection, dmsSession, column.GetAsString("FieldContext"), name, column);
             else if ("FileProperty" == type)
@@ -274,6 +280,8 @@ namespace DMSServerExtension
                 if (null == s_mapping || !s_mapping.TryGetValue(type + name, out mapping))
                     throw new ArgumentException(string.Format(CultureInfo.CurrentCulture, "No mapping for the view column {0} of type {1}", name, type));
                 SetViewColumnMappedPropertyArray(mapping.propertyMapping as ECArrayValue, column);
+                if (null != mapping.fieldName)
+                    column.ExtendedDataValueSetter["Name"] = mapping.fieldName;
             }
         }
 
