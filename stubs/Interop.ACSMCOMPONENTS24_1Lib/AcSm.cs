@@ -116,6 +116,7 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
     {
         IAcSmAcDbLayoutReference GetLayout();
         string GetNumber();
+        void SetNumber(string number);
         string GetTitle();
         IAcSmSheetViews GetSheetViews();
     }

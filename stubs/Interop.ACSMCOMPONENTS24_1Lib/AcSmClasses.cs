@@ -98,7 +98,9 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         private IAcSmAcDbLayoutReference _layout;
         public IAcSmAcDbLayoutReference GetLayout() { return _layout; }
         public void SetLayout(IAcSmAcDbLayoutReference layout) { _layout = layout; }
-        public string GetNumber() { return ""; }
+        private string _number = "";
+        public string GetNumber() { return _number; }
+        public void SetNumber(string number) { _number = number ?? ""; }
         public string GetTitle() { return GetName(); }
         public IAcSmSheetViews GetSheetViews() { return new SheetViews(); }
         private class SheetViews : AcSmComponentBase, IAcSmSheetViews
