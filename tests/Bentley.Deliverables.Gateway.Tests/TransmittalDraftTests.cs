@@ -26,9 +26,8 @@ namespace Bentley.Deliverables.Gateway.Tests
             }
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_root);
             // the Bridge's CONNECT key, as the data source's administrator enters it (README)
-            var ds = ProjectWise.Datasource.CreateFromActive();
-            ds.SQL.Execute("insert into dms_projprop (o_projguid, o_classguid, o_propid, o_stringval) values ('"
-                + ds.Projects.MakeFromLocalId(3).PersistentId + "', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, '" + DeliverablesServices.ProjectKey + "')");
+            ProjectWise.Datasource.CreateFromActive().SQL.Execute("insert into dms_projprop (o_projguid, o_classguid, o_propid, o_stringval) values "
+                + "('00000003-0000-0000-444d-5350524f4a00', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, '11111111-2222-3333-4444-555555555555')");
         }
 
         public void Dispose()
