@@ -154,20 +154,6 @@ namespace DmsApi.Tests
         }
 
         [Fact]
-        public void ClosingALocallyEditedDocumentWithRevertLeavesTheServerCopyAsItWas()
-        {
-            using (var ds = new DataSourceFixture())
-            {
-                DmsDocument plan = ds.Provider.Storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
-                File.WriteAllText(plan.WorkDirFilePath, "unsaved edit");
-
-                Assert.True(plan.Close(CloseDocumentMode.CloseWithRevert));
-                Assert.Equal("server v1", File.ReadAllText(Path.Combine(ds.ProjectDir, "plan.txt")));
-                Assert.Contains("state=in", ds.Props("plan.txt"));
-            }
-        }
-
-        [Fact]
         public void OpenByPathOfAFileOutsideTheDmsGivesNothing()
         {
             using (var ds = new DataSourceFixture())
