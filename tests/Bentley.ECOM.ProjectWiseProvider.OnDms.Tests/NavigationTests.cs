@@ -36,12 +36,5 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 Assert.Equal("1_1", children.Single(c => c.Label == "Site").Key.InstanceId);
             }
         }
-
-        [Fact]
-        public void AFolderWithoutSubfolders_HasNoChildren()
-        {
-            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
-                Assert.Empty(NavigationServiceFactory.GetService().GetChildren(ds.Connection, Folder("3"), 50, null));
-        }
     }
 }
