@@ -201,6 +201,10 @@ namespace ODMAManagedArx.Tests
             block.AppendAttribute(new AttributeReference { Tag = "TITLE", TextString = "Ground floor" });
             sheetSet.SetName("Set");
             Assert.True(SheetSetMgr.Instance.updateTBsInDatabase("Set", TBUpdateType.UpdateDMS));
+            // the sheet manager's tree names a numbered sheet by its number and title
+            sheet.SetName("Ground floor");
+            sheet.SetNumber("A-101");
+            Assert.NotEqual("", SheetSetMgr.Instance.getSheetLocation("Sheet sets\nSet\nA-101 - Ground floor"));
             Assert.Contains("description=Ground floor", Props("Sheet1.dwg"));
 
             sheetSet.RemoveSheet(sheet);
