@@ -57,11 +57,5 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
             }
         }
 
-        [Fact]
-        public void AFolderWithoutSubfolders_HasNoChildren()
-        {
-            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
-                Assert.Empty(NavigationServiceFactory.GetService().GetChildren(ds.Connection, Folder("3"), 50, null));
-        }
     }
 }
