@@ -2,9 +2,10 @@
 // that cannot be had here): the members that DS (124) calls, beside the Office add-in's in OfficeIntegrator.cs (the
 // other part of the same partial types, whose data-source helpers these use). Over the same folder-tree data source:
 // locking checks a document out to $DMS_USER, unlocking frees it (copying the local file back where changes are kept);
-// data source settings of components come from "<root>/.attributes". The client's dialogs answer as cancelled;
-// references and polling have nothing to report. Locks and dialogs answer with the integer codes of DS's
-// FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
+// data source settings of components come from "<root>/.attributes"; a master's satellites are its "sat.<ODMA id>="
+// lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together. The client's dialogs
+// answer as cancelled; references and polling have nothing to report. Locks and dialogs answer with the integer codes
+// of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
 using System;
 using System.Linq;
 
@@ -260,7 +261,15 @@ namespace pwintegrator.Interop
         }
 
         public void AddAuditRecord(string odmaId, string record) { }
-        public void AddSatellitesToDocument(string masterOdmaId, string satelliteOdmaId) { }
+        /// <summary>Records the satellite on the master: a "sat.&lt;satellite ODMA id&gt;=" line of the master's props.</summary>
+        public void AddSatellitesToDocument(string masterOdmaId, string satelliteOdmaId)
+        {
+            Doc master = ById(masterOdmaId), satellite = ById(satelliteOdmaId);
+            if (master == null || satellite == null)
+                throw Failed("No such document: " + (master == null ? masterOdmaId : satelliteOdmaId));
+            master.Values[SatellitePrefix + OdmaPrefix + satellite.Id] = "";
+            Write(master);
+        }
         public void ImportLocalFolderToPW(string folderPath, string localFolderPath) { throw Failed("Folders are made in the client, which can't be had here."); }
 
         /// <summary>Checks the document out to the user (the lock); fails where another user has it out.</summary>
@@ -292,8 +301,43 @@ namespace pwintegrator.Interop
             return DialogOK;
         }
 
-        public int LockSatellites(string masterOdmaId) { return DialogOK; }
-        public int UnlockSatellites(string masterOdmaId, bool acceptChanges) { return DialogOK; }
+        private const string SatellitePrefix = "sat.";
+
+        /// <summary>The ODMA ids of the master's satellites; null where the master or one of them is not in the data source.</summary>
+        private static string[] Satellites(string masterOdmaId)
+        {
+            Doc master = ById(masterOdmaId);
+            string[] satellites = master == null ? null : master.Values.Keys.Where(k => k.StartsWith(SatellitePrefix)).Select(k => k.Substring(SatellitePrefix.Length)).ToArray();
+            return satellites == null || satellites.Any(s => ById(s) == null) ? null : satellites;
+        }
+
+        /// <summary>Checks all the master's satellites out to the user (fetching the server copies); refused, with
+        /// none taken, where another user has one out.</summary>
+        public int LockSatellites(string masterOdmaId)
+        {
+            string[] satellites = Satellites(masterOdmaId);
+            if (satellites == null || !satellites.All(IsDocumentWriteable))
+                return DialogFail;
+            foreach (string satellite in satellites)
+            {
+                string path;
+                bool readOnly = false;
+                OpenDocument(satellite, out path, ref readOnly);
+            }
+            return DialogOK;
+        }
+
+        /// <summary>Checks the satellites in with the local changes, or gives the checkout back leaving the server
+        /// copies as they were; refused, with none changed, where one is not out to the user.</summary>
+        public int UnlockSatellites(string masterOdmaId, bool acceptChanges)
+        {
+            string[] satellites = Satellites(masterOdmaId);
+            if (satellites == null || !satellites.All(IsDocumentOutToMe))
+                return DialogFail;
+            foreach (string satellite in satellites)
+                UnlockDocument(satellite, acceptChanges);
+            return DialogOK;
+        }
 
         // ---- references: the data source holds none ----
 

@@ -197,10 +197,11 @@ namespace pwintegrator.Interop
             return !string.IsNullOrEmpty(a) && !string.IsNullOrEmpty(b) && string.Equals(Path.GetFullPath(a), Path.GetFullPath(b), StringComparison.Ordinal);
         }
 
+        /// <summary>The document whose local copy is at the path: where it has none, its place in the working directory.</summary>
         private static Doc ByLocalPath(string filePath)
         {
             string value;
-            return Documents().FirstOrDefault(d => d.Values.TryGetValue("outpath", out value) && SamePath(value, filePath));
+            return Documents().FirstOrDefault(d => SamePath(d.Values.TryGetValue("outpath", out value) ? value : LocalPath(d), filePath));
         }
 
         private static string LocalPath(Doc doc)

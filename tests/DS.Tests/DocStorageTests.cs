@@ -78,6 +78,62 @@ namespace DS.Tests
             Assert.True(taken.IsReadOnly);
         }
     
+        // The central file Plan.rvt's satellites (its permission files, ids 11-15), recorded on it as the data source keeps them.
+        private static readonly string[] permissionFiles = { "users.dat", "requests.dat", "wperms.dat", "eperms.dat", "deltas.dat" };
+
+        private string SatelliteProps(int i)
+        {
+            return Path.Combine(root, "Site", ".docs", "Plan_" + permissionFiles[i] + ".props");
+        }
+
+        private DsDocument OpenCentralFile()
+        {
+            DocStorage.Instance.SetIsRevit2024orHigher(false);
+            string satellites = "";
+            for (int i = 0; i < permissionFiles.Length; i++)
+            {
+                File.WriteAllText(Path.Combine(root, "Site", "Plan_" + permissionFiles[i]), "server " + i);
+                File.WriteAllText(SatelliteProps(i), "id=" + (11 + i) + "\nstate=in\n");
+                satellites += "sat.::ODMA\\PWise\\" + (11 + i) + "=\n";
+            }
+            File.WriteAllText(props, "id=7\nstate=in\n" + satellites);
+            bool readOnly = false, cancelled = false;
+            DsDocument central = DocStorage.Instance.CreateDSDocument(DocType.CentralFile);
+            central.WorkDirFilePath = DocStorage.Instance.OpenDocumentReadWriteWithRetry(Plan, ref readOnly, true, ref cancelled, false);
+            central.DocumentODMAID = Plan;
+            central.IsReadOnly = readOnly;
+            Assert.True(central.InitializePermissionDocuments(false));
+            return central;
+        }
+
+        [Fact]
+        public void CentralFileSaveChecksItsSatellitesInWithTheirChanges()
+        {
+            DsDocument central = OpenCentralFile();
+            Assert.Equal(ErrStatus.OK, central.CheckoutPermissionDocuments());
+            for (int i = 0; i < permissionFiles.Length; i++)
+                Assert.Contains("outuser=alice", File.ReadAllText(SatelliteProps(i)));
+
+            // the host works on the application's copies, in the central file's backup folder
+            File.WriteAllText(Path.Combine(work, "Site", "Plan_backup", "users.dat"), "users changed");
+            Assert.Equal(ErrStatus.OK, central.DoCentralFileCheckin(true));
+            Assert.Equal("users changed", File.ReadAllText(Path.Combine(root, "Site", "Plan_users.dat")));
+            for (int i = 0; i < permissionFiles.Length; i++)
+                Assert.Contains("state=in", File.ReadAllText(SatelliteProps(i)));
+            Assert.Contains("state=in", File.ReadAllText(props));
+        }
+
+        [Fact]
+        public void SatellitesAreNotCheckedOutWhileAnotherUserHoldsOne()
+        {
+            DsDocument central = OpenCentralFile();
+            File.WriteAllText(SatelliteProps(3), "id=14\nstate=out\noutuser=bob\n");
+            Assert.Equal(ErrStatus.Fail, central.CheckoutPermissionDocuments());
+            for (int i = 0; i < permissionFiles.Length; i++)
+                Assert.DoesNotContain("outuser=alice", File.ReadAllText(SatelliteProps(i)));
+            Assert.Contains("outuser=bob", File.ReadAllText(SatelliteProps(3)));
+        }
+
         [Fact]
         public void OpenDialogFiltersKeepTheFileTypesAndDropAllFiles()
         {

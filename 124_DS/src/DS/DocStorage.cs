@@ -271,6 +271,7 @@ namespace DS
         private void UnmapWorkDir()
         {
             bool bExistsRevit = false;
+            // by name: under Mono, ProcessName of a process that exits while the list is read throws (GetProcessesByName skips it)
             Process[] processes = Process.GetProcessesByName("revit");
             foreach (Process p in processes)
             {
