@@ -104,18 +104,67 @@ namespace ODMAManagedArx.Tests
             Assert.True(DmsOnOffProvider.Instance.DmsEnabled);
         }
 
-        [Fact]
-        public void DrawingCompare_PathUpdater_PointsXrefsAtTheirLocalCopies()
+        // The host's drawing compare dialog as the compare hook meets it: its two drawings' combo boxes, its options
+        // (the drawings, whether the compare may run, the document list) and its warning.
+        class CompareDialog : System.Windows.Window
         {
-            object updater = typeof(SheetSetMgr).GetProperty("PathUpdater", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
-                .GetValue(SheetSetMgr.Instance);
+            readonly CompareOptions mOptions = new CompareOptions();
+
+            public CompareDialog(string firstDrawing, string secondDrawing)
+            {
+                var panel = new System.Windows.Controls.DockPanel();
+                panel.Children.Add(new System.Windows.Controls.ComboBox { Uid = "TextBox_DWG_1", Name = "First_ComboBox", Text = firstDrawing });
+                panel.Children.Add(new System.Windows.Controls.ComboBox { Uid = "TextBox_DWG_2", Name = "Second_ComboBox", Text = secondDrawing });
+                Content = panel;
+            }
+
+            public CompareOptions Options => mOptions;
+            public string Warning { get; private set; }
+            string WarningMsg() => "";
+            void UpdateWarningDisplay(string message) { Warning = message; }
+        }
+
+        public class CompareOptions
+        {
+            public string FirstDrawing { get; set; }
+            public string SecondDrawing { get; set; }
+            public bool CompareEnabled { get; set; }
+            public System.Collections.ObjectModel.ObservableCollection<string> DocList { get; } = new System.Collections.ObjectModel.ObservableCollection<string>();
+            public static bool IsValidFilePath(string path) => File.Exists(path);
+        }
+
+        // the host's COMPARE command: it opens the compare dialog, and the user compares the two drawings
+        class CompareCommand : System.Windows.Input.ICommand
+        {
+            public Func<CompareDialog> OpenDialog;
+            public CompareDialog Dialog;
+            public event EventHandler CanExecuteChanged { add { } remove { } }
+            public bool CanExecute(object parameter) => true;
+            public void Execute(object parameter)
+            {
+                Dialog = OpenDialog();
+                Dialog.Show();
+                Dialog.DialogResult = true;
+            }
+        }
+
+        [Fact]
+        public void DrawingCompare_FromTheStartTab_PointsTheDmsDrawingsXrefsAtTheirLocalCopies()
+        {
             string plan = Open(1, 1);
-            var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
             var xref = new BlockTableRecord { Name = "Base", IsFromExternalReference = true, PathName = @"C:\old\Base.dwg" };
+            var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
             ((BlockTable)doc.Database.BlockTableId.GetObject(OpenMode.ForWrite)).Add(xref);
+            string local = Path.Combine(_root, "Local.dwg");
+            File.WriteAllText(local, "local v1");
+            AcCoreApp.DocumentManager.MdiActiveDocument = null; // the host's start tab: no drawing is active
+            var command = new CompareCommand { OpenDialog = () => new CompareDialog(plan, local) };
 
-            ((IXrefPathUpdater)updater).UpdateXrefPaths(plan, true);
+            ComponentManager.ApplicationMenu.RaiseOpening();
+            ComponentManager.Execute(new RibbonButton { Tag = "COMPARE", CommandHandler = command });
 
+            Assert.Equal(plan, command.Dialog.Options.FirstDrawing);
+            Assert.True(command.Dialog.Options.CompareEnabled);
             Assert.Equal(Path.Combine(_workdir, "d0000001", "Base.dwg"), xref.PathName);
             Assert.Equal("base v1", File.ReadAllText(xref.PathName));
             Assert.Contains("state=in", Props("Base.dwg"));
