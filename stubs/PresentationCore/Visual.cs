@@ -36,25 +36,19 @@ namespace System.Windows
 
     public sealed class RoutedEvent
     {
-        internal RoutedEvent(string name, RoutingStrategy routingStrategy, Type handlerType, Type ownerType)
+        internal RoutedEvent(string name)
         {
             Name = name;
-            RoutingStrategy = routingStrategy;
-            HandlerType = handlerType;
-            OwnerType = ownerType;
         }
 
         public string Name { get; private set; }
-        public RoutingStrategy RoutingStrategy { get; private set; }
-        public Type HandlerType { get; private set; }
-        public Type OwnerType { get; private set; }
     }
 
     public static class EventManager
     {
         public static RoutedEvent RegisterRoutedEvent(string name, RoutingStrategy routingStrategy, Type handlerType, Type ownerType)
         {
-            return new RoutedEvent(name, routingStrategy, handlerType, ownerType);
+            return new RoutedEvent(name);
         }
     }
 
@@ -65,7 +59,8 @@ namespace System.Windows
             RoutedEvent = routedEvent;
         }
 
-        public RoutedEvent RoutedEvent { get; private set; }
+        public RoutedEvent RoutedEvent { get; set; }
+        public object Source { get; set; }
     }
 
     public class UIElement : Media.Visual

@@ -239,7 +239,7 @@ namespace System.Windows.Controls.Primitives
                 _selectedIndex = value;
                 if (SelectionChanged != null)
                     SelectionChanged(this, new SelectionChangedEventArgs(SelectionChangedEvent,
-                        removed == null ? new object[0] : new[] { removed }, SelectedItem == null ? new object[0] : new[] { SelectedItem }));
+                        removed == null ? new object[0] : new[] { removed }, SelectedItem == null ? new object[0] : new[] { SelectedItem }) { Source = this });
             }
         }
     }
