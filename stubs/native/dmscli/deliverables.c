@@ -18,59 +18,17 @@
 #include <string.h>
 #include <sys/stat.h>
 
+#include "datasource.h"
+
 typedef int BOOL;
 typedef uint16_t WCHAR;
 #define MAXP 4096
-
-typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 
 /* property ids of the document data buffer */
 enum { DB_ID = 1, DB_VERSIONNO = 2, DB_OUT_TO_USER = 6, DB_ORIGINAL = 18, DB_IS_OUT_TO_ME = 19, DB_NAME = 20, DB_FILENAME = 21, DB_VERSION = 23, DB_PROJECT = 29,
        DB_FINAL = 35, DB_GUID = 47, DB_ORIGINAL_GUID = 49 };
 
-typedef struct { int n; char key[64][128]; char val[64][1024]; } kv_t;
-
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return (r && *r) ? r : NULL; }
-
-static void kv_read(const char *path, kv_t *p)
-{
-    char line[1200];
-    FILE *f = fopen(path, "r");
-    p->n = 0;
-    if (!f) return;
-    while (p->n < 64 && fgets(line, sizeof line, f)) {
-        char *eq = strchr(line, '=');
-        line[strcspn(line, "\r\n")] = 0;
-        if (!eq || eq == line) continue;
-        *eq = 0;
-        snprintf(p->key[p->n], sizeof p->key[0], "%s", line);
-        snprintf(p->val[p->n], sizeof p->val[0], "%s", eq + 1);
-        p->n++;
-    }
-    fclose(f);
-}
-
-static const char *kv_get(const kv_t *p, const char *key)
-{
-    for (int i = 0; i < p->n; ++i) if (!strcmp(p->key[i], key)) return p->val[i];
-    return "";
-}
-
-static void kv_set(kv_t *p, const char *key, const char *val)
-{
-    int i = 0;
-    while (i < p->n && strcmp(p->key[i], key)) ++i;
-    if (i == p->n) { if (p->n == 64) return; snprintf(p->key[p->n++], sizeof p->key[0], "%s", key); }
-    snprintf(p->val[i], sizeof p->val[0], "%s", val);
-}
-
-static int kv_write(const char *path, const kv_t *p)
-{
-    FILE *f = fopen(path, "w");
-    if (!f) return 0;
-    for (int i = 0; i < p->n; ++i) fprintf(f, "%s=%s\n", p->key[i], p->val[i]);
-    return fclose(f) == 0;
-}
 
 static void to_utf16(const char *in, WCHAR *out, int size)
 {
@@ -83,20 +41,6 @@ static void to_utf16(const char *in, WCHAR *out, int size)
         else if (c >= 0xC0) { c = ((c & 0x1F) << 6) | (s[0] & 0x3F); s += 1; }
         if (c >= 0x10000 && n < size - 2) { c -= 0x10000; out[n++] = (WCHAR)(0xD800 + (c >> 10)); out[n++] = (WCHAR)(0xDC00 + (c & 0x3FF)); }
         else out[n++] = (WCHAR)c;
-    }
-    out[n] = 0;
-}
-
-static void to_utf8(const WCHAR *in, char *out, int size)
-{
-    int n = 0;
-    for (; in && *in && n < size - 4; ++in) {
-        uint32_t c = *in;
-        if (c >= 0xD800 && c < 0xDC00 && in[1] >= 0xDC00 && in[1] < 0xE000) { c = 0x10000 + ((c - 0xD800) << 10) + (in[1] - 0xDC00); ++in; }
-        if (c < 0x80) out[n++] = (char)c;
-        else if (c < 0x800) { out[n++] = (char)(0xC0 | (c >> 6)); out[n++] = (char)(0x80 | (c & 0x3F)); }
-        else if (c < 0x10000) { out[n++] = (char)(0xE0 | (c >> 12)); out[n++] = (char)(0x80 | ((c >> 6) & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
-        else { out[n++] = (char)(0xF0 | (c >> 18)); out[n++] = (char)(0x80 | ((c >> 12) & 0x3F)); out[n++] = (char)(0x80 | ((c >> 6) & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
     }
     out[n] = 0;
 }
@@ -122,7 +66,7 @@ static void walk(list_t *l, const char *folder, int project_id)
     if (!d) return;
     while ((de = readdir(d))) {
         struct stat st;
-        kv_t p;
+        props_t p;
         entry_t e;
         if (de->d_name[0] == '.') continue;
         snprintf(path, sizeof path, "%s/%s", folder, de->d_name);
@@ -131,27 +75,27 @@ static void walk(list_t *l, const char *folder, int project_id)
         if (S_ISDIR(st.st_mode)) {
             char pf[MAXP];
             snprintf(pf, sizeof pf, "%s/.project", path);
-            kv_read(pf, &p);
+            props_read(pf, &p);
             e.is_project = 1;
-            e.id = e.project_id = atoi(kv_get(&p, "id"));
+            e.id = e.project_id = atoi(props_get(&p, "id"));
             snprintf(e.folder, sizeof e.folder, "%s", path);
-            snprintf(e.name, sizeof e.name, "%s", *kv_get(&p, "name") ? kv_get(&p, "name") : de->d_name);
+            snprintf(e.name, sizeof e.name, "%s", *props_get(&p, "name") ? props_get(&p, "name") : de->d_name);
             if (e.id > 0) add(l, &e);
             walk(l, path, e.id);
         } else if (project_id > 0) {
             char pp[MAXP];
             snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder, de->d_name);
-            kv_read(pp, &p);
-            e.id = atoi(kv_get(&p, "id"));
+            props_read(pp, &p);
+            e.id = atoi(props_get(&p, "id"));
             e.project_id = project_id;
-            e.original = atoi(kv_get(&p, "original"));
-            e.versionno = atoi(kv_get(&p, "versionno"));
-            e.final = atoi(kv_get(&p, "final"));
+            e.original = atoi(props_get(&p, "original"));
+            e.versionno = atoi(props_get(&p, "versionno"));
+            e.final = atoi(props_get(&p, "final"));
             snprintf(e.folder, sizeof e.folder, "%s", folder);
             snprintf(e.file, sizeof e.file, "%s", de->d_name);
-            snprintf(e.name, sizeof e.name, "%s", *kv_get(&p, "name") ? kv_get(&p, "name") : de->d_name);
-            snprintf(e.version, sizeof e.version, "%s", kv_get(&p, "version"));
-            if (!strcmp(kv_get(&p, "state"), "out")) snprintf(e.outuser, sizeof e.outuser, "%s", kv_get(&p, "outuser"));
+            snprintf(e.name, sizeof e.name, "%s", *props_get(&p, "name") ? props_get(&p, "name") : de->d_name);
+            snprintf(e.version, sizeof e.version, "%s", props_get(&p, "version"));
+            if (!strcmp(props_get(&p, "state"), "out")) snprintf(e.outuser, sizeof e.outuser, "%s", props_get(&p, "outuser"));
             if (e.id > 0) add(l, &e);
         }
     }
@@ -302,9 +246,9 @@ int aaApi_CreateSubProject(int parentId, const WCHAR *name)
     const entry_t *parent = parentId > 0 ? find_entry(&l, 1, 0, parentId) : NULL;
     char uname[512], path[MAXP], pf[MAXP], num[32];
     int id = l.max_project + 1;
-    kv_t p = { 0 };
+    props_t p = { 0 };
     if ((parentId > 0 && !parent) || !root() || !name || !*name) { free(l.e); return 0; }
-    to_utf8(name, uname, sizeof uname);
+    utf16_to_utf8(name, uname, sizeof uname);
     snprintf(path, sizeof path, "%s/%s", parent ? parent->folder : root(), uname);
     for (int i = 0; i < l.n; ++i)
         if (l.e[i].is_project && !strcmp(l.e[i].folder, path)) { id = l.e[i].id; free(l.e); return id; }
@@ -312,9 +256,9 @@ int aaApi_CreateSubProject(int parentId, const WCHAR *name)
     if (mkdir(path, 0777)) return 0;
     snprintf(pf, sizeof pf, "%s/.project", path);
     snprintf(num, sizeof num, "%d", id);
-    kv_set(&p, "id", num);
-    kv_set(&p, "name", uname);
-    return kv_write(pf, &p) ? id : 0;
+    props_set(&p, "id", num);
+    props_set(&p, "name", uname);
+    return props_write(pf, &p) ? id : 0;
 }
 
 static int copy(const char *from, const char *to)
@@ -336,7 +280,7 @@ static int create_doc(int projectId, const char *file, const char *name, const c
     const entry_t *project = find_entry(&l, 1, 0, projectId);
     char path[MAXP], docs[MAXP], pp[MAXP], num[32];
     int id = l.max_doc + 1;
-    kv_t p = { 0 };
+    props_t p = { 0 };
     struct stat st;
     if (!project || !*file) { free(l.e); return 0; }
     snprintf(path, sizeof path, "%s/%s", project->folder, file);
@@ -346,24 +290,24 @@ static int create_doc(int projectId, const char *file, const char *name, const c
     mkdir(docs, 0777);
     snprintf(pp, sizeof pp, "%s/%s.props", docs, file);
     snprintf(num, sizeof num, "%d", id);
-    kv_set(&p, "id", num);
-    kv_set(&p, "state", "in");
-    if (*name) kv_set(&p, "name", name);
-    kv_set(&p, "version", version);
-    if (original > 0) { snprintf(num, sizeof num, "%d", original); kv_set(&p, "original", num); }
+    props_set(&p, "id", num);
+    props_set(&p, "state", "in");
+    if (*name) props_set(&p, "name", name);
+    props_set(&p, "version", version);
+    if (original > 0) { snprintf(num, sizeof num, "%d", original); props_set(&p, "original", num); }
     snprintf(num, sizeof num, "%d", versionno);
-    kv_set(&p, "versionno", num);
-    return kv_write(pp, &p) ? id : 0;
+    props_set(&p, "versionno", num);
+    return props_write(pp, &p) ? id : 0;
 }
 
 /* a new document in project projectId from localFile; returns its id, 0 on failure (the file name is taken) */
 int aaApi_CreateDocumentFromFile(int projectId, const WCHAR *fileName, const WCHAR *name, const WCHAR *version, const WCHAR *localFile)
 {
     char f[512], n[512], v[128], lf[MAXP];
-    to_utf8(fileName, f, sizeof f);
-    to_utf8(name, n, sizeof n);
-    to_utf8(version, v, sizeof v);
-    to_utf8(localFile, lf, sizeof lf);
+    utf16_to_utf8(fileName, f, sizeof f);
+    utf16_to_utf8(name, n, sizeof n);
+    utf16_to_utf8(version, v, sizeof v);
+    utf16_to_utf8(localFile, lf, sizeof lf);
     return create_doc(projectId, f, n, v, lf, 0, 0);
 }
 
@@ -379,8 +323,8 @@ int aaApi_NewDocumentVersionFromFile(int projectId, int documentId, const WCHAR 
     original = doc->original > 0 ? doc->original : doc->id;
     for (int i = 0; i < l.n; ++i)
         if (!l.e[i].is_project && (l.e[i].id == original || l.e[i].original == original) && l.e[i].versionno > versionno) versionno = l.e[i].versionno;
-    to_utf8(version, v, sizeof v);
-    if (localFile) to_utf8(localFile, lf, sizeof lf);
+    utf16_to_utf8(version, v, sizeof v);
+    if (localFile) utf16_to_utf8(localFile, lf, sizeof lf);
     else snprintf(lf, sizeof lf, "%s/%s", doc->folder, doc->file);
     snprintf(name, sizeof name, "%s", doc->name);
     snprintf(file, sizeof file, "%s", doc->file);
@@ -404,7 +348,7 @@ BOOL aaApi_ChangeDocumentFile(int projectId, int documentId, const WCHAR *localF
     if (!doc) { free(l.e); return 0; }
     snprintf(path, sizeof path, "%s/%s", doc->folder, doc->file);
     free(l.e);
-    to_utf8(localFile, lf, sizeof lf);
+    utf16_to_utf8(localFile, lf, sizeof lf);
     return copy(lf, path);
 }
 
@@ -414,28 +358,28 @@ BOOL aaApi_SetDocumentFinalStatus(int projectId, int documentId, int set, intptr
     list_t l = load();
     const entry_t *doc = find_entry(&l, 0, projectId, documentId);
     char pp[MAXP];
-    kv_t p;
+    props_t p;
     (void)comment;
     if (!doc) { free(l.e); return 0; }
     snprintf(pp, sizeof pp, "%s/.docs/%s.props", doc->folder, doc->file);
     free(l.e);
-    kv_read(pp, &p);
-    kv_set(&p, "final", set ? "1" : "0");
-    return kv_write(pp, &p);
+    props_read(pp, &p);
+    props_set(&p, "final", set ? "1" : "0");
+    return props_write(pp, &p);
 }
 
 /* ---------- applications, departments, settings ---------- */
 
-static kv_t g_applications, g_departments;
+static props_t g_applications, g_departments;
 static WCHAR g_text[1024];
 
-static int select_list(const char *file, kv_t *into)
+static int select_list(const char *file, props_t *into)
 {
     char path[MAXP];
     into->n = 0;
     if (!root()) return 0;
     snprintf(path, sizeof path, "%s/%s", root(), file);
-    kv_read(path, into);
+    props_read(path, into);
     return into->n;
 }
 
@@ -459,11 +403,11 @@ const WCHAR *aaApi_GetDepartmentStringProperty(int propertyId, int index)
 
 int aaApi_GetUserNumericSetting(int settingId)
 {
-    kv_t p;
+    props_t p;
     char key[32];
     if (!select_list(".usersettings", &p)) return 0;
     snprintf(key, sizeof key, "%d", settingId);
-    return atoi(kv_get(&p, key));
+    return atoi(props_get(&p, key));
 }
 
 /* ---------- progress controls ---------- */

@@ -14,6 +14,8 @@
 #include <sys/stat.h>
 #include <unistd.h>
 
+#include "../shared/datasource.h"
+
 typedef uint16_t WCHAR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 #define MAXP 4096
@@ -24,22 +26,6 @@ enum { COL_ID = 1, COL_PROJECT = 2, COL_NAME = 5, COL_DESC = 6, COL_FILE = 8, CO
        COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_DOCUMENT_GUID = 47 };
 
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
-
-static void to_utf8(const WCHAR *in, char *out, int size)
-{
-    int n = 0;
-    out[0] = 0;
-    if (!in) return;
-    for (; *in && n < size - 4; ++in) {
-        uint32_t c = *in;
-        if (c >= 0xD800 && c < 0xDC00 && in[1] >= 0xDC00 && in[1] < 0xE000) { c = 0x10000 + ((c - 0xD800) << 10) + (in[1] - 0xDC00); ++in; }
-        if (c < 0x80) out[n++] = (char)c;
-        else if (c < 0x800) { out[n++] = (char)(0xC0 | c >> 6); out[n++] = (char)(0x80 | (c & 0x3F)); }
-        else if (c < 0x10000) { out[n++] = (char)(0xE0 | c >> 12); out[n++] = (char)(0x80 | ((c >> 6) & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
-        else { out[n++] = (char)(0xF0 | c >> 18); out[n++] = (char)(0x80 | ((c >> 12) & 0x3F)); out[n++] = (char)(0x80 | ((c >> 6) & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
-    }
-    out[n] = 0;
-}
 
 static void to_utf16(const char *in, WCHAR *out, int size)
 {
@@ -54,51 +40,6 @@ static void to_utf16(const char *in, WCHAR *out, int size)
         else out[n++] = (WCHAR)c;
     }
     out[n] = 0;
-}
-
-/* ---------- key=value files ---------- */
-
-typedef struct { int n; char key[64][128]; char val[64][1024]; } kv_t;
-
-static void kv_read(const char *path, kv_t *p)
-{
-    char line[1200];
-    FILE *f = fopen(path, "r");
-    p->n = 0;
-    if (!f) return;
-    while (p->n < 64 && fgets(line, sizeof line, f)) {
-        char *eq = strchr(line, '=');
-        line[strcspn(line, "\r\n")] = 0;
-        if (!eq || eq == line) continue;
-        *eq = 0;
-        snprintf(p->key[p->n], sizeof p->key[0], "%s", line);
-        snprintf(p->val[p->n], sizeof p->val[0], "%s", eq + 1);
-        p->n++;
-    }
-    fclose(f);
-}
-
-static const char *kv_get(const kv_t *p, const char *key)
-{
-    for (int i = 0; i < p->n; ++i)
-        if (!strcmp(p->key[i], key)) return p->val[i];
-    return "";
-}
-
-static void kv_set(kv_t *p, const char *key, const char *val)
-{
-    int i = 0;
-    while (i < p->n && strcmp(p->key[i], key)) ++i;
-    if (i == p->n) { if (p->n == 64) return; snprintf(p->key[p->n++], sizeof p->key[0], "%s", key); }
-    snprintf(p->val[i], sizeof p->val[0], "%s", val);
-}
-
-static int kv_write(const char *path, const kv_t *p)
-{
-    FILE *f = fopen(path, "w");
-    if (!f) return 0;
-    for (int i = 0; i < p->n; ++i) fprintf(f, "%s=%s\n", p->key[i], p->val[i]);
-    return fclose(f) == 0;
 }
 
 /* ---------- the data source ---------- */
@@ -124,7 +65,7 @@ static void walk(list_t *l, const char *folder, int project_id)
     if (!d) return;
     while ((de = readdir(d))) {
         struct stat st;
-        kv_t p;
+        props_t p;
         entry_t e;
         if (de->d_name[0] == '.') continue;
         snprintf(path, sizeof path, "%s/%s", folder, de->d_name);
@@ -132,29 +73,29 @@ static void walk(list_t *l, const char *folder, int project_id)
         memset(&e, 0, sizeof e);
         if (S_ISDIR(st.st_mode)) {
             snprintf(pf, sizeof pf, "%s/.project", path);
-            kv_read(pf, &p);
+            props_read(pf, &p);
             e.is_project = 1;
-            e.id = e.project_id = atoi(kv_get(&p, "id"));
+            e.id = e.project_id = atoi(props_get(&p, "id"));
             e.parent = project_id;
             snprintf(e.folder, sizeof e.folder, "%s", path);
-            snprintf(e.name, sizeof e.name, "%s", *kv_get(&p, "name") ? kv_get(&p, "name") : de->d_name);
-            snprintf(e.desc, sizeof e.desc, "%s", kv_get(&p, "description"));
+            snprintf(e.name, sizeof e.name, "%s", *props_get(&p, "name") ? props_get(&p, "name") : de->d_name);
+            snprintf(e.desc, sizeof e.desc, "%s", props_get(&p, "description"));
             if (e.id > 0) add(l, &e);
             walk(l, path, e.id);
         } else if (project_id > 0) {
             snprintf(pf, sizeof pf, "%s/.docs/%s.props", folder, de->d_name);
-            kv_read(pf, &p);
-            e.id = atoi(kv_get(&p, "id"));
+            props_read(pf, &p);
+            e.id = atoi(props_get(&p, "id"));
             e.project_id = e.parent = project_id;
-            e.original = atoi(kv_get(&p, "original"));
-            e.versionno = atoi(kv_get(&p, "versionno"));
+            e.original = atoi(props_get(&p, "original"));
+            e.versionno = atoi(props_get(&p, "versionno"));
             snprintf(e.folder, sizeof e.folder, "%s", folder);
             snprintf(e.file, sizeof e.file, "%s", de->d_name);
-            snprintf(e.name, sizeof e.name, "%s", *kv_get(&p, "name") ? kv_get(&p, "name") : de->d_name);
-            snprintf(e.desc, sizeof e.desc, "%s", kv_get(&p, "description"));
-            snprintf(e.version, sizeof e.version, "%s", kv_get(&p, "version"));
-            snprintf(e.state, sizeof e.state, "%s", *kv_get(&p, "state") ? kv_get(&p, "state") : "in");
-            snprintf(e.outuser, sizeof e.outuser, "%s", kv_get(&p, "outuser"));
+            snprintf(e.name, sizeof e.name, "%s", *props_get(&p, "name") ? props_get(&p, "name") : de->d_name);
+            snprintf(e.desc, sizeof e.desc, "%s", props_get(&p, "description"));
+            snprintf(e.version, sizeof e.version, "%s", props_get(&p, "version"));
+            snprintf(e.state, sizeof e.state, "%s", *props_get(&p, "state") ? props_get(&p, "state") : "in");
+            snprintf(e.outuser, sizeof e.outuser, "%s", props_get(&p, "outuser"));
             if (e.id > 0) add(l, &e);
         }
     }
@@ -203,16 +144,16 @@ intptr_t aaApi_Login(const WCHAR *datasource, const WCHAR *user, const WCHAR *pa
     char ds[MAXP], u[256], pw[256], path[MAXP];
     const char *r = root(), *base;
     struct stat st;
-    kv_t p;
+    props_t p;
     if (!r || stat(r, &st) || !S_ISDIR(st.st_mode)) return 0;
-    to_utf8(datasource, ds, sizeof ds);
+    utf16_to_utf8(datasource, ds, sizeof ds);
     base = strrchr(r, '/') ? strrchr(r, '/') + 1 : r;
     if (*ds && strcmp(ds, r) && strcmp(ds, base)) return 0;
-    to_utf8(user, u, sizeof u);
-    to_utf8(password, pw, sizeof pw);
+    utf16_to_utf8(user, u, sizeof u);
+    utf16_to_utf8(password, pw, sizeof pw);
     snprintf(path, sizeof path, "%s/.passwords", r);
-    kv_read(path, &p);
-    if (*u && *kv_get(&p, u) && strcmp(kv_get(&p, u), pw)) return 0;
+    props_read(path, &p);
+    if (*u && *props_get(&p, u) && strcmp(props_get(&p, u), pw)) return 0;
     return ++g_sessions;
 }
 
@@ -261,7 +202,7 @@ void *aaApi_SelectTable(const WCHAR *name)
     buffer_t *b = calloc(1, sizeof *b);
     FILE *f;
     int cap = 0;
-    to_utf8(name, table, sizeof table);
+    utf16_to_utf8(name, table, sizeof table);
     if (!root() || !*table || strchr(table, '/')) return b;
     snprintf(path, sizeof path, "%s/.%s", root(), table);
     if (!(f = fopen(path, "r"))) return b;
@@ -366,28 +307,6 @@ void aaApi_DmsDataBufferFree(void *buffer)
 
 /* ---------- files ---------- */
 
-static void make_dirs(const char *file)
-{
-    char dir[MAXP];
-    snprintf(dir, sizeof dir, "%s", file);
-    for (char *p = dir + 1; *p; ++p)
-        if (*p == '/') { *p = 0; mkdir(dir, 0777); *p = '/'; }
-}
-
-static int copy(const char *from, const char *to)
-{
-    char buf[65536];
-    size_t n;
-    FILE *in = fopen(from, "rb"), *out;
-    if (!in) return 0;
-    make_dirs(to);
-    out = fopen(to, "wb");
-    if (!out) { fclose(in); return 0; }
-    while ((n = fread(buf, 1, sizeof buf, in)) > 0) fwrite(buf, 1, n, out);
-    fclose(in);
-    return fclose(out) == 0;
-}
-
 /* copies a document's file into directory workdir (NULL: $DMS_WORKDIR below the folder's path); its path in outPath */
 int aaApi_CopyOutDocument(int projectId, int documentId, const WCHAR *workdir, WCHAR *outPath, int size)
 {
@@ -396,7 +315,7 @@ int aaApi_CopyOutDocument(int projectId, int documentId, const WCHAR *workdir, W
     char from[MAXP], to[MAXP], dir[MAXP];
     int ok;
     if (!doc) { free(l.e); return 0; }
-    to_utf8(workdir, dir, sizeof dir);
+    utf16_to_utf8(workdir, dir, sizeof dir);
     snprintf(from, sizeof from, "%s/%s", doc->folder, doc->file);
     if (*dir) snprintf(to, sizeof to, "%s/%s", dir, doc->file);
     else {
@@ -405,7 +324,7 @@ int aaApi_CopyOutDocument(int projectId, int documentId, const WCHAR *workdir, W
                  w && *w ? doc->folder + strlen(root()) : "/dms_work", doc->file);
     }
     free(l.e);
-    ok = copy(from, to);
+    ok = copy_file(from, to);
     if (ok && outPath) to_utf16(to, outPath, size);
     return ok;
 }
@@ -418,7 +337,7 @@ int aaApi_NewDocumentVersion(int projectId, int documentId, const WCHAR *version
     const entry_t *doc = find_entry(&l, 0, projectId, documentId);
     char from[MAXP], file[512], ext[128] = "", pp[MAXP], to[MAXP], num[32], *dot;
     int original, versionno = 0, id = l.max_doc + 1;
-    kv_t p = { 0 };
+    props_t p = { 0 };
     struct stat st;
     if (!doc) { free(l.e); return 0; }
     original = doc->original > 0 ? doc->original : doc->id;
@@ -430,20 +349,20 @@ int aaApi_NewDocumentVersion(int projectId, int documentId, const WCHAR *version
     snprintf(file + strlen(file), sizeof file - strlen(file), " (%d)%s", versionno + 1, ext);
     snprintf(to, sizeof to, "%s/%s", doc->folder, file);
     snprintf(pp, sizeof pp, "%s/.docs/%s.props", doc->folder, file);
-    kv_set(&p, "name", doc->name);
-    kv_set(&p, "description", doc->desc);
+    props_set(&p, "name", doc->name);
+    props_set(&p, "description", doc->desc);
     free(l.e);
-    if (!stat(to, &st) || !copy(from, to)) return 0;
+    if (!stat(to, &st) || !copy_file(from, to)) return 0;
     snprintf(num, sizeof num, "%d", id);
-    kv_set(&p, "id", num);
-    kv_set(&p, "state", "in");
-    to_utf8(version, num, sizeof num);
-    kv_set(&p, "version", num);
+    props_set(&p, "id", num);
+    props_set(&p, "state", "in");
+    utf16_to_utf8(version, num, sizeof num);
+    props_set(&p, "version", num);
     snprintf(num, sizeof num, "%d", original);
-    kv_set(&p, "original", num);
+    props_set(&p, "original", num);
     snprintf(num, sizeof num, "%d", versionno + 1);
-    kv_set(&p, "versionno", num);
-    return kv_write(pp, &p) ? id : 0;
+    props_set(&p, "versionno", num);
+    return props_write(pp, &p) ? id : 0;
 }
 
 /* ---------- check-out location sets: where the documents of an operation were copied ---------- */
@@ -463,7 +382,7 @@ int dmsChklSetAdd(void *set, int projectId, int documentId, const WCHAR *localPa
     memset(&e, 0, sizeof e);
     e.id = documentId;
     e.project_id = projectId;
-    to_utf8(localPath, path, sizeof path);
+    utf16_to_utf8(localPath, path, sizeof path);
     slash = strrchr(path, '/');
     s->rows[s->n].project = projectId;
     s->rows[s->n].document = documentId;
@@ -532,12 +451,12 @@ int aaApi_GetDocumentStoragePath(int projectId, int documentId, WCHAR *path, int
 int aaApi_GetNumericSetting(int settingId)
 {
     char path[MAXP], key[32];
-    kv_t p;
+    props_t p;
     if (!root()) return 0;
     snprintf(path, sizeof path, "%s/.usersettings", root());
-    kv_read(path, &p);
+    props_read(path, &p);
     snprintf(key, sizeof key, "%d", settingId);
-    return atoi(kv_get(&p, key));
+    return atoi(props_get(&p, key));
 }
 
 /* ---------- the object data store's classes: "<root>/.odsclasses", lines "<id>\t<parent id>\t<name>\t<EC class name>" ---------- */
@@ -581,7 +500,7 @@ void *aaOApi_FindClassPtrByECName(const WCHAR *ecName)
     char name[256];
     int n;
     odsclass_t *c = classes(&n);
-    to_utf8(ecName, name, sizeof name);
+    utf16_to_utf8(ecName, name, sizeof name);
     for (int i = 0; i < n; ++i) if (!strcmp(c[i].ecname, name)) return &c[i];
     return NULL;
 }
@@ -634,19 +553,19 @@ int aaApi_CreateProject(int parentId, const WCHAR *name, const WCHAR *descriptio
     const entry_t *parent = parentId > 0 ? find_entry(&l, 1, 0, parentId) : NULL;
     char n[512], d[1024], path[MAXP], pf[MAXP], num[32];
     int id = next_project_id(&l);
-    kv_t p = { 0 };
-    to_utf8(name, n, sizeof n);
-    to_utf8(description, d, sizeof d);
+    props_t p = { 0 };
+    utf16_to_utf8(name, n, sizeof n);
+    utf16_to_utf8(description, d, sizeof d);
     if (!root() || !*n || strchr(n, '/') || (parentId > 0 && !parent)) { free(l.e); return 0; }
     snprintf(path, sizeof path, "%s/%s", parent ? parent->folder : root(), n);
     free(l.e);
     if (mkdir(path, 0777)) return 0;
     snprintf(pf, sizeof pf, "%s/.project", path);
     snprintf(num, sizeof num, "%d", id);
-    kv_set(&p, "id", num);
-    kv_set(&p, "name", n);
-    kv_set(&p, "description", d);
-    return kv_write(pf, &p) ? id : 0;
+    props_set(&p, "id", num);
+    props_set(&p, "name", n);
+    props_set(&p, "description", d);
+    return props_write(pf, &p) ? id : 0;
 }
 
 /* changes a project's name and description (the folder keeps its name) */
@@ -655,14 +574,14 @@ int aaApi_ModifyProject(int projectId, const WCHAR *name, const WCHAR *descripti
     list_t l = load();
     const entry_t *e = find_entry(&l, 1, 0, projectId);
     char pf[MAXP], text[1024];
-    kv_t p;
+    props_t p;
     if (!e) { free(l.e); return 0; }
     snprintf(pf, sizeof pf, "%s/.project", e->folder);
     free(l.e);
-    kv_read(pf, &p);
-    if (name) { to_utf8(name, text, sizeof text); kv_set(&p, "name", text); }
-    if (description) { to_utf8(description, text, sizeof text); kv_set(&p, "description", text); }
-    return kv_write(pf, &p);
+    props_read(pf, &p);
+    if (name) { utf16_to_utf8(name, text, sizeof text); props_set(&p, "name", text); }
+    if (description) { utf16_to_utf8(description, text, sizeof text); props_set(&p, "description", text); }
+    return props_write(pf, &p);
 }
 
 static void remove_tree(const char *path)
@@ -702,27 +621,27 @@ int aaApi_CreateDocument(int projectId, const WCHAR *fileName, const WCHAR *name
     const entry_t *project = find_entry(&l, 1, 0, projectId);
     char f[512], n[512], d[1024], lf[MAXP], path[MAXP], docs[MAXP], pp[MAXP], num[32];
     int id = l.max_doc + 1;
-    kv_t p = { 0 };
+    props_t p = { 0 };
     struct stat st;
-    to_utf8(fileName, f, sizeof f);
-    to_utf8(name, n, sizeof n);
-    to_utf8(description, d, sizeof d);
-    to_utf8(localFile, lf, sizeof lf);
+    utf16_to_utf8(fileName, f, sizeof f);
+    utf16_to_utf8(name, n, sizeof n);
+    utf16_to_utf8(description, d, sizeof d);
+    utf16_to_utf8(localFile, lf, sizeof lf);
     if (!project || !*f || strchr(f, '/')) { free(l.e); return 0; }
     snprintf(path, sizeof path, "%s/%s", project->folder, f);
     snprintf(docs, sizeof docs, "%s/.docs", project->folder);
     free(l.e);
     if (!stat(path, &st)) return 0;
-    if (*lf) { if (!copy(lf, path)) return 0; }
+    if (*lf) { if (!copy_file(lf, path)) return 0; }
     else { FILE *empty = fopen(path, "w"); if (!empty) return 0; fclose(empty); }
     mkdir(docs, 0777);
     snprintf(pp, sizeof pp, "%s/%s.props", docs, f);
     snprintf(num, sizeof num, "%d", id);
-    kv_set(&p, "id", num);
-    kv_set(&p, "name", *n ? n : f);
-    kv_set(&p, "description", d);
-    kv_set(&p, "state", "in");
-    return kv_write(pp, &p) ? id : 0;
+    props_set(&p, "id", num);
+    props_set(&p, "name", *n ? n : f);
+    props_set(&p, "description", d);
+    props_set(&p, "state", "in");
+    return props_write(pp, &p) ? id : 0;
 }
 
 static int doc_props(int projectId, int documentId, char *props, int size, char *file, int fsize)
@@ -741,22 +660,22 @@ static int doc_props(int projectId, int documentId, char *props, int size, char 
 int aaApi_ModifyDocument(int projectId, int documentId, const WCHAR *name, const WCHAR *description)
 {
     char pp[MAXP], text[1024];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
-    kv_read(pp, &p);
-    if (name) { to_utf8(name, text, sizeof text); kv_set(&p, "name", text); }
-    if (description) { to_utf8(description, text, sizeof text); kv_set(&p, "description", text); }
-    return kv_write(pp, &p);
+    props_read(pp, &p);
+    if (name) { utf16_to_utf8(name, text, sizeof text); props_set(&p, "name", text); }
+    if (description) { utf16_to_utf8(description, text, sizeof text); props_set(&p, "description", text); }
+    return props_write(pp, &p);
 }
 
 /* deletes a document that nobody has checked out: its file and its properties */
 int aaApi_DeleteDocument(int projectId, int documentId)
 {
     char pp[MAXP], file[MAXP];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
-    kv_read(pp, &p);
-    if (!strcmp(kv_get(&p, "state"), "out")) return 0;
+    props_read(pp, &p);
+    if (!strcmp(props_get(&p, "state"), "out")) return 0;
     unlink(file);
     unlink(pp);
     return 1;
@@ -767,26 +686,26 @@ const WCHAR *aaApi_GetDocumentAttribute(int projectId, int documentId, const WCH
 {
     static WCHAR value[1024];
     char pp[MAXP], key[300], a[256];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return NULL;
-    kv_read(pp, &p);
-    to_utf8(attribute, a, sizeof a);
+    props_read(pp, &p);
+    utf16_to_utf8(attribute, a, sizeof a);
     snprintf(key, sizeof key, "attr.%s", a);
-    to_utf16(kv_get(&p, key), value, 1024);
+    to_utf16(props_get(&p, key), value, 1024);
     return value;
 }
 
 int aaApi_SetDocumentAttribute(int projectId, int documentId, const WCHAR *attribute, const WCHAR *text)
 {
     char pp[MAXP], key[300], a[256], v[1024];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
-    kv_read(pp, &p);
-    to_utf8(attribute, a, sizeof a);
-    to_utf8(text, v, sizeof v);
+    props_read(pp, &p);
+    utf16_to_utf8(attribute, a, sizeof a);
+    utf16_to_utf8(text, v, sizeof v);
     snprintf(key, sizeof key, "attr.%s", a);
-    kv_set(&p, key, v);
-    return kv_write(pp, &p);
+    props_set(&p, key, v);
+    return props_write(pp, &p);
 }
 
 /* checks a document out to the user signed in: its copy in directory workdir (path in outPath); fails where another
@@ -794,31 +713,31 @@ int aaApi_SetDocumentAttribute(int projectId, int documentId, const WCHAR *attri
 int aaApi_CheckOutDocument(int projectId, int documentId, const WCHAR *workdir, WCHAR *outPath, int size)
 {
     char pp[MAXP], local[MAXP];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, NULL, 0)) return 0;
-    kv_read(pp, &p);
-    if (!strcmp(kv_get(&p, "state"), "out") && strcmp(kv_get(&p, "outuser"), user_name())) return 0;
+    props_read(pp, &p);
+    if (!strcmp(props_get(&p, "state"), "out") && strcmp(props_get(&p, "outuser"), user_name())) return 0;
     if (!aaApi_CopyOutDocument(projectId, documentId, workdir, outPath, size)) return 0;
-    to_utf8(outPath, local, sizeof local);
-    kv_set(&p, "state", "out");
-    kv_set(&p, "outuser", user_name());
-    kv_set(&p, "outpath", local);
-    return kv_write(pp, &p);
+    utf16_to_utf8(outPath, local, sizeof local);
+    props_set(&p, "state", "out");
+    props_set(&p, "outuser", user_name());
+    props_set(&p, "outpath", local);
+    return props_write(pp, &p);
 }
 
 /* sends the local copy's content back (localFile NULL: the path of the check-out) and, with release, checks it in */
 int aaApi_CheckInDocument(int projectId, int documentId, const WCHAR *localFile, int release)
 {
     char pp[MAXP], file[MAXP], lf[MAXP];
-    kv_t p;
+    props_t p;
     if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
-    kv_read(pp, &p);
-    if (strcmp(kv_get(&p, "state"), "out") || strcmp(kv_get(&p, "outuser"), user_name())) return 0;
-    to_utf8(localFile, lf, sizeof lf);
-    if (!*lf) snprintf(lf, sizeof lf, "%s", kv_get(&p, "outpath"));
-    if (*lf && strcmp(lf, file) && !copy(lf, file)) return 0;
-    if (release) { kv_set(&p, "state", "in"); kv_set(&p, "outuser", ""); kv_set(&p, "outpath", ""); }
-    return kv_write(pp, &p);
+    props_read(pp, &p);
+    if (strcmp(props_get(&p, "state"), "out") || strcmp(props_get(&p, "outuser"), user_name())) return 0;
+    utf16_to_utf8(localFile, lf, sizeof lf);
+    if (!*lf) snprintf(lf, sizeof lf, "%s", props_get(&p, "outpath"));
+    if (*lf && strcmp(lf, file) && !copy_file(lf, file)) return 0;
+    if (release) { props_set(&p, "state", "in"); props_set(&p, "outuser", ""); props_set(&p, "outpath", ""); }
+    return props_write(pp, &p);
 }
 
 /* removes a document's file from the data source (the document stays, with an empty file) */
@@ -838,9 +757,9 @@ int aaApi_TableReplaceRow(const WCHAR *name, const WCHAR *key, const WCHAR *line
     char table[256], k[1024], l[4096], path[MAXP], tmp[MAXP], row[4096];
     FILE *in, *out;
     int replaced = 0;
-    to_utf8(name, table, sizeof table);
-    to_utf8(key, k, sizeof k);
-    to_utf8(line, l, sizeof l);
+    utf16_to_utf8(name, table, sizeof table);
+    utf16_to_utf8(key, k, sizeof k);
+    utf16_to_utf8(line, l, sizeof l);
     if (!root() || !*table || strchr(table, '/') || !*k) return 0;
     snprintf(path, sizeof path, "%s/.%s", root(), table);
     snprintf(tmp, sizeof tmp, "%s.tmp", path);
@@ -867,7 +786,7 @@ void *aaApi_SelectTableFiltered(const WCHAR *name, const WCHAR *filter)
     buffer_t *b = aaApi_SelectTable(name);
     char spec[4096], value[1024];
     int kept = 0;
-    to_utf8(filter, spec, sizeof spec);
+    utf16_to_utf8(filter, spec, sizeof spec);
     if (!*spec) return b;
     for (int i = 0; i < b->n; ++i) {
         int pass = 1;
@@ -894,14 +813,14 @@ void *aaApi_SelectTableFiltered(const WCHAR *name, const WCHAR *filter)
 int aaApi_SetNumericSetting(int settingId, int value)
 {
     char path[MAXP], key[32], num[32];
-    kv_t p;
+    props_t p;
     if (!root()) return 0;
     snprintf(path, sizeof path, "%s/.usersettings", root());
-    kv_read(path, &p);
+    props_read(path, &p);
     snprintf(key, sizeof key, "%d", settingId);
     snprintf(num, sizeof num, "%d", value);
-    kv_set(&p, key, num);
-    return kv_write(path, &p);
+    props_set(&p, key, num);
+    return props_write(path, &p);
 }
 
 /* changes the password of the user signed in: "<root>/.passwords", lines "<user>=<password>"; the old one must fit
@@ -909,27 +828,27 @@ int aaApi_SetNumericSetting(int settingId, int value)
 int aaApi_ChangeUserPassword(const WCHAR *oldPassword, const WCHAR *newPassword)
 {
     char path[MAXP], o[256], n[256];
-    kv_t p;
+    props_t p;
     if (!root()) return 0;
     snprintf(path, sizeof path, "%s/.passwords", root());
-    kv_read(path, &p);
-    to_utf8(oldPassword, o, sizeof o);
-    to_utf8(newPassword, n, sizeof n);
-    if (strcmp(kv_get(&p, user_name()), o)) return 0;
-    kv_set(&p, user_name(), n);
-    return kv_write(path, &p);
+    props_read(path, &p);
+    utf16_to_utf8(oldPassword, o, sizeof o);
+    utf16_to_utf8(newPassword, n, sizeof n);
+    if (strcmp(props_get(&p, user_name()), o)) return 0;
+    props_set(&p, user_name(), n);
+    return props_write(path, &p);
 }
 
 /* a text setting of the data source ("<root>/.usersettings", "<setting id>=<text>"); empty where unset */
 int aaApi_GetStringSetting(int settingId, WCHAR *out, int size)
 {
     char path[MAXP], key[32];
-    kv_t p;
+    props_t p;
     if (!root() || !out) return 0;
     snprintf(path, sizeof path, "%s/.usersettings", root());
-    kv_read(path, &p);
+    props_read(path, &p);
     snprintf(key, sizeof key, "%d", settingId);
-    to_utf16(kv_get(&p, key), out, size);
+    to_utf16(props_get(&p, key), out, size);
     return 1;
 }
 
@@ -943,7 +862,7 @@ int aaApi_GetIconFile(const WCHAR *name, WCHAR *out, int size)
 {
     char n[256], path[MAXP];
     struct stat st;
-    to_utf8(name, n, sizeof n);
+    utf16_to_utf8(name, n, sizeof n);
     if (!root() || !*n || strchr(n, '/')) return 0;
     snprintf(path, sizeof path, "%s/.icons/%s.png", root(), n);
     if (stat(path, &st)) return 0;

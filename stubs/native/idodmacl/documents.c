@@ -19,6 +19,8 @@
 #include <sys/stat.h>
 #include <unistd.h>
 
+#include "../shared/datasource.h"
+
 typedef uint16_t WCHAR;
 #define MAXP 4096
 #define PREFIX "::ODMA\\PWise\\"
@@ -66,52 +68,10 @@ static const char *base_name(const char *path)
 
 /* ---------- the data source ---------- */
 
-typedef struct { int n; char key[64][128]; char val[64][1024]; } props_t;
 typedef struct { int id, project_id; char folder[MAXP]; char file[512]; } doc_t;
 
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
 static const char *user(void) { const char *u = getenv("DMS_USER"); return u && *u ? u : "user"; }
-
-static void props_read(const char *path, props_t *p)
-{
-    char line[1200];
-    FILE *f = fopen(path, "r");
-    p->n = 0;
-    if (!f) return;
-    while (p->n < 64 && fgets(line, sizeof line, f)) {
-        char *eq = strchr(line, '=');
-        line[strcspn(line, "\r\n")] = 0;
-        if (!eq || eq == line) continue;
-        *eq = 0;
-        snprintf(p->key[p->n], sizeof p->key[0], "%s", line);
-        snprintf(p->val[p->n], sizeof p->val[0], "%s", eq + 1);
-        p->n++;
-    }
-    fclose(f);
-}
-
-static const char *props_get(const props_t *p, const char *key)
-{
-    for (int i = 0; i < p->n; ++i)
-        if (!strcmp(p->key[i], key)) return p->val[i];
-    return "";
-}
-
-static void props_set(props_t *p, const char *key, const char *val)
-{
-    int i = 0;
-    while (i < p->n && strcmp(p->key[i], key)) ++i;
-    if (i == p->n) { if (p->n == 64) return; snprintf(p->key[p->n++], sizeof p->key[0], "%s", key); }
-    snprintf(p->val[i], sizeof p->val[0], "%s", val);
-}
-
-static void props_write(const char *path, const props_t *p)
-{
-    FILE *f = fopen(path, "w");
-    if (!f) return;
-    for (int i = 0; i < p->n; ++i) fprintf(f, "%s=%s\n", p->key[i], p->val[i]);
-    fclose(f);
-}
 
 static void doc_props_path(const doc_t *d, char *out, int size) { snprintf(out, size, "%s/.docs/%s.props", d->folder, d->file); }
 static void doc_file(const doc_t *d, char *out, int size) { snprintf(out, size, "%s/%s", d->folder, d->file); }
@@ -208,21 +168,12 @@ static int doc_by_local_path(const char *path, doc_t *d)
     return pid > 0 && find_in_folder(pid, base_name(path), d);
 }
 
-static int copy_file(const char *from, const char *to)
+/* copy_file (shared/datasource.c) onto a local copy that may be read-only */
+static int copy_writable(const char *from, const char *to)
 {
-    char buf[65536], dir[MAXP];
-    size_t n;
-    FILE *in = fopen(from, "rb"), *out;
-    if (!in) return 0;
-    snprintf(dir, sizeof dir, "%s", to);
-    for (char *p = dir + 1; *p; ++p)
-        if (*p == '/') { *p = 0; mkdir(dir, 0777); *p = '/'; }
+    if (access(from, R_OK)) return 0;
     chmod(to, 0666);
-    out = fopen(to, "wb");
-    if (!out) { fclose(in); return 0; }
-    while ((n = fread(buf, 1, sizeof buf, in)) > 0) fwrite(buf, 1, n, out);
-    fclose(in);
-    return fclose(out) == 0;
+    return copy_file(from, to);
 }
 
 static void moniker(const doc_t *d, int folder_only, char *out, int size)
@@ -302,7 +253,7 @@ static int fetch(const doc_t *d, int *mode, char *local, int size)
         int mine = strcmp(props_get(&p, "state"), "out") || !strcmp(props_get(&p, "outuser"), user());
         if (!mine && *mode == OPEN_DEFAULT) return ERR_ACCESS;
         if (mine) {
-            if (!copy_file(file, local)) return ERR_OPEN;
+            if (!copy_writable(file, local)) return ERR_OPEN;
             props_set(&p, "state", "out");
             props_set(&p, "outuser", user());
             props_set(&p, "outpath", local);
@@ -311,7 +262,7 @@ static int fetch(const doc_t *d, int *mode, char *local, int size)
         }
         *mode = OPEN_READONLY;
     }
-    if (!copy_file(file, local)) return ERR_OPEN;
+    if (!copy_writable(file, local)) return ERR_OPEN;
     if (*mode == OPEN_READONLY) chmod(local, 0444);
     return OK;
 }
@@ -328,7 +279,7 @@ static int store(open_t *o, int check_in)
     if (o->read_only || strcmp(props_get(&p, "state"), "out") || strcmp(props_get(&p, "outuser"), user()))
         return check_in ? OK : ERR_ACCESS;
     doc_file(&d, file, sizeof file);
-    if (!copy_file(o->local, file)) return ERR_FAIL;
+    if (!copy_writable(o->local, file)) return ERR_FAIL;
     if (check_in) {
         props_set(&p, "state", "in");
         props_set(&p, "outuser", "");
@@ -547,7 +498,7 @@ int odmaClient_odmaDocumentUpdateLocalCopy(const WCHAR *odmaid, WCHAR *fileName,
     if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
     local_path(&d, local, sizeof local);
     doc_file(&d, file, sizeof file);
-    if (!copy_file(file, local)) return ERR_FAIL;
+    if (!copy_writable(file, local)) return ERR_FAIL;
     widen(local, fileName, 255);
     return OK;
 }
@@ -604,7 +555,7 @@ int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *f
     if (!find_folder(pid, &folder)) return ERR_NOTFOUND;
     if (find_in_folder(pid, base_name(location), &existing)) return ERR_ACCESS;
     snprintf(file, sizeof file, "%s/%s", folder.folder, base_name(location));
-    if (!copy_file(location, file)) return ERR_FAIL;
+    if (!copy_writable(location, file)) return ERR_FAIL;
     snprintf(pp, sizeof pp, "%s/.docs", folder.folder);
     mkdir(pp, 0777);
     snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder.folder, base_name(location));
@@ -626,7 +577,7 @@ unsigned int odmaClient_odmaDocumentSaveAsW(const WCHAR *odmaid, WCHAR *newOdmaI
     if (!doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
     local_path(&d, local, sizeof local);
     doc_file(&d, file, sizeof file);
-    if (access(local, F_OK) == 0 && !copy_file(local, file)) return (unsigned int)ERR_FAIL;
+    if (access(local, F_OK) == 0 && !copy_writable(local, file)) return (unsigned int)ERR_FAIL;
     snprintf(id, sizeof id, PREFIX "%d", d.id);
     widen(id, newOdmaId, 255);
     return OK;
