@@ -23,11 +23,6 @@ namespace BRIRIBEX.Model.Enum
         /// <summary>
         /// ответ (тело задачи) на запрос покрывного письма
         /// </summary>
-        TaskResponse,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Issue = 5,
-        Status = 6,
-        Cancel = 7,
-        Respond = 8
+        TaskResponse
     }
 }

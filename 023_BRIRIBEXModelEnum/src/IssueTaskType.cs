@@ -44,7 +44,5 @@ namespace BRIRIBEX.Model.Enum
         /// нет доступных получателей
         /// </summary>
         RecipientsValidation,
-		// Members callers name that no first-commit member is, each with a value of its own
-		ConfirmFiles = 8
 	}
 }

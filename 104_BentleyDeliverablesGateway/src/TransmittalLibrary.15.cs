@@ -98,7 +98,7 @@ namespace Bentley.Deliverables.Gateway
         public void ConfirmTask(ILogContext logScope, PackageId transmittalUri, Guid taskId, bool notifyIssuer = true)
         {
             logScope.Log("Client.Operations.RespondIssueTask ({0})", transmittalUri);
-            m_wsgClient.Operations.RespondIssueTask(transmittalUri.BentleyConnectKey, transmittalUri.Id, IssueTaskType.ConfirmFiles, taskId, true, notifyIssuer);
+            m_wsgClient.Operations.RespondIssueTask(transmittalUri.BentleyConnectKey, transmittalUri.Id, IssueTaskType.WaitingForConfirmation, taskId, true, notifyIssuer);
         }
 
         public void Archive(ILogContext logScope, string repositoryId, IEnumerable<Guid> incomingPackageIds, IEnumerable<Guid> outgoingPackageIds, bool unArchive)

@@ -116,7 +116,7 @@ namespace BTSTypes
         /// <returns>A list of issuing tasks created.</returns>
         public ICollection<TaskInformation> BeginIssue(string repositoryId, Guid packageId, string authenticationToken = null)
         {
-            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.Issue }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
+            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.StartIssue }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
             return request.Response.Tasks;
         }
 
@@ -129,7 +129,7 @@ namespace BTSTypes
         /// <returns>A list of issuing tasks created.</returns>
         public ICollection<TaskInformation> CancelIssue(string repositoryId, Guid packageId, string authenticationToken = null)
         {
-            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.Cancel }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
+            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.CancelIssuing }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
             return request.Response.Tasks;
         }
 
@@ -147,7 +147,7 @@ namespace BTSTypes
         /// <returns>A list of issuing tasks.</returns>
         public ICollection<TaskInformation> RespondIssueTask(string repositoryId, Guid packageId, IssueTaskType taskType, Guid taskId, bool success, bool notifyIssuer, string blobUri = null, string authenticationToken = null)
         {
-            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.Respond, TaskId = taskId, Success = success, NotifyIssuer = notifyIssuer, BlobUri = blobUri}, x => new { x.PackageId, x.RequestType, x.TaskId, x.Success, x.BlobUri, x.NotifyIssuer}, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
+            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.TaskResponse, TaskId = taskId, Success = success, NotifyIssuer = notifyIssuer, BlobUri = blobUri}, x => new { x.PackageId, x.RequestType, x.TaskId, x.Success, x.BlobUri, x.NotifyIssuer}, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
             return request.Response.Tasks;
         }
 
@@ -160,7 +160,7 @@ namespace BTSTypes
         /// <returns>Status of issue task request.</returns>
         public ICollection<TaskInformation> CheckIssuingStatus(string repositoryId, Guid packageId, string authenticationToken = null)
         {
-            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.Status }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
+            var request = m_client.Create(new IssueRequest() { PackageId = packageId, RequestType = IssueRequestType.CheckStatus }, x => new { x.PackageId, RequestType = x.RequestType }, x => new { x.Response, x.Response.Tasks }, repositoryId, authenticationToken);
             return request.Response.Tasks;
         }
 
@@ -324,7 +324,7 @@ namespace BTSTypes
             var request = new RespondServiceCommunicatorRequest()
             {
                 ConversationId = conversationId,
-                RequestType = ServiceCommunicatorRequestType.Respond
+                RequestType = ServiceCommunicatorRequestType.CheckReact
             };
 
             m_client.Create(request, x => new { x.ConversationId, x.RequestType }, x => x, repositoryId, authenticationToken);
@@ -341,7 +341,7 @@ namespace BTSTypes
             var request = new RespondServiceCommunicatorRequest()
             {
                 ConversationId = conversationId,
-                RequestType = ServiceCommunicatorRequestType.CancelConversation
+                RequestType = ServiceCommunicatorRequestType.Cancel
             };
 
             m_client.Create(request, x => new { x.ConversationId, x.RequestType }, x => x, repositoryId, authenticationToken);
