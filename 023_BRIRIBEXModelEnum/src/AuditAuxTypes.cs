@@ -132,20 +132,10 @@ namespace BRIRIBEX.Model.Enum
 
         DownloadCorrAnswerFile = 64,
 
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
+        // Members callers name that no first-commit member is, each with a value of its own
         Invite_Sent = 65,
-        New_Invite_Sent = 66,
-        Invite_Accepted = 67,
-        Invite_Rejected = 68,
-        Invite_Deleted = 69,
-        DelegateResponded = 70,
         DelegateBatchResponded = 71,
-        DraftResponseSentForApproval = 72,
-        DraftResponseReviewApproved = 73,
-        DraftResponseReviewRejected = 74,
-        DraftResponseReviewCancelled = 75,
         RecipientAcknowledgedPackageBatch = 76,
-        ShareTransmittal = 77,
     }
 
     public enum AuditPackageType

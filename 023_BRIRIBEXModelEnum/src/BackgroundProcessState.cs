@@ -7,10 +7,6 @@ namespace BRIRIBEX.Model.Enum
         InProgress = 2,
         Done = 4,
         Success = 8,
-        Canceled = 16,
-        // Members callers name that no first-commit member is, each with a value of its own
-        NotProcessed = 32,
-        FinishedWithResult = 64,
-        ResultSuccessfully = 128
+        Canceled = 16
     }
 }

@@ -4,9 +4,6 @@ namespace BRIRIBEX.Model.Enum
     {
         NotConfidential = 0,
         ConfidentialAccessible,
-        ConfidentialNotAccessible,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Others = 3,
-        WithoutDocumentsAccess = 4
+        ConfidentialNotAccessible
     }
 }

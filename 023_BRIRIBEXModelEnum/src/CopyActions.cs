@@ -4,9 +4,7 @@ namespace BRIRIBEX.Model.Enum
     {
         None = 0,
 
-        Overwrite = 1,
-        // Members callers name that no first-commit member is, each with a value of its own
-        NoOp = 2
+        Overwrite = 1
     }
 
     public enum CopyActionMergeable
@@ -15,8 +13,6 @@ namespace BRIRIBEX.Model.Enum
 
         Overwrite = 1,
 
-        Merge = 2,
-        // Members callers name that no first-commit member is, each with a value of its own
-        NoOp = 3
+        Merge = 2
     }
 }

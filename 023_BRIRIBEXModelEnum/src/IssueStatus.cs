@@ -40,17 +40,6 @@ namespace BRIRIBEX.Model.Enum
         /// </summary>
         ReceivedForReview,
         // Members callers name that no first-commit member is, each with a value of its own
-        Issuing = 36,
-        PackingIssuingInProgress = 37,
-        InProgress = 38,
-        Prepared = 39,
-        Rejected = 40,
-        Sent = 41,
-        ReviewInProgress = 42,
-        Received = 43,
-        ReviewIsBeingSent = 44,
-        RecalledFromReview = 45,
-        IssuedAndResponded = 46,
         Cancelled = 31,
         CLOSED = 32,
         CODED = 33,

@@ -12,9 +12,6 @@ namespace BRIRIBEX.Model.Enum
 
         PreliminaryRejected,
 
-        PreliminarySent,
-        // Members callers name that no first-commit member is, each with a value of its own
-        FinalResponse = 7,
-        PreliminaryResponse = 8
+        PreliminarySent
     }
 }

@@ -5,11 +5,6 @@ namespace BRIRIBEX.Model.Enum
         Root = 1,
         UserCreated = 2,
         ReferencesRoot = 3,
-        References = 4,
-        // Members callers name that no first-commit member is, each with a value of its own
-        RfiRoot = 5,
-        ORIGINALS = 6,
-        RESPONSES = 7,
-        REPLIES = 8
+        References = 4
     }
 }

@@ -9,7 +9,6 @@ namespace BRIRIBEX.Model.Enum
         CorrPackagePropertyTemplateSet = 4,
         CorrResponsePropertyTemplateSet = 5,
         // Members callers name that no first-commit member is, each with a value of its own
-        Issuance = 7,
         RfiQuestion = 6
     }
 }

@@ -6,8 +6,6 @@ namespace BRIRIBEX.Model.Enum
         Reference = 2,
         CoverLeter = 3,
         // Members callers name that no first-commit member is, each with a value of its own
-        File = 5,
-        FILESET = 6,
         OBSOLETE = 4
     }
 }

@@ -5,8 +5,6 @@ namespace BRIRIBEX.Model.Enum
         Preliminary = 1,
         Normal = 2,
         // Members callers name that no first-commit member is, each with a value of its own
-        Private = 5,
-        RFC = 3,
         DirectComment = 4
     }
 }

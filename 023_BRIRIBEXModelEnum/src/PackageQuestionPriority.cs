@@ -4,8 +4,6 @@ namespace BRIRIBEX.Model.Enum
     {
         High = 1,
         Medium = 2,
-        Low = 3,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Normal = 4
+        Low = 3
     }
 }

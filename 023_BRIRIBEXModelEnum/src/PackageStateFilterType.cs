@@ -13,9 +13,6 @@ namespace BRIRIBEX.Model.Enum
         /// <summary>
         /// Result will contain only not archived packages
         /// </summary>
-        NotArchived = 2,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Current = 4,
-        NoFilter = Archived | NotArchived
+        NotArchived = 2
     }
 }

@@ -6,7 +6,6 @@ namespace BRIRIBEX.Model.Enum
         RFI = 2,
         Correspondence = 3,
         // Members callers name that no first-commit member is, each with a value of its own
-        Incoming = 4,
         DocumentRequest = 5
     }
 }

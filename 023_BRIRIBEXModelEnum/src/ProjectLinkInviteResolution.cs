@@ -5,9 +5,6 @@ namespace BRIRIBEX.Model.Enum
         Accepted = 1,
         Overdue = 2,
         Rejected = 3,
-        Cancelled = 4,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Expired = 6,
-        Deleted = 5
+        Cancelled = 4
     }
 }

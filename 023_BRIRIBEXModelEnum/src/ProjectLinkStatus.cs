@@ -7,8 +7,6 @@ namespace BRIRIBEX.Model.Enum
         Overdue = 2,
         Rejected = 3,
         Deleted = 4,
-        AcceptedJoined = 5,
-        // Members callers name that no first-commit member is, each with a value of its own
-        PendingAccept = 6
+        AcceptedJoined = 5
     }
 }

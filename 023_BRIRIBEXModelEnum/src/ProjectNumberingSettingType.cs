@@ -6,8 +6,6 @@ namespace BRIRIBEX.Model.Enum
         Submittal = 2,
         OutgoingRFI = 3,
         IncomingRFI = 4,
-        OutgoingCorr = 5,
-        // Members callers name that no first-commit member is, each with a value of its own
-        Package = 6
+        OutgoingCorr = 5
     }
 }

@@ -7,9 +7,6 @@ namespace BRIRIBEX.Model.Enum
         TeamMember = 3,
         // Members callers name that no first-commit member is, each with a value of its own
         NotSet = 0,
-        Admin = 5,
-        ProjectOwner = 6,
-        ProjectParticipant = 7,
         RESTRICTED = 4
     }
 }

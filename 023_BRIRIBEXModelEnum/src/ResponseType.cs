@@ -10,14 +10,5 @@ namespace BRIRIBEX.Model.Enum
         WillNotRespond = 5,
         CommentOnly = 6,
         NoResponseRequired = 7,
-        // Members callers name that no first-commit member is, each with a value of its own
-        ApprovedExceptNoted = 8,
-        ApprovedExceptNotedResubmitRequired = 9,
-        RejectedToRevise = 10,
-        DeclinedtoRespond = 11,
-        Comment = 12,
-        Commented = 13,
-        None = 14,
-        Acknowledgment = 15
     }
 }

@@ -6,7 +6,6 @@ namespace BRIRIBEX.Audit
         {
             Sent = 1,
             Cancelled = 2,
-            Pending = Sent, // the name 104 (Bentley.Deliverables.Gateway) uses
         }
 
         public System.DateTime RequestDate { get; set; }

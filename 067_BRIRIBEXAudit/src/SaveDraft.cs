@@ -112,8 +112,6 @@ namespace BRIRIBEX.Audit
             NewVersion,
 
             // Names that 104 (Bentley.Deliverables.Gateway) uses.
-            Forwarded = ForwardIncoming,
-            Versioned = NewVersion,
             UserTemplate,
             SystemDefaultTemplate,
         }
@@ -126,8 +124,6 @@ namespace BRIRIBEX.Audit
             Restore = 3,
 
             // Names that 104 (Bentley.Deliverables.Gateway) uses.
-            VersionAdded = NewVersion,
-            Removed = Remove,
             Added = 4
         }
         public enum VersionedItemPackageLocation

@@ -74,7 +74,7 @@ namespace Bentley.Deliverables.Gateway
             {
                 foreach (var attachment in response.Attachments)
                 {
-                    if (attachment.State == PWAttachmentState.None)
+                    if (attachment.State == PWAttachmentState.Existing)
                         continue;
 
                     if (attachment.State == PWAttachmentState.Added)

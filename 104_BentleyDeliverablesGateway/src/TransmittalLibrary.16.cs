@@ -218,7 +218,7 @@ namespace Bentley.Deliverables.Gateway
     public bool PrepareToImportPackage(ILogContext logScope, PackageId transmittalUri, string importFolderPath, Guid targetLocationId, bool isIncoming)
     {
       logScope.Log("Client.Operations.ImportPackageContents ({0})", transmittalUri);
-      var result = m_wsgClient.Operations.ImportPackageContents(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.BackOffice, targetLocationId.ToString());
+      var result = m_wsgClient.Operations.ImportPackageContents(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWiseExternal, targetLocationId.ToString());
       return result != null;
     }
 
@@ -230,7 +230,7 @@ namespace Bentley.Deliverables.Gateway
     public bool PrepareToImportResponses(ILogContext logScope, PackageId transmittalUri, string importFolderPath, Guid targetLocationId, bool isIncoming)
     {
       logScope.Log("Client.Operations.ImportPackageResponses ({0})", transmittalUri);
-      var result = m_wsgClient.Operations.ImportPackageResponses(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.BackOffice, targetLocationId.ToString());
+      var result = m_wsgClient.Operations.ImportPackageResponses(transmittalUri.BentleyConnectKey, transmittalUri.Id, importFolderPath, isIncoming, FileSourceType.ProjectWiseExternal, targetLocationId.ToString());
       return result != null;
     }
 

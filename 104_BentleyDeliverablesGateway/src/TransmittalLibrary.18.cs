@@ -150,9 +150,9 @@ namespace Bentley.Deliverables.Gateway
                     return RFIResponseStates.ResponseAccepted;
                 case LastAnswerStatus.Rejected:
                     return RFIResponseStates.ResponseRejected;
-                case LastAnswerStatus.PreliminaryResponse:
+                case LastAnswerStatus.PreliminarySent:
                     return RFIResponseStates.PreliminaryResponseSent;
-                case LastAnswerStatus.FinalResponse:
+                case LastAnswerStatus.Sent:
                     return RFIResponseStates.ResponseSent;
                 default:
                     return RFIResponseStates.NotSent;
@@ -188,7 +188,7 @@ namespace Bentley.Deliverables.Gateway
             info.TypeName = package.TypeName;
             info.ConfidentialPackageAccess = package.ConfidentialPackageAccess;
 
-            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.Others)
+            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.ConfidentialNotAccessible)
             {
                 return info;
             }
@@ -245,13 +245,13 @@ namespace Bentley.Deliverables.Gateway
             PWTransmittalDashboardInfo info;
             switch (package.IssueStatus)
             {
-                case IssueStatus.Issuing:
+                case IssueStatus.BeingIssued:
                     info = new PWTransmittalDashboardInfo(TransmittalStatuses.DispatchInProgress, DraftIssuingStates.PackingIssuingInProgress);
                     break;
-                case IssueStatus.ReviewInProgress:
+                case IssueStatus.SentForReview:
                     info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, DraftIssuingStates.SentForReview);
                     break;
-                case IssueStatus.ReviewIsBeingSent:
+                case IssueStatus.ReceivedForReview:
                     info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, DraftIssuingStates.ReceivedForReview);
                     break;
                 case IssueStatus.NotIssued:
@@ -271,7 +271,7 @@ namespace Bentley.Deliverables.Gateway
             info.TypeName = package.TypeName;
             info.ConfidentialPackageAccess = package.ConfidentialPackageAccess;
 
-            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.Others)
+            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.ConfidentialNotAccessible)
             {
                 return info;
             }

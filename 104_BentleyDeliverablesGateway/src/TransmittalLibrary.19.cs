@@ -35,7 +35,7 @@ namespace Bentley.Deliverables.Gateway
             transmittalInfo.Type = package.Type;
             transmittalInfo.TypeName = package.TypeName;
             transmittalInfo.ConfidentialPackageAccess = package.ConfidentialPackageAccess;
-            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.WithoutDocumentsAccess)
+            if (package.ConfidentialPackageAccess == ConfidentialPackageAccess.ConfidentialNotAccessible)
                 return transmittalInfo;
 
             transmittalInfo.Classification = package.ClassificationLabel;
@@ -63,7 +63,7 @@ namespace Bentley.Deliverables.Gateway
             transmittalInfo.CanUseContent = package.PackageContentStatus.CanUseContent;
             transmittalInfo.IsApprovalRequested = package.CurrentUserApprovalStatus.IsRequired;
 
-            if (package.Type == PackageType.Incoming)
+            if (package.Type == PackageType.Transmittal)
                 transmittalInfo.AdvisoryResponseDueDate = package.CurrentUserResponseStatus.AdditionalResponder ? package.CurrentUserResponseStatus.DueDate : DateTime.MinValue;
             else
             {
@@ -91,7 +91,7 @@ namespace Bentley.Deliverables.Gateway
         {
             switch (packageType)
             {
-                case PackageType.Incoming:
+                case PackageType.Transmittal:
                     return purpose;
                 case PackageType.DocumentRequest:
                     return packageType.ToString();

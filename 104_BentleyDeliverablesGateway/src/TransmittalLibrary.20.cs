@@ -201,7 +201,7 @@ namespace Bentley.Deliverables.Gateway
             SaveFileBindingsRequest saveFileBindingsRequest = new SaveFileBindingsRequest();
             foreach (PWResponseAttachment attach in response.Attachments)
             {
-                if (attach.State != PWAttachmentState.NoChange)
+                if (attach.State != PWAttachmentState.Existing)
                 {
                     if (attach.State == PWAttachmentState.Added)
                     {
@@ -239,7 +239,7 @@ namespace Bentley.Deliverables.Gateway
             }
             logScope.Log("Client.Operations.SaveQuestionAnswer ({0}, {1})", repositoryId, response.Id);
 
-            this.m_wsgClient.Operations.SaveQuestionAnswer(repositoryId, response.Id, response.Text, response.Type == BRIRIBEX.Model.Enum.PackageQuestionAnswerType.RFC,
+            this.m_wsgClient.Operations.SaveQuestionAnswer(repositoryId, response.Id, response.Text, response.Type == BRIRIBEX.Model.Enum.PackageQuestionAnswerType.Preliminary,
                                                     fileAttachmentsToAdd, attachmentsToRemove,
                                                     customProperties, new Guid[0]);
             if (saveFileBindingsRequest.CreateRequests.Count > 0)

@@ -17,7 +17,7 @@ namespace BTSTypes
     public void SetValue(int value)
     {
       Value = value.ToString(CultureInfo.InvariantCulture);
-      DataType = AttributeDataType.Number;
+      DataType = AttributeDataType.Integer;
     }
 
     public Attribute(int value)
@@ -39,7 +39,7 @@ namespace BTSTypes
     public void SetValue(double value)
     {
       Value = value.ToString(CultureInfo.InvariantCulture);
-      DataType = AttributeDataType.Real;
+      DataType = AttributeDataType.Double;
     }
 
     public Attribute(double value)
@@ -125,7 +125,7 @@ namespace BTSTypes
         }
         return (T)(object)Value;
       }
-      if (DataType == AttributeDataType.Number)
+      if (DataType == AttributeDataType.Integer)
       {
         if (type != typeof(int))
         {
@@ -133,7 +133,7 @@ namespace BTSTypes
         }
         return (T)(object)Convert.ToInt32(Value, CultureInfo.InvariantCulture);
       }
-      if (DataType == AttributeDataType.Real)
+      if (DataType == AttributeDataType.Double)
       {
         if (type != typeof(double))
         {

@@ -317,7 +317,7 @@ namespace BTSTypes
                     return file.Name;
                 case FileSystemAttributeType.FileSize:
                     return file.Size;
-                case FileSystemAttributeType.CreationDate:
+                case FileSystemAttributeType.UploadTime:
                     return DateTime.UtcNow.ToString("o");
                 default:
                     return null;

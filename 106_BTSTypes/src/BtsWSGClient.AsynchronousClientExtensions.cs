@@ -114,14 +114,14 @@ namespace BTSTypes
         OperationRequest = response.OperationRequest
       };
 
-      if (response.State.HasFlag(BackgroundProcessState.NotProcessed)
+      if (response.State.HasFlag(BackgroundProcessState.Initial)
         || response.State.HasFlag(BackgroundProcessState.InProgress))
       {
         asyncOperationResponse.Completed = false;
       }
-      else if (response.State.HasFlag(BackgroundProcessState.FinishedWithResult))
+      else if (response.State.HasFlag(BackgroundProcessState.Done))
       {
-        if (response.State.HasFlag(BackgroundProcessState.ResultSuccessfully))
+        if (response.State.HasFlag(BackgroundProcessState.Success))
         {
           asyncOperationResponse.Completed = true;
         }

@@ -330,17 +330,17 @@ namespace BTSTypes
         Operations.CopyProjectSetttingsResponse CopyProjectSettings(
             string repositoryId,
             string sourceProjectUri,
-            CopyActionMergeable answerReviewRequiredField = CopyActionMergeable.NoOp,
-            CopyActionMergeable attributeTemplateSets = CopyActionMergeable.NoOp,
-            CopyActionMergeable classifications = CopyActionMergeable.NoOp,
-            CopyActionMergeable coverLetterTemplates = CopyActionMergeable.NoOp,
-            CopyActionMergeable notifications = CopyActionMergeable.NoOp,
-            CopyAction numbering = CopyAction.NoOp,
-            CopyAction projectWiseStorage = CopyAction.NoOp,
-            CopyActionMergeable purposeTemplates = CopyActionMergeable.NoOp,
-            CopyActionMergeable schedulingSettings = CopyActionMergeable.NoOp,
-            CopyActionMergeable packageSubtypes = CopyActionMergeable.NoOp,
-            CopyActionMergeable enhancedVisibility = CopyActionMergeable.NoOp,
+            CopyActionMergeable answerReviewRequiredField = CopyActionMergeable.None,
+            CopyActionMergeable attributeTemplateSets = CopyActionMergeable.None,
+            CopyActionMergeable classifications = CopyActionMergeable.None,
+            CopyActionMergeable coverLetterTemplates = CopyActionMergeable.None,
+            CopyActionMergeable notifications = CopyActionMergeable.None,
+            CopyAction numbering = CopyAction.None,
+            CopyAction projectWiseStorage = CopyAction.None,
+            CopyActionMergeable purposeTemplates = CopyActionMergeable.None,
+            CopyActionMergeable schedulingSettings = CopyActionMergeable.None,
+            CopyActionMergeable packageSubtypes = CopyActionMergeable.None,
+            CopyActionMergeable enhancedVisibility = CopyActionMergeable.None,
             string authenticationToken = null);
 
 
@@ -752,7 +752,7 @@ namespace BTSTypes
             string projectRepositoryId,
             IEnumerable<Guid> incomingPackagesIds,
             PackageType? listFilterType = null,
-            PackageStateFilterType packageStateFilter = PackageStateFilterType.NoFilter,
+            PackageStateFilterType packageStateFilter = PackageStateFilterType.Archived | PackageStateFilterType.NotArchived,
             string authenticationToken = null);
 
         /// <summary>
@@ -825,7 +825,7 @@ namespace BTSTypes
             string projectRepositoryId,
             IEnumerable<Guid> outgoingPackagesIds,
             PackageType? listFilterType = null,
-            PackageStateFilterType packageStateFilter = PackageStateFilterType.NoFilter,
+            PackageStateFilterType packageStateFilter = PackageStateFilterType.Archived | PackageStateFilterType.NotArchived,
             string authenticationToken = null);
 
         /// <summary>

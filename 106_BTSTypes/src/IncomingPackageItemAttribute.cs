@@ -28,7 +28,7 @@ namespace BTSTypes
             switch (DataType)
             {
                 case AttributeDataType.PickList:
-                case AttributeDataType.SingleLineText:
+                case AttributeDataType.String:
                     if (valueType != typeof (string))
                     {
                         throw new InvalidCastException();
@@ -41,7 +41,7 @@ namespace BTSTypes
                         throw new InvalidCastException();
                     }
                     return (T)((object)(Convert.ToInt32(Value, CultureInfo.InvariantCulture)));
-                case AttributeDataType.Decimal:
+                case AttributeDataType.Double:
                     if (valueType != typeof(double))
                     {
                         throw new InvalidCastException();
@@ -53,7 +53,7 @@ namespace BTSTypes
                         throw new InvalidCastException();
                     }
                     return (T)((object)Convert.ToBoolean(Value, CultureInfo.InvariantCulture));
-                case AttributeDataType.Date:
+                case AttributeDataType.DateTime:
                     if (valueType != typeof(DateTime))
                     {
                         throw new InvalidCastException();

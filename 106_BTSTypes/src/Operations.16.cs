@@ -37,14 +37,6 @@ namespace BTSTypes {
             CopyIncoming = 2,
             CopyOutgoing = 3,
             NewVersion = 4,
-
-            // Names that 104 (Bentley.Deliverables.Gateway) uses.
-            None = NoTemplate,
-            IncomingTransmittal = CopyIncoming,
-            OutgoingTransmittal = CopyOutgoing,
-            AS_NEW_PACKAGE = CopyOutgoing,
-            PACKAGE_TO_FORWARD = ForwardIncoming,
-            PACKAGE_NEW_VERSION = NewVersion,
         }
 
         public enum PweLinkType

@@ -23,7 +23,7 @@ namespace BTSTypes
       string projectRepositoryId,
       IEnumerable<Guid> incomingPackagesIds,
       PackageType? listFilterType = null,
-      PackageStateFilterType packageStateFilter = PackageStateFilterType.Current,
+      PackageStateFilterType packageStateFilter = PackageStateFilterType.NotArchived,
       string authenticationToken = null)
     {
       var request = new GetIncomingPackageListRequest
@@ -91,7 +91,7 @@ namespace BTSTypes
       string projectRepositoryId,
       IEnumerable<Guid> outgoingPackagesIds,
       PackageType? listFilterType = null,
-      PackageStateFilterType packageStateFilter = PackageStateFilterType.Current,
+      PackageStateFilterType packageStateFilter = PackageStateFilterType.NotArchived,
       string authenticationToken = null)
     {
       var request = new GetOutgoingPackageListRequest

@@ -91,7 +91,7 @@ namespace BTSTypes
         {
             var type = typeof(T);
 
-            if (PackageItemAttributeTemplate == null || PackageItemAttributeTemplate.DataType == AttributeDataType.Unknown)
+            if (PackageItemAttributeTemplate == null || PackageItemAttributeTemplate.DataType == AttributeDataType.None)
                 throw new Exception("Cant read attribute data type");
 
             switch (PackageItemAttributeTemplate.DataType)
@@ -107,7 +107,7 @@ namespace BTSTypes
                         throw new InvalidCastException();
 
                     return (T)(object)Convert.ToInt32(Value, CultureInfo.InvariantCulture);
-                case AttributeDataType.Numeric:
+                case AttributeDataType.Double:
                     if (type != typeof(double))
                         throw new InvalidCastException();
 

@@ -83,8 +83,8 @@ namespace BTSTypes
                 RecipientRole = recipientRole,
                 RecipientRoleTitle = recipientRoleTitle,
                 Comment = comment,
-                IsAcknowledgeRequired = recipientType == RFIRecipientType.Internal,
-                IsResponseRequired = recipientType == RFIRecipientType.Internal,
+                IsAcknowledgeRequired = recipientType == RFIRecipientType.Responder,
+                IsResponseRequired = recipientType == RFIRecipientType.Responder,
             };
 
             return Create(repositoryId, item, x => new { x.RFI, x.ProjectLink, x.RecipientUri, x.RecipientEmail, x.RecipientRole, x.RecipientRoleTitle, x.Comment, x.IsAcknowledgeRequired, x.IsResponseRequired }, authenticationToken);
@@ -101,8 +101,8 @@ namespace BTSTypes
                 RecipientRole = recipientRole,
                 RecipientRoleTitle = recipientRoleTitle,
                 Comment = comment,
-                IsAcknowledgeRequired = recipientType == RFIRecipientType.Internal,
-                IsResponseRequired = recipientType == RFIRecipientType.Internal,
+                IsAcknowledgeRequired = recipientType == RFIRecipientType.Responder,
+                IsResponseRequired = recipientType == RFIRecipientType.Responder,
             };
 
             return m_client.CreateRequest(item, x => new { x.RFI, x.ProjectLink, x.RecipientUri, x.RecipientEmail, x.RecipientRole, x.RecipientRoleTitle, x.Comment, x.IsAcknowledgeRequired, x.IsResponseRequired }, repositoryId);
@@ -157,8 +157,8 @@ namespace BTSTypes
                 RFI = new OutgoingRFI() { Id = rfiId },
                 ProjectLinkInvite = new ProjectLinkInvite() { Id = inviteId },
                 Comment = comment,
-                IsAcknowledgeRequired = recipientType == RFIRecipientType.Internal,
-                IsResponseRequired = recipientType == RFIRecipientType.Internal,
+                IsAcknowledgeRequired = recipientType == RFIRecipientType.Responder,
+                IsResponseRequired = recipientType == RFIRecipientType.Responder,
             };
 
             exprBuilder.Add(item, x => new { x.RFI, x.ProjectLinkInvite, x.Comment, x.IsAcknowledgeRequired, x.IsResponseRequired });

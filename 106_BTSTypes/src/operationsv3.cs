@@ -52,10 +52,10 @@ namespace BTSTypes
 
         private readonly Dictionary<string, PackagesFilter> ClientFilterToServer = new Dictionary<string, PackagesFilter>
             {
-                {"showAll", PackagesFilter.ShowAll},
+                {"showAll", PackagesFilter.AllExceptArchived},
                 {"showAssignedToMe", PackagesFilter.AssignedToMe},
                 {"showCompleted", PackagesFilter.Completed},
-                {"showAllAll", PackagesFilter.ShowAllAll}
+                {"showAllAll", PackagesFilter.AllWithArchived}
             };
 
         internal Operations(WSGSharp.Client client)

@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using Bentley.Deliverables.Gateway.Helpers;
 using BRIRIBEX.Model.Enum;
+using Newtonsoft.Json.Linq;
 using Xunit;
 using AuditRecord = BTSTypes.Operations.GetAuditResponse.AuditRecord;
 using AuditUser = BTSTypes.Operations.GetAuditResponse.User;
@@ -26,11 +27,11 @@ namespace Bentley.Deliverables.Gateway.Tests
         {
             var rows = new[]
             {
-                Row(1, AuditOperationType.StartIssue, UserType.Default),
-                Row(2, AuditOperationType.SubmitCoverLetter, UserType.CloudSystemUser),
-                Row(3, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":3}"),
-                Row(4, AuditOperationType.StartIssue, UserType.Default),
-                Row(5, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":1}"),
+                Row(1, AuditOperationType.StartIssue, UserType.Person),
+                Row(2, AuditOperationType.SubmitCoverLetter, UserType.System),
+                Row(3, AuditOperationType.ChangeIssueStatus, UserType.System, "PackageIssue", @"{""IssueStatus"":3}"),
+                Row(4, AuditOperationType.StartIssue, UserType.Person),
+                Row(5, AuditOperationType.ChangeIssueStatus, UserType.System, "PackageIssue", @"{""IssueStatus"":1}"),
             };
 
             DeliverablesServices.Start(); // the service container (loggers) is made once: with the services' addresses
@@ -45,19 +46,32 @@ namespace Bentley.Deliverables.Gateway.Tests
             Assert.Contains("Ann", records[1].UserName);
         }
 
-        [Fact]
-        public void AnIssuedPackagesStatusIsWrittenByItsFirstCommitName()
-        {
-            var rows = new[]
+        /// <summary>An audit row as the deliverables service sends it: its user type and issue status by number.</summary>
+        private static JObject ServiceRow(int minute, int userType, int issueStatus) =>
+            new JObject
             {
-                Row(1, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":""IssuedAndReacted""}"),
-                Row(2, AuditOperationType.ChangeIssueStatus, UserType.CloudSystemUser, "PackageIssue", @"{""IssueStatus"":2}"),
+                ["Time"] = new DateTime(2024, 5, 1, 10, minute, 0, DateTimeKind.Utc),
+                ["OperationType"] = (int)AuditOperationType.ChangeIssueStatus,
+                ["UserInfo"] = new JObject { ["UserType"] = userType, ["FirstName"] = "Ann", ["LastName"] = "Lee", ["Email"] = "ann@example.test" },
+                ["OperationDataType"] = "PackageIssue",
+                ["OperationData"] = @"{""IssueStatus"":" + issueStatus + "}"
             };
 
+        [Fact]
+        public void APackagesHistoryNamesThePersonAndTheSystemAndTheStatusesTheServiceSends()
+        {
             DeliverablesServices.Start();
-            var records = AuditTrailCollector.CreateModel(new LogScope("tests").Start("audit"), rows, false, null).OrderBy(r => r.TimeStamp).ToList();
+            var package = Guid.NewGuid();
+            DeliverablesServices.Audit[package.ToString()] = new JArray(
+                ServiceRow(1, 2, 2),  // the system: being issued
+                ServiceRow(2, 1, 5),  // a person: recalled
+                ServiceRow(3, 2, 6)); // the system: issued and reacted
 
-            Assert.Equal(new[] { "IssuedAndReacted", "BeingIssued" }, records.Select(r => r.Details));
+            var history = TransmittalLibrary.GetInstance().GetPackageAuditTrail(new LogScope("tests").Start("audit"),
+                PackageId.Create(DeliverablesServices.ProjectKey, package), null).OrderBy(r => r.DateTime).ToList();
+
+            Assert.Equal(new[] { "History system", "Ann Lee", "History system" }, history.Select(r => r.User));
+            Assert.Equal(new[] { "Status being issued", "Status recalled", "Status issued and reacted" }, history.Select(r => r.Details));
         }
     }
 }

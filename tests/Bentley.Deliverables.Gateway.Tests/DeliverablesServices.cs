@@ -96,9 +96,13 @@ namespace Bentley.Deliverables.Gateway.Tests
         /// <summary>The outgoing packages that the service stores, by id.</summary>
         public static readonly Dictionary<string, Instance> Stored = new Dictionary<string, Instance>();
 
+        /// <summary>The audit rows that the service keeps for a package, by the package's id, as it sends them.</summary>
+        public static readonly Dictionary<string, JArray> Audit = new Dictionary<string, JArray>();
+
         /// <summary>
         /// The deliverables service's packages: a draft saved (its folders under a root and its recipients), a package
-        /// issued, and a package or its recipients read with the properties and related instances that the request selects.
+        /// issued through the issue requests that the service knows, a package's audit rows, and a package or its
+        /// recipients read with the properties and related instances that the request selects.
         /// </summary>
         private static Tuple<int, string> Packages(LocalHttpServer server, LocalHttpServer.Request r, string path)
         {
@@ -148,9 +152,32 @@ namespace Bentley.Deliverables.Gateway.Tests
             }
             if (path.EndsWith("/BtsSchema/Issue"))
             {
-                var package = Stored[(string)JObject.Parse(r.Body)["instance"]["properties"]["PackageId"]];
-                package.Properties["IssueStatus"] = (int)IssueStatus.BeingIssued;
+                var request = JObject.Parse(r.Body)["instance"]["properties"];
+                var package = Stored[(string)request["PackageId"]];
+                switch ((IssueRequestType)(int)request["RequestType"])
+                {
+                    case IssueRequestType.StartIssue:
+                        package.Properties["IssueStatus"] = (int)IssueStatus.BeingIssued;
+                        break;
+                    case IssueRequestType.CheckStatus:
+                        // the issuing that a start began has ended by the time its status is asked
+                        if ((int)package.Properties["IssueStatus"] == (int)IssueStatus.BeingIssued)
+                            package.Properties["IssueStatus"] = (int)IssueStatus.Issued;
+                        break;
+                    case IssueRequestType.CancelIssuing:
+                        package.Properties["IssueStatus"] = (int)IssueStatus.NotIssued;
+                        break;
+                    case IssueRequestType.TaskResponse:
+                        break;
+                    default:
+                        return Tuple.Create(400, @"{""errorMessage"":""Unknown issue request type " + request["RequestType"] + @"""}");
+                }
                 return Created("Issue", new Instance { ClassName = "IssueResp", Properties = { ["Tasks"] = new JArray() } });
+            }
+            if (path.EndsWith("/BtsSchema/GetAudit"))
+            {
+                Audit.TryGetValue((string)JObject.Parse(r.Body)["instance"]["properties"]["AuditedEntityId"], out var rows);
+                return Created("GetAudit", new Instance { ClassName = "GetAuditResp", Properties = { ["Records"] = rows ?? new JArray() } });
             }
             string id = Regex.Match(query, @"\$id eq '([^']*)'").Groups[1].Value, select = Regex.Match(query, @"\$select=(.*?)( & \$|$)").Groups[1].Value;
             IEnumerable<Instance> found = null;

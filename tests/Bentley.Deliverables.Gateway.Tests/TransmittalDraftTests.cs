@@ -68,9 +68,12 @@ namespace Bentley.Deliverables.Gateway.Tests
             var stored = DeliverablesServices.Stored[created.Id.ToString()];
             Assert.Equal(IssueStatus.NotIssued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
 
-            library.IssueTransmittal(log, PackageId.Create(TransmittalLibrary.GetPortalProjectBcKey(3), created.Id.Value));
+            var id = PackageId.Create(TransmittalLibrary.GetPortalProjectBcKey(3), created.Id.Value);
+            library.IssueTransmittal(log, id);
 
             Assert.Equal(IssueStatus.BeingIssued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
+            library.CheckIssuingStatus(log, id);
+            Assert.Equal(IssueStatus.Issued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
         }
     }
 }

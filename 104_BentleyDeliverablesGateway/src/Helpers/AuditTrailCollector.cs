@@ -158,35 +158,35 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 case AuditOperationType.ImportResponses:
                     return Properties.Resources.Operation_ImportResponses;
 
-                case AuditOperationType.Invite_Deleted:
+                case AuditOperationType.InviteDeletedBySender:
                     return Properties.Resources.Operation_Invite_Deleted;
 
-                case AuditOperationType.Invite_Rejected:
+                case AuditOperationType.InviteRejectedByRecipient:
                     return Properties.Resources.Operation_Invite_Rejected;
 
-                case AuditOperationType.New_Invite_Sent:
+                case AuditOperationType.NewInviteSentToRecipient:
                     return Properties.Resources.Operation_New_Invite_Sent;
 
-                case AuditOperationType.Invite_Accepted:
+                case AuditOperationType.InviteAcceptedByRecipient:
                     return Properties.Resources.Operation_Invite_Accepted;
 
-                case AuditOperationType.DelegateResponded:
+                case AuditOperationType.DelegateRespond:
                 case AuditOperationType.DelegateBatchResponded:
                     return Properties.Resources.DelegateResponded;
 
                 case AuditOperationType.RecipientDelegated:
                     return Properties.Resources.Operation_Package_Delegated;
 
-                case AuditOperationType.DraftResponseReviewApproved:
+                case AuditOperationType.AcceptRfiAnswerReview:
                     return Properties.Resources.DraftResponseReviewApproved;
-                case AuditOperationType.DraftResponseReviewRejected:
+                case AuditOperationType.RejectRfiAnswerReview:
                     return Properties.Resources.DraftResponseReviewRejected;
-                case AuditOperationType.DraftResponseSentForApproval:
+                case AuditOperationType.RequestRfiAnswerReview:
                     return Properties.Resources.DraftResponseSentForApproval;
-                case AuditOperationType.DraftResponseReviewCancelled:
+                case AuditOperationType.CancelRfiAnswerReview:
                     return Properties.Resources.DraftResponseReviewCancelled;
 
-                case AuditOperationType.ShareTransmittal:
+                case AuditOperationType.SendLinkViaEmail:
                     return Properties.Resources.Operation_SendLinkViaEmail;
 
                 default:
@@ -271,11 +271,11 @@ namespace Bentley.Deliverables.Gateway.Helpers
             switch (row.UserInfo.UserType)
             {
                 // User by default
-                case UserType.Default:
+                case UserType.Person:
                     var newUserName = row.UserInfo.GetFullName();
                     userName = newUserName == "<system>" ? GetRecipientNameFromDetails(row) : newUserName;
                     break;
-                case UserType.CloudSystemUser:
+                case UserType.System:
                     userName = Properties.Resources.History_System;
                     break;
                 default:
@@ -439,7 +439,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 {
                     case AuditOperationType.SaveResponse:
                         return CreateSavedResponseDetails(row.UserInfo, details as BRIRIBEX.Audit.Response, context);
-                    case AuditOperationType.DelegateResponded:
+                    case AuditOperationType.DelegateRespond:
                         return CreateSendDelegateResponseDetails(row, details as BRIRIBEX.Audit.Response, context);
                     default: return CreateSendResponseDetails(row, details as BRIRIBEX.Audit.Response, context);
                 }
@@ -563,7 +563,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 PopulateResponseDetailsForAdvisor(detailLines, row, response);
             }
-            else if (row.OperationType == AuditOperationType.DelegateResponded)
+            else if (row.OperationType == AuditOperationType.DelegateRespond)
             {
                 PopulateResponseDetailsForDelegate(detailLines, row, response);
             }
@@ -657,10 +657,10 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 case ResponseType.Approved:
                     return Properties.Resources.Response_Approved;
 
-                case ResponseType.ApprovedExceptNoted:
+                case ResponseType.ApprovedWithComments:
                     return Properties.Resources.Response_ApprovedWithComments;
 
-                case ResponseType.ApprovedExceptNotedResubmitRequired:
+                case ResponseType.ReviseResubmit:
                     return Properties.Resources.Response_ReviseResubmit;
 
                 case ResponseType.Rejected:
@@ -669,7 +669,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 case ResponseType.WillNotRespond:
                     return Properties.Resources.Response_WillNotRespond;
 
-                case ResponseType.Comment:
+                case ResponseType.CommentOnly:
                     return Properties.Resources.Response_CommentOnly;
 
                 default:
@@ -710,7 +710,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         private static string CreateAnswerDetails(AuditOperationType operationType, BRIRIBEX.Audit.Answer answer, AuditTrailDetailsContext context)
         {
             var detailLines = new List<string>();
-            var isPreliminaryAnswer = answer.AnswerType == PackageQuestionAnswerType.Private;
+            var isPreliminaryAnswer = answer.AnswerType == PackageQuestionAnswerType.Preliminary;
             var isAnswerSaved = operationType == AuditOperationType.SavedRfiAnswer;
             string historyKey = null;
             if (isAnswerSaved)
@@ -780,23 +780,23 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 var parsedValue = Model.Properties.PropertyConverter.ParsePropertyValues(customProperty.Value, type);
                 switch (type)
                 {
-                    case AttributeDataType.ValueListWithJustification:
+                    case AttributeDataType.ValueWithJustification:
                         parsedValue = parsedValue.Select(x =>
                         {
                             var valueWithJustification = JsonConvert.DeserializeObject<BTSTypes.Objects.ValueWithJustification>(x);
                             return "[{0} - {1}]".Format(valueWithJustification.Value, valueWithJustification.Justification);
                         }).ToList();
                         break;
-                    case AttributeDataType.EBDocumentLink:
+                    case AttributeDataType.EBDocument:
                         parsedValue = CreateEbObjectLinks(logScope, eBStorageSettings, EbObjectClassType.Document, parsedValue);
                         break;
-                    case AttributeDataType.EBLocationLink:
+                    case AttributeDataType.EBLocation:
                         parsedValue = CreateEbObjectLinks(logScope, eBStorageSettings, EbObjectClassType.Location, parsedValue);
                         break;
-                    case AttributeDataType.EBProjectLink:
+                    case AttributeDataType.EBProject:
                         parsedValue = CreateEbObjectLinks(logScope, eBStorageSettings, EbObjectClassType.Project, parsedValue);
                         break;
-                    case AttributeDataType.EBTagLink:
+                    case AttributeDataType.EBTag:
                         parsedValue = CreateEbObjectLinks(logScope, eBStorageSettings, EbObjectClassType.Tag, parsedValue);
                         break;
                 }
@@ -880,7 +880,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         {
             var detailLines = new List<string>();
             var isAccepted = answerReaction.ReactionType == PackageQuestionAnswerReactionType.Accepted;
-            var isPreliminaryAnswer = answerReaction.AnswerType == PackageQuestionAnswerType.Private;
+            var isPreliminaryAnswer = answerReaction.AnswerType == PackageQuestionAnswerType.Preliminary;
             string historyKey = null;
             if (isAccepted)
             {
@@ -918,7 +918,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         {
             List<string> detailLines = new List<string>();
             bool isRejected = answerReview.ReviewType == BRIRIBEX.Audit.AnswerReviewResponse.AnswerReviewResponseStatus.Rejected;
-            bool isPreliminaryAnswer = answerReview.AnswerType == PackageQuestionAnswerType.Private;
+            bool isPreliminaryAnswer = answerReview.AnswerType == PackageQuestionAnswerType.Preliminary;
 
             string historyKey = null;
 
@@ -944,9 +944,9 @@ namespace Bentley.Deliverables.Gateway.Helpers
         private static string CreateAnswerReviewRequestDetails(BRIRIBEX.Audit.AnswerReviewRequest answerReviewRequest)
         {
             List<string> detailLines = new List<string>();
-            bool isPending = answerReviewRequest.RequestState == BRIRIBEX.Audit.AnswerReviewRequest.AnswerReviewRequestStatus.Pending;
+            bool isPending = answerReviewRequest.RequestState == BRIRIBEX.Audit.AnswerReviewRequest.AnswerReviewRequestStatus.Sent;
 
-            bool isPreliminaryAnswer = ((BRIRIBEX.Audit.Answer)answerReviewRequest).AnswerType == PackageQuestionAnswerType.Private;
+            bool isPreliminaryAnswer = ((BRIRIBEX.Audit.Answer)answerReviewRequest).AnswerType == PackageQuestionAnswerType.Preliminary;
 
             string historyKey = null;
 
@@ -1217,7 +1217,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
             switch (submitFile.FileType)
             {
-                case PackageFileType.CodeFile:
+                case PackageFileType.CoverLetter:
                     uploadedType = Properties.Resources.FileType_CoverLetter;
                     break;
                 case PackageFileType.PackageDocumentsFile:
@@ -1240,15 +1240,15 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 case IssueStatus.NotIssued:
                     return Properties.Resources.Status_NotIssued;
-                case IssueStatus.Issuing:
+                case IssueStatus.BeingIssued:
                     return Properties.Resources.Status_BeingIssued;
                 case IssueStatus.Issued:
                     return Properties.Resources.Status_Issued;
                 case IssueStatus.SentForReview:
                     return Properties.Resources.Status_SentForReview;
-                case IssueStatus.RecalledFromReview:
+                case IssueStatus.Recalled:
                     return Properties.Resources.Status_Recalled;
-                case IssueStatus.IssuedAndResponded:
+                case IssueStatus.IssuedAndReacted:
                     return Properties.Resources.Status_IssuedAndReacted;
                 case IssueStatus.ReceivedForReview:
                     return Properties.Resources.Status_ReceivedForReview;
@@ -1275,14 +1275,14 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.NoTemplate:
                     return Properties.Resources.History_NewDraft;
-                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.Forwarded:
+                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.ForwardIncoming:
                     return Properties.Resources.History_NewDraftForwarded
                         .Format(templateSubject, templateCode);
                 case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.UserTemplate:
                 case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.SystemDefaultTemplate:
                     return Properties.Resources.History_NewDraftFromTemplate
                         .Format(templateSubject, templateCode);
-                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.Versioned:
+                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.NewVersion:
                     return Properties.Resources.History_NewVersionDraft
                         .Format(templateSubject, templateCode);
                 default:
@@ -1495,7 +1495,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         private static HashSet<Guid> CreateItemVersionsAddedLines(AuditTrailDetailsContext context, List<string> detailLines, BRIRIBEX.Audit.SaveDraft saveDraft)
         {
             var versionsToAdd = saveDraft.VersionedItemChanges
-                .Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.VersionAdded).ToList();
+                .Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.NewVersion).ToList();
 
             if (!versionsToAdd.Any())
             {
@@ -1541,7 +1541,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         private static void CreateItemVersionsRemovedLines(AuditTrailDetailsContext context, List<string> detailLines, BRIRIBEX.Audit.SaveDraft saveDraft)
         {
             var savedChanges = saveDraft.VersionedItemChanges?.Where(x =>
-                x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Removed && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Transmittal)
+                x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Transmittal)
                 .ToList();
             
             if (savedChanges == null || !savedChanges.Any())
@@ -1561,7 +1561,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             
             if (saveDraft.VersionedItemChanges != null)
             {
-                itemsRemoved.AddRange(saveDraft.VersionedItemChanges.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Removed && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Package).Select(x => x.Name));
+                itemsRemoved.AddRange(saveDraft.VersionedItemChanges.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Package).Select(x => x.Name));
             }
 
             if (!itemsRemoved.Any())
@@ -1871,9 +1871,9 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 CheckPropertyChange(
                     detailLines,
                     Properties.Resources.Label_Issue_Date,
-                    CreateDateValue(context, "", BRIRIBEX.Model.Enum.ActiveDueDateType.Calendar,
+                    CreateDateValue(context, "", BRIRIBEX.Model.Enum.ActiveDueDateType.ConcreteDate,
                         newValues.IssueDueDate, null),
-                    CreateDateValue(context, "", BRIRIBEX.Model.Enum.ActiveDueDateType.Calendar,
+                    CreateDateValue(context, "", BRIRIBEX.Model.Enum.ActiveDueDateType.ConcreteDate,
                         oldValues.IssueDueDate, null), escapeHtml: false);
             }
             if (newValues.IssueDueReminderDaysCount != oldValues.IssueDueReminderDaysCount)
@@ -1910,7 +1910,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 return "?";
             }
-            bool isCalendar = dueDateType.Value == BRIRIBEX.Model.Enum.ActiveDueDateType.Calendar;
+            bool isCalendar = dueDateType.Value == BRIRIBEX.Model.Enum.ActiveDueDateType.ConcreteDate;
             if (isCalendar && dueDate == null || !isCalendar && daysAfterIssue == null)
             {
                 return "?";

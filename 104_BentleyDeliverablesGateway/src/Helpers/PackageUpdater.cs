@@ -614,16 +614,16 @@ namespace Bentley.Deliverables.Gateway.Helpers
             {
                 if (newVersion == true)
                 {
-                    draftRequest.TemplateType = TemplateType.PACKAGE_NEW_VERSION;
+                    draftRequest.TemplateType = TemplateType.NewVersion;
                 }
                 else if (forward == true)
                 {
-                    draftRequest.TemplateType = TemplateType.PACKAGE_TO_FORWARD;
+                    draftRequest.TemplateType = TemplateType.ForwardIncoming;
                     draftRequest.AutoConsolidateForwardedResponses = consolidate;
                 }
                 else
                 {
-                    draftRequest.TemplateType = TemplateType.AS_NEW_PACKAGE;
+                    draftRequest.TemplateType = TemplateType.CopyOutgoing;
                 }
                 draftRequest.TemplateId = newTr.PackageTemplateId;
             }
@@ -675,22 +675,22 @@ namespace Bentley.Deliverables.Gateway.Helpers
             };
             if (pwTransmittal.AcknowledgementDueDate.Date == null)
             {
-                package.AcknowledgeDueActiveType = ActiveDueDateType.OFFSET;
+                package.AcknowledgeDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 package.AcknowledgeDueDaysAfterIssue = pwTransmittal.AcknowledgementDueDate.NumDays;
             }
             else
             {
-                package.AcknowledgeDueActiveType = ActiveDueDateType.DATE;
+                package.AcknowledgeDueActiveType = ActiveDueDateType.ConcreteDate;
                 package.AcknowledgeDueDate = pwTransmittal.AcknowledgementDueDate.Date;
             }
             if (pwTransmittal.ResponseDueDate.Date == null)
             {
-                package.ResponseDueActiveType = ActiveDueDateType.OFFSET;
+                package.ResponseDueActiveType = ActiveDueDateType.DaysCountAfterIssue;
                 package.ResponseDueDaysAfterIssue = pwTransmittal.ResponseDueDate.NumDays;
             }
             else
             {
-                package.ResponseDueActiveType = ActiveDueDateType.DATE;
+                package.ResponseDueActiveType = ActiveDueDateType.ConcreteDate;
                 package.ResponseDueDate = pwTransmittal.ResponseDueDate.Date;
             }
             return package;
@@ -792,11 +792,11 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
             foreach (var child in children)
             {
-                var childType = PackageFolderType.ORIGINALS;
+                var childType = PackageFolderType.UserCreated;
                 if (child.Id == 1)
-                    childType = PackageFolderType.RESPONSES;
-                else if (type == PackageFolderType.RESPONSES || type == PackageFolderType.REPLIES)
-                    childType = PackageFolderType.REPLIES;
+                    childType = PackageFolderType.ReferencesRoot;
+                else if (type == PackageFolderType.ReferencesRoot || type == PackageFolderType.References)
+                    childType = PackageFolderType.References;
                 CreateUpdateFolders(child, childType, referencedFolders, predicate, action);
             }
         }
@@ -864,7 +864,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             return new OutgoingPackageItem
             {
                 Id = doc.Id,
-                Type = doc.DocumentType == PWTrDocType.Reference ? PackageItemType.Reference : PackageItemType.FILESET,
+                Type = doc.DocumentType == PWTrDocType.Reference ? PackageItemType.Reference : PackageItemType.Document,
                 Folder = new OutgoingPackageFolder { Id = getFolderGuid(doc.FolderId) },
                 File = file,
                 ExternalId = PWHelper.GetExternalDocId(doc.PwItemId),

@@ -27,7 +27,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 IsTurnOff = !isEnabled,
                 InternalParticipants = CollectInternalParticipants(pwProjectId, manager, projectParticipants, snapshot, removedParticipants, currentUser),
                 SubmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Transmittal).CodePrefixTemplate, 10u),
-                TransmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Package).CodePrefixTemplate, 10u),
+                TransmittalNumberingRules = new NumberingRules(numberingSettings?.Single(x => x.Type == ProjectNumberingSettingType.Transmittal).CodePrefixTemplate, 10u),
                 Notifications = GetNotificationSettings(notificationSettings),
                 TransmittalsViewId = PWPackageBase.GetIntProjectAttribute(attributes, "TrViewId", -1),
                 TransmittalsViewName = PWPackageBase.GetStringProjectAttribute(attributes, "TrViewName"),
@@ -55,22 +55,22 @@ namespace Bentley.Deliverables.Gateway.Helpers
             ret.CurrentUserEmail = currentUser;
             var schema = new List<PWRFIAttributeTemplate>();
            
-            var rfiPriorityAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-32, AttributeDataType.Number), Resources.Label_RFI_Priority, PWViewColumnDataType.String)
+            var rfiPriorityAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-32, AttributeDataType.Integer), Resources.Label_RFI_Priority, PWViewColumnDataType.String)
             {
                 ValueList = PWRFI.CreatePriorityAttributeValueList(),
                 DefaultValue = "2",
                 Role = PWRFIAttributeRole.Priority
             };
             var foundByUser = ret.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(currentUser, StringComparison.InvariantCultureIgnoreCase));
-            var rfiFoundByAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-24, AttributeDataType.Number), Resources.Label_RFI_Found_By, PWViewColumnDataType.String)
+            var rfiFoundByAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-24, AttributeDataType.Integer), Resources.Label_RFI_Found_By, PWViewColumnDataType.String)
             {
                 DefaultValue = foundByUser != null ? $"{foundByUser.Name} {foundByUser.Surname}".Trim() : currentUser
             };
-            var rfiDateAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-16, AttributeDataType.Number), Resources.Label_RFI_Date_Found, PWViewColumnDataType.DateTime)
+            var rfiDateAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-16, AttributeDataType.Integer), Resources.Label_RFI_Date_Found, PWViewColumnDataType.DateTime)
             {
                 DefaultValue = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
             };
-            var rfiClassificationAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-40, AttributeDataType.Number), Resources.Label_RFI_Classification, PWViewColumnDataType.String)
+            var rfiClassificationAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-40, AttributeDataType.Integer), Resources.Label_RFI_Classification, PWViewColumnDataType.String)
             {
                 ValueList = PWRFI.CreateClassificationAttributeValueList(classifications),
                 IsRequired = isClassificationRequired
@@ -286,12 +286,12 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
         internal static ICollection<EBStorageSettings> GetEbStorageSettings(Repository wsgClient, ILogContext logScope,string repositoryId, IncomingRFI package)
         {
-            return GetAssetWiseConfigurations(  wsgClient, logScope, repositoryId, package.Id, AssetWiseConfigurationEntityType.IncomingPackage);
+            return GetAssetWiseConfigurations(  wsgClient, logScope, repositoryId, package.Id, AssetWiseConfigurationEntityType.IncomingRfi);
         }
 
         internal static ICollection<EBStorageSettings> GetEbStorageSettings(IRepository wsgClient, ILogContext logScope,string repositoryId, OutgoingRFI package)
         {
-            return GetAssetWiseConfigurations(wsgClient, logScope, repositoryId, package.Id, AssetWiseConfigurationEntityType.OutgoingPackage);
+            return GetAssetWiseConfigurations(wsgClient, logScope, repositoryId, package.Id, AssetWiseConfigurationEntityType.OutgoingRfi);
         }
 
         private static ICollection<EBStorageSettings> GetAssetWiseConfigurations(IRepository wsgClient, ILogContext logScope, string repositoryId, Guid packageId, AssetWiseConfigurationEntityType type)

@@ -302,7 +302,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                     updatedNewParticipant.IsRightReceiveSubmittal, 
                                     updatedNewParticipant.IsRightViewPackage, 
                                     updatedNewParticipant.IsRightReviewAnswer, 
-                                    updatedNewParticipant.IsAdmin ? ProjectParticipantRole.ProjectOwner : ProjectParticipantRole.ProjectParticipant,
+                                    updatedNewParticipant.IsAdmin ? ProjectParticipantRole.ProjectManager : ProjectParticipantRole.TeamMember,
                                     newParticipant.RoleTitle);
 
                                 if (m_isSnapshotMissing)
@@ -340,7 +340,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                             CanReceive = newParticipant.IsRightReceiveSubmittal,
                                             CanReviewAnswer = newParticipant.IsRightReviewAnswer,
                                             RoleTitle = newParticipant.RoleTitle,
-                                            Role = (IsAdmin || oldParticipant.IsAdmin) && newParticipant.IsAdmin ? ProjectParticipantRole.ProjectOwner : ProjectParticipantRole.ProjectParticipant
+                                            Role = (IsAdmin || oldParticipant.IsAdmin) && newParticipant.IsAdmin ? ProjectParticipantRole.ProjectManager : ProjectParticipantRole.TeamMember
                                         });
                                         if (m_isSnapshotMissing)
                                             snapshotDelta.AddUpdatedParticipant(newParticipant.Email.ToLower(), new UserPermissionsWithMembership(linkedProjectId, newParticipant), new UserPermissionsWithMembership(linkedProjectId, oldParticipant));
@@ -376,7 +376,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                             CanReceive = updatedCurrentParticipant.IsRightReceiveSubmittal,
                             CanReviewAnswer = updatedCurrentParticipant.IsRightReviewAnswer,
                             RoleTitle = updatedCurrentParticipant.RoleTitle,
-                            Role = updatedCurrentParticipant.IsAdmin ? ProjectParticipantRole.ProjectOwner : ProjectParticipantRole.ProjectParticipant
+                            Role = updatedCurrentParticipant.IsAdmin ? ProjectParticipantRole.ProjectManager : ProjectParticipantRole.TeamMember
                         },
                             x => new
                             {
@@ -444,7 +444,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             List<Guid> newOrder,
             List<Action> postRequestActions)
         {
-            ProjectPackageItemAttributeTemplatesSet projectPackageItemAttributeTemplatesSet = m_wsgProject.PackageItemAttributeTemplatesSets.SingleOrDefault(x => x.Type == PackageItemAttributeTemplatesSetType.Issuance);
+            ProjectPackageItemAttributeTemplatesSet projectPackageItemAttributeTemplatesSet = m_wsgProject.PackageItemAttributeTemplatesSets.SingleOrDefault(x => x.Type == PackageItemAttributeTemplatesSetType.TransmittalDocumentPropertyTemplateSet);
             if (projectPackageItemAttributeTemplatesSet == null)
                 return;
 
@@ -492,7 +492,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     switch (pwAttribute.FileSystemAssociation)
                     {
                         case AttributeFileAssociation.FileSize:
-                            type = AttributeDataType.BigInteger;
+                            type = AttributeDataType.FileSize;
                             break;
 
                         case AttributeFileAssociation.UploadTime:
@@ -509,13 +509,13 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                     type = AttributeDataType.Boolean;
                                     break;
                                 case PWViewColumnDataType.Decimal:
-                                    type = AttributeDataType.Decimal;
+                                    type = AttributeDataType.Double;
                                     break;
                                 case PWViewColumnDataType.Integer:
                                     type = AttributeDataType.Integer;
                                     break;
                                 case PWViewColumnDataType.IntegerSizeInBytes:
-                                    type = AttributeDataType.BigInteger;
+                                    type = AttributeDataType.FileSize;
                                     break;
                                 default:
                                     type = AttributeDataType.String;

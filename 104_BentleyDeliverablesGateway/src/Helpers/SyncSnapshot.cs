@@ -418,7 +418,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             var savedParticipant = new PWTrInternalPerson
             {
                 Id = savedUser.Id,
-                IsAdmin = ProjectParticipantRole.Admin == savedUser.Role,
+                IsAdmin = ProjectParticipantRole.ProjectManager == savedUser.Role,
                 IsRightPublishTransmittal = savedUser.CanIssue,
                 IsRightReceiveSubmittal = savedUser.CanReceive,
                 IsRightReviewAnswer = savedUser.CanReviewAnswer,

@@ -63,7 +63,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 {
                     saveRFIDraftRequest.Recipients.Add(new DraftRfiRecipient
                         {
-                            RecipientType = RFIRecipientType.Primary,
+                            RecipientType = RFIRecipientType.Responder,
                             PersonEmail = newMainRecipient.Person.Email,
                             PersonRole = newMainRecipient.Person.Role,
                             PersonRoleTitle = newMainRecipient.Person.Membership.First().JobTitle,
@@ -81,7 +81,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
             foreach (PWTrRecipient newRecipient in newRecipientsArray)
             {
-                var draftRecipient = new DraftRfiRecipient { RecipientType = RFIRecipientType.CC };
+                var draftRecipient = new DraftRfiRecipient { RecipientType = RFIRecipientType.Observer };
                 if (Guid.Empty != newRecipient.Id)
                 {
                     continue;
@@ -245,11 +245,11 @@ namespace Bentley.Deliverables.Gateway.Helpers
             switch (templateType)
             {
                 case DraftTemplateType.CopyIncoming:
-                    return TemplateType.IncomingTransmittal;
+                    return TemplateType.CopyIncoming;
                 case DraftTemplateType.CopyOutgoing:
-                    return TemplateType.OutgoingTransmittal;
+                    return TemplateType.CopyOutgoing;
                 case DraftTemplateType.NoTemplate:
-                    return TemplateType.None;
+                    return TemplateType.NoTemplate;
                 default:
                     throw new ArgumentOutOfRangeException("templateType");
             }
@@ -277,7 +277,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     }
                     else
                     {
-                        newRFI.QuestionPriority = PackageQuestionPriority.Normal; // NOTE Default is now Normal 2016/5/2
+                        newRFI.QuestionPriority = PackageQuestionPriority.Medium; // NOTE Default is now Normal 2016/5/2
                     }
                     break;
                 }
@@ -347,7 +347,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                 matrixValues[property.JustificationFilter] = property.Values.First();
                             }
                         }
-                        else if (propertyDataType == AttributeDataType.Matrix)
+                        else if (propertyDataType == AttributeDataType.ValueWithJustification)
                         {
                             currentTemplateId = GetUniqueTemplateAttributeId(property.GetTemplateId(), propertySequenceNumber);
                             currentPropertySequenceNumber = propertySequenceNumber;
@@ -398,7 +398,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (pwRFI.AcknowledgementDueDate.Date.HasValue )
             {
                 //use DueDate
-                package.AcknowledgeDueActiveType = ActiveDueDateType.DueDate;
+                package.AcknowledgeDueActiveType = ActiveDueDateType.ConcreteDate;
                 package.AcknowledgeDueDate = pwRFI.AcknowledgementDueDate.Date;
             }
             else 
@@ -411,7 +411,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (pwRFI.ResponseDueDate.Date.HasValue)
             {
                 //use DueDate
-                package.ResponseDueActiveType = ActiveDueDateType.DueDate;
+                package.ResponseDueActiveType = ActiveDueDateType.ConcreteDate;
                 package.ResponseDueDate = pwRFI.ResponseDueDate.Date;
             }
             else 

@@ -264,12 +264,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// </summary>
         None = 0,
         Acknowledged = 1,
-        Rejected = 2,
-
-        // Not acknowledged yet: the names the recipient classes use.
-        Pending = None,
-        NotYetAcknowledged = None,
-        NeedToAcknowledge = None,
+        Rejected = 2
     }
 
     /// <summary>
@@ -286,11 +281,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
     {
         Existing,
         Added,
-        Removed,
-
-        // Unchanged attachment: the names the response code uses.
-        None = Existing,
-        NoChange = Existing,
+        Removed
     }
 
     /// <summary>
@@ -307,8 +298,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         EBLocation = 102,
         EBProject = 103,
         EBTag = 104,
-
-        None = Default,
     }
 
     /// <summary>
@@ -337,8 +326,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         NotRequired = 8, //0x00000008
 
         // Reactions to an answer (review responses)
-        Approve = Approved,
-        Object = Rejected,
         Confirm = 9,
     }
 
@@ -348,8 +335,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         Reference,
         Ignored,
         Form,
-
-        Document = Regular,
     }
 
     /// <summary>

@@ -74,7 +74,7 @@ namespace Bentley.Deliverables.Gateway.RefHealing
 
                     switch (item.Type)
                     {
-                        case BRIRIBEX.Model.Enum.PackageItemType.File:
+                        case BRIRIBEX.Model.Enum.PackageItemType.Document:
                             exportInfoList.Add(new ExportInfo
                             {
                                 Url = item.OriginFile.Url,

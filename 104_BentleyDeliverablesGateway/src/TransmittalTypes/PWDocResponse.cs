@@ -165,7 +165,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         internal static PWDocResponse ConvertOutgoingResponse(OutgoingRecipientInfo recipient, OutgoingPackageItemResponse responses)
         {
-            if (recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.PendingAccept || recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.Rejected)
+            if (recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.Pending || recipient.LinkInviteStatus == BRIRIBEX.Model.Enum.ProjectLinkStatus.Rejected)
             {
                 return null;
             }

@@ -107,7 +107,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             m_questionId = question;
         }
 
-        public override PackageQuestionPriority QuestionPriority => PackageQuestionPriority.Normal;
+        public override PackageQuestionPriority QuestionPriority => PackageQuestionPriority.Medium;
 
         public override string FoundBy => null;
 

@@ -67,7 +67,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             ? PWAckStatus.Rejected
             : x.AcknowledgedDate != null
               ? PWAckStatus.Acknowledged
-              : PWAckStatus.Pending,
+              : PWAckStatus.None,
           NeedsToAcknowledge = x.IsAcknowledgeRequired,
           NeedsToRespond = x.IsResponseRequired,
           AcknowledgedOn = x.AcknowledgedDate,

@@ -60,7 +60,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
              AcknowledgmentsReceived = activeRecipientLinks.Count(pr => pr.AcknowledgedDate.HasValue && !pr.RejectedDate.HasValue),
              ResponsesExpected = activeRecipientLinks.Count(pr => pr.IsResponseRequired && !pr.RejectedDate.HasValue),
              ResponsesReceived = activeRecipientLinks.Count(pr => pr.RespondedDate.HasValue && !pr.RejectedDate.HasValue),
-             AnyResponseAvailable = activeRecipientLinks.Any(pr => pr.Responses.Any(res => res.ResponseType.Type != BRIRIBEX.Model.Enum.ResponseType.Acknowledgment)),
+             AnyResponseAvailable = activeRecipientLinks.Any(pr => pr.Responses.Any(res => res.ResponseType.Type != BRIRIBEX.Model.Enum.ResponseType.NoResponseRequired)),
              ResponseDueReminderDaysCount = package.ResponseDueReminderDaysCount.GetValueOrDefault(),
              AcknowledgeDueReminderDaysCount = package.AcknowledgeDueReminderDaysCount.GetValueOrDefault(),
              TransmittalStatus = GetTrStatus(package),

@@ -92,13 +92,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// <summary>
         /// Gets the acknowledgement due date.
         /// </summary>
-        public override PWScheduleEntry AcknowledgementDueDate => ScheduleFrom(ActiveDueDateType.RelativeToLocalTime,
+        public override PWScheduleEntry AcknowledgementDueDate => ScheduleFrom(ActiveDueDateType.ConcreteDate,
             m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
 
         /// <summary>
         /// Gets the response due date.
         /// </summary>
-        public override PWScheduleEntry ResponseDueDate => ScheduleFrom(ActiveDueDateType.RelativeToLocalTime,
+        public override PWScheduleEntry ResponseDueDate => ScheduleFrom(ActiveDueDateType.ConcreteDate,
             m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
 
         /// <summary>
@@ -135,7 +135,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         {
             if (m_isRejectedByInitialized)
                 return m_rejectedBy;
-            m_rejectedBy = m_package.RfiRecipients.FirstOrDefault(r => r.Type == RFIRecipientType.Main && r.RejectedDate.HasValue);
+            m_rejectedBy = m_package.RfiRecipients.FirstOrDefault(r => r.Type == RFIRecipientType.Responder && r.RejectedDate.HasValue);
             m_isRejectedByInitialized = true;
 
             return m_rejectedBy;
@@ -314,7 +314,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 var packageRecipients = PackageRecipients;
                 var rfiRecipients = RfiRecipients;
                 if (packageRecipients == null || rfiRecipients == null) return null;
-                var sentTo = rfiRecipients.First(x => x.Type == RFIRecipientType.Main);
+                var sentTo = rfiRecipients.First(x => x.Type == RFIRecipientType.Responder);
                 return MergeMainRecipientData(sentTo, packageRecipients);
             }
         }
@@ -327,7 +327,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             get
             {
                 var rfiRecipients = RfiRecipients;
-                return rfiRecipients?.Where(x => x.Type == RFIRecipientType.CC);
+                return rfiRecipients?.Where(x => x.Type == RFIRecipientType.Observer);
             }
         }
 
@@ -397,7 +397,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     return null;
 
                 EnsureActiveAdvisorList();
-                var mainRFIRecipient = m_package.RfiRecipients.First(r => r.Type == RFIRecipientType.Main);
+                var mainRFIRecipient = m_package.RfiRecipients.First(r => r.Type == RFIRecipientType.Responder);
 
                 var mainRecipient = m_package.PackageRecipients.FirstOrDefault(r =>
                     r.DelegatedTo == null && r.IsResponseRequired);

@@ -45,9 +45,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         public override DateTime? IssuedDate => m_package.IssuedDate;
 
-        public override PWScheduleEntry AcknowledgementDueDate => ScheduleFrom(ActiveDueDateType.Ditect, m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
+        public override PWScheduleEntry AcknowledgementDueDate => ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
 
-        public override PWScheduleEntry ResponseDueDate => ScheduleFrom(ActiveDueDateType.Ditect, m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
+        public override PWScheduleEntry ResponseDueDate => ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
 
         public override Guid? Reviewer => null;
 

@@ -49,10 +49,10 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         {
             switch (rfi.IssueStatus)
             {
-                case IssueStatus.PackingIssuingInProgress: return DraftIssuingStates.PackingIssuingInProgress;
-                case IssueStatus.Received: return DraftIssuingStates.ReceivedForReview;
-                case IssueStatus.Sent: return DraftIssuingStates.SentForReview;
-                case IssueStatus.Rejected:
+                case IssueStatus.BeingIssued: return DraftIssuingStates.PackingIssuingInProgress;
+                case IssueStatus.ReceivedForReview: return DraftIssuingStates.ReceivedForReview;
+                case IssueStatus.SentForReview: return DraftIssuingStates.SentForReview;
+                case IssueStatus.NotIssued:
                     return rfi.ReviewState == ReviewState.Rejected ? DraftIssuingStates.RejectedByReviewer : DraftIssuingStates.None;
                 default:
                     return DraftIssuingStates.None;
@@ -118,7 +118,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         public override Guid QuestionID => m_package.Questions.FirstOrDefault()?.Id ?? Guid.Empty;
 
-        public override PackageQuestionPriority QuestionPriority => m_package.Questions.FirstOrDefault()?.Priority ?? PackageQuestionPriority.Normal;
+        public override PackageQuestionPriority QuestionPriority => m_package.Questions.FirstOrDefault()?.Priority ?? PackageQuestionPriority.Medium;
 
         public override string FoundBy => m_package.Questions.FirstOrDefault()?.FoundBy;
 

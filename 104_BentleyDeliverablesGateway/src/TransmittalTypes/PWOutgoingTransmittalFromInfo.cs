@@ -99,7 +99,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     return ScheduleFrom(m_package.AcknowledgeDueActiveType, m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, m_package.AcknowledgeDueDaysAfterIssue);
                 }
 
-                return ScheduleFrom(ActiveDueDateType.FixedDate, m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
+                return ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.AcknowledgeDueDate, m_package.AcknowledgeDueReminderDaysCount, 0);
             }
         }
 
@@ -113,7 +113,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     return ScheduleFrom(m_package.ResponseDueActiveType, m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, m_package.ResponseDueDaysAfterIssue);
                 }
 
-                return ScheduleFrom(ActiveDueDateType.FixedDate, m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
+                return ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.ResponseDueDate, m_package.ResponseDueReminderDaysCount, 0);
             }
         }
 
@@ -290,7 +290,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     FileName = item.File.Name,
                     FileUri = item.File.Url,
                     FolderId = folderGuidToId[item.FolderId],
-                    DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Document : PWTrDocType.Form,
+                    DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Form,
                     DisplayValues = PWTrDocumentAttribute.CollectItemAttributes(attributeTemplates, item.Attributes),
                     ChangedState = ChangedDocumentState.Unknown,
                 });
@@ -371,7 +371,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         {
             get
             {
-                return ScheduleFrom(ActiveDueDateType.FixedDate, m_package.IssueDueDate, m_package.IssueDueReminderDaysCount, null);
+                return ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.IssueDueDate, m_package.IssueDueReminderDaysCount, null);
             }
         }
 

@@ -196,7 +196,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         protected static void CreatePWRFIAttribute(ILogContext logScope, List<PWRFIAttribute> attributes, string value, string name, AttributeDataType dataType, int sequenceNumber, Guid templateId, ICollection<PredefinedValue> predefinedValues, bool isRequired, bool isMultiValue, ICollection<EBStorageSettings> ebStorageSettings, IList<Task> asyncTasks, bool skipHidden = false)
         {
-            bool                           isImpactAssesment = dataType == AttributeDataType.ImpactAssessmentTable;
+            bool                           isImpactAssesment = dataType == AttributeDataType.ValueWithJustification;
             Dictionary<string, string>     justificationsByValue = new Dictionary<string, string>();
             string[]                       values = null;
             PWRFIAttributeRole             role;
@@ -242,7 +242,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             {
                 attr.Role = PWRFIAttributeRole.ImpactAssessmentHeader;
             }
-            else if (role != PWRFIAttributeRole.None)
+            else if (role != PWRFIAttributeRole.Default)
             {
                 attr.Role = role;
                 EbObjectClassType ebClass = EbObjectClassType.Unknown;
@@ -568,7 +568,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         {
             if (!rfi.IssuedDate.HasValue)
             {
-                return rfi.IssueStatus == IssueStatus.InProgress ? RFIStatuses.IssueInProgress : RFIStatuses.Draft;
+                return rfi.IssueStatus == IssueStatus.BeingIssued ? RFIStatuses.IssueInProgress : RFIStatuses.Draft;
             }
 
             if (rfi.RecalledDate.HasValue)

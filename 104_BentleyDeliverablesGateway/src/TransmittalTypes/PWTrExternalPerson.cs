@@ -461,9 +461,9 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			{
 				case ProjectLinkInviteResolution.Accepted:
 					return ProjectLinkStatus.Accepted;
-				case ProjectLinkInviteResolution.Deleted:
+				case ProjectLinkInviteResolution.Cancelled:
 					return ProjectLinkStatus.Deleted;
-				case ProjectLinkInviteResolution.Expired:
+				case ProjectLinkInviteResolution.Overdue:
 					return ProjectLinkStatus.Overdue;
 				case ProjectLinkInviteResolution.Rejected:
 					return ProjectLinkStatus.Rejected;

@@ -105,7 +105,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 				? PWAckStatus.Rejected
 				: recipient.AcknowledgedDate != null
 					? PWAckStatus.Acknowledged
-					: PWAckStatus.NotYetAcknowledged;
+					: PWAckStatus.None;
 			this.AcknowledgedOn = recipient.AcknowledgedDate;
 			this.IsFromDxM = recipient.FromDxM;
 			this.Person = new PWTrExternalPerson(recipient);
@@ -129,7 +129,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 				? PWAckStatus.Rejected
 				: recipient.AcknowledgedDate != null
 					? PWAckStatus.Acknowledged
-					: PWAckStatus.NotYetAcknowledged;
+					: PWAckStatus.None;
 			this.AcknowledgedOn = recipient.AcknowledgedDate;
 			this.IsFromDxM = recipient.FromDxM;
 			this.Person = new PWTrExternalPerson(recipient);

@@ -53,13 +53,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
             mFolderGuidToId = foldersArray
                 .Where(folder =>
                     folder.Type != BRIRIBEX.Model.Enum.PackageFolderType.Root &&
-                    folder.Type != BRIRIBEX.Model.Enum.PackageFolderType.RfiRoot)
+                    folder.Type != BRIRIBEX.Model.Enum.PackageFolderType.ReferencesRoot)
                 .ToDictionary(
                     folder => folder.Id,
                     folder => freeId++);
 
             mFolderGuidToId[foldersArray.First(x => x.Type == BRIRIBEX.Model.Enum.PackageFolderType.Root).Id] = 0;
-            var refFolder = foldersArray.FirstOrDefault(x => x.Type == BRIRIBEX.Model.Enum.PackageFolderType.RfiRoot);
+            var refFolder = foldersArray.FirstOrDefault(x => x.Type == BRIRIBEX.Model.Enum.PackageFolderType.ReferencesRoot);
             if (refFolder != null)
                 mFolderGuidToId[refFolder.Id] = 1;
 
@@ -95,7 +95,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
         }
         internal static TransmittalStatuses GetTrStatus(System.DateTime? issuedDate, BRIRIBEX.Model.Enum.IssueStatus issueStatus, System.DateTime? recalledDate, Func<bool> hasRejectedRecipientsFn) {
             if (!issuedDate.HasValue)
-                return issueStatus == BRIRIBEX.Model.Enum.IssueStatus.Issuing
+                return issueStatus == BRIRIBEX.Model.Enum.IssueStatus.BeingIssued
                     ? TransmittalStatuses.DispatchInProgress
                     : TransmittalStatuses.Draft;
             if (recalledDate.HasValue)
@@ -118,13 +118,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
         protected static DraftIssuingStates GetDraftIssueState(BTSTypes.OutgoingPackage tr) => GetDraftIssueState(tr.IssueStatus, tr.ReviewState);
         private static DraftIssuingStates GetDraftIssueState(BRIRIBEX.Model.Enum.IssueStatus status, BRIRIBEX.Model.Enum.ReviewState reviewState) {
             switch (status) {
-                case BRIRIBEX.Model.Enum.IssueStatus.Issuing:
+                case BRIRIBEX.Model.Enum.IssueStatus.BeingIssued:
                     return DraftIssuingStates.PackingIssuingInProgress;
                 case BRIRIBEX.Model.Enum.IssueStatus.ReceivedForReview:
                     return DraftIssuingStates.ReceivedForReview;
                 case BRIRIBEX.Model.Enum.IssueStatus.SentForReview:
                     return DraftIssuingStates.SentForReview;
-                case BRIRIBEX.Model.Enum.IssueStatus.Prepared:
+                case BRIRIBEX.Model.Enum.IssueStatus.NotIssued:
                     return reviewState == BRIRIBEX.Model.Enum.ReviewState.Rejected
                         ? DraftIssuingStates.RejectedByReviewer
                         : DraftIssuingStates.None;
@@ -146,7 +146,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
                         ? PWAckStatus.Rejected
                         : x.AcknowledgedDate.HasValue
                             ? PWAckStatus.Acknowledged
-                            : PWAckStatus.NeedToAcknowledge,
+                            : PWAckStatus.None,
                     AcknowledgedOn = x.AcknowledgedDate,
                     HasResponded = x.IsAdvisoryRecipient
                         ? x.Responses.All(r => r.CommitedDate.HasValue)

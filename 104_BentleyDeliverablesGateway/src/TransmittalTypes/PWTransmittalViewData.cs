@@ -16,24 +16,24 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
                     return PWViewColumnDataType.Boolean;
                 case AttributeDataType.DateTime:
                     return PWViewColumnDataType.DateTime;
-                case AttributeDataType.DecimalType:
+                case AttributeDataType.Double:
                     return PWViewColumnDataType.Decimal;
                 case AttributeDataType.Integer:
                     return PWViewColumnDataType.Integer;
                 case AttributeDataType.String:
                     return PWViewColumnDataType.String;
-                case AttributeDataType.BytesType:
+                case AttributeDataType.FileSize:
                     return PWViewColumnDataType.IntegerSizeInBytes;
-                case AttributeDataType.EbDocumentIdType:
+                case AttributeDataType.EBDocument:
                     role = PWRFIAttributeRole.EBDocument;
                     return PWViewColumnDataType.IdArray;
-                case AttributeDataType.EbLocationIdType:
+                case AttributeDataType.EBLocation:
                     role = PWRFIAttributeRole.EBLocation;
                     return PWViewColumnDataType.IdArray;
-                case AttributeDataType.EbProjectIdType:
+                case AttributeDataType.EBProject:
                     role = PWRFIAttributeRole.EBProject;
                     return PWViewColumnDataType.IdArray;
-                case AttributeDataType.EbTagIdType:
+                case AttributeDataType.EBTag:
                     role = PWRFIAttributeRole.EBTag;
                     return PWViewColumnDataType.IdArray;
                 default:
@@ -105,7 +105,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
             FileName = item.File?.Name;
             FileUri = item.File?.Url;
             FileSize = item.File?.Size ?? 0;
-            DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Document : PWTrDocType.Form;
+            DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Form;
             ChangedState = ChangedDocumentState.Unknown;
         }
     }

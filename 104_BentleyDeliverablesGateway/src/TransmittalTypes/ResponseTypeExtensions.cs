@@ -30,13 +30,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
                     BRIRIBEX.Model.Enum.ResponseType.ApprovedWithComments, PWResponseType.ApprovedWithComments),
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
-                    BRIRIBEX.Model.Enum.ResponseType.DeclinedtoRespond, PWResponseType.DeclinedToRespond),
+                    BRIRIBEX.Model.Enum.ResponseType.WillNotRespond, PWResponseType.DeclinedToRespond),
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
-                    BRIRIBEX.Model.Enum.ResponseType.RejectedToRevise, PWResponseType.RejectedToReviseAndResubmit),
+                    BRIRIBEX.Model.Enum.ResponseType.ReviseResubmit, PWResponseType.RejectedToReviseAndResubmit),
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
-                    BRIRIBEX.Model.Enum.ResponseType.Commented, PWResponseType.Commented),
+                    BRIRIBEX.Model.Enum.ResponseType.CommentOnly, PWResponseType.Commented),
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
-                    BRIRIBEX.Model.Enum.ResponseType.None, PWResponseType.None),
+                    BRIRIBEX.Model.Enum.ResponseType.Pending, PWResponseType.None),
                     new KeyValuePair<BRIRIBEX.Model.Enum.ResponseType, PWResponseType>(
                     BRIRIBEX.Model.Enum.ResponseType.Rejected, PWResponseType.Rejected),
             };
