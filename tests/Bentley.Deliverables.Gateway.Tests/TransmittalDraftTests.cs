@@ -75,5 +75,25 @@ namespace Bentley.Deliverables.Gateway.Tests
             library.CheckIssuingStatus(log, id);
             Assert.Equal(IssueStatus.Issued, (IssueStatus)(int)stored.Properties["IssueStatus"]);
         }
+
+        [Fact]
+        public void AnOutgoingPackagesDocumentsAndReferencesKeepTheirKinds()
+        {
+            var root = new BTSTypes.OutgoingPackageFolder { Id = Guid.NewGuid(), Name = "Pump station drawings", Type = PackageFolderType.Root };
+            var references = new BTSTypes.OutgoingPackageFolder { Id = Guid.NewGuid(), Name = "References", Type = PackageFolderType.ReferencesRoot, ParentFolder = root };
+            BTSTypes.OutgoingPackageItem Item(PackageItemType type, BTSTypes.OutgoingPackageFolder folder) => new BTSTypes.OutgoingPackageItem
+                { Id = Guid.NewGuid(), Type = type, Folder = folder, File = new BTSTypes.File { Id = Guid.NewGuid(), Name = type + ".dgn" }, Attributes = new BTSTypes.OutgoingPackageItemAttribute[0] };
+            var package = new BTSTypes.OutgoingPackage
+            {
+                IssuedDate = DateTime.UtcNow, Folders = new[] { root, references }, PackageItemAttributeTemplates = new BTSTypes.OutgoingPackageItemAttributeTemplate[0],
+                Items = new[] { Item(PackageItemType.Document, root), Item(PackageItemType.Reference, references) }
+            };
+
+            var documents = new PWOutgoingTransmittal(DeliverablesServices.ProjectKey, package, null).GetPackageDocuments();
+
+            // read as a draft's documents are saved back (PackageUpdater): a reference stays a reference in the references folder
+            Assert.Equal(new[] { "Regular", "Reference" }, documents.Select(d => d.DocumentType.ToString()));
+            Assert.Equal(new[] { 0, 1 }, documents.Select(d => (int)d.FolderId));
+        }
     }
 }

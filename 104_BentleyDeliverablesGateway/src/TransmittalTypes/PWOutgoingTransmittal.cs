@@ -112,7 +112,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 				FileName = item.File.Name,
 				FileUri = item.File.Url,
 				FolderId = folderGuidToId[item.Folder.Id],
-				DocumentType = (PWTrDocType)((item.Type == PackageItemType.Document) ? 1 : 0),
+				DocumentType = (PWTrDocType)((item.Type == PackageItemType.Reference) ? 1 : 0),
 				DisplayValues = PWTrDocumentAttribute.CollectItemAttributes(attributeTemplates, item.Attributes)
 			});
 			var docList = new List<PWTrDocument>();
