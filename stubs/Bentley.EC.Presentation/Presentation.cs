@@ -1,10 +1,12 @@
-// Stand-in for the maker's EC presentation services (not served): navigation nodes, image keys and images, content
-// groups and their field display info, and the plug-in bases (Bentley.EC.Plugin) whose providers the framework loads.
+// Stand-in for the maker's EC presentation services (not served): navigation nodes, image keys and images, views,
+// content groups and their field display info, the services that route a host's calls to the providers, and the
+// plug-in bases (Bentley.EC.Plugin) whose providers the framework loads.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
+using System.Linq;
 using Bentley.Collections;
 using Bentley.ECObjects.Schema;
 using Bentley.ECSystem;
@@ -188,12 +190,16 @@ namespace Bentley.EC.Presentation.Image
                 s_providers.Add(provider);
         }
 
-        /// <summary>The image of the first provider of the connection's plug-in that has it, else null.</summary>
+        /// <summary>
+        /// The image of the first provider that has it, else null: the providers of the connection's plug-in first, then
+        /// the others (each answers the image keys of its own types only, as the ODS image provider its ODS icons).
+        /// </summary>
         public virtual ECImage GetImage(RepositoryConnection connection, ImageKey key)
         {
             List<Bentley.EC.Plugin.ImageProvider> providers;
             lock (s_providers)
-                providers = s_providers.FindAll(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
+                providers = s_providers.FindAll(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID)
+                    .Concat(s_providers.FindAll(p => p.GetECPluginIdentifier(connection.Session).ECPluginID != connection.RepositoryIdentifier.ECPluginID)).ToList();
             foreach (Bentley.EC.Plugin.ImageProvider provider in providers)
             {
                 ECImage image = provider.GetImage(connection, key, null);
@@ -254,6 +260,38 @@ namespace Bentley.EC.Presentation.View
         public List<ContentGroup> ContentGroups { get; set; } = new List<ContentGroup>();
     }
 
+    /// <summary>The view service, routing to the view providers of a connection's plug-in.</summary>
+    public class ViewService
+    {
+        private static readonly List<Bentley.EC.Plugin.ViewProvider> s_providers = new List<Bentley.EC.Plugin.ViewProvider>();
+
+        /// <summary>Loads a provider, as the framework does for each [ECExtension] provider it finds.</summary>
+        public static void RegisterProvider(Bentley.EC.Plugin.ViewProvider provider)
+        {
+            lock (s_providers)
+                s_providers.Add(provider);
+        }
+
+        /// <summary>The view of a navigation node (null: the root) as the providers of the connection's plug-in fill it.</summary>
+        public virtual ECView GetView(RepositoryConnection connection, NavNode navNode, string[] requiredFields, IExtendedParameters extendedParameters)
+        {
+            List<Bentley.EC.Plugin.ViewProvider> providers;
+            lock (s_providers)
+                providers = s_providers.FindAll(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
+            ECView view = new ECView();
+            foreach (Bentley.EC.Plugin.ViewProvider provider in providers)
+                provider.GetView(connection, view, navNode, requiredFields, extendedParameters);
+            return view;
+        }
+    }
+
+    public static class ViewServiceFactory
+    {
+        private static readonly ViewService s_service = new ViewService();
+
+        public static ViewService GetService() => s_service;
+    }
+
     public enum ECAlign { Left, Right, Center }
 
     /// <summary>How a field is shown: its name, label, the property accessor it reads, its type, size and attributes.</summary>
@@ -304,6 +342,7 @@ namespace Bentley.EC.Presentation.View
 
 namespace Bentley.EC.Presentation.Content
 {
+    using Bentley.EC.Presentation.Navigation;
     using Bentley.EC.Presentation.View;
 
     /// <summary>The events of the content service.</summary>
@@ -333,6 +372,40 @@ namespace Bentley.EC.Presentation.Content
         public ContentGroup ContentGroup { get; }
         public string MapperAssemblyName { get; }
         public string MapperTypeName { get; }
+    }
+
+    /// <summary>The content service, routing to the content provider of a connection's plug-in.</summary>
+    public class ContentService
+    {
+        private static readonly List<Bentley.EC.Plugin.ContentProvider> s_providers = new List<Bentley.EC.Plugin.ContentProvider>();
+
+        /// <summary>Loads a provider, as the framework does for each [ECExtension] provider it finds.</summary>
+        public static void RegisterProvider(Bentley.EC.Plugin.ContentProvider provider)
+        {
+            lock (s_providers)
+                s_providers.Add(provider);
+        }
+
+        /// <summary>The content of a group of a node's view: the containers that the first provider of the connection's plug-in fills.</summary>
+        public virtual IList<ContentProviderPageableContainer> GetContents(RepositoryConnection connection, ContentGroup contentGroup, NavNode navNode, int pageSize,
+            IExtendedParameters extendedParameters)
+        {
+            Bentley.EC.Plugin.ContentProvider provider;
+            lock (s_providers)
+                provider = s_providers.Find(p => p.GetECPluginIdentifier(connection.Session).ECPluginID == connection.RepositoryIdentifier.ECPluginID);
+            if (provider == null)
+                throw new InvalidOperationException("No content provider for " + connection.RepositoryIdentifier.ECPluginID);
+            List<ContentProviderPageableContainer> containers = new List<ContentProviderPageableContainer>();
+            provider.GetContents(connection, containers, contentGroup, navNode, pageSize, extendedParameters);
+            return containers;
+        }
+    }
+
+    public static class ContentServiceFactory
+    {
+        private static readonly ContentService s_service = new ContentService();
+
+        public static ContentService GetService() => s_service;
     }
 
     public static class ContentServicePageableContainer
