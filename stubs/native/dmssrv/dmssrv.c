@@ -21,9 +21,10 @@ typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 #define MAXP 4096
 
 /* the columns of the project and document buffers (the server extension's schema names them); a project's GUID is
-   column 25, a document's 47 */
+   column 25, its parent's 26, whether it has sub-projects 27 and how many documents it holds 28; a document's GUID 47 */
 enum { COL_ID = 1, COL_PROJECT = 2, COL_NAME = 5, COL_DESC = 6, COL_FILE = 8, COL_VERSION = 9, COL_VERSIONNO = 10,
-       COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_DOCUMENT_GUID = 47 };
+       COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_PARENT_GUID = 26,
+       COL_HAS_SUBPROJECTS = 27, COL_DOCUMENT_COUNT = 28, COL_DOCUMENT_GUID = 47 };
 
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
 
@@ -45,7 +46,7 @@ static void to_utf16(const char *in, WCHAR *out, int size)
 /* ---------- the data source ---------- */
 
 typedef struct {
-    int is_project, id, project_id, parent, original, versionno;
+    int is_project, id, project_id, parent, original, versionno, subprojects, documents;
     char folder[MAXP], file[512], name[512], desc[1024], version[128], state[16], outuser[128];
 } entry_t;
 typedef struct { int n, cap, max_doc; entry_t *e; } list_t;
@@ -226,6 +227,9 @@ static buffer_t *select_rows(int is_project, int parent, int id)
         if (e->is_project != is_project) continue;
         if (id > 0 ? e->id == id && (is_project || parent < 0 || e->project_id == parent) : parent < 0 || e->parent == parent) b->rows[b->n++] = *e;
     }
+    for (int r = 0; is_project && r < b->n; ++r)
+        for (int i = 0; i < l.n; ++i)
+            if (l.e[i].parent == b->rows[r].id) ++*(l.e[i].is_project ? &b->rows[r].subprojects : &b->rows[r].documents);
     free(l.e);
     return b;
 }
@@ -251,6 +255,8 @@ int aaApi_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, int inde
     case COL_PARENT: return b->rows[index].parent;
     case COL_VERSIONNO: return b->rows[index].versionno;
     case COL_ORIGINAL: return b->rows[index].original;
+    case COL_HAS_SUBPROJECTS: return b->rows[index].subprojects > 0;
+    case COL_DOCUMENT_COUNT: return b->rows[index].documents;
     default: return 0;
     }
 }
@@ -281,12 +287,13 @@ const GUID *aaApi_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int
     char text[128];
     if (!b || index < 0 || index >= b->n) return NULL;
     if (b->lines) { field(b->lines[index], propertyId, text, sizeof text); return parse_guid(text, &b->guid) ? &b->guid : NULL; }
-    if (!b->rows[index].is_project && propertyId == COL_PROJECT_GUID) {
-        /* a document's project */
+    if ((!b->rows[index].is_project && propertyId == COL_PROJECT_GUID) || (b->rows[index].is_project && propertyId == COL_PARENT_GUID)) {
+        /* a document's project, a project's parent (none at the top level) */
         entry_t project;
         memset(&project, 0, sizeof project);
         project.is_project = 1;
-        project.id = b->rows[index].project_id;
+        project.id = b->rows[index].is_project ? b->rows[index].parent : b->rows[index].project_id;
+        if (project.id <= 0) return NULL;
         b->guid = guid_of(&project);
         return &b->guid;
     }
