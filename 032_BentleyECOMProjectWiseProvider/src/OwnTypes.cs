@@ -146,35 +146,31 @@ namespace Bentley.ECOM.ProjectWiseProvider
     partial class FieldDisplayInfoHelper
         {
         /// <summary>
-        /// The properties that a view's columns show, by the class that shows them: each column's mapped properties
-        /// (DisplayClass, Property, RelationshipPath) go to the field of the column (made where the fields lack one).
+        /// The properties that a view's columns show, by the class that shows them: each column (a CachedColumn) gets the
+        /// field of each class that one of its mapped properties (DisplayClass, Property, RelationshipPath) stands in; the
+        /// fields then take the columns' names, labels, visibility and order (ProcessCachedViewColumns).
         /// </summary>
         public static DisplayClassPropertyList ProcessViewColumns(RepositoryConnection connection, CachedView view, List<FieldDisplayInfo> fieldDisplayInfos)
             {
             DisplayClassPropertyList list = new DisplayClassPropertyList(connection);
-            foreach (IECInstance column in view.Columns ?? new IECInstance[0])
+            List<CachedColumn> columns = new List<CachedColumn>();
+            foreach (IECInstance row in view.Columns ?? new IECInstance[0])
                 {
-                ECArrayValue mappings = column.GetPropertyValue("MappedPropertyArray") as ECArrayValue;
-                if (null == mappings)
+                CachedColumn column = new CachedColumn(row);
+                if (null == column.Mappings)
                     continue;
-                FieldDisplayInfo field = FindFieldDisplayInfo(fieldDisplayInfos, mappings);
-                if (null == field)
-                    {
-                    string name = column.GetAsString("FieldName") ?? column.GetAsString("Name");
-                    field = new FieldDisplayInfo(name, column.GetAsString("Name") ?? name, true, true, null, PresentationConstants.ACCESSORSYNTAX_ECEXPRESSION, typeof(string));
-                    fieldDisplayInfos.Add(field);
-                    }
-                foreach (ECStructValue mapping in mappings)
+                foreach (ECStructValue mapping in column.Mappings)
                     {
                     string className = mapping["DisplayClass"].StringValue;
                     string accessor = list[className].AddProperty(mapping["RelationshipPath"] as ECArrayValue, mapping["Property"].StringValue);
-                    FieldDisplayInfo classField = new FieldDisplayInfo(field.Name, field.Label, field.Visible, field.ReadOnly, accessor, field.PropertyAccessorSyntax, field.Type);
-                    field.FieldDisplayInfoTable[className] = classField;
-                    if (null == field.PropertyAccessor)
-                        field.PropertyAccessor = accessor;
+                    column.FieldInfo.FieldDisplayInfoTable[className] = new FieldDisplayInfo(column.FieldInfo.Name, column.FieldInfo.Label, true, true, accessor,
+                        PresentationConstants.ACCESSORSYNTAX_ECEXPRESSION, typeof(string));
                     }
+                columns.Add(column);
                 }
+            view.CachedColumns = columns.ToArray();
             view.DispClass2Properties = list;
+            ProcessCachedViewColumns(view, fieldDisplayInfos);
             return list;
             }
         }

@@ -1,5 +1,10 @@
+using System;
+using System.Data;
+using System.Drawing;
 using System.Linq;
 using Bentley.Collections;
+using Bentley.EC.Presentation.Content;
+using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.Navigation;
 using Bentley.EC.Presentation.View;
 using Bentley.ECObjects.Instance;
@@ -13,9 +18,9 @@ using Xunit;
 namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
 {
     /// <summary>
-    /// Navigation through the navigation service, as the EC host routes it: to the in-DMS navigation provider, whose
-    /// folder enumeration reads the DMS server API and whose document queries go to the server extension; and a folder's
-    /// view through the in-DMS view provider.
+    /// Navigation, views, their content and images through the services, as the EC host routes them to the in-DMS
+    /// providers that it loads: the navigation provider, whose folder enumeration reads the DMS server API and whose
+    /// queries go to the server extension; the view, content and image providers.
     /// </summary>
     public class NavigationTests
     {
@@ -41,21 +46,68 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
-        public void AFolderView_ListsItsDocuments_WithTheColumnsOfTheFolderView()
+        public void TheFolderPicker_ListsAFoldersSubfolders_AndOfAFolderWithoutAnyNone()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
             {
-                ECView view = new ECView();
-                new ProjectWiseViewProvider().GetView(ds.Connection, view, Folder("1"), null, null);
+                IExtendedParameters picker = ExtendedParameters.Create();
+                picker["NonContainerNodesExclude"] = true;
+                picker["ObjectClassInclude"] = new[] { "DMSFolder" };
+                NavigationService navigation = NavigationServiceFactory.GetService();
 
-                ContentGroup list = Assert.Single(view.ContentGroups);
-                Assert.Equal("10", list.CustomAttributes["PWViewInstanceId"]);
-                FieldDisplayInfo version = list.FieldDisplayInfos.Single(f => f.Label == "Version");
-                Assert.Equal("VersionString", ((FieldDisplayInfo)version.FieldDisplayInfoTable["DMSDocument"]).PropertyAccessor);
-                IECInstance[] documents = list.Queries.SelectMany(q => ds.Service.ExecuteQuery(ds.Connection, q, -1)).Where(i => i.ClassDefinition.Name == "DMSDocument").ToArray();
-                Assert.Equal(new[] { "Road A", "Site A" }, documents.Select(d => d.GetAsString("Name") + " " + d.GetAsString(version.PropertyAccessor)).OrderBy(s => s));
+                NavNode details = Assert.Single(navigation.GetChildren(ds.Connection, Folder("1"), 50, picker));
+                Assert.Equal("2", details.Key.InstanceId);
+                Assert.Equal("Details", details.Label);
+                Assert.Empty(navigation.GetChildren(ds.Connection, Folder("2"), 50, picker));
             }
         }
 
+        [Fact]
+        public void AFolderView_ListsItsDocuments_InTheColumnsOfTheFolderView_LabelledAsItSays()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                ECView view = ViewServiceFactory.GetService().GetView(ds.Connection, Folder("1"), null, null);
+
+                ContentGroup list = Assert.Single(view.ContentGroups);
+                Assert.Equal("10", list.CustomAttributes["PWViewInstanceId"]);
+                FieldDisplayInfo[] columns = list.FieldDisplayInfos.Where(f => f.Visible).ToArray();
+                Assert.Equal(new[] { "Name", "Description", "Version" }, columns.Select(f => f.Label));
+                DataSet rows = new DataSet();
+                foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(ds.Connection, list, Folder("1"), 50, null))
+                {
+                    IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
+                    foreach (object element in container)
+                        mapper.AddElementToDataset(ds.Connection, list, element, rows);
+                }
+                Assert.Equal(new[] { "Details|Detail drawings|", "Road|Road layout|A", "Site|Site layout|A" },
+                    rows.Tables[0].Rows.Cast<DataRow>().Select(r => string.Join("|", columns.Select(c => r[c.Name]))).OrderBy(r => r));
+            }
+        }
+
+        [Fact]
+        public void TheOdsImageProvider_AnswersThroughTheHost()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                ECImage component = ImageServiceFactory.GetService().GetImage(ds.Connection, new ImageKey("odsicon", "1"));
+
+                Assert.NotNull(component.Image);
+                Assert.Equal("ODSComponent.png", component.SuggestedFileName);
+            }
+        }
+
+        [Fact]
+        public void TheStatusIcon_OfAStateWithoutAPictureInTheDataSource_IsTheBlankDefault()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                ECImage final = ImageServiceFactory.GetService().GetImage(ds.Connection, new ImageKey("pwstatusicon", "FinalStatus"));
+
+                Assert.Equal(new Size(16, 16), final.Image.Size);
+                Assert.True(final.IsDefault);
+                Assert.Equal("pw_doc_status_final.png", final.SuggestedFileName);
+            }
+        }
     }
 }
