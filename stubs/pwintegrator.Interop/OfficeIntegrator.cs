@@ -283,12 +283,16 @@ namespace pwintegrator.Interop
         {
         }
 
-        /// <summary>Closing a checked-out document leaves it checked out; a read-only copy is forgotten.</summary>
+        /// <summary>Closing a document checked out to the user with flag 1 checks it in (with its local changes);
+        /// otherwise a checked-out document stays checked out and a read-only copy is forgotten.</summary>
         public void CloseDocument(string filePath, int flags)
         {
             Doc doc = ByLocalPath(filePath);
-            string state;
-            if (doc != null && (!doc.Values.TryGetValue("state", out state) || state != "out"))
+            string state, user;
+            if (doc != null && 1 == (flags & 1) && doc.Values.TryGetValue("state", out state) && state == "out"
+                && doc.Values.TryGetValue("outuser", out user) && user == User)
+                CloseAndCheckInDocument(filePath);
+            else if (doc != null && (!doc.Values.TryGetValue("state", out state) || state != "out"))
             {
                 doc.Values.Remove("outpath");
                 Write(doc);

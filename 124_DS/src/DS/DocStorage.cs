@@ -244,11 +244,11 @@ namespace DS
             m_pProvider.OpenFromPWEEvent -= m_DDEOpenDelegate;
             m_pProvider.ReferenceChanged -= m_ReferenceChangedDelegate;
             m_pProvider.ServerConnectionLost -= m_ServerConnectionLostDelegate;
+            CloseAll();
             if (m_bIsConnected)
             {
                 UnmapWorkDir();
             }
-            CloseAll();
             m_sWorkDirPath = "";
             m_lDocCounter = 0;
             m_sMappedDriveLetter = "";
