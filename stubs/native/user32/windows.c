@@ -1,7 +1,9 @@
 /* Stand-in for the user32 calls with which the Revit add-in's dialog hooks (057 Hooks.cs, over ProjectPlugin's
- * WinHooks) find and drive the host's dialogs: an in-memory table of windows (parent, dialog item id, visibility)
- * and the thread's hooks; a CBT hook is called when a top-level window is shown (activated). No drawing, no
- * message queue. Handles are table slots above WINDOW_BASE. */
+ * WinHooks) find and drive the host's dialogs: an in-memory table of windows (parent, dialog item id, visibility,
+ * window procedure) and the thread's hooks; a CBT hook is called when a top-level window is shown (activated). A
+ * window of Mono's Windows Forms (the host's main window) is a window too, and may be a parent in the table. No
+ * drawing, no message queue. Handles are table slots above WINDOW_BASE. */
+#include <dlfcn.h>
 #include <stdint.h>
 
 #define MAX_WINDOWS 1024
@@ -11,10 +13,14 @@
 #define WS_VISIBLE 0x10000000u
 #define WH_CBT 5
 #define HCBT_ACTIVATE 5
+#define GWL_WNDPROC (-4)
+#define GWL_STYLE (-16)
 
 typedef intptr_t (*HOOKPROC)(int code, uintptr_t wParam, intptr_t lParam);
+typedef intptr_t (*WNDPROC)(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam);
+typedef int (*WNDENUMPROC)(uintptr_t hWnd, intptr_t lParam);
 
-struct window { int used; uintptr_t parent; intptr_t id; uint32_t style; };
+struct window { int used; uintptr_t parent; intptr_t id; uint32_t style; WNDPROC proc; };
 struct hook { int used; int type; HOOKPROC proc; };
 
 static struct window windows[MAX_WINDOWS];
@@ -27,12 +33,30 @@ static struct window *find(uintptr_t hWnd)
     return &windows[hWnd - WINDOW_BASE];
 }
 
-/* A child window's menu argument is its dialog item id. */
+/* Whether Mono's Windows Forms holds the window (System.Windows.Forms.Hwnd.ObjectFromHandle, through Mono's
+ * embedding API, found in the running process). */
+static int forms_window(uintptr_t hWnd)
+{
+    void *(*image_loaded)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
+    void *(*class_from_name)(void *, const char *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_from_name");
+    void *(*method_from_name)(void *, const char *, int) = dlsym(RTLD_DEFAULT, "mono_class_get_method_from_name");
+    void *(*runtime_invoke)(void *, void *, void **, void **) = dlsym(RTLD_DEFAULT, "mono_runtime_invoke");
+    void *image = image_loaded ? image_loaded("System.Windows.Forms") : 0;
+    void *hwnd = image && class_from_name ? class_from_name(image, "System.Windows.Forms", "Hwnd") : 0;
+    void *method = hwnd && method_from_name ? method_from_name(hwnd, "ObjectFromHandle", 1) : 0;
+    void *exception = 0, *args[1] = { &hWnd };
+    return method && runtime_invoke && runtime_invoke(method, 0, args, &exception) && !exception;
+}
+
+/* What a window of the table does with a message it gets: nothing (the host's windows do not draw here). */
+static intptr_t default_proc(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam) { return 0; }
+
+/* A child window's menu argument is its dialog item id; its parent a window of the table or of Windows Forms. */
 uintptr_t CreateWindowExW(uint32_t exStyle, const uint16_t *className, const uint16_t *windowName, uint32_t style,
                           int x, int y, int width, int height, uintptr_t parent, intptr_t menu, void *instance, void *param)
 {
     int i;
-    if (parent && !find(parent))
+    if (parent && !find(parent) && !forms_window(parent))
         return 0;
     for (i = 0; i < MAX_WINDOWS; i++)
         if (!windows[i].used) {
@@ -40,6 +64,7 @@ uintptr_t CreateWindowExW(uint32_t exStyle, const uint16_t *className, const uin
             windows[i].parent = parent;
             windows[i].id = (style & WS_CHILD) ? menu : 0;
             windows[i].style = style;
+            windows[i].proc = default_proc;
             return WINDOW_BASE + i;
         }
     return 0;
@@ -58,7 +83,48 @@ int DestroyWindow(uintptr_t hWnd)
     return 1;
 }
 
-int IsWindow(uintptr_t hWnd) { return find(hWnd) != 0; }
+int IsWindow(uintptr_t hWnd) { return find(hWnd) != 0 || forms_window(hWnd); }
+
+/* Every window of the table below the parent (children, their children, ...) until the callback answers 0. */
+int EnumChildWindows(uintptr_t parent, WNDENUMPROC proc, intptr_t lParam)
+{
+    int i;
+    struct window *w;
+    for (i = 0; i < MAX_WINDOWS; i++)
+        for (w = windows[i].used ? &windows[i] : 0; w; w = find(w->parent))
+            if (w->parent == parent) {
+                if (!proc(WINDOW_BASE + i, lParam))
+                    return 1;
+                break;
+            }
+    return 1;
+}
+
+/* The window procedure (GWL_WNDPROC) and the style (GWL_STYLE) of a window of the table; 0 otherwise. */
+intptr_t GetWindowLongPtr(uintptr_t hWnd, int index)
+{
+    struct window *w = find(hWnd);
+    if (!w)
+        return 0;
+    return index == GWL_WNDPROC ? (intptr_t)w->proc : index == GWL_STYLE ? (intptr_t)w->style : 0;
+}
+
+/* Sets the window procedure (subclassing) or the style; the value before. */
+intptr_t SetWindowLongPtr(uintptr_t hWnd, int index, intptr_t value)
+{
+    intptr_t old = GetWindowLongPtr(hWnd, index);
+    struct window *w = find(hWnd);
+    if (w && index == GWL_WNDPROC)
+        w->proc = (WNDPROC)value;
+    else if (w && index == GWL_STYLE)
+        w->style = (uint32_t)value;
+    return old;
+}
+
+intptr_t CallWindowProc(WNDPROC proc, uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam)
+{
+    return proc ? proc(hWnd, msg, wParam, lParam) : 0;
+}
 
 /* Visible when it and all its parents have the visible style. */
 int IsWindowVisible(uintptr_t hWnd)
