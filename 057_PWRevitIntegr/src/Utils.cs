@@ -343,6 +343,14 @@ namespace PWRevitIntegr
                 m_Handle = IntPtr.Zero;
             }
         }
+
+        //The host's main window where the process names none (Mono names no main window of a process)
+        public AppWindow(IntPtr hMainWnd)
+            : this()
+        {
+            if (IntPtr.Zero == m_Handle)
+                m_Handle = hMainWnd;
+        }
     }
 
     public partial class NotificationMsgBox : Control

@@ -1,15 +1,24 @@
-// Plays the CAD host (Revit) for the add-in PWRevitIntegr: puts up its own application menu (New, Open, Save), reads
-// the .addin manifest beside the add-in, creates its application class and calls OnStartup, raises the session's
-// start, then runs what it is asked: the host's Open (which the add-in takes over), Save, the add-in's ribbon
-// buttons, closes the model and shuts down. The host's own commands that are posted run as the host's work.
-//   RevitHost.exe [folder of the add-in] [ODMA id of a model in the data source]
+// Plays the CAD host (Revit) for the add-in PWRevitIntegr: shows its main window (with a status bar whose Worksets
+// and Editing Requests items are windows of stubs/native/user32), puts up its own application menu (New, Open, Save),
+// reads the .addin manifest beside the add-in, creates its application class and calls OnStartup with the main
+// window's handle, raises the session's start, then runs the steps it is asked, closes every model and shuts down.
+// The host's own commands that are posted run as the host's work; the add-in's windows are answered with their
+// default button.
+//   RevitHost.exe [folder of the add-in] [step ...]
+//   a step: an ODMA id (the host's Open, the client's open dialog picking that document), save (the active model is
+//   changed and saved), close (the active model), <command id>[=<ODMA id>] (the host runs the command, an add-in's
+//   binding in its place, the client's dialog picking that document), statusbar:<item id> (a click on that item of
+//   the status bar) or the text of one of the add-in's ribbon buttons
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Windows.Forms;
 using System.Xml.Linq;
 using Autodesk.Revit.UI;
 using Autodesk.Windows;
+using ProjectWise.Integrations.Common.Utils;
 using UIFrameworkServices;
 
 namespace RevitHost
@@ -20,8 +29,39 @@ namespace RevitHost
         public static UIApplication UIApp { get; private set; }
         public static UIControlledApplication CtrlApp { get; private set; }
 
+        /// <summary>The host's main window and its status bar (a window of the user32 stand-in).</summary>
+        public static Form MainWindow { get; private set; }
+        public static IntPtr StatusBar { get; private set; }
+
         /// <summary>The host's application menu: its own commands, by id.</summary>
         static readonly string[] s_appMenu = { "ID_FILE_NEW_CHOOSE_TEMPLATE", "ID_REVIT_FILE_OPEN", "ID_REVIT_FILE_SAVE" };
+
+        /// <summary>The items of the status bar, by their dialog item id: Worksets, Editing Requests.</summary>
+        static readonly int[] s_statusBarItems = { 33460, 752 };
+
+        /// <summary>The documents (ODMA ids) that the client's dialogs pick, in turn; with none left they are cancelled.</summary>
+        public static readonly Queue<string> Picks = new Queue<string>();
+
+        /// <summary>Whether the windows the add-in shows over the main window are answered with their default button
+        /// (by a timer of the thread that sets it, which shows them).</summary>
+        public static bool AnswerWindows
+        {
+            get { return s_answerTimer != null; }
+            set
+            {
+                s_answerTimer?.Dispose();
+                s_answerTimer = value ? new Timer { Interval = 200 } : null;
+                if (value)
+                {
+                    s_answerTimer.Tick += (sender, e) => AnswerWindow();
+                    s_answerTimer.Start();
+                }
+            }
+        }
+        static Timer s_answerTimer;
+
+        /// <summary>The windows answered: their title and text.</summary>
+        public static readonly List<string> WindowsAnswered = new List<string>();
 
         /// <summary>Loads the add-in named by the first manifest in the folder and starts it.</summary>
         public static IExternalApplication Start(string addinFolder)
@@ -29,10 +69,13 @@ namespace RevitHost
             // the host's UI is WPF, which registers the pack URI scheme that add-ins name their images with
             if (!UriParser.IsKnownScheme("pack"))
                 UriParser.Register(new GenericUriParser(GenericUriParserOptions.GenericAuthority), "pack", -1);
+            ShowMainWindow();
             var app = new Autodesk.Revit.ApplicationServices.Application();
+            app.DocumentOpened += (sender, e) => e.Document.ActiveView = NewView(e.Document);
             UIApp = new UIApplication(app);
-            CtrlApp = new UIControlledApplication(UIApp);
+            CtrlApp = new UIControlledApplication(UIApp) { MainWindowHandle = MainWindow.Handle };
             ExternalCommandHelper.Run = id => RunExternalCommand(id);
+            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) => Picks.Count > 0 ? Picks.Dequeue() : null;
             foreach (string id in s_appMenu)
                 UIFramework.RevitApplicationMenu.AppMenuContent.Items.Add(new ApplicationMenuItem { Id = id, Text = id });
 
@@ -47,6 +90,40 @@ namespace RevitHost
             UIApp.LoadedApplications.Add(application);
             app.RaiseApplicationInitialized();
             return application;
+        }
+
+        /// <summary>The main window, shown, with its status bar and the bar's items.</summary>
+        static void ShowMainWindow()
+        {
+            MainWindow = new Form { Text = "Revit" };
+            MainWindow.Show();
+            StatusBar = Win32.NativeMethods.CreateWindowEx(0, "msctls_statusbar32", "", Win32.WS_VISIBLE | 0x40000000, 0, 0, 0, 0, MainWindow.Handle, (IntPtr)59393, IntPtr.Zero, IntPtr.Zero);
+            foreach (int item in s_statusBarItems)
+                Win32.NativeMethods.CreateWindowEx(0, "Static", "", Win32.WS_VISIBLE | 0x40000000, 0, 0, 0, 0, StatusBar, (IntPtr)item, IntPtr.Zero, IntPtr.Zero);
+        }
+
+        /// <summary>A window of the add-in over the main window: its title and text are printed and its default
+        /// button pressed (a message box's text is in Mono's message box form).</summary>
+        static void AnswerWindow()
+        {
+            Form window = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != MainWindow && f.Visible && f.Modal);
+            if (window == null)
+                return;
+            object text = window.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance)?.GetValue(window);
+            WindowsAnswered.Add((window.Name + " " + window.Text).Trim() + ": " + text);
+            Console.WriteLine("window " + WindowsAnswered.Last() + " -> " + ((window.AcceptButton as Control)?.Text ?? "closed"));
+            if (window.AcceptButton != null)
+                window.AcceptButton.PerformClick();
+            else
+                window.Close();
+        }
+
+        /// <summary>A plan view of a document the host opened, its active view.</summary>
+        static Autodesk.Revit.DB.View NewView(Autodesk.Revit.DB.Document document)
+        {
+            var view = new Autodesk.Revit.DB.View { Name = "Level 1" };
+            document.Add(view);
+            return view;
         }
 
         /// <summary>Runs the external command of an add-in's ribbon button (by the button's item id).</summary>
@@ -82,6 +159,22 @@ namespace RevitHost
             RunPostedCommands();
         }
 
+        /// <summary>The host runs a command by id (a shortcut, a posted command): an add-in's binding in its place.</summary>
+        public static void RunCommand(string commandId)
+        {
+            Console.WriteLine("  run by " + (UIApp.RunCommand(commandId) ? "the add-in's binding" : "the host"));
+            RunPostedCommands();
+        }
+
+        /// <summary>A click on an item of the status bar: its window procedure (the add-in's, where it subclassed
+        /// the item) gets the button's release.</summary>
+        public static void ClickStatusBar(int itemId)
+        {
+            IntPtr item = Win32.GetDlgItem(StatusBar, itemId);
+            Win32.CallWindowProc(Win32.GetWindowLongPtr(item, Win32.GWL_WNDPROC), item, Win32.WM_LBUTTONUP, IntPtr.Zero, IntPtr.Zero);
+            RunPostedCommands();
+        }
+
         /// <summary>The host's own commands that ran, in order.</summary>
         public static readonly System.Collections.Generic.List<string> CommandsRun = new System.Collections.Generic.List<string>();
 
@@ -96,6 +189,14 @@ namespace RevitHost
                 if (id == "ID_REVIT_FILE_SAVE")
                     UIApp.ActiveUIDocument?.Document.Save();
             }
+        }
+
+        /// <summary>Closes the active model; another open model becomes the active one.</summary>
+        public static void CloseActive()
+        {
+            UIApp.ActiveUIDocument.Document.Close();
+            var next = UIApp.Application.Documents.Cast<Autodesk.Revit.DB.Document>().LastOrDefault();
+            UIApp.ActiveUIDocument = next == null ? null : new UIDocument(next);
         }
 
         public static Autodesk.Windows.RibbonItem FindItem(string id) =>
@@ -117,26 +218,48 @@ namespace RevitHost
             IExternalApplication application = Host.Start(folder);
             if (application == null)
                 return 1;
+            Host.AnswerWindows = true;
 
             foreach (var tab in UIFramework.RevitRibbonControl.RibbonControl.Tabs)
                 foreach (var panel in tab.Panels)
                     Console.WriteLine("ribbon " + tab.Title + " / " + panel.Source.Title + ": " + string.Join(", ", panel.Source.Items.Select(i => i.Text)));
 
-            if (args.Length > 1)
+            foreach (string step in args.Skip(1))
             {
-                // the client's open dialog picks the named model
-                pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) => args[1];
-                Host.Click("ID_REVIT_FILE_OPEN");
+                string[] command = step.Split(new[] { '=' }, 2);
                 var doc = Host.UIApp.ActiveUIDocument?.Document;
-                Console.WriteLine("opened " + (doc?.PathName ?? "nothing"));
-                if (doc != null)
+                Console.WriteLine("> " + step);
+                if (step.StartsWith("::ODMA"))
+                {
+                    Host.Picks.Enqueue(step);
+                    Host.Click("ID_REVIT_FILE_OPEN");
+                    Host.Picks.Clear();
+                    Console.WriteLine("active " + (Host.UIApp.ActiveUIDocument?.Document.PathName ?? "nothing"));
+                }
+                else if (step == "save" && doc != null)
                 {
                     doc.IsModified = true;
                     Host.Click("ID_REVIT_FILE_SAVE");
-                    doc.Close();
                 }
+                else if (step == "close" && doc != null)
+                    Host.CloseActive();
+                else if (step.StartsWith("statusbar:"))
+                    Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
+                else if (step.StartsWith("ID_"))
+                {
+                    if (command.Length > 1)
+                        Host.Picks.Enqueue(command[1]);
+                    Host.RunCommand(command[0]);
+                    Host.Picks.Clear();
+                    if (doc != null)
+                        Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
+                }
+                else
+                    Host.ClickButton(step);
             }
 
+            while (Host.UIApp.ActiveUIDocument != null)
+                Host.CloseActive();
             Host.Shutdown(application);
             return 0;
         }
