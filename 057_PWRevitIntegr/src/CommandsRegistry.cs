@@ -169,6 +169,12 @@ namespace PWRevitIntegr
 			return m_CommandsByCommandID[CommandId];
 		}
 
+		//The ribbon command ids of the registered commands
+		public static ICollection<string> RibbonCommandIds
+		{
+			get { return m_CommandsByStringID.Keys; }
+		}
+
 		//Check exisitance of the command
 		public static bool HasCommand(string CommandId)
 		{

@@ -1,7 +1,10 @@
 // The add-in's core, whose bodies stood in the native part and are in no copy: the start and end of the plug-in
 // (which also start ProjectPlugin through IntegrationServices), reference processing, the handlers of the host's
 // events, the command binding's handler and the standard handling of a taken-over command. Written from their
-// callers, their names and the members beside them.
+// callers, their names and the members beside them. The start binds the host commands of the registry to the
+// command binding's handler, and the end unbinds them.
+#region Namespaces
+
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -15,14 +18,21 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Events;
 using ProjectPlugin.Utils;
 
+#endregion
+
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("PWRevitIntegr.Tests")]
 
 namespace PWRevitIntegr
 {
+    #region Class RevitPlugin
+
     public partial class RevitPlugin
     {
         /// <summary>Whether ProjectPlugin's start completed (then it is shut down with the add-in).</summary>
         private bool m_bAdvancedIntegrationStarted;
+
+        /// <summary>The host commands of the registry, bound to the add-in's handler.</summary>
+        private CommandsBinding m_pCommandsBinding;
 
         /// <summary>Set when a local copy of a central file is to be made from the recent-files list.</summary>
         internal bool CreateLocalCopyFromRecentList { get; set; }
@@ -33,7 +43,7 @@ namespace PWRevitIntegr
             m_pUIApp = (UIApplication)pApplication.GetType().GetField("m_uiapplication", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(pApplication);
             m_pApp = m_pUIApp.Application;
             m_pMainThreadDispatcher = Dispatcher.CurrentDispatcher;
-            m_pAppWindow = new AppWindow();
+            m_pAppWindow = new AppWindow(pApplication.MainWindowHandle);
             m_pLocalizationResolver = new LocalizationResolver();
 
             DS.DocStorage.Instance.AppWindow = m_pAppWindow;
@@ -42,12 +52,15 @@ namespace PWRevitIntegr
             if (!DS.DocStorage.Instance.Initialize())
                 return false;
 
-            m_pWorksharedFileChangedDelegate = (sender, e) => DocumentWhereReferenceChanged = e.ChangedDoc;
-            m_pReferencesChangedDelegate = (sender, e) => OnReferenceChanged(e.ChangedDoc, e.CalledByServer, e.UpdatedRefsPath, e.LocalCopyDoc);
+            m_pWorksharedFileChangedDelegate = new DS.DocStorage.WorksharedFileChangedEventHandler(WorksharedFileChangedHandler);
+            m_pReferencesChangedDelegate = new DS.DocStorage.ReferencesChangedEventHandler(ReferencesChangedHandler);
             DS.DocStorage.Instance.WorksharedFileChanged += m_pWorksharedFileChangedDelegate;
             DS.DocStorage.Instance.ReferencesChanged += m_pReferencesChangedDelegate;
 
             CommandsRegistry.Initialize();
+            m_pCommandsBinding = new CommandsBinding();
+            foreach (string sCmd in CommandsRegistry.RibbonCommandIds)
+                m_pCommandsBinding.BindCommand(sCmd);
 
             m_pUI = new RevitUI();
             m_pUI.InitializeItems(pApplication);
@@ -95,22 +108,43 @@ namespace PWRevitIntegr
             }
             if (null != m_pUI)
                 m_pUI.Destroy();
+            if (null != m_pCommandsBinding)
+            {
+                foreach (string sCmd in CommandsRegistry.RibbonCommandIds)
+                    m_pCommandsBinding.UnbindCommand(sCmd);
+            }
             if (m_bAdvancedIntegrationStarted)
                 IntegrationServices.OnShutdown(pApplication);
             DS.DocStorage.Instance.WorksharedFileChanged -= m_pWorksharedFileChangedDelegate;
             DS.DocStorage.Instance.ReferencesChanged -= m_pReferencesChangedDelegate;
             DS.DocStorage.Instance.CloseAll();
             DS.DocStorage.Instance.Uninitialize();
-            NativeHooks.Free(m_hFileOpenHook); m_hFileOpenHook = null;
-            NativeHooks.Free(m_hSaveOptionsHook); m_hSaveOptionsHook = null;
-            NativeHooks.Free(m_hRevitWndHook); m_hRevitWndHook = null;
-            NativeHooks.Free(m_hStatusBarWorksetsHook); m_hStatusBarWorksetsHook = null;
-            NativeHooks.Free(m_hStatusBarEditRequestHook); m_hStatusBarEditRequestHook = null;
+            NativeHooks.Free(m_hFileOpenHook);
+            m_hFileOpenHook = null;
+            NativeHooks.Free(m_hSaveOptionsHook);
+            m_hSaveOptionsHook = null;
+            NativeHooks.Free(m_hRevitWndHook);
+            m_hRevitWndHook = null;
+            NativeHooks.Free(m_hStatusBarWorksetsHook);
+            m_hStatusBarWorksetsHook = null;
+            NativeHooks.Free(m_hStatusBarEditRequestHook);
+            m_hStatusBarEditRequestHook = null;
             if (null != m_pRevitAPIContextSwitcher)
                 m_pRevitAPIContextSwitcher.Dispose();
             if (null != m_pLocalizationResolver)
                 m_pLocalizationResolver.Dispose();
             StopRevitWorker();
+        }
+
+        /// <summary>A workshared file changed in the data source: its references are brought up to date later.</summary>
+        private void WorksharedFileChangedHandler(object sender, DS.DocStorage.WorksharedFileChangedEventArgs e)
+        {
+            DocumentWhereReferenceChanged = e.ChangedDoc;
+        }
+
+        private void ReferencesChangedHandler(object sender, DS.DocStorage.ReferencesChangedEventArgs e)
+        {
+            OnReferenceChanged(e.ChangedDoc, e.CalledByServer, e.UpdatedRefsPath, e.LocalCopyDoc);
         }
 
         /// <summary>The references of a document changed in the data source (or the user asked to reload them):
@@ -162,6 +196,10 @@ namespace PWRevitIntegr
         }
     }
 
+    #endregion
+
+    #region Class CommandBase
+
     public partial class CommandBase
     {
         /// <summary>Runs the host's own command that this command took over.</summary>
@@ -176,6 +214,10 @@ namespace PWRevitIntegr
             RevitPlugin.Instance.GetUIApplication().PostCommand(cmdId);
         }
     }
+
+    #endregion
+
+    #region Class CommandsBinding
 
     public partial class CommandsBinding
     {
@@ -202,6 +244,10 @@ namespace PWRevitIntegr
             }
         }
     }
+
+    #endregion
+
+    #region Class RevitEventsMngr
 
     public partial class RevitEventsMngr
     {
@@ -231,10 +277,17 @@ namespace PWRevitIntegr
                 e.OverrideResult(ProcessCreateLocalCopyFromRecentList(e.DialogId));
         }
 
-        private bool SkipEvents =>
-            RevitPlugin.Instance.DoNotPerformOpenCloseEvents || RevitPlugin.Instance.ARI_SkipEventsProcessing || !DS.DocStorage.Instance.IntegrationEnabled;
+        private bool SkipEvents
+        {
+            get
+            {
+                return RevitPlugin.Instance.DoNotPerformOpenCloseEvents || RevitPlugin.Instance.ARI_SkipEventsProcessing || !DS.DocStorage.Instance.IntegrationEnabled;
+            }
+        }
 
-        private void DocumentCreatingHandler(object sender, DocumentCreatingEventArgs e) { }
+        private void DocumentCreatingHandler(object sender, DocumentCreatingEventArgs e)
+        {
+        }
 
         private void DocumentCreatedHandler(object sender, DocumentCreatedEventArgs e)
         {
@@ -290,7 +343,8 @@ namespace PWRevitIntegr
 
         private void DocumentSavingHandler(object sender, DocumentSavingEventArgs e)
         {
-            if (SkipEvents) return;
+            if (SkipEvents)
+                return;
             RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document);
         }
 
@@ -307,7 +361,8 @@ namespace PWRevitIntegr
 
         private void DocumentSavingAsHandler(object sender, DocumentSavingAsEventArgs e)
         {
-            if (SkipEvents) return;
+            if (SkipEvents)
+                return;
             RevitPlugin.Instance.SavedAsDoc = e.Document;
             RevitPlugin.Instance.OrigSaveAsPath = e.Document?.PathName;
         }
@@ -329,10 +384,23 @@ namespace PWRevitIntegr
         }
 
         // While the host prints or imports into a document, that document is the add-in's current one.
-        private void DocumentPrintingHandler(object sender, DocumentPrintingEventArgs e) { RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document); }
-        private void DocumentPrintedHandler(object sender, DocumentPrintedEventArgs e) { RevitPlugin.Instance.CurDocAppID = IntPtr.Zero; }
-        private void ViewPrintingHandler(object sender, ViewPrintingEventArgs e) { }
-        private void ViewPrintedHandler(object sender, ViewPrintedEventArgs e) { }
+        private void DocumentPrintingHandler(object sender, DocumentPrintingEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document);
+        }
+
+        private void DocumentPrintedHandler(object sender, DocumentPrintedEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = IntPtr.Zero;
+        }
+
+        private void ViewPrintingHandler(object sender, ViewPrintingEventArgs e)
+        {
+        }
+
+        private void ViewPrintedHandler(object sender, ViewPrintedEventArgs e)
+        {
+        }
 
         private void FileExportingHandler(object sender, FileExportingEventArgs e)
         {
@@ -344,8 +412,15 @@ namespace PWRevitIntegr
             RevitPlugin.Instance.HandleExportEvent = false;
         }
 
-        private void FileImportingHandler(object sender, FileImportingEventArgs e) { RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document); }
-        private void FileImportedHandler(object sender, FileImportedEventArgs e) { RevitPlugin.Instance.CurDocAppID = IntPtr.Zero; }
+        private void FileImportingHandler(object sender, FileImportingEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = Utils.GetDocumentID(e.Document);
+        }
+
+        private void FileImportedHandler(object sender, FileImportedEventArgs e)
+        {
+            RevitPlugin.Instance.CurDocAppID = IntPtr.Zero;
+        }
 
         /// <summary>Another view (maybe of another document) becomes active: the ribbon follows its document.</summary>
         private void ViewActivatingHandler(object sender, ViewActivatingEventArgs e)
@@ -353,4 +428,6 @@ namespace PWRevitIntegr
             RevitUI.ValidateRibbonState();
         }
     }
+
+    #endregion
 }

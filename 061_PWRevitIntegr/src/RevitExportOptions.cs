@@ -184,6 +184,18 @@ namespace PWRevitIntegr
         }
         #endregion
 
+        //Shows the dialog for an export to the data source folder: the base file name, the CAD formats with the
+        //command's own selected
+        public ErrStatus ShowExportDialog(string sFolderID, string sBaseFileName, ExportType etType)
+        {
+            this.m_sSelectedFolderID = sFolderID;
+            this.txtFileName.Text = sBaseFileName;
+            this.cmbFormats.Items.AddRange(new object[] { ExportType.DWG, ExportType.DXF, ExportType.DGN, ExportType.SAT });
+            this.cmbFormats.SelectedIndex = (int)etType;
+            ShowDialog(RevitPlugin.Instance.GetAppWindow());
+            return this.m_ErrStatus;
+        }
+
         protected override void Dispose(bool disposing)
         {
             if (disposing)

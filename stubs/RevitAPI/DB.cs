@@ -1,6 +1,6 @@
 // Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): a document holds its elements in memory (the host
-// adds them); transactions, parameters, model paths and SaveAs (which writes the file). Only the members that built
-// code calls.
+// adds them); transactions, parameters, model paths, SaveAs (which writes the file), exports (empty files) and CAD
+// files linked or imported (their content not read). Only the members that built code calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -235,12 +235,40 @@ namespace Autodesk.Revit.DB
         /// <summary>Opens a family of the document as a family document.</summary>
         public Document EditFamily(Family family) => new Document { IsFamilyDocument = true, Title = family.Name, Application = Application };
 
-        /// <summary>Exports views to DWG: one file a view, named after the destination (the drawing is not made here).</summary>
-        public bool Export(string folder, string name, ICollection<ElementId> views, DWGExportOptions options)
+        /// <summary>Exports views to DWG, DXF, DGN or SAT: one file a view, named after the destination (the
+        /// drawing is not made here).</summary>
+        public bool Export(string folder, string name, ICollection<ElementId> views, DWGExportOptions options) => Export(folder, name, views, ".dwg");
+        public bool Export(string folder, string name, ICollection<ElementId> views, DXFExportOptions options) => Export(folder, name, views, ".dxf");
+        public bool Export(string folder, string name, ICollection<ElementId> views, DGNExportOptions options) => Export(folder, name, views, ".dgn");
+        public bool Export(string folder, string name, ICollection<ElementId> views, SATExportOptions options) => Export(folder, name, views, ".sat");
+
+        bool Export(string folder, string name, ICollection<ElementId> views, string extension)
         {
             if (!System.IO.Directory.Exists(folder)) return false;
             foreach (var id in views)
-                System.IO.File.WriteAllText(System.IO.Path.Combine(folder, name + (views.Count > 1 ? "-" + GetElement(id)?.Name : "") + ".dwg"), "");
+                System.IO.File.WriteAllText(System.IO.Path.Combine(folder, name + (views.Count > 1 ? "-" + GetElement(id)?.Name : "") + extension), "");
+            return true;
+        }
+
+        /// <summary>Links a CAD file into the view: a link type standing for the file and its placed instance.</summary>
+        public bool Link(string file, DWGImportOptions options, View view, out ElementId elementId)
+        {
+            var type = new CADLinkType { Name = System.IO.Path.GetFileName(file),
+                ExternalFile = new ExternalFileReference(ExternalFileReferenceType.CADLink, ModelPathUtils.ConvertUserVisiblePathToModelPath(file)) };
+            Add(type);
+            return Import(file, options, view, out elementId, type.Id);
+        }
+
+        /// <summary>Imports a CAD file into the view (its content is not read here).</summary>
+        public bool Import(string file, DWGImportOptions options, View view, out ElementId elementId) => Import(file, options, view, out elementId, null);
+
+        bool Import(string file, DWGImportOptions options, View view, out ElementId elementId, ElementId typeId)
+        {
+            elementId = ElementId.Invalid;
+            if (!System.IO.File.Exists(file)) return false;
+            var instance = new ImportInstance { Name = System.IO.Path.GetFileName(file), Options = options, View = view, typeId = typeId };
+            Add(instance);
+            elementId = instance.Id;
             return true;
         }
 

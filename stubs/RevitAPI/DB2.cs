@@ -18,6 +18,9 @@ namespace Autodesk.Revit.DB
     public enum ACADVersion { Default, R2000, R2004, R2007, R2010, R2013, R2018 }
     public enum IFCImportAction { Open, Link }
     public enum IFCImportIntent { Parametric, Reference }
+    public enum ImportPlacement { Origin, Centered, Shared, Site }
+    public enum ImportColorMode { BlackAndWhite, Preserved, InvertColors }
+    public enum ImportUnit { Default, Foot, Inch, Meter, Decimeter, Centimeter, Millimeter, Custom }
 
     public class Categories
     {
@@ -185,11 +188,30 @@ namespace Autodesk.Revit.DB
     public class LinkLoadResult
     {
         public LinkLoadResultType LoadResult { get; set; }
+        /// <summary>The link type that was made (RevitLinkType.Create).</summary>
+        public ElementId ElementId { get; set; }
         public static bool IsCodeSuccess(LinkLoadResultType result) => result == LinkLoadResultType.LinkLoaded;
+    }
+
+    public class RevitLinkOptions
+    {
+        public RevitLinkOptions(bool isRelative) { IsRelative = isRelative; }
+        public bool IsRelative { get; }
     }
 
     public class RevitLinkType : LinkElementType
     {
+        /// <summary>Links the model file into the document: a link type standing for the file, loaded.</summary>
+        public static LinkLoadResult Create(Document document, ModelPath path, RevitLinkOptions options)
+        {
+            var type = new RevitLinkType { Name = System.IO.Path.GetFileName(ModelPathUtils.ConvertModelPathToUserVisiblePath(path)),
+                ExternalFile = new ExternalFileReference(ExternalFileReferenceType.RevitLink, path) { PathType = options.IsRelative ? PathType.Relative : PathType.Absolute } };
+            document.Add(type);
+            LinkLoadResult result = type.Load();
+            result.ElementId = type.Id;
+            return result;
+        }
+
         public LinkLoadResult Load() => LoadExisting();
         public LinkLoadResult Reload() => LoadExisting();
 
@@ -205,6 +227,38 @@ namespace Autodesk.Revit.DB
     public class CADLinkType : LinkElementType
     {
         public LinkLoadResult Reload() => LoadExisting();
+    }
+
+    /// <summary>A linked model placed in a document.</summary>
+    public class RevitLinkInstance : Element
+    {
+        public ImportPlacement Placement { get; private set; }
+
+        public static RevitLinkInstance Create(Document document, ElementId revitLinkTypeId, ImportPlacement placement)
+        {
+            var instance = new RevitLinkInstance { typeId = revitLinkTypeId, Placement = placement };
+            document.Add(instance);
+            return instance;
+        }
+    }
+
+    /// <summary>How a CAD file is linked or imported.</summary>
+    public class DWGImportOptions
+    {
+        public ImportPlacement Placement { get; set; }
+        public ImportColorMode ColorMode { get; set; }
+        public ImportUnit Unit { get; set; }
+        public bool ThisViewOnly { get; set; }
+        public bool OrientToView { get; set; }
+        public bool AutoCorrectAlmostVHLines { get; set; }
+    }
+
+    /// <summary>A CAD file placed in a view of a document, linked (its type stands for the file) or imported, with
+    /// the options it was placed with.</summary>
+    public class ImportInstance : Element
+    {
+        public DWGImportOptions Options { get; internal set; }
+        public View View { get; internal set; }
     }
 
     public class PointCloudType : LinkElementType
@@ -268,6 +322,20 @@ namespace Autodesk.Revit.DB
         public bool MergedViews { get; set; }
         public static DWGExportOptions GetPredefinedOptions(Document document, string setupName) =>
             document.ExportSetups.Contains(setupName) ? new DWGExportOptions() : null;
+    }
+
+    public class DXFExportOptions : BaseExportOptions
+    {
+        public bool MergedViews { get; set; }
+    }
+
+    public class DGNExportOptions : BaseExportOptions
+    {
+        public bool MergedViews { get; set; }
+    }
+
+    public class SATExportOptions : BaseExportOptions
+    {
     }
 
     public class ImageExportOptions

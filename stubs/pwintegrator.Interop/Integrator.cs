@@ -3,8 +3,10 @@
 // other part of the same partial types, whose data-source helpers these use). Over the same folder-tree data source:
 // locking checks a document out to $DMS_USER, unlocking frees it (copying the local file back where changes are kept);
 // data source settings of components come from "<root>/.attributes"; a master's satellites are its "sat.<ODMA id>="
-// lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together. The client's dialogs
-// answer as cancelled; references and polling have nothing to report. Locks and dialogs answer with the integer codes
+// lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together; a folder is named by
+// the id of its ".project" (ODMA id "::ODMA\PWise\F<id>"), and the files of a local folder go into it as documents.
+// The client's dialogs answer as cancelled, except that the dialog picking a document to attach picks the one
+// ChooseDocument names; references and polling have nothing to report. Locks and dialogs answer with the integer codes
 // of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
 using System;
 using System.Linq;
@@ -139,7 +141,9 @@ namespace pwintegrator.Interop
     public partial class PWIntegratorClass
     {
         // The codes of DS's FileDialogResult.
-        private const int DialogOK = 0, DialogCancel = 1, DialogFail = 3;
+        private const int DialogOK = 0, DialogCancel = 1, DialogProcessInApplication = 2, DialogFail = 3;
+
+        private const string FolderPrefix = OdmaPrefix + "F";
 
         private static Exception Failed(string what)
         {
@@ -198,8 +202,32 @@ namespace pwintegrator.Interop
         public string GetDocumentMoniker(string odmaId) { Doc doc = ById(odmaId); return doc == null ? "" : doc.Path; }
         public string GetDocumentOwner(string odmaId) { return OutUser(ById(odmaId)); }
         public string GetFolderMoniker(string folderOdmaId) { return folderOdmaId ?? ""; }
-        public string GetFolderOdmaidFromPath(string localFolderPath) { return ""; }
-        public string GetFolderPath(string folderOdmaId) { return ""; }
+
+        /// <summary>A folder's ODMA id: "::ODMA\PWise\F&lt;id&gt;", the id of its ".project"; "" for a folder of
+        /// the working directory (or of the data source) that stands for none.</summary>
+        public string GetFolderOdmaidFromPath(string localFolderPath)
+        {
+            string id, folder = ServerFolder(localFolderPath);
+            return folder != null && Read(System.IO.Path.Combine(folder, ".project")).TryGetValue("id", out id) ? FolderPrefix + id : "";
+        }
+
+        /// <summary>The folder's place in the working directory; "" for no folder.</summary>
+        public string GetFolderPath(string folderOdmaId)
+        {
+            string folder = System.IO.Directory.Exists(Root) ? System.IO.Directory.GetDirectories(Root, "*", System.IO.SearchOption.AllDirectories)
+                .FirstOrDefault(d => GetFolderOdmaidFromPath(d) == folderOdmaId) : null;
+            return folder == null ? "" : System.IO.Path.Combine(WorkDir, folder.Substring(Root.Length).TrimStart('/', '\\'));
+        }
+
+        /// <summary>The data source folder of a folder of the working directory (or of the data source itself).</summary>
+        private static string ServerFolder(string localFolderPath)
+        {
+            string full = System.IO.Path.GetFullPath(localFolderPath).TrimEnd('/', '\\');
+            foreach (string top in new[] { Root, WorkDir })
+                if (full.StartsWith(System.IO.Path.GetFullPath(top).TrimEnd('/', '\\') + "/", StringComparison.Ordinal))
+                    return System.IO.Path.Combine(Root, full.Substring(System.IO.Path.GetFullPath(top).TrimEnd('/', '\\').Length + 1));
+            return null;
+        }
         public bool IsDocumentExists(string filePath) { return IsProjectWiseDocument(filePath); }
         public bool IsDocumentOutToMe(string odmaId) { return OutUser(ById(odmaId)) == User; }
         public bool IsDocumentReadOnly(string odmaId) { return !IsDocumentWriteable(odmaId); }
@@ -270,7 +298,24 @@ namespace pwintegrator.Interop
             master.Values[SatellitePrefix + OdmaPrefix + satellite.Id] = "";
             Write(master);
         }
-        public void ImportLocalFolderToPW(string folderPath, string localFolderPath) { throw Failed("Folders are made in the client, which can't be had here."); }
+        /// <summary>Puts the files of a local folder into the data source folder (named by its place in the working
+        /// directory) as documents, checked in: new ones, or new server copies of the documents already there.</summary>
+        public void ImportLocalFolderToPW(string folderPath, string localFolderPath)
+        {
+            string folder = ServerFolder(folderPath);
+            if (folder == null || !System.IO.Directory.Exists(folder) || !System.IO.Directory.Exists(localFolderPath))
+                throw Failed("No such folder: " + folderPath);
+            foreach (string file in System.IO.Directory.GetFiles(localFolderPath))
+            {
+                var doc = new Doc { Folder = folder, File = System.IO.Path.GetFileName(file) };
+                doc.Props = System.IO.Path.Combine(folder, ".docs", doc.File + ".props");
+                doc.Values = Read(doc.Props);
+                if (!doc.Values.ContainsKey("id"))
+                    doc.Values = new System.Collections.Generic.Dictionary<string, string> { ["id"] = (Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1).ToString(), ["version"] = "1", ["state"] = "in" };
+                System.IO.File.Copy(file, doc.Path, true);
+                Write(doc);
+            }
+        }
 
         /// <summary>Checks the document out to the user (the lock); fails where another user has it out.</summary>
         public int LockDocument(string odmaId)
@@ -353,10 +398,9 @@ namespace pwintegrator.Interop
         public void StartReferencePolling(string masterDocumentPath, object listener, int minutesBetweenPolling) { }
         public void StopReferencePolling(string masterDocumentPath) { }
 
-        // ---- the client's dialogs: cancelled ----
+        // ---- the client's dialogs: cancelled, except those that pick the document ChooseDocument names ----
 
         public int SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return DialogCancel; }
-        public int ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId) { path = odmaId = ""; return DialogCancel; }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
         /// <summary>The document (ODMA id) that the client's open dialog picks: named by a test or the host's
         /// stand-in; when none is named the dialog answers Cancel.</summary>
@@ -371,6 +415,18 @@ namespace pwintegrator.Interop
             localPath = null;
             if (!openLocal)
                 OpenDocument(odmaId, out localPath, ref readOnly);
+        }
+        /// <summary>The client's dialog that picks a document to attach: the one ChooseDocument names, copied out
+        /// read-only for the application to link; cancelled where none is named.</summary>
+        public int ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId)
+        {
+            odmaId = ChooseDocument?.Invoke(title, filter) ?? "";
+            path = "";
+            if (odmaId == "")
+                return DialogCancel;
+            bool readOnly = true;
+            OpenDocument(odmaId, out path, ref readOnly);
+            return DialogProcessInApplication;
         }
         public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple) { localPath = ""; openLocal = false; }
         public void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter) { paths = ""; localOpen = false; }
