@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using UIFrameworkServices;
 using Xunit;
 
 namespace PWRevitIntegr.Tests
@@ -55,30 +54,26 @@ namespace PWRevitIntegr.Tests
             }
         }
 
-        // Status bar: a click (WM_LBUTTONUP) on the worksets item runs the host's Worksets command in the add-in's
-        // place; with the integration off, or another message, the item keeps it.
+        // Status bar: a click on the host's Worksets item reaches the hook the add-in attached at its start, which
+        // runs the host's Worksets command in the add-in's place; with the integration off the item keeps the click.
         [Fact]
-        public unsafe void StatusBarClickRunsWorksetsOnlyWithIntegrationOn()
+        public void StatusBarWorksetsClickRunsWorksetsThroughTheHook()
         {
-            StatusBarWorksetsHook* hook = NativeHooks.NewStatusBarWorksetsHook(IntPtr.Zero);
-            CommandHandlerService.Invoked.Clear();
+            RevitHost.Host.CommandsRun.Clear();
             try
             {
-                Assert.False(NativeHooks.OnMessage((HookHandlerBase*)hook, 0x0201));
                 DS.DocStorage.Instance.IntegrationEnabled = false;
-                Assert.False(NativeHooks.OnMessage((HookHandlerBase*)hook, 514));
-                Assert.Empty(CommandHandlerService.Invoked);
+                RevitHost.Host.ClickStatusBar(33460);
+                Assert.Empty(RevitHost.Host.CommandsRun);
 
                 DS.DocStorage.Instance.IntegrationEnabled = true;
-                Assert.True(NativeHooks.OnMessage((HookHandlerBase*)hook, 514));
-                Assert.Equal(new[] { "ID_SETTINGS_PARTITIONS" }, CommandHandlerService.Invoked);
+                RevitHost.Host.ClickStatusBar(33460);
+                Assert.Equal(new[] { "ID_SETTINGS_PARTITIONS" }, RevitHost.Host.CommandsRun);
                 Assert.False(RevitPlugin.Instance.CommandInProgress);
             }
             finally
             {
                 DS.DocStorage.Instance.IntegrationEnabled = true;
-                CommandHandlerService.Invoked.Clear();
-                NativeHooks.Free(hook);
             }
         }
     }

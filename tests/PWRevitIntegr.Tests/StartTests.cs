@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using Autodesk.Revit.DB;
 using ProjectPlugin.Utils;
 using Xunit;
 
@@ -62,6 +63,118 @@ namespace PWRevitIntegr.Tests
             finally
             {
                 doc?.Close(false);
+            }
+        }
+
+        // Close: models 7 and 8 open, 8 changed and saved; closing them checks both in, 8's server copy changed.
+        [Fact]
+        public void ClosingModelsChecksThemIn()
+        {
+            var tower = _session.OpenModel();
+            var site = _session.OpenModel(@"::ODMA\PWise\8");
+            Assert.Contains("state=out", _session.Props("site.rvt"));
+            site.IsModified = true;
+            RevitHost.Host.Click("ID_REVIT_FILE_SAVE");
+            site.Close();
+            tower.Close();
+            Assert.Contains("state=in", _session.Props("tower.rvt"));
+            Assert.Contains("state=in", _session.Props("site.rvt"));
+            Assert.NotEqual("site model", File.ReadAllText(Path.Combine(_session.DataSource, "Models", "site.rvt")));
+        }
+
+        // Open of an ODMA id the data source does not hold: the add-in's message shows over the host's main window
+        // (answered there) and nothing opens; a later Open of model 7 works.
+        [Fact]
+        public void UnknownOdmaIdShowsTheMessageAndALaterOpenWorks()
+        {
+            int before = RevitHost.Host.UIApp.Application.Documents.Size;
+            RevitHost.Host.WindowsAnswered.Clear();
+            RevitHost.Host.AnswerWindows = true;
+            try
+            {
+                _session.OpenModel(@"::ODMA\PWise\99");
+            }
+            finally
+            {
+                RevitHost.Host.AnswerWindows = false;
+            }
+            Assert.Equal(before, RevitHost.Host.UIApp.Application.Documents.Size);
+            Assert.Contains(DS.LocalizedStrings.GeneralDlgTitle + ": " + DS.LocalizedStrings.CannotCheckOutSelectedDocument, RevitHost.Host.WindowsAnswered);
+
+            var doc = _session.OpenModel();
+            Assert.Equal("tower.rvt", Path.GetFileName(doc.PathName));
+            doc.Close(false);
+        }
+
+        // DMS off with a model open: the model is checked in and the integration is off; on again after.
+        [Fact]
+        public void DmsOffChecksTheOpenModelIn()
+        {
+            var doc = _session.OpenModel();
+            try
+            {
+                Assert.Contains("state=out", _session.ModelProps);
+                RevitHost.Host.ClickButton(DS.LocalizedStrings.RibbonBtnEnableIntegration);
+                Assert.False(DS.DocStorage.Instance.IntegrationEnabled);
+                Assert.Contains("state=in", _session.ModelProps);
+            }
+            finally
+            {
+                RevitHost.Host.ClickButton(DS.LocalizedStrings.RibbonBtnEnableIntegration);
+                doc.Close(false);
+            }
+            Assert.True(DS.DocStorage.Instance.IntegrationEnabled);
+        }
+
+        // The host's command binding runs the registered command in the host's place: Reload Latest runs the
+        // add-in's (which posts the host's own); the DXF export of a model of the data source goes through the export
+        // options dialog into the model's folder there.
+        [Fact]
+        public void BoundCommandsRunTheAddInsCommands()
+        {
+            var doc = _session.OpenModel();
+            RevitHost.Host.WindowsAnswered.Clear();
+            RevitHost.Host.AnswerWindows = true;
+            try
+            {
+                Assert.True(RevitHost.Host.UIApp.RunCommand("ID_WORKSETS_RELOAD_LATEST"));
+                Assert.Contains("ID_WORKSETS_RELOAD_LATEST", UIFrameworkServices.CommandHandlerService.Invoked);
+
+                Assert.True(RevitHost.Host.UIApp.RunCommand("ID_EXPORT_DXF"));
+                Assert.Contains("RevitExportOptions: ", RevitHost.Host.WindowsAnswered);
+                Assert.Contains("state=in", _session.Props("tower.dxf"));
+            }
+            finally
+            {
+                RevitHost.Host.AnswerWindows = false;
+                UIFrameworkServices.CommandHandlerService.Invoked.Clear();
+                doc.Close(false);
+            }
+        }
+
+        // Link: on a model of the data source the host's Link Revit, bound by the add-in, picks the document in the
+        // data source, shows RevitAttachOptionDLG for it and links it, placed as the dialog's default (center to center).
+        [Fact]
+        public void AttachingADocumentShowsTheAttachDialogAndLinksIt()
+        {
+            var doc = _session.OpenModel();
+            RevitHost.Host.WindowsAnswered.Clear();
+            RevitHost.Host.AnswerWindows = true;
+            RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
+            try
+            {
+                RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
+                Assert.Contains("RevitAttachOptionDLG: ", RevitHost.Host.WindowsAnswered);
+                var link = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)).Cast<RevitLinkType>().Single();
+                Assert.Equal(Path.Combine(Path.GetDirectoryName(doc.PathName), "site.rvt"), ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()));
+                var instance = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkInstance)).Cast<RevitLinkInstance>().Single();
+                Assert.Equal(ImportPlacement.Centered, instance.Placement);
+            }
+            finally
+            {
+                RevitHost.Host.AnswerWindows = false;
+                RevitHost.Host.Picks.Clear();
+                doc.Close(false);
             }
         }
 
