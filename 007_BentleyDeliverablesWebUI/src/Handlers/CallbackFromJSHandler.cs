@@ -133,7 +133,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 return;
             }
 
-            if (CloseDialogChoice.ClosePage == closeDialogChoice)
+            if (CloseDialogChoice.ShouldClose == closeDialogChoice)
             {
                 m_currentBrowserDialogState.canBrowserClose = CanBrowserClose.CanClose;
             }

@@ -7,7 +7,6 @@ namespace Bentley.Deliverables.WebUI.Handlers
     public enum CloseDialogChoice
     {
         ShouldClose = 0,
-        WasNotShown = 1,
-        ClosePage = ShouldClose
+        WasNotShown = 1
     }
 }
