@@ -42,8 +42,7 @@ namespace PwdiProjectPresentation
 		AssingnConnectedProject,
         Unlock,
         SetAsActiveVersion,
-        ManageLinksVersions,
-        ReloadAttachmentId = Reload, ReloadAllAttachmentId = ReloadAll, OpenGHA = CreateLocalCopy
+        ManageLinksVersions
     }
 
     public interface ICommandObserver

@@ -62,7 +62,7 @@ namespace ProjectPlugin.Attrs
         /// <summary>
         /// Source of attribute, e.g. Sheet or Model
         /// </summary>
-        public string Type => SourceType.View.ToString();
+        public string Type => SourceType.ViewParameter.ToString();
 
         /// <inheritdoc />
         public void InvalidateAttributes()

@@ -180,7 +180,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                   attributes.AttributesToDmsDocument(createdName, projectFolder, null);
                   doc.Close(false);
                   Utils.Dms.Provider.Document.UnLock(createdName, true);
-                  if (fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.FileAlreadyExists)
+                  if (fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.Skip)
                     return;
                   if (!string.IsNullOrEmpty(createdName))
                     bResult = true;
@@ -197,7 +197,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                       bResult = (null != DmsExtenstions.PublishFileToShare(projectFolder, folder, ref fod));
                     else
                       bResult = !string.IsNullOrEmpty(DmsExtenstions.PublishFileToLocal(projectFolder, folder, ref fod));
-                    if (!bResult || fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.FileAlreadyExists)
+                    if (!bResult || fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.Skip)
                       return;
                   }
                 }

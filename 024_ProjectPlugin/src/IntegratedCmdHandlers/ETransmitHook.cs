@@ -480,8 +480,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         success = !string.IsNullOrEmpty(_projectFolder.PublishFileToLocal(masterFilePath, ref opDialogParams));
                     }
 
-                    if (!success || (FileOperation.OperationAbandoned == opDialogParams.lastFileOperation ||
-                                     opDialogParams.lastFileOperation == FileOperation.OperationFailed))
+                    if (!success || (FileOperation.Skip == opDialogParams.lastFileOperation ||
+                                     opDialogParams.lastFileOperation == FileOperation.Cancel))
                     {
                         Ump.Provider.MsgBox(LocalizedStrings.ETransmitHook_Save_Click_Publishing_of_e_transmittal_is_failed,
                             LocalizedStrings.ETransmitItemCommand_Execute_eTransmit_Error, MessageBoxButton.OK,
@@ -496,8 +496,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     string tempName = null;
                     masterWorkingFile = _projectFolder.PublishFile(masterFilePath, out tempName, ref opDialogParams, false);
                     if (string.IsNullOrEmpty(masterWorkingFile) ||
-                        (FileOperation.OperationAbandoned == opDialogParams.lastFileOperation ||
-                         opDialogParams.lastFileOperation == FileOperation.OperationFailed))
+                        (FileOperation.Skip == opDialogParams.lastFileOperation ||
+                         opDialogParams.lastFileOperation == FileOperation.Cancel))
                     {
                         Ump.Provider.MsgBox(LocalizedStrings.ETransmitHook_Save_Click_Publishing_of_e_transmittal_is_failed,
                             LocalizedStrings.ETransmitItemCommand_Execute_eTransmit_Error, MessageBoxButton.OK,
@@ -553,9 +553,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 success = !string.IsNullOrEmpty(_projectFolder.PublishFileToLocal(file, ref opDialogParams));
                             }
 
-                            if (FileOperation.OperationAbandoned != opDialogParams.lastFileOperation)
+                            if (FileOperation.Skip != opDialogParams.lastFileOperation)
                             {
-                                if (opDialogParams.lastFileOperation == FileOperation.OperationFailed) break;
+                                if (opDialogParams.lastFileOperation == FileOperation.Cancel) break;
                                 if (!success)
                                 {
                                     Ump.Provider.WriteError(string.Format(LocalizedStrings.ETransmitHook_Save_Click_Cannot_publish__, file), true);
@@ -565,9 +565,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         else
                         {
                             string workingFile = _projectFolder.PublishFile(file, out refTempName, ref opDialogParams, false);
-                            if (FileOperation.OperationAbandoned != opDialogParams.lastFileOperation)
+                            if (FileOperation.Skip != opDialogParams.lastFileOperation)
                             {
-                                if (opDialogParams.lastFileOperation == FileOperation.OperationFailed) break;
+                                if (opDialogParams.lastFileOperation == FileOperation.Cancel) break;
 
                                 if (string.IsNullOrEmpty(workingFile))
                                 {

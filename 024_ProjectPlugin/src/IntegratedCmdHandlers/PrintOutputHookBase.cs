@@ -195,7 +195,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 var maxTries = vals.Count*10;
                 var tries = 0;
 
-                FileOperationDialogParams fileOperationDialogParams = new FileOperationDialogParams(FileOperation.ReplaceWithLastRevision, true, true);
+                FileOperationDialogParams fileOperationDialogParams = new FileOperationDialogParams(FileOperation.CreateVersion, true, true);
                 if (vals.Count <= 1)
                     fileOperationDialogParams.multipleFiles = false;
 
@@ -221,9 +221,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         unpublishedDocs.Add(Path.GetFileName(s));
                     vals.Remove(s);
 
-                    if (fileOperationDialogParams.lastFileOperation == FileOperation.AbortedOnLastCheckinAttempt)
+                    if (fileOperationDialogParams.lastFileOperation == FileOperation.Cancel)
                         return;
-                    if (fileOperationDialogParams.lastFileOperation == FileOperation.ReplaceWithLastRevision && !trackedFeatureVersionUsage)
+                    if (fileOperationDialogParams.lastFileOperation == FileOperation.CreateVersion && !trackedFeatureVersionUsage)
                     {
                         Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish, null);
                         trackedFeatureVersionUsage = true;
@@ -241,9 +241,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                     if (!ViewPrintedHelper.PublishView(s, this, ViewsToPrint[s], folder, ref fileOperationDialogParams)) unpublishedDocs.Add(Path.GetFileName(s));
 
-                    if (fileOperationDialogParams.lastFileOperation == FileOperation.AbortedOnLastCheckinAttempt)
+                    if (fileOperationDialogParams.lastFileOperation == FileOperation.Cancel)
                         return;
-                    if (fileOperationDialogParams.lastFileOperation == FileOperation.ReplaceWithLastRevision && !trackedFeatureVersionUsage)
+                    if (fileOperationDialogParams.lastFileOperation == FileOperation.CreateVersion && !trackedFeatureVersionUsage)
                     {
                         Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish, null);
                         trackedFeatureVersionUsage = true;

@@ -448,7 +448,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 }
             }
 
-            var parameters = new FileOperationDialogParams(FileOperation.AddVersion, true, true);
+            var parameters = new FileOperationDialogParams(FileOperation.CreateVersion, true, true);
 
             bool hasTrackedPublishWithVersion = false;
             var localPathMapping = new Dictionary<string, string>();       //holds local path to dms path mapping, used for actualizing links for xref
@@ -478,7 +478,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 {
                     var dwgFilePath = _folder.PublishFile(referencePath, out stLocalPath, ref parameters);
 
-                    if (parameters.lastFileOperation == FileOperation.Ignore)
+                    if (parameters.lastFileOperation == FileOperation.Skip)
                         continue;
                     if (parameters.lastFileOperation == FileOperation.Cancel)
                         return PublishResult.PublishLastOperationCancelled;
@@ -514,7 +514,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                     if (!filePublished)
                     {
-                        if (parameters.lastFileOperation == FileOperation.Ignore)
+                        if (parameters.lastFileOperation == FileOperation.Skip)
                             continue;
                         if (parameters.lastFileOperation == FileOperation.Cancel)
                             return PublishResult.PublishLastOperationCancelled;
@@ -525,7 +525,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     }
                 }
 
-                if (parameters.lastFileOperation == FileOperation.AddVersion && !hasTrackedPublishWithVersion)
+                if (parameters.lastFileOperation == FileOperation.CreateVersion && !hasTrackedPublishWithVersion)
                 {
                     Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
                     hasTrackedPublishWithVersion = true;
@@ -581,7 +581,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             {
                                 var dwgFilePath = _folder.PublishFile(file, out stVersionPath, ref parameters);
 
-                                if (parameters.lastFileOperation == FileOperation.Ignore)
+                                if (parameters.lastFileOperation == FileOperation.Skip)
                                     continue;
                                 if (parameters.lastFileOperation == FileOperation.Cancel)
                                     return PublishResult.PublishLastOperationCancelled;
@@ -615,7 +615,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                                 if (!filePublished)
                                 {
-                                    if (parameters.lastFileOperation == FileOperation.Ignore)
+                                    if (parameters.lastFileOperation == FileOperation.Skip)
                                         continue;
                                     if (parameters.lastFileOperation == FileOperation.Cancel)
                                         return PublishResult.PublishLastOperationCancelled;
@@ -626,7 +626,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 }
                             }
 
-                            if (parameters.lastFileOperation == FileOperation.AddVersion && !hasTrackedPublishWithVersion)
+                            if (parameters.lastFileOperation == FileOperation.CreateVersion && !hasTrackedPublishWithVersion)
                             {
                                 Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
                                 hasTrackedPublishWithVersion = true;
@@ -716,7 +716,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             dwgFilePath = _folder.PublishFile(filePath, out stRemovablePath, ref parameters);
                         }
 
-                        if (parameters.lastFileOperation == FileOperation.Ignore)
+                        if (parameters.lastFileOperation == FileOperation.Skip)
                             continue;
                         if (parameters.lastFileOperation == FileOperation.Cancel)
                             return PublishResult.PublishLastOperationCancelled;
@@ -796,7 +796,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                         if (!filePublished)
                         {
-                            if (parameters.lastFileOperation == FileOperation.Ignore)
+                            if (parameters.lastFileOperation == FileOperation.Skip)
                                 continue;
                             if (parameters.lastFileOperation == FileOperation.Cancel)
                                 return PublishResult.PublishLastOperationCancelled;
@@ -807,7 +807,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         }
                     }
 
-                    if (parameters.lastFileOperation == FileOperation.AddVersion && !hasTrackedPublishWithVersion)
+                    if (parameters.lastFileOperation == FileOperation.CreateVersion && !hasTrackedPublishWithVersion)
                     {
                         Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
                         hasTrackedPublishWithVersion = true;

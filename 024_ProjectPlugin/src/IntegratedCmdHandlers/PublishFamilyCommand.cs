@@ -92,7 +92,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     }
                 }
 
-                if (dialogParams.lastFileOperation == FileOperation.NewVersion && !needVersionWasDisplayed)
+                if (dialogParams.lastFileOperation == FileOperation.CreateVersion && !needVersionWasDisplayed)
                 {
                     Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
                     needVersionWasDisplayed = true;
@@ -135,7 +135,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                     txtGuid = _projectFolder.PublishFile(txtFile, out publishResult, createVersion.Value);
                                 }
 
-                                if(dialogParams.lastFileOperation == FileOperation.Cancel || dialogParams.lastFileOperation == FileOperation.Undefined)
+                                if(dialogParams.lastFileOperation == FileOperation.Cancel || dialogParams.lastFileOperation == FileOperation.Skip)
                                 {
                                     return false;
                                 }
@@ -167,7 +167,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 Ump.Provider.WriteError(string.Concat(LocalizedStrings.PublishFamilyCommand_Execute_Failed_to_publish_,
                                     Path.GetFileName(familyPath)?.ToLower()), true);
 
-                                if (dialogParams.lastFileOperation == FileOperation.Cancel || dialogParams.lastFileOperation == FileOperation.Undefined)
+                                if (dialogParams.lastFileOperation == FileOperation.Cancel || dialogParams.lastFileOperation == FileOperation.Skip)
                                 {
                                     return false;
                                 }
@@ -176,7 +176,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             }
                         }
 
-                        if (dialogParams.lastFileOperation == FileOperation.NewVersion && !needVersionWasDisplayed)
+                        if (dialogParams.lastFileOperation == FileOperation.CreateVersion && !needVersionWasDisplayed)
                         {
                             Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
                             needVersionWasDisplayed = true;
@@ -247,7 +247,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     }
                     Application.Instance.TrackFeatureUsage(FeatureTrackingIds.PublishRFA);
 
-                    var currentOperation = new FileOperationDialogParams(FileOperation.NewVersion, true, true);
+                    var currentOperation = new FileOperationDialogParams(FileOperation.CreateVersion, true, true);
 
                     bool? createVersion = null;
 

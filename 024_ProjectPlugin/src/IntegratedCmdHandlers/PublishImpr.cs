@@ -183,12 +183,12 @@ namespace ProjectPlugin.IntegratedCmdHandlers
           };
 
           string filter = null;
-          FileOperationDialogParams operParams = new FileOperationDialogParams(FileOperation.Version, false, true);
+          FileOperationDialogParams operParams = new FileOperationDialogParams(FileOperation.CreateVersion, false, true);
           
           if (_folder.IsPwMapped)
           {
             string pwPath = _folder.PublishFile(filepath, out filter, ref operParams);
-            if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
+            if (operParams.lastFileOperation == FileOperation.Cancel || operParams.lastFileOperation == FileOperation.Skip)
               return;
 
             if (!string.IsNullOrEmpty(pwPath))
@@ -219,7 +219,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
           if (_folder.IsProjectShareMapped)
           {
             var result = _folder.PublishFileToShare(filepath, ref operParams);
-            if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
+            if (operParams.lastFileOperation == FileOperation.Cancel || operParams.lastFileOperation == FileOperation.Skip)
               return;
             if (null != result)
               foldermgr.NeedUpdate = true;
@@ -230,7 +230,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             }
           }
 
-          if (operParams.lastFileOperation == FileOperation.Version)
+          if (operParams.lastFileOperation == FileOperation.CreateVersion)
             Application.Instance.TrackFeatureUsage(FeatureTrackingIds.UsingVersionOnPublish);
         }
         else

@@ -121,13 +121,13 @@ namespace ProjectPlugin.IntegratedCmdHandlers
         result = base.NewWndProc(hWnd, uMsg, wParam, lParam);
       }
 
-      FileOperationDialogParams operParams = new FileOperationDialogParams(FileOperation.Version, false, true);
+      FileOperationDialogParams operParams = new FileOperationDialogParams(FileOperation.CreateVersion, false, true);
 
       if (folder.IsPwMapped)
       {
         string filter = null;
         string pwPath = folder.PublishFile(filepath, out filter, ref operParams);
-        if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
+        if (operParams.lastFileOperation == FileOperation.Cancel || operParams.lastFileOperation == FileOperation.Skip)
           return IntPtr.Zero;
 
         if (string.IsNullOrEmpty(pwPath))
@@ -151,7 +151,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
         else // File is mapped to local
           res = !string.IsNullOrEmpty(folder.PublishFileToLocal(filepath, ref operParams));
 
-        if (operParams.lastFileOperation == FileOperation.Canceled || operParams.lastFileOperation == FileOperation.None)
+        if (operParams.lastFileOperation == FileOperation.Cancel || operParams.lastFileOperation == FileOperation.Skip)
           return IntPtr.Zero;
 
         if (!res)

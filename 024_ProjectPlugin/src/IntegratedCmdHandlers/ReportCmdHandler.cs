@@ -231,7 +231,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             string iMId = null;
                             var resfile = _projectFolder.PublishFile(Path.Combine(temporaryFolder.Path, reportFileName), out iMId, ref fileOperationDialogParams, true, null);
                             if (fileOperationDialogParams.lastFileOperation == FileOperation.Cancel ||
-                                fileOperationDialogParams.lastFileOperation == FileOperation.Replace)
+                                fileOperationDialogParams.lastFileOperation == FileOperation.Skip)
                             {
                                 return;
                             }
@@ -256,7 +256,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             }
 
                             if (fileOperationDialogParams.lastFileOperation == FileOperation.Cancel ||
-                                fileOperationDialogParams.lastFileOperation == FileOperation.Replace)
+                                fileOperationDialogParams.lastFileOperation == FileOperation.Skip)
                             {
                                 return;
                             }

@@ -83,7 +83,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 					{
 						importedDocGuid = folder.PublishFile(filepath, out message, ref dialogParams, false, revitUserAlias);
 						if ( dialogParams.lastFileOperation == PwdiProjectPresentation.Editors.FileOperation.Cancel  ||
-							 dialogParams.lastFileOperation == PwdiProjectPresentation.Editors.FileOperation.SkipFile )
+							 dialogParams.lastFileOperation == PwdiProjectPresentation.Editors.FileOperation.Skip )
 							return false;
 						
 						if ( string.IsNullOrEmpty(importedDocGuid))

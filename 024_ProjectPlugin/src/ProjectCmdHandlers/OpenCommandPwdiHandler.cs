@@ -28,7 +28,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
          _createLocalCopy = createLocalCopy;
          _eventContext = eventContext;
          if (createLocalCopy)
-            Id = CommandId.OpenGHA;
+            Id = CommandId.CreateLocalCopy;
       }
 
       private bool OpenRevitFile(string localPath, bool readOnly)

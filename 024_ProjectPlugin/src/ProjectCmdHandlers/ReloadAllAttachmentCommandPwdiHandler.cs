@@ -12,7 +12,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
     public class ReloadAllAttachmentCommandPwdiHandler : PwdiProjectCmdHandlerBase<NamedWithAttachments>
     {
         public ReloadAllAttachmentCommandPwdiHandler()
-            : base(CommandId.ReloadAllAttachmentId)
+            : base(CommandId.ReloadAll)
         {
         }
 

@@ -18,7 +18,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
     public class ReloadAttachmentCommandPwdiHandler : PwdiProjectCmdHandlerBase<Attachment>
     {
         public ReloadAttachmentCommandPwdiHandler()
-            : base(CommandId.ReloadAttachmentId)
+            : base(CommandId.Reload)
         {
         }
 

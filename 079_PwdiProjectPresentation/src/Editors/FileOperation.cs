@@ -6,7 +6,6 @@ namespace PwdiProjectPresentation.Editors
         Overwrite,
         CreateVersion,
         Skip,
-        OperationFailed, FileAlreadyExists, AbortedOnLastCheckinAttempt, EditCopy, SaveAs,
-        Canceled = Cancel, None = Cancel, Undefined = Cancel, OperationAbandoned = Cancel, Ignore = Skip, SkipFile = Skip, NewVersion = CreateVersion, AddVersion = CreateVersion, Version = CreateVersion, Replace = Overwrite, ReplaceWithLastRevision = Overwrite
+        EditCopy, SaveAs
     }
 }

@@ -17,7 +17,6 @@ namespace PwdiProjectPresentation.Mappings
        ViewParameter,
        Project,
        Environment,
-       Family,
-       View = ViewParameter
+       Family
     }
 }
