@@ -105,19 +105,14 @@ namespace ProjectWise
 			/// hand back the check-out locations of the document
 			ReturnCheckoutLocation = 0x00000200,
 
-			/* The names that the Deliverables parts (047, 104, 007) use: copies to a folder are exports (never a check-out);
-			   a copy for viewing is read-only; a copy always overwrites the file it finds. */
-			FetchFile = Export,
-			FetchFileGuid = Export,
-			NoReadOnly = Export,
-			TransmittalAttachment = Export,
-			ReadOnly = View,
-			HandleElementSelection = Export | 0x00000080,
-			HandleDocumentBookmarks = Export | 0x00000400,
-			ConfirmDocumentFileLocation = 0x00000800,
-			IgnoreEFCheckOut = 0x04000000,
+			/// an export whose copy is not made read-only
+			NoReadOnly = Export | 0x00000080,
+
+			/// fetch the references of the document with it
 			IncludeReferences = 0x01000000,
-			ForceOverwrite = 0,
+
+			/// overwrite the copy found in the fetch folder
+			ForceOverwrite = 0x00000400,
 		}
 	}
 }

@@ -660,7 +660,6 @@ namespace ProjectWise
 			Description = 4,
 			Document = Location | Name,
 			FullDocument = Location | Name | Description,
-			Standard = UserSetting,
 			URL_TO_WINDOWS = 0x1000,
 			WIPASiteReadOnly = 0x2000
 		};

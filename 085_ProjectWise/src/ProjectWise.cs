@@ -71,8 +71,7 @@ namespace ProjectWise
             IDesktop = (1 << 7),
             Tools = (1 << 8),
             NoUi = (1 << 9),
-            eWithLocalProvider = (1 << 10),
-            Application = All
+            eWithLocalProvider = (1 << 10)
         }
 
         private static object initLock = new object();

@@ -79,7 +79,7 @@ namespace Bentley.Deliverables.Gateway
         {
             m_logger = ServiceProviderInstance.Instance.GetRequiredService<ILogger<TransmittalLibrary>>(); 
 
-            ProjectWise.Api.Initialize(Api.InitFlags.Application);
+            ProjectWise.Api.Initialize(Api.InitFlags.All);
             m_connection = new TransmittalTypes.Connection();
 
             OidcLogin.Instance.OnLogin += (s, e) => { OnLogin(); };

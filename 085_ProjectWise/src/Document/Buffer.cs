@@ -217,16 +217,6 @@ namespace ProjectWise.Document
 			LocationID = 55,
 			MimeType = 56,
 			LocationSource = 58,
-
-			/* The names that the Deliverables parts (047, 104) use. */
-			DocumentGuid = DocGuid,
-			GUID = DocGuid, // the name 104 uses (H19)
-			Flags = ItemFlags,
-			Modified = UpdateTime,
-			FileModified = FileUpdateTime,
-			OriginalGuid = OrigGuid,
-			OriginalGUID = OrigGuid,
-			VersionSequence = VersionNumber,
 		}
 	} // class Buffer
 }

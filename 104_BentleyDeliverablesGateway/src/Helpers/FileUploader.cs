@@ -70,7 +70,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     try
                     {
                         logScope.Log($"Downloading file {docId.PersistentId} from ProjectWise server into {tempPath}");
-                        string tempFile = ds.Documents.Download(docId, Documents.FetchFlags.ReadOnly, tempPath); //may throw          
+                        string tempFile = ds.Documents.Download(docId, Documents.FetchFlags.View, tempPath); //may throw          
                         logScope.Log($"Downloaded  file {docId.PersistentId} from ProjectWise server into {tempFile}");
 
                         return tempFile;

@@ -36,7 +36,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         public string DownloadDocument(Guid docId, string directory)
         {
             var doc = new DocumentId(docId);
-            return m_datasource.Documents.Download(doc, Documents.FetchFlags.FetchFile, directory);
+            return m_datasource.Documents.Download(doc, Documents.FetchFlags.Export, directory);
         }
 
         public async Task<string[]> DownloadDocumentsAsync(int threads, IEnumerable<Guid> documentsGuids, string directory, Action<Guid, int> progress, CancellationToken cancellationToken)

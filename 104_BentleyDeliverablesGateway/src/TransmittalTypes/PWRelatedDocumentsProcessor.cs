@@ -95,7 +95,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
             var columns = new List<ProjectWise.Query.ItemPropertyReference>();
             var docGuidIndex = columns.Count;
-            columns.Add(new ItemPropertyReference(Property.GUID));
+            columns.Add(new ItemPropertyReference(Property.DocGuid));
             var updateTimeIndex = columns.Count;
             columns.Add(new ItemPropertyReference(Property.UpdateTime));
             var fileUpdateTimeIndex = columns.Count;
@@ -103,7 +103,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             var versionNumberIndex = columns.Count;
             columns.Add(new ItemPropertyReference(Property.VersionNumber));
             var origGuidIndex = columns.Count;
-            columns.Add(new ItemPropertyReference(Property.OriginalGUID));
+            columns.Add(new ItemPropertyReference(Property.OrigGuid));
             var itemFlagsIndex = columns.Count;
             columns.Add(new ItemPropertyReference(Property.ItemFlags));
             var parameters = columns.ToArray();
