@@ -16,11 +16,5 @@ namespace IssuesPresentation
 		ReopenIssue,
 		TransitIssueState,
 		Save,
-		// Other forms of the members above, as the host plug-ins write them
-		ShowInViewer = LocateInApplication,
-		SwitchToNode = LocateInApplication,
-		IssuesOpenSelectedIssueActiveModelCmdId = LocateInApplication,
-		HighlightObjectsInModel = CreateIssue,
-		IssuesSubmitCmdId = CreateIssue,
 	}
 }

@@ -28,7 +28,7 @@ namespace ProjectPlugin.IssuesResolution
 
         public bool? CanExecute(ObservableCommand command, object parameter)
         {
-            if (command.CmdId == CommandIds.SwitchToNode)
+            if (command.CmdId == CommandIds.LocateInApplication)
                 return null != Application.Instance.UIApp.ActiveUIDocument;
             return true;
         }
@@ -44,7 +44,7 @@ namespace ProjectPlugin.IssuesResolution
         /// <param name="parameter">The command's parameter</param>
         public bool InitialiseParameter(ObservableCommand command, object parameter)
         {           
-            if (command.CmdId == CommandIds.HighlightObjectsInModel)
+            if (command.CmdId == CommandIds.CreateIssue)
             {
                 Issue iss = parameter as Issue;
                 if (null == iss) return false;
@@ -79,7 +79,7 @@ namespace ProjectPlugin.IssuesResolution
         /// <param name="parameter">The command's parameter</param>
         public bool WillStart(ObservableCommand command, object parameter)
         {
-            if (command.CmdId == CommandIds.SwitchToNode)
+            if (command.CmdId == CommandIds.LocateInApplication)
             {
                 IssueViewModel vm = parameter as IssueViewModel;
                 if (null != vm)

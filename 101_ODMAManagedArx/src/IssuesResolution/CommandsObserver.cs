@@ -23,7 +23,7 @@ namespace IssuesResolution
         {
             switch (command.CmdId)
             {
-                case CommandIds.IssuesOpenSelectedIssueActiveModelCmdId:
+                case CommandIds.LocateInApplication:
                     return null != Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
                 default:
                     break;
@@ -39,7 +39,7 @@ namespace IssuesResolution
         {
             switch (command.CmdId)
             {
-                case CommandIds.IssuesSubmitCmdId:
+                case CommandIds.CreateIssue:
                     Issue newIssue = parameter as Issue;
                     if (null == newIssue) return false;
 
@@ -69,7 +69,7 @@ namespace IssuesResolution
         {
             switch (command.CmdId)
             {
-                case CommandIds.IssuesOpenSelectedIssueActiveModelCmdId:
+                case CommandIds.LocateInApplication:
                     IssueViewModel selectedIssue = parameter as IssueViewModel;
                     if (null != selectedIssue)
                     {

@@ -20,7 +20,7 @@ namespace IssuesResolution
             odmaClient.ErrorCodes result = AcadUtils.SelectFileDlg(ref filePath, filter);
             if (result == odmaClient.ErrorCodes.ODMACL_ProcessInApp)
                 return base.SelectFile(dialogTitle, fileTypeName, allowedExtenstions);
-            return result == odmaClient.ErrorCodes.ODMACL_OK ? filePath.ToString() : null;
+            return result == odmaClient.ErrorCodes.ODMACL_Success ? filePath.ToString() : null;
         }
     }
 }

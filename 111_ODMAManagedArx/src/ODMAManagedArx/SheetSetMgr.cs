@@ -331,7 +331,7 @@ namespace ODMAManagedArx
             ulong iSheetRefID = ulong.Parse(sheetRefID.GetValue() as string);
             SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
             StringBuilder sODMAID = new StringBuilder(255);
-            if ((uint)odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.documentReferenceGetODMAID(descr.dbDocumentID, iSheetRefID, sheet.GetLayout().GetFileName(), sODMAID, sODMAID.Capacity))
+            if ((uint)odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentReferenceGetODMAID(descr.dbDocumentID, iSheetRefID, sheet.GetLayout().GetFileName(), sODMAID, sODMAID.Capacity))
                 return sODMAID.ToString();
             else
                 return "";
@@ -381,7 +381,7 @@ namespace ODMAManagedArx
                     //need to create new dms entry
                     odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_TRACE, "SheetSetMgr.AddSheet,create new sheet on dms");
                     StringBuilder sNewDmsDocPath = new StringBuilder(255);
-                    if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.NewDocument(sNewDmsDocPath, 0x10, null, sheet.GetLayout().GetFileName()))
+                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.NewDocument(sNewDmsDocPath, 0x10, null, sheet.GetLayout().GetFileName()))
                     {
                         StringBuilder sSubFolderPath = new StringBuilder(255);
                         AcSmCustomPropertyValue si = subset.GetCustomPropertyBag().GetProperty("ODMAID");
@@ -741,7 +741,7 @@ namespace ODMAManagedArx
             if (null != sheetRefID && null != sheetRefID.GetValue())
             {                
                 ulong iSheetRefID = ulong.Parse(sheetRefID.GetValue().ToString());
-                return ((uint)odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.OpenReferenceAsNewDocument(descr.dbDocumentID, iSheetRefID, sheet.GetLayout().GetFileName(), ref bReadOnly));
+                return ((uint)odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.OpenReferenceAsNewDocument(descr.dbDocumentID, iSheetRefID, sheet.GetLayout().GetFileName(), ref bReadOnly));
             }
             else
             {
@@ -796,7 +796,7 @@ namespace ODMAManagedArx
             sheetset.SetNewSheetLocation(newFileRef);
             StringBuilder sMoniker = new StringBuilder(255);
             sMoniker.Append("ODM_PW_MONIKER");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAId, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sMoniker, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAId, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sMoniker, 255))
             {
                 SetProperty(sheetset, DmsPropertyFlags, "ODMAID", sFolderODMAId);
                 SetProperty(sheetset, DmsPropertyFlags, "Dms Location", sMoniker.ToString());
@@ -950,7 +950,7 @@ namespace ODMAManagedArx
             {
                 StringBuilder sNewDWTPath = new StringBuilder(255);
                 odmaClient.DocumentOpenMode openMode = odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOnly;
-                if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.documentOpen(val.GetValue().ToString(), sNewDWTPath, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
+                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(val.GetValue().ToString(), sNewDWTPath, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
                 {
                     AddCurrentDocumentToDatabase(sheetset.GetDatabase(), sNewDWTPath.ToString());
                     try
@@ -997,7 +997,7 @@ namespace ODMAManagedArx
             SheetSetDBDescriptor descr = m_ManagedDatabases[sheetset.GetDatabase().GetObjectId().GetHandle()] as SheetSetDBDescriptor;
             StringBuilder sFdrODMAID = new StringBuilder(255);
             sFdrODMAID.Append("DOC_FOLDER_ODMAID");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sFdrODMAID, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sFdrODMAID, 255))
                 return String.Empty;
             string docFdrODMAID = sFdrODMAID.ToString();
             if (!docFdrODMAID.StartsWith(prefixOdmaId))
@@ -1036,7 +1036,7 @@ namespace ODMAManagedArx
             dwtODMAID = (getActualizedOdmaId(sheetset, dwtODMAID)) ?? (bIgnoreDisabledDwt? "" : dwtODMAID);
             StringBuilder sDWTMoniker = new StringBuilder(255);
             sDWTMoniker.Append("ODM_PW_MONIKER");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaDocumentGetInfo(dwtODMAID, 
+            if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaDocumentGetInfo(dwtODMAID, 
                 (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sDWTMoniker, 255))
                 return sheetset.GetDefDwtLayout().GetName() + "(" + sDWTMoniker.ToString() + ")";
             return "";
@@ -1054,7 +1054,7 @@ namespace ODMAManagedArx
             SheetSetDBDescriptor descr = m_ManagedDatabases[sheetset.GetDatabase().GetObjectId().GetHandle()] as SheetSetDBDescriptor;
             StringBuilder sPathMonikerDoc = new StringBuilder(255);
             sPathMonikerDoc.Append("ODM_PW_MONIKER");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, 
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, 
                 (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sPathMonikerDoc, 255))
                 return String.Empty;
             string docPathMoniker = sPathMonikerDoc.ToString().Replace('/', '\\');
@@ -1082,7 +1082,7 @@ namespace ODMAManagedArx
                         actualizedOdmaId = val.GetValue().ToString();
                     StringBuilder sSubFdrMnkr = new StringBuilder(255);
                     sSubFdrMnkr.Append("ODM_PW_MONIKER");
-                    if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaFolderGetInfo(actualizedOdmaId, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sSubFdrMnkr, 255))
+                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaFolderGetInfo(actualizedOdmaId, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sSubFdrMnkr, 255))
                         return sSubFdrMnkr.ToString();
                 }
                 int dir_id = SheetSetProcessor.GetDirectoryIdFromPath(sheetset.GetNewSheetLocation().GetFileName() + "\\");
@@ -1091,7 +1091,7 @@ namespace ODMAManagedArx
                 {
                     StringBuilder sSubFdrMnkr = new StringBuilder(255);
                     sSubFdrMnkr.Append("ODM_PW_MONIKER");
-                    if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaFolderGetInfo(sSubFdrOdmaId.ToString(), (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sSubFdrMnkr, 255))
+                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaFolderGetInfo(sSubFdrOdmaId.ToString(), (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sSubFdrMnkr, 255))
                         return sSubFdrMnkr.ToString();
                 }
                 return "";
@@ -1293,7 +1293,7 @@ namespace ODMAManagedArx
             SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
             StringBuilder sAttrValue = new StringBuilder(255);
             sAttrValue.Append("ODM_PW_MONIKER");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.documentGetInfo(descr.dbDocumentID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
                 return "";
             if (sAttrValue.Length > 0)
                 return sAttrValue + " (" + db.GetDbVersion() + ")";
@@ -1311,7 +1311,7 @@ namespace ODMAManagedArx
                 return "";
             StringBuilder sAttrValue = new StringBuilder(255);
             sAttrValue.Append("ODM_PW_MONIKER");
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.odmaDocumentGetInfo(ODMAID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.odmaDocumentGetInfo(ODMAID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
                 return "";
             return sheet.GetLayout().GetName() + "(" + sAttrValue.ToString() +")";
         }
@@ -1348,7 +1348,7 @@ namespace ODMAManagedArx
                 }
                 StringBuilder sAttrValue = new StringBuilder(255);
                 sAttrValue.Append("ODM_PW_MONIKER");
-                if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.odmaDocumentGetInfo(sLayoutODMAID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
+                if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.odmaDocumentGetInfo(sLayoutODMAID, (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_MONIKER, sAttrValue, 255))
                     return;
                 DeleteSheet(descr.Database, sheet);//need to delete previous references
                 odmaClient.NativeMethods.documentReferenceAttach(descr.dbDocumentID, sLayoutODMAID, i_sheetRefID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
@@ -1377,7 +1377,7 @@ namespace ODMAManagedArx
             {
                 StringBuilder sDocODMAID = new StringBuilder(255);
                 StringBuilder sPath = new StringBuilder(255);
-                if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.documentGetIDAndPath(descr.dbDocumentID, sDocODMAID, sDocODMAID.Capacity, sPath, sPath.Capacity))
+                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentGetIDAndPath(descr.dbDocumentID, sDocODMAID, sDocODMAID.Capacity, sPath, sPath.Capacity))
                 {
                     if (sDocODMAID.ToString() == sODMAID)
                         return true;
@@ -1490,7 +1490,7 @@ namespace ODMAManagedArx
         {
             StringBuilder sNewDocPath = new StringBuilder(255);
             odmaClient.ErrorCodes ret = odmaClient.NativeMethods.NewDocument(sNewDocPath, 16, null, documentPath);
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != ret)
+            if (odmaClient.ErrorCodes.ODMACL_Success != ret)
                 return "";
 
             int directory_id = SheetSetProcessor.GetDirectoryIdFromPath(documentPath);
@@ -1498,10 +1498,10 @@ namespace ODMAManagedArx
             if (!odmaClient.NativeMethods.odmaGetFolderODMAID(directory_id, sFolderODMAID, 255))
                 return "";
             StringBuilder sFolderPath = new StringBuilder(255);
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAID.ToString(), 0x12/*ODM_PW_MONIKER*/, sFolderPath, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAID.ToString(), 0x12/*ODM_PW_MONIKER*/, sFolderPath, 255))
                 return "";
             StringBuilder sFolderIdentifier = new StringBuilder(255);
-            if (odmaClient.ErrorCodes.ODM_SUCCESS != odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAID.ToString(), (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_NAME, sFolderIdentifier, 255))
+            if (odmaClient.ErrorCodes.ODMACL_Success != odmaClient.NativeMethods.odmaFolderGetInfo(sFolderODMAID.ToString(), (int)odmaClient.ODMFUNCTIONODMGETINFO.ODM_PW_NAME, sFolderIdentifier, 255))
                 return "";
             StringBuilder sSubFolderPath = sFolderPath.Append("\\").Append(sFolderIdentifier);
 
@@ -1531,7 +1531,7 @@ namespace ODMAManagedArx
                     {
                         StringBuilder sSheetSetDocID = new StringBuilder(255);
                         odmaClient.NativeMethods.odmaFindDocumentInFolder(folderID, System.IO.Path.GetFileName(sheetSetWorkdirPath), sSheetSetDocID);
-                        if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.odmaDocumentLock(sSheetSetDocID.ToString(), 0))
+                        if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaDocumentLock(sSheetSetDocID.ToString(), 0))
                             sSheetSetDmsPath = sSheetSetDocID.ToString();
                     }
                 }
@@ -1571,7 +1571,7 @@ namespace ODMAManagedArx
                 {
                     StringBuilder opened_path = new StringBuilder(255);
                     odmaClient.DocumentOpenMode openMode= odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOrWrite; 
-                    if (odmaClient.ErrorCodes.ODM_SUCCESS == odmaClient.NativeMethods.documentOpen(sSheetSetDmsPath, opened_path, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
+                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(sSheetSetDmsPath, opened_path, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
                     {
                         SheetSetDBDescriptor newDescr = new SheetSetDBDescriptor(newDB, false, newDB.GetFileName().ToLower());
                         IntPtr id = GetNextSheetSetID();
@@ -1624,7 +1624,7 @@ namespace ODMAManagedArx
                 {
                     odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "SSM# Updating sheet set: " + descr.LogingName + " on server");
                     odmaClient.ErrorCodes ret = odmaClient.NativeMethods.documentSave(descr.dbDocumentID, 0, 1, 1);
-                    if (odmaClient.ErrorCodes.ODM_SUCCESS != ret)
+                    if (odmaClient.ErrorCodes.ODMACL_Success != ret)
                     {
                         odmaClient.NativeMethods.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "SSM# Updating sheet set " + descr.LogingName + " failed, error " + ret);
                     }

@@ -185,8 +185,6 @@ namespace ODMAManagedArx
             ODMACL_BadParameter         = -1,
             ODMACL_Fail                 = -2,
             ODMACL_Success              = 0,
-            ODMACL_OK                   = ODMACL_Success,
-            ODM_SUCCESS                 = ODMACL_Success,
             ODMACL_Cancel               = 2,
             ODMACL_ProcessInApp         = 3,
             ODMACL_DocumentSave         = 4,

@@ -184,7 +184,7 @@ namespace ODMAManagedArx.MgdUtils
                 //fall back to the application's own file dialog
                 button.Command.Execute(null);
             }
-            if (errCode != odmaClient.ErrorCodes.ODMACL_OK)
+            if (errCode != odmaClient.ErrorCodes.ODMACL_Success)
                 return;
 
             var hook = new FileNameHook(comboBoxID, false, true);

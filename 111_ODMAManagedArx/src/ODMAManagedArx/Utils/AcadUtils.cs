@@ -172,7 +172,7 @@ namespace ODMAManagedArx.Utils
             DocumentType docType = odmaClient.DocumentType.DOCUMENTTYPE_Default;
             odmaClient.ErrorCodes rv = odmaClient.ErrorCodes.ODMACL_Fail;
             rv = (odmaClient.ErrorCodes)odmaClient.NativeMethods.documentSelectAndOpen(filePath, 255, ref Mode, docType, null, dlgFilter);
-            if (rv == odmaClient.ErrorCodes.ODMACL_OK)
+            if (rv == odmaClient.ErrorCodes.ODMACL_Success)
             {
                 odmaClient.NativeMethods.currentDocumentSetID(new IntPtr(3), filePath.ToString());
                 odmaClient.NativeMethods.documentClose((IntPtr)3);
