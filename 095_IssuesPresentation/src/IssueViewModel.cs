@@ -562,7 +562,7 @@ namespace IssuesPresentation
       foreach (var pa in stTrans.PropAssigns)
         _issue.Instance.properties[pa.Key] = pa.Value;
 
-      if (stTrans.Note > TransitionNotesEnum.Off)
+      if (stTrans.Note > TransitionNotesEnum.None)
       {
         var commDlgVM = new CommentDlgVM
           {
@@ -586,7 +586,7 @@ namespace IssuesPresentation
       if (updateOk)
       {
         _issue.Reload(); // to avoid optimistic concurrency issues because of state change
-        if (stTrans.Note > TransitionNotesEnum.Off)
+        if (stTrans.Note > TransitionNotesEnum.None)
           ReloadComments();
       }
 

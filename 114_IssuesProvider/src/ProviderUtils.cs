@@ -383,5 +383,5 @@ namespace IssuesProvider
 		event EventHandler<SignInStatusChangedEventArgs> SignInStatusChanged;
 	}
 
-	public enum LogSeverity { Info, Warning, Error, Fatal = Error };
+	public enum LogSeverity { Info, Warning, Error };
 }

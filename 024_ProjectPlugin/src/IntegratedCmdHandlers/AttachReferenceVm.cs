@@ -199,7 +199,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     if (!string.IsNullOrEmpty(FileName) && File.Exists(FileName))
                     {
                         _preview = ThumbnailExtractor.GetThumbnail(FileName, 256, 256,
-                            ThumbnailOptions.REVIT_PREVIEW);
+                            ThumbnailOptions.ThumbnailOnly);
                         if (null != _preview) _preview.Freeze();
                     }   
                 }    

@@ -58,7 +58,7 @@ namespace IssuesPresentation.FormRender
             }
             catch (Exception exc)
             {
-                IrsClient.MsgProvider.LogMessage("", LogSeverity.Fatal, false, exc);
+                IrsClient.MsgProvider.LogMessage("", LogSeverity.Error, false, exc);
                 return null;
             }
         }

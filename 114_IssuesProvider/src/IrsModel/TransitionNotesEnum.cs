@@ -9,7 +9,6 @@ namespace IssuesProvider.IrsModel
 	{
 		None = 1,
 		Optional = 2,
-		Required = 3,
-		Off = None
+		Required = 3
 	}
 }

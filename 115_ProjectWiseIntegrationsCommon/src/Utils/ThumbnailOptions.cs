@@ -11,7 +11,6 @@ namespace ProjectWise.Integrations.Common.Utils
         InMemoryOnly = 1 << 1,
         IconOnly = 1 << 2,
         ThumbnailOnly = 1 << 3,
-        REVIT_PREVIEW = ThumbnailOnly,
         InCacheOnly = 1 << 4
 
     }
