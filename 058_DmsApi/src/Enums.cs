@@ -145,8 +145,6 @@ namespace DmsApi
         NoProgressBarOnFetch = 0x2,
         NoUpdateReferenceVersionsOnFetch = 0x3,
         // Members callers name that no first-commit member is, each with a value of its own
-        None = 0x4,
-        NONE = 0x8,
         All = 0x10,
         Copy = 0x20,
         DownloadFile = 0x40,
@@ -157,7 +155,6 @@ namespace DmsApi
         OdUpdateSilent = 0x800,
         NoLock = 0x1000,
         Force = 0x2000,
-        ForceUpdate = 0x4000,
         OdOverwriteSilent = 0x8000,
         GETWRITE = 0x10000,
         MakeWritable = 0x20000,

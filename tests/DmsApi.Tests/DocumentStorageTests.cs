@@ -168,6 +168,22 @@ namespace DmsApi.Tests
         }
 
         [Fact]
+        public void UpdatingTheLocalCopyKeepsACheckedOutEditUnlessForced()
+        {
+            using (var ds = new DataSourceFixture())
+            {
+                DmsDocument plan = ds.Provider.Storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadWrite);
+                File.WriteAllText(plan.WorkDirFilePath, "unsaved edit");
+
+                Assert.True(plan.UpdateLocalCopy());
+                Assert.Equal("unsaved edit", File.ReadAllText(plan.WorkDirFilePath));
+
+                Assert.True(plan.UpdateLocalCopy(UpdateDocumentFlags.Force));
+                Assert.Equal("server v1", File.ReadAllText(plan.WorkDirFilePath));
+            }
+        }
+
+        [Fact]
         public void OpenByPathOfAFileOutsideTheDmsGivesNothing()
         {
             using (var ds = new DataSourceFixture())

@@ -41,7 +41,7 @@ namespace ProjectPlugin.IssuesResolution
             if (result == DmsDialogResult.OK)
             {
                 string downloadedFilePath;
-                if (Dms.Provider.Document.UpdateLocalCopy(selection, UpdateDocumentFlags.NONE, out downloadedFilePath))
+                if (Dms.Provider.Document.UpdateLocalCopy(selection, UpdateDocumentFlags.Default, out downloadedFilePath))
                 {
                     return downloadedFilePath;
                 }
@@ -77,7 +77,7 @@ namespace ProjectPlugin.IssuesResolution
                 foreach (string sel  in selection)
                 {
                     string downloadedFilePath;
-                    if (Dms.Provider.Document.UpdateLocalCopy(sel, UpdateDocumentFlags.NONE, out downloadedFilePath))
+                    if (Dms.Provider.Document.UpdateLocalCopy(sel, UpdateDocumentFlags.Default, out downloadedFilePath))
                     {
                         ret.Add(downloadedFilePath);
                     }

@@ -120,7 +120,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
       private void OpenPWDocAsReadOnly(string repositoryId, string localPath)
       {
          string status;
-         Dms.Provider.Document.UpdateLocalCopy(repositoryId, DmsApi.UpdateDocumentFlags.ForceUpdate, out status);
+         Dms.Provider.Document.UpdateLocalCopy(repositoryId, DmsApi.UpdateDocumentFlags.Force, out status);
 
          File.SetAttributes(localPath, File.GetAttributes(localPath) | FileAttributes.ReadOnly);
          try
@@ -190,7 +190,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                   if (readOnly)
                   {
                      string status;
-                     if (Dms.Provider.Document.UpdateLocalCopy(itm.Document.RepositoryId, DmsApi.UpdateDocumentFlags.None, out status))
+                     if (Dms.Provider.Document.UpdateLocalCopy(itm.Document.RepositoryId, DmsApi.UpdateDocumentFlags.Default, out status))
                      {
                         try
                         {
