@@ -34,15 +34,15 @@ internal class Module1
     {
         switch(sev)
         {
-            case Bentley.Logging.SEVERITY.FATAL:
+            case Bentley.Logging.SEVERITY.LOG_FATAL:
                 return Bentley.NativeLogging.SEVERITY.LOG_FATAL;
-            case Bentley.Logging.SEVERITY.ERROR:
+            case Bentley.Logging.SEVERITY.LOG_ERROR:
                 return Bentley.NativeLogging.SEVERITY.LOG_ERROR;
-            case Bentley.Logging.SEVERITY.WARNING:
+            case Bentley.Logging.SEVERITY.LOG_WARNING:
                 return Bentley.NativeLogging.SEVERITY.LOG_WARNING;
-            case Bentley.Logging.SEVERITY.INFO:
+            case Bentley.Logging.SEVERITY.LOG_INFO:
                 return Bentley.NativeLogging.SEVERITY.LOG_INFO;
-            case Bentley.Logging.SEVERITY.DEBUG:
+            case Bentley.Logging.SEVERITY.LOG_DEBUG:
                 return Bentley.NativeLogging.SEVERITY.LOG_DEBUG;
             default:
                 return Bentley.NativeLogging.SEVERITY.LOG_TRACE;
@@ -60,17 +60,17 @@ internal class Module1
         switch(sev)
         {
             case Bentley.NativeLogging.SEVERITY.LOG_FATAL:
-                return Bentley.Logging.SEVERITY.FATAL;
+                return Bentley.Logging.SEVERITY.LOG_FATAL;
             case Bentley.NativeLogging.SEVERITY.LOG_ERROR:
-                return Bentley.Logging.SEVERITY.ERROR;
+                return Bentley.Logging.SEVERITY.LOG_ERROR;
             case Bentley.NativeLogging.SEVERITY.LOG_WARNING:
-                return Bentley.Logging.SEVERITY.WARNING;
+                return Bentley.Logging.SEVERITY.LOG_WARNING;
             case Bentley.NativeLogging.SEVERITY.LOG_INFO:
-                return Bentley.Logging.SEVERITY.INFO;
+                return Bentley.Logging.SEVERITY.LOG_INFO;
             case Bentley.NativeLogging.SEVERITY.LOG_DEBUG:
-                return Bentley.Logging.SEVERITY.DEBUG;
+                return Bentley.Logging.SEVERITY.LOG_DEBUG;
             default:
-                return Bentley.Logging.SEVERITY.TRACE;
+                return Bentley.Logging.SEVERITY.LOG_TRACE;
         }
     }
 

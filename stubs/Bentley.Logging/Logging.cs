@@ -10,26 +10,29 @@ namespace Bentley.Logging
     /// <summary>Severity of a log message.</summary>
     public enum SEVERITY
     {
-        FATAL,
-        ERROR,
-        WARNING,
-        INFO,
-        DEBUG,
-        TRACE,
+        LOG_FATAL,
+        LOG_ERROR,
+        LOG_WARNING,
+        LOG_INFO,
+        LOG_DEBUG,
+        LOG_TRACE,
+
+        // The names that DMSServerExtension (109) uses.
+        DEBUG = LOG_DEBUG,
 
         // The names that Bentley.Deliverables.Common uses (added by H12).
-        SEVERITY_Fatal = FATAL,
-        SEVERITY_QError = ERROR,
-        SEVERITY_QWarning = WARNING,
-        SEVERITY_QInfo = INFO,
-        SEVERITY_QDebug = DEBUG,
-        SEVERITY_QTR_Always = TRACE,
+        SEVERITY_Fatal = LOG_FATAL,
+        SEVERITY_QError = LOG_ERROR,
+        SEVERITY_QWarning = LOG_WARNING,
+        SEVERITY_QInfo = LOG_INFO,
+        SEVERITY_QDebug = LOG_DEBUG,
+        SEVERITY_QTR_Always = LOG_TRACE,
 
         // The names that Bentley.ProjectWise.WCF.PWTransport uses (added by H13).
-        SEV_Error = ERROR,
-        SEV_Warning = WARNING,
-        SEV_Debug = DEBUG,
-        SEV_Diagnostic = TRACE,
+        SEV_Error = LOG_ERROR,
+        SEV_Warning = LOG_WARNING,
+        SEV_Debug = LOG_DEBUG,
+        SEV_Diagnostic = LOG_TRACE,
     }
 
     /// <summary>A named logger.</summary>
@@ -92,11 +95,11 @@ namespace Bentley.Logging
         {
             switch (sev)
             {
-                case SEVERITY.FATAL: return Level.Fatal;
-                case SEVERITY.ERROR: return Level.Error;
-                case SEVERITY.WARNING: return Level.Warn;
-                case SEVERITY.INFO: return Level.Info;
-                case SEVERITY.DEBUG: return Level.Debug;
+                case SEVERITY.LOG_FATAL: return Level.Fatal;
+                case SEVERITY.LOG_ERROR: return Level.Error;
+                case SEVERITY.LOG_WARNING: return Level.Warn;
+                case SEVERITY.LOG_INFO: return Level.Info;
+                case SEVERITY.LOG_DEBUG: return Level.Debug;
                 default: return Level.Trace;
             }
         }
@@ -127,17 +130,17 @@ namespace Bentley.Logging
             return message(nameSpace, sev, args == null || args.Length == 0 ? msg : string.Format(CultureInfo.InvariantCulture, msg, args));
         }
 
-        public int fatal(string msg) { return message(SEVERITY.FATAL, msg); }
-        public int fatal(string msg, params object[] args) { return message(SEVERITY.FATAL, msg, args); }
-        public int error(string msg) { return message(SEVERITY.ERROR, msg); }
-        public int error(string msg, params object[] args) { return message(SEVERITY.ERROR, msg, args); }
-        public int warning(string msg) { return message(SEVERITY.WARNING, msg); }
-        public int warning(string msg, params object[] args) { return message(SEVERITY.WARNING, msg, args); }
-        public int info(string msg) { return message(SEVERITY.INFO, msg); }
-        public int info(string msg, params object[] args) { return message(SEVERITY.INFO, msg, args); }
-        public int debug(string msg) { return message(SEVERITY.DEBUG, msg); }
-        public int debug(string msg, params object[] args) { return message(SEVERITY.DEBUG, msg, args); }
-        public int trace(string msg) { return message(SEVERITY.TRACE, msg); }
-        public int trace(string msg, params object[] args) { return message(SEVERITY.TRACE, msg, args); }
+        public int fatal(string msg) { return message(SEVERITY.LOG_FATAL, msg); }
+        public int fatal(string msg, params object[] args) { return message(SEVERITY.LOG_FATAL, msg, args); }
+        public int error(string msg) { return message(SEVERITY.LOG_ERROR, msg); }
+        public int error(string msg, params object[] args) { return message(SEVERITY.LOG_ERROR, msg, args); }
+        public int warning(string msg) { return message(SEVERITY.LOG_WARNING, msg); }
+        public int warning(string msg, params object[] args) { return message(SEVERITY.LOG_WARNING, msg, args); }
+        public int info(string msg) { return message(SEVERITY.LOG_INFO, msg); }
+        public int info(string msg, params object[] args) { return message(SEVERITY.LOG_INFO, msg, args); }
+        public int debug(string msg) { return message(SEVERITY.LOG_DEBUG, msg); }
+        public int debug(string msg, params object[] args) { return message(SEVERITY.LOG_DEBUG, msg, args); }
+        public int trace(string msg) { return message(SEVERITY.LOG_TRACE, msg); }
+        public int trace(string msg, params object[] args) { return message(SEVERITY.LOG_TRACE, msg, args); }
     }
 }
