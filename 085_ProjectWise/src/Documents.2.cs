@@ -21,10 +21,7 @@ namespace ProjectWise
 			CopyAttrs = 1, // vldc_CopyAttrs
 
 			/// Indicates to add uncondionally. */
-			None = 0,
-
-			/// Only the document's own version, without relations or attributes.
-			SingleVersion = 0
+			None = 0
 		}
 
 		[Flags]
@@ -43,8 +40,6 @@ namespace ProjectWise
 			UseRefinfoFromFile = 0x0080, // vcdc_UseRefinfoFromFile
 
 			Default = 0,
-
-			None = 0,
 		}
 	}
 }

@@ -101,7 +101,7 @@ namespace ProjectWise
                                         string description = null, int storageId = 0,
                                         Document.FileType fileType = Document.FileType.Unknown,
                                         Document.ItemType iType = Document.ItemType.Document,
-                                        Documents.CreationFlag flags = Documents.CreationFlag.None,
+                                        Documents.CreationFlag flags = Documents.CreationFlag.Default,
                                         Guid? assignGuid = null, int applicationId = 0)
         {
             return docs.Create(project, docName, sourcePath, fileName, description,
@@ -183,13 +183,13 @@ namespace ProjectWise
         /// <param name="doc">The document of which the version is to be marked changed.</param>
         /// <param name="comment">A comment about the version's changes. This is similar to an entry you make in a revision list to
         /// describe changes you make when modifying a file.</param>
-        /// <param name="flags">Determines which versions are marked changed. Default value is NewVersionCreationRule.SingleVersion.</param>
+        /// <param name="flags">Determines which versions are marked changed. Default value is NewVersionCreationRule.None.</param>
         /// <param name="version">An optional version number or name. If not specified the next version number for the document will
         /// be selected. Version numbers have to be unique within a document. Defining a special version
         /// number or name may help to reference a specific version in ProjectWise Explorer or ProjectBank.</param>
         /// <returns></returns>
         public static Guid NewVersion(this Documents docs, DocumentId doc, string comment = null,
-            Documents.NewVersionCreationRule flags = Documents.NewVersionCreationRule.SingleVersion,
+            Documents.NewVersionCreationRule flags = Documents.NewVersionCreationRule.None,
             string version = null)
         {
             return docs.NewVersion(doc, comment, flags, version);
