@@ -12,9 +12,7 @@ namespace DmsApi
         Free,
         UpdateServerCopy,
         Failed,
-        LeaveCheckedOut,
-        // Members callers name that no first-commit member is, each with a value of its own
-        CheckInCancelled = 6
+        LeaveCheckedOut
     }
 
     [FlagsAttribute]
@@ -48,10 +46,7 @@ namespace DmsApi
         //"Select  Document" or "Select Folder" dialog.  
         Deferred,
         // Members callers name that no first-commit member is, each with a value of its own
-        Error = 6,
         SecondaryButtonClicked = 7,
-        DefaultFileDialog = 8,
-        DMS_DLG_BROWSE = 9,
         SwitchToDropbox = 10
     }
     [FlagsAttribute]
@@ -76,10 +71,7 @@ namespace DmsApi
     {
         NotUsed,
         UsedForRead,
-        UsedForWrite,
-        // Members callers name that no first-commit member is, each with a value of its own
-        UsedByPartner = 3,
-        InUseByPartner = 4
+        UsedForWrite
     };
 
     [FlagsAttribute]

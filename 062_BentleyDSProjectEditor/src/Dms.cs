@@ -44,7 +44,7 @@ namespace Bentley.DSProjectEditor
             if (vm.OpenedProjects.Any(v => v.ProjectModel.Document.OdmaId == e.DocumentOdmaid))
                 return; // already opened
 
-            if (!e.IsReadOnly && DocumentUsageType.UsedByPartner == Dms.Provider.Document.IsUsedByPartner(e.DocumentOdmaid))
+            if (!e.IsReadOnly && DocumentUsageType.UsedForWrite == Dms.Provider.Document.IsUsedByPartner(e.DocumentOdmaid))
             {
                 if (MessageBoxResult.No ==
                     MessageWindow.Show(new MvModel()

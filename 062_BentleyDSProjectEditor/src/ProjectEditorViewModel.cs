@@ -142,7 +142,7 @@ namespace Bentley.DSProjectEditor {
                     return;
                 }
 
-                if (!dlg.ReadOnly && DocumentUsageType.InUseByPartner ==
+                if (!dlg.ReadOnly && DocumentUsageType.UsedForWrite ==
                     Dms.Provider.Document.IsUsedByPartner(dlg.SelectedOdmaids.First())) {
 
                     if (MessageWindow.Show(new MvModel() {
@@ -364,7 +364,7 @@ namespace Bentley.DSProjectEditor {
                 if (Dms.Provider.UI.CloseDialog(
                         Localisation.ProjectEditorViewModel_CloseProjectModel_Check_In,
                         new List<string> {projectModel.Document.OdmaId}, leaveCopy)
-                    == CloseDialogResult.CheckInCancelled)
+                    == CloseDialogResult.Cancel)
                 {
                     try
                     {

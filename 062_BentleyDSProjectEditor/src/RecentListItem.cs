@@ -53,7 +53,7 @@ namespace Bentley.DSProjectEditor
             if (!Dms.Provider.IsLoggedIn) return;
 
             // Если документ редактируется в партнере.
-            if (!isReadOnlyMode && DocumentUsageType.UsedByPartner == Dms.Provider.Document.IsUsedByPartner(Odmaid))
+            if (!isReadOnlyMode && DocumentUsageType.UsedForWrite == Dms.Provider.Document.IsUsedByPartner(Odmaid))
             {
 
                 if (System.Windows.MessageBoxResult.No == MessageWindow.Show(new MvModel

@@ -39,7 +39,7 @@ namespace PwdiProjectPresentation
                 return saveDialog.SavedDocument.WorkDirFilePath;
             }
 
-            if (dialogResult == DmsDialogResult.DefaultFileDialog)
+            if (dialogResult == DmsDialogResult.FromDisk)
             {
                 var saveFileDialog = new SaveFileDialog
                 {
@@ -91,7 +91,7 @@ namespace PwdiProjectPresentation
                 return selectDialog.SelectedWorkdirPath;
 			}
 
-            if (dialogResult == DmsDialogResult.DefaultFileDialog)
+            if (dialogResult == DmsDialogResult.FromDisk)
             {
                 var openFileDialog = new OpenFileDialog
                 {

@@ -32,7 +32,7 @@ namespace ProjectPlugin.IssuesResolution
             {
                 return string.Empty;
             }
-            else if (result == DmsDialogResult.DMS_DLG_BROWSE)
+            else if (result == DmsDialogResult.FromDisk)
             {
                 return base.SelectFile(dialogTitle, fileTypeName, anyIncluded 
                     ? allowedExtenstions.Union(new[] {"*.*"}).ToList()
@@ -68,7 +68,7 @@ namespace ProjectPlugin.IssuesResolution
                 return ret;
             }
 
-            if (result == DmsDialogResult.DMS_DLG_BROWSE)
+            if (result == DmsDialogResult.FromDisk)
             {
                 return base.SelectFiles(dialogTitle, fileTypeName, allowedExtenstions);
             }

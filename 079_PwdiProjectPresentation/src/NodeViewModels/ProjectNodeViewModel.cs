@@ -663,7 +663,7 @@ namespace PwdiProjectPresentation.NodeViewModels {
                         Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SaveAsCmdExecute_Failed_to_save_the_project, LocalizedStrings.ProjectNodeViewModel_SaveAsCmdExecute_Save_As, MessageBoxButton.OK, MessageBoxImage.Hand);
                     }
                 }
-                else if (result == DmsDialogResult.Error)
+                else if (result == DmsDialogResult.Failed)
                     Ump.Provider.MsgBox(LocalizedStrings.ProjectNodeViewModel_SaveAsCmdExecute_Failed_to_save_the_project, LocalizedStrings.ProjectNodeViewModel_SaveAsCmdExecute_Save_As, MessageBoxButton.OK, MessageBoxImage.Hand);
             }
         }
