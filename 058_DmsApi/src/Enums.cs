@@ -12,9 +12,7 @@ namespace DmsApi
         Free,
         UpdateServerCopy,
         Failed,
-        LeaveCheckedOut,
-        // Members callers name that no first-commit member is, each with a value of its own
-        CheckInCancelled = 6
+        LeaveCheckedOut
     }
 
     [FlagsAttribute]
@@ -48,10 +46,7 @@ namespace DmsApi
         //"Select  Document" or "Select Folder" dialog.  
         Deferred,
         // Members callers name that no first-commit member is, each with a value of its own
-        Error = 6,
         SecondaryButtonClicked = 7,
-        DefaultFileDialog = 8,
-        DMS_DLG_BROWSE = 9,
         SwitchToDropbox = 10
     }
     [FlagsAttribute]
@@ -76,10 +71,7 @@ namespace DmsApi
     {
         NotUsed,
         UsedForRead,
-        UsedForWrite,
-        // Members callers name that no first-commit member is, each with a value of its own
-        UsedByPartner = 3,
-        InUseByPartner = 4
+        UsedForWrite
     };
 
     [FlagsAttribute]
@@ -145,8 +137,6 @@ namespace DmsApi
         NoProgressBarOnFetch = 0x2,
         NoUpdateReferenceVersionsOnFetch = 0x3,
         // Members callers name that no first-commit member is, each with a value of its own
-        None = 0x4,
-        NONE = 0x8,
         All = 0x10,
         Copy = 0x20,
         DownloadFile = 0x40,
@@ -157,7 +147,6 @@ namespace DmsApi
         OdUpdateSilent = 0x800,
         NoLock = 0x1000,
         Force = 0x2000,
-        ForceUpdate = 0x4000,
         OdOverwriteSilent = 0x8000,
         GETWRITE = 0x10000,
         MakeWritable = 0x20000,

@@ -32,7 +32,7 @@ namespace ProjectPlugin.IssuesResolution
             {
                 return string.Empty;
             }
-            else if (result == DmsDialogResult.DMS_DLG_BROWSE)
+            else if (result == DmsDialogResult.FromDisk)
             {
                 return base.SelectFile(dialogTitle, fileTypeName, anyIncluded 
                     ? allowedExtenstions.Union(new[] {"*.*"}).ToList()
@@ -41,7 +41,7 @@ namespace ProjectPlugin.IssuesResolution
             if (result == DmsDialogResult.OK)
             {
                 string downloadedFilePath;
-                if (Dms.Provider.Document.UpdateLocalCopy(selection, UpdateDocumentFlags.NONE, out downloadedFilePath))
+                if (Dms.Provider.Document.UpdateLocalCopy(selection, UpdateDocumentFlags.Default, out downloadedFilePath))
                 {
                     return downloadedFilePath;
                 }
@@ -68,7 +68,7 @@ namespace ProjectPlugin.IssuesResolution
                 return ret;
             }
 
-            if (result == DmsDialogResult.DMS_DLG_BROWSE)
+            if (result == DmsDialogResult.FromDisk)
             {
                 return base.SelectFiles(dialogTitle, fileTypeName, allowedExtenstions);
             }
@@ -77,7 +77,7 @@ namespace ProjectPlugin.IssuesResolution
                 foreach (string sel  in selection)
                 {
                     string downloadedFilePath;
-                    if (Dms.Provider.Document.UpdateLocalCopy(sel, UpdateDocumentFlags.NONE, out downloadedFilePath))
+                    if (Dms.Provider.Document.UpdateLocalCopy(sel, UpdateDocumentFlags.Default, out downloadedFilePath))
                     {
                         ret.Add(downloadedFilePath);
                     }

@@ -28,7 +28,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
          _createLocalCopy = createLocalCopy;
          _eventContext = eventContext;
          if (createLocalCopy)
-            Id = CommandId.OpenGHA;
+            Id = CommandId.CreateLocalCopy;
       }
 
       private bool OpenRevitFile(string localPath, bool readOnly)
@@ -120,7 +120,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
       private void OpenPWDocAsReadOnly(string repositoryId, string localPath)
       {
          string status;
-         Dms.Provider.Document.UpdateLocalCopy(repositoryId, DmsApi.UpdateDocumentFlags.ForceUpdate, out status);
+         Dms.Provider.Document.UpdateLocalCopy(repositoryId, DmsApi.UpdateDocumentFlags.Force, out status);
 
          File.SetAttributes(localPath, File.GetAttributes(localPath) | FileAttributes.ReadOnly);
          try
@@ -190,7 +190,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                   if (readOnly)
                   {
                      string status;
-                     if (Dms.Provider.Document.UpdateLocalCopy(itm.Document.RepositoryId, DmsApi.UpdateDocumentFlags.None, out status))
+                     if (Dms.Provider.Document.UpdateLocalCopy(itm.Document.RepositoryId, DmsApi.UpdateDocumentFlags.Default, out status))
                      {
                         try
                         {
