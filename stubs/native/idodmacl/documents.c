@@ -5,12 +5,15 @@
  * moniker pw:\\<data source folder name>\Documents\<folder path>\<file>. Local copies go to the working directory
  * ($DMS_WORKDIR, default $HOME/dms_work) as d<7-digit project id>/<file>, the folder names by which the plug-in
  * finds a local copy's DMS folder. Opening for write checks the document out (state=out, outuser=, outpath=);
- * saving copies the local file back; closing checks it in. The application's own document handles
- * (currentDocumentSetID) are kept in memory. The selection dialog picks the ODMA id that $ODMA_SELECT names, else
- * it is cancelled. Strings are UTF-16. Only the functions that the plug-ins' jobs call.
+ * saving copies the local file back (saves= counts it); closing checks it in, saving the local copy first when it
+ * changed. The application's own document handles (currentDocumentSetID) are kept in memory. The selection dialog
+ * picks the ODMA id that $ODMA_SELECT names when its file fits the dialog's filter, else it is cancelled. Strings
+ * are UTF-16. Only the functions that the plug-ins' jobs call.
  */
+#define _GNU_SOURCE
 #include <ctype.h>
 #include <dirent.h>
+#include <fnmatch.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -267,7 +270,20 @@ static int fetch(const doc_t *d, int *mode, char *local, int size)
     return OK;
 }
 
-/* saves the local copy back to the data source; with check_in the document is checked in */
+/* 1 when the two files hold the same bytes */
+static int same_content(const char *a, const char *b)
+{
+    FILE *fa = fopen(a, "rb"), *fb = fopen(b, "rb");
+    int ca, cb, same = fa && fb;
+    while (same && (ca = getc(fa)) == (cb = getc(fb)) && ca != EOF) {}
+    same = same && ca == cb;
+    if (fa) fclose(fa);
+    if (fb) fclose(fb);
+    return same;
+}
+
+/* saves the local copy back to the data source; with check_in the document is checked in, and saved only when its
+ * local copy changed */
 static int store(open_t *o, int check_in)
 {
     doc_t d;
@@ -279,14 +295,16 @@ static int store(open_t *o, int check_in)
     if (o->read_only || strcmp(props_get(&p, "state"), "out") || strcmp(props_get(&p, "outuser"), user()))
         return check_in ? OK : ERR_ACCESS;
     doc_file(&d, file, sizeof file);
-    if (!copy_writable(o->local, file)) return ERR_FAIL;
+    if (!check_in || !same_content(o->local, file)) {
+        if (!copy_writable(o->local, file)) return ERR_FAIL;
+        snprintf(num, sizeof num, "%d", atoi(props_get(&p, "saves")) + 1);
+        props_set(&p, "saves", num);
+    }
     if (check_in) {
         props_set(&p, "state", "in");
         props_set(&p, "outuser", "");
         props_set(&p, "outpath", "");
     }
-    snprintf(num, sizeof num, "%d", atoi(props_get(&p, "saves")) + 1);
-    props_set(&p, "saves", num);
     props_write(pp, &p);
     return OK;
 }
@@ -537,7 +555,8 @@ static int next_id(const char *folder)
 }
 
 /* a new document in the DMS folder of the local file's folder, holding the local file (the caller names and saves
- * it); its ODMA id goes to docOdmaID */
+ * it); its ODMA id goes to docOdmaID. Where the folder holds a document of that file name already, the local file is
+ * its copy: that document is given, for the caller to save with UseExistingDocument. */
 int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *format, const WCHAR *locationW)
 {
     char location[MAXP], dir[MAXP], file[MAXP], pp[MAXP], num[32], id[64];
@@ -553,7 +572,11 @@ int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *f
     if (!strncasecmp(name, "dms", 3)) pid = atoi(name + 3);
     else if (tolower((unsigned char)name[0]) == 'd') pid = atoi(name + 1);
     if (!find_folder(pid, &folder)) return ERR_NOTFOUND;
-    if (find_in_folder(pid, base_name(location), &existing)) return ERR_ACCESS;
+    if (find_in_folder(pid, base_name(location), &existing)) {
+        snprintf(id, sizeof id, PREFIX "%d", existing.id);
+        widen(id, docOdmaID, 255);
+        return OK;
+    }
     snprintf(file, sizeof file, "%s/%s", folder.folder, base_name(location));
     if (!copy_writable(location, file)) return ERR_FAIL;
     snprintf(pp, sizeof pp, "%s/.docs", folder.folder);
@@ -760,13 +783,27 @@ unsigned int odmaClient_OpenReferenceAsNewDocumentW(intptr_t handle, uint64_t el
     return (unsigned int)ret;
 }
 
-/* The client's document selection dialog, answered as the user would: it picks the document whose ODMA id
- * $ODMA_SELECT names (the host's or test's choice) and opens it; without one the user cancels (ODMACL_Cancel). */
+/* 1 when the file name fits one of the filter's patterns (separated by ; or |), or there is no filter */
+static int fits(const char *file, const WCHAR *filterW)
+{
+    char filter[MAXP];
+    narrow(filterW, filter, sizeof filter);
+    if (!*filter) return 1;
+    for (char *pattern = strtok(filter, ";|"); pattern; pattern = strtok(NULL, ";|"))
+        if (!fnmatch(pattern, file, FNM_CASEFOLD)) return 1;
+    return 0;
+}
+
+/* The client's document selection dialog, answered as the user would: it lists the documents that fit its filter
+ * and picks the one whose ODMA id $ODMA_SELECT names (the host's or test's choice) and opens it; without one, or
+ * with one the list does not show, the user cancels (ODMACL_Cancel). */
 unsigned int odmaClient_documentSelectAndOpenW(WCHAR *path, int size, int *mode, int type, const WCHAR *title, const WCHAR *filter)
 {
     const char *choice = getenv("ODMA_SELECT");
     WCHAR odmaid[MAXP];
+    doc_t d;
     if (!choice || !*choice) return 2;
     widen(choice, odmaid, MAXP);
+    if (!doc_by_odmaid(odmaid, &d) || !fits(d.file, filter)) return 2;
     return (unsigned int)odmaClient_documentOpenW(odmaid, path, size, 1, mode, type);
 }
