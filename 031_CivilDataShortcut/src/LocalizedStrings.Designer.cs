@@ -65,6 +65,12 @@ namespace CivilDataShortcut {
             }
         }
 
+        public static string NotAProject {
+            get {
+                return ResourceManager.GetString("NotAProject", resourceCulture);
+            }
+        }
+
         public static string Open {
             get {
                 return ResourceManager.GetString("Open", resourceCulture);

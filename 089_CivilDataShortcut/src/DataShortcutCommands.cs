@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.IO;
+using System.Windows;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.Runtime;
 using AcCoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application;
@@ -16,16 +17,22 @@ namespace CivilDataShortcut
         public static DataShortcutProject CurrentProject { get; private set; }
 
         /// <summary>Opens a data-shortcut project that the user picks in the DMS: its package is fetched and unpacked
-        /// into the working folder, and it becomes the working folder's current project.</summary>
+        /// into the working folder, and it becomes the working folder's current project. A document that is no
+        /// project is told and closed again.</summary>
         [CommandMethod("dsopenproject")]
         public static void OpenProject()
         {
             List<string> selected = WDManager.Dms.SelectAndOpenDocuments(LocalizedStrings.OpenProjectDescription, "*" + DataShortcutProject.Ext);
             if (selected.Count == 0)
                 return;
-            DataShortcutProject project = DataShortcutProject.OpenByDMSPRJ(WDManager.Dms.GetFilePathByOdmaid(selected[0]));
+            string package = WDManager.Dms.GetFilePathByOdmaid(selected[0]);
+            DataShortcutProject project = DataShortcutProject.OpenByDMSPRJ(package);
             if (project == null)
+            {
+                MessageBox.Show(string.Format(LocalizedStrings.NotAProject, Path.GetFileName(package)), LocalizedStrings.PWCaption, MessageBoxButton.OK, MessageBoxImage.Error);
+                WDManager.Dms.UnlockDocument(selected[0]);
                 return;
+            }
             project.WorkingDirectory.CurrentProjectId = project.ID;
             project.WorkingDirectory.CurrentProject = project;
             CurrentProject = project;
