@@ -20,14 +20,17 @@ public class TbUpdater : ODMAManagedArx.IDWGTitleblockUpdater
     }
 
     // UpdateDrawing writes the document's DMS properties into the drawing's title blocks; UpdateDMS writes the
-    // title blocks' values back to the document in the DMS.
+    // title blocks' values back to the document in the DMS. A drawing that the host has not open (a sheet of a sheet
+    // set) is read from its file, and written back when its title blocks changed.
     public bool UpdateTitleblocks(string path, string odmaid, ODMAManagedArx.TBUpdateType updateType)
     {
         Autodesk.AutoCAD.ApplicationServices.Document doc = FindDocument(path);
-        if (doc == null)
+        if (doc == null && !System.IO.File.Exists(path))
             return false;
         bool updated = false;
-        var db = doc.Database;
+        var db = doc != null ? doc.Database : new Autodesk.AutoCAD.DatabaseServices.Database(false, true);
+        if (doc == null)
+            db.ReadDwgFile(path, System.IO.FileShare.ReadWrite, true, "");
         using (var tr = db.TransactionManager.StartTransaction())
         {
             var table = tr.GetObject<Autodesk.AutoCAD.DatabaseServices.BlockTable>(db.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead);
@@ -64,6 +67,8 @@ public class TbUpdater : ODMAManagedArx.IDWGTitleblockUpdater
             }
             tr.Commit();
         }
+        if (doc == null && updated && updateType == ODMAManagedArx.TBUpdateType.UpdateDrawing)
+            db.SaveAs(path, Autodesk.AutoCAD.DatabaseServices.DwgVersion.Current);
         return updated;
     }
 }

@@ -1,10 +1,13 @@
 // Stand-in for the CAD host's drawing database (Autodesk.AutoCAD.DatabaseServices, Runtime): a plain in-memory
-// drawing (block table, block table records, text and table entities) so that the plug-in's code can run; no
-// drawing file is read or written.
+// drawing (block table, block table records, text and table entities) so that the plug-in's code can run. Its
+// drawing file is plain text, one line a block table record (its name and xref path), a block reference in the
+// record above (its block name) or an attribute of the reference above (its tag and text), fields separated by
+// tabs; the other entities are not kept in the file.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
 using System.Linq;
 
 namespace Autodesk.AutoCAD.Runtime
@@ -27,6 +30,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
     using Autodesk.AutoCAD.Runtime;
 
     public enum OpenMode { ForRead = 0, ForWrite = 1, ForNotify = 2 }
+
+    public enum DwgVersion { Current = 33 }
 
     public struct Handle
     {
@@ -261,6 +266,64 @@ namespace Autodesk.AutoCAD.DatabaseServices
             DBObject obj;
             id = _objects.TryGetValue(handle.Value, out obj) ? obj.ObjectId : ObjectId.Null;
             return obj != null;
+        }
+
+        /// <summary>Reads a drawing file into this database (made without its default drawing); a drawing lacks no
+        /// model space, paper space or layouts after it.</summary>
+        public void ReadDwgFile(string fileName, FileShare fileSharing, bool allowCPConversion, string password)
+        {
+            var table = (BlockTable)BlockTableId.Target;
+            BlockTableRecord record = null;
+            BlockReference block = null;
+            foreach (string line in File.ReadAllLines(fileName))
+            {
+                string[] fields = line.Split('\t');
+                if (fields[0] == "record" && fields.Length == 3)
+                {
+                    record = new BlockTableRecord { Name = fields[1], PathName = fields[2], IsFromExternalReference = fields[2].Length > 0 };
+                    table.Add(record);
+                }
+                else if (fields[0] == "insert" && fields.Length == 2 && record != null)
+                {
+                    block = new BlockReference { Name = fields[1] };
+                    record.AppendEntity(block);
+                }
+                else if (fields[0] == "attribute" && fields.Length == 3 && block != null)
+                    block.AppendAttribute(new AttributeReference { Tag = fields[1], TextString = fields[2] });
+            }
+            foreach (string space in new[] { BlockTableRecord.ModelSpace, BlockTableRecord.PaperSpace })
+                if (!table.Has(space))
+                    table.Add(new BlockTableRecord { Name = space });
+            var layouts = (DBDictionary)LayoutDictionaryId.Target;
+            foreach (string layout in new[] { "Model", "Layout1" })
+                if (!layouts.Contains(layout))
+                    layouts.SetAt(layout, new DBObject());
+            Filename = fileName;
+        }
+
+        /// <summary>Writes the drawing's block table records, block references and attributes to the file.</summary>
+        public void SaveAs(string fileName, DwgVersion version)
+        {
+            var lines = new List<string>();
+            foreach (ObjectId recordId in (BlockTable)BlockTableId.Target)
+            {
+                var record = (BlockTableRecord)recordId.Target;
+                lines.Add("record\t" + record.Name + "\t" + (record.IsFromExternalReference ? record.PathName : ""));
+                foreach (ObjectId entityId in record)
+                {
+                    var block = entityId.Target as BlockReference;
+                    if (block == null)
+                        continue;
+                    lines.Add("insert\t" + block.Name);
+                    foreach (ObjectId attributeId in block.AttributeCollection)
+                    {
+                        var attribute = (AttributeReference)attributeId.Target;
+                        lines.Add("attribute\t" + attribute.Tag + "\t" + attribute.TextString);
+                    }
+                }
+            }
+            File.WriteAllLines(fileName, lines);
+            Filename = fileName;
         }
 
         public void Dispose() { }

@@ -43,11 +43,13 @@ namespace Autodesk.AutoCAD.ApplicationServices
 
     public static class DocumentCollectionExtension
     {
-        /// <summary>Opens a drawing: the stand-in reads no file, it adds a document of that name.</summary>
+        /// <summary>Opens a drawing: a document of that name holding the drawing read from the file.</summary>
         public static Document Open(this DocumentCollection documents, string fileName, bool forReadOnly)
         {
             if (!File.Exists(fileName)) throw new FileNotFoundException("Drawing not found", fileName);
-            return documents.Add(new Document(fileName) { IsReadOnly = forReadOnly });
+            var database = new Autodesk.AutoCAD.DatabaseServices.Database(false, true);
+            database.ReadDwgFile(fileName, FileShare.ReadWrite, true, "");
+            return documents.Add(new Document(fileName, database) { IsReadOnly = forReadOnly });
         }
     }
 }

@@ -1,6 +1,6 @@
 // Stand-in for the CAD host's sheet-set manager type library (Interop.ACSMCOMPONENTS24_1Lib): its interfaces, and
 // plain in-memory classes for the objects that the plug-in creates itself (the manager, file references, property
-// values). No sheet-set (.dst) file is read or written.
+// values). A sheet set keeps its sheets in its .dst file (AcSmClasses.cs).
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;

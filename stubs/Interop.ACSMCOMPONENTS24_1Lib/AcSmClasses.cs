@@ -1,6 +1,10 @@
 // Stand-in classes of the sheet-set manager type library (Interop.ACSMCOMPONENTS24_1Lib): objects held in memory.
+// A sheet set's file (.dst) is plain text: its name, new-sheet location and custom properties, then each sheet (name,
+// number, layout file) followed by its custom properties, one a line, fields separated by tabs. It is read when the
+// set is opened and written when a change is committed (the database unlocked, a sheet added or removed).
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 
 namespace Interop.ACSMCOMPONENTS24_1Lib
@@ -187,13 +191,17 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
             sheet.SetLayout(layout);
             _components.Add(sheet);
             Raise(AcSmEvent.AC_SMEVENT_SHEET_ADD, sheet);
+            ((AcSmDatabaseClass)GetDatabase()).Commit();
             return sheet;
         }
 
         public void RemoveSheet(AcSmSheet sheet)
         {
             if (_components.Remove(sheet)) Raise(AcSmEvent.AC_SMEVENT_SHEET_DELETE, sheet);
+            ((AcSmDatabaseClass)GetDatabase()).Commit();
         }
+
+        internal void Load(AcSmSheet sheet) { sheet.InitNew(this); _components.Add(sheet); }
 
         private void Raise(AcSmEvent ev, IAcSmPersist comp)
         {
@@ -210,17 +218,88 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         private int _nextCookie;
 
         public AcSmDatabaseClass() { _sheetSet.InitNew(this); }
-        internal AcSmDatabaseClass(string fileName) : this() { _fileName = fileName; }
+        internal AcSmDatabaseClass(string fileName) : this()
+        {
+            _fileName = fileName;
+            if (File.Exists(fileName)) Read();
+        }
 
         public override AcSmDatabase GetDatabase() { return this; }
         public string GetFileName() { return _fileName; }
         public AcSmSheetSet GetSheetSet() { return _sheetSet; }
         public AcSmLockStatus GetLockStatus() { return _locks > 0 ? AcSmLockStatus.AcSmLockStatus_Locked_Local : AcSmLockStatus.AcSmLockStatus_UnLocked; }
         public void LockDb(object db) { _locks++; }
-        public void UnlockDb(object db, bool commit) { if (_locks > 0) _locks--; }
+        public void UnlockDb(object db, bool commit) { if (_locks > 0) _locks--; if (commit) Commit(); }
         public string GetDbVersion() { return "1.0"; }
         public int Register(IAcSmEvents eventHandler) { _handlers[++_nextCookie] = eventHandler; return _nextCookie; }
         public void Unregister(int cookie) { _handlers.Remove(cookie); }
+
+        internal void Raise(AcSmEvent ev)
+        {
+            foreach (IAcSmEvents handler in _handlers.Values.ToList()) handler.OnChanged(ev, this);
+        }
+
+        /// <summary>Writes the set to its file once no lock is held; a read-only file is left as it is.</summary>
+        internal void Commit()
+        {
+            if (_locks > 0 || _fileName == null || !File.Exists(_fileName) || (File.GetAttributes(_fileName) & FileAttributes.ReadOnly) != 0) return;
+            var lines = new List<string> { "sheetset\t" + _sheetSet.GetName() };
+            if (_sheetSet.GetNewSheetLocation() != null) lines.Add("location\t" + _sheetSet.GetNewSheetLocation().GetFileName());
+            AddProperties(lines, _sheetSet);
+            IAcSmEnumComponent sheets = _sheetSet.GetSheetEnumerator();
+            for (IAcSmComponent component = sheets.Next(); component != null; component = sheets.Next())
+            {
+                var sheet = component as AcSmSheet;
+                if (sheet == null) continue;
+                lines.Add("sheet\t" + sheet.GetName() + "\t" + sheet.GetNumber() + "\t" + sheet.GetLayout().GetFileName());
+                AddProperties(lines, sheet);
+            }
+            File.WriteAllLines(_fileName, lines);
+        }
+
+        private static void AddProperties(List<string> lines, IAcSmComponent component)
+        {
+            IAcSmEnumProperty properties = component.GetCustomPropertyBag().GetPropertyEnumerator();
+            string name = null;
+            AcSmCustomPropertyValue value = null;
+            for (properties.Next(ref name, ref value); value != null; properties.Next(ref name, ref value))
+                lines.Add("property\t" + name + "\t" + (int)value.GetFlags() + "\t" + value.GetValue());
+        }
+
+        private void Read()
+        {
+            IAcSmComponent owner = _sheetSet;
+            foreach (string line in File.ReadAllLines(_fileName))
+            {
+                string[] fields = line.Split('\t');
+                if (fields[0] == "sheetset" && fields.Length == 2) _sheetSet.SetName(fields[1]);
+                else if (fields[0] == "location" && fields.Length == 2)
+                {
+                    var location = new AcSmFileReferenceClass();
+                    location.SetFileName(fields[1]);
+                    _sheetSet.SetNewSheetLocation(location);
+                }
+                else if (fields[0] == "sheet" && fields.Length == 4)
+                {
+                    var sheet = new AcSmSheetClass();
+                    _sheetSet.Load(sheet);
+                    sheet.SetName(fields[1]);
+                    sheet.SetNumber(fields[2]);
+                    var layout = new AcSmAcDbLayoutReferenceClass();
+                    layout.SetFileName(fields[3]);
+                    sheet.SetLayout(layout);
+                    owner = sheet;
+                }
+                else if (fields[0] == "property" && fields.Length == 4)
+                {
+                    var value = new AcSmCustomPropertyValueClass();
+                    value.InitNew(owner.GetCustomPropertyBag());
+                    value.SetFlags((PropertyFlags)int.Parse(fields[2]));
+                    value.SetValue(fields[3]);
+                    owner.GetCustomPropertyBag().SetProperty(fields[1], value);
+                }
+            }
+        }
     }
 
     // One sheet-set manager a process, as the host's: every instance shares the open sheet sets and the handlers.
@@ -254,9 +333,10 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
             return _open.FirstOrDefault(d => string.Equals(d.GetFileName(), fileName, StringComparison.OrdinalIgnoreCase));
         }
 
+        // a database tells its own handlers that it closes (the manager's handlers hear of the opening)
         public void Close(AcSmDatabase db)
         {
-            if (_open.Remove(db)) Raise(AcSmEvent.AC_SMEVENT_DATABASE_CLOSE, db);
+            if (_open.Remove(db)) ((AcSmDatabaseClass)db).Raise(AcSmEvent.AC_SMEVENT_DATABASE_CLOSE);
         }
 
         public void CloseAll()
