@@ -1,24 +1,24 @@
 using System;
 using System.IO;
-using System.IO.Packaging;
 using System.Linq;
 using System.Runtime.InteropServices;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.Ribbon;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.Windows;
+using AutoCADHost;
 using CivilDataShortcut;
 using Xunit;
 using AcCoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 
 namespace ODMAManagedArx.Tests
 {
-    // The Civil plug-in on the CAD host's Civil flavour, started after the ODMA plug-in as the host loads them, on a
-    // data source whose project holds a data-shortcut project package.
+    // The Civil plug-in on the CAD host's Civil flavour, started after the ODMA plug-in as the host loads them, on the
+    // example host's data source, whose project holds a data-shortcut project package (Road, which refers to Plan.dwg
+    // as its model 5) and a document of that kind that is no package.
     [Collection("CAD host")]
     public class CivilTests : IDisposable
     {
-        const string ProjectId = "Road-0f8fad5b-d9cb-469f-a165-70867728950e";
         readonly string _root = Path.Combine(Path.GetTempPath(), "civilds_" + Guid.NewGuid().ToString("N"));
         readonly string _workdir;
         IExtensionApplication _odma, _civil;
@@ -28,25 +28,7 @@ namespace ODMAManagedArx.Tests
 
         public CivilTests()
         {
-            _workdir = Path.Combine(_root, ".work");
-            string project = Path.Combine(_root, "Project A");
-            Directory.CreateDirectory(Path.Combine(project, ".docs"));
-            File.WriteAllText(Path.Combine(project, ".project"), "id=1\nname=Project A\n");
-            using (Package package = Package.Open(Path.Combine(project, "Road.CivilDSProj"), FileMode.Create))
-            {
-                PackagePart part = package.CreatePart(new Uri("/_Shortcuts/ShortcutsHistory.xml", UriKind.Relative), "text/xml");
-                using (var writer = new StreamWriter(part.GetStream()))
-                    writer.Write("<History><ShortProjectID uuid=\"" + ProjectId + "\" desc=\"road works\" /></History>");
-                // an alignment of Plan.dwg, under the path it had when it was made; the package refers to Plan.dwg as model 5
-                part = package.CreatePart(new Uri("/_Shortcuts/Alignments/Main_0f8fad5bd9cb469fa16570867728950e.xml", UriKind.Relative), "text/xml");
-                using (var writer = new StreamWriter(part.GetStream()))
-                    writer.Write("<ProjectInfo><Shortcuts><Shortcut name=\"x\"><Criteria><File name=\"C:\\old\\Plan.dwg\" ModelId=\"5\" />" +
-                                 "<Object name=\"Main\" type=\"AeccDbAlignment\" useName=\"-1\" useHandle=\"-1\" handleLow=\"4\" handleHigh=\"0\"" +
-                                 " parentHandleLow=\"0\" parentHandleHigh=\"0\" /></Criteria></Shortcut></Shortcuts></ProjectInfo>");
-            }
-            File.WriteAllText(Path.Combine(project, ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=in\nref.5=1\n");
-            File.WriteAllText(Path.Combine(project, "Plan.dwg"), "plan");
-            File.WriteAllText(Path.Combine(project, ".docs", "Plan.dwg.props"), "id=1\nversion=1\nstate=in\n");
+            _workdir = DmsJobTests.CopyDataSource(_root);
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", _root);
             Environment.SetEnvironmentVariable("DMS_WORKDIR", _workdir);
             Environment.SetEnvironmentVariable("ODMA_APPDATA", _root);
@@ -93,13 +75,13 @@ namespace ODMAManagedArx.Tests
             ComponentManager.Execute(panel.Source.Items.First());
             Assert.Equal("dsopenproject\n", doc.CommandLine.Last());
 
-            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\7");
+            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\3");
             DataShortcutCommands.OpenProject();
 
             DataShortcutProject project = DataShortcutCommands.CurrentProject;
             Assert.Equal("Road", project.Name);
             Assert.Equal("road works", project.Description);
-            Assert.Equal("::ODMA\\PWise\\7", project.ODMAID);
+            Assert.Equal("::ODMA\\PWise\\3", project.ODMAID);
             Assert.True(File.Exists(Path.Combine(_workdir, "d0000001", "Road", "_Shortcuts", "ShortcutsHistory.xml")));
             Assert.Same(project, project.WorkingDirectory.CurrentProject);
         }
@@ -116,43 +98,64 @@ namespace ODMAManagedArx.Tests
         DataShortcutProject OpenRoad()
         {
             Start("Civil 3D");
-            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\7");
+            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\3");
             DataShortcutCommands.OpenProject();
             return DataShortcutCommands.CurrentProject;
         }
 
         [Fact]
-        public void DsRepair_FindsTheShortcutsSourceDrawingThroughItsDmsReference()
+        public void OpenRepairExport_InOneSession_RepairTheShortcutsSourceDrawing_AndCheckTheRebuiltPackageIn()
         {
-            DataShortcutProject project = OpenRoad();
-            DataShortcutCommands.RepairReferences();
+            Start("Civil 3D");
+            Host.OpenDrawing("::ODMA\\PWise\\2");
+            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\3");
+
+            Assert.True(Host.Run("ID_DSOpen") && Host.Run("dsrepair") && Host.Run("dsexport"));
+
+            DataShortcutProject project = DataShortcutCommands.CurrentProject;
             string plan = Path.Combine(_workdir, "d0000001", "Plan.dwg");
             Assert.Equal(plan, project.Shortcuts.Single().Filename);
-            Assert.Equal("plan", File.ReadAllText(plan));
+            Assert.Equal(File.ReadAllText(Path.Combine(_root, "Project A", "Plan.dwg")), File.ReadAllText(plan));
+            Assert.Contains("state=in", Props("Road.CivilDSProj"));
+            Assert.Equal(File.ReadAllBytes(project.PackageFileName), File.ReadAllBytes(Path.Combine(_root, "Project A", "Road.CivilDSProj")));
         }
 
         [Fact]
-        public void DsExport_ChecksTheRebuiltPackageIn()
+        public void DsOpenProject_OfADocumentThatIsNoProject_TellsSo_AndChecksItInAgain_WhileTheDialogShowsNoDrawing()
         {
-            DataShortcutProject project = OpenRoad();
-            Assert.Contains("state=out", Props("Road.CivilDSProj"));
-            DataShortcutCommands.ExportProject();
-            Assert.Contains("state=in", Props("Road.CivilDSProj"));
-            Assert.Equal(File.ReadAllBytes(project.PackageFileName), File.ReadAllBytes(Path.Combine(_root, "Project A", "Road.CivilDSProj")));
+            Start("Civil 3D");
+            var messages = new StringWriter();
+            TextWriter error = Console.Error;
+            Console.SetError(messages);
+            try
+            {
+                Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\6");
+                DataShortcutCommands.OpenProject();
+                Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\2");
+                DataShortcutCommands.OpenProject();
+            }
+            finally
+            {
+                Console.SetError(error);
+            }
+
+            Assert.Equal(CivilDataShortcut.LocalizedStrings.PWCaption + ": " + string.Format(CivilDataShortcut.LocalizedStrings.NotAProject, "Bridge.CivilDSProj"), messages.ToString().Trim());
+            Assert.Contains("state=in", Props("Bridge.CivilDSProj"));
+            Assert.False(File.Exists(Path.Combine(_workdir, "d0000001", "Base.dwg")));
         }
 
         [Fact]
         public void DsImport_PutsTheWorkingFoldersUnpackedProjectsIntoTheDms()
         {
             string folder = OpenRoad().WorkingDirectory.Folder;
-            Directory.CreateDirectory(Path.Combine(folder, "Bridge", "_Shortcuts"));
-            File.WriteAllText(Path.Combine(folder, "Bridge", "_Shortcuts", "ShortcutsHistory.xml"),
-                "<History><ShortProjectID uuid=\"Bridge-1f8fad5b-d9cb-469f-a165-70867728950e\" desc=\"\" /></History>");
+            Directory.CreateDirectory(Path.Combine(folder, "Tunnel", "_Shortcuts"));
+            File.WriteAllText(Path.Combine(folder, "Tunnel", "_Shortcuts", "ShortcutsHistory.xml"),
+                "<History><ShortProjectID uuid=\"Tunnel-1f8fad5b-d9cb-469f-a165-70867728950e\" desc=\"\" /></History>");
 
             DataShortcutCommands.ImportProjects();
 
-            Assert.True(File.Exists(Path.Combine(_root, "Project A", "Bridge.CivilDSProj")));
-            Assert.Contains("state=out", Props("Bridge.CivilDSProj"));
+            Assert.True(File.Exists(Path.Combine(_root, "Project A", "Tunnel.CivilDSProj")));
+            Assert.Contains("state=out", Props("Tunnel.CivilDSProj"));
         }
     }
 }

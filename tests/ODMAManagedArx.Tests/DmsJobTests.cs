@@ -8,14 +8,16 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Ribbon;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.Windows;
+using AutoCADHost;
 using Interop.ACSMCOMPONENTS24_1Lib;
 using Xunit;
 using AcCoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 
 namespace ODMAManagedArx.Tests
 {
-    // The plug-in's jobs on a folder-tree data source with a project of two drawings and a sheet set, started as the
-    // CAD host starts it (its IExtensionApplication). The host's ribbon holds the DMS tab of the loaded DMS menu.
+    // The plug-in's jobs on the example host's data source (a project of drawings, a sheet set of two sheets and
+    // data-shortcut packages), started as the CAD host starts it (its IExtensionApplication). The host's ribbon holds
+    // the DMS tab of the loaded DMS menu.
     [Collection("CAD host")]
     public class DmsJobTests : IDisposable
     {
@@ -30,15 +32,22 @@ namespace ODMAManagedArx.Tests
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentsCloseAll")]
         static extern int DocumentsCloseAll();
 
+        // a copy of the example host's data source in root, its local copies to go to root/.work
+        internal static string CopyDataSource(string root)
+        {
+            string source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datasource");
+            foreach (string file in Directory.GetFiles(source, "*", SearchOption.AllDirectories))
+            {
+                string target = Path.Combine(root, file.Substring(source.Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(target));
+                File.Copy(file, target);
+            }
+            return Path.Combine(root, ".work");
+        }
+
         public DmsJobTests()
         {
-            _workdir = Path.Combine(_root, ".work");
-            string project = Path.Combine(_root, "Project A");
-            Directory.CreateDirectory(Path.Combine(project, ".docs"));
-            File.WriteAllText(Path.Combine(project, ".project"), "id=1\nname=Project A\n");
-            AddDocument(project, "Plan.dwg", 1, "plan v1");
-            AddDocument(project, "Base.dwg", 2, "base v1");
-            AddDocument(project, "Set.dst", 3, "set v1");
+            _workdir = CopyDataSource(_root);
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", _root);
             Environment.SetEnvironmentVariable("DMS_WORKDIR", _workdir);
             Environment.SetEnvironmentVariable("ODMA_APPDATA", _root);
@@ -64,13 +73,17 @@ namespace ODMAManagedArx.Tests
             Directory.Delete(_root, true);
         }
 
-        static void AddDocument(string project, string name, int id, string content)
-        {
-            File.WriteAllText(Path.Combine(project, name), content);
-            File.WriteAllText(Path.Combine(project, ".docs", name + ".props"), "id=" + id + "\nversion=1\nstate=in\ndescription=" + name + "\n");
-        }
-
         string Props(string name) => File.ReadAllText(Path.Combine(_root, "Project A", ".docs", name + ".props"));
+
+        // the text of the attribute of that tag in the drawing file's title block
+        static string TitleBlock(string drawing, string tag)
+        {
+            var db = new Database(false, true);
+            db.ReadDwgFile(drawing, FileShare.ReadWrite, true, "");
+            var paper = (BlockTableRecord)((BlockTable)db.BlockTableId.GetObject(OpenMode.ForRead))[BlockTableRecord.PaperSpace].GetObject(OpenMode.ForRead);
+            return paper.Cast<ObjectId>().Select(id => id.GetObject(OpenMode.ForRead)).OfType<BlockReference>().SelectMany(b => b.AttributeCollection)
+                .Select(id => (AttributeReference)id.GetObject(OpenMode.ForRead)).Single(a => a.Tag == tag).TextString;
+        }
 
         string Open(int id, int mode)
         {
@@ -104,70 +117,50 @@ namespace ODMAManagedArx.Tests
             Assert.True(DmsOnOffProvider.Instance.DmsEnabled);
         }
 
-        // The host's drawing compare dialog as the compare hook meets it: its two drawings' combo boxes, its options
-        // (the drawings, whether the compare may run, the document list) and its warning.
-        class CompareDialog : System.Windows.Window
-        {
-            readonly CompareOptions mOptions = new CompareOptions();
-
-            public CompareDialog(string firstDrawing, string secondDrawing)
-            {
-                var panel = new System.Windows.Controls.DockPanel();
-                panel.Children.Add(new System.Windows.Controls.ComboBox { Uid = "TextBox_DWG_1", Name = "First_ComboBox", Text = firstDrawing });
-                panel.Children.Add(new System.Windows.Controls.ComboBox { Uid = "TextBox_DWG_2", Name = "Second_ComboBox", Text = secondDrawing });
-                Content = panel;
-            }
-
-            public CompareOptions Options => mOptions;
-            public string Warning { get; private set; }
-            string WarningMsg() => "";
-            void UpdateWarningDisplay(string message) { Warning = message; }
-        }
-
-        public class CompareOptions
-        {
-            public string FirstDrawing { get; set; }
-            public string SecondDrawing { get; set; }
-            public bool CompareEnabled { get; set; }
-            public System.Collections.ObjectModel.ObservableCollection<string> DocList { get; } = new System.Collections.ObjectModel.ObservableCollection<string>();
-            public static bool IsValidFilePath(string path) => File.Exists(path);
-        }
-
-        // the host's COMPARE command: it opens the compare dialog, and the user compares the two drawings
-        class CompareCommand : System.Windows.Input.ICommand
-        {
-            public Func<CompareDialog> OpenDialog;
-            public CompareDialog Dialog;
-            public event EventHandler CanExecuteChanged { add { } remove { } }
-            public bool CanExecute(object parameter) => true;
-            public void Execute(object parameter)
-            {
-                Dialog = OpenDialog();
-                Dialog.Show();
-                Dialog.DialogResult = true;
-            }
-        }
-
         [Fact]
         public void DrawingCompare_FromTheStartTab_PointsTheDmsDrawingsXrefsAtTheirLocalCopies()
         {
-            string plan = Open(1, 1);
-            var xref = new BlockTableRecord { Name = "Base", IsFromExternalReference = true, PathName = @"C:\old\Base.dwg" };
-            var doc = AcCoreApp.DocumentManager.Add(new Document(plan));
-            ((BlockTable)doc.Database.BlockTableId.GetObject(OpenMode.ForWrite)).Add(xref);
+            Document plan = Host.OpenDrawing("::ODMA\\PWise\\1");
             string local = Path.Combine(_root, "Local.dwg");
             File.WriteAllText(local, "local v1");
-            AcCoreApp.DocumentManager.MdiActiveDocument = null; // the host's start tab: no drawing is active
-            var command = new CompareCommand { OpenDialog = () => new CompareDialog(plan, local) };
 
-            ComponentManager.ApplicationMenu.RaiseOpening();
-            ComponentManager.Execute(new RibbonButton { Tag = "COMPARE", CommandHandler = command });
+            Host.CompareDialog dialog = Host.Compare(plan.Name, local);
 
-            Assert.Equal(plan, command.Dialog.Options.FirstDrawing);
-            Assert.True(command.Dialog.Options.CompareEnabled);
+            Assert.Equal(plan.Name, dialog.Options.FirstDrawing);
+            Assert.True(dialog.Options.CompareEnabled);
+            var xref = (BlockTableRecord)((BlockTable)plan.Database.BlockTableId.GetObject(OpenMode.ForRead))["Base"].GetObject(OpenMode.ForRead);
             Assert.Equal(Path.Combine(_workdir, "d0000001", "Base.dwg"), xref.PathName);
-            Assert.Equal("base v1", File.ReadAllText(xref.PathName));
+            Assert.Equal(File.ReadAllText(Path.Combine(_root, "Project A", "Base.dwg")), File.ReadAllText(xref.PathName));
             Assert.Contains("state=in", Props("Base.dwg"));
+        }
+
+        [Fact]
+        public void Save_OfADmsDrawing_GivesTheServerCopyItsEditedTitleBlock_AndItsCloseSavesNothingMore()
+        {
+            Document plan = Host.OpenDrawing("::ODMA\\PWise\\1");
+            Assert.True(Host.Run("ATTEDIT TITLE Site plan, rev B"));
+            Assert.True(Host.Run("QSAVE"));
+            Host.Shutdown(new[] { plan }, new IExtensionApplication[0]);
+
+            Assert.Equal("Site plan, rev B", TitleBlock(Path.Combine(_root, "Project A", "Plan.dwg"), "TITLE"));
+            Assert.Contains("state=in", Props("Plan.dwg"));
+            Assert.Contains("saves=1", Props("Plan.dwg"));
+        }
+
+        [Fact]
+        public void SheetSet_OpenedFromTheDms_TakesItsSheetsTitleBlocksFromTheDms_AndGivesThemBackOnSave()
+        {
+            Host.OpenDrawing("::ODMA\\PWise\\5");
+            Assert.True(Host.Run("OPENSHEETSET ::ODMA\\PWise\\4"));
+            string plan = Path.Combine(_workdir, "d0000001", "Plan.dwg");
+            Assert.Equal("Site plan", TitleBlock(plan, "TITLE"));
+            Assert.Equal("1", TitleBlock(plan, "VERSION"));
+
+            Host.Run("ATTEDIT TITLE Ground floor plan");
+            Host.Run("QSAVE");
+
+            Assert.Contains("description=Ground floor plan", Props("Sheet1.dwg"));
+            Assert.Equal("1", TitleBlock(Path.Combine(_root, "Project A", "Sheet1.dwg"), "VERSION"));
         }
 
         [Fact]
@@ -189,7 +182,7 @@ namespace ODMAManagedArx.Tests
 
             Assert.True(updater.UpdateTitleblocks(plan, "::ODMA\\PWise\\1", TBUpdateType.UpdateDrawing));
             Assert.Equal("1", version.TextString);
-            Assert.Equal("Plan.dwg", title.TextString);
+            Assert.Equal("Site plan", title.TextString);
             Assert.Equal("1:50", other.TextString);
 
             Assert.False(updater.UpdateTitleblocks(Path.Combine(_workdir, "none.dwg"), "::ODMA\\PWise\\1", TBUpdateType.UpdateDrawing));
@@ -198,67 +191,79 @@ namespace ODMAManagedArx.Tests
         [Fact]
         public void SheetSet_OpenedFromTheDms_IsManaged_AndSavedBackAndCheckedInOnClose()
         {
-            string local = Open(3, 0);
+            AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
+            string local = db.GetFileName();
             Assert.Contains("state=out", Props("Set.dst"));
-            SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, false);
-            var hostManager = new AcSmSheetSetMgr();
-            AcSmDatabase db = hostManager.OpenDatabase(local, false);
-
-            db.GetSheetSet().SetName("Set");
-            Assert.True(SheetSetMgr.Instance.ODMAIdIsManagedDatabase("::ODMA\\PWise\\3"));
+            Assert.True(SheetSetMgr.Instance.ODMAIdIsManagedDatabase("::ODMA\\PWise\\4"));
             Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Set.dst (1.0)", SheetSetMgr.Instance.getDatabaseLocationWithVersion("Set"));
 
             File.WriteAllText(local, "set v2");
-            hostManager.Close(db);
+            new AcSmSheetSetMgr().Close(db);
 
             Assert.Null(SheetSetMgr.Instance.getDatabaseDescrByAcSmDatabase(db));
             Assert.Equal("set v2", File.ReadAllText(Path.Combine(_root, "Project A", "Set.dst")));
             Assert.Contains("state=in", Props("Set.dst"));
         }
-    
 
         [Fact]
-        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_GivesItsTitleBlockOnSave_AndIsDetachedWhenRemoved()
+        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_AndIsDetachedWhenRemoved()
         {
-            string local = Open(3, 0);
-            SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, false);
-            var hostManager = new AcSmSheetSetMgr();
-            AcSmDatabase db = hostManager.OpenDatabase(local, false);
+            AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
+            string local = db.GetFileName();
             AcSmSheetSet sheetSet = db.GetSheetSet();
             var location = new AcSmFileReference();
             location.SetFileName(Path.GetDirectoryName(local));
             sheetSet.SetNewSheetLocation(location);
-            string sheetFile = Path.Combine(Path.GetDirectoryName(local), "Sheet1.dwg");
-            File.WriteAllText(sheetFile, "sheet 1");
+            string sheetFile = Path.Combine(Path.GetDirectoryName(local), "Sheet2.dwg");
+            File.WriteAllText(sheetFile, "sheet 2");
             var layout = new AcSmAcDbLayoutReference();
             layout.SetFileName(sheetFile);
 
             AcSmSheet sheet = sheetSet.ImportSheet(layout);
 
-            Assert.Equal("sheet 1", File.ReadAllText(Path.Combine(_root, "Project A", "Sheet1.dwg")));
-            Assert.Contains("id=4", Props("Sheet1.dwg"));
+            Assert.Equal("sheet 2", File.ReadAllText(Path.Combine(_root, "Project A", "Sheet2.dwg")));
+            Assert.Contains("id=7", Props("Sheet2.dwg"));
             string sheetId = (string)sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue();
-            Assert.Contains("ref." + sheetId + "=4", Props("Set.dst"));
-            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Sheet1.dwg",
+            Assert.Contains("ref." + sheetId + "=7", Props("Set.dst"));
+            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Sheet2.dwg",
                 sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
-
-            // on save the sheets' title blocks go back to their documents in the DMS
-            var sheetDoc = AcCoreApp.DocumentManager.Add(new Document(sheetFile));
-            var paper = (BlockTableRecord)((BlockTable)sheetDoc.Database.BlockTableId.GetObject(OpenMode.ForRead))[BlockTableRecord.PaperSpace].GetObject(OpenMode.ForWrite);
-            var block = new BlockReference { Name = "TITLEBLOCK" };
-            paper.AppendEntity(block);
-            block.AppendAttribute(new AttributeReference { Tag = "TITLE", TextString = "Ground floor" });
-            sheetSet.SetName("Set");
-            Assert.True(SheetSetMgr.Instance.updateTBsInDatabase("Set", TBUpdateType.UpdateDMS));
             // the sheet manager's tree names a numbered sheet by its number and title
-            sheet.SetName("Ground floor");
-            sheet.SetNumber("A-101");
-            Assert.NotEqual("", SheetSetMgr.Instance.getSheetLocation("Sheet sets\nSet\nA-101 - Ground floor"));
-            Assert.Contains("description=Ground floor", Props("Sheet1.dwg"));
+            sheet.SetName("First floor");
+            sheet.SetNumber("A-102");
+            Assert.NotEqual("", SheetSetMgr.Instance.getSheetLocation("Sheet sets\nSet\nA-102 - First floor"));
 
             sheetSet.RemoveSheet(sheet);
             Assert.DoesNotContain("ref." + sheetId, Props("Set.dst"));
+            new AcSmSheetSetMgr().Close(db);
+        }
+
+        [Fact]
+        public void SheetSet_ExistingDmsDrawingAdded_IsASheetOfItsDocument_AlsoWhenTheSetIsOpenedAgain()
+        {
+            AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
+            AcSmSheetSet sheetSet = db.GetSheetSet();
+            // the user takes the sheet of Plan.dwg out of the set and adds the drawing's layout again
+            IAcSmEnumComponent sheets = sheetSet.GetSheetEnumerator();
+            AcSmSheet plan = sheets.Next() as AcSmSheet;
+            while (Path.GetFileName(plan.GetLayout().GetFileName()) != "Plan.dwg")
+                plan = sheets.Next() as AcSmSheet;
+            sheetSet.RemoveSheet(plan);
+            var location = new AcSmFileReference();
+            location.SetFileName(Path.GetDirectoryName(db.GetFileName()));
+            sheetSet.SetNewSheetLocation(location);
+
+            AcSmSheet sheet = sheetSet.ImportSheet(plan.GetLayout());
+
+            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Plan.dwg", sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
+            Assert.Contains("ref." + sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue() + "=1", Props("Set.dst"));
+            Assert.Equal(6, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
+
+            // opened again, its title block takes the document's properties
+            var hostManager = new AcSmSheetSetMgr();
             hostManager.Close(db);
+            File.WriteAllText(Path.Combine(_root, "Project A", ".docs", "Plan.dwg.props"), Props("Plan.dwg").Replace("Site plan", "Site plan, rev C"));
+            hostManager.Close(Host.OpenSheetSet("::ODMA\\PWise\\4"));
+            Assert.Equal("Site plan, rev C", TitleBlock(plan.GetLayout().GetFileName(), "TITLE"));
         }
     }
 }
