@@ -1,7 +1,7 @@
 // Stand-in for the Word automation interfaces (Office primary interop assembly, not served): the interfaces, events
-// and enumerations that the application linker (044) and the Office add-in (045) call. Word itself cannot be had,
-// so nothing here implements them (a test may); members whose results the linker goes on using late-bound are typed
-// object, as Word's automation hands them back. Optional parameters let Visual Basic callers leave them out.
+// and enumerations that the application linker (044) and the Office add-in (045) call. Word itself cannot be had:
+// ApplicationClass.cs beside this is its plain stand-in. Members whose results the linker goes on using late-bound
+// are typed object, as Word's automation hands them back. Optional parameters let Visual Basic callers leave them out.
 using System.Collections;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
@@ -33,7 +33,7 @@ namespace Microsoft.Office.Interop.Word
     }
 
     public enum WdListType { wdListNoNumbering = 0, wdListListNumOnly = 1, wdListSimpleNumbering = 3, wdListOutlineNumbering = 4, wdListMixedNumbering = 5 }
-    public enum WdSelectionType { wdSelectionNormal = 2, wdSelectionColumn = 5, wdSelectionRow = 6 }
+    public enum WdSelectionType { wdSelectionIP = 1, wdSelectionNormal = 2, wdSelectionColumn = 5, wdSelectionRow = 6 }
     public enum WdUnits { wdCharacter = 1 }
 
     public delegate void ApplicationEvents4_DocumentBeforeSaveEventHandler(Document Doc, ref bool SaveAsUI, ref bool Cancel);
@@ -117,6 +117,8 @@ namespace Microsoft.Office.Interop.Word
     public interface Selection
     {
         Range Range { get; }
+        string Text { get; set; }
+        WdSelectionType Type { get; }
     }
 
     public interface Bookmarks : IEnumerable

@@ -73,7 +73,7 @@ namespace PWOfficeAddInImpl.Tests
             linkerType.SetupData = nodeType.ID;
             Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
 
-            var word = new WordApp();
+            var word = new Microsoft.Office.Interop.Word.ApplicationClass();
             var addIn = new AddIn();
             var connector = new Office15Connector();
             Array custom = new object[0];

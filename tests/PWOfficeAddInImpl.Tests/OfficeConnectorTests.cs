@@ -4,6 +4,7 @@ using System.Linq;
 using System.Threading;
 using Extensibility;
 using Microsoft.Office.Core;
+using Microsoft.Office.Interop.Word;
 using PWOfficeAddIn;
 using pwintegrator.Interop;
 using Xunit;
@@ -29,7 +30,7 @@ namespace PWOfficeAddInImpl.Tests
 
         readonly string m_root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
         readonly string m_source;
-        readonly WordApp m_word = new WordApp();
+        readonly ApplicationClass m_word = new ApplicationClass();
         readonly AddIn m_addIn = new AddIn();
         readonly Office15Connector m_connector = new Office15Connector();
 
@@ -50,11 +51,11 @@ namespace PWOfficeAddInImpl.Tests
         }
 
         // the DMS client hands a document to the application through its DDE server
-        WordDoc OpenThroughDms()
+        Document OpenThroughDms()
         {
             try { ((PWIntegratorClass)m_addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "7", false); }
             catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's document: no COM object here
-            return m_word.Open.Single();
+            return m_word.Documents.Cast<Document>().Single();
         }
 
         [Fact]
@@ -66,7 +67,8 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Contains("state=out", File.ReadAllText(Path.Combine(m_source, ".docs", "Spec.docx.props")));
             Assert.Contains("open", ((PWIntegratorClass)m_addIn.Object).RecordedFeatures);
 
-            m_word.Save(doc, "v2");
+            doc.Range().Text = "v2";
+            doc.Save();
             for (int i = 0; i < 50 && File.ReadAllText(Path.Combine(m_source, "Spec.docx")) != "v2"; i++)
                 Thread.Sleep(100);
             Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
