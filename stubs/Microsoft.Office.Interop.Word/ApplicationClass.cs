@@ -296,11 +296,13 @@ namespace Microsoft.Office.Interop.Word
         /// <summary>Puts the text on the clipboard, as RTF and as plain text.</summary>
         public void Copy()
         {
-            string text = Text.Replace('\r', '\n');
+            var rtf = new StringBuilder(@"{\rtf1\ansi\deff0{\fonttbl{\f0 Calibri;}}\f0 ");
+            foreach (char c in Text)
+                rtf.Append(c == '\r' ? @"\par " : c == '\t' ? @"\tab " : c == '\\' || c == '{' || c == '}' ? "\\" + c
+                    : c > 127 ? @"\u" + (short)c + "?" : c.ToString());
             var data = new DataObject();
-            using (var box = new RichTextBox { Text = text })
-                data.SetData(DataFormats.Rtf, box.Rtf);
-            data.SetData(DataFormats.UnicodeText, text);
+            data.SetData(DataFormats.Rtf, rtf.Append('}').ToString());
+            data.SetData(DataFormats.UnicodeText, Text.Replace("\r", "\r\n"));
             Clipboard.SetDataObject(data, true);
         }
 

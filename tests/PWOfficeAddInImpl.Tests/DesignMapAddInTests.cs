@@ -1,10 +1,12 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using DranoTo;
 using Extensibility;
 using Microsoft.Office.Core;
+using Microsoft.Office.Interop.Word;
 using Microsoft.Win32;
 using PWOfficeAddIn;
 using pwintegrator.Interop;
@@ -21,6 +23,7 @@ namespace PWOfficeAddInImpl.Tests
     {
         readonly string m_root = Path.Combine(Path.GetTempPath(), "office-dm-" + Guid.NewGuid().ToString("N"));
         readonly System.Windows.Forms.Timer m_user = new System.Windows.Forms.Timer { Interval = 50 };
+        string m_dialogs = "";
 
         public DesignMapAddInTests()
         {
@@ -30,7 +33,7 @@ namespace PWOfficeAddInImpl.Tests
             string project = Path.Combine(m_root, "ds", "Project A");
             Directory.CreateDirectory(Path.Combine(project, ".docs"));
             File.WriteAllText(Path.Combine(project, ".project"), "id=1\n");
-            File.WriteAllText(Path.Combine(project, "Spec.docx"), "v1");
+            File.WriteAllText(Path.Combine(project, "Spec.docx"), "Pump P-101 delivers 50 m3/h.\nIt runs on 400 V.\n");
             File.WriteAllText(Path.Combine(project, ".docs", "Spec.docx.props"), "id=7\nstate=in\n");
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
             Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
@@ -38,14 +41,23 @@ namespace PWOfficeAddInImpl.Tests
             // the installed design-map add-in registers its Word processor
             using (RegistryKey key = Registry.CurrentUser.CreateSubKey(EventsProcessor.CustomProcessorsKey))
                 key.SetValue("DMAddin4Office.Word", "DMAddin4Office.WordConnect, DMAddin4Office");
-            // the user picks the first container of the chooser and accepts
+            // the user picks the first container of the chooser and accepts; any other window (a message) is noted
+            // and closed
             m_user.Tick += (sender, e) =>
             {
-                foreach (Form form in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "frmSelectContainer").ToArray())
+                foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().ToArray())
                 {
-                    TreeView tree = (TreeView)form.Controls.Find("TvwContainers", true).Single();
-                    tree.SelectedNode = tree.Nodes[0].Nodes[0];
-                    ((Button)form.Controls.Find("cmdOK", true).Single()).PerformClick();
+                    if (form.GetType().Name == "frmSelectContainer")
+                    {
+                        TreeView tree = (TreeView)form.Controls.Find("TvwContainers", true).Single();
+                        tree.SelectedNode = tree.Nodes[0].Nodes[0];
+                        ((Button)form.Controls.Find("cmdOK", true).Single()).PerformClick();
+                    }
+                    else if (form.Modal)
+                    {
+                        m_dialogs += form.Text + ": " + string.Join(" ", form.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic).Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(form))) + "\n";
+                        form.Close();
+                    }
                 }
             };
             m_user.Start();
@@ -61,11 +73,9 @@ namespace PWOfficeAddInImpl.Tests
             Directory.Delete(m_root, true);
         }
 
-        [Fact]
-        public void TheDesignMapGroupWorksOnTheDocumentThatWordOpensFromTheDms()
+        // the administrator's setup (a block type for Word's linker), then Word started with the add-in connected
+        static Office15Connector StartWordWithTheAddIn(KNSystem sys, out AddIn addIn)
         {
-            // the administrator's setup: a block type for Word's linker and a container in the project
-            var sys = new KNSystem();
             sys.InitializeClient();
             var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
             KNNodeType nodeType = sys.GetClient().AddNodeType(ref requirement);
@@ -73,21 +83,34 @@ namespace PWOfficeAddInImpl.Tests
             linkerType.SetupData = nodeType.ID;
             Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
 
-            var word = new Microsoft.Office.Interop.Word.ApplicationClass();
-            var addIn = new AddIn();
+            var word = new ApplicationClass { Visible = true };
+            addIn = new AddIn();
             var connector = new Office15Connector();
             Array custom = new object[0];
             connector.OnConnection(word, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
             connector.OnStartupComplete(ref custom);
             connector.OnLoad(new OfficeConnectorTests.Ribbon());
+            return connector;
+        }
+
+        static void OpenThroughDms(AddIn addIn)
+        {
+            try { ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "7", false); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's document: no COM object here
+        }
+
+        [Fact]
+        public void TheDesignMapGroupWorksOnTheDocumentThatWordOpensFromTheDms()
+        {
+            var sys = new KNSystem();
+            Office15Connector connector = StartWordWithTheAddIn(sys, out AddIn addIn);
             string ribbon = connector.GetCustomUI("Microsoft.Word.Document");
             Assert.Contains("<group idQ=\"pw:ObbeRixGrp\" label=\"Dependencies\">", ribbon);
             Assert.True(ribbon.IndexOf("pw:ObbeRixGrp") > ribbon.IndexOf("<tab idQ=\"pw:ProjectWiseTab\""));
 
             var createBlock = new OfficeConnectorTests.Control { Id = "ObbeRix_createBlock" };
             Assert.False(connector.GetAppCustomButtonEnabled(createBlock));
-            try { ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "7", false); }
-            catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's document: no COM object here
+            OpenThroughDms(addIn);
             Assert.True(connector.GetAppCustomButtonEnabled(createBlock));
 
             var blockType = new OfficeConnectorTests.Control { Id = "ObbeRix_block_type" };
@@ -99,6 +122,50 @@ namespace PWOfficeAddInImpl.Tests
             var container = new OfficeConnectorTests.Control { Id = "ObbeRix_container_folder" };
             connector.OnAppCustomButtonClicked(container);
             Assert.Equal("Container folder: Design", connector.GetAppCustCtlSupertip(container));
+        }
+
+        [Fact]
+        public void ABlockCreatedOnTheSelectionInWordIsFoundAgainAfterARestart()
+        {
+            var sys = new KNSystem();
+            Office15Connector connector = StartWordWithTheAddIn(sys, out AddIn addIn);
+            new PWUtil.PWRepository(sys).GetProjectByID("1").AddContainer("Design");
+            OpenThroughDms(addIn);
+
+            // Office shows the group (the block type's selected item), the user selects the first sentence and
+            // creates a block on it (the chooser offers the container)
+            Assert.Equal(0, connector.GetAppCustDropDownSelItemIdx(new OfficeConnectorTests.Control { Id = "ObbeRix_block_type" }));
+            Document doc = ((Microsoft.Office.Interop.Word.Application)RunningObjectTable.GetObject(null, "Word.Application")).ActiveDocument;
+            doc.Range(0, doc.Range().Text.IndexOf('\r')).Select();
+            connector.OnAppCustomButtonClicked(new OfficeConnectorTests.Control { Id = "ObbeRix_createBlock" });
+            Assert.True("" == m_dialogs, m_dialogs);
+            Assert.Equal("Pump P-101 delivers 50 m3/h.", doc.Bookmarks.Cast<Bookmark>().Single().Range.Text);
+
+            AppDomain restart = AppDomain.CreateDomain("restart", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                var session = (Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName);
+                Assert.Equal(new[] { "Spec.docx MKT.1: Pump P-101 delivers 50 m3/h." }, session.BlocksOf("1", "Design"));
+            }
+            finally
+            {
+                AppDomain.Unload(restart);
+            }
+        }
+
+        /// <summary>A new run of the program: nothing of the first one in memory.</summary>
+        public class Session : MarshalByRefObject
+        {
+            /// <summary>The blocks of the project's container: the document and reference they link, and their text.</summary>
+            public string[] BlocksOf(string projectId, string container)
+            {
+                Assert.True(new KNAddinShared.KNAddinDocument().InitializeUser());
+                var sys = new KNSystem();
+                return sys.Repository.GetProjectByID(projectId).GetContainer(container).GetNodes("", null).Cast<KNContainerTreeNode>()
+                    .Select(entry => sys.GetNodeCache().GetNode(entry.DesignNodeID, false, true))
+                    .Select(block => block.LegacyObject.Document.Name + " " + block.LegacyObject.Reference + ": " + block.DisplayText)
+                    .ToArray();
+            }
         }
     }
 }
