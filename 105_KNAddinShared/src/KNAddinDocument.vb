@@ -73,11 +73,12 @@ Public Class KNAddinDocument
                 Return m_currentName
             Else
                 ' A separator is added only when the path lacks one. "C:\A" and "b.doc" give
-                ' "C:\A\b.doc", and so does "C:\A\". An empty path returns the name alone.
-                If m_currentPath.Substring(m_currentPath.Length - 1, 1) = "\" Then
+                ' "C:\A\b.doc", and so does "C:\A\" (the system's separator, as in the application's
+                ' full name of the document). An empty path returns the name alone.
+                If m_currentPath.Substring(m_currentPath.Length - 1, 1) = IO.Path.DirectorySeparatorChar Then
                     Return m_currentPath + m_currentName
                 Else
-                    Return m_currentPath + "\" + m_currentName
+                    Return m_currentPath + IO.Path.DirectorySeparatorChar + m_currentName
                 End If
             End If
         End Get

@@ -399,7 +399,7 @@ namespace Microsoft.Office.Interop.Word
     }
 
     /// <summary>The comments of a document, or those whose marked text lies in a range.</summary>
-    public class CommentsClass
+    public class CommentsClass : IEnumerable
     {
         readonly DocumentClass m_doc;
         readonly RangeClass m_scope;
