@@ -159,7 +159,8 @@ namespace OfficeHost
         }
 
         /// <summary>Office shows the ribbon's state (the add-in's drop-downs, the control's enabled state), then the user
-        /// clicks the control: Office calls its onAction; the marks the add-in left in the document are printed.</summary>
+        /// clicks the control: Office calls its onAction; the marks the add-in leaves in the document and the control's
+        /// supertip are printed.</summary>
         static void Click(string id)
         {
             XElement control = s_ui.Descendants().FirstOrDefault(c => Id(c) == id && c.Attribute("onAction") != null);
@@ -176,18 +177,29 @@ namespace OfficeHost
                 return;
             }
             Console.WriteLine("click " + id);
+            string marks = Marks();
             MethodInfo action = s_addIn.GetType().GetMethod((string)control.Attribute("onAction"));
             var ribbonControl = new RibbonControl { Id = id };
             action.Invoke(s_addIn, action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false });
             Application.DoEvents();
+            if (Marks() != marks)
+                Console.Write(Marks());
+            if (control.Attribute("getSupertip") != null)
+                Console.WriteLine("  " + id + ": " + Get(control, "getSupertip"));
+        }
 
+        /// <summary>The bookmarks and comments of the active document.</summary>
+        static string Marks()
+        {
             Word.Document doc = s_word.ActiveDocument;
             if (doc == null)
-                return;
+                return "";
+            var marks = new System.Text.StringBuilder();
             foreach (Word.Bookmark bookmark in doc.Bookmarks)
-                Console.WriteLine("  bookmark " + bookmark.Name + ": \"" + bookmark.Range.Text + "\"");
+                marks.AppendLine("  bookmark " + bookmark.Name + ": \"" + bookmark.Range.Text + "\"");
             foreach (Word.Comment comment in (System.Collections.IEnumerable)doc.Comments)
-                Console.WriteLine("  comment " + comment.Range.Text + " by " + comment.Author);
+                marks.AppendLine("  comment " + comment.Range.Text + " by " + comment.Author);
+            return marks.ToString();
         }
 
         /// <summary>The user answers the windows the add-in opens: a chooser picks the item that --pick named, else it
