@@ -28,9 +28,19 @@ namespace ObbeRix
 			if (UstnLinker.Provider is UstnProvider)
 				RemotingServices.Disconnect((UstnProvider)UstnLinker.Provider);
 			UstnLinker.Provider = provider;
-			// the linkers of other programs (PartnerApp) reach it on the add-in's IPC port
+			// the linkers of other programs (PartnerApp) reach it on the add-in's IPC port, which the first MicroStation
+			// that runs holds: another one goes on without it
 			if (null == ChannelServices.GetChannel(PartnerApp.PortName))
-				ChannelServices.RegisterChannel(new IpcServerChannel(PartnerApp.PortName, PartnerApp.PortName), false);
+			{
+				try
+				{
+					ChannelServices.RegisterChannel(new IpcServerChannel(PartnerApp.PortName, PartnerApp.PortName), false);
+				}
+				catch (Exception e) when (e is RemotingException || e is System.Reflection.TargetInvocationException)
+				{
+					return 0;
+				}
+			}
 			RemotingServices.Marshal(provider, PartnerApp.ProviderName);
 			return 0;
 		}

@@ -35,39 +35,47 @@ namespace ObbeRix
 
         public void InsertContainerNode(ContainerTreeNodeItem item)
         {
-            item.ID = T.NextId();
-            if (null == item.ProjectGuid && 0 != item.ParentID)
+            using (DMTables.Change())
             {
-                ContainerTreeNodeItem parent = SelectContainerContentByID(item.ParentID);
-                if (null != parent) item.ProjectGuid = parent.ProjectGuid;
+                item.ID = T.NextId();
+                if (null == item.ProjectGuid && 0 != item.ParentID)
+                {
+                    ContainerTreeNodeItem parent = SelectContainerContentByID(item.ParentID);
+                    if (null != parent) item.ProjectGuid = parent.ProjectGuid;
+                }
+                T.Containers.Add(item);
             }
-            T.Containers.Add(item);
-            T.Save();
         }
 
         public void UpdateContainerNode(ContainerTreeNodeItem item)
         {
-            ContainerTreeNodeItem row = SelectContainerContentByID(item.ID);
-            if (null == row) return;
-            row.Name = item.Name;
-            row.ParentID = item.ParentID;
-            T.Save();
+            using (DMTables.Change())
+            {
+                ContainerTreeNodeItem row = SelectContainerContentByID(item.ID);
+                if (null == row) return;
+                row.Name = item.Name;
+                row.ParentID = item.ParentID;
+            }
         }
 
         /// <summary>Removes the entry and everything below it.</summary>
         public void DeleteContainerNode(ContainerTreeNodeItem item)
         {
-            foreach (ContainerTreeNodeItem child in T.Containers.Where(c => c.ParentID == item.ID).ToArray())
-                DeleteContainerNode(child);
-            T.Containers.RemoveAll(c => c.ID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (ContainerTreeNodeItem child in T.Containers.Where(c => c.ParentID == item.ID).ToArray())
+                    DeleteContainerNode(child);
+                T.Containers.RemoveAll(c => c.ID == item.ID);
+            }
         }
 
         public void DeleteContainer(string projectGuid, string name)
         {
-            foreach (ContainerTreeNodeItem top in T.Containers.Where(c => c.ProjectGuid == projectGuid && 0 == c.ParentID && c.Name == name).ToArray())
-                DeleteContainerNode(top);
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (ContainerTreeNodeItem top in T.Containers.Where(c => c.ProjectGuid == projectGuid && 0 == c.ParentID && c.Name == name).ToArray())
+                    DeleteContainerNode(top);
+            }
         }
 
         public ContainerTreeNodeItem SelectContainerContentByID(int id)
@@ -115,68 +123,78 @@ namespace ObbeRix
 
         public void InsertDesignMap(DesignMapItem item)
         {
-            item.ID = T.NextId();
-            T.DesignMaps.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.DesignMaps.Add(item);
+            }
         }
 
         public void UpdateDesignMap(DesignMapItem item)
         {
-            DesignMapItem row = T.DesignMaps.FirstOrDefault(m => m.ID == item.ID);
-            if (null == row) return;
-            row.GuidID = item.GuidID;
-            row.Name = item.Name;
-            row.ProjectGuid = item.ProjectGuid;
-            row.Type = item.Type;
-            T.Save();
+            using (DMTables.Change())
+            {
+                DesignMapItem row = T.DesignMaps.FirstOrDefault(m => m.ID == item.ID);
+                if (null == row) return;
+                row.GuidID = item.GuidID;
+                row.Name = item.Name;
+                row.ProjectGuid = item.ProjectGuid;
+                row.Type = item.Type;
+            }
         }
 
         /// <summary>Removes the map with its links and its node entries.</summary>
         public void DeleteDesignMap(DesignMapItem item)
         {
-            T.DesignMaps.RemoveAll(m => m.ID == item.ID);
-            T.MapLinks.RemoveAll(l => l.DesignMapID == item.ID);
-            T.MapNodes.RemoveAll(n => n.DesignMapID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.DesignMaps.RemoveAll(m => m.ID == item.ID);
+                T.MapLinks.RemoveAll(l => l.DesignMapID == item.ID);
+                T.MapNodes.RemoveAll(n => n.DesignMapID == item.ID);
+            }
         }
 
         public void UpdateDesignMapAutoRoot(int designMapID, int nodeID)
         {
-            foreach (DesignMapItem row in T.DesignMaps.Where(m => m.ID == designMapID))
-                row.AutomaticRoot = nodeID;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (DesignMapItem row in T.DesignMaps.Where(m => m.ID == designMapID))
+                    row.AutomaticRoot = nodeID;
+            }
         }
 
         /// <summary>Stores the map's name and type and replaces its links and node entries with the item's.</summary>
         public void CommitDesignMapChanges(DesignMapItem item)
         {
-            DesignMapItem row = T.DesignMaps.FirstOrDefault(m => m.ID == item.ID);
-            if (null == row)
+            using (DMTables.Change())
             {
-                row = new DesignMapItem();
-                row.ID = item.ID;
-                T.DesignMaps.Add(row);
+                DesignMapItem row = T.DesignMaps.FirstOrDefault(m => m.ID == item.ID);
+                if (null == row)
+                {
+                    row = new DesignMapItem();
+                    row.ID = item.ID;
+                    T.DesignMaps.Add(row);
+                }
+                row.Name = item.Name;
+                row.GuidID = item.GuidID;
+                row.ProjectGuid = item.ProjectGuid;
+                row.Type = item.Type;
+                T.MapLinks.RemoveAll(l => l.DesignMapID == row.ID);
+                T.MapNodes.RemoveAll(n => n.DesignMapID == row.ID);
+                foreach (DesignMapLinkItem link in item.Links ?? new DesignMapLinkItem[0])
+                {
+                    link.DesignMapID = row.ID;
+                    if (null == link.Status) link.Status = DesignMapLinkStatus.Committed;
+                    T.MapLinks.Add(link);
+                }
+                foreach (DesignMapNodeItem node in item.Nodes ?? new DesignMapNodeItem[0])
+                {
+                    node.DesignMapID = row.ID;
+                    if (null == node.Status) node.Status = DesignMapNodeStatus.Committed;
+                    if (null == node.InsertTime) node.InsertTime = DMTables.Now();
+                    T.MapNodes.Add(node);
+                }
             }
-            row.Name = item.Name;
-            row.GuidID = item.GuidID;
-            row.ProjectGuid = item.ProjectGuid;
-            row.Type = item.Type;
-            T.MapLinks.RemoveAll(l => l.DesignMapID == row.ID);
-            T.MapNodes.RemoveAll(n => n.DesignMapID == row.ID);
-            foreach (DesignMapLinkItem link in item.Links ?? new DesignMapLinkItem[0])
-            {
-                link.DesignMapID = row.ID;
-                if (null == link.Status) link.Status = DesignMapLinkStatus.Committed;
-                T.MapLinks.Add(link);
-            }
-            foreach (DesignMapNodeItem node in item.Nodes ?? new DesignMapNodeItem[0])
-            {
-                node.DesignMapID = row.ID;
-                if (null == node.Status) node.Status = DesignMapNodeStatus.Committed;
-                if (null == node.InsertTime) node.InsertTime = DMTables.Now();
-                T.MapNodes.Add(node);
-            }
-            T.Save();
         }
 
         public DesignMapItem[] SelectDesignMapsById(int id)
@@ -277,14 +295,18 @@ namespace ObbeRix
 
         public void InsertDesignMapLink(DesignMapLinkItem item)
         {
-            T.MapLinks.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.MapLinks.Add(item);
+            }
         }
 
         public void DeleteDesignMapLink(DesignMapLinkItem item)
         {
-            T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && l.FromNodeID == item.FromNodeID && l.ToNodeID == item.ToNodeID && l.TypeID == item.TypeID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && l.FromNodeID == item.FromNodeID && l.ToNodeID == item.ToNodeID && l.TypeID == item.TypeID);
+            }
         }
 
         public DesignMapNodeItem[] SelectDesignMapNode(int designMapID, int nodeID)
@@ -299,16 +321,20 @@ namespace ObbeRix
 
         public void InsertDesignMapNode(DesignMapNodeItem item)
         {
-            if (null == item.InsertTime) item.InsertTime = DMTables.Now();
-            T.MapNodes.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                if (null == item.InsertTime) item.InsertTime = DMTables.Now();
+                T.MapNodes.Add(item);
+            }
         }
 
         public void DeleteDesignMapNode(DesignMapNodeItem item)
         {
-            T.MapNodes.RemoveAll(n => n.DesignMapID == item.DesignMapID && n.NodeID == item.NodeID);
-            T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && (l.FromNodeID == item.NodeID || l.ToNodeID == item.NodeID));
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.MapNodes.RemoveAll(n => n.DesignMapID == item.DesignMapID && n.NodeID == item.NodeID);
+                T.MapLinks.RemoveAll(l => l.DesignMapID == item.DesignMapID && (l.FromNodeID == item.NodeID || l.ToNodeID == item.NodeID));
+            }
         }
 
         /// <summary>
@@ -357,32 +383,28 @@ namespace ObbeRix
 
         #region Nodes and revisions
 
-        /// <summary>A new node with its first revision (the one before NextRevision), its latest and active one.</summary>
+        /// <summary>A new node, with no revision written yet (NextRevision 1).</summary>
         public void InsertDesignNode(DesignNodeItem item)
         {
-            item.ID = T.NextId();
-            if (null == item.InsertTime) item.InsertTime = DMTables.Now();
-            T.Nodes.Add(item);
-            NodeRevisionItem first = new NodeRevisionItem();
-            first.ID = T.NextId();
-            first.NodeID = item.ID;
-            first.Revision = item.NextRevision - 1;
-            first.ChangeTime = item.InsertTime;
-            first.LatestRevision = 1;
-            first.ActiveRevision = 1;
-            T.Revisions.Add(first);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                if (null == item.InsertTime) item.InsertTime = DMTables.Now();
+                T.Nodes.Add(item);
+            }
         }
 
         /// <summary>Removes the node, its revisions, its entries in maps and containers, and its links.</summary>
         public void DeleteDesignNode(DesignNodeItem item)
         {
-            T.Nodes.RemoveAll(n => n.ID == item.ID);
-            T.Revisions.RemoveAll(r => r.NodeID == item.ID);
-            T.MapNodes.RemoveAll(n => n.NodeID == item.ID);
-            T.MapLinks.RemoveAll(l => l.FromNodeID == item.ID || l.ToNodeID == item.ID);
-            T.Containers.RemoveAll(c => c.NodeID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.Nodes.RemoveAll(n => n.ID == item.ID);
+                T.Revisions.RemoveAll(r => r.NodeID == item.ID);
+                T.MapNodes.RemoveAll(n => n.NodeID == item.ID);
+                T.MapLinks.RemoveAll(l => l.FromNodeID == item.ID || l.ToNodeID == item.ID);
+                T.Containers.RemoveAll(c => c.NodeID == item.ID);
+            }
         }
 
         public DesignNodeItem[] SelectDesignNodesByID(int nodeID)
@@ -392,75 +414,95 @@ namespace ObbeRix
 
         public void UpdateDesignNodeRevision(int nodeID, int revision)
         {
-            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.NextRevision = revision;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.NextRevision = revision;
+            }
         }
 
         public void UpdateDesignNodeType(int nodeID, int typeID)
         {
-            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.TypeID = typeID;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.TypeID = typeID;
+            }
         }
 
         public void UpdateDesignNodeMaster(int nodeID, int designMapID)
         {
-            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.MasterMapID = designMapID;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == nodeID)) node.MasterMapID = designMapID;
+            }
         }
 
         /// <summary>
-        /// Stores a new revision of a node: it becomes the node's latest one, the node takes the status
-        /// and its next revision number follows it. A legacy object that the revision carries is stored
-        /// (as linked) when it is new.
+        /// Stores a revision of a node: it becomes the node's latest one, the node takes the status
+        /// and its next revision number follows it. The server numbers it: while the node's latest
+        /// revision is not committed (active), it is written again; else it is the node's next one. A
+        /// legacy object that the revision carries is stored (as linked) when it is new.
         /// </summary>
         public void InsertNodeRevision(NodeRevisionItem item, int statusID)
         {
-            item.ID = T.NextId();
-            if (null == item.ChangeTime) item.ChangeTime = DMTables.Now();
-            // the server numbers the revision: the node's next one
-            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID && n.NextRevision > item.Revision))
-                item.Revision = node.NextRevision;
-            if (null != item.LegacyObj)
+            using (DMTables.Change())
             {
-                LegacyObjectItem legacy = T.LegacyObjects.FirstOrDefault(o => o.ID == item.LegacyObj.ID && 0 != o.ID);
-                if (null == legacy)
+                item.ID = T.NextId();
+                if (null == item.ChangeTime) item.ChangeTime = DMTables.Now();
+                NodeRevisionItem latest = LatestRevision(item.NodeID);
+                if (null != latest && 1 != latest.ActiveRevision)
                 {
-                    legacy = item.LegacyObj;
-                    legacy.ID = T.NextId();
-                    if (null == legacy.LinkStatus) legacy.LinkStatus = LegacyObjLinkStatus.Linked;
-                    T.LegacyObjects.Add(legacy);
+                    item.Revision = latest.Revision;
+                    T.Revisions.Remove(latest);
                 }
-                item.LegacyObjectID = legacy.ID;
+                else
+                {
+                    foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID))
+                        item.Revision = Math.Max(node.NextRevision, 1);
+                }
+                if (null != item.LegacyObj)
+                {
+                    LegacyObjectItem legacy = T.LegacyObjects.FirstOrDefault(o => o.ID == item.LegacyObj.ID && 0 != o.ID);
+                    if (null == legacy)
+                    {
+                        legacy = item.LegacyObj;
+                        legacy.ID = T.NextId();
+                        if (null == legacy.LinkStatus) legacy.LinkStatus = LegacyObjLinkStatus.Linked;
+                        T.LegacyObjects.Add(legacy);
+                    }
+                    item.LegacyObjectID = legacy.ID;
+                }
+                foreach (NodeRevisionItem older in T.Revisions.Where(r => r.NodeID == item.NodeID)) older.LatestRevision = 0;
+                item.LatestRevision = 1;
+                T.Revisions.Add(item);
+                foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID))
+                {
+                    node.StatusID = statusID;
+                    if (node.NextRevision <= item.Revision) node.NextRevision = item.Revision + 1;
+                }
             }
-            foreach (NodeRevisionItem older in T.Revisions.Where(r => r.NodeID == item.NodeID)) older.LatestRevision = 0;
-            item.LatestRevision = 1;
-            if (!T.Revisions.Any(r => r.NodeID == item.NodeID && 1 == r.ActiveRevision)) item.ActiveRevision = 1;
-            T.Revisions.Add(item);
-            foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID))
-            {
-                node.StatusID = statusID;
-                if (node.NextRevision <= item.Revision) node.NextRevision = item.Revision + 1;
-            }
-            T.Save();
         }
 
         /// <summary>The latest revision of each node becomes its active one.</summary>
         public void CommitLatestRevisions(int[] nodeIDs)
         {
-            foreach (int id in nodeIDs ?? new int[0])
+            using (DMTables.Change())
             {
-                NodeRevisionItem latest = LatestRevision(id);
-                if (null == latest) continue;
-                foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == id)) rev.ActiveRevision = 0;
-                latest.ActiveRevision = 1;
+                foreach (int id in nodeIDs ?? new int[0])
+                {
+                    NodeRevisionItem latest = LatestRevision(id);
+                    if (null == latest) continue;
+                    foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == id)) rev.ActiveRevision = 0;
+                    latest.ActiveRevision = 1;
+                }
             }
-            T.Save();
         }
 
         public void UpdateReviosionRTF(int nodeID, int revision, string rtf)
         {
-            foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == nodeID && r.Revision == revision)) rev.FormatedText = rtf;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == nodeID && r.Revision == revision)) rev.FormatedText = rtf;
+            }
         }
 
         public CompleteNodeRevisionItem[] SelectNodeRevision(int nodeID, int revision)
@@ -473,16 +515,30 @@ namespace ObbeRix
             return Complete(T.Revisions.Where(r => r.NodeID == nodeID).OrderBy(r => r.Revision));
         }
 
+        /// <summary>The nodes' committed revisions; a node with none is read as it was last written (autocommit).</summary>
         public CompleteNodeRevisionItem[] SelectActiveNodesForSet(int[] nodeIDs)
         {
             if (null == nodeIDs) return null;
-            return Complete(T.Revisions.Where(r => nodeIDs.Contains(r.NodeID) && 1 == r.ActiveRevision));
+            return Complete(nodeIDs.Select(id => T.Revisions.FirstOrDefault(r => r.NodeID == id && 1 == r.ActiveRevision) ?? NodeRevision(id))
+                .Where(r => null != r));
         }
 
         public CompleteNodeRevisionItem[] SelectLatestNodesForSet(int[] nodeIDs)
         {
             if (null == nodeIDs) return null;
-            return Complete(nodeIDs.Select(LatestRevision).Where(r => null != r));
+            return Complete(nodeIDs.Select(NodeRevision).Where(r => null != r));
+        }
+
+        /// <summary>The node's latest revision; a node with none written yet is read unsaved (revision 0, not stored).</summary>
+        static NodeRevisionItem NodeRevision(int nodeID)
+        {
+            DesignNodeItem node = T.Nodes.FirstOrDefault(n => n.ID == nodeID);
+            NodeRevisionItem latest = LatestRevision(nodeID);
+            if (null != latest || null == node) return latest;
+            NodeRevisionItem unsaved = new NodeRevisionItem();
+            unsaved.NodeID = nodeID;
+            unsaved.ChangeTime = node.InsertTime;
+            return unsaved;
         }
 
         /// <summary>The latest revisions that hold the legacy object.</summary>
@@ -510,15 +566,19 @@ namespace ObbeRix
 
         public void InsertNodeParameter(NodeParameterItem item)
         {
-            item.ID = T.NextId();
-            T.NodeParameters.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.NodeParameters.Add(item);
+            }
         }
 
         public void UpdateNodeParameter(NodeParameterItem item)
         {
-            foreach (NodeParameterItem row in T.NodeParameters.Where(p => p.ID == item.ID)) row.Name = item.Name;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (NodeParameterItem row in T.NodeParameters.Where(p => p.ID == item.ID)) row.Name = item.Name;
+            }
         }
 
         #endregion
@@ -527,25 +587,31 @@ namespace ObbeRix
 
         public void InsertNodeStatus(NodeStatusItem item)
         {
-            item.ID = T.NextId();
-            T.NodeStatuses.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.NodeStatuses.Add(item);
+            }
         }
 
         public void UpdateNodeStatus(NodeStatusItem item)
         {
-            foreach (NodeStatusItem row in T.NodeStatuses.Where(s => s.ID == item.ID))
+            using (DMTables.Change())
             {
-                row.Name = item.Name;
-                row.PictureName = item.PictureName;
+                foreach (NodeStatusItem row in T.NodeStatuses.Where(s => s.ID == item.ID))
+                {
+                    row.Name = item.Name;
+                    row.PictureName = item.PictureName;
+                }
             }
-            T.Save();
         }
 
         public void DeleteNodeStatus(int id)
         {
-            T.NodeStatuses.RemoveAll(s => s.ID == id);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.NodeStatuses.RemoveAll(s => s.ID == id);
+            }
         }
 
         public NodeStatusItem[] SelectNodeStatuses()
@@ -560,24 +626,30 @@ namespace ObbeRix
 
         public void InsertNodeType(NodeTypeItem item)
         {
-            item.ID = T.NextId();
-            T.NodeTypes.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.NodeTypes.Add(item);
+            }
         }
 
         public void UpdateNodeType(NodeTypeItem item)
         {
-            int i = T.NodeTypes.FindIndex(t => t.ID == item.ID);
-            if (i >= 0) T.NodeTypes[i] = item;
-            T.Save();
+            using (DMTables.Change())
+            {
+                int i = T.NodeTypes.FindIndex(t => t.ID == item.ID);
+                if (i >= 0) T.NodeTypes[i] = item;
+            }
         }
 
         /// <summary>Removes the type with its default parameters.</summary>
         public void DeleteNodeType(int id)
         {
-            T.NodeTypes.RemoveAll(t => t.ID == id);
-            T.NodeDefaultParams.RemoveAll(p => p.NodeTypeID == id);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.NodeTypes.RemoveAll(t => t.ID == id);
+                T.NodeDefaultParams.RemoveAll(p => p.NodeTypeID == id);
+            }
         }
 
         public NodeTypeItem[] SelectNodeTypes()
@@ -603,50 +675,60 @@ namespace ObbeRix
         /// <summary>Stores each parameter: a new one (id 0) gets an id, a known one is replaced.</summary>
         public void SetNodeDefaultParams(NodeDefaultParamItem[] items)
         {
-            foreach (NodeDefaultParamItem item in items ?? new NodeDefaultParamItem[0])
+            using (DMTables.Change())
             {
-                int i = T.NodeDefaultParams.FindIndex(p => p.ID == item.ID && 0 != item.ID);
-                if (i >= 0)
+                foreach (NodeDefaultParamItem item in items ?? new NodeDefaultParamItem[0])
                 {
-                    T.NodeDefaultParams[i] = item;
-                }
-                else
-                {
-                    item.ID = T.NextId();
-                    T.NodeDefaultParams.Add(item);
+                    int i = T.NodeDefaultParams.FindIndex(p => p.ID == item.ID && 0 != item.ID);
+                    if (i >= 0)
+                    {
+                        T.NodeDefaultParams[i] = item;
+                    }
+                    else
+                    {
+                        item.ID = T.NextId();
+                        T.NodeDefaultParams.Add(item);
+                    }
                 }
             }
-            T.Save();
         }
 
         public void DeleteNodeDefaultParams(NodeDefaultParamItem[] items)
         {
-            foreach (NodeDefaultParamItem item in items ?? new NodeDefaultParamItem[0])
-                T.NodeDefaultParams.RemoveAll(p => p.ID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (NodeDefaultParamItem item in items ?? new NodeDefaultParamItem[0])
+                    T.NodeDefaultParams.RemoveAll(p => p.ID == item.ID);
+            }
         }
 
         public void InsertLinkType(LinkTypeItem item)
         {
-            item.ID = T.NextId();
-            T.LinkTypes.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.LinkTypes.Add(item);
+            }
         }
 
         public void UpdateLinkType(LinkTypeItem item)
         {
-            int i = T.LinkTypes.FindIndex(t => t.ID == item.ID);
-            if (i >= 0) T.LinkTypes[i] = item;
-            T.Save();
+            using (DMTables.Change())
+            {
+                int i = T.LinkTypes.FindIndex(t => t.ID == item.ID);
+                if (i >= 0) T.LinkTypes[i] = item;
+            }
         }
 
         /// <summary>Removes the type with its attributes and the default link types that name it.</summary>
         public void DeleteLinkType(LinkTypeItem item)
         {
-            T.LinkTypes.RemoveAll(t => t.ID == item.ID);
-            T.LinkTypeAttributes.RemoveAll(a => a.LinkTypeID == item.ID);
-            T.DefaultLinkTypes.RemoveAll(d => d.LinkTypeID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.LinkTypes.RemoveAll(t => t.ID == item.ID);
+                T.LinkTypeAttributes.RemoveAll(a => a.LinkTypeID == item.ID);
+                T.DefaultLinkTypes.RemoveAll(d => d.LinkTypeID == item.ID);
+            }
         }
 
         public LinkTypeItem[] SelectLinkTypes()
@@ -667,45 +749,53 @@ namespace ObbeRix
         /// <summary>Stores each attribute: a new one (id 0) gets an id, a known one is replaced.</summary>
         public void SetLinkTypeAttributes(LinkTypeAttributeItem[] items)
         {
-            foreach (LinkTypeAttributeItem item in items ?? new LinkTypeAttributeItem[0])
+            using (DMTables.Change())
             {
-                int i = T.LinkTypeAttributes.FindIndex(a => a.ID == item.ID && 0 != item.ID);
-                if (i >= 0)
+                foreach (LinkTypeAttributeItem item in items ?? new LinkTypeAttributeItem[0])
                 {
-                    T.LinkTypeAttributes[i] = item;
-                }
-                else
-                {
-                    item.ID = T.NextId();
-                    T.LinkTypeAttributes.Add(item);
+                    int i = T.LinkTypeAttributes.FindIndex(a => a.ID == item.ID && 0 != item.ID);
+                    if (i >= 0)
+                    {
+                        T.LinkTypeAttributes[i] = item;
+                    }
+                    else
+                    {
+                        item.ID = T.NextId();
+                        T.LinkTypeAttributes.Add(item);
+                    }
                 }
             }
-            T.Save();
         }
 
         public void DeleteLinkTypeAttributes(LinkTypeAttributeItem[] items)
         {
-            foreach (LinkTypeAttributeItem item in items ?? new LinkTypeAttributeItem[0])
-                T.LinkTypeAttributes.RemoveAll(a => a.ID == item.ID);
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (LinkTypeAttributeItem item in items ?? new LinkTypeAttributeItem[0])
+                    T.LinkTypeAttributes.RemoveAll(a => a.ID == item.ID);
+            }
         }
 
         /// <summary>The link type for links between the two node types; an earlier one for the pair is replaced.</summary>
         public void InsertDefaultLinkType(int fromNodeType, int toNodeType, int linkTypeID)
         {
-            DeleteDefaultLinkType(fromNodeType, toNodeType);
-            DefaulLinkTypeItem item = new DefaulLinkTypeItem();
-            item.FromNodeType = fromNodeType;
-            item.ToNodeType = toNodeType;
-            item.LinkTypeID = linkTypeID;
-            T.DefaultLinkTypes.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                DeleteDefaultLinkType(fromNodeType, toNodeType);
+                DefaulLinkTypeItem item = new DefaulLinkTypeItem();
+                item.FromNodeType = fromNodeType;
+                item.ToNodeType = toNodeType;
+                item.LinkTypeID = linkTypeID;
+                T.DefaultLinkTypes.Add(item);
+            }
         }
 
         public void DeleteDefaultLinkType(int fromNodeType, int toNodeType)
         {
-            T.DefaultLinkTypes.RemoveAll(d => d.FromNodeType == fromNodeType && d.ToNodeType == toNodeType);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.DefaultLinkTypes.RemoveAll(d => d.FromNodeType == fromNodeType && d.ToNodeType == toNodeType);
+            }
         }
 
         public DefaulLinkTypeItem[] SelectDefaultLinkTypes()
@@ -719,27 +809,33 @@ namespace ObbeRix
 
         public void InsertLegacyObjectType(LegacyObjectTypeItem item)
         {
-            item.ID = T.NextId();
-            T.LegacyObjectTypes.Add(item);
-            SetLegacyObjectSetup(item.ID, item.SetupData);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                T.LegacyObjectTypes.Add(item);
+                SetLegacyObjectSetup(item.ID, item.SetupData);
+            }
         }
 
         public void UpdateLegacyObjectType(LegacyObjectTypeItem item)
         {
-            int i = T.LegacyObjectTypes.FindIndex(t => t.ID == item.ID);
-            if (i < 0) return;
-            T.LegacyObjectTypes[i] = item;
-            SetLegacyObjectSetup(item.ID, item.SetupData);
-            T.Save();
+            using (DMTables.Change())
+            {
+                int i = T.LegacyObjectTypes.FindIndex(t => t.ID == item.ID);
+                if (i < 0) return;
+                T.LegacyObjectTypes[i] = item;
+                SetLegacyObjectSetup(item.ID, item.SetupData);
+            }
         }
 
         /// <summary>Removes the type and the keyword actions that use it.</summary>
         public void DeleteLegacyObjectType(int id)
         {
-            T.LegacyObjectTypes.RemoveAll(t => t.ID == id);
-            T.KeywordActions.RemoveAll(a => a.LegacyObjTypeId == id);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.LegacyObjectTypes.RemoveAll(t => t.ID == id);
+                T.KeywordActions.RemoveAll(a => a.LegacyObjTypeId == id);
+            }
         }
 
         public LegacyObjectTypeItem SelectLegacyObjectType(int id)
@@ -760,29 +856,35 @@ namespace ObbeRix
         /// <summary>Replaces the setup rows of the type; each row is numbered and tied to the type.</summary>
         public void SetLegacyObjectSetup(int legacyObjectTypeID, LegacyObjectSetupItem[] items)
         {
-            LegacyObjectTypeItem type = SelectLegacyObjectType(legacyObjectTypeID);
-            if (null == type) return;
-            LegacyObjectSetupItem[] rows = items ?? new LegacyObjectSetupItem[0];
-            for (int i = 0; i < rows.Length; i++)
+            using (DMTables.Change())
             {
-                rows[i].LegacyObjectID = legacyObjectTypeID;
-                rows[i].RowNum = i;
+                LegacyObjectTypeItem type = SelectLegacyObjectType(legacyObjectTypeID);
+                if (null == type) return;
+                LegacyObjectSetupItem[] rows = items ?? new LegacyObjectSetupItem[0];
+                for (int i = 0; i < rows.Length; i++)
+                {
+                    rows[i].LegacyObjectID = legacyObjectTypeID;
+                    rows[i].RowNum = i;
+                }
+                type.SetupData = rows;
             }
-            type.SetupData = rows;
-            T.Save();
         }
 
         public void InsertKeywordAction(KeywordActionItem item)
         {
-            DeleteKeywordAction(item);
-            T.KeywordActions.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                DeleteKeywordAction(item);
+                T.KeywordActions.Add(item);
+            }
         }
 
         public void DeleteKeywordAction(KeywordActionItem item)
         {
-            T.KeywordActions.RemoveAll(a => a.KeywordId == item.KeywordId && a.TypeId == item.TypeId && a.LegacyObjTypeId == item.LegacyObjTypeId && a.EventType == item.EventType);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.KeywordActions.RemoveAll(a => a.KeywordId == item.KeywordId && a.TypeId == item.TypeId && a.LegacyObjTypeId == item.LegacyObjTypeId && a.EventType == item.EventType);
+            }
         }
 
         /// <summary>The actions set on a block type, link type or status, each with its legacy object type.</summary>
@@ -825,19 +927,23 @@ namespace ObbeRix
         /// <summary>Removes the legacy object; revisions that held it no longer do.</summary>
         public void DeleteLegacyObject(int id)
         {
-            T.LegacyObjects.RemoveAll(o => o.ID == id);
-            foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.LegacyObjectID == id))
+            using (DMTables.Change())
             {
-                rev.LegacyObjectID = 0;
-                rev.LegacyObj = null;
+                T.LegacyObjects.RemoveAll(o => o.ID == id);
+                foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.LegacyObjectID == id))
+                {
+                    rev.LegacyObjectID = 0;
+                    rev.LegacyObj = null;
+                }
             }
-            T.Save();
         }
 
         public void SetLegacyObjectLinkStatus(int id, string status)
         {
-            foreach (LegacyObjectItem row in T.LegacyObjects.Where(o => o.ID == id)) row.LinkStatus = status;
-            T.Save();
+            using (DMTables.Change())
+            {
+                foreach (LegacyObjectItem row in T.LegacyObjects.Where(o => o.ID == id)) row.LinkStatus = status;
+            }
         }
 
         static LegacyObjectComplItem MakeComplItem(LegacyObjectItem o)
@@ -865,10 +971,12 @@ namespace ObbeRix
 
         public void InsertLinkHistory(LinkHistoryItem item)
         {
-            item.ID = T.NextId();
-            if (null == item.ActionTime) item.ActionTime = DMTables.Now();
-            T.LinkHistory.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                item.ID = T.NextId();
+                if (null == item.ActionTime) item.ActionTime = DMTables.Now();
+                T.LinkHistory.Add(item);
+            }
         }
 
         public LinkHistoryItem[] SelectLinkHistoryForNode(int nodeID)
@@ -883,12 +991,14 @@ namespace ObbeRix
 
         public void SetNamingScheme(string objectGuid, string scheme)
         {
-            T.NamingSchemes.RemoveAll(n => n.ObjectGuid == objectGuid);
-            NamingSchemeItem item = new NamingSchemeItem();
-            item.ObjectGuid = objectGuid;
-            item.Scheme = scheme;
-            T.NamingSchemes.Add(item);
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.NamingSchemes.RemoveAll(n => n.ObjectGuid == objectGuid);
+                NamingSchemeItem item = new NamingSchemeItem();
+                item.ObjectGuid = objectGuid;
+                item.Scheme = scheme;
+                T.NamingSchemes.Add(item);
+            }
         }
 
         public string GetNamingScheme(string objectGuid)
@@ -925,34 +1035,38 @@ namespace ObbeRix
         /// </summary>
         public void SetAccessMask(DMAccessItem[] items, bool applyRecursively)
         {
-            foreach (DMAccessItem item in items ?? new DMAccessItem[0])
+            using (DMTables.Change())
             {
-                StoreAccess(item);
-                if (!applyRecursively || DMAccessObjectType.dmObjProject != item.ObjectType) continue;
-                foreach (DesignMapItem map in T.DesignMaps.Where(m => GuidEquals(m.ProjectGuid, item.ObjectGuid)))
+                foreach (DMAccessItem item in items ?? new DMAccessItem[0])
                 {
-                    Guid mapGuid;
-                    if (!Guid.TryParse(map.GuidID, out mapGuid)) continue;
-                    DMAccessItem copy = new DMAccessItem();
-                    copy.ObjectType = DMAccessObjectType.dmObjDesignMap;
-                    copy.ObjectGuid = mapGuid;
-                    copy.MemberType = item.MemberType;
-                    copy.MemberID = item.MemberID;
-                    copy.Mask = item.Mask;
-                    StoreAccess(copy);
+                    StoreAccess(item);
+                    if (!applyRecursively || DMAccessObjectType.dmObjProject != item.ObjectType) continue;
+                    foreach (DesignMapItem map in T.DesignMaps.Where(m => GuidEquals(m.ProjectGuid, item.ObjectGuid)))
+                    {
+                        Guid mapGuid;
+                        if (!Guid.TryParse(map.GuidID, out mapGuid)) continue;
+                        DMAccessItem copy = new DMAccessItem();
+                        copy.ObjectType = DMAccessObjectType.dmObjDesignMap;
+                        copy.ObjectGuid = mapGuid;
+                        copy.MemberType = item.MemberType;
+                        copy.MemberID = item.MemberID;
+                        copy.Mask = item.Mask;
+                        StoreAccess(copy);
+                    }
                 }
             }
-            T.Save();
         }
 
         /// <summary>Removes the object's entries; recursively, on a project, also those of its design maps.</summary>
         public void DeleteAccessMaskByObject(DMAccessObjectType objectType, ValueType objectGuid, bool applyRecursively)
         {
-            T.Access.RemoveAll(a => a.ObjectType == objectType && Equals(a.ObjectGuid, objectGuid));
-            if (!applyRecursively || DMAccessObjectType.dmObjProject != objectType) return;
-            foreach (DesignMapItem map in T.DesignMaps.Where(m => GuidEquals(m.ProjectGuid, objectGuid)))
-                T.Access.RemoveAll(a => a.ObjectType == DMAccessObjectType.dmObjDesignMap && GuidEquals(map.GuidID, a.ObjectGuid));
-            T.Save();
+            using (DMTables.Change())
+            {
+                T.Access.RemoveAll(a => a.ObjectType == objectType && Equals(a.ObjectGuid, objectGuid));
+                if (!applyRecursively || DMAccessObjectType.dmObjProject != objectType) return;
+                foreach (DesignMapItem map in T.DesignMaps.Where(m => GuidEquals(m.ProjectGuid, objectGuid)))
+                    T.Access.RemoveAll(a => a.ObjectType == DMAccessObjectType.dmObjDesignMap && GuidEquals(map.GuidID, a.ObjectGuid));
+            }
         }
 
         static void StoreAccess(DMAccessItem item)

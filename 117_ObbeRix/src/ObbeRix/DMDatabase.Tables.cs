@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Threading;
 using System.Xml;
 using System.Xml.Serialization;
 
@@ -11,14 +12,20 @@ namespace ObbeRix
     /// <summary>
     /// Stand-in for the DMS server's database, where the DM tables live (the native fragment reached
     /// it through aaApi SQL, whose statements are lost). It keeps the tables in the data source, in
-    /// the file .designmaps.xml under DMS_DATASOURCE: read at the first use in a process, written on
-    /// every change. One set shared by every DMDatabase of the process; without a data source the
+    /// the file .designmaps.xml under DMS_DATASOURCE, which every program that works on the data
+    /// source shares: a change (Change) reads the tables as stored, under the data source's lock, and
+    /// writes them when it ends; a read takes them as last read, read again once another program has
+    /// written them. One set shared by every DMDatabase of the process; without a data source the
     /// tables stay in memory.
     /// </summary>
     internal class DMTables
     {
         static DMTables s_current;
+        static readonly object s_lock = new object();
+        static int s_changes;
+        static FileStream s_lockFile;
         string m_file;
+        string m_stamp;
 
         /// <summary>The tables of the active data source.</summary>
         internal static DMTables Current
@@ -27,10 +34,72 @@ namespace ObbeRix
             {
                 string root = Environment.GetEnvironmentVariable("DMS_DATASOURCE");
                 string file = string.IsNullOrEmpty(root) ? null : Path.Combine(root, ".designmaps.xml");
-                if (null == s_current || s_current.m_file != file)
-                    s_current = Load(file);
-                return s_current;
+                lock (s_lock)
+                {
+                    if (null == s_current || s_current.m_file != file || (0 == s_changes && Stamp(file) != s_current.m_stamp))
+                        s_current = Load(file);
+                    return s_current;
+                }
             }
+        }
+
+        /// <summary>
+        /// Starts a change of the tables, as a statement on the server: until it ends (Dispose), no other
+        /// thread or program changes them, and it works on them as the data source holds them now. A
+        /// change within a change is part of it; the outermost one writes the tables when it ends.
+        /// </summary>
+        internal static IDisposable Change()
+        {
+            Monitor.Enter(s_lock);
+            if (0 == s_changes++ && null != Current.m_file)
+            {
+                s_lockFile = new FileStream(s_current.m_file + ".lock", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+                for (bool locked = false; !locked; )
+                {
+                    try
+                    {
+                        s_lockFile.Lock(0, 1);
+                        locked = true;
+                    }
+                    catch (IOException)
+                    {
+                        Thread.Sleep(10);
+                    }
+                }
+                s_current = Load(s_current.m_file);
+            }
+            return new ChangeEnd();
+        }
+
+        sealed class ChangeEnd : IDisposable
+        {
+            bool m_ended;
+
+            public void Dispose()
+            {
+                if (m_ended) return;
+                m_ended = true;
+                try
+                {
+                    if (1 == s_changes) s_current.Save();
+                }
+                finally
+                {
+                    if (0 == --s_changes && null != s_lockFile)
+                    {
+                        s_lockFile.Dispose();
+                        s_lockFile = null;
+                    }
+                    Monitor.Exit(s_lock);
+                }
+            }
+        }
+
+        /// <summary>When and how big the file was last written ("" while there is none).</summary>
+        static string Stamp(string file)
+        {
+            FileInfo info = new FileInfo(file ?? "");
+            return null == file || !info.Exists ? "" : info.LastWriteTimeUtc.Ticks + "/" + info.Length;
         }
 
         internal readonly List<DesignMapItem> DesignMaps = new List<DesignMapItem>();
@@ -88,7 +157,8 @@ namespace ObbeRix
         {
             DMTables tables = new DMTables();
             tables.m_file = file;
-            if (null == file || !File.Exists(file)) return tables;
+            tables.m_stamp = Stamp(file);
+            if ("" == tables.m_stamp) return tables;
             XmlDocument doc = new XmlDocument();
             doc.Load(file);
             tables.m_lastId = int.Parse(doc.DocumentElement.GetAttribute("lastId"));
@@ -106,8 +176,8 @@ namespace ObbeRix
             return tables;
         }
 
-        /// <summary>Writes every table to the data source's file (after each change).</summary>
-        internal void Save()
+        /// <summary>Writes every table to the data source's file (at the end of each change), replacing it at once.</summary>
+        void Save()
         {
             if (null == m_file) return;
             using (XmlWriter writer = XmlWriter.Create(m_file + ".new", new XmlWriterSettings { Indent = true }))
@@ -126,8 +196,11 @@ namespace ObbeRix
                 writer.WriteEndElement();
                 writer.WriteEndElement();
             }
-            if (File.Exists(m_file)) File.Delete(m_file);
-            File.Move(m_file + ".new", m_file);
+            if (File.Exists(m_file))
+                File.Replace(m_file + ".new", m_file, null);
+            else
+                File.Move(m_file + ".new", m_file);
+            m_stamp = Stamp(m_file);
         }
 
         internal static string Now()
