@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -63,10 +64,12 @@ namespace DMAddin4Ustn.Tests
             Directory.Delete(m_root, true);
         }
 
-        [Fact]
-        public void ABlockCreatedInAContainerIsFoundAgainAfterARestart()
+        /// <summary>
+        /// The administrator's setup: a block type that the MicroStation linker offers, a container in the project; then
+        /// the user checks out the design file, which holds a pump and a valve.
+        /// </summary>
+        static string SetUpProject()
         {
-            // the administrator's setup: a block type that the MicroStation linker offers, a container in the project
             var sys = new KNSystem();
             sys.InitializeClient();
             var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
@@ -74,31 +77,35 @@ namespace DMAddin4Ustn.Tests
             var linkerType = new KNLegacyObjectType { Name = "UstnLinker", ClassName = "UstnApplicationLinker.UstnLinker", Type = "Linker" };
             linkerType.SetupData = nodeType.ID;
             Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
-
-            // the user checks out the design file, opens it and selects a pump
             var repository = new PWUtil.PWRepository(sys);
+            repository.GetProjectByID("1").AddContainer("Design");
             KNDocument dgn = repository.FindProjectDocumentByName(repository.GetProjectByID("1"), "pumps.dgn");
             Assert.Equal(0, repository.CheckOut(dgn));
+            File.WriteAllText(repository.GetDocumentLocalPath(dgn), "42 PUMP P-101|50 m3/h\n43 PUMP P-102\n44 VALVE V-7\n");
+            return repository.GetDocumentLocalPath(dgn);
+        }
+
+        /// <summary>The user opens the design file in MicroStation, where the add-in is loaded, and selects the pump P-101.</summary>
+        static ObbeRix.DMAddin4Ustn OpenAndSelectThePump(string designFile)
+        {
             // the add-in keeps the first application object it is given (the other tests' one, when they ran first)
             Utilities.ComApp = Utilities.ComApp ?? new Bentley.Interop.MicroStationDGN.Application();
             var app = ObbeRix.DMAddin4Ustn.ComApp;
-            app.ActiveDesignFile = new DesignFile(repository.GetDocumentLocalPath(dgn));
+            app.ActiveDesignFile = new DesignFile(designFile);
             app.ActiveModelReference = app.ActiveDesignFile.Models.Add("Default");
             app.ActiveModelReference.SelectElement(app.ActiveModelReference.AddElement(new TextNodeElement(42, "PUMP P-101", "50 m3/h")), true);
             var addIn = new ObbeRix.DMAddin4Ustn(IntPtr.Zero);
             addIn.Load(new string[0]);
-            repository.GetProjectByID("1").AddContainer("Design");
+            return addIn;
+        }
 
-            Assert.True(addIn.Keyin("dmaddin4ustn container"));
-            Assert.True(addIn.Keyin("DMADDIN4USTN CREATEBLOCK"));
-            Assert.True("" == m_dialogs, m_dialogs);
-
-            // started anew, the program finds the block in the container and on the project's design map
+        /// <summary>The blocks of the project's container, read by a new run of the program.</summary>
+        static T[] ReadAfterARestart<T>(Func<Session, T[]> read)
+        {
             AppDomain restart = AppDomain.CreateDomain("restart", null, AppDomain.CurrentDomain.SetupInformation);
             try
             {
-                var session = (Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName);
-                Assert.Equal(new[] { "MKT.1 PUMP P-101\n50 m3/h\non the project's map" }, session.BlocksOf("1", "Design"));
+                return read((Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName));
             }
             finally
             {
@@ -106,26 +113,119 @@ namespace DMAddin4Ustn.Tests
             }
         }
 
+        [Fact]
+        public void ABlockCreatedInAContainerIsFoundAgainAfterARestart()
+        {
+            var addIn = OpenAndSelectThePump(SetUpProject());
+
+            Assert.True(addIn.Keyin("dmaddin4ustn container"));
+            Assert.True(addIn.Keyin("DMADDIN4USTN CREATEBLOCK"));
+            Assert.True("" == m_dialogs, m_dialogs);
+
+            // started anew, the program finds the block in the container and on the project's design map
+            Assert.Equal(new[] { "MKT.1 PUMP P-101\n50 m3/h\non the project's map" }, ReadAfterARestart(session => session.BlocksOf("1", "Design")));
+        }
+
+        [Fact]
+        public void ANewBlockHasRevisionOneAsItsCurrentAndLatestAndNoEmptyRevision()
+        {
+            var addIn = OpenAndSelectThePump(SetUpProject());
+            Assert.True(addIn.Keyin("DMADDIN4USTN CREATEBLOCK"));
+
+            Assert.Equal(new[] { "current 1, latest 1, revisions 1" }, ReadAfterARestart(session => session.RevisionsOf("1", "Design")));
+        }
+
+        [Fact]
+        public void TwoMicroStationsAddBlocksInTurnAndAThirdProgramListsThemAllWithTheirOwnIds()
+        {
+            SetUpProject();
+            // MicroStation (its example host) at one user's desk: the key-ins typed in turn
+            Process first = StartMicroStation();
+            Keyins(first, "CHOOSE ELEMENT 42", "DMADDIN4USTN CREATEBLOCK");
+            // the second one adds its block meanwhile and ends
+            Process second = StartMicroStation("CHOOSE ELEMENT 43", "DMADDIN4USTN CREATEBLOCK");
+            second.StandardOutput.ReadToEnd();
+            second.WaitForExit();
+            Keyins(first, "CHOOSE ELEMENT 44", "DMADDIN4USTN CREATEBLOCK");
+            first.StandardInput.Close();
+            first.WaitForExit();
+
+            Assert.Equal(new[] { "MKT.1 PUMP P-101\n50 m3/h\non the project's map", "MKT.2 PUMP P-102\non the project's map", "MKT.3 VALVE V-7\non the project's map" },
+                ReadAfterARestart(session => session.BlocksOf("1", "Design")).OrderBy(b => b));
+            Assert.Equal(3, ReadAfterARestart(session => session.IdsOf("1", "Design")).Distinct().Count());
+        }
+
+        static Process StartMicroStation(params string[] keyins)
+        {
+            string host = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MicroStationHost.exe");
+            var start = new ProcessStartInfo("mono", string.Join(" ", new[] { host, "Plant/pumps.dgn" }.Concat(keyins.Select(k => "\"" + k + "\""))))
+            {
+                UseShellExecute = false,
+                RedirectStandardInput = 0 == keyins.Length,
+                RedirectStandardOutput = true,
+            };
+            return Process.Start(start);
+        }
+
+        /// <summary>Types the key-ins and waits until MicroStation has run them.</summary>
+        static void Keyins(Process microStation, params string[] keyins)
+        {
+            foreach (string keyin in keyins)
+            {
+                microStation.StandardInput.WriteLine(keyin);
+                string line;
+                while ((line = microStation.StandardOutput.ReadLine()) != "ready")
+                    Assert.NotNull(line);
+            }
+        }
+
         /// <summary>A new run of the program: nothing of the first one in memory.</summary>
         public class Session : MarshalByRefObject
         {
-            /// <summary>The blocks of the project's container: name, text and the design maps they stand on.</summary>
-            public string[] BlocksOf(string projectId, string container)
+            readonly KNSystem m_sys;
+
+            public Session()
             {
                 if (!new KNAddinShared.KNAddinDocument().InitializeUser())
                     throw new InvalidOperationException("nobody signs in");
-                var sys = new KNSystem();
-                KNProject project = sys.Repository.GetProjectByID(projectId);
-                return project.GetContainer(container).GetNodes("", null).Cast<KNContainerTreeNode>()
+                m_sys = new KNSystem();
+            }
+
+            KNNode[] Blocks(string projectId, string container)
+            {
+                return m_sys.Repository.GetProjectByID(projectId).GetContainer(container).GetNodes("", null).Cast<KNContainerTreeNode>()
                     .Where(entry => !string.IsNullOrEmpty(entry.DesignNodeID))
-                    .Select(entry => sys.GetNodeCache().GetNode(entry.DesignNodeID, false, true))
-                    .Select(block =>
-                    {
-                        string id = block.ID;
-                        return block.ShortText + " " + block.DisplayText + "on " + string.Join(", ", sys.GetClient().GetDesignMapsForNode(ref id)
-                            .Select(map => map.Name == "SYSMAP." + project.ID ? "the project's map" : map.Name));
-                    })
+                    .Select(entry => m_sys.GetNodeCache().GetNode(entry.DesignNodeID, false, true))
                     .ToArray();
+            }
+
+            /// <summary>The blocks of the project's container: name, text and the design maps they stand on.</summary>
+            public string[] BlocksOf(string projectId, string container)
+            {
+                string systemMap = "SYSMAP." + m_sys.Repository.GetProjectByID(projectId).ID;
+                return Blocks(projectId, container).Select(block =>
+                {
+                    string id = block.ID;
+                    return block.ShortText + " " + block.DisplayText + "on " + string.Join(", ", m_sys.GetClient().GetDesignMapsForNode(ref id)
+                        .Select(map => map.Name == systemMap ? "the project's map" : map.Name));
+                }).ToArray();
+            }
+
+            /// <summary>The ids of the container's blocks.</summary>
+            public string[] IdsOf(string projectId, string container)
+            {
+                return Blocks(projectId, container).Select(block => block.ID).ToArray();
+            }
+
+            /// <summary>Each block's current and latest revision and the revisions of its history.</summary>
+            public string[] RevisionsOf(string projectId, string container)
+            {
+                return Blocks(projectId, container).Select(block =>
+                {
+                    string id = block.ID;
+                    return "current " + block.CurrentRevision + ", latest " + block.LatestRevision + ", revisions " +
+                        string.Join(" ", m_sys.GetClient().GetNodeInfo(ref id).Select(revision => revision.latestRevision));
+                }).ToArray();
             }
         }
     }
