@@ -105,6 +105,7 @@ namespace DmxImportExport
             SortedDictionary<string, string> idsForBlockTypes = new SortedDictionary<string, string>();
             SortedDictionary<string, string> idsForLinkTypes = new SortedDictionary<string, string>();
             SortedDictionary<string, string> idsForStatuses = new SortedDictionary<string, string>();
+            idsForStatuses["0"] = "0";  // a block without a status (StatusID 0, not among the exported statuses) stays without one
             SortedDictionary<string, KNDocument> idsForDocs = new SortedDictionary<string,KNDocument>();
             SortedDictionary<string, string> idsForDocsGuids = new SortedDictionary<string, string>();
             SortedDictionary<string, List<KNParameter>> transferredParams = new SortedDictionary<string, List<KNParameter>>();

@@ -307,10 +307,20 @@ namespace DevComponents.DotNetBar
         public void EndInit() { }
     }
 
-    /// <summary>Bar that holds the context menus of other controls.</summary>
+    /// <summary>Bar that holds the context menus of other controls; it is not shown on its form.</summary>
     public class ContextMenuBar : Bar
     {
         readonly Hashtable m_menus = new Hashtable();
+
+        public ContextMenuBar()
+        {
+            Visible = false;
+        }
+
+        protected override void SetVisibleCore(bool value)
+        {
+            base.SetVisibleCore(false);
+        }
 
         public void SetContextMenuEx(Control control, BaseItem menu)
         {

@@ -33,15 +33,19 @@ namespace DmsClientHost.Tests
 
         public void Dispose()
         {
+            // the next test is a new run of the program: the process's block cache forgets this data source's blocks
+            new KNSystem().GetNodeCache().ClearCache();
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", null);
             Environment.SetEnvironmentVariable("DMS_WORKDIR", null);
             Directory.Delete(m_root, true);
         }
 
         // runs the menu command, whose wizard is modal, and clicks through the wizard on the UI thread; a message box
-        // that the wizard opens fails the test (it is closed, so that the test ends)
-        static void RunWizard(System.Action menuCommand, System.Action<WizardForm> clickThrough)
+        // that the wizard opens gets the answer, or, with none, fails the test (it is closed, so that the test ends);
+        // keeps what the boxes asked
+        static string RunWizard(System.Action menuCommand, System.Action<WizardForm> clickThrough, DialogResult answer = DialogResult.None)
         {
+            s_asked = "";
             var timer = new System.Windows.Forms.Timer { Interval = 100 };
             var watch = new System.Windows.Forms.Timer { Interval = 200 };
             Exception failure = null;
@@ -61,8 +65,17 @@ namespace DmsClientHost.Tests
                 {
                     // Mono's message box keeps its text in a field of its own
                     var text = box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
-                    failure = failure ?? new Exception("The wizard said: " + (text != null ? text.GetValue(box) : box.Text));
-                    box.Close();
+                    string said = (string)(text != null ? text.GetValue(box) : box.Text);
+                    if (DialogResult.None == answer)
+                    {
+                        failure = failure ?? new Exception("The wizard said: " + said);
+                        box.Close();
+                    }
+                    else
+                    {
+                        s_asked += said;
+                        box.DialogResult = answer;
+                    }
                 }
             };
             timer.Start();
@@ -72,7 +85,10 @@ namespace DmsClientHost.Tests
             watch.Dispose();
             if (failure != null)
                 throw failure;
+            return s_asked;
         }
+
+        static string s_asked;
 
         static void Click(WizardForm wizard, string button)
         {
@@ -95,13 +111,10 @@ namespace DmsClientHost.Tests
             KNSystem system = LandmarkDataMenu.Connect();
             Assert.True(system.GetClient().IsConnected);
 
-            // a design map in the folder Plant, as the dependency tools create one
-            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx"), "");
+            KNDesignMap map = AddDesignMap(system, m_root);
+            KNDocument mapDoc = map.Document;
             KNProject plant = system.Repository.GetProjectByID("1");
-            KNDocument mapDoc = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx");
-            string storeId = plant.ID, name = "Pumps.dmx", docId = mapDoc.ID;
-            KNDesignMap map = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
-            map.Document = mapDoc;
+            AddBlock(system, map, null);
             Assert.True(map.Save(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx")));
             Assert.Single(LandmarkDataMenu.DesignMaps(system, plant));
 
@@ -130,12 +143,75 @@ namespace DmsClientHost.Tests
                 Assert.Equal(target, ((ImportProcessor)wizard.Processor).m_filePath);
                 wizard.btnNext.PerformClick();
                 WaitFor(() => !wizard.btnCancel.Enabled);   // done importing
+                Assert.Equal("Done.", wizard.CurrentPage.Controls.Find("lblCurrentStatus", true)[0].Text);
             });
             KNProject copy = system.Repository.GetProjectByID("2");
             KNDocument imported = LandmarkDataMenu.DesignMaps(system, copy).Single();
             Assert.NotEqual(mapDoc.ID, imported.ID);
+            Assert.False(system.Repository.IsDocCheckedOutToMe(imported));
             Assert.Equal(0, system.Repository.GetLatestVersion(imported, true));
             Assert.Equal(KNDesignMapLoadStatus.Valid, new KNDesignMap().LoadAntTestStatus(imported));
+        }
+
+        // a design map in the folder Plant, as the dependency tools create one
+        static KNDesignMap AddDesignMap(KNSystem system, string root)
+        {
+            File.WriteAllText(Path.Combine(root, "ds", "Plant", "Pumps.dmx"), "");
+            KNProject plant = system.Repository.GetProjectByID("1");
+            KNDocument mapDoc = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx");
+            string storeId = plant.ID, name = "Pumps.dmx", docId = mapDoc.ID;
+            KNDesignMap map = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
+            map.Document = mapDoc;
+            return map;
+        }
+
+        // a block on the map, as a new block comes (no status), linked to an object of the document where one is given
+        static void AddBlock(KNSystem system, KNDesignMap map, KNDocument linked)
+        {
+            var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
+            map.Nodes.Add(system.GetClient().AddNodeType(ref requirement), false);
+            KNNode block = map.Nodes[0].KNNode;
+            block.ShortText = "P-101";
+            block.DisplayText = "Pump P-101";
+            if (linked != null)
+            {
+                var linkerType = new KNLegacyObjectType { Name = "ApplicationLinker", ClassName = "ApplicationLinker.ApplicationLinker", Type = "Linker" };
+                block.LegacyObject = new KNLegacyObject { Reference = "P-101", Document = linked, LegacyObjectType = system.GetClient().AddLegacyObjectType(ref linkerType) };
+            }
+            Assert.True(block.CreateNewVersion(false, new System.Collections.ArrayList()));
+        }
+
+        [Fact]
+        public void AnExportWithAMissingDocumentAsksTheUserAndGoesOnOnlyOnYes()
+        {
+            KNSystem system = LandmarkDataMenu.Connect();
+            // the map's block stands for an object of a drawing that has since been deleted from the data source
+            File.WriteAllText(Path.Combine(m_root, "ds", "Plant", "pumps.dgn"), "dgn");
+            KNDesignMap map = AddDesignMap(system, m_root);
+            AddBlock(system, map, system.Repository.FindProjectDocumentByName(system.Repository.GetProjectByID("1"), "pumps.dgn"));
+            Assert.True(map.Save(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx")));
+            File.Delete(Path.Combine(m_root, "ds", "Plant", "pumps.dgn"));
+            File.Delete(Path.Combine(m_root, "ds", "Plant", ".docs", "pumps.dgn.props"));
+
+            string target = Path.Combine(m_root, "landmarks.xdmx");
+            foreach (DialogResult answer in new[] { DialogResult.No, DialogResult.Yes })
+            {
+                string asked = RunWizard(() => LandmarkDataMenu.Export(system, 1), wizard =>
+                {
+                    ((ExportProcessor)wizard.Processor).m_strTargetFilename = target;
+                    wizard.btnNext.PerformClick();
+                    wizard.btnNext.PerformClick();
+                    WaitFor(() => s_asked != "");   // the question comes once the data is collected
+                    WaitFor(() => !wizard.Visible || wizard.btnNext.Enabled);
+                    if (!wizard.Visible)
+                        return;   // stopped
+                    wizard.btnNext.PerformClick();
+                    WaitFor(() => !wizard.btnCancel.Enabled);   // done exporting
+                }, answer);
+                Assert.Contains("linked documents are missing", asked);
+                Assert.Equal(DialogResult.Yes == answer, File.Exists(target));
+            }
+            Assert.Contains("P-101", File.ReadAllText(target));
         }
 
         [Fact]

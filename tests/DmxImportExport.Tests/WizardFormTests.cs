@@ -22,6 +22,7 @@ namespace DmxImportExport.Tests
             {
                 wizard.Show();
                 Assert.Equal("Export Landmark Data", wizard.Text);
+                Assert.Contains("(Export Landmark Data)", Texts(wizard));
                 Assert.False(wizard.btnPrew.Enabled);
                 Assert.True(wizard.btnCancel.Right <= wizard.btnCancel.Parent.ClientSize.Width, "Cancel lies within the window");
 

@@ -1,8 +1,9 @@
 /*
  * Stand-in for Windows' user32 window messages under Mono: SendMessage and PostMessage hand the message to Mono's
  * Windows Forms (System.Windows.Forms.XplatUI.SendMessage / PostMessage, through Mono's embedding API, found in the
- * running process), which deliver it to the window's procedure on the window's thread as Windows does. Only the
- * functions that built code calls.
+ * running process), which deliver it to the window's procedure on the window's thread as Windows does. A message sent
+ * from another thread waits, as on Windows, for the window's thread to answer it (Mono's SendMessage would queue it and
+ * answer 0 at once): the window's control runs it there (Control.Invoke). Only the functions that built code calls.
  */
 #include <dlfcn.h>
 #include <stddef.h>
@@ -13,6 +14,15 @@ typedef void *(*method_fn)(void *, const char *, int);
 typedef void *(*invoke_fn)(void *, void *, void **, void **);
 typedef void *(*image_fn)(const char *);
 typedef void *(*unbox_fn)(void *);
+typedef void *(*get_fn)(void);
+typedef void *(*object_fn)(void *, void *);
+typedef void *(*method_object_fn)(void *, void *, void *);
+typedef void *(*box_fn)(void *, void *, void *);
+typedef void *(*array_fn)(void *, void *, uintptr_t);
+typedef void *(*array_addr_fn)(void *, int, uintptr_t);
+typedef void (*set_ref_fn)(void *, void *, void *);
+
+#define MONO(type, name) type name = (type)dlsym(RTLD_DEFAULT, "mono_" #name)
 
 static void *forms_method(const char *name)
 {
@@ -38,8 +48,56 @@ static intptr_t deliver(const char *name, void *window, int message, intptr_t wP
     return *(intptr_t *)object_unbox(result);
 }
 
+/* Runs XplatUI.SendMessage on the thread of the window's control and returns its answer; -1 where the window has no
+ * control or the caller is on its thread (the message goes straight to the window). */
+static int send_across(void *window, int message, intptr_t wParam, intptr_t lParam, intptr_t *answer)
+{
+    MONO(image_fn, image_loaded); MONO(lookup_fn, class_from_name); MONO(method_fn, class_get_method_from_name);
+    MONO(invoke_fn, runtime_invoke); MONO(unbox_fn, object_unbox); MONO(get_fn, domain_get); MONO(get_fn, get_corlib);
+    MONO(unbox_fn, class_get_type); MONO(object_fn, type_get_object); MONO(method_object_fn, method_get_object);
+    MONO(box_fn, value_box); MONO(get_fn, get_object_class); MONO(get_fn, get_intptr_class); MONO(array_fn, array_new);
+    MONO(array_addr_fn, array_addr_with_size); MONO(set_ref_fn, gc_wbarrier_set_arrayref);
+    if (!image_loaded || !class_from_name || !class_get_method_from_name || !runtime_invoke || !object_unbox || !domain_get || !get_corlib
+        || !class_get_type || !type_get_object || !method_get_object || !value_box || !get_object_class || !get_intptr_class
+        || !array_new || !array_addr_with_size || !gc_wbarrier_set_arrayref)
+        return -1;
+    void *image = image_loaded("System.Windows.Forms"), *exception = NULL;
+    void *control_class = image ? class_from_name(image, "System.Windows.Forms", "Control") : NULL;
+    void *delegate_class = image ? class_from_name(image, "System.Windows.Forms", "XplatUIX11/WndProcDelegate") : NULL;
+    void *msg_class = image ? class_from_name(image, "System.Windows.Forms", "Msg") : NULL;
+    void *send = forms_method("SendMessage");
+    if (!control_class || !delegate_class || !msg_class || !send) return -1;
+    void *args[2] = { &window };
+    void *control = runtime_invoke(class_get_method_from_name(control_class, "FromHandle", 1), NULL, args, &exception);
+    if (exception || !control) return -1;
+    void *required = runtime_invoke(class_get_method_from_name(control_class, "get_InvokeRequired", 0), control, NULL, &exception);
+    if (exception || !required || !*(unsigned char *)object_unbox(required)) return -1;
+
+    /* a WndProcDelegate for XplatUI.SendMessage, and its arguments */
+    void *domain = domain_get();
+    args[0] = type_get_object(domain, class_get_type(delegate_class));
+    args[1] = method_get_object(domain, send, NULL);
+    void *create = class_get_method_from_name(class_from_name(get_corlib(), "System", "Delegate"), "CreateDelegate", 2);
+    void *delegate = runtime_invoke(create, NULL, args, &exception);
+    if (exception || !delegate) return -1;
+    void *values = array_new(domain, get_object_class(), 4);
+    void *boxed[4] = { value_box(domain, get_intptr_class(), &window), value_box(domain, msg_class, &message),
+                       value_box(domain, get_intptr_class(), &wParam), value_box(domain, get_intptr_class(), &lParam) };
+    for (uintptr_t i = 0; i < 4; ++i)
+        gc_wbarrier_set_arrayref(values, array_addr_with_size(values, sizeof(void *), i), boxed[i]);
+
+    args[0] = delegate;
+    args[1] = values;
+    void *result = runtime_invoke(class_get_method_from_name(control_class, "Invoke", 2), control, args, &exception);
+    *answer = exception || !result ? 0 : *(intptr_t *)object_unbox(result);
+    return 0;
+}
+
 int SendMessage(void *window, int message, int wParam, int lParam)
 {
+    intptr_t answer;
+    if (0 == send_across(window, message, wParam, lParam, &answer))
+        return (int)answer;
     return (int)deliver("SendMessage", window, message, wParam, lParam);
 }
 
