@@ -51,24 +51,33 @@ namespace ObbeRix
         internal static IDisposable Change()
         {
             Monitor.Enter(s_lock);
+            ChangeEnd end = new ChangeEnd();
             if (0 == s_changes++ && null != Current.m_file)
             {
-                s_lockFile = new FileStream(s_current.m_file + ".lock", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
-                for (bool locked = false; !locked; )
+                try
                 {
-                    try
+                    s_lockFile = new FileStream(s_current.m_file + ".lock", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+                    for (bool locked = false; !locked; )
                     {
-                        s_lockFile.Lock(0, 1);
-                        locked = true;
+                        try
+                        {
+                            s_lockFile.Lock(0, 1);
+                            locked = true;
+                        }
+                        catch (IOException)
+                        {
+                            Thread.Sleep(10);
+                        }
                     }
-                    catch (IOException)
-                    {
-                        Thread.Sleep(10);
-                    }
+                    s_current = Load(s_current.m_file);
                 }
-                s_current = Load(s_current.m_file);
+                catch
+                {
+                    end.Release();
+                    throw;
+                }
             }
-            return new ChangeEnd();
+            return end;
         }
 
         sealed class ChangeEnd : IDisposable
@@ -78,28 +87,35 @@ namespace ObbeRix
             public void Dispose()
             {
                 if (m_ended) return;
-                m_ended = true;
                 try
                 {
                     if (1 == s_changes) s_current.Save();
                 }
                 finally
                 {
-                    if (0 == --s_changes && null != s_lockFile)
-                    {
-                        s_lockFile.Dispose();
-                        s_lockFile = null;
-                    }
-                    Monitor.Exit(s_lock);
+                    Release();
                 }
+            }
+
+            /// <summary>Ends the change: the outermost one gives the data source's lock back.</summary>
+            internal void Release()
+            {
+                m_ended = true;
+                if (0 == --s_changes && null != s_lockFile)
+                {
+                    s_lockFile.Dispose();
+                    s_lockFile = null;
+                }
+                Monitor.Exit(s_lock);
             }
         }
 
         /// <summary>When and how big the file was last written ("" while there is none).</summary>
         static string Stamp(string file)
         {
-            FileInfo info = new FileInfo(file ?? "");
-            return null == file || !info.Exists ? "" : info.LastWriteTimeUtc.Ticks + "/" + info.Length;
+            if (null == file || !File.Exists(file)) return "";
+            FileInfo info = new FileInfo(file);
+            return info.LastWriteTimeUtc.Ticks + "/" + info.Length;
         }
 
         internal readonly List<DesignMapItem> DesignMaps = new List<DesignMapItem>();
