@@ -1,11 +1,12 @@
-// Plays MicroStation for its design-map add-in DMAddin4Ustn (071): loads the add-in as MicroStation does (AddIn.Load),
-// opens the design file it is given and tells the add-in (a document of the data source, by its path there, e.g.
-// Plant/pumps.dgn, is first checked out through the DMS client's API, as MicroStation's DMS integration opens one), then sends the key-ins given on the
-// command line, or, with none, those typed at standard input (its key-in field), one a line. The stand-in reads no DGN:
-// the host reads the design file's text nodes from its lines, "<element id> <text line>[|<text line>...]", into the
-// model Default. The host's own key-ins: CHOOSE ELEMENT <id> (the user picks the element with the selection tool) and
-// CHOOSE NONE. What the add-in answers is printed: each window it opens, with its list; the user answers its windows,
-// a message with OK, the container window with the container that --container names (else the first one).
+// Plays MicroStation for its design-map add-in DMAddin4Ustn (071): loads the add-in as MicroStation does (its class by
+// the MDL task name of its AddIn attribute, then AddIn.Load), opens the design file it is given and tells the add-in (a
+// document of the data source, by its path there, e.g. Plant/pumps.dgn, is first checked out through the DMS client's
+// API, as MicroStation's DMS integration opens one), then sends the key-ins given on the command line, or, with none,
+// those typed at standard input (its key-in field), one a line. The stand-in reads no DGN: the host reads the design
+// file's text nodes from its lines, "<element id> <text line>[|<text line>...]", into the model Default. The host's own
+// key-ins: CHOOSE ELEMENT <id> (the user picks the element with the selection tool) and CHOOSE NONE. What the add-in
+// answers is printed: each window it opens, with its list; the user answers its windows, a message with OK, the
+// container window with the container that --container names (else the first one).
 // Run under Xvfb, with LD_LIBRARY_PATH=build/native (the DMS client's stand-ins) and DMS_DATASOURCE set.
 //   MicroStationHost.exe [--container <name>] <design file or its path in the data source> [key-in ...]
 using System;
@@ -51,10 +52,13 @@ namespace MicroStationHost
                 return 2;
             }
 
+            // MDL LOAD DMAddin4Ustn: the add-in's assembly and its class whose AddIn attribute names that MDL task
             Utilities.ComApp = s_app;
-            var addIn = new ObbeRix.DMAddin4Ustn(IntPtr.Zero);
+            Type type = Assembly.Load("DMAddin4Ustn").GetTypes().Single(t => t.GetCustomAttributes(typeof(AddInAttribute), false)
+                .Cast<AddInAttribute>().Any(a => a.MdlTaskID == "DMAddin4Ustn"));
+            var addIn = (AddIn)Activator.CreateInstance(type, IntPtr.Zero);
             addIn.Load(new string[0]);
-            Console.WriteLine("loaded DMAddin4Ustn");
+            Console.WriteLine("loaded " + type.FullName);
             string file = OpenDesignFile(arguments[0]);
             if (file == null)
                 return 1;
