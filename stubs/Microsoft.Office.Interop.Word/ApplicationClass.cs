@@ -1,7 +1,9 @@
 // Stand-in for Word itself (a host program, not rebuilt): a plain application that a host or a test starts. It
 // registers itself as the running "Word.Application" (stubs/RunningObjectTable), opens documents as plain text
 // (paragraphs end with "\r", as in Word's text) and saves them back as text, raising DocumentBeforeSave first. While a
-// document is open it keeps its window, selection, bookmarks and comments; ranges stay on their text as it is edited.
+// document is open it keeps its window (a top-level window of the user32 stand-in's table, titled by its caption, so
+// that add-ins find it as they find Word's), selection, bookmarks and comments; ranges stay on their text as it is
+// edited.
 // A range's Copy puts its text on the clipboard as RTF and as plain text. The host does what the user does: a
 // range's Select makes the selection. Tables, lists, fields and formatting are not rebuilt (Rows, Cells, ListFormat,
 // Find and Hyperlinks are null) and bookmarks and comments are not written to the file.
@@ -214,6 +216,7 @@ namespace Microsoft.Office.Interop.Word
                 return;
             if (SaveChanges is bool && (bool)SaveChanges && !Saved)
                 Save();
+            m_window.Destroy();
             m_app.Closed(this);
         }
 
@@ -228,12 +231,28 @@ namespace Microsoft.Office.Interop.Word
     {
         readonly DocumentClass m_doc;
         internal readonly SelectionClass WindowSelection;
+        IntPtr m_handle;
+
+        [DllImport("user32.dll", CharSet = CharSet.Unicode)]
+        static extern IntPtr CreateWindowExW(int exStyle, string className, string windowName, int style, int x, int y,
+            int width, int height, IntPtr parent, IntPtr menu, IntPtr instance, IntPtr param);
+
+        [DllImport("user32.dll")]
+        static extern bool DestroyWindow(IntPtr hWnd);
 
         internal WindowClass(DocumentClass doc)
         {
             m_doc = doc;
             Visible = true;
             WindowSelection = new SelectionClass(doc.Main);
+            m_handle = CreateWindowExW(0, null, Caption, 0, 0, 0, 0, 0, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero);
+        }
+
+        /// <summary>The document has closed: its window goes.</summary>
+        internal void Destroy()
+        {
+            DestroyWindow(m_handle);
+            m_handle = IntPtr.Zero;
         }
 
         public bool Visible { get; set; }

@@ -1,10 +1,15 @@
 /* Stand-in for the user32 calls with which the Revit add-in's dialog hooks (057 Hooks.cs, over ProjectPlugin's
  * WinHooks) find and drive the host's dialogs: an in-memory table of windows (parent, dialog item id, visibility,
- * window procedure) and the thread's hooks; a CBT hook is called when a top-level window is shown (activated). A
- * window of Mono's Windows Forms (the host's main window) is a window too, and may be a parent in the table. No
- * drawing, no message queue. Handles are table slots above WINDOW_BASE. */
+ * window procedure, class and title, the thread that made it) and the thread's hooks; a CBT hook is called when a
+ * top-level window is shown (activated). A window of Mono's Windows Forms (the host's main window) is a window too,
+ * and may be a parent in the table. The Office add-in (045) finds the application's window by its title (FindWindowEx)
+ * and checks that it is its own process's. No drawing, no message queue. Handles are table slots above WINDOW_BASE. */
+#define _GNU_SOURCE
 #include <dlfcn.h>
 #include <stdint.h>
+#include <strings.h>
+#include <unistd.h>
+#include <sys/syscall.h>
 
 #define MAX_WINDOWS 1024
 #define MAX_HOOKS 64
@@ -20,7 +25,7 @@ typedef intptr_t (*HOOKPROC)(int code, uintptr_t wParam, intptr_t lParam);
 typedef intptr_t (*WNDPROC)(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam);
 typedef int (*WNDENUMPROC)(uintptr_t hWnd, intptr_t lParam);
 
-struct window { int used; uintptr_t parent; intptr_t id; uint32_t style; WNDPROC proc; };
+struct window { int used; uintptr_t parent; intptr_t id; uint32_t style; WNDPROC proc; char cls[64]; char title[256]; uint32_t thread; };
 struct hook { int used; int type; HOOKPROC proc; };
 
 static struct window windows[MAX_WINDOWS];
@@ -48,6 +53,17 @@ static int forms_window(uintptr_t hWnd)
     return method && runtime_invoke && runtime_invoke(method, 0, args, &exception) && !exception;
 }
 
+/* A UTF-16 name as UTF-8 (cut to the size), as the callers that find windows marshal theirs. */
+static void utf8(char *out, int size, const uint16_t *s)
+{
+    int o = 0;
+    for (; s && *s && o < size - 3; s++)
+        if (*s < 0x80) out[o++] = (char)*s;
+        else if (*s < 0x800) { out[o++] = 0xC0 | (*s >> 6); out[o++] = 0x80 | (*s & 0x3F); }
+        else { out[o++] = 0xE0 | (*s >> 12); out[o++] = 0x80 | ((*s >> 6) & 0x3F); out[o++] = 0x80 | (*s & 0x3F); }
+    out[o] = 0;
+}
+
 /* What a window of the table does with a message it gets: nothing (the host's windows do not draw here). */
 static intptr_t default_proc(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam) { return 0; }
 
@@ -65,6 +81,9 @@ uintptr_t CreateWindowExW(uint32_t exStyle, const uint16_t *className, const uin
             windows[i].id = (style & WS_CHILD) ? menu : 0;
             windows[i].style = style;
             windows[i].proc = default_proc;
+            utf8(windows[i].cls, sizeof windows[i].cls, className);
+            utf8(windows[i].title, sizeof windows[i].title, windowName);
+            windows[i].thread = (uint32_t)syscall(SYS_gettid);
             return WINDOW_BASE + i;
         }
     return 0;
@@ -192,3 +211,24 @@ int UnhookWindowsHookEx(void *hook)
 
 /* Every hook of the chain is called by ShowWindow in turn, so there is no next one to call here. */
 intptr_t CallNextHookEx(void *hook, int code, uintptr_t wParam, intptr_t lParam) { return 0; }
+
+/* The next window of the table after childAfter (from the first when 0) below the parent (0: the top-level windows)
+ * whose class and title are those given (either may be null: any); 0 when there is none. */
+uintptr_t FindWindowEx(uintptr_t parent, uintptr_t childAfter, const char *cls, const char *title)
+{
+    int i = find(childAfter) ? (int)(childAfter - WINDOW_BASE) + 1 : 0;
+    for (; i < MAX_WINDOWS; i++)
+        if (windows[i].used && windows[i].parent == parent && (!cls || !strcasecmp(cls, windows[i].cls))
+            && (!title || !strcasecmp(title, windows[i].title)))
+            return WINDOW_BASE + i;
+    return 0;
+}
+
+/* The thread that made a window of the table, and its process (this one); 0 for another window. */
+uint32_t GetWindowThreadProcessId(uintptr_t hWnd, uint32_t *processId)
+{
+    struct window *w = find(hWnd);
+    if (processId)
+        *processId = w ? (uint32_t)getpid() : 0;
+    return w ? w->thread : 0;
+}
