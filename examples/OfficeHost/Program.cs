@@ -6,8 +6,9 @@
 // document in Word (through the add-in's integrator); --select TEXT selects that text in the active document;
 // --pick NAME is the item the user picks in the chooser windows from then on (else the user cancels them); any other
 // argument is a ribbon control's id, whose onAction callback (named by the add-in's ribbon XML) Office calls. The
-// windows the add-in opens are printed and answered (messages with OK). Last it prints the ribbon's DMS controls,
-// disconnects the add-in and quits Word (the documents stay checked out, see Main). Run under Xvfb with
+// windows the add-in opens are printed and answered (messages with OK). Last it prints the ribbon's DMS controls and
+// quits Word, which closes the documents (the add-in reports a DMS document's close to the DMS client, which checks it
+// in), then disconnects the add-in. Run under Xvfb with
 // LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
 // Arguments: [--progid PROGID] (ODMA id | --select TEXT | --pick NAME | control id) ...
 using System;
@@ -90,6 +91,10 @@ namespace OfficeHost
 
             Console.WriteLine("ribbon: " + string.Join(", ", Tab().Descendants().Where(c => c.Attribute("getEnabled") != null)
                 .Select(c => Id(c) + (true.Equals(Get(c, "getEnabled")) ? "" : " (disabled)"))));
+            // Word quits: its documents close (the add-in reports a DMS document's close to the DMS client, which
+            // checks it in), then Office disconnects the add-in
+            Console.WriteLine("quit: Word closes " + string.Join(", ", s_word.Documents.Cast<Word.Document>().Select(d => d.Name)));
+            ((Word._Application)s_word).Quit();
             ((IDTExtensibility2)s_addIn).OnBeginShutdown(ref custom);
             try
             {
@@ -99,10 +104,6 @@ namespace OfficeHost
             {
                 // Marshal.ReleaseComObject of Word's objects: they are no COM objects here
             }
-            // Word quits once the add-in has let go of its events: the add-in's close handling (which reports a DMS
-            // document's close to the DMS client, the check-in) looks for Word's window through user32 calls that the
-            // native stand-ins lack, so the documents stay checked out
-            ((Word._Application)s_word).Quit();
             user.Dispose();
             return 0;
         }
@@ -180,7 +181,15 @@ namespace OfficeHost
             string marks = Marks();
             MethodInfo action = s_addIn.GetType().GetMethod((string)control.Attribute("onAction"));
             var ribbonControl = new RibbonControl { Id = id };
-            action.Invoke(s_addIn, action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false });
+            try
+            {
+                action.Invoke(s_addIn, action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false });
+            }
+            catch (TargetInvocationException e)
+            {
+                // Office catches what an add-in's callback throws, and goes on
+                Console.WriteLine("  " + id + " failed: " + e.InnerException.GetType().Name + ": " + e.InnerException.Message);
+            }
             Application.DoEvents();
             if (Marks() != marks)
                 Console.Write(Marks());

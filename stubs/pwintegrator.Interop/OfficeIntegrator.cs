@@ -283,13 +283,15 @@ namespace pwintegrator.Interop
         {
         }
 
-        /// <summary>Closing a document checked out to the user with flag 1 checks it in (with its local changes);
-        /// otherwise a checked-out document stays checked out and a read-only copy is forgotten.</summary>
+        /// <summary>Closing a document checked out to the user checks it in (with its local changes), as the client
+        /// does when an application closes a document it opened (the flags, 1 hiding the application's frame window,
+        /// concern the client's windows); a document checked out to another stays so and a read-only copy is
+        /// forgotten.</summary>
         public void CloseDocument(string filePath, int flags)
         {
             Doc doc = ByLocalPath(filePath);
             string state, user;
-            if (doc != null && 1 == (flags & 1) && doc.Values.TryGetValue("state", out state) && state == "out"
+            if (doc != null && doc.Values.TryGetValue("state", out state) && state == "out"
                 && doc.Values.TryGetValue("outuser", out user) && user == User)
                 CloseAndCheckInDocument(filePath);
             else if (doc != null && (!doc.Values.TryGetValue("state", out state) || state != "out"))

@@ -74,6 +74,25 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
         }
 
+        // Word quits: it closes the document, whose close the add-in reports to the DMS once Office disconnects it
+        [Fact]
+        public void WordChecksInTheDocumentItClosesOnQuit()
+        {
+            var doc = OpenThroughDms();
+            doc.Range().Text = "v2";
+            doc.Save();
+            ((_Application)m_word).Quit();
+            Array custom = new object[0];
+            m_connector.OnBeginShutdown(ref custom);
+            try { m_connector.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's objects: no COM objects here
+
+            string props = File.ReadAllText(Path.Combine(m_source, ".docs", "Spec.docx.props"));
+            Assert.Contains("state=in", props);
+            Assert.DoesNotContain("outuser", props);
+            Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
+        }
+
         [Fact]
         public void PowerPointGetsItsOwnProcessorWhichOpensAndSavesThroughTheDms()
         {
