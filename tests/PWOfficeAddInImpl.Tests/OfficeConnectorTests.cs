@@ -45,6 +45,8 @@ namespace PWOfficeAddInImpl.Tests
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
             Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
             Environment.SetEnvironmentVariable("DMS_USER", "ann");
+            // no add-in extends the Office add-in here (another run, such as OfficeHost's, may have registered one)
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(EventsProcessor.CustomProcessorsKey, false);
             Array custom = new object[0];
             m_connector.OnConnection(m_word, ext_ConnectMode.ext_cm_Startup, m_addIn, ref custom);
             m_connector.OnStartupComplete(ref custom);
@@ -71,6 +73,25 @@ namespace PWOfficeAddInImpl.Tests
             doc.Save();
             for (int i = 0; i < 50 && File.ReadAllText(Path.Combine(m_source, "Spec.docx")) != "v2"; i++)
                 Thread.Sleep(100);
+            Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
+        }
+
+        // Word quits: it closes the document, whose close the add-in reports to the DMS once Office disconnects it
+        [Fact]
+        public void WordChecksInTheDocumentItClosesOnQuit()
+        {
+            var doc = OpenThroughDms();
+            doc.Range().Text = "v2";
+            doc.Save();
+            ((_Application)m_word).Quit();
+            Array custom = new object[0];
+            m_connector.OnBeginShutdown(ref custom);
+            try { m_connector.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of Word's objects: no COM objects here
+
+            string props = File.ReadAllText(Path.Combine(m_source, ".docs", "Spec.docx.props"));
+            Assert.Contains("state=in", props);
+            Assert.DoesNotContain("outuser", props);
             Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
         }
 
