@@ -136,6 +136,26 @@ namespace DMAddin4Ustn.Tests
         }
 
         [Fact]
+        public void ABlockEditedAfterItsCommitReportsTheCommittedRevisionAsCurrentAndTheNewOneAsLatest()
+        {
+            string designFile = SetUpProject();
+            var addIn = OpenAndSelectThePump(designFile);
+            Assert.True(addIn.Keyin("DMADDIN4USTN CREATEBLOCK"));
+            Assert.True(addIn.Keyin("DMADDIN4USTN COMMIT"));
+            // the user changes the pump's flow in the design file and commits it: revision 2, committed
+            var app = ObbeRix.DMAddin4Ustn.ComApp;
+            app.ActiveDesignFile = new DesignFile(designFile);
+            app.ActiveModelReference = app.ActiveDesignFile.Models.Add("Default");
+            app.ActiveModelReference.AddElement(new TextNodeElement(42, "PUMP P-101", "60 m3/h"));
+            Assert.True(addIn.Keyin("DMADDIN4USTN COMMIT"));
+            Assert.Equal(new[] { "current 2, latest 2, revisions 1 2" }, ReadAfterARestart(session => session.RevisionsOf("1", "Design")));
+
+            // another program saves the block again and does not commit it
+            ReadAfterARestart(session => session.SaveAgain("1", "Design"));
+            Assert.Equal(new[] { "current 2, latest 3, revisions 1 2 3" }, ReadAfterARestart(session => session.RevisionsOf("1", "Design")));
+        }
+
+        [Fact]
         public void TwoMicroStationsAddBlocksInTurnAndAThirdProgramListsThemAllWithTheirOwnIds()
         {
             SetUpProject();
@@ -215,6 +235,12 @@ namespace DMAddin4Ustn.Tests
             public string[] IdsOf(string projectId, string container)
             {
                 return Blocks(projectId, container).Select(block => block.ID).ToArray();
+            }
+
+            /// <summary>Each block saved as a new version, not committed.</summary>
+            public bool[] SaveAgain(string projectId, string container)
+            {
+                return Blocks(projectId, container).Select(block => block.CreateNewVersion(false, new System.Collections.ArrayList())).ToArray();
             }
 
             /// <summary>Each block's current and latest revision and the revisions of its history.</summary>

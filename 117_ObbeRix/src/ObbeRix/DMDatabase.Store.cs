@@ -440,7 +440,8 @@ namespace ObbeRix
         /// Stores a revision of a node: it becomes the node's latest one, the node takes the status
         /// and its next revision number follows it. The server numbers it: while the node's latest
         /// revision is not committed (active), it is written again; else it is the node's next one. A
-        /// legacy object that the revision carries is stored (as linked) when it is new.
+        /// legacy object that the revision carries is stored (as linked) when it is new. The latest
+        /// revision's row holds its own number as the latest and the node's active (committed) one's, 0 for none.
         /// </summary>
         public void InsertNodeRevision(NodeRevisionItem item, int statusID)
         {
@@ -449,7 +450,8 @@ namespace ObbeRix
                 item.ID = T.NextId();
                 if (null == item.ChangeTime) item.ChangeTime = DMTables.Now();
                 NodeRevisionItem latest = LatestRevision(item.NodeID);
-                if (null != latest && 1 != latest.ActiveRevision)
+                item.ActiveRevision = null == latest ? 0 : latest.ActiveRevision;
+                if (null != latest && latest.Revision != latest.ActiveRevision)
                 {
                     item.Revision = latest.Revision;
                     T.Revisions.Remove(latest);
@@ -472,7 +474,7 @@ namespace ObbeRix
                     item.LegacyObjectID = legacy.ID;
                 }
                 foreach (NodeRevisionItem older in T.Revisions.Where(r => r.NodeID == item.NodeID)) older.LatestRevision = 0;
-                item.LatestRevision = 1;
+                item.LatestRevision = item.Revision;
                 T.Revisions.Add(item);
                 foreach (DesignNodeItem node in T.Nodes.Where(n => n.ID == item.NodeID))
                 {
@@ -482,7 +484,7 @@ namespace ObbeRix
             }
         }
 
-        /// <summary>The latest revision of each node becomes its active one.</summary>
+        /// <summary>The latest revision of each node becomes its active one: its row holds its own number, the others 0.</summary>
         public void CommitLatestRevisions(int[] nodeIDs)
         {
             using (DMTables.Change())
@@ -492,7 +494,7 @@ namespace ObbeRix
                     NodeRevisionItem latest = LatestRevision(id);
                     if (null == latest) continue;
                     foreach (NodeRevisionItem rev in T.Revisions.Where(r => r.NodeID == id)) rev.ActiveRevision = 0;
-                    latest.ActiveRevision = 1;
+                    latest.ActiveRevision = latest.Revision;
                 }
             }
         }
@@ -519,7 +521,7 @@ namespace ObbeRix
         public CompleteNodeRevisionItem[] SelectActiveNodesForSet(int[] nodeIDs)
         {
             if (null == nodeIDs) return null;
-            return Complete(nodeIDs.Select(id => T.Revisions.FirstOrDefault(r => r.NodeID == id && 1 == r.ActiveRevision) ?? NodeRevision(id))
+            return Complete(nodeIDs.Select(id => T.Revisions.FirstOrDefault(r => r.NodeID == id && r.Revision == r.ActiveRevision) ?? NodeRevision(id))
                 .Where(r => null != r));
         }
 
@@ -544,7 +546,7 @@ namespace ObbeRix
         /// <summary>The latest revisions that hold the legacy object.</summary>
         public CompleteNodeRevisionItem[] SelectNodesForLegacyObj(int legacyObjectID)
         {
-            return Complete(T.Revisions.Where(r => r.LegacyObjectID == legacyObjectID && 1 == r.LatestRevision));
+            return Complete(T.Revisions.Where(r => r.LegacyObjectID == legacyObjectID && r.Revision == r.LatestRevision));
         }
 
         static NodeRevisionItem LatestRevision(int nodeID)
