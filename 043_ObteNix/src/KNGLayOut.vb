@@ -144,7 +144,7 @@ Public Class KNGLayOut
             Vertical.Lines2Block = New Size(5 * g_DpiX / 72, 8 * g_DpiY / 72)
             Vertical.LinesDistance = New Size(5 * g_DpiX / 72, 8 * g_DpiY / 72)
 
-            Orientation = DranoTo.KNDesignMapView.enumOrientation.Vertical
+            Orientation = DranoTo.KNDesignMapView.enumOrientation.Up
             Origin = New PointF(DRAW_TIME_SPAN * g_DpiX / 72, DRAW_TIME_SPAN * g_DpiY / 72)
             DefBlock = New KNGNode.Settings
 
@@ -153,10 +153,10 @@ Public Class KNGLayOut
         Public Function CurrentSetting() As BasicSettings
 
 
-            ' Vertical and Bottom rotate by 0° or 180° and keep the grid's axes on screen, so they
+            ' Up and Down rotate by 0° or 180° and keep the grid's axes on screen, so they
             ' use Horizon. Left and Right turn the grid by 90° or 270°, so grid rows become screen
             ' columns and the other spacing set applies.
-            If Orientation = DranoTo.KNDesignMapView.enumOrientation.Bottom Or Orientation = DranoTo.KNDesignMapView.enumOrientation.Vertical Then
+            If Orientation = DranoTo.KNDesignMapView.enumOrientation.Down Or Orientation = DranoTo.KNDesignMapView.enumOrientation.Up Then
                 Return Horizon
             Else
                 Return Vertical
@@ -299,7 +299,7 @@ Public Class KNGLayOut
             drawlink(m_SortedLinks.Item(i))
         Next
         Dim cur_Matrix As System.Drawing.Drawing2D.Matrix = Nothing
-        If Orientation <> DranoTo.KNDesignMapView.enumOrientation.Vertical Then
+        If Orientation <> DranoTo.KNDesignMapView.enumOrientation.Up Then
 
             Dim AnglRote As Integer
             Dim change_Ract, change_Root As Integer
@@ -310,7 +310,7 @@ Public Class KNGLayOut
                     AnglRote = 90
                     change_Ract = 1
                     change_Root = 0
-                Case DranoTo.KNDesignMapView.enumOrientation.Bottom
+                Case DranoTo.KNDesignMapView.enumOrientation.Down
                     AnglRote = 180
                     change_Ract = 1
                     change_Root = 1
@@ -430,7 +430,7 @@ Public Class KNGLayOut
             End If
         End If
 
-        If Orientation <> DranoTo.KNDesignMapView.enumOrientation.Vertical Then
+        If Orientation <> DranoTo.KNDesignMapView.enumOrientation.Up Then
             '---------set the Link Location after the layout is rotated
             For i = 0 To m_SortedLinks.Count - 1
                 Dim cur_Link As KNGLink = m_SortedLinks.Item(i)

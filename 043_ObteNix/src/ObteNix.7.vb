@@ -114,13 +114,13 @@ Partial Public Class ObteNix
         link.BringToFront()
         If m_ManualEdit Then
             Select Case m_Orientation
-                Case KNDesignMapView.enumOrientation.Horizontal, KNDesignMapView.enumOrientation.Horizontal_Inversed
+                Case KNDesignMapView.enumOrientation.Up, KNDesignMapView.enumOrientation.Down
                     ' Horizontal placement: right of the origin, stepped down one Lines2Block
                     ' height for each further outgoing link. Example: origin at (100,50), width
                     ' 80, BlocksDistance.Width 40, Lines2Block.Height 20 and 3 out links gives
                     ' (220,90); with one out link the Y offset is zero.
                     newblock.Location = New System.Drawing.PointF(org.Location.X + org.Size.Width + CType(m_LayOut.Config.CurrentSetting.BlocksDistance.Width, Single), org.Location.Y + (m_LayOut.Config.CurrentSetting.Lines2Block.Height * (org.OutLinks.Count - 1)))
-                Case KNDesignMapView.enumOrientation.Vertical, KNDesignMapView.enumOrientation.Vertical_Inversed
+                Case KNDesignMapView.enumOrientation.Left, KNDesignMapView.enumOrientation.Right
                     ' Vertical placement mirrors the horizontal case: below the origin, stepped
                     ' right one Lines2Block width for each further outgoing link.
                     newblock.Location = New System.Drawing.PointF(org.Location.X + (m_LayOut.Config.CurrentSetting.Lines2Block.Width * (org.OutLinks.Count - 1)), org.Location.Y + org.Size.Height + CType(m_LayOut.Config.CurrentSetting.BlocksDistance.Height, Single))

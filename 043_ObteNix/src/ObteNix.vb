@@ -156,7 +156,7 @@ Partial Public Class ObteNix
     ''' </summary>
     Friend m_frmLinkTypePicker As frmLinkTypePicker = New frmLinkTypePicker(Me)
     Friend m_KNGItems As KNGItems
-    Private m_Orientation As DranoTo.KNDesignMapView.enumOrientation = DranoTo.KNDesignMapView.enumOrientation.HorizonalMode
+    Private m_Orientation As DranoTo.KNDesignMapView.enumOrientation = DranoTo.KNDesignMapView.enumOrientation.Up
     Private m_Status As DranoTo.KNStatus
     Private m_Filter As DranoTo.KNDesignMapFilter
     Private m_TestMode As Boolean = False

@@ -290,17 +290,17 @@ Partial Friend Class frmDesignView
                 ' A ratio of 0 fits the graph in the window. A ratio of 1 shows it at actual size.
                 ObteNix1.Zoom(0.0!, False, False)
             Case "btnLeft"
-                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.TOP_LEFT
+                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.Up
             Case "btnRight"
-                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.TOP_RIGHT
+                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.Down
             Case "btnUp"
 
-                ' Root at top and bottom are set through the LEFT_LEFT and LEFT_RIGHT orientation
+                ' Root at top and bottom are set through the Left and Right orientation
                 ' values.
-                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.LEFT_LEFT
+                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.Left
             Case "btnDown"
 
-                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.LEFT_RIGHT
+                ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.Right
             Case "mnuRequirementRename"
                 RenameRequirement()
         End Select
@@ -548,7 +548,7 @@ Partial Friend Class frmDesignView
         Me.ObteNix1.ManualEdit = False
         Me.ObteNix1.MaximumZoomRatio = 5.0!
         Me.ObteNix1.Name = "ObteNix1"
-        Me.ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.TOP_LEFT
+        Me.ObteNix1.Orientation = DranoTo.KNDesignMapView.enumOrientation.Up
         Me.ObteNix1.OwnerDraw = False
         Me.ObteNix1.SelectMode = ObteNix.EnumSelectMode.None
         Me.ObteNix1.Settings = settings1

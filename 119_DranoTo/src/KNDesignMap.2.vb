@@ -59,17 +59,6 @@
         Right = 2
         Up = 3
         Down = 4
-        ' Members callers name that no first-commit member is, each with a value of its own
-        Horizontal = 5
-        HorizonalMode = 6
-        Horizontal_Inversed = 7
-        Vertical = 8
-        Vertical_Inversed = 9
-        Bottom = 10
-        TOP_LEFT = 11
-        TOP_RIGHT = 12
-        LEFT_LEFT = 13
-        LEFT_RIGHT = 14
     End Enum
 
     Public Property Orientation() As enumOrientation

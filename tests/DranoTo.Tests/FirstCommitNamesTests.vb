@@ -11,7 +11,6 @@ Public Class FirstCommitNamesTests
     ' Each enum that gained members since the first commit, with the first commit's members and values
     Private Shared ReadOnly FirstCommit As New Dictionary(Of Type, String) From {
         {GetType(KNDesignMap.LocalStatus), "LocallyModified=0 Committed=1"},
-        {GetType(KNDesignMapView.enumOrientation), "Left=1 Right=2 Up=3 Down=4"},
         {GetType(KNLink.GROUP_LINK_DIRECTION), "SameDirection=1 ReverseDirection=2 BiDirection=3"},
         {GetType(KNDesignMapNodeGroup.GroupStyle), "HideNodes=1 Reconstruct=2"}
     }

@@ -11,6 +11,7 @@ Public Class ObteNixTests
     Implements IDisposable
 
     Private ReadOnly m_dataSource As String
+    Private ReadOnly m_user As New System.Windows.Forms.Timer With {.Interval = 50}
 
     Public Sub New()
         Dim installDir As String = KNSystem.GetEvsatorPath()
@@ -19,9 +20,20 @@ Public Class ObteNixTests
         m_dataSource = Path.Combine(Path.GetTempPath(), "obtenix-ds-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(m_dataSource)
         Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_dataSource)
+        ' The user takes the link type that the picker offers for a new link.
+        AddHandler m_user.Tick, Sub()
+                                    For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+                                        If f.GetType().Name = "frmLinkTypePicker" AndAlso f.Visible Then
+                                            CType(f.Controls.Find("cmdOK", True)(0), System.Windows.Forms.Button).PerformClick()
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        m_user.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        m_user.Dispose()
         Environment.SetEnvironmentVariable("DMS_DATASOURCE", Nothing)
         Directory.Delete(m_dataSource, True)
     End Sub
@@ -45,26 +57,76 @@ Public Class ObteNixTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ANewBlockPlacedOnADesignMapReadsBack()
+    ''' <summary>
+    ''' Shows a new design map of project Plant in the graph, on the system, as user anna; returns its block type.
+    ''' </summary>
+    Private Function ShowNewDesignMap(ByVal graph As Global.ObteNix.ObteNix, ByVal sys As KNSystem) As KNNodeType
         Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
         File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
         Environment.SetEnvironmentVariable("DMS_USER", "anna")
-        Dim sys As New KNSystem()
         sys.Repository = New PWUtil.PWRepository(sys)
         sys.CurrentUser = sys.Repository.GetCurrentUser()
         sys.InitializeClient()
         Dim project As KNProject = sys.Repository.GetProjectByID("1")
         Dim requirement As New DranoTo.NorteVo.NodeType With {.name = "Requirement", .allowedStatus = ""}
         Dim nodeType As KNNodeType = sys.GetClient().AddNodeType(requirement)
+        graph.SetupKNSystem(sys)
+        graph.DesignMap = sys.GetClient().AddDesignMap(project.ID, "Pumps", Guid.NewGuid().ToString())
+        graph.GraphMode = Global.ObteNix.EnumGraphMode.DesignMode
+        graph.Show()
+        Return nodeType
+    End Function
+
+    <Fact>
+    Public Sub ANewBlockPlacedOnADesignMapReadsBack()
+        Dim sys As New KNSystem()
         Using graph As New Global.ObteNix.ObteNix()
-            graph.SetupKNSystem(sys)
-            graph.DesignMap = sys.GetClient().AddDesignMap(project.ID, "Pumps", Guid.NewGuid().ToString())
-            graph.GraphMode = Global.ObteNix.EnumGraphMode.DesignMode
-            graph.Show()
-            Dim block As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            Dim block As Global.ObteNix.KNGNode = graph.PlaceBlock(ShowNewDesignMap(graph, sys), False, New PointF(10, 10))
             Assert.NotNull(block)
             Assert.NotNull(sys.GetNodeCache().GetNode(block.KNNode.ID, False, True))
+        End Using
+    End Sub
+
+    ' The four arrow buttons of the designer pane (082) set these orientations on its graph. The pane itself holds
+    ' WPF tabs and cannot be made under Mono.
+    <Fact>
+    Public Sub TheDesignerPanesFourDirectionsLayAMapOutEachItsOwnWay()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, New KNSystem())
+            Dim pump As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim valve As Global.ObteNix.KNGNode = CType(graph.Controls.Find("AddFlow1", True)(0), Lassalle.Flow.AddFlow).Nodes(1)
+            Dim layouts As String = ""
+            For Each direction In {KNDesignMapView.enumOrientation.Up, KNDesignMapView.enumOrientation.Down, KNDesignMapView.enumOrientation.Left, KNDesignMapView.enumOrientation.Right}
+                graph.Orientation = direction
+                layouts &= direction.ToString() & " " & Math.Sign(Math.Round(valve.Location.X - pump.Location.X)) & "," & Math.Sign(Math.Round(valve.Location.Y - pump.Location.Y)) & "; "
+            Next
+            ' turned by 0, 180, 90 and 270 degrees
+            Assert.Equal("Up -1,0; Down 1,0; Left 0,-1; Right 0,1; ", layouts)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InManualEditABlockPlacedAndLinkedGoesBesideItsOrigin()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, New KNSystem())
+            graph.ManualEdit = True
+            Dim pump As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(200, 200))
+            Dim flow As Lassalle.Flow.AddFlow = CType(graph.Controls.Find("AddFlow1", True)(0), Lassalle.Flow.AddFlow)
+            ' laid out horizontally (Up), the new block goes right of its origin, on its row
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim valve As Global.ObteNix.KNGNode = flow.Nodes(1)
+            Assert.True(valve.Location.X > pump.Location.X + pump.Size.Width)
+            Assert.Equal(pump.Location.Y, valve.Location.Y)
+            ' laid out vertically (Left), below it
+            graph.Orientation = KNDesignMapView.enumOrientation.Left
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim filter As Global.ObteNix.KNGNode = flow.Nodes(2)
+            Assert.True(filter.Location.Y > pump.Location.Y + pump.Size.Height)
+            Assert.True(filter.Location.X >= pump.Location.X)
         End Using
     End Sub
 
