@@ -110,10 +110,6 @@ namespace BRIRIBEX.Audit
             CopyIncoming,
             CopyOutgoing,
             NewVersion,
-
-            // Names that 104 (Bentley.Deliverables.Gateway) uses.
-            UserTemplate,
-            SystemDefaultTemplate,
         }
 
         public enum VersionedItemAction

@@ -1278,8 +1278,8 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.ForwardIncoming:
                     return Properties.Resources.History_NewDraftForwarded
                         .Format(templateSubject, templateCode);
-                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.UserTemplate:
-                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.SystemDefaultTemplate:
+                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.CopyIncoming:
+                case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.CopyOutgoing:
                     return Properties.Resources.History_NewDraftFromTemplate
                         .Format(templateSubject, templateCode);
                 case BRIRIBEX.Audit.SaveDraft.UsedTemplateType.NewVersion:
@@ -1713,7 +1713,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 if (saveDraft.TemplateType != BRIRIBEX.Audit.SaveDraft.UsedTemplateType.NoTemplate && saveDraft.TemplateId != null)
                 {
                     var historyKey = Properties.Resources.History_NewDraftForwarded;
-                    if (saveDraft.TemplateType == BRIRIBEX.Audit.SaveDraft.UsedTemplateType.UserTemplate || saveDraft.TemplateType == BRIRIBEX.Audit.SaveDraft.UsedTemplateType.SystemDefaultTemplate)
+                    if (saveDraft.TemplateType == BRIRIBEX.Audit.SaveDraft.UsedTemplateType.CopyIncoming || saveDraft.TemplateType == BRIRIBEX.Audit.SaveDraft.UsedTemplateType.CopyOutgoing)
                     {
                         historyKey = Properties.Resources.History_NewDraftFromTemplate;
                     }
