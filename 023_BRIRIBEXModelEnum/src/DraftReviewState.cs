@@ -6,9 +6,6 @@ namespace BRIRIBEX.Model.Enum
         SentForReview,
         ReceivedForReview,
         Rejected,
-        Accepted,
-
-        // Names that 104 (Bentley.Deliverables.Gateway) uses (added by H12).
-        Closed = 5,
+        Accepted
     }
 }

@@ -255,7 +255,7 @@ namespace Bentley.Deliverables.Gateway
                     info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, DraftIssuingStates.ReceivedForReview);
                     break;
                 case IssueStatus.NotIssued:
-                    info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, package.ReviewState == DraftReviewState.Closed ? DraftIssuingStates.ReviewCanceled : DraftIssuingStates.None);
+                    info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, package.ReviewState == DraftReviewState.Rejected ? DraftIssuingStates.RejectedByReviewer : DraftIssuingStates.None);
                     break;
                 default:
                     info = new PWTransmittalDashboardInfo(TransmittalStatuses.Draft, DraftIssuingStates.None);

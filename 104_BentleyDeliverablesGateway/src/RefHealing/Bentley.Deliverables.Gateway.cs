@@ -183,11 +183,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// This state means that package was received for review.
         /// </summary>
         ReceivedForReview = 5,
-
-        /// <summary>
-        /// This state means that the review of the package was closed (cancelled).
-        /// </summary>
-        ReviewCanceled = 6,
     }
 
     /// <summary>
