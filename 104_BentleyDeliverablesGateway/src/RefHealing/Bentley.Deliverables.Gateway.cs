@@ -329,7 +329,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         Regular,
         Reference,
         Ignored,
-        Form,
     }
 
     /// <summary>

@@ -290,7 +290,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     FileName = item.File.Name,
                     FileUri = item.File.Url,
                     FolderId = folderGuidToId[item.FolderId],
-                    DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Form,
+                    DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Reference,
                     DisplayValues = PWTrDocumentAttribute.CollectItemAttributes(attributeTemplates, item.Attributes),
                     ChangedState = ChangedDocumentState.Unknown,
                 });

@@ -105,7 +105,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes {
             FileName = item.File?.Name;
             FileUri = item.File?.Url;
             FileSize = item.File?.Size ?? 0;
-            DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Form;
+            DocumentType = item.Type == PackageItemType.Document ? PWTrDocType.Regular : PWTrDocType.Reference;
             ChangedState = ChangedDocumentState.Unknown;
         }
     }
