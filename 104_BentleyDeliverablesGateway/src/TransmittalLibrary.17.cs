@@ -269,7 +269,7 @@ namespace Bentley.Deliverables.Gateway
             {
                 var pwEachResponse = new PWDocResponse
                 {
-                    Response = new TransmittalResponse() { Name = eachResponse.Name, Type = eachResponse.Type != null ? (PWResponseType)eachResponse.Type.Value.ToPWResponseType() : eachResponse.Reaction != null ? (eachResponse.Reaction == Bts1.PackageQuestionAnswerReactionType.Accepted ? PWResponseType.Approved : PWResponseType.Rejected) : PWResponseType.Confirm },
+                    Response = new TransmittalResponse() { Name = eachResponse.Name, Type = eachResponse.Type != null ? (PWResponseType)eachResponse.Type.Value.ToPWResponseType() : eachResponse.Reaction != null ? (eachResponse.Reaction == Bts1.PackageQuestionAnswerReactionType.Accepted ? PWResponseType.Approved : PWResponseType.Rejected) : PWResponseType.None },
                     EbTransmittalId = eachResponse.TrId,
                     PackageItemId = eachResponse.ItemId,
                     EbPersonUri = eachResponse.Recipient,

@@ -319,9 +319,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         None = 6, //0x00000006
         Commented = 7, //0x00000007
         NotRequired = 8, //0x00000008
-
-        // Reactions to an answer (review responses)
-        Confirm = 9,
     }
 
     public enum PWTrDocType
