@@ -17,13 +17,13 @@ namespace Bentley.DSProjectEditor
         public string CopyOutDocument(string documentOdmaid)
         {
            string path = "";
-          Dms.Provider.Document.UpdateLocalCopy(documentOdmaid, UpdateDocumentFlags.OdUpdateSilent, out path);
+          Dms.Provider.Document.UpdateLocalCopy(documentOdmaid, UpdateDocumentFlags.NoProgressBarOnFetch, out path);
             return path;
         }
 
         public bool CopyOutDocument(string documentOdmaid, string localPath)
         { 
-            return Dms.Provider.Document.UpdateLocalCopy(documentOdmaid, UpdateDocumentFlags.OdOverwriteSilent, out localPath);
+            return Dms.Provider.Document.UpdateLocalCopy(documentOdmaid, UpdateDocumentFlags.Force | UpdateDocumentFlags.NoProgressBarOnFetch, out localPath);
         }
 
         /// <summary>

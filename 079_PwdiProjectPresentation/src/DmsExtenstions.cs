@@ -199,7 +199,7 @@ namespace PwdiProjectPresentation
                     if (!Dms.Provider.Document.UpdateLocalCopy(pi.Document.RepositoryId, UpdateDocumentFlags.DoNotForceRefresh, out path))
                     {
                         var sync = true;
-                        if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.Edit, out path, out sync)) return path;
+                        if (Dms.Provider.Document.Open(pi.Document.RepositoryId, OpenDocumentMode.ReadWrite, out path, out sync)) return path;
                     }
                 }
                 else

@@ -155,7 +155,7 @@ namespace PwIntegrationProvider
 
         /// <summary>
         /// Fetches the server copy, but the local copy of a document checked out to the user is its edit and stays unless
-        /// Force (or OdOverwriteSilent) asks for the server copy; DoNotForceRefresh keeps any local copy there is, and
+        /// Force asks for the server copy; DoNotForceRefresh keeps any local copy there is, and
         /// MakeWritable clears the read-only attribute of the copy. No references are fetched and no progress or dialog is shown.
         /// </summary>
         public bool UpdateLocalCopy(string documenOdmaid, UpdateDocumentFlags flags, out string path)
@@ -164,7 +164,7 @@ namespace PwIntegrationProvider
             string file = Data.DocFile(documenOdmaid);
             if (file == null) return false;
             string local = Data.LocalPath(file);
-            bool force = (flags & (UpdateDocumentFlags.Force | UpdateDocumentFlags.OdOverwriteSilent)) != 0;
+            bool force = (flags & UpdateDocumentFlags.Force) != 0;
             bool keep = !force && File.Exists(local) && (IsOutToMe(DocProps(file)) || (flags & UpdateDocumentFlags.DoNotForceRefresh) != 0);
             path = keep ? local : Fetch(file);
             if ((flags & UpdateDocumentFlags.MakeWritable) != 0) File.SetAttributes(path, FileAttributes.Normal);

@@ -626,7 +626,7 @@ namespace SolriLia
                 if (updateDocument)
                 {
                     string error;
-                    documentUpdated = Dms.Provider.Document.UpdateLocalCopy(odmaId, UpdateDocumentFlags.SilentUpdate, out error);
+                    documentUpdated = Dms.Provider.Document.UpdateLocalCopy(odmaId, UpdateDocumentFlags.NoProgressBarOnFetch, out error);
                 }
             }
             else
