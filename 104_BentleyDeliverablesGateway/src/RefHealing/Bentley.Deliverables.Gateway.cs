@@ -183,11 +183,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         /// This state means that package was received for review.
         /// </summary>
         ReceivedForReview = 5,
-
-        /// <summary>
-        /// This state means that the review of the package was closed (cancelled).
-        /// </summary>
-        ReviewCanceled = 6,
     }
 
     /// <summary>
@@ -324,9 +319,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         None = 6, //0x00000006
         Commented = 7, //0x00000007
         NotRequired = 8, //0x00000008
-
-        // Reactions to an answer (review responses)
-        Confirm = 9,
     }
 
     public enum PWTrDocType
@@ -334,7 +326,6 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         Regular,
         Reference,
         Ignored,
-        Form,
     }
 
     /// <summary>
