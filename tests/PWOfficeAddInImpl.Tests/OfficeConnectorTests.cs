@@ -45,7 +45,7 @@ namespace PWOfficeAddInImpl.Tests
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
             Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
             Environment.SetEnvironmentVariable("DMS_USER", "ann");
-            // no add-in extends the Office add-in here (another run, such as OfficeHost's, may have registered one)
+            // no add-in extends the Office add-in here (the design-map tests register one in the tests' registry)
             Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(EventsProcessor.CustomProcessorsKey, false);
             Array custom = new object[0];
             m_connector.OnConnection(m_word, ext_ConnectMode.ext_cm_Startup, m_addIn, ref custom);
