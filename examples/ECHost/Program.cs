@@ -1,7 +1,8 @@
 // Example host of the DMS server extension (109) and its EC plug-ins: does the EC framework's host part. It loads the
 // spatial extension (050), the in-DMS providers (032, with 049/056's provider bases) and the server extension
 // (ExtensionDirectory.Load: every [ECExtension] provider and event hook), or with --client the server extension into
-// the DMS server's host (LoadIntoServerHost) and the client plug-in (066), which reaches it through the remote proxies;
+// the DMS server's host (LoadIntoServerHost) and the client plug-in (066), which reaches it through the remote proxies
+// (066 holds a connection and a persistence provider: query only);
 // opens a connection on the data source that DMS_DATASOURCE names (as DMS_USER, default user), runs the request named
 // on the command line and prints what the providers answer. Run with LD_LIBRARY_PATH=build/native (the DMS server
 // API's stand-in) and MONO_IOMAP=all (the server extension finds its schema by a backslash path).
