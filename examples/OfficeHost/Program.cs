@@ -4,11 +4,11 @@
 // OnStartupComplete: the add-in loads its custom events processors from the registry), loads its ribbon (GetCustomUI,
 // onLoad) and then does what the arguments say, in their order: an ODMA id is opened as the DMS client opens a
 // document in Word (through the add-in's integrator); --select TEXT selects that text in the active document;
-// --pick NAME is the item the user picks in the chooser windows from then on (else the user cancels them); any other
-// argument is a ribbon control's id, whose onAction callback (named by the add-in's ribbon XML) Office calls. The
-// windows the add-in opens are printed and answered (messages with OK). Last it prints the ribbon's DMS controls and
-// quits Word, which closes the documents (the add-in reports a DMS document's close to the DMS client, which checks it
-// in), then disconnects the add-in. Run under Xvfb with
+// --pick NAME is the item the user picks in the chooser windows and drop-downs from then on (else the user cancels
+// them); any other argument is a ribbon control's id, whose onAction callback (named by the add-in's ribbon XML)
+// Office calls. The windows the add-in opens are printed and answered (messages with OK). Last it prints the ribbon's
+// DMS controls and quits Word, which closes the documents (the add-in reports a DMS document's close to the DMS
+// client, which checks it in), then disconnects the add-in. Run under Xvfb with
 // LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
 // Arguments: [--progid PROGID] (ODMA id | --select TEXT | --pick NAME | control id) ...
 using System;
@@ -133,6 +133,7 @@ namespace OfficeHost
         /// <summary>The DMS client opens the document in Word through the add-in's integrator (its DDE server).</summary>
         static void Open(string odmaId)
         {
+            Word.Document before = s_word.ActiveDocument;
             try
             {
                 ((pwintegrator.Interop.PWIntegratorClass)s_entry.Object).OpenThroughDde(odmaId, false);
@@ -142,7 +143,7 @@ namespace OfficeHost
                 // Marshal.ReleaseComObject of Word's document: no COM object here
             }
             Word.Document doc = s_word.ActiveDocument;
-            Console.WriteLine("open " + odmaId + ": " + (doc == null ? "nothing opened" : doc.FullName + (doc.ReadOnly ? " (read-only)" : "")));
+            Console.WriteLine("open " + odmaId + ": " + (doc == null || doc == before ? "nothing opened" : doc.FullName + (doc.ReadOnly ? " (read-only)" : "")));
         }
 
         /// <summary>The user selects the first place of the text in the active document.</summary>
@@ -181,9 +182,21 @@ namespace OfficeHost
             string marks = Marks();
             MethodInfo action = s_addIn.GetType().GetMethod((string)control.Attribute("onAction"));
             var ribbonControl = new RibbonControl { Id = id };
+            object[] arguments = action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false };
+            if (control.Attribute("getItemCount") != null)
+            {
+                // a drop-down: the user picks the item that --pick names
+                string[] items = Enumerable.Range(0, Convert.ToInt32(Get(control, "getItemCount")))
+                    .Select(i => (string)Call((string)control.Attribute("getItemLabel"), ribbonControl, i)).ToArray();
+                int picked = Array.IndexOf(items, s_pick);
+                Console.WriteLine("  items: " + string.Join(", ", items) + (picked < 0 ? "; none picked" : "; picked " + s_pick));
+                if (picked < 0)
+                    return;
+                arguments = new object[] { ribbonControl, s_pick, picked };
+            }
             try
             {
-                action.Invoke(s_addIn, action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false });
+                action.Invoke(s_addIn, arguments);
             }
             catch (TargetInvocationException e)
             {
