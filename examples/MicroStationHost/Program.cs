@@ -31,10 +31,13 @@ namespace MicroStationHost
         static extern unsafe Guid* GetDocumentGuidFromMoniker(IntPtr moniker);
         [DllImport("dmscli", CharSet = CharSet.Unicode, EntryPoint = "aaApi_GUIDCheckOutDocument")]
         static extern unsafe bool CheckOutDocument(ref Guid documentGuid, string workdir, char* fileName, int bufferSize);
+        [DllImport("dmscli", EntryPoint = "aaApi_GUIDCheckInDocument")]
+        static extern bool CheckInDocument(ref Guid documentGuid);
 
         static readonly Bentley.Interop.MicroStationDGN.Application s_app = new Bentley.Interop.MicroStationDGN.Application();
         static readonly HashSet<Form> s_shown = new HashSet<Form>();
         static string s_container;
+        static Guid? s_document;
 
         [STAThread]
         static int Main(string[] args)
@@ -91,6 +94,12 @@ namespace MicroStationHost
             addIn.RaiseNewDesignFile(AddIn.NewDesignFileEventArgs.When.BeforeDesignFileClose, file);
             s_app.ActiveDesignFile.Close();
             Console.WriteLine("closed " + file);
+            // the DMS integration checks a document it opened back in once it is closed
+            if (s_document.HasValue)
+            {
+                Guid document = s_document.Value;
+                Console.WriteLine((CheckInDocument(ref document) ? "checked in " : "cannot check in ") + arguments[0]);
+            }
             return 0;
         }
 
@@ -120,6 +129,7 @@ namespace MicroStationHost
                     return null;
                 }
                 local = new string(fileName);
+                s_document = *guid;
             }
             if (!File.Exists(local))
             {
