@@ -126,11 +126,7 @@ namespace BRIRIBEX.Audit
         {
             None = 0,
             Current = 1,
-            Previous = 2,
-
-            // Names that 104 (Bentley.Deliverables.Gateway) uses.
-            Transmittal = 3,
-            Package = 4
+            Previous = 2
         }
     }
 }

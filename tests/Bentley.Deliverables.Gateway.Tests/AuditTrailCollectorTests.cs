@@ -73,5 +73,24 @@ namespace Bentley.Deliverables.Gateway.Tests
             Assert.Equal(new[] { "History system", "Ann Lee", "History system" }, history.Select(r => r.User));
             Assert.Equal(new[] { "Status being issued", "Status recalled", "Status issued and reacted" }, history.Select(r => r.Details));
         }
+
+        [Fact]
+        public void ASavedDraftsHistoryTellsAnItemOfThePreviousVersionRemovedFromAnItemVersionRemoved()
+        {
+            const string first = @"{""Package"":{""Subject"":""Pumps""}}";
+            const string second = @"{""Package"":{""Subject"":""Pumps""},""VersionedItemChanges"":[
+                {""Name"":""Old.pdf"",""Location"":2,""Action"":2},{""Name"":""New.pdf"",""Location"":1,""Action"":2}]}";
+            var rows = new[]
+            {
+                Row(1, AuditOperationType.SaveDraft, UserType.Person, "SaveDraft", first),
+                Row(2, AuditOperationType.SaveDraft, UserType.Person, "SaveDraft", second),
+            };
+
+            DeliverablesServices.Start();
+            var records = AuditTrailCollector.CreateModel(new LogScope("tests").Start("audit"), rows, false, null).ToList();
+
+            Assert.Contains("History items deleted: Old.pdf", records[0].Details);
+            Assert.Contains("History item version removed: New.pdf", records[0].Details);
+        }
     }
 }

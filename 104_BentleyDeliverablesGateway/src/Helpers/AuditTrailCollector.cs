@@ -1436,7 +1436,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
         private static HashSet<Guid> CreateItemsAddedLines(AuditTrailDetailsContext context, List<string> detailLines, BRIRIBEX.Audit.SaveDraft saveDraft)
         {
-            var tacItems = saveDraft.ItemsCreated?.Concat(saveDraft.VersionedItemChanges?.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Added && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Transmittal))?.ToList();
+            var tacItems = saveDraft.ItemsCreated?.Concat(saveDraft.VersionedItemChanges?.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Added && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Current))?.ToList();
             if (tacItems == null || !tacItems.Any())
             {
                 return null;
@@ -1541,7 +1541,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         private static void CreateItemVersionsRemovedLines(AuditTrailDetailsContext context, List<string> detailLines, BRIRIBEX.Audit.SaveDraft saveDraft)
         {
             var savedChanges = saveDraft.VersionedItemChanges?.Where(x =>
-                x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Transmittal)
+                x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Current)
                 .ToList();
             
             if (savedChanges == null || !savedChanges.Any())
@@ -1561,7 +1561,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             
             if (saveDraft.VersionedItemChanges != null)
             {
-                itemsRemoved.AddRange(saveDraft.VersionedItemChanges.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Package).Select(x => x.Name));
+                itemsRemoved.AddRange(saveDraft.VersionedItemChanges.Where(x => x.Action == BRIRIBEX.Audit.SaveDraft.VersionedItemAction.Remove && x.Location == BRIRIBEX.Audit.SaveDraft.VersionedItemPackageLocation.Previous).Select(x => x.Name));
             }
 
             if (!itemsRemoved.Any())
