@@ -145,17 +145,23 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
-        public void DsImport_PutsTheWorkingFoldersUnpackedProjectsIntoTheDms()
+        public void DsImport_PutsTheWorkingFoldersUnpackedProjectsIntoTheDms_ButNoneOverADocumentOfItsName()
         {
             string folder = OpenRoad().WorkingDirectory.Folder;
-            Directory.CreateDirectory(Path.Combine(folder, "Tunnel", "_Shortcuts"));
-            File.WriteAllText(Path.Combine(folder, "Tunnel", "_Shortcuts", "ShortcutsHistory.xml"),
-                "<History><ShortProjectID uuid=\"Tunnel-1f8fad5b-d9cb-469f-a165-70867728950e\" desc=\"\" /></History>");
+            foreach (string name in new[] { "Tunnel", "Bridge" })
+            {
+                Directory.CreateDirectory(Path.Combine(folder, name, "_Shortcuts"));
+                File.WriteAllText(Path.Combine(folder, name, "_Shortcuts", "ShortcutsHistory.xml"),
+                    "<History><ShortProjectID uuid=\"" + name + "-1f8fad5b-d9cb-469f-a165-70867728950e\" desc=\"\" /></History>");
+            }
 
             DataShortcutCommands.ImportProjects();
 
             Assert.True(File.Exists(Path.Combine(_root, "Project A", "Tunnel.CivilDSProj")));
             Assert.Contains("state=out", Props("Tunnel.CivilDSProj"));
+            // the data source's Bridge.CivilDSProj (no package) is not taken for the project: the local package stays
+            Assert.Contains("state=in", Props("Bridge.CivilDSProj"));
+            Assert.NotEqual(File.ReadAllBytes(Path.Combine(_root, "Project A", "Bridge.CivilDSProj")), File.ReadAllBytes(Path.Combine(folder, "Bridge.CivilDSProj")));
         }
     }
 }

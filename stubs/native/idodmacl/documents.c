@@ -554,9 +554,12 @@ static int next_id(const char *folder)
     return max + 1;
 }
 
+/* the document that the pending new document (ODMA id ::ODMA\PWise\0, not in the data source) would take the place of */
+static int s_pending;
+
 /* a new document in the DMS folder of the local file's folder, holding the local file (the caller names and saves
- * it); its ODMA id goes to docOdmaID. Where the folder holds a document of that file name already, the local file is
- * its copy: that document is given, for the caller to save with UseExistingDocument. */
+ * it); its ODMA id goes to docOdmaID. Where the folder holds a document of that file name already, the new document
+ * is pending: it names no document until a save-as that uses an existing document makes it that one. */
 int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *format, const WCHAR *locationW)
 {
     char location[MAXP], dir[MAXP], file[MAXP], pp[MAXP], num[32], id[64];
@@ -573,8 +576,8 @@ int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *f
     else if (tolower((unsigned char)name[0]) == 'd') pid = atoi(name + 1);
     if (!find_folder(pid, &folder)) return ERR_NOTFOUND;
     if (find_in_folder(pid, base_name(location), &existing)) {
-        snprintf(id, sizeof id, PREFIX "%d", existing.id);
-        widen(id, docOdmaID, 255);
+        s_pending = existing.id;
+        widen(PREFIX "0", docOdmaID, 255);
         return OK;
     }
     snprintf(file, sizeof file, "%s/%s", folder.folder, base_name(location));
@@ -592,15 +595,19 @@ int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *f
     return OK;
 }
 
-/* stores the document's local copy in the data source; the saved document's ODMA id goes to newOdmaId */
+/* stores the document's local copy in the data source; the saved document's ODMA id goes to newOdmaId. The pending
+ * new document is saved as the existing one where type (DocumentSaveAsType) uses it, over it where it allows that. */
 unsigned int odmaClient_odmaDocumentSaveAsW(const WCHAR *odmaid, WCHAR *newOdmaId, int silent, int type)
 {
     doc_t d;
     char local[MAXP], file[MAXP], id[64];
-    if (!doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
+    int pending;
+    narrow(odmaid, id, sizeof id);
+    pending = !strcmp(id, PREFIX "0");
+    if (pending ? type == 0 || !find_doc(s_pending, &d) : !doc_by_odmaid(odmaid, &d)) return (unsigned int)ERR_NOTFOUND;
     local_path(&d, local, sizeof local);
     doc_file(&d, file, sizeof file);
-    if (access(local, F_OK) == 0 && !copy_writable(local, file)) return (unsigned int)ERR_FAIL;
+    if ((!pending || type == 1) && access(local, F_OK) == 0 && !copy_writable(local, file)) return (unsigned int)ERR_FAIL;
     snprintf(id, sizeof id, PREFIX "%d", d.id);
     widen(id, newOdmaId, 255);
     return OK;
