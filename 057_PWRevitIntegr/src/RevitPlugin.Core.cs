@@ -2,7 +2,8 @@
 // (which also start ProjectPlugin through IntegrationServices), reference processing, the handlers of the host's
 // events, the command binding's handler and the standard handling of a taken-over command. Written from their
 // callers, their names and the members beside them. The start binds the host commands of the registry to the
-// command binding's handler, and the end unbinds them.
+// command binding's handler, and the end unbinds them; a bound command whose host command is posted is bound again
+// at the host's next idle moment.
 #region Namespaces
 
 using System;
@@ -136,6 +137,25 @@ namespace PWRevitIntegr
             StopRevitWorker();
         }
 
+        /// <summary>Posts the host's own command of a command the add-in took over. A bound command's binding is
+        /// removed first (posted while bound, it would come back to the add-in) and put back at the host's next idle
+        /// moment, once the host ran the command.</summary>
+        internal void PostHostCommand(RevitCommandId cmdId)
+        {
+            if (cmdId.HasBinding)
+            {
+                m_pCommandsBinding.UnbindCommand(cmdId.Name);
+                EventHandler<IdlingEventArgs> rebind = null;
+                rebind = (sender, e) =>
+                {
+                    m_pUIApp.Idling -= rebind;
+                    m_pCommandsBinding.BindCommand(cmdId.Name);
+                };
+                m_pUIApp.Idling += rebind;
+            }
+            m_pUIApp.PostCommand(cmdId);
+        }
+
         /// <summary>A workshared file changed in the data source: its references are brought up to date later.</summary>
         private void WorksharedFileChangedHandler(object sender, DS.DocStorage.WorksharedFileChangedEventArgs e)
         {
@@ -208,10 +228,7 @@ namespace PWRevitIntegr
             string id = ExecutedRibbonCommand;
             if (string.IsNullOrEmpty(id) || "USE_WM_COMMAND_STRCMD" == id)
                 return;
-            RevitCommandId cmdId = RevitCommandId.LookupCommandId(id);
-            if (cmdId.HasBinding)
-                RevitPlugin.Instance.GetUIApplication().RemoveAddInCommandBinding(cmdId);
-            RevitPlugin.Instance.GetUIApplication().PostCommand(cmdId);
+            RevitPlugin.Instance.PostHostCommand(RevitCommandId.LookupCommandId(id));
         }
     }
 
@@ -227,7 +244,7 @@ namespace PWRevitIntegr
             string id = e.CommandId.Name;
             if (!DS.DocStorage.Instance.IntegrationEnabled || !CommandsRegistry.HasCommand(id))
             {
-                RevitPlugin.Instance.GetUIApplication().PostCommand(e.CommandId);
+                RevitPlugin.Instance.PostHostCommand(e.CommandId);
                 return;
             }
             CommandBase command = CommandsRegistry.GetCommand(id);

@@ -178,7 +178,8 @@ namespace RevitHost
         /// <summary>The host's own commands that ran, in order.</summary>
         public static readonly System.Collections.Generic.List<string> CommandsRun = new System.Collections.Generic.List<string>();
 
-        /// <summary>The host's own commands: Save saves the active model; the others are recorded only.</summary>
+        /// <summary>The host's own commands: Save saves the active model; the others are recorded only. Then the
+        /// session is idle.</summary>
         public static void RunPostedCommands()
         {
             foreach (string id in CommandHandlerService.Invoked.ToList())
@@ -189,6 +190,7 @@ namespace RevitHost
                 if (id == "ID_REVIT_FILE_SAVE")
                     UIApp.ActiveUIDocument?.Document.Save();
             }
+            UIApp.RaiseIdling();
         }
 
         /// <summary>Closes the active model; another open model becomes the active one.</summary>

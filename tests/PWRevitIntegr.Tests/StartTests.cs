@@ -127,8 +127,8 @@ namespace PWRevitIntegr.Tests
         }
 
         // The host's command binding runs the registered command in the host's place: Reload Latest runs the
-        // add-in's (which posts the host's own); the DXF export of a model of the data source goes through the export
-        // options dialog into the model's folder there.
+        // add-in's (which posts the host's own, unbound until the host is idle again), also a second time; the DXF
+        // export of a model of the data source goes through the export options dialog into the model's folder there.
         [Fact]
         public void BoundCommandsRunTheAddInsCommands()
         {
@@ -139,6 +139,10 @@ namespace PWRevitIntegr.Tests
             {
                 Assert.True(RevitHost.Host.UIApp.RunCommand("ID_WORKSETS_RELOAD_LATEST"));
                 Assert.Contains("ID_WORKSETS_RELOAD_LATEST", UIFrameworkServices.CommandHandlerService.Invoked);
+                Assert.False(Autodesk.Revit.UI.RevitCommandId.LookupCommandId("ID_WORKSETS_RELOAD_LATEST").HasBinding);
+                RevitHost.Host.RunPostedCommands();
+                Assert.True(RevitHost.Host.UIApp.RunCommand("ID_WORKSETS_RELOAD_LATEST"));
+                RevitHost.Host.RunPostedCommands();
 
                 Assert.True(RevitHost.Host.UIApp.RunCommand("ID_EXPORT_DXF"));
                 Assert.Contains("RevitExportOptions: ", RevitHost.Host.WindowsAnswered);
@@ -210,7 +214,8 @@ namespace PWRevitIntegr.Tests
             }
         }
 
-        // DMS off: a taken-over host command runs as the host's own command.
+        // DMS off: a taken-over host command runs as the host's own command; a bound one is posted unbound (else it
+        // would come back to the binding) and bound again when the host is idle.
         [Fact]
         public void TakenOverCommandWithIntegrationOffRunsTheHostsCommand()
         {
@@ -222,6 +227,13 @@ namespace PWRevitIntegr.Tests
                 Assert.IsType<PWRevitIntegr.RevitRibbonHookHandler>(handler.CommandHandler);
                 handler.CommandHandler.Execute(handler);
                 Assert.Equal(new[] { "ID_REVIT_FILE_OPEN" }, UIFrameworkServices.CommandHandlerService.Invoked);
+
+                var reload = Autodesk.Revit.UI.RevitCommandId.LookupCommandId("ID_WORKSETS_RELOAD_LATEST");
+                Assert.True(RevitHost.Host.UIApp.RunCommand(reload.Name));
+                Assert.False(reload.HasBinding);
+                Assert.Contains(reload.Name, UIFrameworkServices.CommandHandlerService.Invoked);
+                RevitHost.Host.RunPostedCommands();
+                Assert.True(reload.HasBinding);
             }
             finally
             {
