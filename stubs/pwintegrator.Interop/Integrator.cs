@@ -5,11 +5,13 @@
 // data source settings of components come from "<root>/.attributes"; a master's satellites are its "sat.<ODMA id>="
 // lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together; a folder is named by
 // the id of its ".project" (ODMA id "::ODMA\PWise\F<id>"), and the files of a local folder go into it as documents.
-// The client's dialogs answer as cancelled, except that the dialog picking a document to attach picks the one
-// ChooseDocument names; references and polling have nothing to report. Locks and dialogs answer with the integer codes
-// of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
+// The client's dialogs answer as cancelled, except that the open dialog and the dialog picking a document to attach
+// pick the one ChooseDocument names where their filter shows it; references and polling have nothing to report. Locks
+// and dialogs answer with the integer codes of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the
+// reference polling sink comes in as a COM object.
 using System;
 using System.Linq;
+using System.Text.RegularExpressions;
 
 namespace pwintegrator.Interop
 {
@@ -403,24 +405,36 @@ namespace pwintegrator.Interop
         public int SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return DialogCancel; }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
         /// <summary>The document (ODMA id) that the client's open dialog picks: named by a test or the host's
-        /// stand-in; when none is named the dialog answers Cancel.</summary>
+        /// stand-in; when none is named, or the dialog's filter does not show it, the dialog answers Cancel.</summary>
         public static Func<string, string, string> ChooseDocument;
+
+        /// <summary>The document that ChooseDocument names, unless it is one of the data source whose file fits none of
+        /// the filter's patterns (separated by | or ;).</summary>
+        private static string Choose(string title, string filter)
+        {
+            string odmaId = ChooseDocument?.Invoke(title, filter);
+            Doc doc = ById(odmaId);
+            if (doc != null && !string.IsNullOrEmpty(filter) && !filter.Split('|', ';').Any(pattern =>
+                    Regex.IsMatch(doc.File, "^" + Regex.Escape(pattern.Trim()).Replace("\\*", ".*").Replace("\\?", ".") + "$", RegexOptions.IgnoreCase)))
+                return null;
+            return odmaId;
+        }
 
         /// <summary>The client's open dialog: the picked document is copied out (checked out unless read-only);
         /// cancelled, no path and no local open.</summary>
         public void OpenDocumentDlgEx(out string localPath, ref bool readOnly, out bool openLocal, string title, string filter)
         {
-            string odmaId = ChooseDocument?.Invoke(title, filter);
+            string odmaId = Choose(title, filter);
             openLocal = string.IsNullOrEmpty(odmaId);
             localPath = null;
             if (!openLocal)
                 OpenDocument(odmaId, out localPath, ref readOnly);
         }
         /// <summary>The client's dialog that picks a document to attach: the one ChooseDocument names, copied out
-        /// read-only for the application to link; cancelled where none is named.</summary>
+        /// read-only for the application to link; cancelled where none is named or the filter does not show it.</summary>
         public int ReferenceSelectToAttachEx(string title, string filter, string highlightOdmaId, out string path, out string odmaId)
         {
-            odmaId = ChooseDocument?.Invoke(title, filter) ?? "";
+            odmaId = Choose(title, filter) ?? "";
             path = "";
             if (odmaId == "")
                 return DialogCancel;

@@ -158,15 +158,23 @@ namespace PWRevitIntegr.Tests
 
         // Link: on a model of the data source the host's Link Revit, bound by the add-in, picks the document in the
         // data source, shows RevitAttachOptionDLG for it and links it, placed as the dialog's default (center to center).
+        // A drawing is no model: the dialog, whose filter does not show it, cannot pick it.
         [Fact]
         public void AttachingADocumentShowsTheAttachDialogAndLinksIt()
         {
             var doc = _session.OpenModel();
+            File.WriteAllText(Path.Combine(_session.DataSource, "Models", "plan.dwg"), "plan");
+            File.WriteAllText(Path.Combine(_session.DataSource, "Models", ".docs", "plan.dwg.props"), "id=9\nversion=1\nstate=in\n");
             RevitHost.Host.WindowsAnswered.Clear();
             RevitHost.Host.AnswerWindows = true;
-            RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
+            RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\9");
             try
             {
+                RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
+                Assert.Empty(RevitHost.Host.WindowsAnswered);
+                Assert.Empty(new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)));
+
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
                 RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
                 Assert.Contains("RevitAttachOptionDLG: ", RevitHost.Host.WindowsAnswered);
                 var link = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)).Cast<RevitLinkType>().Single();
