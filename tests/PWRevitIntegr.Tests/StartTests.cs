@@ -145,7 +145,7 @@ namespace PWRevitIntegr.Tests
                 RevitHost.Host.RunPostedCommands();
 
                 Assert.True(RevitHost.Host.UIApp.RunCommand("ID_EXPORT_DXF"));
-                Assert.Contains("RevitExportOptions: ", RevitHost.Host.WindowsAnswered);
+                Assert.Contains("RevitExportOptions Export options: ", RevitHost.Host.WindowsAnswered);
                 Assert.Contains("state=in", _session.Props("tower.dxf"));
             }
             finally
@@ -158,7 +158,7 @@ namespace PWRevitIntegr.Tests
 
         // Link: on a model of the data source the host's Link Revit, bound by the add-in, picks the document in the
         // data source, shows RevitAttachOptionDLG for it and links it, placed as the dialog's default (center to center).
-        // A drawing is no model: the dialog, whose filter does not show it, cannot pick it.
+        // A drawing is no model: the dialog, whose filter does not show it, cannot pick it; Link CAD links it.
         [Fact]
         public void AttachingADocumentShowsTheAttachDialogAndLinksIt()
         {
@@ -176,11 +176,17 @@ namespace PWRevitIntegr.Tests
 
                 RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
                 RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
-                Assert.Contains("RevitAttachOptionDLG: ", RevitHost.Host.WindowsAnswered);
+                Assert.Contains("RevitAttachOptionDLG Attach options: ", RevitHost.Host.WindowsAnswered);
                 var link = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)).Cast<RevitLinkType>().Single();
                 Assert.Equal(Path.Combine(Path.GetDirectoryName(doc.PathName), "site.rvt"), ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()));
                 var instance = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkInstance)).Cast<RevitLinkInstance>().Single();
                 Assert.Equal(ImportPlacement.Centered, instance.Placement);
+
+                // the drawing through the host's Link CAD: its options dialog
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\9");
+                RevitHost.Host.RunCommand("ID_FILE_CADFORMAT_LINK");
+                Assert.Contains("RevitAttachCADOptionDLG Attach CAD Link Options: ", RevitHost.Host.WindowsAnswered);
+                Assert.Equal("plan.dwg", new FilteredElementCollector(doc).OfClass(typeof(CADLinkType)).Single().Name);
             }
             finally
             {
