@@ -127,8 +127,8 @@ namespace PWRevitIntegr.Tests
         }
 
         // The host's command binding runs the registered command in the host's place: Reload Latest runs the
-        // add-in's (which posts the host's own); the DXF export of a model of the data source goes through the export
-        // options dialog into the model's folder there.
+        // add-in's (which posts the host's own, unbound until the host is idle again), also a second time; the DXF
+        // export of a model of the data source goes through the export options dialog into the model's folder there.
         [Fact]
         public void BoundCommandsRunTheAddInsCommands()
         {
@@ -139,9 +139,13 @@ namespace PWRevitIntegr.Tests
             {
                 Assert.True(RevitHost.Host.UIApp.RunCommand("ID_WORKSETS_RELOAD_LATEST"));
                 Assert.Contains("ID_WORKSETS_RELOAD_LATEST", UIFrameworkServices.CommandHandlerService.Invoked);
+                Assert.False(Autodesk.Revit.UI.RevitCommandId.LookupCommandId("ID_WORKSETS_RELOAD_LATEST").HasBinding);
+                RevitHost.Host.RunPostedCommands();
+                Assert.True(RevitHost.Host.UIApp.RunCommand("ID_WORKSETS_RELOAD_LATEST"));
+                RevitHost.Host.RunPostedCommands();
 
                 Assert.True(RevitHost.Host.UIApp.RunCommand("ID_EXPORT_DXF"));
-                Assert.Contains("RevitExportOptions: ", RevitHost.Host.WindowsAnswered);
+                Assert.Contains("RevitExportOptions Export options: ", RevitHost.Host.WindowsAnswered);
                 Assert.Contains("state=in", _session.Props("tower.dxf"));
             }
             finally
@@ -154,21 +158,35 @@ namespace PWRevitIntegr.Tests
 
         // Link: on a model of the data source the host's Link Revit, bound by the add-in, picks the document in the
         // data source, shows RevitAttachOptionDLG for it and links it, placed as the dialog's default (center to center).
+        // A drawing is no model: the dialog, whose filter does not show it, cannot pick it; Link CAD links it.
         [Fact]
         public void AttachingADocumentShowsTheAttachDialogAndLinksIt()
         {
             var doc = _session.OpenModel();
+            File.WriteAllText(Path.Combine(_session.DataSource, "Models", "plan.dwg"), "plan");
+            File.WriteAllText(Path.Combine(_session.DataSource, "Models", ".docs", "plan.dwg.props"), "id=9\nversion=1\nstate=in\n");
             RevitHost.Host.WindowsAnswered.Clear();
             RevitHost.Host.AnswerWindows = true;
-            RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
+            RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\9");
             try
             {
                 RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
-                Assert.Contains("RevitAttachOptionDLG: ", RevitHost.Host.WindowsAnswered);
+                Assert.Empty(RevitHost.Host.WindowsAnswered);
+                Assert.Empty(new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)));
+
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\8");
+                RevitHost.Host.RunCommand("ID_RVTDOC_LINK");
+                Assert.Contains("RevitAttachOptionDLG Attach options: ", RevitHost.Host.WindowsAnswered);
                 var link = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)).Cast<RevitLinkType>().Single();
                 Assert.Equal(Path.Combine(Path.GetDirectoryName(doc.PathName), "site.rvt"), ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()));
                 var instance = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkInstance)).Cast<RevitLinkInstance>().Single();
                 Assert.Equal(ImportPlacement.Centered, instance.Placement);
+
+                // the drawing through the host's Link CAD: its options dialog
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\9");
+                RevitHost.Host.RunCommand("ID_FILE_CADFORMAT_LINK");
+                Assert.Contains("RevitAttachCADOptionDLG Attach CAD Link Options: ", RevitHost.Host.WindowsAnswered);
+                Assert.Equal("plan.dwg", new FilteredElementCollector(doc).OfClass(typeof(CADLinkType)).Single().Name);
             }
             finally
             {
@@ -210,7 +228,8 @@ namespace PWRevitIntegr.Tests
             }
         }
 
-        // DMS off: a taken-over host command runs as the host's own command.
+        // DMS off: a taken-over host command runs as the host's own command; a bound one is posted unbound (else it
+        // would come back to the binding) and bound again when the host is idle.
         [Fact]
         public void TakenOverCommandWithIntegrationOffRunsTheHostsCommand()
         {
@@ -222,6 +241,13 @@ namespace PWRevitIntegr.Tests
                 Assert.IsType<PWRevitIntegr.RevitRibbonHookHandler>(handler.CommandHandler);
                 handler.CommandHandler.Execute(handler);
                 Assert.Equal(new[] { "ID_REVIT_FILE_OPEN" }, UIFrameworkServices.CommandHandlerService.Invoked);
+
+                var reload = Autodesk.Revit.UI.RevitCommandId.LookupCommandId("ID_WORKSETS_RELOAD_LATEST");
+                Assert.True(RevitHost.Host.UIApp.RunCommand(reload.Name));
+                Assert.False(reload.HasBinding);
+                Assert.Contains(reload.Name, UIFrameworkServices.CommandHandlerService.Invoked);
+                RevitHost.Host.RunPostedCommands();
+                Assert.True(reload.HasBinding);
             }
             finally
             {
