@@ -88,8 +88,8 @@ namespace CivilDataShortcut
             var odmaId = new StringBuilder(255);
             if (NativeMethods.NewDocument(odmaId, ODM_SILENT, null, localPath) != 0)
                 return "";
-            if (leaveOut)
-                NativeMethods.odmaDocumentLock(odmaId.ToString(), 0);
+            if (leaveOut && NativeMethods.odmaDocumentLock(odmaId.ToString(), 0) != 0)
+                return "";
             return odmaId.ToString();
         }
 
