@@ -115,7 +115,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
         private void OnWakeup (object state)
             {
-            if (m_paused || !m_licenseOk)
+            if (m_paused)
                 return;
 
             this.GetLogger (MethodBase.GetCurrentMethod ()).trace ("Woken up to nudge plugin source servicing jobs");

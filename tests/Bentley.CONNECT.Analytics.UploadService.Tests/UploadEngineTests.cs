@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -15,20 +16,14 @@ using Xunit;
 
 namespace Bentley.CONNECT.Analytics.UploadService.Tests
 {
-    /// <summary>An upload plug-in that the test's service.config names; it counts what the service asks of it.</summary>
+    /// <summary>An upload plug-in that the test's service.config names; it records the sources the service asks of it.</summary>
     public class RecordingPlugin : IUploadPlugin
     {
-        public static int Created;
-        public static int SourcesAsked;
-
-        public RecordingPlugin()
-        {
-            Interlocked.Increment(ref Created);
-        }
+        public static readonly ConcurrentBag<string> SourcesAsked = new ConcurrentBag<string>();
 
         public IConnectedSource GetConnectedSource(XmlNode configuration)
         {
-            Interlocked.Increment(ref SourcesAsked);
+            SourcesAsked.Add(GetType().Name + " " + configuration.SelectSingleNode("dbtype").InnerText);
             throw new InvalidOperationException("no source in this test");
         }
 
@@ -52,18 +47,18 @@ namespace Bentley.CONNECT.Analytics.UploadService.Tests
             var doc = new XmlDocument();
             doc.Load(Path.Combine(dir, "074_BentleyCONNECTAnalyticsUploadSer", "src", "service.config"));
             var plugins = doc.SelectNodes("//plugin").Cast<XmlElement>().ToList();
-            var types = new[] { typeof(RecordingPlugin), typeof(OtherRecordingPlugin) };
-            for (int i = 0; i < plugins.Count; i++)
+            foreach (var plugin in plugins)
             {
-                plugins[i].SetAttribute("assembly", types[i].Assembly.GetName().Name);
-                plugins[i].SetAttribute("type", types[i].FullName);
+                var type = plugin.GetAttribute("assembly") == "TransmittalsPlugin" ? typeof(OtherRecordingPlugin) : typeof(RecordingPlugin);
+                plugin.SetAttribute("assembly", type.Assembly.GetName().Name);
+                plugin.SetAttribute("type", type.FullName);
             }
 
             return doc.OuterXml;
         }
 
         [Fact]
-        public void StartedServiceLoadsThePluginsAsksTheLicenceAndRunsNothingBehindTheRefusal()
+        public void StartedServiceLogsTheRefusedLicenceAndServicesTheSourcesThatHaveAnAccount()
         {
             var file = new ServiceConfigFileLock();
             File.WriteAllText(file.Path, ShippedConfigWithRecordingPlugin());
@@ -82,12 +77,13 @@ namespace Bentley.CONNECT.Analytics.UploadService.Tests
                 for (int i = 0; i < 100 && !logged("Failed to record a SELECTServer licensing usage"); i++) Thread.Sleep(100);
                 Assert.True(logged("Failed to record a SELECTServer licensing usage: license status = LS_NO_LICENSE"));
 
-                for (int i = 0; i < 100 && !logged("Work kick-off"); i++) Thread.Sleep(100);
-                Thread.Sleep(500);
-                Assert.True(logged("Work kick-off"));
-                Assert.True(RecordingPlugin.Created >= 2, string.Join("\n", memory.GetEvents().Select(e => e.RenderedMessage)));
-                Assert.False(logged("Woken up to nudge plugin source servicing jobs"));
-                Assert.Equal(0, RecordingPlugin.SourcesAsked);
+                // The queue upload and the collection of both sources of the service with an account ask for their source.
+                for (int i = 0; i < 100 && RecordingPlugin.SourcesAsked.Distinct().Count() < 2; i++) Thread.Sleep(100);
+                Thread.Sleep(1000);
+                Assert.True(logged("Woken up to nudge plugin source servicing jobs"));
+                Assert.Equal(new[] { "OtherRecordingPlugin SqlServer", "RecordingPlugin SqlServer" }, RecordingPlugin.SourcesAsked.Distinct().OrderBy(a => a));
+                Assert.True(logged("Task [Bentley.CONNECT.Analytics.UploadService.QueueUploadJob.Execute] execution failed. Exception: no source in this test"));
+                Assert.True(logged("Task [Bentley.CONNECT.Analytics.UploadService.ScheduledPluginTaskExecutionJob.Execute] execution failed. Exception: no source in this test"));
             }
             finally
             {
