@@ -102,8 +102,6 @@ Public Enum EnumMenu
     seperater = 18000
     ' Members callers name that no first-commit member is, each with a value of its own
     ImpacAnalysis_All = 10111
-    showLinkedDocumentsInViewer = 17104
-    endTestMode = 14005
 End Enum
 ''' <summary>
 ''' None is 0, so an unset variable of this type starts as None.
@@ -114,9 +112,6 @@ Public Enum EnumSelectMode
     SelectZoomIn
     SelectZoomOut
     SelectZoomWindow
-    ' Members callers name that no first-commit member is, each with a value of its own
-    SelectNodes = 5
-    SelectWindow = 6
 End Enum
 Friend Enum EnumMenuItemObject
     Blank
@@ -139,11 +134,5 @@ Public Enum EnumGraphMode
     ReadOnlyMode
     ViewOnlyMode
     OutlineMode
-    ' Members callers name that no first-commit member is, each with a value of its own
-    DefaultView = 9
-    Normal = 10
-    Edit = 11
-    EditInView = 12
-    Viewer = 13
-    Require = 14
+
 End Enum

@@ -66,11 +66,11 @@ Public Class KNGCommonPractices
                 Shadow.Style = CType(1, Lassalle.Flow.ShadowStyle)
                 Shadow.Size = New Size(7, 7)
                 Shadow.Color = Color.LightGray
-            ' Hidden and unselectable; Free leaves every display property as it was.
+            ' Hidden and unselectable; Normal leaves every display property as it was.
             Case EnumDisPlayStatus.UngroupedGroup
                 hidden = True
                 Selectable = False
-            Case EnumDisPlayStatus.Free
+            Case EnumDisPlayStatus.Normal
                 '//Be nothing
         End Select
     End Function

@@ -236,7 +236,7 @@ Public Class KNGComponent
             Case EnumDisPlayStatus.UngroupedGroup
                 hidden = True
                 Selectable = False
-            Case EnumDisPlayStatus.Free
+            Case EnumDisPlayStatus.Normal
                 '//Be nothing
         End Select
     End Function

@@ -376,7 +376,7 @@ Last:
     ''' </summary>
     Public Overridable Function Expand() As Boolean
         If Children.Count > 0 Then
-            If Not (m_nodeGroup Is Nothing) AndAlso m_nodeGroup.Style = KNDesignMapNodeGroup.GroupStyle.Hierarchy Then
+            If Not (m_nodeGroup Is Nothing) AndAlso m_nodeGroup.Style = KNDesignMapNodeGroup.GroupStyle.Reconstruct Then
                 m_nodeGroup.Expand()
                 m_ObteNix.SyncGraphWithDesignmap()
             Else
@@ -405,7 +405,7 @@ Last:
     ''' is set, on either path.
     ''' </summary>
     Public Overridable Function Collapse() As Boolean
-        If Not (m_nodeGroup Is Nothing) AndAlso m_nodeGroup.Style = KNDesignMapNodeGroup.GroupStyle.Hierarchy Then
+        If Not (m_nodeGroup Is Nothing) AndAlso m_nodeGroup.Style = KNDesignMapNodeGroup.GroupStyle.Reconstruct Then
             m_nodeGroup.Collapse()
             m_ObteNix.SyncGraphWithDesignmap()
         Else

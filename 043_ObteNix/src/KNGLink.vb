@@ -647,13 +647,13 @@ Imports DranoTo
                     gInCount = kng.FromToLinks.Count
                     gOutCount = kng.ToFromLinks.Count
                     Select Case m_KNLink.GroupLinkDirection
-                        Case KNLink.GROUP_LINK_DIRECTION.Both
+                        Case KNLink.GROUP_LINK_DIRECTION.BiDirection
                             ArrowDst.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
                             ArrowOrg.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
-                        Case KNLink.GROUP_LINK_DIRECTION.Org2Dst
+                        Case KNLink.GROUP_LINK_DIRECTION.SameDirection
                             ArrowDst.Style = Lassalle.Flow.ArrowStyle.None
                             ArrowOrg.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
-                        Case KNLink.GROUP_LINK_DIRECTION.Dst2Org
+                        Case KNLink.GROUP_LINK_DIRECTION.ReverseDirection
                             ArrowDst.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
                             ArrowOrg.Style = Lassalle.Flow.ArrowStyle.None
                     End Select

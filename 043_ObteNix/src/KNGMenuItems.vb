@@ -1053,7 +1053,7 @@ Public Class KNGMenuItems
                 Return in_Selection.CanAssignToGroup
             Case EnumMenu.NewGroup
                 Return in_Selection.CanCreateNewGroup
-            Case EnumMenu.showLinkedDocumentsInViewer  'FCR0066
+            Case EnumMenu.showSelectionInNewWindow  'FCR0066
                 ' Browser maps never offer the linked-document search.
                 If m_ObteNix.DesignMap.IsBrowserMap Then
                     Return False
@@ -1091,7 +1091,7 @@ Public Class KNGMenuItems
                 m_ObteNix.AssignToGroup()
             Case EnumMenu.NewGroup
                 m_ObteNix.CreateNewGroup()
-            Case EnumMenu.showLinkedDocumentsInViewer
+            Case EnumMenu.showSelectionInNewWindow
                 m_ObteNix.ShowLinkedDocumentsInSearchResults(True)
 
             Case EnumMenu.showSelectionInSerachResults
@@ -1243,7 +1243,7 @@ Public Class KNGMenuItems
             Case EnumMenu.statistics
                 'TCS00071488 TCS00076224
                 Return True
-            Case EnumMenu.endTestMode
+            Case EnumMenu.returnToDesignView
                 ' End test mode is shown only in TestMode.
                 Return EnumGraphMode.TestMode = m_ObteNix.GraphMode
             Case EnumMenu.collapseAll
@@ -1265,7 +1265,7 @@ Public Class KNGMenuItems
             Case EnumMenu.statistics
                 'TCS00071488 TCS00076224
                 m_ObteNix.ShowStatistics()
-            Case EnumMenu.endTestMode
+            Case EnumMenu.returnToDesignView
                 m_ObteNix.EndTestView()
             Case EnumMenu.collapseAll
                 m_ObteNix.CollapseAll(False)

@@ -1581,8 +1581,6 @@ Public Class KNGNode
         InsideCollapseGroup = 4
         InUngroupedGroup = 5
         UngroupedGroup = 6
-        ' Members callers name that no first-commit member is, each with a value of its own
-        Free = 7
     End Enum
     Public Overrides Property Location() As System.Drawing.PointF
         Get

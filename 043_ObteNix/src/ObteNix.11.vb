@@ -333,12 +333,12 @@ Partial Public Class ObteNix
     End Function
     ''' <summary>
     ''' Builds the tree for a link, recursing into group members, and returns their combined
-    ''' direction. It starts as RIGHT, becomes BOTH as soon as two members disagree, and stays RIGHT
+    ''' direction. It starts as SameDirection, becomes BiDirection as soon as two members disagree, and stays SameDirection
     ''' for a group with no members.
     ''' </summary>
     Private Function ConstructTip(ByVal node As TreeNode, ByVal link As KNLink) As KNLink.GROUP_LINK_DIRECTION
         Dim ret As KNLink.GROUP_LINK_DIRECTION
-        ret = KNLink.GROUP_LINK_DIRECTION.RIGHT
+        ret = KNLink.GROUP_LINK_DIRECTION.SameDirection
         If link Is Nothing Then Return ret
         ' Nodes come from the cache first and then from the graph's own items. Either may still be
         ' Nothing, and an exception from ShortText ends the build silently in SetListGLink's
@@ -375,9 +375,9 @@ Partial Public Class ObteNix
             Dim lgl As KNLink.GROUP_LINK_DIRECTION
             Dim firstOne As Boolean = True
             For Each sgl In kgl.FromToLinks
-                ' A member without a Tag adds a plain text row and counts as RIGHT.
+                ' A member without a Tag adds a plain text row and counts as SameDirection.
                 If sgl.Tag Is Nothing Then
-                    lgl = KNLink.GROUP_LINK_DIRECTION.RIGHT
+                    lgl = KNLink.GROUP_LINK_DIRECTION.SameDirection
                     trvGLink.Nodes.Add(sgl.FromName & "->" & sgl.ToName)
                 Else
                     lgl = ConstructTip(trvGLink, CType(sgl.Tag, KNLink))
@@ -388,7 +388,7 @@ Partial Public Class ObteNix
                     firstOne = False
                 Else
                     If Not ret = lgl Then
-                        ret = KNLink.GROUP_LINK_DIRECTION.BOTH
+                        ret = KNLink.GROUP_LINK_DIRECTION.BiDirection
                     End If
                 End If
 
@@ -396,17 +396,17 @@ Partial Public Class ObteNix
 
             For Each sgl In kgl.ToFromLinks
                 If sgl.Tag Is Nothing Then
-                    lgl = KNLink.GROUP_LINK_DIRECTION.RIGHT
+                    lgl = KNLink.GROUP_LINK_DIRECTION.SameDirection
                     trvGLink.Nodes.Add(sgl.FromName & "<-" & sgl.ToName)
                 Else
                     lgl = ConstructTip(trvGLink, CType(sgl.Tag, KNLink))
                 End If
-                ' ToFrom members point the opposite way, so RIGHT and LEFT swap while BOTH is
-                ' kept. One FromTo RIGHT plus one ToFrom RIGHT therefore gives BOTH.
-                If lgl = KNLink.GROUP_LINK_DIRECTION.RIGHT Then
-                    lgl = KNLink.GROUP_LINK_DIRECTION.LEFT
-                ElseIf lgl = KNLink.GROUP_LINK_DIRECTION.LEFT Then
-                    lgl = KNLink.GROUP_LINK_DIRECTION.RIGHT
+                ' ToFrom members point the opposite way, so SameDirection and ReverseDirection swap while BiDirection is
+                ' kept. One FromTo SameDirection plus one ToFrom SameDirection therefore gives BiDirection.
+                If lgl = KNLink.GROUP_LINK_DIRECTION.SameDirection Then
+                    lgl = KNLink.GROUP_LINK_DIRECTION.ReverseDirection
+                ElseIf lgl = KNLink.GROUP_LINK_DIRECTION.ReverseDirection Then
+                    lgl = KNLink.GROUP_LINK_DIRECTION.SameDirection
                 End If
 
                 If firstOne Then
@@ -414,18 +414,18 @@ Partial Public Class ObteNix
                     firstOne = False
                 Else
                     If Not ret = lgl Then
-                        ret = KNLink.GROUP_LINK_DIRECTION.BOTH
+                        ret = KNLink.GROUP_LINK_DIRECTION.BiDirection
                     End If
                 End If
 
             Next
 
             Select Case ret
-                Case KNLink.GROUP_LINK_DIRECTION.BOTH
+                Case KNLink.GROUP_LINK_DIRECTION.BiDirection
                     trvGLink.Text = fNode.ShortText & "<->" & tNode.ShortText
-                Case KNLink.GROUP_LINK_DIRECTION.LEFT
+                Case KNLink.GROUP_LINK_DIRECTION.ReverseDirection
                     trvGLink.Text = fNode.ShortText & "<-" & tNode.ShortText
-                Case KNLink.GROUP_LINK_DIRECTION.RIGHT
+                Case KNLink.GROUP_LINK_DIRECTION.SameDirection
                     trvGLink.Text = fNode.ShortText & "->" & tNode.ShortText
             End Select
         Else

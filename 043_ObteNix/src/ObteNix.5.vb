@@ -256,7 +256,7 @@ Partial Public Class ObteNix
                             Next
                         End If
 
-                        m_DesignMapChanged = (m_designMap.Status = DranoTo.KNDesignMap.LocalStatus.Latest)
+                        m_DesignMapChanged = (m_designMap.Status = DranoTo.KNDesignMap.LocalStatus.LocallyModified)
                         SetBirdView()
 
                         Me.Timer1.Start()

@@ -344,7 +344,7 @@ Partial Public Class ObteNix
 
         ' The prompt is shown only for unsaved changes in the default view. Yes commits, No
         ' continues without saving, and Cancel aborts the test.
-        If m_DesignMapChanged = True AndAlso m_GraphMode = EnumGraphMode.DefaultView Then
+        If m_DesignMapChanged = True AndAlso m_GraphMode = EnumGraphMode.DesignMode Then
             Result = PublicShare.KNMsgBox("SaveMapBeforeTestMode", MsgBoxStyle.YesNoCancel)
             If Result = MsgBoxResult.Yes Then
                 m_designMap.Commit()

@@ -235,8 +235,8 @@ Partial Public Class ObteNix
                     newMap.Links.Add(newLink.KNLink, True, False)
                 End If
             Next
-            ' Registered before saving; Open gets an empty node ID, so no block is focused.
-            newMap.Status = DranoTo.KNDesignMap.LocalStatus.Registered
+            ' Locally modified before saving; Open gets an empty node ID, so no block is focused.
+            newMap.Status = DranoTo.KNDesignMap.LocalStatus.LocallyModified
             newMap.Save()
             RaiseEvent Open(newMap.ID, "")
         End If

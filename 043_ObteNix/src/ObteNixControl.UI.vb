@@ -136,12 +136,12 @@ Partial Public Class ObteNix
 
     ''' <summary>
     ''' Counts are reset on each enter, so DragOver judges only the current drag. Drops are taken
-    ''' only in Normal mode.
+    ''' only in design mode.
     ''' </summary>
     Private Sub AddFlow1_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles AddFlow1.DragEnter
         m_dragCNT = 0
         m_dragKDM = False
-        If m_GraphMode <> EnumGraphMode.Normal Then
+        If m_GraphMode <> EnumGraphMode.DesignMode Then
             e.Effect = DragDropEffects.None
             Exit Sub
         End If

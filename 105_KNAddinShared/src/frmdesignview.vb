@@ -213,7 +213,7 @@ Partial Friend Class frmDesignView
             ObteNix1.Visible = False
             ObteNix1.DesignMap = designmap
             blockFilter1.Initialize(ObteNix1.DesignMap, m_sys)
-            ObteNix1.GraphMode = ObteNix.EnumGraphMode.Require
+            ObteNix1.GraphMode = ObteNix.EnumGraphMode.NavigateMode
             Sys.GetNodeCache().SetNodeWatch(designmap.Nodes)
             If ObteNix1.Settings.DefBlockDisplayInfo.Name <> prevDisp.Name Then
                 Dim nextDispInfo As KNDesignMapView
@@ -540,7 +540,7 @@ Partial Friend Class frmDesignView
         Me.ObteNix1.DesignMapChanged = False
         Me.ObteNix1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.ObteNix1.Filter = Nothing
-        Me.ObteNix1.GraphMode = ObteNix.EnumGraphMode.Require
+        Me.ObteNix1.GraphMode = ObteNix.EnumGraphMode.NavigateMode
         Me.ObteNix1.GroupLayOut = False
         Me.ObteNix1.IsFreeStyle = False
         Me.ObteNix1.IsReadOnly = False

@@ -49,8 +49,6 @@ Partial Public Class KNDesignMap
         Committed
         ' Members callers name that no first-commit member is, each with a value of its own
         Impacted = 2
-        Latest = 3
-        Registered = 4
     End Enum
 
 #End Region

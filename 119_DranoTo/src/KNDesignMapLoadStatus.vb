@@ -13,13 +13,10 @@ Public Enum KNDesignMapLoadStatus
     NeedAttention
     Unknown
     ' the states of a map under the consistency check (082's FrmDesignCheck), values of their own
-    LOADING
-    OUT_OF_DATE
     DOC_OUT_OF_DATE
     DOC_CHECKED_OUT
     DXP_NEWER_FILE_CHECKED_OUT
     DXP_OLDER_FILE_CHECKED_OUT
     SUCCESS_BOTH_CHK_IN
-    NO_DOCUMENT
     FAIL
 End Enum

@@ -9,7 +9,6 @@
         Public Enum GroupStyle
             HideNodes = 1
             Reconstruct = 2
-            Hierarchy = 3
         End Enum
         Private m_nodes As KNDesignMapNodes
 		Private m_links As KNDesignMapLinks

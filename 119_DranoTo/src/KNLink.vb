@@ -6,12 +6,6 @@ Public Class KNLink
         SameDirection = 1
         ReverseDirection
         BiDirection
-        ' Members callers name that no first-commit member is, each with a value of its own
-        Org2Dst = 4
-        RIGHT = 5
-        Dst2Org = 6
-        LEFT = 7
-        Both = 8
     End Enum
 
     Public FromNodeID As String

@@ -44,7 +44,7 @@ namespace ObbeRix
             btnZoomOut.Enabled = hasMap;
             btnBirdView.Enabled = hasMap;
             btnBirdView.Checked = hasMap && graph.ShowBirdView;
-            btnZoomWindow.Checked = hasMap && EnumSelectMode.SelectWindow == graph.SelectMode;
+            btnZoomWindow.Checked = hasMap && EnumSelectMode.SelectZoomWindow == graph.SelectMode;
             btnRefresh.Enabled = IsConnected(0);
             if (updateSelection)
             {
@@ -106,7 +106,7 @@ namespace ObbeRix
             KNDesignMap designMap = new KNDesignMap();
             if (!designMap.Load(doc))
                 return null;
-            AddNewKDMTab(doc.DisplayName, designMap.ID, readOnly ? EnumGraphMode.Viewer : EnumGraphMode.Edit);
+            AddNewKDMTab(doc.DisplayName, designMap.ID, readOnly ? EnumGraphMode.ViewOnlyMode : EnumGraphMode.DesignMode);
             m_currentObteNix.DesignMap = designMap;
             m_currentObteNix.Show(true, false);
             SetupCurrentObteNix();

@@ -368,7 +368,7 @@ namespace ObbeRix {
             this.ObteNix1.DesignMapChanged = false;
             this.ObteNix1.Dock = System.Windows.Forms.DockStyle.Fill;
             this.ObteNix1.Filter = null;
-            this.ObteNix1.GraphMode = EnumGraphMode.EditInView;
+            this.ObteNix1.GraphMode = EnumGraphMode.ReadOnlyMode;
             this.ObteNix1.GroupLayOut = false;
             this.ObteNix1.IsFreeStyle = false;
             this.ObteNix1.IsReadOnly = false;
@@ -378,7 +378,7 @@ namespace ObbeRix {
             this.ObteNix1.Name = "ObteNix1";
             this.ObteNix1.Orientation = KNDesignMapView.enumOrientation.Left;
             this.ObteNix1.OwnerDraw = false;
-            this.ObteNix1.SelectMode = EnumSelectMode.SelectNodes;
+            this.ObteNix1.SelectMode = EnumSelectMode.SelectNormal;
             this.ObteNix1.Settings = knSettings1;
             this.ObteNix1.ShowBirdView = false;
             this.ObteNix1.ShowLinkText = true;
@@ -505,7 +505,7 @@ namespace ObbeRix {
             m_currentObteNix = this.ObteNix1;
             m_currentObteNix.SetupKNSystem(m_knSystem);
             m_currentObteNix.DesignMap = m_dmRef;
-            m_currentObteNix.GraphMode = EnumGraphMode.EditInView;
+            m_currentObteNix.GraphMode = EnumGraphMode.ReadOnlyMode;
 
             m_knSystem.GetApplicationLinkers().Add(new PWDocLinker());
             m_legacyType = KNSystem.DefaultLegacyObjectType;
@@ -628,10 +628,10 @@ namespace ObbeRix {
         }
 
         protected void OnZoomWindowBtn(Object sender, EventArgs e) {
-            if (EnumSelectMode.SelectWindow == m_currentObteNix.SelectMode) {
-                m_currentObteNix.SelectMode = EnumSelectMode.SelectNodes;
+            if (EnumSelectMode.SelectZoomWindow == m_currentObteNix.SelectMode) {
+                m_currentObteNix.SelectMode = EnumSelectMode.SelectNormal;
             } else {
-                m_currentObteNix.SelectMode = EnumSelectMode.SelectWindow;
+                m_currentObteNix.SelectMode = EnumSelectMode.SelectZoomWindow;
             }
         }
 
@@ -652,7 +652,7 @@ namespace ObbeRix {
         }
 
         protected void OnGraphAfterZoomView(Object sender, float oldZoomRatio, float newZoomRatio) {
-            m_currentObteNix.SelectMode = EnumSelectMode.SelectNodes;
+            m_currentObteNix.SelectMode = EnumSelectMode.SelectNormal;
         }
 
         protected void OnGraphShowPropertyPage(DranoTo.KNDesignMapNode in_designNode, bool in_isReadOnly, bool in_forcePopUp) {
@@ -1002,7 +1002,7 @@ namespace ObbeRix {
                     if (null == graph) {
                         continue;
                     }
-                    if (EnumGraphMode.Edit != graph.GraphMode && EnumGraphMode.Viewer != graph.GraphMode) {
+                    if (EnumGraphMode.DesignMode != graph.GraphMode && EnumGraphMode.ViewOnlyMode != graph.GraphMode) {
                         continue;
                     }
                     if (null != graph.DesignMap && null != graph.DesignMap.Document) {
@@ -1049,7 +1049,7 @@ namespace ObbeRix {
                     ObteNix.ObteNix graph = (ObteNix.ObteNix)GetFirstControlOnPage(tabPage);
                     if (null != graph && null != graph.DesignMap && null != graph.DesignMap.Document
                         && "LOGICAL_DOCUMENT" != graph.DesignMap.Document.ID) {
-                        if (EnumGraphMode.Edit == graph.GraphMode || EnumGraphMode.Viewer == graph.GraphMode) {
+                        if (EnumGraphMode.DesignMode == graph.GraphMode || EnumGraphMode.ViewOnlyMode == graph.GraphMode) {
                             if (graph.DesignMapChanged) {
                                 ++cntVisModGraphs;
                             }
@@ -1130,7 +1130,7 @@ namespace ObbeRix {
                 ObteNix.ObteNix graph = GetGraphControlFromPage(tabPage);
                 if (null != graph && null != graph.DesignMap && null != graph.DesignMap.Document
                 && "LOGICAL_DOCUMENT" != graph.DesignMap.Document.ID) {
-                    if (EnumGraphMode.Edit == graph.GraphMode || EnumGraphMode.Viewer == graph.GraphMode) {
+                    if (EnumGraphMode.DesignMode == graph.GraphMode || EnumGraphMode.ViewOnlyMode == graph.GraphMode) {
                         if (graph.DesignMapChanged) {
                             CommitKDM(graph);
                         }
@@ -1395,7 +1395,7 @@ namespace ObbeRix {
             graph.Name = id;
             graph.Orientation = KNDesignMapView.enumOrientation.Up;
             graph.OwnerDraw = false;
-            graph.SelectMode = EnumSelectMode.SelectNodes;
+            graph.SelectMode = EnumSelectMode.SelectNormal;
             graph.ShowBirdView = false;
             graph.ShowLinkText = true;
             graph.ShowScrollBar = true;
@@ -1501,7 +1501,7 @@ namespace ObbeRix {
 
             if (null != templDoc) {
                 ObteNix.ObteNix graph = m_currentObteNix;
-                if (null != graph && null != graph.DesignMap && ObteNix.EnumGraphMode.Edit == m_currentObteNix.GraphMode) {
+                if (null != graph && null != graph.DesignMap && ObteNix.EnumGraphMode.DesignMode == m_currentObteNix.GraphMode) {
                     templateMap = new KNDesignMap();
                     m_knSystem.Repository.GetLatestVersion(templDoc, true);
                     templateMap.Load(templDoc);
@@ -1554,7 +1554,7 @@ namespace ObbeRix {
         protected bool AddLinkedDesigBlock(KNDocument document, KNNode node) {
             if (null != document) {
                 ObteNix.ObteNix graph = m_currentObteNix;
-                if (null != graph && null != graph.DesignMap && ObteNix.EnumGraphMode.Edit == m_currentObteNix.GraphMode) {
+                if (null != graph && null != graph.DesignMap && ObteNix.EnumGraphMode.DesignMode == m_currentObteNix.GraphMode) {
                     String docRoot = m_knSystem.Repository.GetProjectRootID(document.Project);
                     if (null == docRoot || docRoot != m_knSystem.Repository.GetProjectRootID(m_currentObteNix.DesignMap.Project)) {
                         PWUtil.PWWrapper.ShowErrorMessage("errDifferentRootProject");

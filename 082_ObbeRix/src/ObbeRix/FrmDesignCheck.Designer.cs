@@ -595,8 +595,8 @@ namespace ObbeRix
 								}
 							}
 							break;
-						case DranoTo.KNDesignMapLoadStatus.LOADING:
-						case DranoTo.KNDesignMapLoadStatus.OUT_OF_DATE:
+						case DranoTo.KNDesignMapLoadStatus.Valid:
+						case DranoTo.KNDesignMapLoadStatus.NeedAttention:
 						case DranoTo.KNDesignMapLoadStatus.DOC_OUT_OF_DATE://DM Check out
 						case DranoTo.KNDesignMapLoadStatus.SUCCESS_BOTH_CHK_IN:
 							{
@@ -612,7 +612,7 @@ namespace ObbeRix
 								}
 							}
 							break;
-						case DranoTo.KNDesignMapLoadStatus.NO_DOCUMENT://export dxp
+						case DranoTo.KNDesignMapLoadStatus.MissingFile://export dxp
 							{
 								DranoTo.KNDesignMap fromFile = new DranoTo.KNDialogue().CreateDesignMap(GetProject(), nameCell.m_testItem.m_designMap.Name);
 								if(null != (object)fromFile)
@@ -694,7 +694,7 @@ namespace ObbeRix
 			DranoTo.KNDocument document = testItem.m_doc;
 			if (null != document)
 			{
-				testItem.m_status = DranoTo.KNDesignMapLoadStatus.LOADING;
+				testItem.m_status = DranoTo.KNDesignMapLoadStatus.Valid;
 
 				ResetButtons(rowNum);
 				try
@@ -703,7 +703,7 @@ namespace ObbeRix
 					this.dataGridView.Rows[rowNum].Cells[3].Value = result;
 					designMap = new DranoTo.KNDesignMap();
 					testItem.m_status = designMap.LoadAntTestStatus(document);
-					if (DranoTo.KNDesignMapLoadStatus.LOADING != testItem.m_status)
+					if (DranoTo.KNDesignMapLoadStatus.Valid != testItem.m_status)
 					{
 						if (null != progress)
 						{
@@ -728,7 +728,7 @@ namespace ObbeRix
 					this.dataGridView.Rows[rowNum].Cells[4].Value = _out;
 					if (0 == string.Compare(_out, "X"))
 					{
-						testItem.m_status = DranoTo.KNDesignMapLoadStatus.OUT_OF_DATE;
+						testItem.m_status = DranoTo.KNDesignMapLoadStatus.NeedAttention;
 					}
 					if (null != progress)
 					{
@@ -742,7 +742,7 @@ namespace ObbeRix
 					this.dataGridView.Rows[rowNum].Cells[5].Value = _out;
 					if (0 == string.Compare(_out, "X"))
 					{
-						testItem.m_status = DranoTo.KNDesignMapLoadStatus.OUT_OF_DATE;
+						testItem.m_status = DranoTo.KNDesignMapLoadStatus.NeedAttention;
 					}
 					if (null != progress)
 					{
@@ -756,7 +756,7 @@ namespace ObbeRix
 					this.dataGridView.Rows[rowNum].Cells[6].Value = _out;
 					if (0 == string.Compare(_out, "X"))
 					{
-						testItem.m_status = DranoTo.KNDesignMapLoadStatus.OUT_OF_DATE;
+						testItem.m_status = DranoTo.KNDesignMapLoadStatus.NeedAttention;
 					}
 					if (null != progress)
 					{
@@ -864,7 +864,7 @@ namespace ObbeRix
 						if (!list.ContainsKey(DMArr[i].URI))
 						{
 							row = this.dataGridView.Rows.Add(1);
-							GridCollumnWithButtons nameCell = new GridCollumnWithButtons(new DesignMapTestItem(DranoTo.KNDesignMapLoadStatus.NO_DOCUMENT, null, DMArr[i]));
+							GridCollumnWithButtons nameCell = new GridCollumnWithButtons(new DesignMapTestItem(DranoTo.KNDesignMapLoadStatus.MissingFile, null, DMArr[i]));
 							this.dataGridView.Rows[row].Cells[0] = nameCell;
 							this.dataGridView.Rows[row].Cells[0].Value = DMArr[i].Name;
 							this.dataGridView.Rows[row].Cells[4].Value = "";

@@ -11,14 +11,14 @@ namespace ObbeRix
         internal int RowCount { get { return this.dataGridView.RowCount; } }
 
         /// <summary>
-        /// Shows the row's re-run button while its map is not loading and its fix/open button where its state has an
+        /// Shows the row's re-run button where the row has a map document and its fix/open button where its state has an
         /// action (refresh a checked-out map, check out an out-of-date one, export a map that has no document); a
         /// button's Tag marks it active.
         /// </summary>
         private void ResetButtons(int rowNum)
         {
             DesignMapTestItem item = ((GridCollumnWithButtons)this.dataGridView.Rows[rowNum].Cells[0]).m_testItem;
-            bool canRerun = null != item.m_doc && DranoTo.KNDesignMapLoadStatus.LOADING != item.m_status;
+            bool canRerun = null != item.m_doc;
             SetButton(this.dataGridView.Rows[rowNum].Cells[1], canRerun ? "refresh.png" : null);
             string action = null;
             switch (item.m_status)
@@ -28,11 +28,11 @@ namespace ObbeRix
                 case DranoTo.KNDesignMapLoadStatus.DXP_OLDER_FILE_CHECKED_OUT:
                     action = "readwrit.png";
                     break;
-                case DranoTo.KNDesignMapLoadStatus.OUT_OF_DATE:
+                case DranoTo.KNDesignMapLoadStatus.NeedAttention:
                 case DranoTo.KNDesignMapLoadStatus.DOC_OUT_OF_DATE:
                     action = "data_out.png";
                     break;
-                case DranoTo.KNDesignMapLoadStatus.NO_DOCUMENT:
+                case DranoTo.KNDesignMapLoadStatus.MissingFile:
                     action = "wrench.png";
                     break;
             }
@@ -76,7 +76,6 @@ namespace ObbeRix
                     return Color.MistyRose;
                 case DranoTo.KNDesignMapLoadStatus.SUCCESS_BOTH_CHK_IN:
                 case DranoTo.KNDesignMapLoadStatus.Valid:
-                case DranoTo.KNDesignMapLoadStatus.LOADING:
                     return SystemColors.Window;
                 default:
                     return Color.LightYellow;
