@@ -214,6 +214,51 @@ namespace DmsClientHost.Tests
             Assert.Contains("P-101", File.ReadAllText(target));
         }
 
+        // texts shown as the wizard's resources mark them up: a line break for <BR>, an indent for <IND>; the banner's {0}
+        // the wizard's title
+        [Fact]
+        public void TheImportWizardShowsItsTextsMarkupAndBannerAsText()
+        {
+            KNSystem system = LandmarkDataMenu.Connect();
+            RunWizard(() => LandmarkDataMenu.Import(system, 2), wizard =>
+            {
+                string welcome = string.Join("|", Texts(wizard));
+                Assert.DoesNotContain("<BR>", welcome);
+                Assert.DoesNotContain("<IND>", welcome);
+                Assert.Contains("details :  " + Environment.NewLine + Environment.NewLine + "            1. .exp.xml" + Environment.NewLine + "            2.", welcome);
+                wizard.btnNext.PerformClick();
+                Assert.Contains("Define the import settings.", Texts(wizard));
+                Assert.Contains("(Import Landmark Data)", Texts(wizard));
+            });
+        }
+
+        static string[] Texts(Control control)
+        {
+            return new[] { control.Text }.Concat(control.Controls.Cast<Control>().SelectMany(Texts)).ToArray();
+        }
+
+        [Fact]
+        public void AnExportOfADocumentOutsideTheFolderAsksWithLineBreaksNotMarks()
+        {
+            KNSystem system = LandmarkDataMenu.Connect();
+            // the map's block stands for an object of a drawing of the folder Copy, another root than the exported Plant
+            File.WriteAllText(Path.Combine(m_root, "ds", "Copy", "pumps.dgn"), "dgn");
+            KNDesignMap map = AddDesignMap(system, m_root);
+            AddBlock(system, map, system.Repository.FindProjectDocumentByName(system.Repository.GetProjectByID("2"), "pumps.dgn"));
+            Assert.True(map.Save(Path.Combine(m_root, "ds", "Plant", "Pumps.dmx")));
+            string asked = RunWizard(() => LandmarkDataMenu.Export(system, 1), wizard =>
+            {
+                ((ExportProcessor)wizard.Processor).m_strTargetFilename = Path.Combine(m_root, "landmarks.xdmx");
+                wizard.btnNext.PerformClick();
+                wizard.btnNext.PerformClick();
+                WaitFor(() => ((ExportProcessor)wizard.Processor).DataIsCollected && wizard.btnNext.Enabled);
+                wizard.btnNext.PerformClick();
+                WaitFor(() => s_asked != "");
+            }, DialogResult.No);
+            Assert.Contains("The document path 'pumps.dgn (Copy", asked);
+            Assert.EndsWith("subsequent import operation. " + Environment.NewLine, asked);
+        }
+
         [Fact]
         public void AFolderWithoutDesignMapsIsNotExported()
         {
