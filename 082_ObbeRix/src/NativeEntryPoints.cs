@@ -33,15 +33,16 @@ internal static unsafe partial class Module1
     [DllImport("dmscli", CharSet = CharSet.Unicode)]
     internal static extern int aaApi_Initialize(uint loadLastDatasource);
 
-    /// <summary>The designer pane that the DMS client attached (native: the pane root of the client's window).</summary>
-    private static ObbeRix.DesignerPane s_designerPane;
+    /// <summary>The designer pane that the DMS client attached (native: the pane root of the client's window, a handle's
+    /// object), so that the helpers load where the pane's WPF panels cannot.</summary>
+    private static object s_designerPane;
 
     /// <summary>Whether the designer pane sits docked in the DMS client's window.</summary>
     private static bool s_designerAttached = true;
 
     internal static ObbeRix.DesignerPane GetDesignPaneObject()
     {
-        return s_designerPane;
+        return (ObbeRix.DesignerPane)s_designerPane;
     }
 
     internal static void SetDesignPaneObject(ObbeRix.DesignerPane pane)

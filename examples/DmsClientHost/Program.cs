@@ -4,6 +4,7 @@
 // "preview <folder id>": the CONNECT preview tabs of a selected folder (PreviewPaneHost.cs);
 // "properties <project id> [<CONNECT project GUID>|none [ok|cancel]]": a project's CONNECT page (ProjectPropertyPage.cs);
 // "export <folder id>", "import <folder id>": the landmark data wizards (LandmarkDataMenu.cs).
+// "designer <folder id> <map document id> ...": the design-map designer pane (DesignerPaneHost.cs).
 using System;
 using System.IO;
 using System.Threading;
@@ -28,6 +29,11 @@ static class Program
                 LandmarkDataMenu.Export(LandmarkDataMenu.Connect(), int.Parse(args[1]));
             else
                 LandmarkDataMenu.Import(LandmarkDataMenu.Connect(), int.Parse(args[1]));
+            return;
+        }
+        if (args.Length > 2 && args[0] == "designer")
+        {
+            DesignerPaneHost.Run(args);
             return;
         }
         if (args.Length > 1 && args[0] == "properties")

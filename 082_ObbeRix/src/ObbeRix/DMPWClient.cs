@@ -18,6 +18,18 @@ namespace ObbeRix
 
         protected static VTolerantResourceManager s_resmgr = null;
 
+        /// <summary>The plug-in's start of its pane (native: the pane control it registers with the DMS client at login,
+        /// which the client creates in its window): the designer pane, filling the place the client gives it, and the
+        /// pane that the plug-in's classes reach (Module1.GetDesignPaneObject).</summary>
+        public static DesignerPane CreateDesignerPane(System.Windows.Forms.Control place)
+        {
+            DesignerPane pane = new DesignerPane();
+            pane.Dock = System.Windows.Forms.DockStyle.Fill;
+            place.Controls.Add(pane);
+            Module1.SetDesignPaneObject(pane);
+            return pane;
+        }
+
 
     }
 

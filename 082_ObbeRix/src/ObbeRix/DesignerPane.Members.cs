@@ -11,12 +11,27 @@ using ObteNix;
 namespace ObbeRix
 {
     /// <summary>
-    /// The designer pane's members whose bodies were native or are missing from the decompiled code: connection to the
+    /// The designer pane's members whose bodies were native or are missing from the decompiled code: its constructor,
+    /// connection to the
     /// active data source, the DMS client's selection, opening maps in tabs, the viewer map of the selected document,
     /// printing, and the tab and template handlers.
     /// </summary>
     public partial class DesignerPane
     {
+        /// <summary>The pane's controls: the dependency viewer on a tab of the left side; the properties, the block filter
+        /// and the search on tabs of the right side.</summary>
+        public unsafe DesignerPane()
+        {
+            InitializeComponent();
+            fixed (char* viewer = "txtDependencies", properties = "txtProperties", filter = "txtBlockFilter", search = "txtSearch")
+            {
+                AddPage(tabControlLeftSide, ObteNix1, viewer);
+                AddPage(tabControlRightSide, tabPropertiesHost, properties);
+                AddPage(tabControlRightSide, tabBlockFilterHost, filter);
+                AddPage(tabControlRightSide, Search1, search);
+            }
+        }
+
         /// <summary>Connects the pane's system to the data source; false when there is none.</summary>
         protected unsafe bool SetupConnection(void* hDatasource)
         {
