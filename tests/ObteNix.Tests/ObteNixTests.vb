@@ -12,6 +12,8 @@ Public Class ObteNixTests
 
     Private ReadOnly m_dataSource As String
     Private ReadOnly m_user As New System.Windows.Forms.Timer With {.Interval = 50}
+    ' What the control's message boxes asked; the user answers them Cancel.
+    Private m_asked As String = ""
 
     Public Sub New()
         Dim installDir As String = KNSystem.GetEvsatorPath()
@@ -25,6 +27,13 @@ Public Class ObteNixTests
                                     For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
                                         If f.GetType().Name = "frmLinkTypePicker" AndAlso f.Visible Then
                                             CType(f.Controls.Find("cmdOK", True)(0), System.Windows.Forms.Button).PerformClick()
+                                            Exit For
+                                        End If
+                                        ' Mono's message box keeps its text in a field of its own
+                                        Dim text As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                        If text IsNot Nothing AndAlso f.Visible Then
+                                            m_asked &= CStr(text.GetValue(f))
+                                            f.DialogResult = System.Windows.Forms.DialogResult.Cancel
                                             Exit For
                                         End If
                                     Next
@@ -127,6 +136,53 @@ Public Class ObteNixTests
             Dim filter As Global.ObteNix.KNGNode = flow.Nodes(2)
             Assert.True(filter.Location.Y > pump.Location.Y + pump.Size.Height)
             Assert.True(filter.Location.X >= pump.Location.X)
+        End Using
+    End Sub
+
+    ' The designer pane (082) opens a map for editing in DesignMode and one read-only in ViewOnlyMode.
+    <Fact>
+    Public Sub AMapOpenedForEditingIsEditableWithItsGridAndAChangeThenATestAsksToSave()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, New KNSystem())
+            Dim flow As Lassalle.Flow.AddFlow = CType(graph.Controls.Find("AddFlow1", True)(0), Lassalle.Flow.AddFlow)
+            Assert.False(graph.IsReadOnly)
+            Assert.True(flow.Grid.Draw)
+            graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            Assert.True(graph.DesignMapChanged)
+            ' the popup's Start test, on the blank canvas
+            graph.AllowTest = True
+            graph.Selection.SelectNone()
+            Dim popup As New System.Windows.Forms.ContextMenuStrip()
+            Call New Global.ObteNix.KNGMenuItems(graph).SetupPopupMenu(popup, graph.Selection)
+            popup.Items.OfType(Of Global.ObteNix.KNGMenuItem)().First(Function(i) i.Key = Global.ObteNix.EnumMenu.startTestMode).PerformClick()
+            Assert.Equal("Save the design map before the test?", m_asked)
+            graph.GraphMode = Global.ObteNix.EnumGraphMode.ViewOnlyMode
+            Assert.True(graph.IsReadOnly)
+            Assert.False(flow.Grid.Draw)
+        End Using
+    End Sub
+
+    ' A group link stands for the links between the members of two groups: its arrows show their directions.
+    <Fact>
+    Public Sub AGroupLinksArrowsShowItsLinksDirections()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, New KNSystem())
+            Dim pump As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim link As Global.ObteNix.KNGLink = CType(pump.OutLinks(0), Global.ObteNix.KNGLink)
+            Dim arrows As String = ""
+            For Each directions As String In {"FromTo FromTo", "ToFrom ToFrom", "FromTo ToFrom"}
+                Dim group As New KNGroupLink()
+                For Each direction As String In directions.Split(" "c)
+                    Dim item As New KNGroupLink.KNGroupLinkItem("Pump", "Valve", Nothing, Nothing, Nothing, link.KNLink.LinkType)
+                    If direction = "FromTo" Then group.FromToLinks.Add(item) Else group.ToFromLinks.Add(item)
+                Next
+                link.KNLink.Tag = group
+                link.Draw()
+                arrows &= link.ArrowOrg.Style.ToString() & "/" & link.ArrowDst.Style.ToString() & "; "
+            Next
+            Assert.Equal("DoubleTriangle/None; None/DoubleTriangle; DoubleTriangle/DoubleTriangle; ", arrows)
         End Using
     End Sub
 
