@@ -12,9 +12,8 @@ namespace ObbeRix
 {
     /// <summary>
     /// The designer pane's members whose bodies were native or are missing from the decompiled code: its constructor,
-    /// connection to the
-    /// active data source, the DMS client's selection, opening maps in tabs, the viewer map of the selected document,
-    /// printing, and the tab and template handlers.
+    /// connection to the active data source, the DMS client's selection, opening maps in tabs, the viewer map of the
+    /// selected document, printing, and the tab and template handlers.
     /// </summary>
     public partial class DesignerPane
     {
