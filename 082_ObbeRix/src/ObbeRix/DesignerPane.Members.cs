@@ -11,12 +11,26 @@ using ObteNix;
 namespace ObbeRix
 {
     /// <summary>
-    /// The designer pane's members whose bodies were native or are missing from the decompiled code: connection to the
-    /// active data source, the DMS client's selection, opening maps in tabs, the viewer map of the selected document,
-    /// printing, and the tab and template handlers.
+    /// The designer pane's members whose bodies were native or are missing from the decompiled code: its constructor,
+    /// connection to the active data source, the DMS client's selection, opening maps in tabs, the viewer map of the
+    /// selected document, printing, and the tab and template handlers.
     /// </summary>
     public partial class DesignerPane
     {
+        /// <summary>The pane's controls: the dependency viewer on a tab of the left side; the properties, the block filter
+        /// and the search on tabs of the right side.</summary>
+        public unsafe DesignerPane()
+        {
+            InitializeComponent();
+            fixed (char* viewer = "txtDependencies", properties = "txtProperties", filter = "txtBlockFilter", search = "txtSearch")
+            {
+                AddPage(tabControlLeftSide, ObteNix1, viewer);
+                AddPage(tabControlRightSide, tabPropertiesHost, properties);
+                AddPage(tabControlRightSide, tabBlockFilterHost, filter);
+                AddPage(tabControlRightSide, Search1, search);
+            }
+        }
+
         /// <summary>Connects the pane's system to the data source; false when there is none.</summary>
         protected unsafe bool SetupConnection(void* hDatasource)
         {
@@ -44,7 +58,7 @@ namespace ObbeRix
             btnZoomOut.Enabled = hasMap;
             btnBirdView.Enabled = hasMap;
             btnBirdView.Checked = hasMap && graph.ShowBirdView;
-            btnZoomWindow.Checked = hasMap && EnumSelectMode.SelectWindow == graph.SelectMode;
+            btnZoomWindow.Checked = hasMap && EnumSelectMode.SelectZoomWindow == graph.SelectMode;
             btnRefresh.Enabled = IsConnected(0);
             if (updateSelection)
             {
@@ -106,7 +120,7 @@ namespace ObbeRix
             KNDesignMap designMap = new KNDesignMap();
             if (!designMap.Load(doc))
                 return null;
-            AddNewKDMTab(doc.DisplayName, designMap.ID, readOnly ? EnumGraphMode.Viewer : EnumGraphMode.Edit);
+            AddNewKDMTab(doc.DisplayName, designMap.ID, readOnly ? EnumGraphMode.ViewOnlyMode : EnumGraphMode.DesignMode);
             m_currentObteNix.DesignMap = designMap;
             m_currentObteNix.Show(true, false);
             SetupCurrentObteNix();
