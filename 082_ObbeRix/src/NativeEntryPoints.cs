@@ -194,6 +194,11 @@ internal static unsafe class PWUtil_Globals
     [DllImport("dmscli")]
     internal static extern void aaApi_Free(void* memory);
 
+    /// <summary>The documents that the DMS client's document list is dragging: their number, the GUIDs of the first
+    /// <paramref name="max"/> of them in <paramref name="guids"/>.</summary>
+    [DllImport("dmscli")]
+    internal static extern int aaApi_GetDraggedDocuments(int max, [Out] Guid[] guids);
+
     /// <summary>The DMS client's project chooser (its window library): the chosen project's id, -1 when cancelled.</summary>
     [DllImport("dmawin", CharSet = CharSet.Unicode)]
     internal static extern int aaApi_SelectProjectDlg(IntPtr parentWindow, string title, int projectId);

@@ -2,9 +2,11 @@
 // gives the pane its place in the client's window, where the plug-in's start creates it, and opens each design map
 // document named on the command line in it as the client's Open command does; then shows the plug-in's check-in
 // dialog of the first map's document, as the client's check-in of a design map does, and answers it with its default
-// button (Check In). The pane's property and block-filter panels are 038's WPF controls, which Mono lacks: there the
+// button (Check In). The client's document list drags documents onto a window (Drag, Enter): the client keeps them
+// while the drag runs. The pane's property and block-filter panels are 038's WPF controls, which Mono lacks: there the
 // start stops (the pane's type names them), and no map is opened.
 using System;
+using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using ObbeRix;
@@ -20,6 +22,9 @@ public static class DesignerPaneHost
 
     [DllImport("dmscli")]
     static extern bool aaApi_GetDocumentGUIDsByIds(int count, DocumentItem[] ids, [Out] Guid[] guids);
+
+    [DllImport("dmscli")]
+    static extern bool aaApi_DragDocuments(int count, DocumentItem[] items);
 
     /// <summary>The client's window gives the pane its place, where the plug-in's start creates it; null where the
     /// pane cannot be made (why is printed).</summary>
@@ -45,6 +50,23 @@ public static class DesignerPaneHost
         Guid[] guids = new Guid[1];
         aaApi_GetDocumentGUIDsByIds(1, new[] { new DocumentItem { ProjectId = folderId, DocumentId = documentId } }, guids);
         return new CheckInDlg(guids[0], window);
+    }
+
+    /// <summary>The client's document list drags documents of the folder (none: the drag ended); the client keeps them
+    /// while the drag runs.</summary>
+    public static void Drag(int folderId, params int[] documentIds)
+    {
+        DocumentItem[] items = Array.ConvertAll(documentIds, id => new DocumentItem { ProjectId = folderId, DocumentId = id });
+        aaApi_DragDocuments(items.Length, items);
+    }
+
+    /// <summary>The drag enters a window (a map of the pane), as the window system hands it on: what the window answers
+    /// (Copy: it takes the drop; None: it refuses it).</summary>
+    public static DragDropEffects Enter(Control window)
+    {
+        var drag = new DragEventArgs(new DataObject(), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.None);
+        typeof(Control).GetMethod("OnDragEnter", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(window, new object[] { drag });
+        return drag.Effect;
     }
 
     /// <summary>"designer &lt;folder id&gt; &lt;map document id&gt; ...": the pane, the maps opened in it, the check-in

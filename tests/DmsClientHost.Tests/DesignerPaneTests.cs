@@ -1,7 +1,9 @@
 using System;
 using System.IO;
 using System.Windows.Forms;
+using DranoTo;
 using ObbeRix;
+using ObteNix;
 using Xunit;
 
 namespace DmsClientHost.Tests
@@ -45,6 +47,47 @@ namespace DmsClientHost.Tests
                 Console.SetOut(console);
             }
             Assert.Contains("'ObbeRix.DesignerPane:KnNodePropertyPage1'", said.ToString());
+        }
+
+        // the map's graph as the pane opens a map: for editing in DesignMode, read-only in ViewOnlyMode
+        // (DesignerPane.OpenExistingDesignMap); the client's document list drags a document, then it and the map
+        [Fact]
+        public void ADragFromTheClientsDocumentListIsTakenByAMapOpenedForEditingAndRefusedByAReadOnlyOne()
+        {
+            string installDir = KNSystem.GetEvsatorPath();
+            Directory.CreateDirectory(Path.Combine(installDir, "Linkers"));
+            File.Copy(Path.Combine(installDir, "ApplicationLinker.dll"), Path.Combine(installDir, "Linkers", "ApplicationLinker.dll"), true);
+            File.WriteAllText(Path.Combine(m_datasource, "Plant", "Valves.dgn"), "");
+            File.WriteAllText(Path.Combine(m_datasource, "Plant", ".docs", "Valves.dgn.props"), "id=8\nversion=1\nstate=in\n");
+            KNSystem system = LandmarkDataMenu.Connect();
+            KNProject plant = system.Repository.GetProjectByID("1");
+            string storeId = plant.ID, name = "Pumps.dmx", docId = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx").ID;
+            bool kdm = true;
+            using (var graph = new ObteNix.ObteNix())
+            {
+                graph.SetupKNSystem(system);
+                graph.DesignMap = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
+                graph.GraphMode = EnumGraphMode.DesignMode;
+                graph.Show(true, false);
+                Control canvas = graph.Controls.Find("AddFlow1", true)[0];
+                try
+                {
+                    DesignerPaneHost.Drag(1, 8);
+                    Assert.Equal(1, system.Repository.GetDragNDropItemCount(ref kdm));
+                    Assert.False(kdm);
+                    DesignerPaneHost.Drag(1, 8, 7);
+                    Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
+                    Assert.True(kdm);
+                    Assert.Equal(DragDropEffects.Copy, DesignerPaneHost.Enter(canvas));
+                    graph.GraphMode = EnumGraphMode.ViewOnlyMode;
+                    Assert.Equal(DragDropEffects.None, DesignerPaneHost.Enter(canvas));
+                }
+                finally
+                {
+                    DesignerPaneHost.Drag(1);
+                }
+            }
+            Assert.Equal(0, system.Repository.GetDragNDropItemCount(ref kdm));
         }
 
         [Fact]

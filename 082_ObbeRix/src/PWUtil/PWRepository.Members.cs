@@ -358,11 +358,19 @@ namespace PWUtil
 			return ProjectById(folderId);
 		}
 
-		/// <summary>Items dragged from the DMS client's document list; the client is not here, so none.</summary>
+		/// <summary>The number of documents that the DMS client's document list is dragging; <paramref name="out_containsKDM"/>:
+		/// whether one of them is a design map.</summary>
 		public int GetDragNDropItemCount(ref bool out_containsKDM)
 		{
+			Guid[] dragged = new Guid[PWUtil_Globals.aaApi_GetDraggedDocuments(0, null)];
+			PWUtil_Globals.aaApi_GetDraggedDocuments(dragged.Length, dragged);
 			out_containsKDM = false;
-			return 0;
+			foreach (Guid guid in dragged)
+			{
+				DranoTo.KNDocument doc = GetDocument(IdOf(guid));
+				out_containsKDM |= null != doc && doc.IsDesignMap();
+			}
+			return dragged.Length;
 		}
 
 		/// <summary>The document, its type a design map where the DM database holds a map of it.</summary>
