@@ -94,10 +94,11 @@ namespace Bentley.ECOM.ProjectWiseProvider
     /// <summary>Folders of the data source through the DMS server API.</summary>
     internal static class DmsNavigationHelper
         {
-        /// <summary>Hands the folder to the callback: its id, parent, whether it has sub-folders, name and description.</summary>
+        /// <summary>Hands the folder to the callback: its id, parent, whether it has sub-folders, name and description (a number of 0 or less names none).</summary>
         public static unsafe void GetFolderInfo(RepositoryConnection connection, int projectNo, FolderEnumDelegate callback)
             {
-            Report(Module1.aaApi_SelectProjectDataBuffer(0, projectNo), callback);
+            if (projectNo > 0)
+                Report(Module1.aaApi_SelectProjectDataBuffer(0, projectNo), callback);
             }
 
         /// <summary>Hands each sub-folder of a folder (0 or less: the top folders) to the callback.</summary>
