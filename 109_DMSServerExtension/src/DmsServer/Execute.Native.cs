@@ -201,13 +201,17 @@ namespace DMSServerExtension
             Utilities.ThrowOnError(DMSRepositoryProvider.GetDMSSession(m_connection, true), 0 != Module1.aaApi_RemoveDocumentFile(projectId, documentId) ? 0 : DMSInstance.CommitFailed, false);
         }
 
-        /// <summary>Sends the local copy back to the data source (promote) and, with release, checks the document in.</summary>
+        /// <summary>
+        /// Sends the local copy back to the data source (promote: the copy the instance was retrieved to, else the one at
+        /// the place it was checked out to) and, with release, checks the document in.
+        /// </summary>
         protected void PutFile(IECInstance instance, bool promotePrivateWorkingCopy, bool releaseLock, string comments, LoadModifiers loadModifiers, IExtendedParameters contextData, ref IEnumerable<IECInstance> references)
         {
             int projectId, documentId;
             DmsUtilities.ParseDocumentKey(instance.InstanceId, out projectId, out documentId);
-            string relativePath = GetRelativeDocumentPath(m_connection, instance);
-            string localFile = promotePrivateWorkingCopy && null != relativePath ? Path.Combine(ResourceManager.WorkingDirectory, relativePath) : null;
+            FileBackedDescriptor descriptor;
+            string localFile = !promotePrivateWorkingCopy ? "" : NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.TryGetFrom(instance.ExtendedData, out descriptor)
+                ? Path.Combine(ResourceManager.WorkingDirectory, descriptor.RelativePath) : null;
             Utilities.ThrowOnError(DMSRepositoryProvider.GetDMSSession(m_connection, true),
                 0 != Module1.aaApi_CheckInDocument(projectId, documentId, localFile, releaseLock ? 1 : 0) ? 0 : DMSInstance.CommitFailed, false);
             if (releaseLock)

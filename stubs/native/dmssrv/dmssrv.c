@@ -1,8 +1,8 @@
 /*
  * Stand-in for the DMS server's API (the aaApi_* and dmsChklSet* functions that the server extension 109 calls), over
  * the same folder-tree data source as the client's stand-in (stubs/native/dmscli): root $DMS_DATASOURCE; every folder
- * is a project (".project": id=, name=, description=), every other file a document whose properties stand in
- * <folder>/.docs/<file>.props (id=, name=, description=, version=, versionno=, original=, state=, outuser=).
+ * is a project (".project": id=, name=, description=, environment=), every other file a document whose properties stand
+ * in <folder>/.docs/<file>.props (id=, name=, description=, version=, versionno=, original=, state=, outuser=).
  * GUIDs are made from the ids as dmscli makes them. Local copies go below $DMS_WORKDIR (default $HOME/dms_work).
  * Strings are UTF-16. Only the functions that built code calls.
  */
@@ -20,10 +20,11 @@ typedef uint16_t WCHAR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 #define MAXP 4096
 
-/* the columns of the project and document buffers (the server extension's schema names them); a project's GUID is
-   column 25, its parent's 26, whether it has sub-projects 27 and how many documents it holds 28; a document's GUID 47 */
+/* the columns of the project and document buffers (the server extension's schema names them); a project's environment
+   is column 21, its GUID 25, its parent's 26, whether it has sub-projects 27 and how many documents it holds 28; a
+   document's GUID 47 */
 enum { COL_ID = 1, COL_PROJECT = 2, COL_NAME = 5, COL_DESC = 6, COL_FILE = 8, COL_VERSION = 9, COL_VERSIONNO = 10,
-       COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_PARENT_GUID = 26,
+       COL_ORIGINAL = 11, COL_STATE = 12, COL_OUTUSER = 13, COL_ENVIRONMENT = 21, COL_PARENT = 22, COL_PROJECT_GUID = 25, COL_PARENT_GUID = 26,
        COL_HAS_SUBPROJECTS = 27, COL_DOCUMENT_COUNT = 28, COL_DOCUMENT_GUID = 47 };
 
 static const char *root(void) { const char *r = getenv("DMS_DATASOURCE"); return r && *r ? r : NULL; }
@@ -46,7 +47,7 @@ static void to_utf16(const char *in, WCHAR *out, int size)
 /* ---------- the data source ---------- */
 
 typedef struct {
-    int is_project, id, project_id, parent, original, versionno, subprojects, documents;
+    int is_project, id, project_id, parent, original, versionno, subprojects, documents, environment;
     char folder[MAXP], file[512], name[512], desc[1024], version[128], state[16], outuser[128];
 } entry_t;
 typedef struct { int n, cap, max_doc; entry_t *e; } list_t;
@@ -78,6 +79,7 @@ static void walk(list_t *l, const char *folder, int project_id)
             e.is_project = 1;
             e.id = e.project_id = atoi(props_get(&p, "id"));
             e.parent = project_id;
+            e.environment = atoi(props_get(&p, "environment"));
             snprintf(e.folder, sizeof e.folder, "%s", path);
             snprintf(e.name, sizeof e.name, "%s", *props_get(&p, "name") ? props_get(&p, "name") : de->d_name);
             snprintf(e.desc, sizeof e.desc, "%s", props_get(&p, "description"));
@@ -253,6 +255,7 @@ int aaApi_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, int inde
     case COL_ID: return b->rows[index].id;
     case COL_PROJECT: return b->rows[index].project_id;
     case COL_PARENT: return b->rows[index].parent;
+    case COL_ENVIRONMENT: return b->rows[index].environment;
     case COL_VERSIONNO: return b->rows[index].versionno;
     case COL_ORIGINAL: return b->rows[index].original;
     case COL_HAS_SUBPROJECTS: return b->rows[index].subprojects > 0;
@@ -430,8 +433,7 @@ const WCHAR *dmsChklSetGetLocalSubDirectoryPart(void *set, int row)
     const char *w = getenv("DMS_WORKDIR"), *dir;
     if (!s || row < 0 || row >= s->n) return NULL;
     dir = s->rows[row].dir;
-    if (w && *w && !strncmp(dir, w, strlen(w))) dir += strlen(w);
-    while (*dir == '/') ++dir;
+    if (w && *w && !strncmp(dir, w, strlen(w))) for (dir += strlen(w); *dir == '/'; ++dir);
     to_utf16(dir, s->text, MAXP);
     return s->text;
 }
@@ -732,7 +734,8 @@ int aaApi_CheckOutDocument(int projectId, int documentId, const WCHAR *workdir, 
     return props_write(pp, &p);
 }
 
-/* sends the local copy's content back (localFile NULL: the path of the check-out) and, with release, checks it in */
+/* sends the local copy's content back (localFile NULL: the copy at the path of the check-out; empty: none) and, with
+   release, checks it in */
 int aaApi_CheckInDocument(int projectId, int documentId, const WCHAR *localFile, int release)
 {
     char pp[MAXP], file[MAXP], lf[MAXP];
@@ -740,8 +743,8 @@ int aaApi_CheckInDocument(int projectId, int documentId, const WCHAR *localFile,
     if (!doc_props(projectId, documentId, pp, sizeof pp, file, sizeof file)) return 0;
     props_read(pp, &p);
     if (strcmp(props_get(&p, "state"), "out") || strcmp(props_get(&p, "outuser"), user_name())) return 0;
-    utf16_to_utf8(localFile, lf, sizeof lf);
-    if (!*lf) snprintf(lf, sizeof lf, "%s", props_get(&p, "outpath"));
+    if (localFile) utf16_to_utf8(localFile, lf, sizeof lf);
+    else snprintf(lf, sizeof lf, "%s", props_get(&p, "outpath"));
     if (*lf && strcmp(lf, file) && !copy_file(lf, file)) return 0;
     if (release) { props_set(&p, "state", "in"); props_set(&p, "outuser", ""); props_set(&p, "outpath", ""); }
     return props_write(pp, &p);
