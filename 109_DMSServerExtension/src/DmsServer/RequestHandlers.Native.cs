@@ -349,7 +349,8 @@ namespace DMSServerExtension
 
         /// <summary>
         /// Searches the documents: those of the folder joined through DocumentParent (else of every folder), with the ids
-        /// given, whose properties meet the criteria.
+        /// given (or the documents that the set members joined through MemberDocument name), whose properties meet the
+        /// criteria.
         /// </summary>
         protected unsafe DmsFindDocBuffer ExecuteDocumentSearch(WhereCriteria whereCriteria, ref int pTotalCount, IExtendedParameters requestCache)
         {
@@ -364,7 +365,14 @@ namespace DMSServerExtension
             }
             List<int[]> keys = new List<int[]>();
             List<string> ids = InstanceIdsOf(whereCriteria);
-            if (null != ids)
+            ArrayListDataSupplier members;
+            if (joins.TryGetValue(new JoinRelationId("MemberDocument", RelatedInstanceDirection.Backward), out members) || IsRelatedThrough(whereCriteria, "MemberDocument"))
+            {
+                foreach (IECInstance member in null == members ? new IECInstance[0] : members.Items)
+                    if (projectId < 0 || projectId == member["ProjectID"].IntValue)
+                        keys.Add(new[] { member["ProjectID"].IntValue, member["DocumentID"].IntValue });
+            }
+            else if (null != ids)
             {
                 foreach (string id in ids)
                 {
@@ -388,6 +396,15 @@ namespace DMSServerExtension
                 find.AddFound(Module1.aaApi_SelectDocumentDataBuffer(key[0], key[1]));
             pTotalCount = find.GetTotalCount();
             return find;
+        }
+
+        /// <summary>Whether the criteria relate the instances through the relationship named.</summary>
+        private static bool IsRelatedThrough(WhereCriteria whereCriteria, string relationshipName)
+        {
+            for (int i = 0; i < whereCriteria.Count; i++)
+                if ((whereCriteria[i] as RelatedCriterion)?.RelatedClassSpecifier.RelationshipClass.Name == relationshipName)
+                    return true;
+            return false;
         }
 
         /// <summary>The documents a saved query lists (column 5 of its row: their keys, separated by commas).</summary>
@@ -465,6 +482,7 @@ namespace DMSServerExtension
         {
             if (null == m_pendingRowColumns || 0 == m_pendingRowColumns->dwSize)
                 return;
+            InitializeJoinedProperties();
             int limit = m_requestData.LimitTo;
             _FINDDOC_RESULT row = new _FINDDOC_RESULT();
             for (uint i = 0; i + 1 < m_pendingRowColumns->dwSize; i += 2)
@@ -493,6 +511,35 @@ namespace DMSServerExtension
             foreach (IntPtr buffer in m_foundBuffers)
                 Module1.aaApi_DmsDataBufferFree((_DMSBUFFER*)buffer);
             m_foundBuffers.Clear();
+        }
+
+        /// <summary>
+        /// Prepares the joins that a find fills itself (the relationships that FillFindResultJoinData leaves to it: a
+        /// document's environment, folder and file properties), each with its relationship's handler; once.
+        /// </summary>
+        private void InitializeJoinedProperties()
+        {
+            if (m_initialized)
+                return;
+            m_initialized = true;
+            for (int i = 0; null != m_selectCriteria && i < m_selectCriteria.SelectedRelatedInstances.Count; i++)
+            {
+                RelatedInstanceSelectCriteria join = m_selectCriteria.SelectedRelatedInstances[i];
+                IECRelationshipClass relClass = join.RelatedClassSpecifier.RelationshipClass;
+                if (!relClass.Name.Equals("DocumentEnvironment") && !relClass.Name.Equals("DocumentParent") && !relClass.Name.Equals("DocumentFileProperties"))
+                    continue;
+                JoinedProperties joined = new JoinedProperties
+                {
+                    classInfo = join.RelatedClassSpecifier.RelatedClass,
+                    relClass = relClass,
+                    selectCriteria = join,
+                    whereCriteria = GetRelatedCriteria(relClass, m_whereCriteria),
+                    handlers = new Dictionary<string, IRelationshipRequestHandler>(),
+                };
+                joined.handlers[relClass.Name] = DmsObjectClassFactory.GetInstance().CreateRelationshipRequestHandler(ref m_requestData, join.RelatedClassSpecifier,
+                    m_classInfo, join, joined.whereCriteria, m_requestCache);
+                m_joinedProperties.Add(joined);
+            }
         }
 
         /// <summary>The values of the joined properties of a found row: for each join, its handler's instances.</summary>

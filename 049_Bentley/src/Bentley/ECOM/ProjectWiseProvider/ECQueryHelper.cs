@@ -40,7 +40,8 @@ namespace Bentley.ECOM.ProjectWiseProvider
             }
 
         /// <summary>
-        /// Selects the named properties of the query's classes.
+        /// Selects the named properties of the query's classes; a name that no class has (a system field, such as
+        /// ECSYSTEM_KEY, that the mapper takes from the instance) selects nothing.
         /// </summary>
         public static void SelectProperties(ECQuery query, params string[] propertyNames)
             {
@@ -50,7 +51,8 @@ namespace Bentley.ECOM.ProjectWiseProvider
         public static void SelectProperties(ECQuery query, IEnumerable<string> propertyNames)
             {
             foreach (string propertyName in propertyNames)
-                QueryHelper.SelectProperty(query, propertyName);
+                if (query.SearchClasses.Exists(searchClass => null != searchClass.Class[propertyName]))
+                    QueryHelper.SelectProperty(query, propertyName);
             }
 
         /// <summary>
