@@ -1,21 +1,31 @@
-// Example host of the DMS server extension (109) and its EC plug-ins: does the EC framework's host part. It loads the
-// spatial extension (050), the in-DMS providers (032, with 049/056's provider bases) and the server extension
-// (ExtensionDirectory.Load: every [ECExtension] provider and event hook), or with --client the server extension into
-// the DMS server's host (LoadIntoServerHost) and the client plug-in (066), which reaches it through the remote proxies
-// (066 holds a connection and a persistence provider: query only);
-// opens a connection on the data source that DMS_DATASOURCE names (as DMS_USER, default user), runs the request named
-// on the command line and prints what the providers answer. Run with LD_LIBRARY_PATH=build/native (the DMS server
-// API's stand-in) and MONO_IOMAP=all (the server extension finds its schema by a backslash path).
-// Arguments: [--client] query <folder id> | children <folder id> | picker <folder id> | view <folder id> |
-//            image <type>://<id> | spatial <document key (folder id_document id)>
+// Example host of the DMS server extension (109) and its EC plug-ins: does the EC framework's host part, and sends the
+// requests that an EC client sends through the framework's services. It loads the spatial extension (050), the in-DMS
+// providers (032, with 049/056's provider bases) and the server extension (ExtensionDirectory.Load: every [ECExtension]
+// provider and event hook), or with --client the server extension into the DMS server's host (LoadIntoServerHost) and
+// the client plug-in (066), which reaches it through the remote proxies (066 holds a connection and a persistence
+// provider: the persistence requests only); opens a connection on the data source that DMS_DATASOURCE names (as
+// DMS_USER, default user, with DMS_PASSWORD), sends the request named on the command line and prints what the
+// providers answer. Run with LD_LIBRARY_PATH=build/native (the DMS server API's stand-in) and MONO_IOMAP=all (the server
+// extension finds its schema by a backslash path).
+// Arguments: [--client] [--lock] one of
+//   query <folder> | children <folder> | picker <folder> | view <key> [<display type>] | image <type>://<id> |
+//   spatial <document> | mapdef <folder> | moniker <key> | node <moniker> | retrieve <document> |
+//   export <document> <directory> | checkin <document> | version <document> <label> | code <document> |
+//   clearcode <document> | removefile <document> | password <old> <new> | insert <folder> <name> [<description>] |
+//   update <key> <property>=<value>... | delete <key> | import <schema file>
+// A key is a folder's id, a document's <folder id>_<document id> or <class>:<id> (an environment's: <environment>:<document>);
+// --lock checks the document out with the operation (retrieve, export, mapdef).
 using System;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Xml;
 using Bentley.Collections;
 using Bentley.EC.Persistence;
+using Bentley.EC.Persistence.FileSystemResource;
+using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
 using Bentley.EC.Presentation.Content;
 using Bentley.EC.Presentation.Image;
@@ -23,6 +33,7 @@ using Bentley.EC.Presentation.Navigation;
 using Bentley.EC.Presentation.View;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
+using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECOM.ProjectWiseProvider.Spatial;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Extensibility;
@@ -32,18 +43,30 @@ using Bentley.ECSystem.Session;
 
 namespace ECHost
 {
-    static class Program
+    static partial class Program
     {
-        private static readonly string[] s_actions = { "query", "children", "picker", "view", "image", "spatial" };
+        private static readonly string[] s_actions = { "query", "children", "picker", "view", "image", "spatial", "mapdef", "moniker", "node",
+            "retrieve", "export", "checkin", "version", "code", "clearcode", "removefile", "password", "insert", "update", "delete", "import" };
+
+        /// <summary>The requests of the navigation, view, image and spatial providers, which only the server's plug-ins have.</summary>
+        private static readonly string[] s_navigation = { "children", "picker", "view", "image", "spatial", "mapdef", "moniker", "node" };
 
         static int Main(string[] args)
         {
             List<string> arguments = args.ToList();
             bool client = arguments.Remove("--client");
+            bool obtainLock = arguments.Remove("--lock");
             string root = Environment.GetEnvironmentVariable("DMS_DATASOURCE");
-            if (arguments.Count != 2 || !s_actions.Contains(arguments[0]) || !Directory.Exists(root ?? ""))
+            if (arguments.Count < 2 || !s_actions.Contains(arguments[0]) || !Directory.Exists(root ?? ""))
             {
-                Console.Error.WriteLine("usage: DMS_DATASOURCE=<folder> ECHost.exe [--client] " + string.Join("|", s_actions) + " <folder id, image key or document key>");
+                Console.Error.WriteLine("usage: DMS_DATASOURCE=<folder> ECHost.exe [--client] [--lock] " + string.Join("|", s_actions) + " <folder, key, image key, moniker or file> [<more>]");
+                return 2;
+            }
+
+            if (client && s_navigation.Contains(arguments[0]))
+            {
+                // the client plug-in holds a connection and a persistence provider only
+                Console.Error.WriteLine("--client sends no " + arguments[0] + " request: it has no provider of " + string.Join(", ", s_navigation));
                 return 2;
             }
 
@@ -63,29 +86,69 @@ namespace ECHost
             ECSession session = new ECSession();
             ConnectionInfo credentials = new ConnectionInfo();
             credentials.SetField("username", Environment.GetEnvironmentVariable("DMS_USER") ?? "user");
+            credentials.SetField("password", Environment.GetEnvironmentVariable("DMS_PASSWORD") ?? "");
             string pluginId = extensions.OfType<RepositoryConnectionProvider>().First().GetECPluginIdentifier(session).ECPluginID;
-            RepositoryConnection connection = RepositoryConnectionServiceFactory.GetService().Open(session, pluginId,
-                Path.GetFileName(Path.GetFullPath(root).TrimEnd('/')), credentials, null);
+            RepositoryConnection connection;
+            try
+            {
+                connection = RepositoryConnectionServiceFactory.GetService().Open(session, pluginId, Path.GetFileName(Path.GetFullPath(root).TrimEnd('/')), credentials, null);
+            }
+            catch (Exception e)
+            {
+                Console.Error.WriteLine(e.Message);
+                return 1;
+            }
             try
             {
                 IECSchema schema = PersistenceServiceFactory.GetService().LocateSchema(connection, "Bentley_DMS", 1, 0, SchemaMatchType.Exact);
                 switch (arguments[0])
                 {
-                    case "query":
-                        return Query(connection, schema, arguments[1]);
                     case "image":
                         return Image(connection, arguments[1]);
                     case "spatial":
                         return Spatial(connection, schema, arguments[1]);
+                    case "node":
+                        return Node(connection, arguments[1]);
+                    case "password":
+                        return Password(connection, schema, arguments);
+                    case "insert":
+                        return Insert(connection, schema, arguments);
+                    case "import":
+                        return Import(connection, arguments[1]);
                 }
-                NavNode folder = NavigationServiceFactory.GetService().GetNodeFromKey(connection, null, new ECTypedKey("ECObjects", "Bentley_DMS", "DMSFolder", arguments[1]), null);
-                if (folder == null)
+                ECTypedKey key = Key(schema, arguments[1]);
+                if (arguments[0] == "query" || s_changes.Contains(arguments[0]))
                 {
-                    Console.Error.WriteLine("no folder " + arguments[1]);
+                    // what the persistence service finds under the key (a client's connection has no navigation)
+                    IECInstance instance = Find(connection, key);
+                    if (instance == null)
+                    {
+                        Console.Error.WriteLine("no " + (key.ClassName == "DMSFolder" ? "folder" : key.ClassName) + " " + key.InstanceId);
+                        return 1;
+                    }
+                    return arguments[0] == "query" ? Query(connection, schema, key.InstanceId) : Change(connection, instance, arguments, obtainLock);
+                }
+                // an environment's key names a document: the node of its attributes is the client's own, of the document's
+                bool environment = key.SchemaName != schema.Name;
+                NavNode node = environment && ClassOf(connection, key) == null ? null
+                    : NavigationServiceFactory.GetService().GetNodeFromKey(connection, null, environment ? Key(schema, key.InstanceId) : key, null);
+                if (node != null && environment)
+                    node = new NavNode(key) { Label = node.Label };
+                if (node == null)
+                {
+                    Console.Error.WriteLine("no " + (key.ClassName == "DMSFolder" ? "folder" : key.ClassName) + " " + key.InstanceId);
                     return 1;
                 }
-                if (arguments[0] == "view")
-                    return View(connection, folder);
+                switch (arguments[0])
+                {
+                    case "view":
+                        return View(connection, node, arguments.Count > 2 ? arguments[2] : null);
+                    case "mapdef":
+                        return MapDefinitionOf(connection, key.InstanceId, obtainLock);
+                    case "moniker":
+                        Console.WriteLine(node.Label + ": " + NavigationServiceFactory.GetService().GetMonikerByNode(connection, node, null));
+                        return 0;
+                }
                 IExtendedParameters context = ExtendedParameters.Create();
                 if (arguments[0] == "picker")
                 {
@@ -95,8 +158,8 @@ namespace ECHost
                 }
                 else
                     context["ObjectClassInclude"] = new[] { "DMSFolder", "DMSDocument" };
-                Console.WriteLine(folder.Label + ":");
-                foreach (NavNode child in NavigationServiceFactory.GetService().GetChildren(connection, folder, 50, context))
+                Console.WriteLine(node.Label + ":");
+                foreach (NavNode child in NavigationServiceFactory.GetService().GetChildren(connection, node, 50, context))
                     Console.WriteLine("  " + child.Label + " (" + child.Key.ClassName + " " + child.Key.InstanceId + (child.HasChildren ? ", has children" : "") + ") " + child.CollapsedImageID);
                 return 0;
             }
@@ -106,9 +169,18 @@ namespace ECHost
             }
         }
 
-        /// <summary>The sub-folders and documents of a folder, with their properties.</summary>
+        /// <summary>The key an argument names: "Class:id" (a class of the DMS schema, else of the data source's own), else a folder id, or a document's "folder_document".</summary>
+        static ECTypedKey Key(IECSchema schema, string argument)
+        {
+            int colon = argument.IndexOf(':');
+            string className = colon > 0 ? argument.Substring(0, colon) : argument.Contains("_") ? "DMSDocument" : "DMSFolder";
+            return new ECTypedKey("ECObjects", schema[className] != null ? schema.Name : "Bentley_DMS_Dynamic", className, argument.Substring(colon + 1));
+        }
+
+        /// <summary>The sub-folders and documents of a folder, with their properties: both queries sent at once.</summary>
         static int Query(RepositoryConnection connection, IECSchema schema, string folderId)
         {
+            List<ECQuery> queries = new List<ECQuery>();
             foreach (string[] child in new[] { new[] { "DMSFolder", "FolderParent" }, new[] { "DMSDocument", "DocumentParent" } })
             {
                 ECQuery query = QueryHelper.CreateQuery(schema, child[0]);
@@ -116,37 +188,82 @@ namespace ECHost
                 WhereCriteria folder = new WhereCriteria();
                 folder.Add(new ECInstanceIdExpression(folderId));
                 query.WhereClause.Add(new RelatedCriterion(new RelatedClassSpecifier(schema, null, child[1], RelatedInstanceDirection.Forward, "DMSFolder"), folder));
-                using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(connection, query, -1))
-                {
-                    foreach (IECInstance instance in results)
-                        Console.WriteLine(child[0] + " " + instance.InstanceId + ": " + string.Join(", ", instance.ClassDefinition.Cast<IECProperty>()
-                            .Select(p => instance.GetPropertyValue(p.Name)).Where(v => v != null && !v.IsNull && !v.IsArray).Select(v => v.AccessString + "=" + v.StringValue)));
-                }
+                queries.Add(query);
             }
+            foreach (QueryResults results in PersistenceServiceFactory.GetService().ExecuteQueries(connection, queries, -1, LoadModifiers.None, null))
+                using (results)
+                    foreach (IECInstance instance in results)
+                        Print(instance);
             return 0;
         }
 
-        /// <summary>The view of a folder, and its content in the view's visible columns, as the view's mappers make the rows.</summary>
-        static int View(RepositoryConnection connection, NavNode folder)
+        /// <summary>An instance with the values it holds.</summary>
+        static void Print(IECInstance instance)
         {
-            ECView view = ViewServiceFactory.GetService().GetView(connection, folder, null, null);
-            Console.WriteLine(view.Label + " of " + folder.Label);
+            Console.WriteLine(instance.ClassDefinition.Name + " " + instance.InstanceId + ": " + string.Join(", ", instance.ClassDefinition.Cast<IECProperty>()
+                .Select(p => instance.GetPropertyValue(p.Name)).Where(v => v != null && !v.IsNull && !v.IsArray).Select(v => v.AccessString + "=" + v.StringValue)));
+        }
+
+        /// <summary>The class a key names, null where its schema has none.</summary>
+        static IECClass ClassOf(RepositoryConnection connection, ECTypedKey key)
+        {
+            return PersistenceServiceFactory.GetService().LocateSchema(connection, key.SchemaName, 1, 0, SchemaMatchType.Exact)?[key.ClassName];
+        }
+
+        /// <summary>The instance of a key with all its properties, as the persistence service finds it; null where there is none.</summary>
+        static IECInstance Find(RepositoryConnection connection, ECTypedKey key)
+        {
+            IECClass ecClass = ClassOf(connection, key);
+            if (ecClass == null)
+                return null;
+            ECQuery query = QueryHelper.CreateQuery(ecClass.Schema, key.ClassName);
+            query.SelectClause.SelectAllProperties = true;
+            query.WhereClause.Add(new ECInstanceIdExpression(key.InstanceId));
+            using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(connection, query, -1))
+                return results.FirstOrDefault(i => i.InstanceId == key.InstanceId);
+        }
+
+        /// <summary>
+        /// The view of a node (of the display type given, else its own), and each content group's content in its visible
+        /// columns, as the view's mappers make the rows.
+        /// </summary>
+        static int View(RepositoryConnection connection, NavNode node, string displayType)
+        {
+            IExtendedParameters context = ExtendedParameters.Create();
+            if (displayType != null)
+                context["DisplayType"] = displayType;
+            ECView view = ViewServiceFactory.GetService().GetView(connection, node, null, context);
+            Console.WriteLine(view.Label + " of " + node.Label);
             foreach (ContentGroup group in view.ContentGroups)
-            {
-                FieldDisplayInfo[] columns = group.FieldDisplayInfos.Where(f => f.Visible).ToArray();
-                Console.WriteLine(group.Label + ": " + string.Join(" | ", columns.Select(c => c.Label)));
-                DataSet rows = new DataSet();
-                foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(connection, group, folder, 50, null))
+                Show(connection, node, group, "");
+            return 0;
+        }
+
+        /// <summary>A content group: its columns in the order of their priority (highest first, as a grid shows them), its rows, then its inner groups.</summary>
+        static void Show(RepositoryConnection connection, NavNode node, ContentGroup group, string indent)
+        {
+            FieldDisplayInfo[] columns = group.FieldDisplayInfos.Where(f => f.Visible).OrderByDescending(Priority).ToArray();
+            Console.WriteLine(indent + group.Label + ": " + string.Join(" | ", columns.Select(c => c.Label)));
+            DataSet rows = new DataSet();
+            if (group.Queries.Count > 0)
+                foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(connection, group, node, 50, null))
                 {
                     IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
                     foreach (object element in container)
                         mapper.AddElementToDataset(connection, group, element, rows);
                 }
-                foreach (DataTable table in rows.Tables)
-                    foreach (DataRow row in table.Rows)
-                        Console.WriteLine("  " + string.Join(" | ", columns.Select(c => table.Columns.Contains(c.Name) ? row[c.Name] : "")));
-            }
-            return 0;
+            foreach (DataTable table in rows.Tables)
+                foreach (DataRow row in table.Rows)
+                    Console.WriteLine(indent + "  " + string.Join(" | ", columns.Select(c => table.Columns.Contains(c.Name) ? row[c.Name] : "")));
+            foreach (ContentGroup inner in group.ContentGroups)
+                Show(connection, node, inner, indent + "  ");
+        }
+
+        /// <summary>A field's priority: its PropertyPriority attribute, 0 where it has none.</summary>
+        static int Priority(FieldDisplayInfo field)
+        {
+            IECInstance priority = field.CustomAttributes["PropertyPriority"] as IECInstance;
+            return priority == null ? 0 : priority["Priority"].IntValue;
         }
 
         /// <summary>The image of a key ("type://id") as the image providers answer it.</summary>
@@ -184,6 +301,61 @@ namespace ECHost
                 return 1;
             }
             Console.WriteLine(documentKey + ": coordinate system " + location.srsGuid + ", geometry (WKB) " + BitConverter.ToString(location.WKB).Replace("-", ""));
+            return 0;
+        }
+
+        /// <summary>
+        /// A folder's map definition as the spatial provider loads it (its file retrieved through the map definition), with
+        /// the symbology of the host's configuration (symbology.xml beside the host); with --lock its file is checked out.
+        /// </summary>
+        static int MapDefinitionOf(RepositoryConnection connection, string folderId, bool obtainLock)
+        {
+            MapDefinition map = new MapDefinition();
+            map.Load(connection, folderId);
+            if (!map.IsBasicSpatialMap)
+            {
+                Console.Error.WriteLine("no map definition of folder " + folderId);
+                return 1;
+            }
+            XmlDocument configuration = new XmlDocument();
+            configuration.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "symbology.xml"));
+            map.AddSymbologies(configuration.DocumentElement);
+            Console.WriteLine("map " + map.Document.DocumentElement.GetAttribute(MapDefinition.s_mapIDAttr) + " (version " + map.Version + "), coordinate system " + map.CoordinateSystem + ", " + map.LayerCount + " layers:");
+            for (int i = 0; i < map.LayerCount; i++)
+            {
+                MapLayer layer = map.GetLayer(i);
+                Console.WriteLine("  " + (layer.IsDPRLayer ? "DPR " + layer.DPRGuid : layer.IsPublisherLayer ? "publisher " + layer.DGNGuid + layer.DGNFileExt : "layer") + (layer.URL == null ? "" : " " + layer.URL));
+            }
+            foreach (XmlElement symbology in map.Document.SelectNodes(MapDefinition.s_mapDefNode + "/" + PWSpatialConstants.SPATIAL_SYMB_CONFIG_NODE + "/*"))
+                Console.WriteLine("  symbology " + symbology.Name + " " + symbology.GetAttribute("name") + ": fill " + ((XmlElement)symbology.SelectSingleNode("fill")).GetAttribute("rgb")
+                    + ", outline " + ((XmlElement)symbology.SelectSingleNode("outline")).GetAttribute("rgb") + " weight " + ((XmlElement)symbology.SelectSingleNode("outline")).GetAttribute("weight"));
+            if (!obtainLock)
+                return 0;
+            IECSchema schema = PersistenceServiceFactory.GetService().LocateSchema(connection, "Bentley_DMS", 1, 0, SchemaMatchType.Exact);
+            ECQuery query = QueryHelper.CreateQuery(schema, PWSpatialConstants.CLASS_MAPDEFINITION);
+            ECQueryHelper.WhereRelatedExpressions(query.WhereClause, schema, PWSpatialConstants.RELCLASS_FOLDERBACKGROUND, RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression(folderId));
+            IECInstance definition;
+            using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(connection, query, -1))
+                definition = results.First();
+            if (!Execute(connection, definition, new ObtainLockOperation(), new RetrieveBackingFileOperation()))
+                return 1;
+            FileBackedDescriptor file = NamedValueAccessor<FileBackedDescriptor, FileBackedDescriptor>.GetFrom(definition.ExtendedData);
+            Console.WriteLine("map " + definition.InstanceId + " checked out: " + Path.Combine(new FileResourceManager(connection).WorkingDirectory, file.RelativePath));
+            return 0;
+        }
+
+        /// <summary>The node of a moniker, and its parent, as the navigation provider finds them.</summary>
+        static int Node(RepositoryConnection connection, string moniker)
+        {
+            NavNode node = NavigationServiceFactory.GetService().GetNodeByMoniker(connection, moniker, null);
+            if (node == null)
+            {
+                Console.Error.WriteLine("no node of " + moniker);
+                return 1;
+            }
+            node.ExtendedDataValueSetter["LightWeightNodes"] = true;
+            NavNode parent = NavigationServiceFactory.GetService().GetParent(connection, node, null);
+            Console.WriteLine(node.Label + " (" + node.Key.ClassName + " " + node.Key.InstanceId + "), parent " + (parent == null ? "none" : parent.Label + " (" + parent.Key.ClassName + " " + parent.Key.InstanceId + ")"));
             return 0;
         }
     }

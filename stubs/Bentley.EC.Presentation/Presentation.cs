@@ -126,6 +126,21 @@ namespace Bentley.EC.Presentation.Navigation
             Bentley.EC.Plugin.NavigationProvider provider = Find(connection);
             return parent == null ? provider.GetRootNodes(connection, extendedParameters) : provider.GetChildren(connection, parent, pageSize, extendedParameters);
         }
+
+        public virtual NavNode GetParent(RepositoryConnection connection, NavNode node, IExtendedParameters extendedParameters)
+        {
+            return Find(connection).GetParent(connection, node, extendedParameters);
+        }
+
+        public virtual NavNode GetNodeByMoniker(RepositoryConnection connection, string moniker, IExtendedParameters extendedParameters)
+        {
+            return Find(connection).GetNodeByMoniker(connection, moniker, extendedParameters);
+        }
+
+        public virtual string GetMonikerByNode(RepositoryConnection connection, NavNode node, IExtendedParameters extendedParameters)
+        {
+            return Find(connection).GetMonikerByNode(connection, node, extendedParameters);
+        }
     }
 
     /// <summary>Maps navigation nodes to rows: the key, label and description of each node.</summary>

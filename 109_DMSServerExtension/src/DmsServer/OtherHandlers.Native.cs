@@ -42,8 +42,9 @@ namespace DMSServerExtension
     public partial class MonikerRequestHandler
     {
         /// <summary>
-        /// The monikers of the objects that the criteria name by ObjectGuid and ObjectType (DMSDocument or DMSFolder):
-        /// pw://&lt;data source&gt;/Documents/D{guid} or .../P{guid}.
+        /// The monikers that the criteria name: by URI (pw://&lt;data source&gt;/Documents/D{guid} a document's,
+        /// .../P{guid} a folder's), by the document or folder joined through MonikerDocument or MonikerFolder, or by
+        /// ObjectGuid and ObjectType (DMSDocument or DMSFolder); each with its object's GUID, type and URI.
         /// </summary>
         private ArrayListDataSupplier QueryMonikerInfo(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> resolvedJoins)
         {
@@ -54,22 +55,65 @@ namespace DMSServerExtension
                 Expression expression = whereCriteria[i] as Expression;
                 if (null == expression)
                     continue;
-                if (ExpressionEquals(expression.LeftSide, "ObjectGuid"))
+                if (ExpressionEquals(expression.LeftSide, "URI"))
+                {
+                    string uri = expression.RightSideString ?? "";
+                    int documents = uri.IndexOf("/Documents/", StringComparison.OrdinalIgnoreCase) + "/Documents/".Length;
+                    Guid parsed;
+                    if (documents >= "/Documents/".Length && documents < uri.Length && Guid.TryParse(uri.Substring(documents + 1), out parsed))
+                        monikers.Add(CreateMoniker(parsed, 'D' == char.ToUpperInvariant(uri[documents]) ? "DMSDocument" : "DMSFolder"));
+                }
+                else if (ExpressionEquals(expression.LeftSide, "ObjectGuid"))
                     guid = expression.RightSideString;
                 else if (ExpressionEquals(expression.LeftSide, "ObjectType") && null != guid)
                 {
-                    IECInstance moniker = m_classInfo.CreateInstance();
-                    moniker.InstanceId = guid;
-                    Guid parsed = new Guid(guid);
-                    bool document = "DMSDocument" == expression.RightSideString;
-                    moniker.SetAsString("ObjectGuid", guid);
-                    moniker.SetAsString("ObjectType", expression.RightSideString);
-                    moniker.SetAsString("Moniker", string.Format(CultureInfo.InvariantCulture, "pw://{0}/Documents/{1}{2}", m_connection.RepositoryIdentifier.Location, document ? "D" : "P", parsed.ToString("B")));
-                    monikers.Add(moniker);
+                    monikers.Add(CreateMoniker(new Guid(guid), expression.RightSideString));
                     guid = null;
                 }
             }
+            foreach (KeyValuePair<JoinRelationId, ArrayListDataSupplier> join in resolvedJoins)
+            {
+                bool document = join.Key.Equals(new JoinRelationId("MonikerDocument", RelatedInstanceDirection.Forward));
+                if (!document && !join.Key.Equals(new JoinRelationId("MonikerFolder", RelatedInstanceDirection.Forward)))
+                    continue;
+                foreach (IECInstance joined in join.Value.Items)
+                {
+                    Guid objectGuid = GuidOf(joined.InstanceId, document);
+                    if (Guid.Empty != objectGuid)
+                        monikers.Add(CreateMoniker(objectGuid, document ? "DMSDocument" : "DMSFolder"));
+                }
+            }
             return monikers;
+        }
+
+        /// <summary>The GUID of a document or folder by its key, as the data source holds it; empty where there is none.</summary>
+        private static unsafe Guid GuidOf(string key, bool document)
+        {
+            int projectId = 0, documentId = 0;
+            if (document)
+                DmsUtilities.ParseDocumentKey(key, out projectId, out documentId);
+            else if (!int.TryParse(key, NumberStyles.Integer, CultureInfo.InvariantCulture, out projectId) || projectId <= 0)
+                return Guid.Empty;
+            _DMSBUFFER* rows = document ? Module1.aaApi_SelectDocumentDataBuffer(projectId, documentId) : Module1.aaApi_SelectProjectDataBuffer(0, projectId);
+            try
+            {
+                _GUID* guid = Module1.aaApi_DmsDataBufferGetCount(rows) > 0 ? Module1.aaApi_DmsDataBufferGetGuidProperty(rows, document ? DmsColumns.DocumentGuid : DmsColumns.ProjectGuid, 0) : null;
+                return null == guid ? Guid.Empty : Utilities.ConvertLPCGUIDToGuid(guid);
+            }
+            finally
+            {
+                Module1.aaApi_DmsDataBufferFree(rows);
+            }
+        }
+
+        private IECInstance CreateMoniker(Guid guid, string type)
+        {
+            IECInstance moniker = m_classInfo.CreateInstance();
+            moniker.InstanceId = guid.ToString("D");
+            moniker.SetAsString("ObjectGuid", guid.ToString("D"));
+            moniker.SetAsString("ObjectType", type);
+            moniker.SetAsString("URI", string.Format(CultureInfo.InvariantCulture, "pw://{0}/Documents/{1}{2}", m_connection.RepositoryIdentifier.Location, "DMSDocument" == type ? "D" : "P", guid.ToString("B")));
+            return moniker;
         }
     }
 

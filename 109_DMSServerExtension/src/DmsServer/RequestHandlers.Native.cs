@@ -58,8 +58,11 @@ namespace DMSServerExtension
             string right = expression.RightSideString;
             int order = string.Compare(value, right, StringComparison.OrdinalIgnoreCase);
             double l, r;
+            Guid lg, rg;
             if (double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out l) && double.TryParse(right, NumberStyles.Float, CultureInfo.InvariantCulture, out r))
                 order = l.CompareTo(r);
+            else if (Guid.TryParse(value, out lg) && Guid.TryParse(right, out rg))
+                order = lg.CompareTo(rg);
             switch (expression.Operator)
             {
                 case RelationalOperator.EQ: return 0 == order;
@@ -495,7 +498,10 @@ namespace DMSServerExtension
                 IECInstance instance = InstanceBuilder.CreateInstance(m_connection, m_dmsSession, this, 0, m_classInfo,
                     m_selectCriteria ?? new SelectCriteria { SelectAllProperties = true }, m_requestData.OperationContextData, m_requestData.Modifiers);
                 bool duplicate = m_checkDuplicates && m_resultList.Exists(found => found.InstanceId == instance.InstanceId);
-                if (duplicate || !DefaultRequestHandler.PassesCriteria(instance, m_whereCriteria))
+                // the criteria may name properties that are not selected: they are met by the row's values
+                IECInstance values = null == m_whereCriteria ? instance : InstanceBuilder.CreateInstance(m_connection, m_dmsSession, this, 0, m_classInfo,
+                    new SelectCriteria { SelectAllProperties = true }, m_requestData.OperationContextData, m_requestData.Modifiers);
+                if (duplicate || !DefaultRequestHandler.PassesCriteria(values, m_whereCriteria))
                     continue;
                 if (limit > 0 && m_resultList.Count >= limit)
                 {
