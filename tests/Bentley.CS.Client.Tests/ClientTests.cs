@@ -8,6 +8,7 @@ using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
 using Bentley.ECOM.ProjectWiseProvider;
 using Bentley.ECSystem.Extensibility;
+using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
 using Xunit;
@@ -23,13 +24,38 @@ namespace Bentley.CS.Client.Tests
         [Fact]
         public void TheClientsConnection_QueriesTheServersDocuments()
         {
-            string home = Path.Combine(Path.GetTempPath(), "dmsclient-" + Guid.NewGuid().ToString("N"));
-            try
+            using (Client client = new Client())
+                Assert.Equal(new[] { "road.dgn", "site.dgn" }, client.Documents("1").Select(d => d.GetAsString("FileName")).OrderBy(n => n));
+        }
+
+        [Fact]
+        public void AChangeSetCommittedThroughTheClient_IsReadBack()
+        {
+            using (Client client = new Client())
             {
-                string root = Path.Combine(home, "ds");
-                foreach (string file in Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datasource"), "*", SearchOption.AllDirectories))
+                IECInstance site = client.Documents("1").Single(d => d.InstanceId == "1_1");
+                site.SetAsString("Description", "Site layout, revised");
+                ChangeSet changes = new ChangeSet();
+                changes.Add(site, ChangeSetElementState.Modified);
+
+                PersistenceServiceFactory.GetService().CommitChangeSet(client.Connection, changes, null, WriteModifiers.None, null, null, new BatchExecutionController<IECInstance>(true), null);
+
+                Assert.Equal("Site layout, revised", client.Documents("1").Single(d => d.InstanceId == "1_1").GetAsString("Description"));
+            }
+        }
+
+        /// <summary>A copy of the test data source, with the client's connection open on it.</summary>
+        private sealed class Client : IDisposable
+        {
+            private readonly string m_home = Path.Combine(Path.GetTempPath(), "dmsclient-" + Guid.NewGuid().ToString("N"));
+
+            public Client()
+            {
+                string source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datasource");
+                string root = Path.Combine(m_home, "ds");
+                foreach (string file in Directory.GetFiles(source, "*", SearchOption.AllDirectories))
                 {
-                    string target = Path.Combine(root, file.Substring(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datasource").Length + 1));
+                    string target = Path.Combine(root, file.Substring(source.Length + 1));
                     Directory.CreateDirectory(Path.GetDirectoryName(target));
                     File.Copy(file, target);
                 }
@@ -38,21 +64,27 @@ namespace Bentley.CS.Client.Tests
                 ExtensionDirectory.Load(typeof(PersistenceProvider).Assembly);
                 ConnectionInfo info = new ConnectionInfo();
                 info.SetField("username", "user");
+                Connection = RepositoryConnectionServiceFactory.GetService().Open(new ECSession(), Constants.PLUGIN_ID, "ds", info, null);
+                Assert.Equal(ConnectionState.Open, RepositoryConnectionServiceFactory.GetService().GetState(Connection, null));
+            }
 
-                RepositoryConnection connection = RepositoryConnectionServiceFactory.GetService().Open(new ECSession(), Constants.PLUGIN_ID, "ds", info, null);
+            public RepositoryConnection Connection { get; }
 
-                Assert.Equal(ConnectionState.Open, RepositoryConnectionServiceFactory.GetService().GetState(connection, null));
+            /// <summary>The documents of a folder with all their properties, as the client queries them.</summary>
+            public IECInstance[] Documents(string folderId)
+            {
                 PersistenceService service = PersistenceServiceFactory.GetService();
-                IECSchema schema = service.LocateSchema(connection, "Bentley_DMS", 1, 0, SchemaMatchType.Exact);
+                IECSchema schema = service.LocateSchema(Connection, "Bentley_DMS", 1, 0, SchemaMatchType.Exact);
                 ECQuery query = QueryHelper.CreateQuery(schema, "DMSDocument");
                 query.SelectClause.SelectAllProperties = true;
-                ECQueryHelper.WhereRelatedExpressions(query.WhereClause, schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
-                using (QueryResults results = service.ExecuteQuery(connection, query, -1))
-                    Assert.Equal(new[] { "road.dgn", "site.dgn" }, results.Select(d => d.GetAsString("FileName")).OrderBy(n => n));
+                ECQueryHelper.WhereRelatedExpressions(query.WhereClause, schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression(folderId));
+                using (QueryResults results = service.ExecuteQuery(Connection, query, -1))
+                    return results.ToArray();
             }
-            finally
+
+            public void Dispose()
             {
-                Directory.Delete(home, true);
+                Directory.Delete(m_home, true);
             }
         }
     }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.Linq;
@@ -73,16 +74,85 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 Assert.Equal("10", list.CustomAttributes["PWViewInstanceId"]);
                 FieldDisplayInfo[] columns = list.FieldDisplayInfos.Where(f => f.Visible).ToArray();
                 Assert.Equal(new[] { "Name", "Description", "Version" }, columns.Select(f => f.Label));
-                DataSet rows = new DataSet();
-                foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(ds.Connection, list, Folder("1"), 50, null))
-                {
-                    IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
-                    foreach (object element in container)
-                        mapper.AddElementToDataset(ds.Connection, list, element, rows);
-                }
                 Assert.Equal(new[] { "Details|Detail drawings|", "Road|Road layout|A", "Site|Site layout|A" },
-                    rows.Tables[0].Rows.Cast<DataRow>().Select(r => string.Join("|", columns.Select(c => r[c.Name]))).OrderBy(r => r));
+                    Rows(ds, list, Folder("1")).Select(r => string.Join("|", columns.Select(c => r[c.Name]))).OrderBy(r => r));
             }
+        }
+
+        [Fact]
+        public void AViewsColumns_TakeThePriorityOfTheirOrder_NotOfTheirRows()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                ContentGroup list = Assert.Single(ViewServiceFactory.GetService().GetView(ds.Connection, Folder("3"), null, null).ContentGroups);
+
+                Assert.Equal(new[] { "FileName", "Version" }, list.FieldDisplayInfos.Where(f => f.Visible)
+                    .OrderByDescending(f => ((IECInstance)f.CustomAttributes["PropertyPriority"])["Priority"].IntValue).Select(f => f.Label));
+            }
+        }
+
+        [Fact]
+        public void TheViewsOfADocument_ASavedQuery_AndAnEnvironment_ShowTheirContent()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                NavNode site = Node("Bentley_DMS", "DMSDocument", "1_1");
+                ContentGroup general = Groups(ViewServiceFactory.GetService().GetView(ds.Connection, site, null, null).ContentGroups).Single(g => g.Name == "DocumentGeneralProperties");
+                DataRow properties = Assert.Single(Rows(ds, general, site));
+                Assert.Equal(new object[] { "Site", "site.dgn", "Site plans" }, new[] { properties["Name"], properties["FileName"], properties["FolderDescription"] });
+
+                NavNode query = Node("Bentley_DMS", "DMSSavedQuery", "1");
+                ContentGroup results = Assert.Single(ViewServiceFactory.GetService().GetView(ds.Connection, query, null, null).ContentGroups);
+                Assert.Equal("Road", Assert.Single(Rows(ds, results, query))["Name"]);
+
+                NavNode drawings = Node("Bentley_DMS_Dynamic", "Drawings", "1_1");
+                ContentGroup attributes = Assert.Single(ViewServiceFactory.GetService().GetView(ds.Connection, drawings, null, null).ContentGroups);
+                Assert.Equal("Site plan", Assert.Single(Rows(ds, attributes, drawings))["Title"]);
+            }
+        }
+
+        [Fact]
+        public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                NavigationService navigation = NavigationServiceFactory.GetService();
+                string moniker = navigation.GetMonikerByNode(ds.Connection, Node("Bentley_DMS", "DMSDocument", "1_1"), null);
+
+                NavNode site = navigation.GetNodeByMoniker(ds.Connection, moniker, null);
+                Assert.Equal("Site", site.Label);
+                site.ExtendedDataValueSetter["LightWeightNodes"] = true;
+                Assert.Equal("Plans", navigation.GetParent(ds.Connection, site, null).Label);
+                Assert.Null(navigation.GetNodeByMoniker(ds.Connection, moniker.Replace("{00000001-", "{00000009-"), null));
+            }
+        }
+
+        [Fact]
+        public void AFolderNumberOfZeroOrLess_NamesNoFolder()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                Assert.Null(NavigationServiceFactory.GetService().GetNodeFromKey(ds.Connection, null, Folder("0").Key, null));
+                Assert.Null(NavigationServiceFactory.GetService().GetNodeFromKey(ds.Connection, null, Folder("-1").Key, null));
+            }
+        }
+
+        private static NavNode Node(string schema, string className, string id) => new NavNode(new ECTypedKey("ECObjects", schema, className, id));
+
+        /// <summary>The content groups and all the groups within them.</summary>
+        private static IEnumerable<ContentGroup> Groups(IEnumerable<ContentGroup> groups) => groups.SelectMany(g => new[] { g }.Concat(Groups(g.ContentGroups)));
+
+        /// <summary>The rows of a content group's content for a node, as the content's mappers make them.</summary>
+        private static DataRow[] Rows(DataSource ds, ContentGroup group, NavNode node)
+        {
+            DataSet rows = new DataSet();
+            foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(ds.Connection, group, node, 50, null))
+            {
+                IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
+                foreach (object element in container)
+                    mapper.AddElementToDataset(ds.Connection, group, element, rows);
+            }
+            return rows.Tables.Cast<DataTable>().SelectMany(t => t.Rows.Cast<DataRow>()).ToArray();
         }
 
         [Fact]

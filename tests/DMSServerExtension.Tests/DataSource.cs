@@ -16,8 +16,9 @@ namespace DMSServerExtension.Tests
 {
     /// <summary>
     /// A copy of a test project's data source (here: folders Plans {site.dgn, road.dgn, Details {node.dgn}} and Specs
-    /// {spec.txt}), served by the DMS server API stand-in, with the extensions given and then the server extension loaded
-    /// as the EC framework loads them, and a connection open on it.
+    /// {spec.txt}; Plans in the environment Drawings, site.dgn a set of road.dgn, a saved query of road.dgn, Specs' view
+    /// of two columns), served by the DMS server API stand-in, with the extensions given and then the server extension
+    /// loaded as the EC framework loads them, and a connection open on it.
     /// </summary>
     public sealed class DataSource : IDisposable
     {

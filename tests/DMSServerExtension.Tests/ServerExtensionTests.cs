@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.FileSystemResource;
+using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
@@ -114,6 +115,136 @@ namespace DMSServerExtension.Tests
                 Assert.Equal(1, version["VersionNo"].IntValue);
                 Assert.Equal("B", version.GetAsString("VersionString"));
             }
+        }
+
+        [Fact]
+        public void ADocumentExportedWithItsLock_IsCheckedInFromTheExportedCopy()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                string export = Path.Combine(ds.Root, "..", "export");
+                Directory.CreateDirectory(export);
+
+                Assert.Empty(Execute(ds, Document(ds, "1_1"), new ObtainLockOperation(), new ExportBackingFileOperation(export)));
+                Assert.Equal("out", Document(ds, "1_1").GetAsString("State"));
+                File.WriteAllText(Path.Combine(export, "site.dgn"), "site plan v2\n");
+                Assert.Empty(Execute(ds, Document(ds, "1_1"), new ManageLockOperation(true, true)));
+
+                Assert.Equal("site plan v2\n", File.ReadAllText(Path.Combine(ds.Root, "Plans", "site.dgn")));
+                Assert.Equal("in", Document(ds, "1_1").GetAsString("State"));
+            }
+        }
+
+        [Fact]
+        public void ADocumentCode_IsGeneratedIntoTheDocumentsAttributes_AndCleared()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                IECInstance site = Document(ds, "1_1");
+
+                Assert.Empty(Execute(ds, site, new GenerateCodeOperation()));
+                Assert.Equal(site.ExtendedData["DocumentCode"], Attributes(ds, "1_1").GetAsString("DocumentCode"));
+                Assert.Empty(Execute(ds, site, new ClearDocumentCode()));
+                Assert.Equal("", Attributes(ds, "1_1").GetAsString("DocumentCode") ?? "");
+                Assert.Equal("Site plan", Attributes(ds, "1_1").GetAsString("Title"));
+            }
+        }
+
+        [Fact]
+        public void ThePassword_IsChangedOnlyWithTheOldOne()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                IECInstance user = ds.Schema["DMSUser"].CreateInstance();
+                user.InstanceId = "user";
+
+                Assert.Empty(Execute(ds, user, new ChangePasswordOperation("", "secret")));
+                Assert.Single(Execute(ds, user, new ChangePasswordOperation("wrong", "other")));
+                Assert.Empty(Execute(ds, user, new ChangePasswordOperation("secret", "other")));
+            }
+        }
+
+        [Fact]
+        public void AChangeSet_InsertsUpdatesAndDeletesADocument()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                IECInstance folder = ds.Schema["DMSFolder"].CreateInstance();
+                folder.InstanceId = "3";
+                IECInstance notes = ds.Schema["DMSDocument"].CreateInstance();
+                notes.InstanceId = "3_-1";
+                notes.SetAsString("Name", "Notes");
+                notes.SetAsString("FileName", "notes.txt");
+                ((ECInstance)notes).AddRelatedInstance(ds.Schema["DocumentParent"] as IECRelationshipClass, RelatedInstanceDirection.Forward, folder);
+
+                Commit(ds, notes, ChangeSetElementState.Inserted);
+                IECInstance inserted = Assert.Single(ds.InFolder("DMSDocument", "DocumentParent", "3"), d => d.GetAsString("Name") == "Notes");
+                Assert.Equal(notes.InstanceId, inserted.InstanceId);
+                inserted.SetAsString("Description", "Minutes");
+                Commit(ds, inserted, ChangeSetElementState.Modified);
+                Assert.Equal("Minutes", Document(ds, notes.InstanceId).GetAsString("Description"));
+                Commit(ds, inserted, ChangeSetElementState.Deleted);
+
+                Assert.Null(Document(ds, notes.InstanceId));
+            }
+        }
+
+        [Fact]
+        public void TheMembersOfASet_AreTheDocumentsItNames_AndADocumentThatIsNoSetHasNone()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                Assert.Equal(new[] { "1_2" }, Members(ds, "1_1"));
+                Assert.Empty(Members(ds, "1_2"));
+            }
+        }
+
+        /// <summary>The documents that are members of a set document, as its references are asked for.</summary>
+        private static string[] Members(DataSource ds, string set)
+        {
+            ECQuery members = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+            members.WhereClause.WhereRelatedAccessorExpressions(ds.Schema, RelatedClassSpecifier.FormatString("MemberDocument", RelatedInstanceDirection.Backward, "DMSSetMember") + "."
+                + RelatedClassSpecifier.FormatString("MasterChildren", RelatedInstanceDirection.Backward, "DMSDocument"), new ECInstanceIdExpression(set));
+            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, members, -1))
+                return results.Select(d => d.InstanceId).ToArray();
+        }
+
+        private static IECInstance Document(DataSource ds, string key)
+        {
+            ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+            query.SelectClause.SelectAllProperties = true;
+            query.WhereClause.Add(new ECInstanceIdExpression(key));
+            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                return results.SingleOrDefault();
+        }
+
+        /// <summary>The document's attribute sheet of its folder's environment (Drawings).</summary>
+        private static IECInstance Attributes(DataSource ds, string key)
+        {
+            IECClass drawings = ds.Service.LocateSchema(ds.Connection, "Bentley_DMS_Dynamic", 1, 0, SchemaMatchType.Exact)["Drawings"];
+            ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+            query.WhereClause.Add(new ECInstanceIdExpression(key));
+            query.SelectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(new QueryRelatedClassSpecifier(ds.Schema["DocumentEnvironment"] as IECRelationshipClass, RelatedInstanceDirection.Forward, drawings), true));
+            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                return results.Single().GetRelationshipInstances().Single().Target;
+        }
+
+        /// <summary>The errors that the provider reports for the operations on the instance.</summary>
+        private static List<Exception> Execute(DataSource ds, IECInstance instance, params ECOperation[] operations)
+        {
+            List<Exception> errors = new List<Exception>();
+            BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance>(false);
+            controller.ExecutionResultAvailable += (s, e) => errors.Add(e.Result.Error);
+            using (PageableContainer<IECInstance> container = new PageableContainer<IECInstance>(ds.Connection, 1, 1, new ForwardCursorDataSupplier<IECInstance>(new[] { instance })))
+                ds.Service.ExecuteOperations(ds.Connection, container, null, operations, LoadModifiers.None, WriteModifiers.None, controller, null);
+            return errors;
+        }
+
+        private static void Commit(DataSource ds, IECInstance instance, ChangeSetElementState state)
+        {
+            ChangeSet changes = new ChangeSet();
+            changes.Add(instance, state);
+            ds.Service.CommitChangeSet(ds.Connection, changes, null, WriteModifiers.None, null, null, new BatchExecutionController<IECInstance>(true), null);
         }
     }
 }

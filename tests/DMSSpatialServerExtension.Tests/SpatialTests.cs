@@ -2,7 +2,9 @@ using System;
 using System.IO;
 using System.Linq;
 using Bentley.EC.Persistence;
+using Bentley.Collections;
 using Bentley.EC.Persistence.FileSystemResource;
+using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
@@ -49,7 +51,30 @@ namespace DMSSpatialServerExtension.Tests
                 Assert.True(map.IsBasicSpatialMap);
                 Assert.Equal("7", map.Document.DocumentElement.GetAttribute(MapDefinition.s_mapIDAttr));
                 Assert.Equal("08.11", map.Version);
-                Assert.Equal("<MapDefinition version=\"08.11\" ID=\"7\"><Maps /></MapDefinition>", map.Document.OuterXml);
+                Assert.Equal(2, map.LayerCount);
+                Assert.Equal(new[] { true, false }, new[] { map.GetLayer(0).IsPublisherLayer, map.GetLayer(1).IsPublisherLayer });
+                Assert.Equal(".dgn", map.GetLayer(0).DGNFileExt);
+                Assert.Equal("roads.dpr", map.GetLayer(1).URL);
+            }
+        }
+
+        [Fact]
+        public void CheckingOutAFoldersMapDefinition_ChecksOutTheDocumentHoldingIt()
+        {
+            using (DataSource ds = Spatial())
+            {
+                ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSMapDefinition");
+                ECQueryHelper.WhereRelatedExpressions(query.WhereClause, ds.Schema, "FolderBackground", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
+                IECInstance map;
+                using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                    map = Assert.Single(results);
+
+                using (PageableContainer<IECInstance> container = new PageableContainer<IECInstance>(ds.Connection, 1, 1, new ForwardCursorDataSupplier<IECInstance>(new[] { map })))
+                    ds.Service.ExecuteOperations(ds.Connection, container, null, new ECOperation[] { new ObtainLockOperation(), new RetrieveBackingFileOperation() },
+                        LoadModifiers.None, WriteModifiers.None, new BatchExecutionController<IECInstance>(true), null);
+
+                Assert.Equal(LockState.Locked, NamedValueAccessor<LockDescriptor, LockDescriptor>.GetFrom(map.ExtendedData).CurrentState);
+                Assert.Equal("out", Assert.Single(ds.InFolder("DMSDocument", "DocumentParent", "1"), d => d.InstanceId == "1_1").GetAsString("State"));
             }
         }
 
