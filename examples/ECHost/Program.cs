@@ -163,6 +163,12 @@ namespace ECHost
                     Console.WriteLine("  " + child.Label + " (" + child.Key.ClassName + " " + child.Key.InstanceId + (child.HasChildren ? ", has children" : "") + ") " + child.CollapsedImageID);
                 return 0;
             }
+            catch (Exception e)
+            {
+                // a request that the providers refuse
+                Console.Error.WriteLine(e.Message);
+                return 1;
+            }
             finally
             {
                 RepositoryConnectionServiceFactory.GetService().Close(connection, null);
@@ -243,15 +249,20 @@ namespace ECHost
         static void Show(RepositoryConnection connection, NavNode node, ContentGroup group, string indent)
         {
             FieldDisplayInfo[] columns = group.FieldDisplayInfos.Where(f => f.Visible).OrderByDescending(Priority).ToArray();
-            Console.WriteLine(indent + group.Label + ": " + string.Join(" | ", columns.Select(c => c.Label)));
+            Console.WriteLine(indent + (group.Label ?? group.Name) + ": " + string.Join(" | ", columns.Select(c => c.Label)));
             DataSet rows = new DataSet();
-            if (group.Queries.Count > 0)
-                foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(connection, group, node, 50, null))
+            foreach (ContentProviderPageableContainer container in ContentServiceFactory.GetService().GetContents(connection, group, node, 50, null))
+            {
+                IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
+                foreach (object element in container)
                 {
-                    IElementToDatasetMapper mapper = (IElementToDatasetMapper)Activator.CreateInstance(Type.GetType(container.MapperTypeName + ", " + container.MapperAssemblyName));
-                    foreach (object element in container)
+                    // a web browser's content is the address it shows
+                    if (element is string)
+                        Console.WriteLine(indent + "  " + element);
+                    else
                         mapper.AddElementToDataset(connection, group, element, rows);
                 }
+            }
             foreach (DataTable table in rows.Tables)
                 foreach (DataRow row in table.Rows)
                     Console.WriteLine(indent + "  " + string.Join(" | ", columns.Select(c => table.Columns.Contains(c.Name) ? row[c.Name] : "")));
