@@ -1,25 +1,28 @@
+// Part of the deliverables services' stand-in (servers not here): the blob storage that packages' files are downloaded from.
 using System;
 using System.Collections.Generic;
 using System.Net;
-using System.Net.Sockets;
 using System.Threading.Tasks;
+using Bentley.Deliverables.Tests;
 
 namespace Bentley.Deliverables.Gateway.Tests
 {
     /// <summary>A blob container on a local listener: answers a blob's properties (HEAD) and contents (GET).</summary>
     internal static class BlobService
     {
-        /// <summary>Serves the blobs by path (null: none) under baseUri.</summary>
+        /// <summary>Serves the blobs by path (null: none) under baseUri, a free port's address.</summary>
         public static HttpListener Start(Func<string, byte[]> blobs, out string baseUri, List<string> requests)
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            baseUri = $"http://127.0.0.1:{LocalHttpServer.FreePort()}/";
+            return Start(blobs, baseUri, requests);
+        }
+
+        /// <summary>Serves the blobs by path (null: none) under baseUri.</summary>
+        public static HttpListener Start(Func<string, byte[]> blobs, string baseUri, List<string> requests)
+        {
             var listener = new HttpListener();
-            listener.Prefixes.Add($"http://127.0.0.1:{port}/");
+            listener.Prefixes.Add(baseUri);
             listener.Start();
-            baseUri = $"http://127.0.0.1:{port}/";
             Task.Run(async () =>
             {
                 while (listener.IsListening)

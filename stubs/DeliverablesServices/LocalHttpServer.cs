@@ -1,3 +1,4 @@
+// Part of the deliverables services' stand-in (servers not here): the HTTP listener that serves them.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -27,16 +28,26 @@ namespace Bentley.Deliverables.Tests
 
         public Uri BaseUri { get; }
 
-        public LocalHttpServer()
+        public LocalHttpServer() : this(new Uri($"http://127.0.0.1:{FreePort()}/"))
+        {
+        }
+
+        /// <summary>A listener at the given address (its path ends with a slash).</summary>
+        public LocalHttpServer(Uri baseUri)
+        {
+            BaseUri = baseUri;
+            m_listener.Prefixes.Add(BaseUri.AbsoluteUri);
+            m_listener.Start();
+            Task.Run(Serve);
+        }
+
+        public static int FreePort()
         {
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
             var port = ((IPEndPoint)probe.LocalEndpoint).Port;
             probe.Stop();
-            BaseUri = new Uri($"http://127.0.0.1:{port}/");
-            m_listener.Prefixes.Add(BaseUri.AbsoluteUri);
-            m_listener.Start();
-            Task.Run(Serve);
+            return port;
         }
 
         /// <summary>The answer of the URL discovery service: key -> URL.</summary>

@@ -1,3 +1,5 @@
+// Stand-in for the services that the deliverables connector reaches (servers not here): URL discovery, sign-in and
+// the deliverables service, for the tests of the deliverables parts and, through Program.cs, examples/DmsClientHost.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -21,21 +23,34 @@ namespace Bentley.Deliverables.Gateway.Tests
         public const string ProjectKey = "11111111-2222-3333-4444-555555555555";
 
         // One listener for the process: the service container (and the discovery address in it) is made once.
-        private static readonly LocalHttpServer s_server = Create();
+        private static LocalHttpServer s_server;
 
-        private static LocalHttpServer Create()
+        /// <summary>The services on a free port of this process, with the refresh token of a user whom the sign-in service knows saved.</summary>
+        public static LocalHttpServer Start()
         {
-            var server = new LocalHttpServer();
+            lock (Stored)
+            {
+                if (s_server == null)
+                {
+                    s_server = Serve(new LocalHttpServer());
+                    FeatureConfiguration.Register(new Settings { BuddiUri = s_server.BaseUri.AbsoluteUri });
+                }
+            }
+            SignIn();
+            return s_server;
+        }
+
+        /// <summary>The services at the server's address.</summary>
+        public static LocalHttpServer Serve(LocalHttpServer server)
+        {
             server.Respond = r => Services(server, r);
-            FeatureConfiguration.Register(new Settings { BuddiUri = server.BaseUri.AbsoluteUri });
             return server;
         }
 
-        /// <summary>The services, with the refresh token of a user whom the sign-in service knows saved.</summary>
-        public static LocalHttpServer Start()
+        /// <summary>The user whom the sign-in service knows signed in on this machine: the refresh token saved as the sign-in window leaves it.</summary>
+        public static void SignIn()
         {
             new TokenRegistryCache().SaveRefreshToken("refresh-1");
-            return s_server;
         }
 
         private class Settings : RegistryConfigHarvester
@@ -64,7 +79,8 @@ namespace Bentley.Deliverables.Gateway.Tests
                 case "/ims/.well-known/jwks":
                     return Tuple.Create(200, @"{""keys"":[]}");
                 case "/ims/connect/token":
-                    return r.Body.Contains("refresh_token=refresh-1")
+                    // the user's refresh token, and the one that the service gave back
+                    return r.Body.Contains("refresh_token=refresh-1") || r.Body.Contains("refresh_token=refresh-2")
                         ? Tuple.Create(200, @"{""access_token"":""access-2"",""refresh_token"":""refresh-2"",""token_type"":""Bearer"",""expires_in"":3600}")
                         : Tuple.Create(400, @"{""error"":""invalid_grant""}");
                 case "/ims/connect/userinfo":
