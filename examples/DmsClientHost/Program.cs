@@ -3,9 +3,11 @@
 // starts it and waits for its window to close (its thread is a background one: the process then ends).
 // "preview <folder id>": the CONNECT preview tabs of a selected folder (PreviewPaneHost.cs);
 // "properties <project id> [<CONNECT project GUID>|none [ok|cancel]]": a project's CONNECT page (ProjectPropertyPage.cs);
-// "export <folder id>", "import <folder id>": the landmark data wizards (LandmarkDataMenu.cs).
+// "export <folder id>", "import <folder id>": the landmark data wizards (LandmarkDataMenu.cs);
+// "deliverables <project id> ...": the deliverables connector (DeliverablesConnector.cs).
 using System;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using rendsvccli2;
@@ -43,6 +45,11 @@ static class Program
                     Console.WriteLine("The DMS client refused the association.");
                 Console.WriteLine("CONNECT project: {0}", page.ConnectProjectId.HasValue ? page.ConnectProjectId.ToString() : "none");
             }
+            return;
+        }
+        if (args.Length > 1 && args[0] == "deliverables")
+        {
+            DeliverablesConnector.Run(int.Parse(args[1]), args.Skip(2).ToArray());
             return;
         }
 

@@ -22,11 +22,13 @@ namespace Bentley.Deliverables.Gateway.Tests
                 return 1;
             }
             var requests = new List<string>();
+            DeliverablesServices.SignIn();
             var server = DeliverablesServices.Serve(new LocalHttpServer(new Uri(args[0])));
             var answer = server.Respond;
             server.Respond = r =>
             {
                 Console.WriteLine("{0} {1}", r.Method, r.Path);
+                Console.Out.Flush();
                 return answer(r);
             };
             BlobService.Start(path =>
@@ -34,7 +36,6 @@ namespace Bentley.Deliverables.Gateway.Tests
                 string file = Path.Combine(args[1], Uri.UnescapeDataString(path.Substring("/blobs/".Length)));
                 return File.Exists(file) ? File.ReadAllBytes(file) : null;
             }, args[0] + "blobs/", requests);
-            DeliverablesServices.SignIn();
             Console.WriteLine("Serving the deliverables services at {0}, the files of {1} at {0}blobs/", args[0], args[1]);
             Thread.Sleep(Timeout.Infinite);
             return 0;

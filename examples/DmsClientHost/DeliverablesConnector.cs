@@ -1,0 +1,338 @@
+// Does the DMS client's part for the deliverables connector (007, whose native half is out): registers the client's
+// callback handler with the connector (NativeCallbackHandler.RegisterCallbackHandler: the client's folders, documents
+// and package lists) and hands it the client's session manager (its session on the data source, made current for each
+// call), then, for the selected project, does what the client's menu does:
+//   "deliverables <project id>": the package dialog of the project's packages;
+//   "deliverables <project id> transmittal <subject> <recipient e-mail>...": New Transmittal: a draft with the
+//     recipients made through the gateway (104), the package dialog opened on it, then the draft issued;
+//   "deliverables <project id> import <file URL>[=<document id>]...": a package of the files imported into the project
+//     as the portal's page starts it (each file bound to the project's document whose id follows it);
+//   "deliverables <project id> warning <period in seconds> <message URL>": the server's warning dialog for the user.
+// The dialogs' window is WPF with an embedded browser, which Mono lacks: the connector's window thread cannot start (it
+// hands the window's creation to WPF's dispatcher), so the host makes the window as that thread does, and the window
+// stops where it needs WPF; the host prints where, the page the window would load and the navigation data it hands
+// the page. The page is the portal's (a server not here): its part of an import (the bridge's StartImport, which
+// the window holds) is done here through the import source and callback handler that the bridge creates, its
+// questions answered as a user accepting them.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Runtime.InteropServices;
+using System.Threading.Tasks;
+using Bentley.Deliverables.Common;
+using Bentley.Deliverables.Controller;
+using Bentley.Deliverables.Gateway;
+using Bentley.Deliverables.Gateway.TransmittalTypes;
+using Bentley.Deliverables.Storage;
+using Bentley.Deliverables.WebUI;
+using Bentley.Deliverables.WebUI.Dialogs;
+using Bentley.Deliverables.WebUI.Handlers;
+using Bentley.Deliverables.WebUI.JSCommunicationData.CallbackFromJS;
+using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal;
+using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package.Transmittal;
+using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.PackageList;
+using Bentley.Deliverables.WebUI.PWCallbacks;
+using BRIRIBEX.Model.Enum;
+using Microsoft.Extensions.Logging.Abstractions;
+using Newtonsoft.Json;
+using ProjectWise;
+
+public class DeliverablesConnector : ICallbackHandler, ISessionManager
+{
+    [DllImport("dmscli")]
+    static extern bool aaApi_GetCurrentSession2(out long session);
+
+    [DllImport("dmscli")]
+    static extern bool aaApi_SetCurrentSession2(long session);
+
+    [DllImport("dmscli")]
+    static extern bool aaApi_GetDocumentGUIDsByIds(int count, int[] projectAndDocumentIds, out Guid documentGuid);
+
+    private readonly long m_session;
+    private readonly int m_projectId;
+    private readonly List<Guid> m_selectedDocuments = new List<Guid>();
+
+    /// <summary>The client's start of the connector for the selected project: its callback handler registered.</summary>
+    public DeliverablesConnector(int projectId)
+    {
+        if (!aaApi_GetCurrentSession2(out m_session))
+            throw new InvalidOperationException("No session is open: DMS_DATASOURCE names no data source.");
+        m_projectId = projectId;
+        NativeCallbackHandler.RegisterCallbackHandler(this);
+    }
+
+    public static void Run(int projectId, string[] args)
+    {
+        var connector = new DeliverablesConnector(projectId);
+        try
+        {
+            if (args.Length == 0)
+                connector.OpenPackageDialog(new PackageListActionData());
+            else if (args[0] == "transmittal" && args.Length > 2)
+                connector.NewTransmittal(args[1], args.Skip(2));
+            else if (args[0] == "import" && args.Length > 1)
+                Console.WriteLine("Import: {0}", connector.Import(args.Skip(1)));
+            else if (args[0] == "warning" && args.Length == 3)
+                connector.ShowWarning(uint.Parse(args[1]), args[2]);
+            else
+                Console.WriteLine("Unknown command: {0}", string.Join(" ", args));
+        }
+        catch (Exception e)
+        {
+            // the client shows the connector's message
+            Console.WriteLine("The connector: {0}", e.Message);
+        }
+    }
+
+    /// <summary>The client's menu: the connector's package dialog for the project.</summary>
+    public void OpenPackageDialog(IActionData action)
+    {
+        try
+        {
+            EmbeddedBrowserWindowFactory.CreatePackageDlg(action, m_projectId, IntPtr.Zero, this, false);
+        }
+        catch (Exception e) when (IsWpf(e))
+        {
+            Console.WriteLine("The connector's window thread cannot start under Mono: {0}", e.Message);
+            try
+            {
+                EmbeddedBrowserWindowFactory.CreatePackageDlgImpl(action, m_projectId, IntPtr.Zero, this, false);
+            }
+            catch (Exception window) when (IsWpf(window))
+            {
+                Console.WriteLine("The package dialog's window stops under Mono (WPF): {0}", window.Message);
+            }
+        }
+        Console.WriteLine("Page: {0}", NavigationUrlGenerator.NavigationEndpointUrl);
+        Console.WriteLine("Navigation data: {0}", JsonConvert.SerializeObject(new NavigationDataForPortal { ClientId = ResourceRequestHandler.pwdmUserAgent, ActionData = action }));
+    }
+
+    /// <summary>New Transmittal: a draft to the recipients made, the package dialog opened on it, then issued.</summary>
+    public PackageId NewTransmittal(string subject, IEnumerable<string> recipients)
+    {
+        PackageId id;
+        var log = new LogScope("DmsClientHost").Start("New Transmittal");
+        using (Activate())
+        {
+            string connectKey = TransmittalLibrary.GetPortalProjectBcKey(m_projectId);
+            var draft = new PWDraftTransmittal(connectKey, subject, new TransmittalPurpose { Id = Guid.NewGuid(), Name = "For review" },
+                new PWScheduleEntry(null, null, 0), new PWScheduleEntry(null, null, 5), new PWScheduleEntry(null, null, 10), 0);
+            draft.SetFolders(new[] { new PWTrFolder { Id = 0, ParentId = -1, Name = subject } });
+            draft.SetRecipients(recipients.Select(email => new PWTrRecipient
+                { Person = new PWTrExternalPerson(email, null, null, true) { Membership = new PWTrOrgMember[0] }, NeedsToAcknowledge = true }).ToArray());
+            var created = TransmittalLibrary.GetInstance().AddTransmittalDraft(log, m_projectId, draft);
+            id = PackageId.Create(connectKey, created.Id.Value);
+            Console.WriteLine("Draft {0} '{1}' to {2}", created.Id, created.Subject, string.Join(", ", created.Recipients.Select(r => r.Person.Email)));
+        }
+        OpenPackageDialog(new DraftTransmittalActionData { PackageId = id.Id });
+        using (Activate())
+        {
+            TransmittalLibrary.GetInstance().IssueTransmittal(log, id);
+            var tasks = TransmittalLibrary.GetInstance().CheckIssuingStatus(log, id);
+            Console.WriteLine("Issued {0}; issuing tasks waiting: {1}", id.Id, tasks.Count);
+        }
+        return id;
+    }
+
+    /// <summary>The server's warning for the user on the project, shown once in its period.</summary>
+    public bool ShowWarning(uint periodInSeconds, string messageUrl)
+    {
+        string key = (Environment.GetEnvironmentVariable("DMS_USER") ?? "user") + m_projectId;
+        try
+        {
+            EmbeddedBrowserWindowFactory.CreateWarningDlg(IntPtr.Zero, key, periodInSeconds, messageUrl);
+            Console.WriteLine("The warning dialog is not shown: it was shown less than {0} s ago", periodInSeconds);
+            return false;
+        }
+        catch (Exception window) when (IsWpf(window))
+        {
+            Console.WriteLine("The warning dialog is shown; its window stops under Mono (WPF): {0}", window.Message);
+            return true;
+        }
+    }
+
+    /// <summary>Where WPF, which Mono lacks, stops the connector's window: a member or type that it does not have.</summary>
+    private static bool IsWpf(Exception e)
+    {
+        return e is MissingMethodException || e is TypeLoadException;
+    }
+
+    /// <summary>
+    /// The portal page's import of a package (the bridge's StartImport): the files at the URLs, each bound to the
+    /// document whose id follows it, imported into the project's import folder.
+    /// </summary>
+    public ImportResult Import(IEnumerable<string> files)
+    {
+        var attachments = new List<PackageAttachment>();
+        foreach (string file in files)
+        {
+            string[] urlAndDocument = file.Split('=');
+            var bindings = new List<PackageAttachmentBinding>();
+            Guid document;
+            if (urlAndDocument.Length > 1 && aaApi_GetDocumentGUIDsByIds(1, new[] { m_projectId, int.Parse(urlAndDocument[1]) }, out document))
+                bindings.Add(new PackageAttachmentBinding { BindingId = Guid.NewGuid(), BindingType = FileSourceType.ProjectWiseExternal, BindingUrl = document.ToString() });
+            var request = WebRequest.Create(urlAndDocument[0]);
+            request.Method = "HEAD";
+            using (var response = request.GetResponse())
+                attachments.Add(new PackageAttachment { Uri = urlAndDocument[0], FileName = Path.GetFileName(new Uri(urlAndDocument[0]).LocalPath), FileSize = response.ContentLength, FileId = Guid.NewGuid(), Bindings = bindings });
+        }
+        var importData = new PackageImportData { Attachments = attachments, VersionPostfix = "-imported" };
+        var page = new PortalPage();
+        page.Handler = new ImportCallbackHandler("import-1", NullLogger.Instance, page);
+        using (var session = Activate())
+        {
+            ImportFolder folder = EnsureImportFolder(session, m_projectId, true, importData.RootPath, true);
+            using (var source = new PortalImportSource(true, true, importData, folder, page.Handler, path => EnsureImportSubfolder(folder.TargetFolderId, path)))
+            {
+                var result = new ImportPackage(source, new ProjectWiseDocumentStorage(false, false)).Import();
+                source.EnsureFinished();
+                page.Handler.Dispose();
+                return result;
+            }
+        }
+    }
+
+    private int EnsureImportSubfolder(int importFolderId, string subpath)
+    {
+        using (var session = Activate())
+            return EnsureImportSubfolder(session, importFolderId, subpath);
+    }
+
+    /// <summary>The portal's page in the import: prints what the import tells it and accepts what it asks.</summary>
+    private class PortalPage : IJavascriptSafeExecutor
+    {
+        public ImportCallbackHandler Handler;
+
+        public bool ExecuteJsAsync(string methodName, params object[] args)
+        {
+            string method = methodName.Replace("pwePluginImportHandler.", "");
+            if (method != "setProgress")
+                Console.WriteLine("page: {0}({1})", method, string.Join(", ", args.Skip(1)));
+            if (method.StartsWith("can") || method == "showImportWarnings")
+                Handler.Resume(UserChosenOption.Overwrite);
+            return true;
+        }
+
+        public bool ExecuteJsAsync(string script)
+        {
+            return true;
+        }
+    }
+
+    // The client's session on the data source, made current for the connector's calls.
+
+    private class Session : ISession
+    {
+        private readonly long m_previous;
+
+        public Session(long previous)
+        {
+            m_previous = previous;
+        }
+
+        public void Dispose()
+        {
+            aaApi_SetCurrentSession2(m_previous);
+        }
+    }
+
+    public ISession Activate()
+    {
+        long previous;
+        if (!aaApi_GetCurrentSession2(out previous) || !aaApi_SetCurrentSession2(m_session))
+            throw new InvalidOperationException("The session on the data source is closed.");
+        return new Session(previous);
+    }
+
+    // The client's answers to the connector.
+
+    public TaskCompletionSource<IEnumerable<Guid>> BrowseDocuments(ISession session, IntPtr parentWindow)
+    {
+        var selected = new TaskCompletionSource<IEnumerable<Guid>>();
+        selected.SetResult(m_selectedDocuments.ToArray());
+        return selected;
+    }
+
+    public bool SelectDocument(ISession session, Guid documentId)
+    {
+        m_selectedDocuments.Clear();
+        m_selectedDocuments.Add(documentId);
+        Console.WriteLine("Document list: {0} selected", documentId);
+        return true;
+    }
+
+    public bool ShowFolderContents(ISession session, Guid projectId, ICollection<Guid> documentIds, bool highlightDocuments)
+    {
+        Console.WriteLine("Folder {0} shown{1}", projectId, highlightDocuments ? ", its documents " + string.Join(", ", documentIds) + " highlighted" : "");
+        return true;
+    }
+
+    public void SelectIssuedPackage(ISession session, long projectId, Guid packageId)
+    {
+        Console.WriteLine("Package list of project {0}: issued package {1} selected", projectId, packageId);
+    }
+
+    public void ReloadPackageList(ISession session, long projectId, PackageListType listType)
+    {
+        Console.WriteLine("Package list of project {0}: {1} reloaded", projectId, listType);
+    }
+
+    public void RefreshPackageInformationInList(ISession session, long projectId, PackageListType listType, Guid packageId)
+    {
+        Console.WriteLine("Package list of project {0}: {1}, package {2} refreshed", projectId, listType, packageId);
+    }
+
+    public void RemovePackageFromDraftsList(ISession session, long projectId, Guid packageId)
+    {
+        Console.WriteLine("Package list of project {0}: draft {1} removed", projectId, packageId);
+    }
+
+    /// <summary>The project's folder, or its sub-folder of the package's root path.</summary>
+    public ImportFolder EnsureImportFolder(ISession session, long projectId, bool isIncomming, string rootSubpath, bool isFirstLinkedProject)
+    {
+        int folderId = string.IsNullOrEmpty(rootSubpath) ? (int)projectId : EnsureImportSubfolder(session, (int)projectId, rootSubpath);
+        var ds = Datasource.CreateFromActive();
+        ProjectWise.Project.Properties folder = folderId > 0 ? ds.Projects.Select(ds.Projects.MakeFromLocalId(folderId)) : null;
+        return folder == null
+            ? new ImportFolder { Error = "No folder " + rootSubpath + " in project " + projectId }
+            : new ImportFolder { TargetFolderId = folderId, TargetFolderGuid = folder.Id.PersistentId, TargetFolderPath = folder.Name };
+    }
+
+    public int EnsureImportSubfolder(ISession session, int projectId, string packageSubpath)
+    {
+        foreach (string name in packageSubpath.Split(new[] { '/', '\\' }, StringSplitOptions.RemoveEmptyEntries))
+            projectId = projectId > 0 ? ProjectWiseFolder.EnsureFolder(projectId, name) : 0;
+        return projectId;
+    }
+
+    public Guid GetExistingFolderGuid(ISession session, int projectId, string subpath)
+    {
+        var ds = Datasource.CreateFromActive();
+        ProjectId folder = ds.Projects.MakeFromLocalId(projectId);
+        foreach (string name in (subpath ?? "").Split(new[] { '/', '\\' }, StringSplitOptions.RemoveEmptyEntries))
+        {
+            ProjectWise.Project.Properties[] found = ds.Projects.SelectChilds(folder, name, false);
+            if (found.Length == 0)
+                return Guid.Empty;
+            folder = found[0].Id;
+        }
+        return folder.PersistentId;
+    }
+
+    public string GetRegistryKeyPositionsPath()
+    {
+        return @"HKEY_CURRENT_USER\Software\Bentley\ProjectWise Deliverables Management connector for ProjectWise\Positions\";
+    }
+
+    public Dictionary<Guid, IEnumerable<DocumentVersion>> DocumentsGetVersions(ISession session, ICollection<Guid> documentIds)
+    {
+        throw new NotSupportedException("The example's DMS client keeps no version histories for the connector.");
+    }
+
+    public IEnumerable<Guid> DocumentGetAllReferences(ISession session, Guid documentId)
+    {
+        throw new NotSupportedException("The example's DMS client keeps no references for the connector.");
+    }
+}
