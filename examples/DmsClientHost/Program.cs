@@ -1,6 +1,7 @@
 // Does the DMS client's part for its plug-ins. Without a command, for the rendition job monitor (072 rendsvcmon):
-// opens a session on the rendsvccli2 stand-in, submits a few rendition jobs to it, hands the session to the monitor,
-// starts it and waits for its window to close (its thread is a background one: the process then ends).
+// opens two sessions on the rendsvccli2 stand-in ("[<data source> [<data source>]]"), submits a few rendition jobs on
+// each, hands both sessions to the monitor, starts it and waits for its window to close; then logs out of both
+// (RemoveSession) and shuts down (Stop), as the client does.
 // "preview <folder id>": the CONNECT preview tabs of a selected folder (PreviewPaneHost.cs);
 // "properties <project id> [<CONNECT project GUID>|none [ok|cancel]]": a project's CONNECT page (ProjectPropertyPage.cs);
 // "export <folder id>", "import <folder id>": the landmark data wizards (LandmarkDataMenu.cs);
@@ -57,17 +58,25 @@ static class Program
         string datasource = args.Length > 0 ? args[0]
             : !string.IsNullOrEmpty(datasourceFolder) ? Path.GetFileName(datasourceFolder.TrimEnd('/', '\\')) : "datasource";
 
+        // the client hands the monitor each session as it logs in (the session is then the current one)
         IntPtr session = aaApi.Login(datasource, aaApi.LoginAuthMode.aaAuthModeLogical);
         aaRendsvc.SubmitJob("Drawings to PDF", 12);
         aaRendsvc.SubmitJob("Specifications to PDF", 5);
-        aaRendsvc.SubmitJob("Models to images", 3);
-
         RendsvcJobMonitorForm.AddSession(session);
+        IntPtr second = aaApi.Login(args.Length > 1 ? args[1] : "archive", aaApi.LoginAuthMode.aaAuthModeLogical);
+        aaRendsvc.SubmitJob("Models to images", 3);
+        RendsvcJobMonitorForm.AddSession(second);
+
         RendsvcJobMonitorForm.Start();
 
         while (Application.OpenForms.Count == 0)
             Thread.Sleep(100);
         while (Application.OpenForms.Count > 0)
             Thread.Sleep(200);
+
+        // the client logs out of both sessions and shuts down
+        RendsvcJobMonitorForm.RemoveSession(session);
+        RendsvcJobMonitorForm.RemoveSession(second);
+        RendsvcJobMonitorForm.Stop();
     }
 }
