@@ -57,13 +57,14 @@ static class Program
         string datasourceFolder = Environment.GetEnvironmentVariable("DMS_DATASOURCE");
         string datasource = args.Length > 0 ? args[0]
             : !string.IsNullOrEmpty(datasourceFolder) ? Path.GetFileName(datasourceFolder.TrimEnd('/', '\\')) : "datasource";
+        string secondDatasource = args.Length > 1 ? args[1] : "archive";
 
         // the client hands the monitor each session as it logs in (the session is then the current one)
         IntPtr session = aaApi.Login(datasource, aaApi.LoginAuthMode.aaAuthModeLogical);
         aaRendsvc.SubmitJob("Drawings to PDF", 12);
         aaRendsvc.SubmitJob("Specifications to PDF", 5);
         RendsvcJobMonitorForm.AddSession(session);
-        IntPtr second = aaApi.Login(args.Length > 1 ? args[1] : "archive", aaApi.LoginAuthMode.aaAuthModeLogical);
+        IntPtr second = aaApi.Login(secondDatasource, aaApi.LoginAuthMode.aaAuthModeLogical);
         aaRendsvc.SubmitJob("Models to images", 3);
         RendsvcJobMonitorForm.AddSession(second);
 
@@ -78,5 +79,6 @@ static class Program
         RendsvcJobMonitorForm.RemoveSession(session);
         RendsvcJobMonitorForm.RemoveSession(second);
         RendsvcJobMonitorForm.Stop();
+        Console.WriteLine("Logged out of {0} and {1}; the monitor stopped.", datasource, secondDatasource);
     }
 }
