@@ -37,12 +37,13 @@ namespace DmsClientHost.Tests
         {
             var host = new Thread(() => typeof(DeliverablesConnector).Assembly.EntryPoint.Invoke(null, new object[] { new[] { "plant", "roads" } }));
             host.Start();
+            // the title tells the service's status once the first query has listed the jobs
             Form form = null;
-            for (int i = 0; i < 600 && form == null; i++)
+            for (int i = 0; i < 1200 && form == null; i++)
             {
                 Thread.Sleep(50);
                 form = Field<Form>(null, "s_form");
-                if (form != null && !form.IsHandleCreated)
+                if (form != null && !(form.IsHandleCreated && ((string)form.Invoke((Func<string>)(() => form.Text))).Contains("Service running")))
                     form = null;
             }
             Assert.NotNull(form);
