@@ -30,7 +30,7 @@ namespace DmsClientHost.Tests
             Directory.Delete(m_datasource, true);
         }
 
-        // Mono has no WPF: the start gets as far as the pane, whose property page is one of 038's WPF controls
+        // Mono has no WPF: the start gets as far as the pane, whose property and block-filter panels are 038's WPF controls
         [Fact]
         public void ThePluginsStartMakesThePaneInItsPlace()
         {
@@ -46,7 +46,7 @@ namespace DmsClientHost.Tests
             {
                 Console.SetOut(console);
             }
-            Assert.Contains("'ObbeRix.DesignerPane:KnNodePropertyPage1'", said.ToString());
+            Assert.Contains("'DmWpfControls.", said.ToString());
         }
 
         // the map's graph as the pane opens a map: for editing in DesignMode, read-only in ViewOnlyMode
