@@ -6,7 +6,9 @@
 // lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together; a folder is named by
 // the id of its ".project" (ODMA id "::ODMA\PWise\F<id>"), and the files of a local folder go into it as documents.
 // The client's dialogs answer as cancelled, except that the open dialog and the dialog picking a document to attach
-// pick the one ChooseDocument names where their filter shows it; references and polling have nothing to report. Locks
+// pick the one ChooseDocument names where their filter shows it. A master's references are its "ref.<element id>="
+// lines, as the ODMA client stand-in keeps them; a reload or the polling answers those whose document has a version
+// other than the one the master took. Locks
 // and dialogs answer with the integer codes of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the
 // reference polling sink comes in as a COM object.
 using System;
@@ -263,7 +265,6 @@ namespace pwintegrator.Interop
             status = doc != null && doc.Values.TryGetValue("state", out state) && state == "out" ? "CO" : "CI";
         }
 
-        public void GetDocumentReferences(string masterOdmaId, ref object[] references) { references = new object[0]; }
         public void GetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, bool findInRichProject, out string value) { value = ""; }
         public void SetProjectStringPropertyByFilePath(string localFilePath, Guid propertyGuid, int propertyId, string value, bool setForRichProject) { throw Failed("The data source holds no project properties."); }
 
@@ -386,19 +387,240 @@ namespace pwintegrator.Interop
             return DialogOK;
         }
 
-        // ---- references: the data source holds none ----
+        // ---- references: a master's lines "ref.<element id>=<document id>" (as the ODMA client stand-in keeps
+        // them), with the reference type ("reftype.<element id>=") and the version the master took
+        // ("refversion.<element id>=") ----
 
-        public void ReferenceAttach(string masterDocumentPath, string refOdmaId, ulong refElementId, int referenceType) { throw Failed("The data source holds no references."); }
-        public void ReferenceAttachSelected(string masterOdmaId, string refPath, ulong refElementId, int referenceType) { throw Failed("The data source holds no references."); }
-        public void DetachReference(string masterOdmaId, string refOdmaId, ulong refElementId) { }
-        public void DoReloadReferences(string masterDocumentPath, ref string[] finalReferences, bool silent) { finalReferences = new string[0]; }
+        private const string RefPrefix = "ref.", RefTypePrefix = "reftype.", RefVersionPrefix = "refversion.";
+
+        /// <summary>A reference of a master as GetDocumentReferences lists it.</summary>
+        private sealed class ReferenceInfo : IReferenceInfo
+        {
+            public ulong ElementID { get; set; }
+            public Guid DocumentGuid { get; set; }
+            public int Type { get; set; }
+        }
+
+        private static string Version(Doc doc)
+        {
+            string version;
+            return doc.Values.TryGetValue("version", out version) ? version : "";
+        }
+
+        /// <summary>The master of a local path or ODMA id; refused where the data source does not hold it.</summary>
+        private static Doc Master(string masterPathOrOdmaId)
+        {
+            Doc master = ById(masterPathOrOdmaId) ?? (masterPathOrOdmaId != null && !masterPathOrOdmaId.StartsWith(OdmaPrefix) ? ByLocalPath(masterPathOrOdmaId) : null);
+            if (master == null)
+                throw Failed("No such document: " + masterPathOrOdmaId);
+            return master;
+        }
+
+        /// <summary>The master's references: element id, document id.</summary>
+        private static System.Collections.Generic.Dictionary<ulong, string> References(Doc master)
+        {
+            var references = new System.Collections.Generic.Dictionary<ulong, string>();
+            ulong element;
+            foreach (var line in master.Values)
+                if (line.Key.StartsWith(RefPrefix) && ulong.TryParse(line.Key.Substring(RefPrefix.Length), out element))
+                    references[element] = line.Value;
+            return references;
+        }
+
+        /// <summary>The document of the master's reference of that element; refused where there is none.</summary>
+        private static Doc Reference(Doc master, ulong element)
+        {
+            string id;
+            Doc reference = References(master).TryGetValue(element, out id) ? ById(OdmaPrefix + id) : null;
+            if (reference == null)
+                throw Failed("No reference " + element + " of " + master.File);
+            return reference;
+        }
+
+        /// <summary>Records the reference on the master, with its type and the version the master takes.</summary>
+        private static void Attach(Doc master, Doc reference, ulong element, int referenceType)
+        {
+            if (reference == null)
+                throw Failed("No such reference document");
+            master.Values[RefPrefix + element] = reference.Id.ToString();
+            master.Values[RefTypePrefix + element] = referenceType.ToString();
+            master.Values[RefVersionPrefix + element] = Version(reference);
+            Write(master);
+        }
+
+        /// <summary>The references of the master whose document has a version other than the one it took: element
+        /// id, document.</summary>
+        private static System.Collections.Generic.Dictionary<ulong, Doc> ChangedReferences(Doc master)
+        {
+            var changed = new System.Collections.Generic.Dictionary<ulong, Doc>();
+            string taken;
+            foreach (var reference in References(master))
+            {
+                Doc doc = ById(OdmaPrefix + reference.Value);
+                if (doc != null && (!master.Values.TryGetValue(RefVersionPrefix + reference.Key, out taken) || taken != Version(doc)))
+                    changed[reference.Key] = doc;
+            }
+            return changed;
+        }
+
+        public void ReferenceAttach(string masterDocumentPath, string refOdmaId, ulong refElementId, int referenceType)
+        {
+            Attach(Master(masterDocumentPath), ById(refOdmaId), refElementId, referenceType);
+        }
+
+        public void ReferenceAttachSelected(string masterOdmaId, string refPath, ulong refElementId, int referenceType)
+        {
+            Attach(Master(masterOdmaId), ByLocalPath(refPath), refElementId, referenceType);
+        }
+
+        /// <summary>Removes the master's reference of the element (with no element, its references of the document).</summary>
+        public void DetachReference(string masterOdmaId, string refOdmaId, ulong refElementId)
+        {
+            Doc master = Master(masterOdmaId), reference = ById(refOdmaId);
+            foreach (var line in References(master))
+                if (line.Key == refElementId || (refElementId == 0 && reference != null && line.Value == reference.Id.ToString()))
+                    foreach (string prefix in new[] { RefPrefix, RefTypePrefix, RefVersionPrefix })
+                        master.Values.Remove(prefix + line.Key);
+            Write(master);
+        }
+
+        public void GetDocumentReferences(string masterOdmaId, ref object[] references)
+        {
+            Doc master = Master(masterOdmaId);
+            var list = new System.Collections.Generic.List<object>();
+            string type;
+            foreach (var reference in References(master))
+                list.Add(new ReferenceInfo
+                {
+                    ElementID = reference.Key,
+                    DocumentGuid = new Guid(int.Parse(reference.Value), 0, 0, System.Text.Encoding.ASCII.GetBytes("DMSDOC\0\0")),
+                    Type = master.Values.TryGetValue(RefTypePrefix + reference.Key, out type) ? int.Parse(type) : 0
+                });
+            references = list.ToArray();
+        }
+
+        /// <summary>Fetches the new server copies of the master's references that changed since it took them, which
+        /// it takes now; their monikers (the silent flag concerns the client's dialog that lists them).</summary>
+        public void DoReloadReferences(string masterDocumentPath, ref string[] finalReferences, bool silent)
+        {
+            Doc master = Master(masterDocumentPath);
+            var reloaded = new System.Collections.Generic.List<string>();
+            foreach (var reference in ChangedReferences(master))
+            {
+                Fetch(reference.Value);
+                master.Values[RefVersionPrefix + reference.Key] = Version(reference.Value);
+                reloaded.Add(reference.Value.Path);
+            }
+            Write(master);
+            finalReferences = reloaded.ToArray();
+        }
+
+        /// <summary>The reference's server copy into its local copy, which stays read-only (not checked out).</summary>
+        private static string Fetch(Doc reference)
+        {
+            string path = GetLocalCopy(reference);
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(path));
+            System.IO.File.Copy(reference.Path, path, true);
+            return path;
+        }
+
+        private static string GetLocalCopy(Doc doc)
+        {
+            string path;
+            return doc.Values.TryGetValue("outpath", out path) ? path : LocalPath(doc);
+        }
+
         public void OpenReference(string linkOdmaId, out string path) { bool readOnly = true; OpenDocument(linkOdmaId, out path, ref readOnly); }
-        public void OpenReferenceAsNewDocument(string masterPath, string linkPath, ulong linkId, ref bool readOnly) { throw Failed("The data source holds no references."); }
-        public void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch) { }
-        public void SetReferenceType(string masterPath, ulong linkId, int referenceType) { throw Failed("The data source holds no references."); }
-        public void UpdateReferenceCache(string masterOdmaId) { }
-        public void StartReferencePolling(string masterDocumentPath, object listener, int minutesBetweenPolling) { }
-        public void StopReferencePolling(string masterDocumentPath) { }
+
+        /// <summary>Opens the document of the master's link for itself, checked out unless read-only.</summary>
+        public void OpenReferenceAsNewDocument(string masterPath, string linkPath, ulong linkId, ref bool readOnly)
+        {
+            string path;
+            OpenDocument(OdmaPrefix + Reference(Master(masterPath), linkId).Id, out path, ref readOnly);
+        }
+
+        /// <summary>The local copy of the master's reference (fetched unless doNotFetch); with allowReload the master
+        /// takes the reference's version now.</summary>
+        public void ReferenceOpen(string masterPath, ref string refPath, ulong refElementId, int openNonSelected, int allowReload, int doNotFetch)
+        {
+            Doc master = Master(masterPath), reference = Reference(master, refElementId);
+            refPath = doNotFetch != 0 ? GetLocalCopy(reference) : Fetch(reference);
+            if (allowReload != 0)
+            {
+                master.Values[RefVersionPrefix + refElementId] = Version(reference);
+                Write(master);
+            }
+        }
+
+        public void SetReferenceType(string masterPath, ulong linkId, int referenceType)
+        {
+            Doc master = Master(masterPath);
+            Reference(master, linkId);
+            master.Values[RefTypePrefix + linkId] = referenceType.ToString();
+            Write(master);
+        }
+
+        public void UpdateReferenceCache(string masterOdmaId) { Master(masterOdmaId); }
+
+        /// <summary>The masters polled, by local path: every given number of minutes the references whose document
+        /// changed since the master took them (and since they were last told) go to the listener's sink
+        /// (IwpsWOdm_ReferencePollingSinkModified, found on the COM object by its IID) as ODMA ids.</summary>
+        private static readonly System.Collections.Generic.Dictionary<string, System.Threading.Timer> s_polling = new System.Collections.Generic.Dictionary<string, System.Threading.Timer>();
+        private static readonly Guid ReferencePollingSinkIID = new Guid("C226C952-E92E-442A-87BC-C7BC487113FD");
+
+        public void StartReferencePolling(string masterDocumentPath, object listener, int minutesBetweenPolling)
+        {
+            Master(masterDocumentPath);
+            var sink = listener.GetType().GetInterfaces().FirstOrDefault(i => i.GUID == ReferencePollingSinkIID);
+            if (sink == null || minutesBetweenPolling <= 0)
+                throw Failed("No reference polling sink");
+            var told = new System.Collections.Generic.Dictionary<ulong, string>();
+            StopReferencePolling(masterDocumentPath);
+            lock (s_polling)
+                s_polling[System.IO.Path.GetFullPath(masterDocumentPath)] = new System.Threading.Timer(state => Poll(masterDocumentPath, listener, sink, told), null,
+                    minutesBetweenPolling * 60000, minutesBetweenPolling * 60000);
+        }
+
+        private static void Poll(string masterDocumentPath, object listener, Type sink, System.Collections.Generic.Dictionary<ulong, string> told)
+        {
+            Doc master = ByLocalPath(masterDocumentPath);
+            if (master == null)
+                return;
+            var changed = new System.Collections.Generic.List<string>();
+            string version;
+            foreach (var reference in ChangedReferences(master))
+                if (!told.TryGetValue(reference.Key, out version) || version != Version(reference.Value))
+                {
+                    told[reference.Key] = Version(reference.Value);
+                    changed.Add(OdmaPrefix + reference.Value.Id);
+                }
+            if (changed.Count == 0)
+                return;
+            IntPtr[] strings = changed.Select(id => System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(id)).ToArray();
+            IntPtr array = System.Runtime.InteropServices.Marshal.AllocHGlobal(IntPtr.Size * strings.Length);
+            try
+            {
+                System.Runtime.InteropServices.Marshal.Copy(strings, 0, array, strings.Length);
+                sink.GetMethod("Changed").Invoke(listener, new object[] { array, strings.Length });
+            }
+            finally
+            {
+                foreach (IntPtr s in strings)
+                    System.Runtime.InteropServices.Marshal.FreeHGlobal(s);
+                System.Runtime.InteropServices.Marshal.FreeHGlobal(array);
+            }
+        }
+
+        public void StopReferencePolling(string masterDocumentPath)
+        {
+            System.Threading.Timer timer;
+            lock (s_polling)
+                if (s_polling.TryGetValue(System.IO.Path.GetFullPath(masterDocumentPath), out timer))
+                {
+                    timer.Dispose();
+                    s_polling.Remove(System.IO.Path.GetFullPath(masterDocumentPath));
+                }
+        }
 
         // ---- the client's dialogs: cancelled, except those that pick the document ChooseDocument names ----
 
