@@ -3,7 +3,8 @@
 // command about to show a host dialog hooks its handler (one at a time, the ones that live with the add-in aside): a
 // WinHooks (ProjectPlugin's CBT hook) hands each activated window to the handler's OnWindow, its dialog test (the
 // dialog's items) and what it does on that dialog; the status-bar hooks subclass their item of the host's
-// status bar (a WndProcHook) and run their command when it is clicked.
+// status bar (a WndProcHook) and run their command when it is clicked; the main window's hook subclasses the host's
+// main window and runs the registered command of a menu command (WM_COMMAND) whose id the registry holds.
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -67,19 +68,46 @@ namespace PWRevitIntegr
             public IntPtr Handler;
             public bool Permanent;
             public WinHooks WinHook { get; set; }
-            public void ProcessWindow(IntPtr hWnd) => OnWindow((HookHandlerBase*)Handler, hWnd);
+            public void ProcessWindow(IntPtr hWnd)
+            {
+                OnWindow((HookHandlerBase*)Handler, hWnd);
+            }
         }
 
         /// <summary>A status-bar item of the host's main window, subclassed: its messages go to the handler first.</summary>
         private class StatusBarItemHook : WndProcHook
         {
             public IntPtr Handler;
-            public override IntPtr NewWndProc(IntPtr hWnd, uint msg, IntPtr wParam, IntPtr lParam) =>
-                OnMessage((HookHandlerBase*)Handler, msg) ? IntPtr.Zero : base.NewWndProc(hWnd, msg, wParam, lParam);
+            public override IntPtr NewWndProc(IntPtr hWnd, uint msg, IntPtr wParam, IntPtr lParam)
+            {
+                return OnMessage((HookHandlerBase*)Handler, msg) ? IntPtr.Zero : base.NewWndProc(hWnd, msg, wParam, lParam);
+            }
+        }
+
+        /// <summary>The host's main window, subclassed: its menu commands go to the handler first; one it takes is
+        /// handed on to the window's own procedure when the command asks for the host's handling.</summary>
+        private class MainWindowHook : WndProcHook
+        {
+            public IntPtr Handler;
+            public override IntPtr NewWndProc(IntPtr hWnd, uint msg, IntPtr wParam, IntPtr lParam)
+            {
+                if (Win32.WM_COMMAND == msg && OnCommand((HookHandlerBase*)Handler, this, wParam))
+                    return IntPtr.Zero;
+                return base.NewWndProc(hWnd, msg, wParam, lParam);
+            }
+
+            public void PassOn(IntPtr wParam)
+            {
+                base.NewWndProc(HookedWnd, Win32.WM_COMMAND, wParam, IntPtr.Zero);
+            }
         }
 
         private static readonly Dictionary<IntPtr, DialogHook> s_hooks = new Dictionary<IntPtr, DialogHook>();
-        private static readonly Dictionary<IntPtr, StatusBarItemHook> s_statusBarHooks = new Dictionary<IntPtr, StatusBarItemHook>();
+        private static readonly Dictionary<IntPtr, WndProcHook> s_windowHooks = new Dictionary<IntPtr, WndProcHook>();
+
+        /// <summary>The main window's hook while it runs a menu command, and the command's message.</summary>
+        private static MainWindowHook s_menuCommandHook;
+        private static IntPtr s_menuCommandWParam;
 
         /// <summary>The dialog items by which each handler knows its dialog.</summary>
         private static readonly Dictionary<HookKind, int[]> s_dialogItems = new Dictionary<HookKind, int[]>
@@ -145,9 +173,29 @@ namespace PWRevitIntegr
                     if (IntPtr.Zero == hItem) continue;
                     var hook = new StatusBarItemHook { Handler = (IntPtr)handler };
                     hook.Attach(hItem);
-                    s_statusBarHooks[(IntPtr)handler] = hook;
+                    s_windowHooks[(IntPtr)handler] = hook;
                     break;
                 }
+            }
+            catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException)
+            {
+                // no Win32 window manager (Mono on Linux)
+            }
+            return handler;
+        }
+
+        /// <summary>The main window's hook: the host's main window is subclassed.</summary>
+        private static RevitWndHookHandler* NewMainWindowHook(IntPtr hMainWnd)
+        {
+            RevitWndHookHandler* handler = New<RevitWndHookHandler>(HookKind.RevitWnd);
+            ((HookHandlerBase*)handler)->Window = hMainWnd;
+            if (IntPtr.Zero == hMainWnd)
+                return handler;
+            try
+            {
+                var hook = new MainWindowHook { Handler = (IntPtr)handler };
+                if (hook.Attach(hMainWnd))
+                    s_windowHooks[(IntPtr)handler] = hook;
             }
             catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException)
             {
@@ -164,10 +212,10 @@ namespace PWRevitIntegr
                 hook.WinHook.UnHook();
                 s_hooks.Remove((IntPtr)handler);
             }
-            if (s_statusBarHooks.TryGetValue((IntPtr)handler, out StatusBarItemHook itemHook))
+            if (s_windowHooks.TryGetValue((IntPtr)handler, out WndProcHook windowHook))
             {
-                itemHook.Detach();
-                s_statusBarHooks.Remove((IntPtr)handler);
+                windowHook.Detach();
+                s_windowHooks.Remove((IntPtr)handler);
             }
             Marshal.FreeHGlobal((IntPtr)handler);
         }
@@ -200,8 +248,11 @@ namespace PWRevitIntegr
         }
 
         /// <summary>A file dialog handler's test: the file dialog of its own kind, any file dialog for the others.</summary>
-        internal static bool IsTargetDialog(HookHandlerBase* self, IntPtr hWnd) =>
-            !s_dialogItems.TryGetValue(self->Kind, out int[] items) || HasItems(hWnd, items);
+        internal static bool IsTargetDialog(HookHandlerBase* self, IntPtr hWnd)
+        {
+            int[] items;
+            return !s_dialogItems.TryGetValue(self->Kind, out items) || HasItems(hWnd, items);
+        }
 
         /// <summary>An activated window: the handler tests whether it is its dialog and, if so, takes it (the Save to
         /// Central dialog without its item 2290; the editing request message is answered OK).</summary>
@@ -242,12 +293,16 @@ namespace PWRevitIntegr
         }
 
         /// <summary>Types a space into the file dialog's file name box.</summary>
-        internal static void SendSpaceToFileName(FileDialogHookHandler* self, IntPtr hWnd) =>
+        internal static void SendSpaceToFileName(FileDialogHookHandler* self, IntPtr hWnd)
+        {
             Win32.SendMessage(Win32.GetDlgItem(hWnd, IDC_FILE_NAME), WM_CHAR, (IntPtr)' ', IntPtr.Zero);
+        }
 
         /// <summary>The status-bar item a status-bar hook subclasses.</summary>
-        internal static int GetItemId(HookHandlerBase* self) =>
-            HookKind.StatusBarWorksets == self->Kind ? 33460 : HookKind.StatusBarEditRequest == self->Kind ? 752 : -1;
+        internal static int GetItemId(HookHandlerBase* self)
+        {
+            return HookKind.StatusBarWorksets == self->Kind ? 33460 : HookKind.StatusBarEditRequest == self->Kind ? 752 : -1;
+        }
 
         /// <summary>A message to a status-bar item: a click (WM_LBUTTONUP) with the integration on runs the item's
         /// command (Worksets, Editing Requests) in the add-in's place; the item does not see it then.</summary>
@@ -266,17 +321,87 @@ namespace PWRevitIntegr
             return true;
         }
 
-        internal static SelectFamilyDlgHookHandler* NewSelectFamilyDlgHook() => New<SelectFamilyDlgHookHandler>(HookKind.SelectFamilyDlg);
-        internal static CadReferenceAttachHookHandler* NewCadReferenceAttachHook() => New<CadReferenceAttachHookHandler>(HookKind.CadReferenceAttach);
-        internal static FileDialogHookHandler* NewFileDialogHook() => New<FileDialogHookHandler>(HookKind.FileDialog);
-        internal static PrintHookHandler* NewPrintHook() => New<PrintHookHandler>(HookKind.Print);
-        internal static SaveToCentralHookHandler* NewSaveToCentralHook() => New<SaveToCentralHookHandler>(HookKind.SaveToCentral);
-        internal static FileRVTRefHookHandler* NewFileRVTRefHook() => New<FileRVTRefHookHandler>(HookKind.FileRVTRef);
-        internal static FileOpenHookHandler* NewFileOpenHook() => New<FileOpenHookHandler>(HookKind.FileOpen, true);
-        internal static SaveOptionsHookHandler* NewSaveOptionsHook() => New<SaveOptionsHookHandler>(HookKind.SaveOptions, true);
-        internal static RevitWndHookHandler* NewRevitWndHook() => New<RevitWndHookHandler>(HookKind.RevitWnd, true);
-        internal static StatusBarWorksetsHook* NewStatusBarWorksetsHook(IntPtr hMainWnd) => NewStatusBarHook<StatusBarWorksetsHook>(HookKind.StatusBarWorksets, hMainWnd);
-        internal static StatusBarEditRequestHook* NewStatusBarEditRequestHook(IntPtr hMainWnd) => NewStatusBarHook<StatusBarEditRequestHook>(HookKind.StatusBarEditRequest, hMainWnd);
+        /// <summary>A menu command to the host's main window: with the integration on, the registered command of its id
+        /// runs in the host's place (the window's procedure does not see it then, unless the command hands it on).</summary>
+        private static bool OnCommand(HookHandlerBase* self, MainWindowHook hook, IntPtr wParam)
+        {
+            int iCommandId = (int)((long)wParam & 0xFFFF);
+            if (!DS.DocStorage.Instance.IntegrationEnabled || !CommandsRegistry.HasCommand(iCommandId) || null != s_menuCommandHook)
+                return false;
+            CommandBase command = CommandsRegistry.GetCommand(iCommandId);
+            DS.Logger.WriteTrace("CMD STARTED: " + command.GetType().Name);
+            s_menuCommandHook = hook;
+            s_menuCommandWParam = wParam;
+            RevitPlugin.Instance.CommandInProgress = true;
+            try
+            {
+                command.Execute();
+            }
+            finally
+            {
+                RevitPlugin.Instance.CommandInProgress = false;
+                s_menuCommandHook = null;
+                DS.Logger.WriteTrace("CMD ENDED: " + command.GetType().Name);
+            }
+            return true;
+        }
+
+        /// <summary>The standard handling of the menu command the main window's hook runs now: its message goes on to
+        /// the window's own procedure (once); false when no menu command runs.</summary>
+        internal static bool PassOnMenuCommand()
+        {
+            MainWindowHook hook = s_menuCommandHook;
+            if (null == hook)
+                return false;
+            s_menuCommandHook = null;
+            hook.PassOn(s_menuCommandWParam);
+            return true;
+        }
+
+        internal static SelectFamilyDlgHookHandler* NewSelectFamilyDlgHook()
+        {
+            return New<SelectFamilyDlgHookHandler>(HookKind.SelectFamilyDlg);
+        }
+        internal static CadReferenceAttachHookHandler* NewCadReferenceAttachHook()
+        {
+            return New<CadReferenceAttachHookHandler>(HookKind.CadReferenceAttach);
+        }
+        internal static FileDialogHookHandler* NewFileDialogHook()
+        {
+            return New<FileDialogHookHandler>(HookKind.FileDialog);
+        }
+        internal static PrintHookHandler* NewPrintHook()
+        {
+            return New<PrintHookHandler>(HookKind.Print);
+        }
+        internal static SaveToCentralHookHandler* NewSaveToCentralHook()
+        {
+            return New<SaveToCentralHookHandler>(HookKind.SaveToCentral);
+        }
+        internal static FileRVTRefHookHandler* NewFileRVTRefHook()
+        {
+            return New<FileRVTRefHookHandler>(HookKind.FileRVTRef);
+        }
+        internal static FileOpenHookHandler* NewFileOpenHook()
+        {
+            return New<FileOpenHookHandler>(HookKind.FileOpen, true);
+        }
+        internal static SaveOptionsHookHandler* NewSaveOptionsHook()
+        {
+            return New<SaveOptionsHookHandler>(HookKind.SaveOptions, true);
+        }
+        internal static RevitWndHookHandler* NewRevitWndHook(IntPtr hMainWnd)
+        {
+            return NewMainWindowHook(hMainWnd);
+        }
+        internal static StatusBarWorksetsHook* NewStatusBarWorksetsHook(IntPtr hMainWnd)
+        {
+            return NewStatusBarHook<StatusBarWorksetsHook>(HookKind.StatusBarWorksets, hMainWnd);
+        }
+        internal static StatusBarEditRequestHook* NewStatusBarEditRequestHook(IntPtr hMainWnd)
+        {
+            return NewStatusBarHook<StatusBarEditRequestHook>(HookKind.StatusBarEditRequest, hMainWnd);
+        }
     }
 
     /// <summary>State of the host's main window that the hooks keep.</summary>
@@ -305,12 +430,18 @@ namespace PWRevitIntegr
             return true;
         }
         private unsafe void DestroyCentralHook() { NativeHooks.Free(hook); hook = null; }
-        private void FinalizeCentralHook() => DestroyCentralHook();
+        private void FinalizeCentralHook()
+        {
+            DestroyCentralHook();
+        }
     }
 
     public partial class AttachReference
     {
         private unsafe void DestroyRvtRefHook() { NativeHooks.Free(m_pRvtRefAttachHook); m_pRvtRefAttachHook = null; }
-        private void FinalizeRvtRefHook() => DestroyRvtRefHook();
+        private void FinalizeRvtRefHook()
+        {
+            DestroyRvtRefHook();
+        }
     }
 }

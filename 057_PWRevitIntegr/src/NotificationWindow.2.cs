@@ -55,6 +55,9 @@ namespace PWRevitIntegr
       catch (Exception ex) when (ex is DllNotFoundException || ex is EntryPointNotFoundException) { return 0; } // no user32 (Mono on Linux): the caret is the toolkit's
     }
 
-    internal static uint GetTickCount() => (uint)Environment.TickCount;
+    internal static uint GetTickCount()
+    {
+      return (uint)Environment.TickCount;
+    }
   }
 }

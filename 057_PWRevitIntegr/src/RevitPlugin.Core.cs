@@ -35,6 +35,9 @@ namespace PWRevitIntegr
         /// <summary>The host commands of the registry, bound to the add-in's handler.</summary>
         private CommandsBinding m_pCommandsBinding;
 
+        /// <summary>The bound commands posted unbound, bound again when the host is idle.</summary>
+        private readonly List<string> m_listCommandsToRebind = new List<string>(0);
+
         /// <summary>Set when a local copy of a central file is to be made from the recent-files list.</summary>
         internal bool CreateLocalCopyFromRecentList { get; set; }
 
@@ -74,7 +77,7 @@ namespace PWRevitIntegr
 
             m_hFileOpenHook = NativeHooks.NewFileOpenHook();
             m_hSaveOptionsHook = NativeHooks.NewSaveOptionsHook();
-            m_hRevitWndHook = NativeHooks.NewRevitWndHook();
+            m_hRevitWndHook = NativeHooks.NewRevitWndHook(m_pAppWindow.Handle);
             m_hStatusBarWorksetsHook = NativeHooks.NewStatusBarWorksetsHook(m_pAppWindow.Handle);
             m_hStatusBarEditRequestHook = NativeHooks.NewStatusBarEditRequestHook(m_pAppWindow.Handle);
 
@@ -145,15 +148,20 @@ namespace PWRevitIntegr
             if (cmdId.HasBinding)
             {
                 m_pCommandsBinding.UnbindCommand(cmdId.Name);
-                EventHandler<IdlingEventArgs> rebind = null;
-                rebind = (sender, e) =>
-                {
-                    m_pUIApp.Idling -= rebind;
-                    m_pCommandsBinding.BindCommand(cmdId.Name);
-                };
-                m_pUIApp.Idling += rebind;
+                if (0 == m_listCommandsToRebind.Count)
+                    m_pUIApp.Idling += new EventHandler<IdlingEventArgs>(RebindCommandsHandler);
+                m_listCommandsToRebind.Add(cmdId.Name);
             }
             m_pUIApp.PostCommand(cmdId);
+        }
+
+        /// <summary>The host is idle after running the commands posted unbound: they are bound again.</summary>
+        private void RebindCommandsHandler(object sender, IdlingEventArgs e)
+        {
+            m_pUIApp.Idling -= new EventHandler<IdlingEventArgs>(RebindCommandsHandler);
+            foreach (string sCmd in m_listCommandsToRebind)
+                m_pCommandsBinding.BindCommand(sCmd);
+            m_listCommandsToRebind.Clear();
         }
 
         /// <summary>A workshared file changed in the data source: its references are brought up to date later.</summary>
@@ -203,7 +211,7 @@ namespace PWRevitIntegr
                 {
                     ExternalFileReference efr = link.ExternalFile;
                     string path = null == efr ? null : ModelPathUtils.ConvertModelPathToUserVisiblePath(efr.GetAbsolutePath());
-                    if (!string.IsNullOrEmpty(path) && (0 == changed.Count || changed.Exists(p => string.Equals(Path.GetFileName(p), Path.GetFileName(path), StringComparison.OrdinalIgnoreCase))))
+                    if (!string.IsNullOrEmpty(path) && (0 == changed.Count || ContainsFileName(changed, path)))
                     {
                         link.Reload();
                         m_listUpdatedLinks.Add(path);
@@ -213,6 +221,17 @@ namespace PWRevitIntegr
             m_pLocalCopyDocumentWhereReferenceChanged = null;
             m_sUpdatedRefsPath = new List<string>(0);
             ShowChangedReferences(changed);
+        }
+
+        /// <summary>Whether one of the paths names the file of the other path.</summary>
+        private static bool ContainsFileName(List<string> paths, string sPath)
+        {
+            foreach (string path in paths)
+            {
+                if (string.Equals(Path.GetFileName(path), Path.GetFileName(sPath), StringComparison.OrdinalIgnoreCase))
+                    return true;
+            }
+            return false;
         }
     }
 
@@ -225,6 +244,9 @@ namespace PWRevitIntegr
         /// <summary>Runs the host's own command that this command took over.</summary>
         protected void DoStdCommandHandling()
         {
+            // a menu command of the host's main window goes on to the window
+            if (NativeHooks.PassOnMenuCommand())
+                return;
             string id = ExecutedRibbonCommand;
             if (string.IsNullOrEmpty(id) || "USE_WM_COMMAND_STRCMD" == id)
                 return;

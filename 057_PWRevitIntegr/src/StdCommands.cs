@@ -8,7 +8,6 @@
 
 using System.Collections.Generic;
 using System.IO;
-using System.Linq;
 
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
@@ -42,7 +41,7 @@ namespace PWRevitIntegr
             if (null == id)
                 return Result.Cancelled;
 
-            oMasterDoc.AttachReference(oLinkDoc, (ulong)id.IntegerValue, IsOverlay());
+            oMasterDoc.AttachReference(oLinkDoc, RevitLinks.GetElementID(Utils.GetCurrentDocument().GetElement(id)), IsOverlay());
             return Result.Succeeded;
         }
 
@@ -51,7 +50,10 @@ namespace PWRevitIntegr
         {
             if (null == LinkExtensions)
                 return DS.LocalizedStrings.RVTExt + " (*" + Constants.ProjectFileExtension + ")";
-            return string.Join(";", LinkExtensions.Cast<string>().Select(sExt => "(*" + sExt + ")"));
+            string sFilter = "";
+            foreach (string sExt in LinkExtensions)
+                sFilter += (0 == sFilter.Length ? "" : ";") + "(*" + sExt + ")";
+            return sFilter;
         }
 
         //Shows the attach dialog for the document and links it into the model; null when cancelled
@@ -88,8 +90,13 @@ namespace PWRevitIntegr
         //Shows the CAD attach dialog for the document and links (or imports) it into the view picked there
         protected override ElementId AttachDocument(Document pDoc, DS.DsDocument oLinkDoc)
         {
-            List<View> views = new FilteredElementCollector(pDoc).OfClass(typeof(View)).Cast<View>().ToList();
-            string sPlaceAtItems = string.Join(";", views.Select(v => v.Name));
+            List<View> views = new List<View>();
+            string sPlaceAtItems = "";
+            foreach (View pView in new FilteredElementCollector(pDoc).OfClass(typeof(View)))
+            {
+                views.Add(pView);
+                sPlaceAtItems += (0 == sPlaceAtItems.Length ? "" : ";") + pView.Name;
+            }
             using (RevitAttachCADOptionDLG dlg = new RevitAttachCADOptionDLG(oLinkDoc, sPlaceAtItems, IsLink(), m_bDisableManualPositioning))
             {
                 if (DS.ErrStatus.OK != dlg.ShowAttachCADLinkDialog())

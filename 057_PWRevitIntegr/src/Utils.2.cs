@@ -195,18 +195,27 @@ namespace PWRevitIntegr
     public partial class AttachCadReference
     {
         private unsafe void DestroyCadRefHook() { NativeHooks.Free(m_pCadRefHook); m_pCadRefHook = null; }
-        private void FinalizeCadRefHook() => DestroyCadRefHook();
+        private void FinalizeCadRefHook()
+        {
+            DestroyCadRefHook();
+        }
     }
 
     public partial class AttachDWFReference
     {
         private unsafe void DestroyDWFRefHook() { NativeHooks.Free(m_pDWFRefAttachHook); m_pDWFRefAttachHook = null; }
-        private void FinalizeDWFRefHook() => DestroyDWFRefHook();
+        private void FinalizeDWFRefHook()
+        {
+            DestroyDWFRefHook();
+        }
     }
 
     public partial class PrintFile
     {
         private unsafe void DestroyPrintHook() { NativeHooks.Free(m_pPrintHookHandler); m_pPrintHookHandler = null; }
-        private void FinalizePrintHook() => DestroyPrintHook();
+        private void FinalizePrintHook()
+        {
+            DestroyPrintHook();
+        }
     }
 }

@@ -3,7 +3,9 @@
  * Windows Forms (System.Windows.Forms.XplatUI.SendMessage / PostMessage, through Mono's embedding API, found in the
  * running process), which deliver it to the window's procedure on the window's thread as Windows does. A message sent
  * from another thread waits, as on Windows, for the window's thread to answer it (Mono's SendMessage would queue it and
- * answer 0 at once): the window's control runs it there (Control.Invoke). Only the functions that built code calls.
+ * answer 0 at once): the window's control runs it there (Control.Invoke). A window with a procedure of its own (one of
+ * the table in windows.c, or one of Windows Forms that was subclassed) gets a message sent to it there, the procedure
+ * of Windows Forms being forms_window_proc. Only the functions that built code calls.
  */
 #include <dlfcn.h>
 #include <stddef.h>
@@ -93,12 +95,22 @@ static int send_across(void *window, int message, intptr_t wParam, intptr_t lPar
     return 0;
 }
 
-int SendMessage(void *window, int message, int wParam, int lParam)
+/* Windows Forms' own window procedure: the message delivered by XplatUI. */
+intptr_t forms_window_proc(uintptr_t window, uint32_t message, uintptr_t wParam, intptr_t lParam)
 {
     intptr_t answer;
-    if (0 == send_across(window, message, wParam, lParam, &answer))
-        return (int)answer;
-    return (int)deliver("SendMessage", window, message, wParam, lParam);
+    if (0 == send_across((void *)window, (int)message, (intptr_t)wParam, lParam, &answer))
+        return answer;
+    return deliver("SendMessage", (void *)window, (int)message, (intptr_t)wParam, lParam);
+}
+
+typedef intptr_t (*WNDPROC)(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam);
+intptr_t GetWindowLongPtr(uintptr_t hWnd, int index);
+
+intptr_t SendMessage(void *window, int message, intptr_t wParam, intptr_t lParam)
+{
+    WNDPROC proc = (WNDPROC)GetWindowLongPtr((uintptr_t)window, -4 /* GWL_WNDPROC */);
+    return (proc ? proc : forms_window_proc)((uintptr_t)window, (uint32_t)message, (uintptr_t)wParam, lParam);
 }
 
 int PostMessage(void *window, int message, int wParam, int lParam)

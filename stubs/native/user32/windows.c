@@ -3,7 +3,10 @@
  * window procedure, class and title, the thread that made it) and the thread's hooks; a CBT hook is called when a
  * top-level window is shown (activated). A window of Mono's Windows Forms (the host's main window) is a window too,
  * and may be a parent in the table. The Office add-in (045) finds the application's window by its title (FindWindowEx)
- * and checks that it is its own process's. No drawing, no message queue. Handles are table slots above WINDOW_BASE. */
+ * and checks that it is its own process's. A window of Windows Forms may be subclassed too (the Revit add-in's hook on
+ * the host's main window): SendMessage then hands its messages to that procedure first, whose original procedure is
+ * Windows Forms' own (forms_window_proc, user32.c). No drawing, no message queue. Handles are table slots above
+ * WINDOW_BASE. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <stdint.h>
@@ -30,6 +33,12 @@ struct hook { int used; int type; HOOKPROC proc; };
 
 static struct window windows[MAX_WINDOWS];
 static struct hook hooks[MAX_HOOKS];
+
+/* Windows of Windows Forms given a window procedure of their own (subclassed), with that procedure. */
+#define MAX_SUBCLASSED 16
+static struct { uintptr_t hWnd; WNDPROC proc; } subclassed[MAX_SUBCLASSED];
+
+intptr_t forms_window_proc(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam);
 
 static struct window *find(uintptr_t hWnd)
 {
@@ -119,24 +128,45 @@ int EnumChildWindows(uintptr_t parent, WNDENUMPROC proc, intptr_t lParam)
     return 1;
 }
 
-/* The window procedure (GWL_WNDPROC) and the style (GWL_STYLE) of a window of the table; 0 otherwise. */
+/* The window procedure (GWL_WNDPROC) and the style (GWL_STYLE) of a window of the table; a window of Windows Forms
+ * has its procedure (the one it was subclassed with, else Windows Forms' own); 0 otherwise. */
 intptr_t GetWindowLongPtr(uintptr_t hWnd, int index)
 {
+    int i;
     struct window *w = find(hWnd);
+    if (!w && index == GWL_WNDPROC && forms_window(hWnd)) {
+        for (i = 0; i < MAX_SUBCLASSED; i++)
+            if (subclassed[i].hWnd == hWnd)
+                return (intptr_t)subclassed[i].proc;
+        return (intptr_t)forms_window_proc;
+    }
     if (!w)
         return 0;
     return index == GWL_WNDPROC ? (intptr_t)w->proc : index == GWL_STYLE ? (intptr_t)w->style : 0;
 }
 
-/* Sets the window procedure (subclassing) or the style; the value before. */
+/* Sets the window procedure (subclassing) or the style; the value before. A window of Windows Forms given back its
+ * own procedure is no longer subclassed. */
 intptr_t SetWindowLongPtr(uintptr_t hWnd, int index, intptr_t value)
 {
+    int i, free = -1;
     intptr_t old = GetWindowLongPtr(hWnd, index);
     struct window *w = find(hWnd);
     if (w && index == GWL_WNDPROC)
         w->proc = (WNDPROC)value;
     else if (w && index == GWL_STYLE)
         w->style = (uint32_t)value;
+    else if (!w && old && index == GWL_WNDPROC) {
+        for (i = 0; i < MAX_SUBCLASSED && subclassed[i].hWnd != hWnd; i++)
+            if (free < 0 && !subclassed[i].hWnd)
+                free = i;
+        if (i < MAX_SUBCLASSED)
+            free = i;
+        if (free >= 0) {
+            subclassed[free].hWnd = value == (intptr_t)forms_window_proc ? 0 : hWnd;
+            subclassed[free].proc = (WNDPROC)value;
+        }
+    }
     return old;
 }
 
