@@ -4,11 +4,14 @@
 // window's handle, raises the session's start, then runs the steps it is asked, closes every model and shuts down.
 // The host's own commands that are posted run as the host's work; the add-in's windows are answered with their
 // default button.
-//   RevitHost.exe [folder of the add-in] [step ...]
+// A step that fails is reported and the next one runs, as the host reports a command that fails.
+//   RevitHost.exe [folder of the add-in] [--version=<version>] [step ...]
+//   --version: the host's version (VersionNumber) the add-in sees at its start
 //   a step: an ODMA id (the host's Open, the client's open dialog picking that document), save (the active model is
 //   changed and saved), close (the active model), <command id>[=<ODMA id>] (the host runs the command, an add-in's
-//   binding in its place, the client's dialog picking that document), statusbar:<item id> (a click on that item of
-//   the status bar) or the text of one of the add-in's ribbon buttons
+//   binding in its place, the client's dialog picking that document), menu:<id>[=<ODMA id>] (the menu sends that
+//   command id to the main window (WM_COMMAND)), statusbar:<item id> (a click on that item of the status bar),
+//   idle:<seconds> (the host stays idle that long) or the text of one of the add-in's ribbon buttons
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -66,11 +69,22 @@ namespace RevitHost
         /// <summary>Loads the add-in named by the first manifest in the folder and starts it.</summary>
         public static IExternalApplication Start(string addinFolder)
         {
+            return Start(addinFolder, null);
+        }
+
+        /// <summary>Loads and starts the add-in in a host of that version (null: the host's default).</summary>
+        public static IExternalApplication Start(string addinFolder, string version)
+        {
             // the host's UI is WPF, which registers the pack URI scheme that add-ins name their images with
             if (!UriParser.IsKnownScheme("pack"))
                 UriParser.Register(new GenericUriParser(GenericUriParserOptions.GenericAuthority), "pack", -1);
             ShowMainWindow();
             var app = new Autodesk.Revit.ApplicationServices.Application();
+            if (version != null)
+            {
+                app.VersionNumber = version;
+                app.VersionName = "Autodesk Revit " + version;
+            }
             app.DocumentOpened += (sender, e) => e.Document.ActiveView = NewView(e.Document);
             UIApp = new UIApplication(app);
             CtrlApp = new UIControlledApplication(UIApp) { MainWindowHandle = MainWindow.Handle };
@@ -92,10 +106,49 @@ namespace RevitHost
             return application;
         }
 
+        /// <summary>The host's main window: a menu command sent to it (WM_COMMAND) runs the host's command of that id.</summary>
+        class MainForm : Form
+        {
+            protected override void WndProc(ref Message m)
+            {
+                if (Win32.WM_COMMAND == (uint)m.Msg)
+                    RunMenuCommand((int)((long)m.WParam & 0xFFFF));
+                else
+                    base.WndProc(ref m);
+            }
+        }
+
+        /// <summary>The host's own command of a menu command id: recorded.</summary>
+        static void RunMenuCommand(int id)
+        {
+            CommandsRun.Add(id.ToString());
+            Console.WriteLine("host command " + id);
+        }
+
+        /// <summary>The menu sends a command id to the main window, as the host's menus do; then the host does the work
+        /// of its own posted commands.</summary>
+        public static void SendMenuCommand(int id)
+        {
+            Win32.SendMessage(MainWindow.Handle, Win32.WM_COMMAND, (IntPtr)id, IntPtr.Zero);
+            RunPostedCommands();
+        }
+
+        /// <summary>The host stays idle for that long: its windows' messages are handled, the session is idle.</summary>
+        public static void Idle(TimeSpan time)
+        {
+            DateTime end = DateTime.Now + time;
+            while (DateTime.Now < end)
+            {
+                Application.DoEvents();
+                UIApp.RaiseIdling();
+                System.Threading.Thread.Sleep(100);
+            }
+        }
+
         /// <summary>The main window, shown, with its status bar and the bar's items.</summary>
         static void ShowMainWindow()
         {
-            MainWindow = new Form { Text = "Revit" };
+            MainWindow = new MainForm { Text = "Revit" };
             MainWindow.Show();
             StatusBar = Win32.NativeMethods.CreateWindowEx(0, "msctls_statusbar32", "", Win32.WS_VISIBLE | 0x40000000, 0, 0, 0, 0, MainWindow.Handle, (IntPtr)59393, IntPtr.Zero, IntPtr.Zero);
             foreach (int item in s_statusBarItems)
@@ -187,16 +240,32 @@ namespace RevitHost
                 CommandHandlerService.Invoked.Remove(id);
                 CommandsRun.Add(id);
                 Console.WriteLine("host command " + id);
-                if (id == "ID_REVIT_FILE_SAVE")
-                    UIApp.ActiveUIDocument?.Document.Save();
+                try
+                {
+                    if (id == "ID_REVIT_FILE_SAVE")
+                        UIApp.ActiveUIDocument?.Document.Save();
+                }
+                catch (Exception ex)
+                {
+                    Console.WriteLine("host command " + id + " failed: " + ex.Message);
+                }
             }
             UIApp.RaiseIdling();
         }
 
-        /// <summary>Closes the active model; another open model becomes the active one.</summary>
+        /// <summary>Closes the active model (saved when changed, unless it cannot be: then as it is); another open
+        /// model becomes the active one.</summary>
         public static void CloseActive()
         {
-            UIApp.ActiveUIDocument.Document.Close();
+            try
+            {
+                UIApp.ActiveUIDocument.Document.Close();
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine("close failed: " + ex.Message + "; closed without saving");
+                UIApp.ActiveUIDocument.Document.Close(false);
+            }
             var next = UIApp.Application.Documents.Cast<Autodesk.Revit.DB.Document>().LastOrDefault();
             UIApp.ActiveUIDocument = next == null ? null : new UIDocument(next);
         }
@@ -217,7 +286,8 @@ namespace RevitHost
         public static int Main(string[] args)
         {
             string folder = args.Length > 0 ? args[0] : AppDomain.CurrentDomain.BaseDirectory;
-            IExternalApplication application = Host.Start(folder);
+            string version = args.Skip(1).Where(a => a.StartsWith("--version=")).Select(a => a.Substring("--version=".Length)).LastOrDefault();
+            IExternalApplication application = Host.Start(folder, version);
             if (application == null)
                 return 1;
             Host.AnswerWindows = true;
@@ -226,44 +296,61 @@ namespace RevitHost
                 foreach (var panel in tab.Panels)
                     Console.WriteLine("ribbon " + tab.Title + " / " + panel.Source.Title + ": " + string.Join(", ", panel.Source.Items.Select(i => i.Text)));
 
-            foreach (string step in args.Skip(1))
+            foreach (string step in args.Skip(1).Where(a => !a.StartsWith("--version=")))
             {
-                string[] command = step.Split(new[] { '=' }, 2);
-                var doc = Host.UIApp.ActiveUIDocument?.Document;
                 Console.WriteLine("> " + step);
-                if (step.StartsWith("::ODMA"))
+                try
                 {
-                    Host.Picks.Enqueue(step);
-                    Host.Click("ID_REVIT_FILE_OPEN");
-                    Host.Picks.Clear();
-                    Console.WriteLine("active " + (Host.UIApp.ActiveUIDocument?.Document.PathName ?? "nothing"));
+                    RunStep(step);
                 }
-                else if (step == "save" && doc != null)
+                catch (Exception ex)
                 {
-                    doc.IsModified = true;
-                    Host.Click("ID_REVIT_FILE_SAVE");
+                    Console.WriteLine("  failed: " + ex.Message);
                 }
-                else if (step == "close" && doc != null)
-                    Host.CloseActive();
-                else if (step.StartsWith("statusbar:"))
-                    Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
-                else if (step.StartsWith("ID_"))
-                {
-                    if (command.Length > 1)
-                        Host.Picks.Enqueue(command[1]);
-                    Host.RunCommand(command[0]);
-                    Host.Picks.Clear();
-                    if (doc != null)
-                        Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
-                }
-                else
-                    Host.ClickButton(step);
             }
 
             while (Host.UIApp.ActiveUIDocument != null)
                 Host.CloseActive();
             Host.Shutdown(application);
             return 0;
+        }
+
+        static void RunStep(string step)
+        {
+            string[] command = step.Split(new[] { '=' }, 2);
+            var doc = Host.UIApp.ActiveUIDocument?.Document;
+            if (step.StartsWith("::ODMA"))
+            {
+                Host.Picks.Enqueue(step);
+                Host.Click("ID_REVIT_FILE_OPEN");
+                Host.Picks.Clear();
+                Console.WriteLine("active " + (Host.UIApp.ActiveUIDocument?.Document.PathName ?? "nothing"));
+            }
+            else if (step == "save" && doc != null)
+            {
+                doc.IsModified = true;
+                Host.Click("ID_REVIT_FILE_SAVE");
+            }
+            else if (step == "close" && doc != null)
+                Host.CloseActive();
+            else if (step.StartsWith("statusbar:"))
+                Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
+            else if (step.StartsWith("idle:"))
+                Host.Idle(TimeSpan.FromSeconds(double.Parse(step.Substring("idle:".Length))));
+            else if (step.StartsWith("ID_") || step.StartsWith("menu:"))
+            {
+                if (command.Length > 1)
+                    Host.Picks.Enqueue(command[1]);
+                if (step.StartsWith("menu:"))
+                    Host.SendMenuCommand(int.Parse(command[0].Substring("menu:".Length)));
+                else
+                    Host.RunCommand(command[0]);
+                Host.Picks.Clear();
+                if (doc != null)
+                    Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
+            }
+            else
+                Host.ClickButton(step);
         }
     }
 }
