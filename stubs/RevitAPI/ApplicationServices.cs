@@ -1,5 +1,6 @@
 // Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.ApplicationServices and .Creation): the session's open
-// documents, opening files, shared parameter files and the application events (raised by the host).
+// documents, opening files (with the links they hold), shared parameter files and the application events (raised by
+// the host).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -137,6 +138,7 @@ namespace Autodesk.Revit.ApplicationServices
             if (!RaiseDocumentOpening(path)) throw new Autodesk.Revit.Exceptions.OperationCanceledException(path);
             var document = new Document { PathName = path, Title = System.IO.Path.GetFileNameWithoutExtension(path), Application = this,
                 IsFamilyDocument = string.Equals(System.IO.Path.GetExtension(path), ".rfa", StringComparison.OrdinalIgnoreCase) };
+            document.ReadLinks(path);
             Documents.Insert(document);
             Controlled.RaiseDocumentOpened(document);
             return document;

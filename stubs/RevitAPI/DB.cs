@@ -1,6 +1,7 @@
 // Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): a document holds its elements in memory (the host
-// adds them); transactions, parameters, model paths, SaveAs (which writes the file), exports (empty files) and CAD
-// files linked or imported (their content not read). Only the members that built code calls.
+// adds them); transactions, parameters, model paths, SaveAs (which writes the file: the title, then a line
+// "<RevitLink|CADLink>\t<path>" a link, read back when the file is opened), exports (empty files) and CAD files
+// linked or imported (their content not read); linking changes the document. Only the members that built code calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -202,7 +203,11 @@ namespace Autodesk.Revit.DB
         {
             if (System.IO.File.Exists(filepath) && !options.OverwriteExistingFile)
                 throw new Autodesk.Revit.Exceptions.InvalidOperationException("The file already exists: " + filepath);
-            System.IO.File.WriteAllText(filepath, Title);
+            var lines = new List<string> { Title };
+            foreach (var link in Elements.OfType<LinkElementType>())
+                if (link.ExternalFile != null && (link is RevitLinkType || link is CADLinkType))
+                    lines.Add(link.ExternalFile.ExternalFileReferenceType + "\t" + ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()));
+            System.IO.File.WriteAllLines(filepath, lines);
             PathName = filepath;
             Title = System.IO.Path.GetFileNameWithoutExtension(filepath);
             if (options.GetWorksharingOptions()?.SaveAsCentral == true)
@@ -210,6 +215,20 @@ namespace Autodesk.Revit.DB
         }
 
         public void SaveAs(ModelPath path, SaveAsOptions options) => SaveAs(ModelPathUtils.ConvertModelPathToUserVisiblePath(path), options);
+
+        /// <summary>The links a model file holds (its lines after the title), added to the document opened from it.</summary>
+        internal void ReadLinks(string filepath)
+        {
+            foreach (string line in System.IO.File.ReadAllLines(filepath).Skip(1))
+            {
+                string[] parts = line.Split('\t');
+                if (parts.Length != 2 || !Enum.TryParse(parts[0], out ExternalFileReferenceType type)) continue;
+                LinkElementType link = type == ExternalFileReferenceType.RevitLink ? new RevitLinkType() : (LinkElementType)new CADLinkType();
+                link.Name = System.IO.Path.GetFileName(parts[1]);
+                link.ExternalFile = new ExternalFileReference(type, ModelPathUtils.ConvertUserVisiblePathToModelPath(parts[1]));
+                Add(link);
+            }
+        }
 
         /// <summary>Saves the document to its file, with the session's saving and saved events.</summary>
         public void Save()
@@ -266,6 +285,7 @@ namespace Autodesk.Revit.DB
         {
             elementId = ElementId.Invalid;
             if (!System.IO.File.Exists(file)) return false;
+            IsModified = true;
             var instance = new ImportInstance { Name = System.IO.Path.GetFileName(file), Options = options, View = view, typeId = typeId };
             Add(instance);
             elementId = instance.Id;

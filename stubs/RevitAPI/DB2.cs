@@ -207,6 +207,7 @@ namespace Autodesk.Revit.DB
             var type = new RevitLinkType { Name = System.IO.Path.GetFileName(ModelPathUtils.ConvertModelPathToUserVisiblePath(path)),
                 ExternalFile = new ExternalFileReference(ExternalFileReferenceType.RevitLink, path) { PathType = options.IsRelative ? PathType.Relative : PathType.Absolute } };
             document.Add(type);
+            document.IsModified = true;
             LinkLoadResult result = type.Load();
             result.ElementId = type.Id;
             return result;
@@ -214,6 +215,14 @@ namespace Autodesk.Revit.DB
 
         public LinkLoadResult Load() => LoadExisting();
         public LinkLoadResult Reload() => LoadExisting();
+
+        /// <summary>Links the type to another model file, loaded from there.</summary>
+        public LinkLoadResult LoadFrom(ModelPath path, WorksetConfiguration config)
+        {
+            ExternalFile = new ExternalFileReference(ExternalFileReferenceType.RevitLink, path);
+            Document.IsModified = true;
+            return LoadExisting();
+        }
 
         /// <summary>Re-links the IFC file through its .rvt copy (the IFC content is not read here).</summary>
         public bool UpdateFromIFC(Document document, string ifcFilePath, string revitLinkedFilePath, bool recreateLink)
@@ -227,6 +236,19 @@ namespace Autodesk.Revit.DB
     public class CADLinkType : LinkElementType
     {
         public LinkLoadResult Reload() => LoadExisting();
+
+        /// <summary>Links the type to another CAD file, loaded from there.</summary>
+        public LinkLoadResult LoadFrom(string path)
+        {
+            ExternalFile = new ExternalFileReference(ExternalFileReferenceType.CADLink, ModelPathUtils.ConvertUserVisiblePathToModelPath(path));
+            Document.IsModified = true;
+            return LoadExisting();
+        }
+    }
+
+    /// <summary>Which worksets of a linked model open (all here).</summary>
+    public class WorksetConfiguration
+    {
     }
 
     /// <summary>A linked model placed in a document.</summary>

@@ -5,12 +5,11 @@
 // data source settings of components come from "<root>/.attributes"; a master's satellites are its "sat.<ODMA id>="
 // lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together; a folder is named by
 // the id of its ".project" (ODMA id "::ODMA\PWise\F<id>"), and the files of a local folder go into it as documents.
-// The client's dialogs answer as cancelled, except that the open dialog and the dialog picking a document to attach
-// pick the one ChooseDocument names where their filter shows it. A master's references are its "ref.<element id>="
-// lines, as the ODMA client stand-in keeps them; a reload or the polling answers those whose document has a version
-// other than the one the master took. Locks
-// and dialogs answer with the integer codes of DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the
-// reference polling sink comes in as a COM object.
+// The client's dialogs answer as cancelled, except that the open, copy-out and attach dialogs pick the document
+// ChooseDocument names where their filter shows it, and the folder dialog the folder it names. A master's references
+// are its "ref.<element id>=" lines, as the ODMA client stand-in keeps them; a reload or the polling answers those
+// whose document has a version other than the one the master took. Locks and dialogs answer with the integer codes of
+// DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
 using System;
 using System.Linq;
 using System.Text.RegularExpressions;
@@ -191,7 +190,7 @@ namespace pwintegrator.Interop
 
         // ---- documents ----
 
-        public string GetODMAIDbyLocalPath(string localFilePath) { return GetDocumentODMAId(localFilePath); }
+        public string GetODMAIDbyLocalPath(string localFilePath) { return GetDocumentODMAId(localFilePath) ?? ""; }
 
         /// <summary>The document of a GUID of the native stand-in's form (Data1: document id; last bytes "DMSDOC").</summary>
         public string GetODMAIdByGUID(Guid docGuid)
@@ -562,8 +561,9 @@ namespace pwintegrator.Interop
 
         public void UpdateReferenceCache(string masterOdmaId) { Master(masterOdmaId); }
 
-        /// <summary>The masters polled, by local path: every given number of minutes the references whose document
-        /// changed since the master took them (and since they were last told) go to the listener's sink
+        /// <summary>The masters polled, by local path: when polling starts and then every given number of minutes the
+        /// references whose document changed since the master took them (and since they were last told) go to the
+        /// listener's sink
         /// (IwpsWOdm_ReferencePollingSinkModified, found on the COM object by its IID) as ODMA ids.</summary>
         private static readonly System.Collections.Generic.Dictionary<string, System.Threading.Timer> s_polling = new System.Collections.Generic.Dictionary<string, System.Threading.Timer>();
         private static readonly Guid ReferencePollingSinkIID = new Guid("C226C952-E92E-442A-87BC-C7BC487113FD");
@@ -578,7 +578,7 @@ namespace pwintegrator.Interop
             StopReferencePolling(masterDocumentPath);
             lock (s_polling)
                 s_polling[System.IO.Path.GetFullPath(masterDocumentPath)] = new System.Threading.Timer(state => Poll(masterDocumentPath, listener, sink, told), null,
-                    minutesBetweenPolling * 60000, minutesBetweenPolling * 60000);
+                    0, minutesBetweenPolling * 60000);
         }
 
         private static void Poll(string masterDocumentPath, object listener, Type sink, System.Collections.Generic.Dictionary<ulong, string> told)
@@ -624,7 +624,14 @@ namespace pwintegrator.Interop
 
         // ---- the client's dialogs: cancelled, except those that pick the document ChooseDocument names ----
 
-        public int SelectFolderEx(string extraButtonText, out string folderOdmaId) { folderOdmaId = ""; return DialogCancel; }
+        /// <summary>The client's folder dialog: the folder ChooseDocument names ("::ODMA\PWise\F&lt;id&gt;"), where the
+        /// data source holds it; else cancelled.</summary>
+        public int SelectFolderEx(string extraButtonText, out string folderOdmaId)
+        {
+            string pick = ChooseDocument?.Invoke(extraButtonText, null);
+            folderOdmaId = pick != null && pick.StartsWith(FolderPrefix) && GetFolderPath(pick) != "" ? pick : "";
+            return folderOdmaId == "" ? DialogCancel : DialogOK;
+        }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
         /// <summary>The document (ODMA id) that the client's open dialog picks: named by a test or the host's
         /// stand-in; when none is named, or the dialog's filter does not show it, the dialog answers Cancel.</summary>
@@ -664,7 +671,12 @@ namespace pwintegrator.Interop
             OpenDocument(odmaId, out path, ref readOnly);
             return DialogProcessInApplication;
         }
-        public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple) { localPath = ""; openLocal = false; }
+        /// <summary>The client's copy-out dialog: the picked document is copied out read-only; cancelled, no path.</summary>
+        public void CopyOutDocumentDlg(out string localPath, out bool openLocal, string title, string filter, bool multiple)
+        {
+            bool readOnly = true;
+            OpenDocumentDlgEx(out localPath, ref readOnly, out openLocal, title, filter);
+        }
         public void SelectAndOpenDocuments(out string paths, out bool localOpen, string title, string filter) { paths = ""; localOpen = false; }
         public void SaveDocumentAsDlg(string name, ref uint filterIndex, ref string extension, ref string description, uint flags, ref string relativePath, out bool oked) { oked = false; }
     }

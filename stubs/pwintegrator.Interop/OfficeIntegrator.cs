@@ -194,7 +194,26 @@ namespace pwintegrator.Interop
 
         private static bool SamePath(string a, string b)
         {
-            return !string.IsNullOrEmpty(a) && !string.IsNullOrEmpty(b) && string.Equals(Path.GetFullPath(a), Path.GetFullPath(b), StringComparison.Ordinal);
+            return !string.IsNullOrEmpty(a) && !string.IsNullOrEmpty(b) && string.Equals(RealPath(a), RealPath(b), StringComparison.Ordinal);
+        }
+
+        [System.Runtime.InteropServices.DllImport("libc", EntryPoint = "realpath")]
+        private static extern IntPtr NativeRealPath(string path, IntPtr resolved);
+
+        [System.Runtime.InteropServices.DllImport("libc", EntryPoint = "free")]
+        private static extern void NativeFree(IntPtr pointer);
+
+        /// <summary>The full path of a file, its folder's symbolic links resolved (a folder mapped to the working directory,
+        /// as a drive letter mapped to it names the same files on Windows); a Windows path's backslashes as separators.</summary>
+        private static string RealPath(string path)
+        {
+            string full = Path.GetFullPath(path.Replace('\\', '/'));
+            IntPtr folder = NativeRealPath(Path.GetDirectoryName(full), IntPtr.Zero);
+            if (folder == IntPtr.Zero)
+                return full;
+            string real = System.Runtime.InteropServices.Marshal.PtrToStringAnsi(folder);
+            NativeFree(folder);
+            return Path.Combine(real, Path.GetFileName(full));
         }
 
         /// <summary>The document whose local copy is at the path: where it has none, its place in the working directory.</summary>
