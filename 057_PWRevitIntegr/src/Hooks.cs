@@ -45,6 +45,7 @@ namespace PWRevitIntegr
     public struct SaveToCentralHookHandler { public HookHandlerBase Base; }
     public struct FileRVTRefHookHandler { public HookHandlerBase Base; }
     public struct CadReferenceAttachHookHandler { public HookHandlerBase Base; }
+    public struct FileLoadGRPHookHandler { public HookHandlerBase Base; }
     public struct FileDialogHookHandler { public HookHandlerBase Base; }
     public struct PrintHookHandler { public HookHandlerBase Base; }
     public struct ExportIFCWPFHookHandler { public HookHandlerBase Base; }
@@ -104,6 +105,11 @@ namespace PWRevitIntegr
 
         private static readonly Dictionary<IntPtr, DialogHook> s_hooks = new Dictionary<IntPtr, DialogHook>();
         private static readonly Dictionary<IntPtr, WndProcHook> s_windowHooks = new Dictionary<IntPtr, WndProcHook>();
+
+        /// <summary>What a file dialog handler puts into its dialog before accepting it: the file name and the states of
+        /// check boxes, by their item ids.</summary>
+        private static readonly Dictionary<IntPtr, string> s_fileNames = new Dictionary<IntPtr, string>();
+        private static readonly Dictionary<IntPtr, Dictionary<int, bool>> s_checkBoxes = new Dictionary<IntPtr, Dictionary<int, bool>>();
 
         /// <summary>The main window's hook while it runs a menu command, and the command's message.</summary>
         private static MainWindowHook s_menuCommandHook;
@@ -207,6 +213,8 @@ namespace PWRevitIntegr
         internal static void Free(void* handler)
         {
             if (handler == null) return;
+            s_fileNames.Remove((IntPtr)handler);
+            s_checkBoxes.Remove((IntPtr)handler);
             if (s_hooks.TryGetValue((IntPtr)handler, out DialogHook hook))
             {
                 hook.WinHook.UnHook();
@@ -267,11 +275,13 @@ namespace PWRevitIntegr
                 case HookKind.FileRVTRef:
                 case HookKind.FileOpen:
                 case HookKind.FileLoadGRP:
-                    // their OnWindow is native: they take the dialog their IsTargetDialog accepts, as the others do
+                    // their OnWindow is native: they take the dialog their IsTargetDialog accepts, as the others do,
+                    // and fill it in where their command gave them what to put there
                     if (NativeMethods.IsWindow(hWnd) && IsTargetDialog(self, hWnd))
                     {
                         ResetHooks();
                         Attach(self, hWnd);
+                        FillFileDialog(self, hWnd);
                     }
                     return;
             }
@@ -290,6 +300,28 @@ namespace PWRevitIntegr
                 Win32.SendMessage(hWnd, Win32.WM_COMMAND, (IntPtr)Win32.IDOK, IntPtr.Zero);
             else
                 Attach(self, hWnd);
+        }
+
+        /// <summary>The handler is to put the file name (and the check boxes' states) into the file dialog it takes, and
+        /// accept it.</summary>
+        internal static void SetFileDialogInput(void* handler, string sFileName, Dictionary<int, bool> checkBoxes)
+        {
+            s_fileNames[(IntPtr)handler] = sFileName;
+            s_checkBoxes[(IntPtr)handler] = checkBoxes ?? new Dictionary<int, bool>();
+        }
+
+        /// <summary>The file dialog the handler took: its file name box gets the file name, its check boxes their
+        /// states, and it is accepted (OK); once.</summary>
+        private static void FillFileDialog(HookHandlerBase* self, IntPtr hWnd)
+        {
+            string sFileName;
+            if (!s_fileNames.TryGetValue((IntPtr)self, out sFileName))
+                return;
+            s_fileNames.Remove((IntPtr)self);
+            Win32.NativeMethods.SendMessage(Win32.GetDlgItem(hWnd, IDC_FILE_NAME), Win32.WM_SETTEXT, IntPtr.Zero, sFileName);
+            foreach (KeyValuePair<int, bool> checkBox in s_checkBoxes[(IntPtr)self])
+                Win32.SetCheckBoxState(Win32.GetDlgItem(hWnd, checkBox.Key), checkBox.Value);
+            Win32.SendMessage(hWnd, Win32.WM_COMMAND, (IntPtr)Win32.IDOK, IntPtr.Zero);
         }
 
         /// <summary>Types a space into the file dialog's file name box.</summary>
@@ -377,6 +409,10 @@ namespace PWRevitIntegr
         internal static SaveToCentralHookHandler* NewSaveToCentralHook()
         {
             return New<SaveToCentralHookHandler>(HookKind.SaveToCentral);
+        }
+        internal static FileLoadGRPHookHandler* NewFileLoadGRPHook()
+        {
+            return New<FileLoadGRPHookHandler>(HookKind.FileLoadGRP);
         }
         internal static FileRVTRefHookHandler* NewFileRVTRefHook()
         {

@@ -15,7 +15,7 @@ namespace PWRevitIntegr
     /// <summary>
     /// Summary description for RevitLoadFamilyGRP.
     /// </summary>
-    public class RevitLoadFamilyGRP : System.Windows.Forms.Form
+    public partial class RevitLoadFamilyGRP : System.Windows.Forms.Form
     {
         #region Windows Form Designer Variables
 

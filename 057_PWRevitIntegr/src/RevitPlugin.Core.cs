@@ -12,6 +12,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Reflection;
 using System.Threading;
+using System.Windows.Forms;
 using System.Windows.Threading;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
@@ -51,6 +52,9 @@ namespace PWRevitIntegr
             m_pLocalizationResolver = new LocalizationResolver();
 
             DS.DocStorage.Instance.AppWindow = m_pAppWindow;
+            // the host writes the permission files of its version (their names changed with 2024)
+            int iVersion;
+            DS.DocStorage.Instance.SetIsRevit2024orHigher(int.TryParse(m_pApp.VersionNumber, out iVersion) && iVersion >= 2024);
             // the notification window is owned by the host's main window, when it has one
             NotificationWindow.Initialize(IntPtr.Zero != m_pAppWindow.Handle ? m_pAppWindow : null);
             if (!DS.DocStorage.Instance.Initialize())
@@ -223,6 +227,84 @@ namespace PWRevitIntegr
             ShowChangedReferences(changed);
         }
 
+        /// <summary>A model of the data source opened: it takes the references the data source holds for it (their
+        /// copies fetched); its links whose file is no document of the data source go to the resolve-links dialog
+        /// (when the settings ask for it), and the ones resolved there are linked anew and recorded; then its
+        /// references are polled.</summary>
+        internal void InitializeLinks(DS.DsDocument oDoc, Document pDoc)
+        {
+            List<DS.RefInfo> links = new List<DS.RefInfo>();
+            foreach (Element pElem in new FilteredElementCollector(pDoc).OfClass(typeof(LinkElementType)))
+            {
+                LinkElementType pLink = (LinkElementType)pElem;
+                if (null == pLink.ExternalFile || !(pLink is RevitLinkType || pLink is CADLinkType))
+                    continue;
+                string sPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(pLink.GetPath());
+                DS.RefInfo info = new DS.RefInfo(RevitLinks.GetElementID(pLink));
+                info.ReferencePath = DS.DocStorage.Instance.IsPathStartsWithMapppedDrive(sPath) ? DS.DocStorage.Instance.GetWorkDirPath(sPath, DS.DocType.RVTLink) : sPath;
+                info.ElementID = pLink.Id;
+                links.Add(info);
+            }
+            oDoc.InitializeReferences(new List<DS.RefInfo>(links));
+            List<DS.RefInfo> unresolved = new List<DS.RefInfo>();
+            oDoc.ValidateReferences(links, ref unresolved);
+            if (0 < unresolved.Count && DS.Configuration.ResolveLinksOnOpen)
+                ResolveLinks(oDoc, pDoc, links, unresolved);
+            oDoc.StartReferencePolling();
+        }
+
+        /// <summary>The resolve-links dialog for the model's links that are not resolved in the data source (the
+        /// others shown as resolved).</summary>
+        private void ResolveLinks(DS.DsDocument oDoc, Document pDoc, List<DS.RefInfo> links, List<DS.RefInfo> unresolved)
+        {
+            List<Link> toResolve = new List<Link>();
+            List<Link> resolved = new List<Link>();
+            foreach (DS.RefInfo info in links)
+            {
+                string sPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(((LinkElementType)pDoc.GetElement((ElementId)info.ElementID)).GetPath());
+                if (unresolved.Contains(info))
+                    toResolve.Add(new Link(toResolve.Count, Path.GetFileName(sPath), sPath, null, null, null, null, (ElementId)info.ElementID));
+                else
+                    resolved.Add(new Link(resolved.Count, Path.GetFileName(sPath), sPath, DS.DocStorage.Instance.GetDocumentODMAID(info.ReferencePath), sPath, null, null, (ElementId)info.ElementID));
+            }
+
+            ResolveLinksDialogPresentDocument = oDoc.AppFilePath;
+            oDoc.IsResolveLinksDialogShownOnOpen = true;
+            try
+            {
+                using (RevitResolveLinksDialog dlg = new RevitResolveLinksDialog(oDoc.AppFilePath, toResolve, resolved))
+                {
+                    if (DialogResult.OK != dlg.ShowDialog(m_pAppWindow))
+                        return;
+                    foreach (Link link in dlg.UpdatedLinks)
+                    {
+                        if (string.IsNullOrEmpty(link.PathPW))
+                            continue;
+                        DS.DsDocument oLinkDoc = DS.DocStorage.Instance.OpenDocumentByAppPath(link.PathPW, DS.DocStorage.Instance.GetTypeByExtension(Path.GetExtension(link.PathPW).ToLower()), true);
+                        if (null != oLinkDoc)
+                            RelinkReference(oDoc, (LinkElementType)pDoc.GetElement(link.ElementID), oLinkDoc);
+                    }
+                }
+            }
+            finally
+            {
+                ResolveLinksDialogPresentDocument = null;
+            }
+        }
+
+        /// <summary>The link takes the file of the document of the data source, which becomes the model's reference
+        /// there.</summary>
+        internal void RelinkReference(DS.DsDocument oMasterDoc, LinkElementType pLink, DS.DsDocument oLinkDoc)
+        {
+            RevitLinkType pRevitLink = pLink as RevitLinkType;
+            CADLinkType pCadLink = pLink as CADLinkType;
+            if (null != pRevitLink)
+                pRevitLink.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(oLinkDoc.AppFilePath), new WorksetConfiguration());
+            else if (null != pCadLink)
+                pCadLink.LoadFrom(oLinkDoc.AppFilePath);
+            oMasterDoc.AttachReference(oLinkDoc, RevitLinks.GetElementID(pLink), false);
+        }
+
         /// <summary>Whether one of the paths names the file of the other path.</summary>
         private static bool ContainsFileName(List<string> paths, string sPath)
         {
@@ -349,7 +431,8 @@ namespace PWRevitIntegr
                 RevitPlugin.Instance.DocumentCreatedFromOpenEvent = oDoc;
         }
 
-        /// <summary>A file opened: its DMS document gets the host document's id.</summary>
+        /// <summary>A file opened: its DMS document gets the host document's id, and a model of the data source its
+        /// references.</summary>
         private void DocumentOpenedHandler(object sender, DocumentOpenedEventArgs e)
         {
             RevitPlugin.Instance.IsLastOpenOperationSuccessful = e.Status == RevitAPIEventStatus.Succeeded;
@@ -358,7 +441,11 @@ namespace PWRevitIntegr
             if (null == oDoc || null == e.Document)
                 return;
             if (RevitPlugin.Instance.IsLastOpenOperationSuccessful)
+            {
                 oDoc.AppID = Utils.GetDocumentID(e.Document);
+                if (oDoc.IsRemote)
+                    RevitPlugin.Instance.InitializeLinks(oDoc, e.Document);
+            }
             else
                 oDoc.Close();
         }

@@ -5,6 +5,7 @@ using System.IO;
 using System.Windows.Automation;
 using System.Windows.Forms;
 using Autodesk.Revit.DB;
+using DS;
 
 namespace PWRevitIntegr
 {
@@ -160,6 +161,16 @@ namespace PWRevitIntegr
 
     public partial class RevitGroupSaveTo
     {
+        /// <summary>The data-source folder to save into, until the user picks another (as the export dialog starts at
+        /// the model's folder).</summary>
+        public void SetSelectedFolderID(string sFolderID)
+        {
+            if (string.IsNullOrEmpty(sFolderID))
+                return;
+            m_sSelectedFolderID = sFolderID;
+            txtFolder.Text = DS.DocStorage.Instance.GetFolderPath(sFolderID);
+        }
+
         /// <summary>Lets the user pick the data-source folder to save into.</summary>
         private void btnFolder_Click(object sender, EventArgs e)
         {
@@ -168,6 +179,21 @@ namespace PWRevitIntegr
                 return;
             m_sSelectedFolderID = sFolderID;
             txtFolder.Text = DS.DocStorage.Instance.GetFolderPath(sFolderID);
+        }
+    }
+
+    public partial class RevitLoadFamilyGRP
+    {
+        /// <summary>Shows the dialog for the document picked in the data source, over the host's main window; whether
+        /// the current document is a family.</summary>
+        public ErrStatus ShowLoadDialog(DS.DsDocument oDoc, bool bIsCurDocFamily)
+        {
+            m_oDoc = oDoc;
+            m_bIsCurDocFamily = bIsCurDocFamily;
+            m_ErrStatus = ErrStatus.Cancel;
+            txtFileName.Text = oDoc.AppFilePath;
+            ShowDialog(RevitPlugin.Instance.GetAppWindow());
+            return m_ErrStatus;
         }
     }
 

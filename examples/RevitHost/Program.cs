@@ -2,8 +2,10 @@
 // and Editing Requests items are windows of stubs/native/user32), puts up its own application menu (New, Open, Save),
 // reads the .addin manifest beside the add-in, creates its application class and calls OnStartup with the main
 // window's handle, raises the session's start, then runs the steps it is asked, closes every model and shuts down.
-// The host's own commands that are posted run as the host's work; the add-in's windows are answered with their
-// default button.
+// The host's own commands that are posted or sent to the main window run as the host's work (Save saves the active
+// model; Load as Group, Save Group, Save Family and Reload Family show the host's file dialog, which takes what the
+// add-in's hook puts into it, else is cancelled); the add-in's windows are answered with their default button. Each
+// model the host opens holds a view, a group ("Group 1") and a family ("<model> desk").
 // A step that fails is reported and the next one runs, as the host reports a command that fails.
 //   RevitHost.exe [folder of the add-in] [--version=<version>] [step ...]
 //   --version: the host's version (VersionNumber) the add-in sees at its start
@@ -11,7 +13,8 @@
 //   changed and saved), close (the active model), <command id>[=<ODMA id>] (the host runs the command, an add-in's
 //   binding in its place, the client's dialog picking that document), menu:<id>[=<ODMA id>] (the menu sends that
 //   command id to the main window (WM_COMMAND)), statusbar:<item id> (a click on that item of the status bar),
-//   idle:<seconds> (the host stays idle that long) or the text of one of the add-in's ribbon buttons
+//   select:<name> (the elements of that name in the active model are selected), idle:<seconds> (the host stays idle
+//   that long) or the text of one of the add-in's ribbon buttons
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -85,7 +88,12 @@ namespace RevitHost
                 app.VersionNumber = version;
                 app.VersionName = "Autodesk Revit " + version;
             }
-            app.DocumentOpened += (sender, e) => e.Document.ActiveView = NewView(e.Document);
+            app.DocumentOpened += (sender, e) =>
+            {
+                e.Document.ActiveView = NewView(e.Document);
+                e.Document.Add(new Autodesk.Revit.DB.Group { Name = "Group 1" });
+                e.Document.Add(new Autodesk.Revit.DB.Family { Name = e.Document.Title + " desk" });
+            };
             UIApp = new UIApplication(app);
             CtrlApp = new UIControlledApplication(UIApp) { MainWindowHandle = MainWindow.Handle };
             ExternalCommandHelper.Run = id => RunExternalCommand(id);
@@ -118,12 +126,102 @@ namespace RevitHost
             }
         }
 
-        /// <summary>The host's own command of a menu command id: recorded.</summary>
+        /// <summary>The host's own command of a menu command id.</summary>
         static void RunMenuCommand(int id)
         {
             CommandsRun.Add(id.ToString());
             Console.WriteLine("host command " + id);
+            RunHostCommand(id.ToString());
         }
+
+        /// <summary>The host's commands that take a file in their file dialog, by command name or menu id: Load as Group
+        /// (its dialog's check boxes 2622, 2621, 2604: attached details, levels, grids), Save Group and Save Family (the
+        /// one selected, else the first), Reload Family (the family of the file's name); Save saves the active model.</summary>
+        static void RunHostCommand(string id)
+        {
+            var doc = UIApp.ActiveUIDocument?.Document;
+            if (doc == null)
+                return;
+            if (id == "ID_REVIT_FILE_SAVE")
+                doc.Save();
+            else if (id == "ID_LOAD_GROUP")
+            {
+                var options = new Dictionary<int, bool> { [2622] = false, [2621] = false, [2604] = false };
+                string file = ShowFileDialog(options);
+                if (file == null)
+                    return;
+                doc.Add(new Autodesk.Revit.DB.Group { Name = Path.GetFileNameWithoutExtension(file) });
+                Console.WriteLine("  group " + Path.GetFileNameWithoutExtension(file) + " loaded from " + file + " (attached details " + options[2622] + ", levels " + options[2621] + ", grids " + options[2604] + ")");
+            }
+            else if (id == "33696" || id == "ID_SAVE_GROUP_TO_LIBRARY" || id == "33912" || id == "ID_SAVE_FAMILY_TO_LIBRARY")
+            {
+                Type type = id == "33696" || id == "ID_SAVE_GROUP_TO_LIBRARY" ? typeof(Autodesk.Revit.DB.Group) : typeof(Autodesk.Revit.DB.Family);
+                var element = UIApp.ActiveUIDocument.Selection.GetElementIds().Select(doc.GetElement).FirstOrDefault(type.IsInstanceOfType)
+                              ?? new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(type).FirstOrDefault();
+                string file = element == null ? null : ShowFileDialog(new Dictionary<int, bool>());
+                if (file == null)
+                    return;
+                if (element is Autodesk.Revit.DB.Family family)
+                    doc.EditFamily(family).SaveAs(file);
+                else
+                    File.WriteAllText(file, element.Name);
+                Console.WriteLine("  " + type.Name.ToLower() + " " + element.Name + " saved to " + file);
+            }
+            else if (id == "782")
+            {
+                string file = ShowFileDialog(new Dictionary<int, bool>());
+                if (file == null)
+                    return;
+                string name = Path.GetFileNameWithoutExtension(file);
+                if (!new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.Family)).Any(f => f.Name == name))
+                    doc.Add(new Autodesk.Revit.DB.Family { Name = name });
+                Console.WriteLine("  family " + name + " reloaded from " + file);
+            }
+        }
+
+        /// <summary>The host's file dialog: a window of the user32 stand-in with the file name box (13006), OK and the
+        /// check boxes named, shown (activated, which the add-in's hooks see). Nobody is at it here: what a hook put into
+        /// it and accepted is taken (the file name, returned, and the check boxes' states), else it is cancelled (null).</summary>
+        static string ShowFileDialog(Dictionary<int, bool> checkBoxes)
+        {
+            var texts = new Dictionary<IntPtr, string>();
+            var checks = new Dictionary<IntPtr, bool>();
+            bool accepted = false;
+            Win32.WndProcDelegate proc = (hWnd, msg, wParam, lParam) =>
+            {
+                if (msg == Win32.WM_SETTEXT)
+                    texts[hWnd] = System.Runtime.InteropServices.Marshal.PtrToStringUni(lParam);
+                else if (msg == Win32.BM_SETCHECK)
+                    checks[hWnd] = wParam != IntPtr.Zero;
+                else if (msg == Win32.BM_GETCHECK)
+                    return (IntPtr)(checks.TryGetValue(hWnd, out bool check) && check ? 1 : 0);
+                else if (msg == Win32.WM_COMMAND && (long)wParam == Win32.IDOK)
+                    accepted = true;
+                return IntPtr.Zero;
+            };
+            IntPtr procPointer = System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate(proc);
+            IntPtr dialog = Win32.NativeMethods.CreateWindowEx(0, "#32770", "", 0, 0, 0, 0, 0, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero);
+            Win32.SetWindowLongPtr(dialog, Win32.GWL_WNDPROC, procPointer);
+            foreach (int item in new[] { FileNameItem, Win32.IDOK }.Concat(checkBoxes.Keys))
+            {
+                IntPtr control = Win32.NativeMethods.CreateWindowEx(0, item == FileNameItem ? "Edit" : "Button", "", Win32.WS_VISIBLE | 0x40000000, 0, 0, 0, 0, dialog, (IntPtr)item, IntPtr.Zero, IntPtr.Zero);
+                Win32.SetWindowLongPtr(control, Win32.GWL_WNDPROC, procPointer);
+            }
+            Win32.NativeMethods.ShowWindow(dialog, 5);
+            foreach (int item in checkBoxes.Keys.ToList())
+                checkBoxes[item] = checks.TryGetValue(Win32.GetDlgItem(dialog, item), out bool check) && check;
+            texts.TryGetValue(Win32.GetDlgItem(dialog, FileNameItem), out string file);
+            Win32.NativeMethods.DestroyWindow(dialog);
+            GC.KeepAlive(proc);
+            if (!accepted || string.IsNullOrEmpty(file))
+            {
+                Console.WriteLine("  its file dialog cancelled");
+                return null;
+            }
+            return file;
+        }
+
+        const int FileNameItem = 13006;
 
         /// <summary>The menu sends a command id to the main window, as the host's menus do; then the host does the work
         /// of its own posted commands.</summary>
@@ -231,8 +329,8 @@ namespace RevitHost
         /// <summary>The host's own commands that ran, in order.</summary>
         public static readonly System.Collections.Generic.List<string> CommandsRun = new System.Collections.Generic.List<string>();
 
-        /// <summary>The host's own commands: Save saves the active model; the others are recorded only. Then the
-        /// session is idle.</summary>
+        /// <summary>The host's own commands (RunHostCommand; the others are recorded only). Then the session is
+        /// idle.</summary>
         public static void RunPostedCommands()
         {
             foreach (string id in CommandHandlerService.Invoked.ToList())
@@ -242,8 +340,7 @@ namespace RevitHost
                 Console.WriteLine("host command " + id);
                 try
                 {
-                    if (id == "ID_REVIT_FILE_SAVE")
-                        UIApp.ActiveUIDocument?.Document.Save();
+                    RunHostCommand(id);
                 }
                 catch (Exception ex)
                 {
@@ -335,6 +432,9 @@ namespace RevitHost
                 Host.CloseActive();
             else if (step.StartsWith("statusbar:"))
                 Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
+            else if (step.StartsWith("select:") && doc != null)
+                Host.UIApp.ActiveUIDocument.Selection.SetElementIds(new Autodesk.Revit.DB.FilteredElementCollector(doc)
+                    .Where(e => e.Name == step.Substring("select:".Length)).Select(e => e.Id).ToList());
             else if (step.StartsWith("idle:"))
                 Host.Idle(TimeSpan.FromSeconds(double.Parse(step.Substring("idle:".Length))));
             else if (step.StartsWith("ID_") || step.StartsWith("menu:"))
