@@ -52,9 +52,7 @@ namespace PWRevitIntegr
             m_pLocalizationResolver = new LocalizationResolver();
 
             DS.DocStorage.Instance.AppWindow = m_pAppWindow;
-            // the host writes the permission files of its version (their names changed with 2024)
-            int iVersion;
-            DS.DocStorage.Instance.SetIsRevit2024orHigher(int.TryParse(m_pApp.VersionNumber, out iVersion) && iVersion >= 2024);
+            SetHostVersion();
             // the notification window is owned by the host's main window, when it has one
             NotificationWindow.Initialize(IntPtr.Zero != m_pAppWindow.Handle ? m_pAppWindow : null);
             if (!DS.DocStorage.Instance.Initialize())
@@ -101,6 +99,13 @@ namespace PWRevitIntegr
                 Trace.WriteLine("Advanced integration cannot start: " + ex);
             }
             return true;
+        }
+
+        /// <summary>DS writes the permission files of the host's version (their names changed with 2024).</summary>
+        internal void SetHostVersion()
+        {
+            int iVersion;
+            DS.DocStorage.Instance.SetIsRevit2024orHigher(int.TryParse(m_pApp.VersionNumber, out iVersion) && iVersion >= 2024);
         }
 
         internal unsafe void Shutdown(UIControlledApplication pApplication)

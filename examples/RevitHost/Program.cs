@@ -81,6 +81,8 @@ namespace RevitHost
             // the host's UI is WPF, which registers the pack URI scheme that add-ins name their images with
             if (!UriParser.IsKnownScheme("pack"))
                 UriParser.Register(new GenericUriParser(GenericUriParserOptions.GenericAuthority), "pack", -1);
+            // a failure in a window's message is reported and the session goes on (Windows Forms would end it)
+            Application.ThreadException += (sender, e) => Console.WriteLine("window failed: " + e.Exception.Message);
             ShowMainWindow();
             var app = new Autodesk.Revit.ApplicationServices.Application();
             if (version != null)
@@ -218,8 +220,12 @@ namespace RevitHost
                 Console.WriteLine("  its file dialog cancelled");
                 return null;
             }
+            FileDialogFiles.Add(file);
             return file;
         }
+
+        /// <summary>The files the host's file dialogs took, in order.</summary>
+        public static readonly List<string> FileDialogFiles = new List<string>();
 
         const int FileNameItem = 13006;
 
