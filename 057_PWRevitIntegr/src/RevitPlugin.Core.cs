@@ -3,7 +3,10 @@
 // events, the command binding's handler and the standard handling of a taken-over command. Written from their
 // callers, their names and the members beside them. The start binds the host commands of the registry to the
 // command binding's handler, and the end unbinds them; a bound command whose host command is posted is bound again
-// at the host's next idle moment.
+// at the host's next idle moment; a menu command the main window's hook runs is handed on to the window. The start
+// tells DS the host's version; a model of the data source opened takes its references (DsDocument's
+// InitializeReferences, ValidateReferences and reference polling), its unresolved links going to the resolve-links
+// dialog.
 #region Namespaces
 
 using System;
