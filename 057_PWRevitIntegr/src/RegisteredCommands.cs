@@ -90,6 +90,8 @@ namespace PWRevitIntegr
         public SaveToFamilyGRPMenuCmd()
             : base(0, "ID_SAVE_GROUP_TO_LIBRARY")
         {
+            //A group is saved, as by the WM command
+            m_bSaveGroup = true;
         }
     }
 

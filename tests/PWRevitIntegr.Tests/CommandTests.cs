@@ -59,7 +59,8 @@ namespace PWRevitIntegr.Tests
 
         // Load as Group: the model picked in the data source is shown in the add-in's load dialog and the host's Load
         // as Group dialog gets its copy and the dialog's options; Reload Family (menu id 782) gives the host's file
-        // dialog the family picked in the data source; a family the filter does not show is not taken.
+        // dialog the family picked in the data source; a family the filter does not show is not taken. Save Group from
+        // the ribbon: the host's posted command saves it, and at its next idle moment it goes into the data source.
         [Fact]
         public void HostFileDialogsGetTheDocumentsPickedInTheDataSource()
         {
@@ -83,14 +84,20 @@ namespace PWRevitIntegr.Tests
                 RevitHost.Host.SendMenuCommand(782);
                 Assert.Equal(new[] { "site.rvt", "chair.rfa" }, RevitHost.Host.FileDialogFiles.Select(Path.GetFileName));
                 Assert.Contains("chair", new FilteredElementCollector(doc).OfClass(typeof(Family)).Select(f => f.Name));
+
+                RevitHost.Host.RunCommand("ID_SAVE_GROUP_TO_LIBRARY");
+                Assert.Equal("Group 1", File.ReadAllText(ModelFile("Group 1.rvt")));
             }
             finally
             {
                 RevitHost.Host.AnswerWindows = false;
                 RevitHost.Host.Picks.Clear();
                 doc.Close(false);
-                File.Delete(ModelFile("chair.rfa"));
-                File.Delete(ModelFile(".docs/chair.rfa.props"));
+                foreach (string file in new[] { "chair.rfa", "Group 1.rvt" })
+                {
+                    File.Delete(ModelFile(file));
+                    File.Delete(ModelFile(".docs/" + file + ".props"));
+                }
             }
         }
 
