@@ -3,7 +3,10 @@
 // events, the command binding's handler and the standard handling of a taken-over command. Written from their
 // callers, their names and the members beside them. The start binds the host commands of the registry to the
 // command binding's handler, and the end unbinds them; a bound command whose host command is posted is bound again
-// at the host's next idle moment.
+// at the host's next idle moment; a menu command the main window's hook runs is handed on to the window. The start
+// tells DS the host's version; a model of the data source opened takes its references (DsDocument's
+// InitializeReferences, ValidateReferences and reference polling), its unresolved links going to the resolve-links
+// dialog.
 #region Namespaces
 
 using System;
@@ -12,6 +15,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Reflection;
 using System.Threading;
+using System.Windows.Forms;
 using System.Windows.Threading;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Events;
@@ -35,6 +39,9 @@ namespace PWRevitIntegr
         /// <summary>The host commands of the registry, bound to the add-in's handler.</summary>
         private CommandsBinding m_pCommandsBinding;
 
+        /// <summary>The bound commands posted unbound, bound again when the host is idle.</summary>
+        private readonly List<string> m_listCommandsToRebind = new List<string>(0);
+
         /// <summary>Set when a local copy of a central file is to be made from the recent-files list.</summary>
         internal bool CreateLocalCopyFromRecentList { get; set; }
 
@@ -48,6 +55,7 @@ namespace PWRevitIntegr
             m_pLocalizationResolver = new LocalizationResolver();
 
             DS.DocStorage.Instance.AppWindow = m_pAppWindow;
+            SetHostVersion();
             // the notification window is owned by the host's main window, when it has one
             NotificationWindow.Initialize(IntPtr.Zero != m_pAppWindow.Handle ? m_pAppWindow : null);
             if (!DS.DocStorage.Instance.Initialize())
@@ -74,7 +82,7 @@ namespace PWRevitIntegr
 
             m_hFileOpenHook = NativeHooks.NewFileOpenHook();
             m_hSaveOptionsHook = NativeHooks.NewSaveOptionsHook();
-            m_hRevitWndHook = NativeHooks.NewRevitWndHook();
+            m_hRevitWndHook = NativeHooks.NewRevitWndHook(m_pAppWindow.Handle);
             m_hStatusBarWorksetsHook = NativeHooks.NewStatusBarWorksetsHook(m_pAppWindow.Handle);
             m_hStatusBarEditRequestHook = NativeHooks.NewStatusBarEditRequestHook(m_pAppWindow.Handle);
 
@@ -94,6 +102,13 @@ namespace PWRevitIntegr
                 Trace.WriteLine("Advanced integration cannot start: " + ex);
             }
             return true;
+        }
+
+        /// <summary>DS writes the permission files of the host's version (their names changed with 2024).</summary>
+        internal void SetHostVersion()
+        {
+            int iVersion;
+            DS.DocStorage.Instance.SetIsRevit2024orHigher(int.TryParse(m_pApp.VersionNumber, out iVersion) && iVersion >= 2024);
         }
 
         internal unsafe void Shutdown(UIControlledApplication pApplication)
@@ -145,15 +160,20 @@ namespace PWRevitIntegr
             if (cmdId.HasBinding)
             {
                 m_pCommandsBinding.UnbindCommand(cmdId.Name);
-                EventHandler<IdlingEventArgs> rebind = null;
-                rebind = (sender, e) =>
-                {
-                    m_pUIApp.Idling -= rebind;
-                    m_pCommandsBinding.BindCommand(cmdId.Name);
-                };
-                m_pUIApp.Idling += rebind;
+                if (0 == m_listCommandsToRebind.Count)
+                    m_pUIApp.Idling += new EventHandler<IdlingEventArgs>(RebindCommandsHandler);
+                m_listCommandsToRebind.Add(cmdId.Name);
             }
             m_pUIApp.PostCommand(cmdId);
+        }
+
+        /// <summary>The host is idle after running the commands posted unbound: they are bound again.</summary>
+        private void RebindCommandsHandler(object sender, IdlingEventArgs e)
+        {
+            m_pUIApp.Idling -= new EventHandler<IdlingEventArgs>(RebindCommandsHandler);
+            foreach (string sCmd in m_listCommandsToRebind)
+                m_pCommandsBinding.BindCommand(sCmd);
+            m_listCommandsToRebind.Clear();
         }
 
         /// <summary>A workshared file changed in the data source: its references are brought up to date later.</summary>
@@ -203,7 +223,7 @@ namespace PWRevitIntegr
                 {
                     ExternalFileReference efr = link.ExternalFile;
                     string path = null == efr ? null : ModelPathUtils.ConvertModelPathToUserVisiblePath(efr.GetAbsolutePath());
-                    if (!string.IsNullOrEmpty(path) && (0 == changed.Count || changed.Exists(p => string.Equals(Path.GetFileName(p), Path.GetFileName(path), StringComparison.OrdinalIgnoreCase))))
+                    if (!string.IsNullOrEmpty(path) && (0 == changed.Count || ContainsFileName(changed, path)))
                     {
                         link.Reload();
                         m_listUpdatedLinks.Add(path);
@@ -213,6 +233,95 @@ namespace PWRevitIntegr
             m_pLocalCopyDocumentWhereReferenceChanged = null;
             m_sUpdatedRefsPath = new List<string>(0);
             ShowChangedReferences(changed);
+        }
+
+        /// <summary>A model of the data source opened: it takes the references the data source holds for it (their
+        /// copies fetched); its links whose file is no document of the data source go to the resolve-links dialog
+        /// (when the settings ask for it), and the ones resolved there are linked anew and recorded; then its
+        /// references are polled.</summary>
+        internal void InitializeLinks(DS.DsDocument oDoc, Document pDoc)
+        {
+            List<DS.RefInfo> links = new List<DS.RefInfo>();
+            foreach (Element pElem in new FilteredElementCollector(pDoc).OfClass(typeof(LinkElementType)))
+            {
+                LinkElementType pLink = (LinkElementType)pElem;
+                if (null == pLink.ExternalFile || !(pLink is RevitLinkType || pLink is CADLinkType))
+                    continue;
+                string sPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(pLink.GetPath());
+                DS.RefInfo info = new DS.RefInfo(RevitLinks.GetElementID(pLink));
+                info.ReferencePath = DS.DocStorage.Instance.IsPathStartsWithMapppedDrive(sPath) ? DS.DocStorage.Instance.GetWorkDirPath(sPath, DS.DocType.RVTLink) : sPath;
+                info.ElementID = pLink.Id;
+                links.Add(info);
+            }
+            oDoc.InitializeReferences(new List<DS.RefInfo>(links));
+            List<DS.RefInfo> unresolved = new List<DS.RefInfo>();
+            oDoc.ValidateReferences(links, ref unresolved);
+            if (0 < unresolved.Count && DS.Configuration.ResolveLinksOnOpen)
+                ResolveLinks(oDoc, pDoc, links, unresolved);
+            oDoc.StartReferencePolling();
+        }
+
+        /// <summary>The resolve-links dialog for the model's links that are not resolved in the data source (the
+        /// others shown as resolved).</summary>
+        private void ResolveLinks(DS.DsDocument oDoc, Document pDoc, List<DS.RefInfo> links, List<DS.RefInfo> unresolved)
+        {
+            List<Link> toResolve = new List<Link>();
+            List<Link> resolved = new List<Link>();
+            foreach (DS.RefInfo info in links)
+            {
+                string sPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(((LinkElementType)pDoc.GetElement((ElementId)info.ElementID)).GetPath());
+                if (unresolved.Contains(info))
+                    toResolve.Add(new Link(toResolve.Count, Path.GetFileName(sPath), sPath, null, null, null, null, (ElementId)info.ElementID));
+                else
+                    resolved.Add(new Link(resolved.Count, Path.GetFileName(sPath), sPath, DS.DocStorage.Instance.GetDocumentODMAID(info.ReferencePath), sPath, null, null, (ElementId)info.ElementID));
+            }
+
+            ResolveLinksDialogPresentDocument = oDoc.AppFilePath;
+            oDoc.IsResolveLinksDialogShownOnOpen = true;
+            try
+            {
+                using (RevitResolveLinksDialog dlg = new RevitResolveLinksDialog(oDoc.AppFilePath, toResolve, resolved))
+                {
+                    if (DialogResult.OK != dlg.ShowDialog(m_pAppWindow))
+                        return;
+                    foreach (Link link in dlg.UpdatedLinks)
+                    {
+                        if (string.IsNullOrEmpty(link.PathPW))
+                            continue;
+                        DS.DsDocument oLinkDoc = DS.DocStorage.Instance.OpenDocumentByAppPath(link.PathPW, DS.DocStorage.Instance.GetTypeByExtension(Path.GetExtension(link.PathPW).ToLower()), true);
+                        if (null != oLinkDoc)
+                            RelinkReference(oDoc, (LinkElementType)pDoc.GetElement(link.ElementID), oLinkDoc);
+                    }
+                }
+            }
+            finally
+            {
+                ResolveLinksDialogPresentDocument = null;
+            }
+        }
+
+        /// <summary>The link takes the file of the document of the data source, which becomes the model's reference
+        /// there.</summary>
+        internal void RelinkReference(DS.DsDocument oMasterDoc, LinkElementType pLink, DS.DsDocument oLinkDoc)
+        {
+            RevitLinkType pRevitLink = pLink as RevitLinkType;
+            CADLinkType pCadLink = pLink as CADLinkType;
+            if (null != pRevitLink)
+                pRevitLink.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(oLinkDoc.AppFilePath), new WorksetConfiguration());
+            else if (null != pCadLink)
+                pCadLink.LoadFrom(oLinkDoc.AppFilePath);
+            oMasterDoc.AttachReference(oLinkDoc, RevitLinks.GetElementID(pLink), false);
+        }
+
+        /// <summary>Whether one of the paths names the file of the other path.</summary>
+        private static bool ContainsFileName(List<string> paths, string sPath)
+        {
+            foreach (string path in paths)
+            {
+                if (string.Equals(Path.GetFileName(path), Path.GetFileName(sPath), StringComparison.OrdinalIgnoreCase))
+                    return true;
+            }
+            return false;
         }
     }
 
@@ -225,6 +334,9 @@ namespace PWRevitIntegr
         /// <summary>Runs the host's own command that this command took over.</summary>
         protected void DoStdCommandHandling()
         {
+            // a menu command of the host's main window goes on to the window
+            if (NativeHooks.PassOnMenuCommand())
+                return;
             string id = ExecutedRibbonCommand;
             if (string.IsNullOrEmpty(id) || "USE_WM_COMMAND_STRCMD" == id)
                 return;
@@ -327,7 +439,8 @@ namespace PWRevitIntegr
                 RevitPlugin.Instance.DocumentCreatedFromOpenEvent = oDoc;
         }
 
-        /// <summary>A file opened: its DMS document gets the host document's id.</summary>
+        /// <summary>A file opened: its DMS document gets the host document's id, and a model of the data source its
+        /// references.</summary>
         private void DocumentOpenedHandler(object sender, DocumentOpenedEventArgs e)
         {
             RevitPlugin.Instance.IsLastOpenOperationSuccessful = e.Status == RevitAPIEventStatus.Succeeded;
@@ -336,7 +449,11 @@ namespace PWRevitIntegr
             if (null == oDoc || null == e.Document)
                 return;
             if (RevitPlugin.Instance.IsLastOpenOperationSuccessful)
+            {
                 oDoc.AppID = Utils.GetDocumentID(e.Document);
+                if (oDoc.IsRemote)
+                    RevitPlugin.Instance.InitializeLinks(oDoc, e.Document);
+            }
             else
                 oDoc.Close();
         }
