@@ -45,14 +45,10 @@ namespace AutoCADHost
             var opened = arguments.Skip(1).Select(d => Host.OpenDrawing(d)).Where(d => d != null).ToList();
             try
             {
-                foreach (string command in commands.Split(';').Select(c => c.Trim()).Where(c => c.Length > 0))
-                    if (!Host.Run(command))
-                    {
-                        Console.Error.WriteLine("unknown command " + command);
-                        return 1;
-                    }
+                // a command that cannot run is told, as the host tells it on its command line, and the next one runs
+                int failed = commands.Split(';').Select(c => c.Trim()).Where(c => c.Length > 0).Count(c => !Host.Run(c));
                 Host.PrintState(civil);
-                return 0;
+                return failed == 0 ? 0 : 1;
             }
             finally
             {
@@ -78,6 +74,8 @@ namespace AutoCADHost
         static extern bool GetOdmaIdByLocalPath(string path, StringBuilder odmaId);
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentSave")]
         static extern int DocumentSave(IntPtr docId, int allowSaveAs, int forceUpdateServerCopy, int showCommentDlg);
+        [DllImport("idodmacl", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaDocumentCloseW")]
+        static extern uint OdmaDocumentClose(string odmaId, int silent);
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentClose")]
         static extern uint DocumentClose(IntPtr docId);
         [DllImport("dmscli", EntryPoint = "aaApi_GetDocumentGUIDsByIds")]
@@ -113,12 +111,27 @@ namespace AutoCADHost
             return apps;
         }
 
+        // the input that each of the host's own commands needs after its name: its words, and how they are told
+        static readonly Dictionary<string, KeyValuePair<int, string>> s_input = new Dictionary<string, KeyValuePair<int, string>>
+        {
+            { "ATTEDIT", new KeyValuePair<int, string>(1, "<tag> <text>") },
+            { "OPENSHEETSET", new KeyValuePair<int, string>(1, "<.dst or ODMA id>") },
+            { "COMPARE", new KeyValuePair<int, string>(2, "<drawing> <drawing>") },
+        };
+
         /// <summary>Runs a command: one of the host's own, a ribbon button (the commands it sends are run in turn) or a
-        /// plug-in's command. False when there is none of that name.</summary>
+        /// plug-in's command. False, told on the error output, when there is none of that name or the host's command
+        /// lacks its input.</summary>
         public static bool Run(string command)
         {
             string[] words = command.Split(new[] { ' ' }, 3, StringSplitOptions.RemoveEmptyEntries);
             string name = words[0];
+            KeyValuePair<int, string> input;
+            if (s_input.TryGetValue(name.ToUpperInvariant(), out input) && words.Length <= input.Key)
+            {
+                Console.Error.WriteLine(name + " needs " + input.Value);
+                return false;
+            }
             switch (name.ToUpperInvariant())
             {
                 case "QSAVE":
@@ -136,8 +149,13 @@ namespace AutoCADHost
             }
             RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
                 .SelectMany(p => p.Source.Items).FirstOrDefault(i => i.Id == name);
+            if (button == null && !RunCommand(name))
+            {
+                Console.Error.WriteLine("unknown command " + command);
+                return false;
+            }
             if (button == null)
-                return RunCommand(name);
+                return true;
             Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
             int sent = active == null ? 0 : active.CommandLine.Count;
             ComponentManager.Execute(button);
@@ -268,7 +286,19 @@ namespace AutoCADHost
                     return null;
                 SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, mode == DOCUMENTOPEN_ReadOnly);
             }
-            AcSmDatabase db = new AcSmSheetSetMgr().OpenDatabase(local, false);
+            AcSmDatabase db;
+            try
+            {
+                db = new AcSmSheetSetMgr().OpenDatabase(local, false);
+            }
+            catch (COMException e)
+            {
+                // the manager refuses the file; the DMS integration closes the document it opened for it again
+                Console.Error.WriteLine("cannot open sheet set " + sheetSet + ": " + e.Message);
+                if (local != sheetSet)
+                    OdmaDocumentClose(sheetSet, 1);
+                return null;
+            }
             Console.WriteLine("opened sheet set " + db.GetSheetSet().GetName() + " (" + local + ")");
             IAcSmEnumComponent sheets = db.GetSheetSet().GetSheetEnumerator();
             for (var sheet = sheets.Next() as IAcSmSheet; sheet != null; sheet = sheets.Next() as IAcSmSheet)

@@ -1,11 +1,13 @@
 // Stand-in classes of the sheet-set manager type library (Interop.ACSMCOMPONENTS24_1Lib): objects held in memory.
 // A sheet set's file (.dst) is plain text: its name, new-sheet location and custom properties, then each sheet (name,
 // number, layout file) followed by its custom properties, one a line, fields separated by tabs. It is read when the
-// set is opened and written when a change is committed (the database unlocked, a sheet added or removed).
+// set is opened and written when a change is committed (the database unlocked, a sheet added or removed); a file that
+// holds no sheet set is refused (COMException), as the host's manager refuses it, and is left as it is.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 
 namespace Interop.ACSMCOMPONENTS24_1Lib
 {
@@ -221,7 +223,7 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         internal AcSmDatabaseClass(string fileName) : this()
         {
             _fileName = fileName;
-            if (File.Exists(fileName)) Read();
+            Read();
         }
 
         public override AcSmDatabase GetDatabase() { return this; }
@@ -269,6 +271,8 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         private void Read()
         {
             IAcSmComponent owner = _sheetSet;
+            if (!File.Exists(_fileName) || !File.ReadLines(_fileName).Take(1).Any(l => l.StartsWith("sheetset\t")))
+                throw new COMException("The file is not a sheet set: " + _fileName, unchecked((int)0x80004005));
             foreach (string line in File.ReadAllLines(_fileName))
             {
                 string[] fields = line.Split('\t');

@@ -206,6 +206,26 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
+        public void OpenSheetSet_OfADrawing_IsRefused_AndTheServersDrawingStaysAsItWas()
+        {
+            string before = File.ReadAllText(Path.Combine(_root, "Project A", "Base.dwg"));
+
+            Assert.Null(Host.OpenSheetSet("::ODMA\\PWise\\2"));
+
+            Assert.Equal(before, File.ReadAllText(Path.Combine(_root, "Project A", "Base.dwg")));
+            Assert.Contains("state=in", Props("Base.dwg"));
+            Assert.False(SheetSetMgr.Instance.ODMAIdIsManagedDatabase("::ODMA\\PWise\\2"));
+        }
+
+        [Fact]
+        public void HostCommand_LackingItsInput_IsToldAndNotRun()
+        {
+            Assert.False(Host.Run("COMPARE Plan.dwg"));
+            Assert.False(Host.Run("ATTEDIT"));
+            Assert.True(Host.Run("ATTEDIT TITLE"));
+        }
+
+        [Fact]
         public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_AndIsDetachedWhenRemoved()
         {
             AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
