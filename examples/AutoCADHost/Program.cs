@@ -12,6 +12,7 @@
 //   ATTEDIT <tag> <text>           the attributes of that tag in the active drawing's title blocks take the text
 //   OPENSHEETSET <.dst or ODMA id> opens a sheet set in the host's sheet-set manager
 //   COMPARE <drawing> <drawing>    the drawing compare of the start tab, on the two drawings entered in its dialog
+//   IMPORTLAYOUTASSHEET <drawing or ODMA id>  the sheet-set manager imports the drawing's layout as a sheet
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -117,6 +118,7 @@ namespace AutoCADHost
             { "ATTEDIT", new KeyValuePair<int, string>(1, "<tag> <text>") },
             { "OPENSHEETSET", new KeyValuePair<int, string>(1, "<.dst or ODMA id>") },
             { "COMPARE", new KeyValuePair<int, string>(2, "<drawing> <drawing>") },
+            { "IMPORTLAYOUTASSHEET", new KeyValuePair<int, string>(1, "<drawing or ODMA id>") },
         };
 
         /// <summary>Runs a command: one of the host's own, a ribbon button (the commands it sends are run in turn) or a
@@ -145,6 +147,9 @@ namespace AutoCADHost
                     return true;
                 case "COMPARE":
                     Compare(words[1], words[2]);
+                    return true;
+                case "IMPORTLAYOUTASSHEET":
+                    ImportLayoutAsSheet(command.Substring(name.Length).Trim());
                     return true;
             }
             RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
@@ -311,6 +316,50 @@ namespace AutoCADHost
             }
             return db;
         }
+
+        /// <summary>The sheet-set manager's Import Layout as Sheet: the drawing's layout becomes a sheet of the sheet set
+        /// opened last. A DMS drawing (an ODMA id) the DMS integration first fetches a copy of, and tells the plug-in
+        /// which document the copy is.</summary>
+        public static AcSmSheet ImportLayoutAsSheet(string drawing)
+        {
+            AcSmDatabase set = null;
+            IAcSmEnumDatabase sets = new AcSmSheetSetMgr().GetDatabaseEnumerator();
+            for (AcSmDatabase next = sets.Next(); next != null; next = sets.Next())
+                set = next;
+            string local = drawing;
+            int mode = 2; // a reference copy
+            if (set == null)
+            {
+                Console.Error.WriteLine("no sheet set is open");
+                return null;
+            }
+            if (drawing.StartsWith("::ODMA\\", StringComparison.Ordinal))
+            {
+                if ((local = OpenFromDms(drawing, ref mode)) == null)
+                    return null;
+                SheetSetMgr.Instance.AddFileNameToODMAidPair(local, drawing);
+            }
+            Database db = Drawing(local);
+            if (db == null || !((DBDictionary)db.LayoutDictionaryId.GetObject(OpenMode.ForRead)).Contains(PaperSpaceLayout))
+            {
+                Console.Error.WriteLine("no layout " + PaperSpaceLayout + " in " + drawing);
+                return null;
+            }
+            var layout = new AcSmAcDbLayoutReferenceClass();
+            layout.InitNew(set);
+            layout.SetFileName(local);
+            layout.SetName(PaperSpaceLayout);
+            set.LockDb(set);
+            AcSmSheet sheet = set.GetSheetSet().ImportSheet(layout);
+            set.UnlockDb(set, true);
+            AcSmCustomPropertyValue location = sheet.GetCustomPropertyBag().GetProperty("Dms Location");
+            Console.WriteLine("sheet " + sheet.GetName() + " of " + local + " added to sheet set " + set.GetSheetSet().GetName() +
+                              ", Dms Location " + (location == null ? "none" : location.GetValue()));
+            return sheet;
+        }
+
+        // the paper-space layout of a drawing (a drawing of the stand-in has this one)
+        const string PaperSpaceLayout = "Layout1";
 
         // The host's compare dialog, as the compare hook meets it: its two drawings' combo boxes, its options (the
         // drawings, whether the compare may run, the document list) and its warning.

@@ -1,6 +1,8 @@
 // Stand-in classes of the sheet-set manager type library (Interop.ACSMCOMPONENTS24_1Lib): objects held in memory.
 // A sheet set's file (.dst) is plain text: its name, new-sheet location and custom properties, then each sheet (name,
-// number, layout file) followed by its custom properties, one a line, fields separated by tabs. It is read when the
+// number, layout file) followed by its custom properties, one a line, fields separated by tabs; a location in the
+// set's folder or below it is kept relative to that folder, so that a copy of the set elsewhere finds its own (as the
+// host's manager resolves a moved set's paths). It is read when the
 // set is opened and written when a change is committed (the database unlocked, a sheet added or removed); a file that
 // holds no sheet set is refused (COMException), as the host's manager refuses it, and is left as it is.
 using System;
@@ -246,7 +248,7 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
         {
             if (_locks > 0 || _fileName == null || !File.Exists(_fileName) || (File.GetAttributes(_fileName) & FileAttributes.ReadOnly) != 0) return;
             var lines = new List<string> { "sheetset\t" + _sheetSet.GetName() };
-            if (_sheetSet.GetNewSheetLocation() != null) lines.Add("location\t" + _sheetSet.GetNewSheetLocation().GetFileName());
+            if (_sheetSet.GetNewSheetLocation() != null) lines.Add("location\t" + Relative(_sheetSet.GetNewSheetLocation().GetFileName()));
             AddProperties(lines, _sheetSet);
             IAcSmEnumComponent sheets = _sheetSet.GetSheetEnumerator();
             for (IAcSmComponent component = sheets.Next(); component != null; component = sheets.Next())
@@ -257,6 +259,13 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
                 AddProperties(lines, sheet);
             }
             File.WriteAllLines(_fileName, lines);
+        }
+
+        private string Relative(string path)
+        {
+            string folder = Path.GetDirectoryName(_fileName);
+            if (string.Equals(path, folder, StringComparison.OrdinalIgnoreCase)) return ".";
+            return path.StartsWith(folder + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) ? "." + path.Substring(folder.Length) : path;
         }
 
         private static void AddProperties(List<string> lines, IAcSmComponent component)
@@ -280,7 +289,7 @@ namespace Interop.ACSMCOMPONENTS24_1Lib
                 else if (fields[0] == "location" && fields.Length == 2)
                 {
                     var location = new AcSmFileReferenceClass();
-                    location.SetFileName(fields[1]);
+                    location.SetFileName(Path.IsPathRooted(fields[1]) ? fields[1] : Path.GetFullPath(Path.Combine(Path.GetDirectoryName(_fileName), fields[1])));
                     _sheetSet.SetNewSheetLocation(location);
                 }
                 else if (fields[0] == "sheet" && fields.Length == 4)

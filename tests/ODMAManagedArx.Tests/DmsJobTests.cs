@@ -226,35 +226,34 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
-        public void SheetSet_NewSheet_IsStoredInTheDmsAsASheetOfTheSet_AndIsDetachedWhenRemoved()
+        public void SheetSet_LayoutsOfANewAndOfADmsDrawingImported_AreItsSheetsWhenOpenedAgain_AndDetachedWhenRemoved()
         {
             AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
-            string local = db.GetFileName();
-            AcSmSheetSet sheetSet = db.GetSheetSet();
-            var location = new AcSmFileReference();
-            location.SetFileName(Path.GetDirectoryName(local));
-            sheetSet.SetNewSheetLocation(location);
-            string sheetFile = Path.Combine(Path.GetDirectoryName(local), "Sheet2.dwg");
-            File.WriteAllText(sheetFile, "sheet 2");
-            var layout = new AcSmAcDbLayoutReference();
-            layout.SetFileName(sheetFile);
+            string detail = Path.Combine(Path.GetDirectoryName(db.GetFileName()), "Detail.dwg");
+            File.WriteAllText(detail, "record\t*Paper_Space\t\n");
+            Host.ImportLayoutAsSheet(detail);
+            Host.ImportLayoutAsSheet("::ODMA\\PWise\\2");
+            var hostManager = new AcSmSheetSetMgr();
+            hostManager.Close(db);
 
-            AcSmSheet sheet = sheetSet.ImportSheet(layout);
-
-            Assert.Equal("sheet 2", File.ReadAllText(Path.Combine(_root, "Project A", "Sheet2.dwg")));
-            Assert.Contains("id=7", Props("Sheet2.dwg"));
-            string sheetId = (string)sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue();
+            Assert.Equal(File.ReadAllText(detail), File.ReadAllText(Path.Combine(_root, "Project A", "Detail.dwg")));
+            Assert.Contains("id=7", Props("Detail.dwg"));
+            Assert.Equal(7, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
+            db = Host.OpenSheetSet("::ODMA\\PWise\\4");
+            IAcSmEnumComponent sheets = db.GetSheetSet().GetSheetEnumerator();
+            var added = new[] { sheets.Next(), sheets.Next(), sheets.Next(), sheets.Next() }.Cast<AcSmSheet>().Skip(2).ToList();
+            string folder = @"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\";
+            Assert.Equal(new[] { folder + "Detail.dwg", folder + "Base.dwg" }, added.Select(a => a.GetCustomPropertyBag().GetProperty("Dms Location").GetValue()));
+            string sheetId = (string)added[0].GetCustomPropertyBag().GetProperty("SheetID").GetValue();
             Assert.Contains("ref." + sheetId + "=7", Props("Set.dst"));
-            Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Sheet2.dwg",
-                sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
             // the sheet manager's tree names a numbered sheet by its number and title
-            sheet.SetName("First floor");
-            sheet.SetNumber("A-102");
+            added[0].SetName("First floor");
+            added[0].SetNumber("A-102");
             Assert.NotEqual("", SheetSetMgr.Instance.getSheetLocation("Sheet sets\nSet\nA-102 - First floor"));
 
-            sheetSet.RemoveSheet(sheet);
+            db.GetSheetSet().RemoveSheet(added[0]);
             Assert.DoesNotContain("ref." + sheetId, Props("Set.dst"));
-            new AcSmSheetSetMgr().Close(db);
+            hostManager.Close(db);
         }
 
         [Fact]
@@ -268,11 +267,8 @@ namespace ODMAManagedArx.Tests
             while (Path.GetFileName(plan.GetLayout().GetFileName()) != "Plan.dwg")
                 plan = sheets.Next() as AcSmSheet;
             sheetSet.RemoveSheet(plan);
-            var location = new AcSmFileReference();
-            location.SetFileName(Path.GetDirectoryName(db.GetFileName()));
-            sheetSet.SetNewSheetLocation(location);
 
-            AcSmSheet sheet = sheetSet.ImportSheet(plan.GetLayout());
+            AcSmSheet sheet = Host.ImportLayoutAsSheet(plan.GetLayout().GetFileName());
 
             Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Plan.dwg", sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
             Assert.Contains("ref." + sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue() + "=1", Props("Set.dst"));
