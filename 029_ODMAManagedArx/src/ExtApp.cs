@@ -47,6 +47,12 @@ namespace ODMAManagedArx
         #region application menu tweaks
 
         private System.EventHandler<System.EventArgs> m_pMenuOpeningHandler = null;
+        private DocumentCollectionEventHandler m_pDocumentActivatedHandler = new DocumentCollectionEventHandler(DocumentActivated);
+
+        private static void DocumentActivated(Object sender, DocumentCollectionEventArgs e)
+        {
+            DocumentSwitchHook.ReattachHook();
+        }
         private MenuCommandHandler m_MenuHandler = null;
         private WinHooks m_MenuHook = null;
 
@@ -247,8 +253,11 @@ namespace ODMAManagedArx
 
                 AcCoreApp.UserConfigurationManager.OpenGlobalSection();
 
-                // what the ARX's native start registered: the command handler provider, the updaters and the DMS ribbon
+                // what the ARX's native start registered: the assembly resolver, the command handler provider, the
+                // drawing tabs' hook (re-attached as a drawing is made active), the updaters and the DMS ribbon
+                AssemblyResolver.Initialise();
                 ManagedServices.CommandHandlerProvider = new CommandHandlerProvider();
+                AcCoreApp.DocumentManager.DocumentActivated += m_pDocumentActivatedHandler;
                 SheetSetMgr.Instance.setXrefPathUpdater(new XrefUpdater());
                 SheetSetMgr.Instance.setTileBlockUpdater(new TbUpdater());
                 PWRibbonControl.Initialize();
@@ -287,6 +296,8 @@ namespace ODMAManagedArx
                     SheetSetMgr.Instance.Dispose();
                 }
                 PWRibbonControl.Uninitialise();
+                AcCoreApp.DocumentManager.DocumentActivated -= m_pDocumentActivatedHandler;
+                AssemblyResolver.Uninitialise();
 
                 GC.Collect();       
             }

@@ -13,6 +13,7 @@
 //   OPENSHEETSET <.dst or ODMA id> opens a sheet set in the host's sheet-set manager
 //   COMPARE <drawing> <drawing>    the drawing compare of the start tab, on the two drawings entered in its dialog
 //   IMPORTLAYOUTASSHEET <drawing or ODMA id>  the sheet-set manager imports the drawing's layout as a sheet
+//   COMPAREINFO, COMPAREINSERTINFO, PDFIMPORT, PDFATTACH <file>, PUBLISH, DRAWINGTAB <drawing>: see Dialogs.cs
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -58,7 +59,7 @@ namespace AutoCADHost
         }
     }
 
-    public static class Host
+    public static partial class Host
     {
         [StructLayout(LayoutKind.Sequential)]
         struct AADOC_ITEM
@@ -115,42 +116,48 @@ namespace AutoCADHost
         // the input that each of the host's own commands needs after its name: its words, and how they are told
         static readonly Dictionary<string, KeyValuePair<int, string>> s_input = new Dictionary<string, KeyValuePair<int, string>>
         {
+            { "QSAVE", new KeyValuePair<int, string>(0, "") },
             { "ATTEDIT", new KeyValuePair<int, string>(1, "<tag> <text>") },
             { "OPENSHEETSET", new KeyValuePair<int, string>(1, "<.dst or ODMA id>") },
             { "COMPARE", new KeyValuePair<int, string>(2, "<drawing> <drawing>") },
             { "IMPORTLAYOUTASSHEET", new KeyValuePair<int, string>(1, "<drawing or ODMA id>") },
+            { "COMPAREINFO", new KeyValuePair<int, string>(0, "") },
+            { "COMPAREINSERTINFO", new KeyValuePair<int, string>(0, "") },
+            { "PDFIMPORT", new KeyValuePair<int, string>(0, "") },
+            { "PDFATTACH", new KeyValuePair<int, string>(1, "<PDF file>") },
+            { "PUBLISH", new KeyValuePair<int, string>(0, "") },
+            { "DRAWINGTAB", new KeyValuePair<int, string>(1, "<drawing>") },
         };
 
         /// <summary>Runs a command: one of the host's own, a ribbon button (the commands it sends are run in turn) or a
         /// plug-in's command. False, told on the error output, when there is none of that name or the host's command
-        /// lacks its input.</summary>
+        /// lacks its input. A command run in a drawing is told to the drawing's command reactors as it starts and ends.</summary>
         public static bool Run(string command)
         {
             string[] words = command.Split(new[] { ' ' }, 3, StringSplitOptions.RemoveEmptyEntries);
             string name = words[0];
+            string global = name.ToUpperInvariant();
             KeyValuePair<int, string> input;
-            if (s_input.TryGetValue(name.ToUpperInvariant(), out input) && words.Length <= input.Key)
+            if (s_input.TryGetValue(global, out input))
             {
-                Console.Error.WriteLine(name + " needs " + input.Value);
-                return false;
-            }
-            switch (name.ToUpperInvariant())
-            {
-                case "QSAVE":
-                    Save();
-                    return true;
-                case "ATTEDIT":
-                    EditAttributes(words[1], words.Length > 2 ? words[2] : "");
-                    return true;
-                case "OPENSHEETSET":
-                    OpenSheetSet(command.Substring(name.Length).Trim());
-                    return true;
-                case "COMPARE":
-                    Compare(words[1], words[2]);
-                    return true;
-                case "IMPORTLAYOUTASSHEET":
-                    ImportLayoutAsSheet(command.Substring(name.Length).Trim());
-                    return true;
+                if (words.Length <= input.Key)
+                {
+                    Console.Error.WriteLine(name + " needs " + input.Value);
+                    return false;
+                }
+                Document doc = AcCoreApp.DocumentManager.MdiActiveDocument;
+                if (doc != null)
+                    doc.RaiseCommandWillStart(global);
+                try
+                {
+                    RunHostCommand(global, words, command.Substring(name.Length).Trim());
+                }
+                finally
+                {
+                    if (doc != null)
+                        doc.RaiseCommandEnded(global);
+                }
+                return true;
             }
             RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
                 .SelectMany(p => p.Source.Items).FirstOrDefault(i => i.Id == name);
@@ -171,6 +178,46 @@ namespace AutoCADHost
             return true;
         }
 
+        static void RunHostCommand(string global, string[] words, string rest)
+        {
+            switch (global)
+            {
+                case "QSAVE":
+                    Save();
+                    break;
+                case "ATTEDIT":
+                    EditAttributes(words[1], words.Length > 2 ? words[2] : "");
+                    break;
+                case "OPENSHEETSET":
+                    OpenSheetSet(rest);
+                    break;
+                case "COMPARE":
+                    Compare(words[1], words[2]);
+                    break;
+                case "IMPORTLAYOUTASSHEET":
+                    ImportLayoutAsSheet(rest);
+                    break;
+                case "COMPAREINFO":
+                    CompareInformation();
+                    break;
+                case "COMPAREINSERTINFO":
+                    InsertCompareInformation();
+                    break;
+                case "PDFIMPORT":
+                    ImportPdf();
+                    break;
+                case "PDFATTACH":
+                    AttachPdfUnderlay(rest);
+                    break;
+                case "PUBLISH":
+                    Publish();
+                    break;
+                case "DRAWINGTAB":
+                    ClickDrawingTab(rest);
+                    break;
+            }
+        }
+
         static bool RunCommand(string command)
         {
             MethodInfo method = Types.SelectMany(t => Members(() => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
@@ -178,7 +225,12 @@ namespace AutoCADHost
                     .Any(a => string.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)));
             if (method == null)
                 return false;
+            Document doc = AcCoreApp.DocumentManager.MdiActiveDocument;
+            if (doc != null)
+                doc.RaiseCommandWillStart(command.ToUpperInvariant());
             method.Invoke(null, null);
+            if (doc != null)
+                doc.RaiseCommandEnded(command.ToUpperInvariant());
             Console.WriteLine("ran " + command);
             return true;
         }
@@ -406,8 +458,8 @@ namespace AutoCADHost
         }
 
         /// <summary>The drawing compare of the start tab (no drawing active): the user opens the application menu and
-        /// starts COMPARE, whose dialog takes the two drawings; then the host goes back to the drawing it had active.
-        /// The compared first drawing's xrefs are shown.</summary>
+        /// starts COMPARE, whose dialog takes the two drawings; then the host goes back to the drawing it had active,
+        /// the compared drawings kept in its system variables. The compared first drawing's xrefs are shown.</summary>
         public static CompareDialog Compare(string first, string second)
         {
             Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
@@ -416,6 +468,11 @@ namespace AutoCADHost
             var command = new CompareCommand { First = first, Second = second };
             ComponentManager.Execute(new RibbonButton { Tag = "COMPARE", CommandHandler = command });
             AcCoreApp.DocumentManager.MdiActiveDocument = active;
+            if (command.Dialog.Options.CompareEnabled)
+            {
+                AcCoreApp.SetSystemVariable("COMPAREFIRSTPATH", command.Dialog.Options.FirstDrawing);
+                AcCoreApp.SetSystemVariable("COMPARESECONDPATH", command.Dialog.Options.SecondDrawing);
+            }
             Console.WriteLine("compared " + command.Dialog.Options.FirstDrawing + " with " + command.Dialog.Options.SecondDrawing +
                               (command.Dialog.Options.CompareEnabled ? "" : " (compare not enabled)"));
             Database drawing = Drawing(command.Dialog.Options.FirstDrawing ?? first);
@@ -424,9 +481,15 @@ namespace AutoCADHost
             return command.Dialog;
         }
 
-        /// <summary>Prints the data-shortcut project, the ribbon's panels and the palettes.</summary>
+        /// <summary>Prints the data-shortcut project, the tables in the drawings' layouts, the ribbon's panels and the
+        /// palettes.</summary>
         public static void PrintState(bool civil)
         {
+            foreach (Document doc in AcCoreApp.DocumentManager)
+                foreach (Table table in Records(doc.Database).Where(r => r.IsLayout).SelectMany(r => r.Cast<ObjectId>()).Select(id => id.GetObject(OpenMode.ForRead)).OfType<Table>())
+                    Console.WriteLine("table " + table.Name + " in " + doc.Name + ": " + string.Join(", ",
+                        Enumerable.Range(0, table.Rows.Count * table.Columns.Count).Select(i => table.Cells[i / table.Columns.Count, i % table.Columns.Count].TextString)));
+
             var project = CivilDataShortcut.DataShortcutCommands.CurrentProject;
             if (civil && project != null)
                 Console.WriteLine("data-shortcut project " + project.Name + " in " + project.Folder + ": " +

@@ -1,6 +1,8 @@
 // Stand-in for the CAD host's core application API (Autodesk.AutoCAD.ApplicationServices(.Core), EditorInput,
 // Runtime attributes): a host with no screen, its documents, system variables, settings and recent files held in
-// memory. Commands sent to a document are queued on its command line for the host to run.
+// memory. Commands sent to a document are queued on its command line for the host to run; the host tells a
+// document's command reactors of the commands it runs there, and the documents' reactors of a document opened or
+// made active.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -81,6 +83,22 @@ namespace Autodesk.AutoCAD.ApplicationServices
 {
     using Autodesk.AutoCAD.Windows;
 
+    public class CommandEventArgs : EventArgs
+    {
+        public CommandEventArgs(string globalCommandName) { GlobalCommandName = globalCommandName; }
+        public string GlobalCommandName { get; private set; }
+    }
+
+    public delegate void CommandEventHandler(object sender, CommandEventArgs e);
+
+    public class DocumentCollectionEventArgs : EventArgs
+    {
+        public DocumentCollectionEventArgs(Document document) { Document = document; }
+        public Document Document { get; private set; }
+    }
+
+    public delegate void DocumentCollectionEventHandler(object sender, DocumentCollectionEventArgs e);
+
     public class Document : IDisposable
     {
         public Document(string name) : this(name, new Database { Filename = name }) { }
@@ -121,6 +139,13 @@ namespace Autodesk.AutoCAD.ApplicationServices
             CommandLine.Add(command);
         }
 
+        public event CommandEventHandler CommandWillStart;
+        public event CommandEventHandler CommandEnded;
+
+        /// <summary>The host starts and ends a command in the document: its command reactors hear of it.</summary>
+        public void RaiseCommandWillStart(string globalCommandName) { if (CommandWillStart != null) CommandWillStart(this, new CommandEventArgs(globalCommandName)); }
+        public void RaiseCommandEnded(string globalCommandName) { if (CommandEnded != null) CommandEnded(this, new CommandEventArgs(globalCommandName)); }
+
         /// <summary>A blank image of the drawing view: the stand-in draws nothing.</summary>
         public System.Drawing.Bitmap CapturePreviewImage(uint width, uint height)
         {
@@ -133,14 +158,29 @@ namespace Autodesk.AutoCAD.ApplicationServices
     public class DocumentCollection : IEnumerable
     {
         private readonly List<Document> _documents = new List<Document>();
-        public Document MdiActiveDocument { get; set; }
+        private Document _active;
         public Document CurrentDocument { get { return MdiActiveDocument; } set { MdiActiveDocument = value; } }
         public int Count { get { return _documents.Count; } }
+        public event DocumentCollectionEventHandler DocumentCreated;
+        public event DocumentCollectionEventHandler DocumentActivated;
+
+        /// <summary>The active drawing; another one made active (the user switches to it) is told as activated.</summary>
+        public Document MdiActiveDocument
+        {
+            get { return _active; }
+            set
+            {
+                bool switched = value != null && value != _active;
+                _active = value;
+                if (switched && DocumentActivated != null) DocumentActivated(this, new DocumentCollectionEventArgs(value));
+            }
+        }
 
         /// <summary>Adds a document, as the host does when it opens one, and makes it the active one.</summary>
         public Document Add(Document document)
         {
             _documents.Add(document);
+            if (DocumentCreated != null) DocumentCreated(this, new DocumentCollectionEventArgs(document));
             MdiActiveDocument = document;
             return document;
         }

@@ -1,5 +1,5 @@
 // Stand-in for the CAD host's user interface (Autodesk.AutoCAD.ApplicationServices.Application, Windows, Ribbon,
-// Internal): a host with no screen; palettes, the ribbon and the loaded menu groups are held in memory.
+// Internal): a host with no screen; palettes, the ribbon, its drawing tabs and the loaded menu groups are held in memory.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -110,9 +110,9 @@ namespace Autodesk.AutoCAD.Ribbon
 
     public class RibbonPaletteSet
     {
-        public RibbonPaletteSet() { RibbonControl = new RibbonControl(); }
+        public RibbonPaletteSet() { RibbonControl = new RibbonControl(); DocumentSwitchControl = new Autodesk.AutoCAD.UserControls.DocumentSwitchControl(); }
         public RibbonControl RibbonControl { get; private set; }
-        public object DocumentSwitchControl { get; set; }
+        public Autodesk.AutoCAD.UserControls.DocumentSwitchControl DocumentSwitchControl { get; private set; }
     }
 
     public static class RibbonServices
@@ -180,6 +180,65 @@ namespace Autodesk.AutoCAD.Internal.Windows
     }
 }
 
-namespace Autodesk.AutoCAD.UserControls { internal class NamespaceHolder { } }
+namespace Autodesk.AutoCAD.UserControls
+{
+    using Autodesk.AutoCAD.ViewModel.DocumentSwitch;
+
+    /// <summary>The drawing tabs: a tab (its window data) for each drawing that the host opens.</summary>
+    public class DocumentSwitchControl
+    {
+        private readonly System.Windows.Controls.TabControl tabDrawings = new System.Windows.Controls.TabControl();
+
+        public DocumentSwitchControl()
+        {
+            foreach (Document doc in Application.DocumentManager)
+                tabDrawings.Items.Add(new DrawingWindowData(doc));
+            Application.DocumentManager.DocumentCreated += DocumentCreated;
+        }
+
+        private void DocumentCreated(object sender, DocumentCollectionEventArgs e) { tabDrawings.Items.Add(new DrawingWindowData(e.Document)); }
+
+        /// <summary>The tabs, as the host shows them.</summary>
+        public IEnumerable<DrawingWindowData> Tabs { get { foreach (object tab in tabDrawings.Items) yield return (DrawingWindowData)tab; } }
+    }
+}
+
+namespace Autodesk.AutoCAD.ViewModel.DocumentSwitch
+{
+    using System.Windows.Input;
+
+    /// <summary>A drawing window's data: the commands of its tab's menu, the host's own unless they are replaced.</summary>
+    public class WindowData
+    {
+        private ICommand mOpenFileLocationCommand;
+        private ICommand mCopyFullFilePathCommand;
+
+        protected WindowData(Document doc)
+        {
+            mOpenFileLocationCommand = new TabCommand(delegate { Console.WriteLine("file location " + Path.GetDirectoryName(doc.Name)); });
+            mCopyFullFilePathCommand = new TabCommand(delegate { System.Windows.Clipboard.SetText(doc.Name); });
+        }
+
+        public ICommand OpenFileLocationCommand { get { return mOpenFileLocationCommand; } }
+        public ICommand CopyFullFilePathCommand { get { return mCopyFullFilePathCommand; } }
+
+        private class TabCommand : ICommand
+        {
+            private readonly Action<object> _execute;
+            public TabCommand(Action<object> execute) { _execute = execute; }
+            public event EventHandler CanExecuteChanged { add { } remove { } }
+            public bool CanExecute(object parameter) { return true; }
+            public void Execute(object parameter) { _execute(parameter); }
+        }
+    }
+
+    /// <summary>A drawing's tab: its document and tooltip (the drawing's path).</summary>
+    public class DrawingWindowData : WindowData
+    {
+        public DrawingWindowData(Document doc) : base(doc) { Doc = doc; Tooltip = doc.Name; }
+        public Document Doc { get; private set; }
+        public string Tooltip { get; set; }
+    }
+}
 namespace Autodesk.AutoCAD.Internal.MgdApplicationServices { internal class NamespaceHolder { } }
 namespace Autodesk.AutoCAD.Windows.Data { internal class NamespaceHolder { } }

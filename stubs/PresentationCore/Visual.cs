@@ -1,6 +1,7 @@
 // Stand-in for WPF's PresentationCore (added for the CAD plug-in's dialog hooks, 111): the visual tree that the hooks
 // search for a dialog's controls by their Uid (VisualTreeHelper over each visual's children), UIElement's Uid, its
-// command bindings and routed event handlers, which the hooks attach to. Nothing is drawn or laid out.
+// command bindings and routed event handlers, which the hooks attach to, and the events the host raises on them (a
+// click's mouse button). Nothing is drawn or laid out.
 using System.Collections.Generic;
 
 namespace System.Windows.Media
@@ -54,6 +55,10 @@ namespace System.Windows
 
     public class RoutedEventArgs : EventArgs
     {
+        public RoutedEventArgs()
+        {
+        }
+
         public RoutedEventArgs(RoutedEvent routedEvent)
         {
             RoutedEvent = routedEvent;
@@ -61,6 +66,7 @@ namespace System.Windows
 
         public RoutedEvent RoutedEvent { get; set; }
         public object Source { get; set; }
+        public bool Handled { get; set; }
     }
 
     public class UIElement : Media.Visual
@@ -72,11 +78,36 @@ namespace System.Windows
 
         public Input.CommandBindingCollection CommandBindings { get { return _commandBindings; } }
 
+        public static readonly RoutedEvent PreviewMouseLeftButtonDownEvent = EventManager.RegisterRoutedEvent("PreviewMouseLeftButtonDown", RoutingStrategy.Direct, typeof(Input.MouseButtonEventHandler), typeof(UIElement));
+
+        public event Input.MouseButtonEventHandler PreviewMouseLeftButtonDown
+        {
+            add { AddHandler(PreviewMouseLeftButtonDownEvent, value); }
+            remove { RemoveHandler(PreviewMouseLeftButtonDownEvent, value); }
+        }
+
         public void AddHandler(RoutedEvent routedEvent, Delegate handler)
         {
             Delegate handlers;
             _handlers.TryGetValue(routedEvent, out handlers);
             _handlers[routedEvent] = Delegate.Combine(handlers, handler);
+        }
+
+        public void RemoveHandler(RoutedEvent routedEvent, Delegate handler)
+        {
+            Delegate handlers;
+            if (_handlers.TryGetValue(routedEvent, out handlers))
+                _handlers[routedEvent] = Delegate.Remove(handlers, handler);
+        }
+
+        /// <summary>The element's handlers of the event are called (the host raises the input it gets).</summary>
+        public void RaiseEvent(RoutedEventArgs e)
+        {
+            Delegate handlers;
+            if (e.Source == null)
+                e.Source = this;
+            if (_handlers.TryGetValue(e.RoutedEvent, out handlers) && handlers != null)
+                handlers.DynamicInvoke(this, e);
         }
     }
 }

@@ -1,5 +1,6 @@
 // Stand-in for WPF's PresentationFramework (added for the project editor's tests, 062): the controls that the
 // editor's view model holds (its data grid, project tree, its filter menu's items) and its message window's buttons; types only, nothing is shown.
+// For the CAD host's dialogs (111): buttons with their command, labels, tabs.
 namespace System.Windows.Controls
 {
     public class DataGrid
@@ -14,7 +15,25 @@ namespace System.Windows.Controls
     {
     }
 
-    public class Button
+    /// <summary>A button (added for the CAD host's dialogs, 111): its command, which the host runs when it is clicked.</summary>
+    public class Button : Primitives.ButtonBase
     {
+    }
+
+    public class Label : ContentControl
+    {
+    }
+
+    /// <summary>Tabs (the CAD host's drawing tabs): their items.</summary>
+    public class TabControl : Primitives.Selector
+    {
+    }
+}
+
+namespace System.Windows.Controls.Primitives
+{
+    public abstract class ButtonBase : ContentControl
+    {
+        public System.Windows.Input.ICommand Command { get; set; }
     }
 }

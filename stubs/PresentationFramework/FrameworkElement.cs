@@ -88,7 +88,7 @@ namespace System.Windows.Data
         public BindingBase ParentBindingBase { get; private set; }
     }
 
-    public class CollectionView
+    public class CollectionView : IEnumerable
     {
         public CollectionView(IEnumerable collection)
         {
@@ -98,6 +98,8 @@ namespace System.Windows.Data
         public IEnumerable SourceCollection { get; private set; }
 
         public virtual int Count { get { return ((ICollection)SourceCollection).Count; } }
+
+        IEnumerator IEnumerable.GetEnumerator() { return SourceCollection.GetEnumerator(); }
     }
 }
 
@@ -157,6 +159,8 @@ namespace System.Windows.Controls
     public class TextBlock : FrameworkElement
     {
         public static readonly DependencyProperty TextProperty = DependencyProperty.Register("Text", typeof(string), typeof(TextBlock));
+
+        public string Text { get; set; }
     }
 
     public sealed class ItemCollection : CollectionView

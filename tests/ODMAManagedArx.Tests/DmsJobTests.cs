@@ -134,6 +134,84 @@ namespace ODMAManagedArx.Tests
             Assert.Contains("state=in", Props("Base.dwg"));
         }
 
+        // what the host prints while it runs the action
+        static string Output(Action run)
+        {
+            TextWriter console = Console.Out;
+            var output = new StringWriter();
+            Console.SetOut(output);
+            try
+            {
+                run();
+            }
+            finally
+            {
+                Console.SetOut(console);
+            }
+            return output.ToString();
+        }
+
+        string DmsFolder => @"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A";
+
+        [Fact]
+        public void CompareInformation_AndItsInsertedTable_NameTheDmsDrawingsFolderByItsDmsLocation_WhileTheCommandRuns()
+        {
+            Document plan = Host.OpenDrawing("::ODMA\\PWise\\1");
+            string local = Path.Combine(_root, "Local.dwg");
+            File.WriteAllText(local, "local v1");
+            Host.Compare(plan.Name, local);
+
+            Assert.True(Host.Run("COMPAREINFO"));
+            Assert.Contains("First folder:" + DmsFolder + "\r\n", System.Windows.Clipboard.GetText());
+            Assert.Equal(Path.GetDirectoryName(plan.Name), Host.CompareInformation().FirstFolder.Content);
+
+            Assert.True(Host.Run("COMPAREINSERTINFO"));
+            var paper = (BlockTableRecord)((BlockTable)plan.Database.BlockTableId.GetObject(OpenMode.ForRead))[BlockTableRecord.PaperSpace].GetObject(OpenMode.ForRead);
+            Table table = paper.Cast<ObjectId>().Select(id => id.GetObject(OpenMode.ForRead)).OfType<Table>().Single();
+            Assert.Equal(DmsFolder.Replace(@"\", @"\\"), table.Cells[0, 1].TextString);
+            Assert.Equal(_root, table.Cells[1, 1].TextString);
+        }
+
+        [Fact]
+        public void PdfImport_BrowsesTheDmsForThePdf_WhileTheCommandRuns()
+        {
+            Host.OpenDrawing("::ODMA\\PWise\\1");
+            Environment.SetEnvironmentVariable("ODMA_SELECT", "::ODMA\\PWise\\7");
+            try
+            {
+                Assert.Contains("imported PDF " + Path.Combine(_workdir, "d0000001", "Survey.pdf"), Output(() => Host.Run("PDFIMPORT")));
+                Assert.Equal("", Host.ImportPdf());
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("ODMA_SELECT", null);
+            }
+        }
+
+        [Fact]
+        public void UnderlayAttach_BrowsesNoFolders_AndPublish_SavesNoSheetList()
+        {
+            Host.OpenDrawing("::ODMA\\PWise\\1");
+
+            Assert.Contains("(Browse disabled, path type disabled)", Output(() => Host.Run("PDFATTACH " + Path.Combine(_root, "Survey.pdf"))));
+            Assert.Contains("sheet list not saved", Output(() => Host.Run("PUBLISH")));
+            Assert.False(TaskDialog.HideableDialogSettingsDictionary.ContainsKey("AcPublish.SaveSheetList"));
+        }
+
+        [Fact]
+        public void DrawingTabs_OfDmsDrawings_GiveTheirDmsLocation_AfterASwitch()
+        {
+            Document plan = Host.OpenDrawing("::ODMA\\PWise\\1");
+            Host.OpenDrawing("::ODMA\\PWise\\2");
+            var tab = RibbonServices.RibbonPaletteSet.DocumentSwitchControl.Tabs.Single(t => t.Doc == plan);
+            tab.Tooltip = plan.Name;
+
+            Assert.True(Host.Run("DRAWINGTAB " + plan.Name));
+            Assert.Same(plan, AcCoreApp.DocumentManager.MdiActiveDocument);
+            Assert.Equal(DmsFolder + @"\Plan.dwg", tab.Tooltip);
+            Assert.Equal(DmsFolder + @"\Plan.dwg", System.Windows.Clipboard.GetText());
+        }
+
         [Fact]
         public void Save_OfADmsDrawing_GivesTheServerCopyItsEditedTitleBlock_AndItsCloseSavesNothingMore()
         {
@@ -237,15 +315,15 @@ namespace ODMAManagedArx.Tests
             hostManager.Close(db);
 
             Assert.Equal(File.ReadAllText(detail), File.ReadAllText(Path.Combine(_root, "Project A", "Detail.dwg")));
-            Assert.Contains("id=7", Props("Detail.dwg"));
-            Assert.Equal(7, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
+            Assert.Contains("id=8", Props("Detail.dwg"));
+            Assert.Equal(8, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
             db = Host.OpenSheetSet("::ODMA\\PWise\\4");
             IAcSmEnumComponent sheets = db.GetSheetSet().GetSheetEnumerator();
             var added = new[] { sheets.Next(), sheets.Next(), sheets.Next(), sheets.Next() }.Cast<AcSmSheet>().Skip(2).ToList();
             string folder = @"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\";
             Assert.Equal(new[] { folder + "Detail.dwg", folder + "Base.dwg" }, added.Select(a => a.GetCustomPropertyBag().GetProperty("Dms Location").GetValue()));
             string sheetId = (string)added[0].GetCustomPropertyBag().GetProperty("SheetID").GetValue();
-            Assert.Contains("ref." + sheetId + "=7", Props("Set.dst"));
+            Assert.Contains("ref." + sheetId + "=8", Props("Set.dst"));
             // the sheet manager's tree names a numbered sheet by its number and title
             added[0].SetName("First floor");
             added[0].SetNumber("A-102");
@@ -272,7 +350,7 @@ namespace ODMAManagedArx.Tests
 
             Assert.Equal(@"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\Plan.dwg", sheet.GetCustomPropertyBag().GetProperty("Dms Location").GetValue());
             Assert.Contains("ref." + sheet.GetCustomPropertyBag().GetProperty("SheetID").GetValue() + "=1", Props("Set.dst"));
-            Assert.Equal(6, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
+            Assert.Equal(7, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
 
             // opened again, its title block takes the document's properties
             var hostManager = new AcSmSheetSetMgr();

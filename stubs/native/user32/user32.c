@@ -3,7 +3,8 @@
  * Windows Forms (System.Windows.Forms.XplatUI.SendMessage / PostMessage, through Mono's embedding API, found in the
  * running process), which deliver it to the window's procedure on the window's thread as Windows does. A message sent
  * from another thread waits, as on Windows, for the window's thread to answer it (Mono's SendMessage would queue it and
- * answer 0 at once): the window's control runs it there (Control.Invoke). Only the functions that built code calls.
+ * answer 0 at once): the window's control runs it there (Control.Invoke). A window of the table (windows.c) gets its
+ * message from its own procedure. Only the functions that built code calls.
  */
 #include <dlfcn.h>
 #include <stddef.h>
@@ -93,9 +94,13 @@ static int send_across(void *window, int message, intptr_t wParam, intptr_t lPar
     return 0;
 }
 
+int table_message(uintptr_t hWnd, uint32_t msg, intptr_t wParam, intptr_t lParam, intptr_t *answer);
+
 int SendMessage(void *window, int message, int wParam, int lParam)
 {
     intptr_t answer;
+    if (table_message((uintptr_t)window, (uint32_t)message, wParam, lParam, &answer))
+        return (int)answer;
     if (0 == send_across(window, message, wParam, lParam, &answer))
         return (int)answer;
     return (int)deliver("SendMessage", window, message, wParam, lParam);
@@ -103,6 +108,9 @@ int SendMessage(void *window, int message, int wParam, int lParam)
 
 int PostMessage(void *window, int message, int wParam, int lParam)
 {
+    intptr_t answer;
+    if (table_message((uintptr_t)window, (uint32_t)message, wParam, lParam, &answer))
+        return 1;
     deliver("PostMessage", window, message, wParam, lParam);
     return 1;
 }

@@ -3,7 +3,9 @@
  * window procedure, class and title, the thread that made it) and the thread's hooks; a CBT hook is called when a
  * top-level window is shown (activated). A window of Mono's Windows Forms (the host's main window) is a window too,
  * and may be a parent in the table. The Office add-in (045) finds the application's window by its title (FindWindowEx)
- * and checks that it is its own process's. No drawing, no message queue. Handles are table slots above WINDOW_BASE. */
+ * and checks that it is its own process's. The CAD plug-in's file dialog hook sets and reads a dialog's texts, and its
+ * messages go to the window's procedure at once. No drawing, no message queue. Handles are table slots above
+ * WINDOW_BASE. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <stdint.h>
@@ -168,11 +170,16 @@ uintptr_t GetDlgItem(uintptr_t hDlg, int id)
     return 0;
 }
 
-/* SW_HIDE (0) hides, any other command shows; a top-level window shown is activated: the CBT hooks see it. */
+/* SW_HIDE (0) hides, any other command shows; a top-level window shown is activated: the CBT hooks see it. A window
+ * of Windows Forms shown (a form, which the host shows itself) is activated too. */
 int ShowWindow(uintptr_t hWnd, int cmdShow)
 {
     int i, wasVisible;
     struct window *w = find(hWnd);
+    if (!w && cmdShow != 0 && forms_window(hWnd))
+        for (i = 0; i < MAX_HOOKS; i++)
+            if (hooks[i].used && hooks[i].type == WH_CBT)
+                hooks[i].proc(HCBT_ACTIVATE, hWnd, 0);
     if (!w)
         return 0;
     wasVisible = (w->style & WS_VISIBLE) != 0;
@@ -231,4 +238,64 @@ uint32_t GetWindowThreadProcessId(uintptr_t hWnd, uint32_t *processId)
     if (processId)
         *processId = w ? (uint32_t)getpid() : 0;
     return w ? w->thread : 0;
+}
+
+/* A UTF-8 name of the table as UTF-16, cut to the size; its length. */
+static int utf16(uint16_t *out, int size, const char *s)
+{
+    int o = 0;
+    const unsigned char *p = (const unsigned char *)s;
+    while (*p && o < size - 1) {
+        if (*p < 0x80) out[o++] = *p++;
+        else if ((*p & 0xE0) == 0xC0 && p[1]) { out[o++] = (uint16_t)(((p[0] & 0x1F) << 6) | (p[1] & 0x3F)); p += 2; }
+        else if (p[1] && p[2]) { out[o++] = (uint16_t)(((p[0] & 0x0F) << 12) | ((p[1] & 0x3F) << 6) | (p[2] & 0x3F)); p += 3; }
+        else break;
+    }
+    if (size > 0)
+        out[o] = 0;
+    return o;
+}
+
+/* The text (title) and class of a window of the table, which the CAD plug-in's file dialog hook sets and reads. */
+int SetWindowTextW(uintptr_t hWnd, const uint16_t *text)
+{
+    struct window *w = find(hWnd);
+    if (!w)
+        return 0;
+    utf8(w->title, sizeof w->title, text);
+    return 1;
+}
+
+int GetWindowTextW(uintptr_t hWnd, uint16_t *text, int maxCount)
+{
+    struct window *w = find(hWnd);
+    if (!w) {
+        if (maxCount > 0)
+            text[0] = 0;
+        return 0;
+    }
+    return utf16(text, maxCount, w->title);
+}
+
+int GetWindowTextLengthW(uintptr_t hWnd)
+{
+    uint16_t text[256];
+    return GetWindowTextW(hWnd, text, 256);
+}
+
+int GetClassNameW(uintptr_t hWnd, uint16_t *name, int maxCount)
+{
+    struct window *w = find(hWnd);
+    return w ? utf16(name, maxCount, w->cls) : 0;
+}
+
+/* A message to a window of the table goes to its window procedure at once (there is no message queue): 1 and its
+ * answer; 0 for another window. */
+int table_message(uintptr_t hWnd, uint32_t msg, intptr_t wParam, intptr_t lParam, intptr_t *answer)
+{
+    struct window *w = find(hWnd);
+    if (!w)
+        return 0;
+    *answer = w->proc(hWnd, msg, (uintptr_t)wParam, lParam);
+    return 1;
 }
