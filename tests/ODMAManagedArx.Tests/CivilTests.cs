@@ -145,6 +145,32 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
+        public void DsImport_OfTheActiveDrawingsLocalWorkingFolder_PutsItsProjectAndTheSourceDrawingsIntoTheDms()
+        {
+            OpenRoad();
+            string local = Path.Combine(_root, "local"), ground = Path.Combine(local, "Ground.dwg");
+            string shortcuts = Path.Combine(local, "Tunnel", "_Shortcuts");
+            Directory.CreateDirectory(Path.Combine(shortcuts, "Surfaces"));
+            File.WriteAllText(Path.Combine(shortcuts, "ShortcutsHistory.xml"), "<History><ShortProjectID uuid=\"Tunnel-7c9e6679-7425-40de-944b-e07fc1f90ae7\" desc=\"\" /></History>");
+            File.WriteAllText(Path.Combine(shortcuts, "Surfaces", "EG_0f8fad5bd9cb469fa16570867728950e.xml"),
+                "<ProjectInfo><Shortcuts><Shortcut name=\"x\"><Criteria><File name=\"" + ground + "\" /><Object name=\"EG\" type=\"AeccDbSurfaceTin\"" +
+                " useName=\"-1\" useHandle=\"-1\" handleLow=\"5\" handleHigh=\"0\" parentHandleLow=\"0\" parentHandleHigh=\"0\" /></Criteria></Shortcut></Shortcuts></ProjectInfo>");
+            File.WriteAllText(ground, "record\t*Model_Space\t\n");
+            AcCoreApp.DocumentManager.Add(new Document(Path.Combine(local, "Site.dwg")));
+
+            DataShortcutCommands.ImportProjects();
+            DocumentsCloseAll();
+
+            string copy = Path.Combine(_workdir, "d0000001", "Ground.dwg");
+            Assert.Equal(File.ReadAllText(ground), File.ReadAllText(Path.Combine(_root, "Project A", "Ground.dwg")));
+            Assert.Contains("<File name=\"" + copy + "\"", File.ReadAllText(Directory.GetFiles(_workdir, "EG_*.xml", SearchOption.AllDirectories).Single()));
+            string package = Props("Tunnel.CivilDSProj");
+            string groundId = Props("Ground.dwg").Split('\n').Single(l => l.StartsWith("id=")).Substring(3);
+            Assert.Contains("=" + groundId, package);
+            Assert.Equal(File.ReadAllBytes(Path.Combine(_workdir, "d0000001", "Tunnel.CivilDSProj")), File.ReadAllBytes(Path.Combine(_root, "Project A", "Tunnel.CivilDSProj")));
+        }
+
+        [Fact]
         public void DsImport_PutsTheWorkingFoldersUnpackedProjectsIntoTheDms_ButNoneOverADocumentOfItsName()
         {
             string folder = OpenRoad().WorkingDirectory.Folder;

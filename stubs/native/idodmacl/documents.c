@@ -8,7 +8,8 @@
  * saving copies the local file back (saves= counts it); closing checks it in, saving the local copy first when it
  * changed. The application's own document handles (currentDocumentSetID) are kept in memory. The selection dialog
  * picks the ODMA id that $ODMA_SELECT names when its file fits the dialog's filter, else it is cancelled. Strings
- * are UTF-16. Only the functions that the plug-ins' jobs call.
+ * are UTF-16. Its folder selection dialog picks the folder that $ODMA_SELECT names. Only the functions that the
+ * plug-ins' jobs call.
  */
 #define _GNU_SOURCE
 #include <ctype.h>
@@ -146,13 +147,21 @@ static int doc_by_odmaid(const WCHAR *odmaidW, doc_t *d)
     return !is_folder && find_doc(id, d);
 }
 
-static void local_path(const doc_t *d, char *out, int size)
+/* a DMS folder's working folder: d<7-digit project id> in the working directory */
+static void work_folder(int project_id, char *out, int size)
 {
     const char *w = getenv("DMS_WORKDIR");
     char dir[MAXP];
     if (w && *w) snprintf(dir, sizeof dir, "%s", w);
     else snprintf(dir, sizeof dir, "%s/dms_work", getenv("HOME") ? getenv("HOME") : "/tmp");
-    snprintf(out, size, "%s/d%07d/%s", dir, d->project_id, d->file);
+    snprintf(out, size, "%s/d%07d", dir, project_id);
+}
+
+static void local_path(const doc_t *d, char *out, int size)
+{
+    char dir[MAXP];
+    work_folder(d->project_id, dir, sizeof dir);
+    snprintf(out, size, "%s/%s", dir, d->file);
 }
 
 /* a local copy's document: its folder is d<7 digits> (or dms<5 digits>) after the project id */
@@ -478,20 +487,46 @@ int odmaClient_odmaGetFolderODMAIDW(int folderId, WCHAR *odmaid, int size)
     return 1;
 }
 
+/* a folder's name, description, moniker, or (ODM_DMS_DEFINED, request ODM_PW_FULLPATH) its working folder */
 int odmaClient_odmaFolderGetInfoW(const WCHAR *odmaidW, int type, WCHAR *buf, int size)
 {
     doc_t d;
-    char odmaid[MAXP], value[MAXP], pf[MAXP];
+    char odmaid[MAXP], value[MAXP], pf[MAXP], request[64];
     int is_folder = 0;
     props_t p;
     narrow(odmaidW, odmaid, sizeof odmaid);
+    narrow(buf, request, sizeof request);
     if (!find_folder(parse_odmaid(odmaid, &is_folder), &d) || !is_folder) return ERR_NOTFOUND;
     snprintf(pf, sizeof pf, "%s/.project", d.folder);
     props_read(pf, &p);
-    if (type == ODM_NAME || type == ODM_PW_NAME) snprintf(value, sizeof value, "%s", *props_get(&p, "name") ? props_get(&p, "name") : base_name(d.folder));
+    if (type == ODM_DMS_DEFINED && !strcmp(request, "ODM_PW_FULLPATH")) work_folder(d.project_id, value, sizeof value);
+    else if (type == ODM_NAME || type == ODM_PW_NAME) snprintf(value, sizeof value, "%s", *props_get(&p, "name") ? props_get(&p, "name") : base_name(d.folder));
     else if (type == ODM_TITLETEXT || type == ODM_PW_DESCRIPTION) snprintf(value, sizeof value, "%s", props_get(&p, "description"));
     else moniker(&d, 1, value, sizeof value);
     widen(value, buf, size);
+    return OK;
+}
+
+/* The client's folder selection dialog, answered as a user choosing the folder that $ODMA_SELECT names
+ * (::ODMA\PWise\F<project id>), else cancelled. With flags bit 1 the folder's documents are fetched into its working
+ * folder (read-only copies). */
+unsigned int odmaClient_odmaSelectFolderW(WCHAR *folderOdmaId, unsigned int *flags)
+{
+    const char *choice = getenv("ODMA_SELECT");
+    char path[MAXP];
+    int is_folder = 0, pid = choice ? parse_odmaid(choice, &is_folder) : 0;
+    doc_t folder, d;
+    DIR *dir;
+    struct dirent *e;
+    if (!is_folder || !find_folder(pid, &folder)) return 2;
+    widen(choice, folderOdmaId, 255);
+    if (!(*flags & 1) || !(dir = opendir(folder.folder))) return OK;
+    while ((e = readdir(dir)))
+        if (e->d_name[0] != '.' && find_in_folder(pid, e->d_name, &d)) {
+            int mode = OPEN_READONLY;
+            fetch(&d, &mode, path, sizeof path);
+        }
+    closedir(dir);
     return OK;
 }
 
@@ -554,6 +589,14 @@ static int next_id(const char *folder)
     return max + 1;
 }
 
+/* an empty file: the document of a local file not written yet (a package packed after its document is made), which
+ * takes the file when it is saved */
+static int new_file(const char *path)
+{
+    FILE *f = fopen(path, "w");
+    return f && !fclose(f);
+}
+
 /* the document that the pending new document (ODMA id ::ODMA\PWise\0, not in the data source) would take the place of */
 static int s_pending;
 
@@ -581,7 +624,7 @@ int odmaClient_NewDocumentW(WCHAR *docOdmaID, unsigned int flags, const WCHAR *f
         return OK;
     }
     snprintf(file, sizeof file, "%s/%s", folder.folder, base_name(location));
-    if (!copy_writable(location, file)) return ERR_FAIL;
+    if (access(location, F_OK) == 0 ? !copy_writable(location, file) : !new_file(file)) return ERR_FAIL;
     snprintf(pp, sizeof pp, "%s/.docs", folder.folder);
     mkdir(pp, 0777);
     snprintf(pp, sizeof pp, "%s/.docs/%s.props", folder.folder, base_name(location));
@@ -615,13 +658,12 @@ unsigned int odmaClient_odmaDocumentSaveAsW(const WCHAR *odmaid, WCHAR *newOdmaI
 
 /* ---------- check-out (locks) ---------- */
 
+/* checks the document out as a document the client has open, which its close checks in */
 int odmaClient_odmaDocumentLockW(const WCHAR *odmaid, int flags)
 {
-    doc_t d;
-    char local[MAXP];
+    WCHAR path[MAXP];
     int mode = OPEN_DEFAULT;
-    if (!doc_by_odmaid(odmaid, &d)) return ERR_NOTFOUND;
-    return fetch(&d, &mode, local, sizeof local);
+    return odmaClient_documentOpenW(odmaid, path, MAXP, 1, &mode, 0);
 }
 
 int odmaClient_documentLock(intptr_t handle, int flags)
