@@ -44,15 +44,17 @@ namespace ODMAManagedArx
             _commandHandlers.Add (DrawingCompare.CompareCommandHandler.CommandName, new DrawingCompare.CompareCommandHandler());
         }
 
-        #region application menu tweaks
-
-        private System.EventHandler<System.EventArgs> m_pMenuOpeningHandler = null;
+        // the drawing tabs' hook, re-attached as a drawing is made active
         private DocumentCollectionEventHandler m_pDocumentActivatedHandler = new DocumentCollectionEventHandler(DocumentActivated);
 
         private static void DocumentActivated(Object sender, DocumentCollectionEventArgs e)
         {
             DocumentSwitchHook.ReattachHook();
         }
+
+        #region application menu tweaks
+
+        private System.EventHandler<System.EventArgs> m_pMenuOpeningHandler = null;
         private MenuCommandHandler m_MenuHandler = null;
         private WinHooks m_MenuHook = null;
 

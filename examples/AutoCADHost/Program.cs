@@ -145,7 +145,8 @@ namespace AutoCADHost
                     Console.Error.WriteLine(name + " needs " + input.Value);
                     return false;
                 }
-                Document doc = AcCoreApp.DocumentManager.MdiActiveDocument;
+                // the host's COMPARE runs from the start tab, in no drawing
+                Document doc = global == "COMPARE" ? null : AcCoreApp.DocumentManager.MdiActiveDocument;
                 if (doc != null)
                     doc.RaiseCommandWillStart(global);
                 try
