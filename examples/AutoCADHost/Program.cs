@@ -12,6 +12,8 @@
 //   ATTEDIT <tag> <text>           the attributes of that tag in the active drawing's title blocks take the text
 //   OPENSHEETSET <.dst or ODMA id> opens a sheet set in the host's sheet-set manager
 //   COMPARE <drawing> <drawing>    the drawing compare of the start tab, on the two drawings entered in its dialog
+//   IMPORTLAYOUTASSHEET <drawing or ODMA id>  the sheet-set manager imports the drawing's layout as a sheet
+//   COMPAREINFO, COMPAREINSERTINFO, PDFIMPORT, PDFATTACH <file>, PUBLISH, DRAWINGTAB <drawing>: see Dialogs.cs
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -45,14 +47,10 @@ namespace AutoCADHost
             var opened = arguments.Skip(1).Select(d => Host.OpenDrawing(d)).Where(d => d != null).ToList();
             try
             {
-                foreach (string command in commands.Split(';').Select(c => c.Trim()).Where(c => c.Length > 0))
-                    if (!Host.Run(command))
-                    {
-                        Console.Error.WriteLine("unknown command " + command);
-                        return 1;
-                    }
+                // a command that cannot run is told, as the host tells it on its command line, and the next one runs
+                int failed = commands.Split(';').Select(c => c.Trim()).Where(c => c.Length > 0).Count(c => !Host.Run(c));
                 Host.PrintState(civil);
-                return 0;
+                return failed == 0 ? 0 : 1;
             }
             finally
             {
@@ -61,7 +59,7 @@ namespace AutoCADHost
         }
     }
 
-    public static class Host
+    public static partial class Host
     {
         [StructLayout(LayoutKind.Sequential)]
         struct AADOC_ITEM
@@ -78,6 +76,8 @@ namespace AutoCADHost
         static extern bool GetOdmaIdByLocalPath(string path, StringBuilder odmaId);
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentSave")]
         static extern int DocumentSave(IntPtr docId, int allowSaveAs, int forceUpdateServerCopy, int showCommentDlg);
+        [DllImport("idodmacl", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaDocumentCloseW")]
+        static extern uint OdmaDocumentClose(string odmaId, int silent);
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentClose")]
         static extern uint DocumentClose(IntPtr docId);
         [DllImport("dmscli", EntryPoint = "aaApi_GetDocumentGUIDsByIds")]
@@ -113,31 +113,62 @@ namespace AutoCADHost
             return apps;
         }
 
+        // the input that each of the host's own commands needs after its name: its words, and how they are told
+        static readonly Dictionary<string, KeyValuePair<int, string>> s_input = new Dictionary<string, KeyValuePair<int, string>>
+        {
+            { "QSAVE", new KeyValuePair<int, string>(0, "") },
+            { "ATTEDIT", new KeyValuePair<int, string>(1, "<tag> <text>") },
+            { "OPENSHEETSET", new KeyValuePair<int, string>(1, "<.dst or ODMA id>") },
+            { "COMPARE", new KeyValuePair<int, string>(2, "<drawing> <drawing>") },
+            { "IMPORTLAYOUTASSHEET", new KeyValuePair<int, string>(1, "<drawing or ODMA id>") },
+            { "COMPAREINFO", new KeyValuePair<int, string>(0, "") },
+            { "COMPAREINSERTINFO", new KeyValuePair<int, string>(0, "") },
+            { "PDFIMPORT", new KeyValuePair<int, string>(0, "") },
+            { "PDFATTACH", new KeyValuePair<int, string>(1, "<PDF file>") },
+            { "PUBLISH", new KeyValuePair<int, string>(0, "") },
+            { "DRAWINGTAB", new KeyValuePair<int, string>(1, "<drawing>") },
+        };
+
         /// <summary>Runs a command: one of the host's own, a ribbon button (the commands it sends are run in turn) or a
-        /// plug-in's command. False when there is none of that name.</summary>
+        /// plug-in's command. False, told on the error output, when there is none of that name or the host's command
+        /// lacks its input. A command run in a drawing is told to the drawing's command reactors as it starts and ends.</summary>
         public static bool Run(string command)
         {
             string[] words = command.Split(new[] { ' ' }, 3, StringSplitOptions.RemoveEmptyEntries);
             string name = words[0];
-            switch (name.ToUpperInvariant())
+            string global = name.ToUpperInvariant();
+            KeyValuePair<int, string> input;
+            if (s_input.TryGetValue(global, out input))
             {
-                case "QSAVE":
-                    Save();
-                    return true;
-                case "ATTEDIT":
-                    EditAttributes(words[1], words.Length > 2 ? words[2] : "");
-                    return true;
-                case "OPENSHEETSET":
-                    OpenSheetSet(command.Substring(name.Length).Trim());
-                    return true;
-                case "COMPARE":
-                    Compare(words[1], words[2]);
-                    return true;
+                if (words.Length <= input.Key)
+                {
+                    Console.Error.WriteLine(name + " needs " + input.Value);
+                    return false;
+                }
+                // the host's COMPARE runs from the start tab, in no drawing
+                Document doc = global == "COMPARE" ? null : AcCoreApp.DocumentManager.MdiActiveDocument;
+                if (doc != null)
+                    doc.RaiseCommandWillStart(global);
+                try
+                {
+                    RunHostCommand(global, words, command.Substring(name.Length).Trim());
+                }
+                finally
+                {
+                    if (doc != null)
+                        doc.RaiseCommandEnded(global);
+                }
+                return true;
             }
             RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
                 .SelectMany(p => p.Source.Items).FirstOrDefault(i => i.Id == name);
+            if (button == null && !RunCommand(name))
+            {
+                Console.Error.WriteLine("unknown command " + command);
+                return false;
+            }
             if (button == null)
-                return RunCommand(name);
+                return true;
             Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
             int sent = active == null ? 0 : active.CommandLine.Count;
             ComponentManager.Execute(button);
@@ -148,6 +179,46 @@ namespace AutoCADHost
             return true;
         }
 
+        static void RunHostCommand(string global, string[] words, string rest)
+        {
+            switch (global)
+            {
+                case "QSAVE":
+                    Save();
+                    break;
+                case "ATTEDIT":
+                    EditAttributes(words[1], words.Length > 2 ? words[2] : "");
+                    break;
+                case "OPENSHEETSET":
+                    OpenSheetSet(rest);
+                    break;
+                case "COMPARE":
+                    Compare(words[1], words[2]);
+                    break;
+                case "IMPORTLAYOUTASSHEET":
+                    ImportLayoutAsSheet(rest);
+                    break;
+                case "COMPAREINFO":
+                    CompareInformation();
+                    break;
+                case "COMPAREINSERTINFO":
+                    InsertCompareInformation();
+                    break;
+                case "PDFIMPORT":
+                    ImportPdf();
+                    break;
+                case "PDFATTACH":
+                    AttachPdfUnderlay(rest);
+                    break;
+                case "PUBLISH":
+                    Publish();
+                    break;
+                case "DRAWINGTAB":
+                    ClickDrawingTab(rest);
+                    break;
+            }
+        }
+
         static bool RunCommand(string command)
         {
             MethodInfo method = Types.SelectMany(t => Members(() => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
@@ -155,7 +226,12 @@ namespace AutoCADHost
                     .Any(a => string.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)));
             if (method == null)
                 return false;
+            Document doc = AcCoreApp.DocumentManager.MdiActiveDocument;
+            if (doc != null)
+                doc.RaiseCommandWillStart(command.ToUpperInvariant());
             method.Invoke(null, null);
+            if (doc != null)
+                doc.RaiseCommandEnded(command.ToUpperInvariant());
             Console.WriteLine("ran " + command);
             return true;
         }
@@ -268,7 +344,19 @@ namespace AutoCADHost
                     return null;
                 SheetSetMgr.Instance.CurrentSheetSetPostedToOpen(local, mode == DOCUMENTOPEN_ReadOnly);
             }
-            AcSmDatabase db = new AcSmSheetSetMgr().OpenDatabase(local, false);
+            AcSmDatabase db;
+            try
+            {
+                db = new AcSmSheetSetMgr().OpenDatabase(local, false);
+            }
+            catch (COMException e)
+            {
+                // the manager refuses the file; the DMS integration closes the document it opened for it again
+                Console.Error.WriteLine("cannot open sheet set " + sheetSet + ": " + e.Message);
+                if (local != sheetSet)
+                    OdmaDocumentClose(sheetSet, 1);
+                return null;
+            }
             Console.WriteLine("opened sheet set " + db.GetSheetSet().GetName() + " (" + local + ")");
             IAcSmEnumComponent sheets = db.GetSheetSet().GetSheetEnumerator();
             for (var sheet = sheets.Next() as IAcSmSheet; sheet != null; sheet = sheets.Next() as IAcSmSheet)
@@ -281,6 +369,50 @@ namespace AutoCADHost
             }
             return db;
         }
+
+        /// <summary>The sheet-set manager's Import Layout as Sheet: the drawing's layout becomes a sheet of the sheet set
+        /// opened last. A DMS drawing (an ODMA id) the DMS integration first fetches a copy of, and tells the plug-in
+        /// which document the copy is.</summary>
+        public static AcSmSheet ImportLayoutAsSheet(string drawing)
+        {
+            AcSmDatabase set = null;
+            IAcSmEnumDatabase sets = new AcSmSheetSetMgr().GetDatabaseEnumerator();
+            for (AcSmDatabase next = sets.Next(); next != null; next = sets.Next())
+                set = next;
+            string local = drawing;
+            int mode = 2; // a reference copy
+            if (set == null)
+            {
+                Console.Error.WriteLine("no sheet set is open");
+                return null;
+            }
+            if (drawing.StartsWith("::ODMA\\", StringComparison.Ordinal))
+            {
+                if ((local = OpenFromDms(drawing, ref mode)) == null)
+                    return null;
+                SheetSetMgr.Instance.AddFileNameToODMAidPair(local, drawing);
+            }
+            Database db = Drawing(local);
+            if (db == null || !((DBDictionary)db.LayoutDictionaryId.GetObject(OpenMode.ForRead)).Contains(PaperSpaceLayout))
+            {
+                Console.Error.WriteLine("no layout " + PaperSpaceLayout + " in " + drawing);
+                return null;
+            }
+            var layout = new AcSmAcDbLayoutReferenceClass();
+            layout.InitNew(set);
+            layout.SetFileName(local);
+            layout.SetName(PaperSpaceLayout);
+            set.LockDb(set);
+            AcSmSheet sheet = set.GetSheetSet().ImportSheet(layout);
+            set.UnlockDb(set, true);
+            AcSmCustomPropertyValue location = sheet.GetCustomPropertyBag().GetProperty("Dms Location");
+            Console.WriteLine("sheet " + sheet.GetName() + " of " + local + " added to sheet set " + set.GetSheetSet().GetName() +
+                              ", Dms Location " + (location == null ? "none" : location.GetValue()));
+            return sheet;
+        }
+
+        // the paper-space layout of a drawing (a drawing of the stand-in has this one)
+        const string PaperSpaceLayout = "Layout1";
 
         // The host's compare dialog, as the compare hook meets it: its two drawings' combo boxes, its options (the
         // drawings, whether the compare may run, the document list) and its warning.
@@ -327,8 +459,8 @@ namespace AutoCADHost
         }
 
         /// <summary>The drawing compare of the start tab (no drawing active): the user opens the application menu and
-        /// starts COMPARE, whose dialog takes the two drawings; then the host goes back to the drawing it had active.
-        /// The compared first drawing's xrefs are shown.</summary>
+        /// starts COMPARE, whose dialog takes the two drawings; then the host goes back to the drawing it had active,
+        /// the compared drawings kept in its system variables. The compared first drawing's xrefs are shown.</summary>
         public static CompareDialog Compare(string first, string second)
         {
             Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
@@ -337,6 +469,11 @@ namespace AutoCADHost
             var command = new CompareCommand { First = first, Second = second };
             ComponentManager.Execute(new RibbonButton { Tag = "COMPARE", CommandHandler = command });
             AcCoreApp.DocumentManager.MdiActiveDocument = active;
+            if (command.Dialog.Options.CompareEnabled)
+            {
+                AcCoreApp.SetSystemVariable("COMPAREFIRSTPATH", command.Dialog.Options.FirstDrawing);
+                AcCoreApp.SetSystemVariable("COMPARESECONDPATH", command.Dialog.Options.SecondDrawing);
+            }
             Console.WriteLine("compared " + command.Dialog.Options.FirstDrawing + " with " + command.Dialog.Options.SecondDrawing +
                               (command.Dialog.Options.CompareEnabled ? "" : " (compare not enabled)"));
             Database drawing = Drawing(command.Dialog.Options.FirstDrawing ?? first);
@@ -345,9 +482,15 @@ namespace AutoCADHost
             return command.Dialog;
         }
 
-        /// <summary>Prints the data-shortcut project, the ribbon's panels and the palettes.</summary>
+        /// <summary>Prints the data-shortcut project, the tables in the drawings' layouts, the ribbon's panels and the
+        /// palettes.</summary>
         public static void PrintState(bool civil)
         {
+            foreach (Document doc in AcCoreApp.DocumentManager)
+                foreach (Table table in Records(doc.Database).Where(r => r.IsLayout).SelectMany(r => r.Cast<ObjectId>()).Select(id => id.GetObject(OpenMode.ForRead)).OfType<Table>())
+                    Console.WriteLine("table " + table.Name + " in " + doc.Name + ": " + string.Join(", ",
+                        Enumerable.Range(0, table.Rows.Count * table.Columns.Count).Select(i => table.Cells[i / table.Columns.Count, i % table.Columns.Count].TextString)));
+
             var project = CivilDataShortcut.DataShortcutCommands.CurrentProject;
             if (civil && project != null)
                 Console.WriteLine("data-shortcut project " + project.Name + " in " + project.Folder + ": " +

@@ -5,7 +5,8 @@
  * from another thread waits, as on Windows, for the window's thread to answer it (Mono's SendMessage would queue it and
  * answer 0 at once): the window's control runs it there (Control.Invoke). A window with a procedure of its own (one of
  * the table in windows.c, or one of Windows Forms that was subclassed) gets a message sent to it there, the procedure
- * of Windows Forms being forms_window_proc. Only the functions that built code calls.
+ * of Windows Forms being forms_window_proc; a message posted to a window of the table goes to its procedure at once.
+ * Only the functions that built code calls.
  */
 #include <dlfcn.h>
 #include <stddef.h>
@@ -104,6 +105,8 @@ intptr_t forms_window_proc(uintptr_t window, uint32_t message, uintptr_t wParam,
     return deliver("SendMessage", (void *)window, (int)message, (intptr_t)wParam, lParam);
 }
 
+int table_message(uintptr_t hWnd, uint32_t msg, intptr_t wParam, intptr_t lParam, intptr_t *answer);
+
 typedef intptr_t (*WNDPROC)(uintptr_t hWnd, uint32_t msg, uintptr_t wParam, intptr_t lParam);
 intptr_t GetWindowLongPtr(uintptr_t hWnd, int index);
 
@@ -115,6 +118,9 @@ intptr_t SendMessage(void *window, int message, intptr_t wParam, intptr_t lParam
 
 int PostMessage(void *window, int message, int wParam, int lParam)
 {
+    intptr_t answer;
+    if (table_message((uintptr_t)window, (uint32_t)message, wParam, lParam, &answer))
+        return 1;
     deliver("PostMessage", window, message, wParam, lParam);
     return 1;
 }
