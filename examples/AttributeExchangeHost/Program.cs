@@ -47,7 +47,7 @@ namespace AttributeExchangeHost
                 foreach (var byClass in definitions.GroupBy(d => d.Item1))
                     Console.WriteLine("definitions " + byClass.Key + ": " + string.Join(", ", byClass.Select(d => d.Item2)));
                 var values = Items(Call(document, "GetAttributeValueCollection"), it => Tuple.Create(Call(it, "GetClassName") + "/" + Call(it, "GetName"),
-                    string.Format(CultureInfo.InvariantCulture, "{0:yyyy-MM-dd HH:mm:ss}", Call(it, "GetValue"))));
+                    Text(Call(it, "GetValue"))));
                 foreach (var value in values.Where(v => v.Item2.Length > 0))
                     Console.WriteLine("value " + value.Item1 + " = " + value.Item2);
                 foreach (string attribute in args.Skip(1))
@@ -89,6 +89,12 @@ namespace AttributeExchangeHost
             {
                 Console.WriteLine("add " + className + "/" + name + " " + type + ": " + e.Message);
             }
+        }
+
+        // A value as its type prints it: a date as a sortable date and time, a number or a flag as the invariant culture writes it.
+        static string Text(object value)
+        {
+            return value is DateTime date ? date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) : Convert.ToString(value, CultureInfo.InvariantCulture);
         }
 
         // A collection's items from Begin to End, each read while the iterator stands on it.

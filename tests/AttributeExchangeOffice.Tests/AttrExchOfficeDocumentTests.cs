@@ -99,9 +99,13 @@ namespace AttributeExchangeOffice.Tests
             Call(doc, "Open", path, mime, 1);
             Assert.Equal(1, Call(doc, "AddAttribute", "CustProperties", "PW_Number", Type("Int")));
             Assert.Equal(1, Call(doc, "AddAttribute", "CustProperties", "PW_Title", Type("String")));
+            Assert.Equal(1, Call(doc, "AddAttribute", "CustProperties", "PW_Scale", Type("Double")));
+            Assert.Equal(1, Call(doc, "AddAttribute", "CustProperties", "PW_Issued", Type("Date")));
             Assert.Equal(0, Call(doc, "AddAttribute", "BuiltinProperties", "Other", Type("String")));
             SetValue(doc, "CustProperties", "PW_Number", 42);
             SetValue(doc, "CustProperties", "PW_Title", "Pump house");
+            SetValue(doc, "CustProperties", "PW_Scale", 0.5);
+            SetValue(doc, "CustProperties", "PW_Issued", new DateTime(2024, 3, 4, 10, 30, 0));
             SetValue(doc, "BuiltinProperties", "Company", "Acme");
             Call(doc, "Close");
 
@@ -109,6 +113,9 @@ namespace AttributeExchangeOffice.Tests
             var read = Values(doc);
             Assert.Equal(42, read["CustProperties/PW_Number"]);
             Assert.Equal("Pump house", read["CustProperties/PW_Title"]);
+            Assert.Equal(0.5, read["CustProperties/PW_Scale"]);
+            // a date is handed back as the file holds it, once marked as universal time
+            Assert.Equal("2024-03-04T10:30:00Z", read["CustProperties/PW_Issued"]);
             Assert.Equal("Acme", read["BuiltinProperties/Company"]);
 
             var types = Items(Call(doc, "GetAttributeDefinitionCollection"))

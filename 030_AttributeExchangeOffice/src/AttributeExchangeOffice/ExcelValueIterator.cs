@@ -95,7 +95,7 @@ namespace AttributeExchangeOffice
                             return null;
                         Convert.ToDateTime(property.VTFileTime.InnerText);
                         // Use format so AEI doesn't throw an error for millseconds in the data
-                        return String.Format("{0:s}Z", property.VTFileTime.InnerText);
+                        return String.Format("{0:s}Z", Convert.ToDateTime(property.VTFileTime.InnerText).ToUniversalTime());
                     case PropertyType.YesNo:
                         if (String.IsNullOrEmpty(property.VTBool.InnerText))
                             return null;

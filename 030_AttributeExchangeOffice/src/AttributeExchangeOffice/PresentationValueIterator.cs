@@ -104,7 +104,7 @@ namespace AttributeExchangeOffice
                         if (String.IsNullOrEmpty(property.VTFileTime.InnerText))
                             return null;
                         Convert.ToDateTime(property.VTFileTime.InnerText); // to check that string is date time string it will be thrown into exception
-                        return String.Format("{0:s}Z", property.VTFileTime.InnerText);
+                        return String.Format("{0:s}Z", Convert.ToDateTime(property.VTFileTime.InnerText).ToUniversalTime());
                     case PropertyType.YesNo:
                         if (String.IsNullOrEmpty(property.VTBool.InnerText))
                             return null;

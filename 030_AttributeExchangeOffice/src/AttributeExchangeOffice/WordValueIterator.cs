@@ -99,7 +99,7 @@ namespace AttributeExchangeOffice
                         if (string.IsNullOrEmpty(property.VTFileTime.InnerText)) return null;
                         // convert to get check if string contains proper data
                         Convert.ToDateTime(property.VTFileTime.InnerText);                            
-                        return $"{property.VTFileTime.InnerText:s}Z";
+                        return $"{Convert.ToDateTime(property.VTFileTime.InnerText).ToUniversalTime():s}Z";
 
                     case PropertyType.YesNo:
                         if (string.IsNullOrEmpty(property.VTBool.InnerText)) return null;
