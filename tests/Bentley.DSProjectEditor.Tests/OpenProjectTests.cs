@@ -24,6 +24,8 @@ namespace Bentley.DSProjectEditor.Tests
         static OpenProjectTests()
         {
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(s_root, "registry"));
+            // the editor's user settings (its recent lists) are the tests' own too: Mono keeps them under XDG_DATA_HOME
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(s_root, "data"));
             string client = Path.Combine(s_root, "client");
             Directory.CreateDirectory(Path.Combine(client, "bin"));
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "client", "idodma_mgd.dll"), Path.Combine(client, "bin", "idodma_mgd.dll"));
@@ -73,6 +75,27 @@ namespace Bentley.DSProjectEditor.Tests
             Assert.Equal("road works", node.ProjectModel.Project.Description);
             Assert.Equal(@"::ODMA\DMS\D7!Cds", node.ProjectModel.Document.OdmaId);
             Assert.Equal(@"::ODMA\DMS\F1!Cds", DatasourceSessionSettings.LastUsedProjectFolder);
+        }
+
+        [Fact]
+        public void RecentProject_OpensAgainFromTheRecentListOfTheNextSession()
+        {
+            var app = new App { MainWindow = new System.Windows.Window() };
+            object ui = Dms.Provider.UI;
+            ui.GetType().GetProperty("Selection").SetValue(ui, new List<string> { @"::ODMA\DMS\D7!Cds" });
+            using (var first = new ProjectEditorViewModel())
+                first.OpenProjectCmdExecute(null);
+            // meanwhile another user has taken the project out: the next session opens it read-only
+            File.WriteAllText(Path.Combine(_datasource, "Project A", ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=out\noutuser=ben\n");
+
+            // the next session reads the recent projects from the settings that the first one saved
+            var vm = new ProjectEditorViewModel { ProjectView = false };
+            RecentListItem recent = vm.RecentListViewModel.Items.Single(i => i.Odmaid == @"::ODMA\DMS\D7!Cds");
+            recent.OpenRecentProjectCmd.Execute(null);
+
+            ProjectViewModel project = vm.OpenedProjects.Single().ProjectModel;
+            Assert.Equal(new object[] { @"::ODMA\DMS\D7!Cds", true, true }, new object[] { project.Document.OdmaId, project.IsReadOnly, vm.ProjectView });
+            Assert.Single(vm.RecentListViewModel.Items, i => i.Odmaid == recent.Odmaid);
         }
     }
 }
