@@ -4,8 +4,12 @@
 // JSON form ("d", "results"): the web (GET <site>/_api/web) and the items of a list that a CAML query selects
 // (POST <site>/_api/web/lists/GetByTitle('<title>')/GetItems): Where with Eq, Contains, And and Or, OrderBy, the
 // items of the query's folder or of the list's root folder, or of all their folders with Scope='RecursiveAll'.
+// Each item is sent with every field of its list, null where it has no value.
 // A list that the file lacks is answered as the site answers it: 404, the list does not exist.
-//   SharePointSite.exe <site URL> <lists file>
+// The files of the site (a list's attachments, say) stand in the files folder, by their path under the site: a folder
+// is answered (GET <site>/_api/web/GetFolderByServerRelativeUrl('<URL>'), server-relative or absolute, and its /Files),
+// and a file's content at its URL; a folder or file that the folder lacks is answered 404.
+//   SharePointSite.exe <site URL> <lists file> [<files folder>]
 // The lists file: { "<list title>": { "RootFolder": "<server-relative URL>", "Items": [ { "<field>": <value>, ... } ] } },
 // the fields of each item as the site sends them (FileSystemObjectType 0 file, 1 folder; FileDirRef its folder).
 namespace SharePointSite
@@ -24,16 +28,18 @@ namespace SharePointSite
     public static class Program
     {
         private static readonly Regex s_getItems = new Regex(@"^/lists/GetByTitle\('((?:[^']|'')*)'\)/GetItems$", RegexOptions.IgnoreCase);
+        private static readonly Regex s_getFolder = new Regex(@"^/GetFolderByServerRelativeUrl\('((?:[^']|'')*)'\)(/Files)?$", RegexOptions.IgnoreCase);
 
         public static int Main(string[] args)
         {
-            if (args.Length != 2)
+            if (args.Length != 2 && args.Length != 3)
             {
-                Console.Error.WriteLine("usage: SharePointSite.exe <site URL> <lists file>");
+                Console.Error.WriteLine("usage: SharePointSite.exe <site URL> <lists file> [<files folder>]");
                 return 2;
             }
             var site = new Uri(args[0].TrimEnd('/'));
             JObject lists = JObject.Parse(File.ReadAllText(args[1]));
+            string files = args.Length > 2 ? Path.GetFullPath(args[2]) : null;
             var listener = new HttpListener();
             listener.Prefixes.Add(site.GetLeftPart(UriPartial.Authority) + "/");
             listener.Start();
@@ -43,32 +49,59 @@ namespace SharePointSite
                 HttpListenerContext context = listener.GetContext();
                 string body = new StreamReader(context.Request.InputStream).ReadToEnd();
                 int status = 200;
-                JObject answer;
-                try
+                string path = Uri.UnescapeDataString(context.Request.Url.AbsolutePath);
+                string file = LocalPath(site, files, path);
+                byte[] bytes;
+                if (context.Request.HttpMethod == "GET" && file != null && File.Exists(file))
                 {
-                    answer = Answer(site, lists, context.Request.HttpMethod, Uri.UnescapeDataString(context.Request.Url.AbsolutePath), body, ref status);
+                    bytes = File.ReadAllBytes(file);
+                    context.Response.ContentType = "application/octet-stream";
                 }
-                catch (Exception e)
+                else
                 {
-                    status = 500;
-                    answer = Error(e.Message);
+                    JObject answer;
+                    try
+                    {
+                        answer = Answer(site, lists, files, context.Request.HttpMethod, path, body, ref status);
+                    }
+                    catch (Exception e)
+                    {
+                        status = 500;
+                        answer = Error(e.Message);
+                    }
+                    bytes = Encoding.UTF8.GetBytes(answer.ToString());
+                    context.Response.ContentType = "application/json;odata=verbose;charset=utf-8";
                 }
                 Console.WriteLine(context.Request.HttpMethod + " " + context.Request.Url.AbsolutePath + ": " + status);
-                byte[] bytes = Encoding.UTF8.GetBytes(answer.ToString());
                 context.Response.StatusCode = status;
-                context.Response.ContentType = "application/json;odata=verbose;charset=utf-8";
                 context.Response.OutputStream.Write(bytes, 0, bytes.Length);
                 context.Response.Close();
             }
             return 0;
         }
 
-        private static JObject Answer(Uri site, JObject lists, string method, string path, string body, ref int status)
+        private static JObject Answer(Uri site, JObject lists, string files, string method, string path, string body, ref int status)
         {
             string api = site.AbsolutePath.TrimEnd('/') + "/_api/web";
             string rest = path.StartsWith(api, StringComparison.OrdinalIgnoreCase) ? path.Substring(api.Length) : null;
             if (rest == "" && method == "GET")
                 return new JObject { ["d"] = new JObject { ["Title"] = site.Segments.Last().Trim('/'), ["ServerRelativeUrl"] = site.AbsolutePath, ["Url"] = site.ToString() } };
+            Match getFolder = rest == null ? Match.Empty : s_getFolder.Match(rest);
+            if (getFolder.Success && method == "GET")
+            {
+                string url = getFolder.Groups[1].Value.Replace("''", "'");
+                string directory = LocalPath(site, files, url.Contains("://") ? new Uri(url).AbsolutePath : url);
+                if (directory == null || !Directory.Exists(directory))
+                {
+                    status = 404;
+                    return Error("File Not Found.");
+                }
+                string serverRelative = site.AbsolutePath.TrimEnd('/') + "/" + directory.Substring(files.Length).Trim(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, '/');
+                if (!getFolder.Groups[2].Success)
+                    return new JObject { ["d"] = new JObject { ["Name"] = Path.GetFileName(directory), ["ServerRelativeUrl"] = serverRelative } };
+                return new JObject { ["d"] = new JObject { ["results"] = new JArray(Directory.GetFiles(directory).OrderBy(f => f, StringComparer.Ordinal)
+                    .Select(f => new JObject { ["Name"] = Path.GetFileName(f), ["ServerRelativeUrl"] = serverRelative + "/" + Path.GetFileName(f) })) } };
+            }
             Match getItems = rest == null ? Match.Empty : s_getItems.Match(rest);
             if (!getItems.Success || method != "POST")
             {
@@ -97,7 +130,18 @@ namespace SharePointSite
                     ? (descending ? sorted.ThenByDescending(i => Field(i, name), ValueComparer.Instance) : sorted.ThenBy(i => Field(i, name), ValueComparer.Instance))
                     : (descending ? items.OrderByDescending(i => Field(i, name), ValueComparer.Instance) : items.OrderBy(i => Field(i, name), ValueComparer.Instance));
             }
-            return new JObject { ["d"] = new JObject { ["results"] = new JArray(items) } };
+            List<string> fields = list["Items"].Children<JObject>().SelectMany(item => item.Properties().Select(p => p.Name)).Distinct().ToList();
+            return new JObject { ["d"] = new JObject { ["results"] = new JArray(items.Select(item =>
+                new JObject(fields.Select(name => new JProperty(name, item[name] ?? JValue.CreateNull()))))) } };
+        }
+
+        /// <summary>The place in the files folder of a server-relative URL under the site, or null.</summary>
+        private static string LocalPath(Uri site, string files, string serverRelativeUrl)
+        {
+            string root = site.AbsolutePath.TrimEnd('/') + "/";
+            if (files == null || !serverRelativeUrl.StartsWith(root, StringComparison.OrdinalIgnoreCase))
+                return null;
+            return Path.Combine(files, serverRelativeUrl.Substring(root.Length).TrimEnd('/').Replace('/', Path.DirectorySeparatorChar));
         }
 
         private static JObject Error(string message)
