@@ -1,11 +1,21 @@
 // Example host of the SharePoint plug-in (123): does the part of the host that loads IPluginCA plug-ins. It creates
 // the plug-in's class SharePointPlugin.Plugin, hands it the settings of the settings file (key=value lines, # for a
-// comment) through Initialize, asks whether the site takes its session (TestPluginCookie) and runs the member that
-// the command line names, printing the items that the plug-in answers:
+// comment) through Initialize and the Yammer access token it kept (setting AccessToken) through SetYammerAccessToken,
+// asks whether the site takes its session (TestPluginCookie) and runs the member that the command line names, printing
+// what the plug-in answers:
 //   PluginCAHost.exe <settings file> folders <library> [<generation> <release label>]   root folders (GetRootFolderList)
 //   PluginCAHost.exe <settings file> search <keyword> <library> [<library> ...]          files found (GetSharePointSearchResults)
 //   PluginCAHost.exe <settings file> items <unique id> [<unique id> ...]                 items by unique id (getItemsByUniqueId)
-// The setting siteUrl names the site; the plug-in's failures are logged on the console (App.config).
+//   PluginCAHost.exe <settings file> tree <library> <folder URL> <folder unique id>      a folder's tree (getFolderData)
+//   PluginCAHost.exe <settings file> modules <library> <folder URL> <folder unique id>   a folder's modules (GetModulesList)
+//   PluginCAHost.exe <settings file> mapping <icon file>     products and libraries (GetAllProductLibraryMapping), the icon (DownloadSharePointIcon)
+//   PluginCAHost.exe <settings file> login [<user> <password>]    the sign-ins (SetCookieContainer, Login, LoginForYammer)
+//   PluginCAHost.exe <settings file> feed <product id>       the product's Yammer group (GetYammerGroupProductMapping), its feed (getYammerData)
+//   PluginCAHost.exe <settings file> yammer-search <keyword> Yammer posts found (getYammerSearchResults)
+//   PluginCAHost.exe <settings file> post <message id>       a post's thread (GetCompletePost)
+//   PluginCAHost.exe <settings file> like|unlike <message id>, reply <message id> <text>   (LikeYammerPost, UnlikeYammerPost,
+//                                                            ReplyYammerPost), then the post's thread as the host shows it again
+// The setting siteUrl names the site, yammerUrl the Yammer service; the plug-in's failures are logged on the console (App.config).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -20,7 +30,7 @@ namespace PluginCAHost
         {
             if (args.Length < 2)
             {
-                Console.Error.WriteLine("usage: PluginCAHost.exe <settings file> folders|search|items <argument> ...");
+                Console.Error.WriteLine("usage: PluginCAHost.exe <settings file> folders|search|items|tree|modules|mapping|login|feed|yammer-search|post|like|unlike|reply <argument> ...");
                 return 2;
             }
             var settings = File.ReadAllLines(args[0])
@@ -30,6 +40,7 @@ namespace PluginCAHost
 
             IPluginCA plugin = new SharePointPlugin.Plugin();
             plugin.Initialize(settings);
+            plugin.SetYammerAccessToken(settings);
             Console.WriteLine("plug-in " + plugin.Name + " at " + plugin.DomainUrl + ", session taken: " + plugin.TestPluginCookie());
 
             List<string> rest = args.Skip(2).ToList();
@@ -45,14 +56,72 @@ namespace PluginCAHost
                 case "items":
                     items = plugin.getItemsByUniqueId(null, rest);
                     break;
+                case "tree":
+                    Print(plugin.getFolderData(null, rest[0], rest[1].Substring(rest[1].LastIndexOf('/') + 1), rest[1], rest[2]), "");
+                    return 0;
+                case "modules":
+                    items = plugin.GetModulesList(rest[0], rest[1], rest[2]);
+                    break;
+                case "mapping":
+                    foreach (ProductLibraryMapping mapping in plugin.GetAllProductLibraryMapping())
+                        Console.WriteLine("product " + mapping.ProductID + " " + mapping.ProductName + ": " + mapping.LibraryType + " " + mapping.LibraryName);
+                    bool downloaded = plugin.DownloadSharePointIcon(rest[0]);
+                    Console.WriteLine("icon downloaded: " + downloaded + (downloaded ? " (" + new FileInfo(rest[0]).Length + " bytes)" : ""));
+                    return 0;
+                case "login":
+                    Console.WriteLine("session from the browser: " + plugin.SetCookieContainer());
+                    if (rest.Count >= 2)
+                        plugin.Login(rest[0], rest[1]);
+                    else
+                        Console.WriteLine("signed in: " + plugin.Login());
+                    Console.WriteLine("session taken: " + plugin.TestPluginCookie());
+                    plugin.LoginForYammer();
+                    Console.WriteLine("Yammer access token: " + (plugin.IsYammerAccessTokenPresent() ? plugin.GetYammerAccessToken() : "none"));
+                    return 0;
+                case "feed":
+                    foreach (YammerGroupProductMapping mapping in plugin.GetYammerGroupProductMapping(rest[0]))
+                        Console.WriteLine("product " + mapping.ProductID + " " + mapping.ProductName + ": group " + mapping.YammerGroupID);
+                    Posts(plugin.getYammerData());
+                    return 0;
+                case "yammer-search":
+                    Posts(plugin.getYammerSearchResults(rest[0]));
+                    return 0;
+                case "post":
+                    Posts(plugin.GetCompletePost(rest[0]));
+                    return 0;
+                case "like":
+                case "unlike":
+                case "reply":
+                    string status = args[1] == "like" ? plugin.LikeYammerPost(rest[0]) : args[1] == "unlike" ? plugin.UnlikeYammerPost(rest[0]) : plugin.ReplyYammerPost(rest[0], rest[1]);
+                    Console.WriteLine(args[1] + " " + rest[0] + ": " + (status == "" ? "(no answer)" : status));
+                    Posts(plugin.GetCompletePost(rest[0]));
+                    return 0;
                 default:
-                    Console.Error.WriteLine("unknown member " + args[1] + " (folders, search, items)");
+                    Console.Error.WriteLine("unknown member " + args[1] + " (folders, search, items, tree, modules, mapping, login, feed, yammer-search, post, like, unlike, reply)");
                     return 2;
             }
             foreach (CAProperties item in items ?? new List<CAProperties>())
                 Console.WriteLine(item.FileType + " " + item.Title + " " + item.UniqueId + " " + item.Url + " (" + item.LibraryName + ")");
             Console.WriteLine((items == null ? 0 : items.Count) + " item(s)");
             return 0;
+        }
+
+        static void Print(List<TreeItem> tree, string indent)
+        {
+            foreach (TreeItem item in tree)
+            {
+                Console.WriteLine(indent + item.Type + " " + item.Title + " " + item.UniqueId + " " + item.Url);
+                Print(item.children, indent + "  ");
+            }
+        }
+
+        static void Posts(List<CAProperties> posts)
+        {
+            foreach (CAProperties post in posts)
+                Console.WriteLine("post " + post.MessageID + (string.IsNullOrEmpty(post.RepliedToID) ? "" : " (reply to " + post.RepliedToID + ")")
+                    + " by " + (string.IsNullOrEmpty(post.Title) ? post.Author : post.Title) + (string.IsNullOrEmpty(post.GroupName) ? "" : " in " + post.GroupName)
+                    + ", " + post.Created + ": " + post.Description + (post.LikedBy == null ? "" : " [" + post.LikedBy + " like(s)" + (post.IsLiked ? ", yours" : "") + "]"));
+            Console.WriteLine(posts.Count + " post(s)");
         }
     }
 }
