@@ -347,10 +347,11 @@ namespace PwIntegrationProvider
             return long.TryParse(GetVersion(documenOdmaid), out num) ? num : 1;
         }
 
+        // The data source keeps a document's latest version only (CreateVersion files the new version in its place): the
+        // version string of that version, which the callers (the project editor, 014/079) compare with GetVersion.
         public string GetLatestVersion(string documenOdmaid)
         {
-            string file = Data.DocFile(documenOdmaid);
-            return file == null ? null : Data.Moniker(file);
+            return GetVersion(documenOdmaid);
         }
 
         public DateTime GetUpdateTime(string documenOdmaid)

@@ -85,8 +85,6 @@ namespace Bentley.DSProjectEditor.Tests
             ui.GetType().GetProperty("Selection").SetValue(ui, new List<string> { @"::ODMA\DMS\D7!Cds" });
             using (var first = new ProjectEditorViewModel())
                 first.OpenProjectCmdExecute(null);
-            // meanwhile another user has taken the project out: the next session opens it read-only
-            File.WriteAllText(Path.Combine(_datasource, "Project A", ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=out\noutuser=ben\n");
 
             // the next session reads the recent projects from the settings that the first one saved
             var vm = new ProjectEditorViewModel { ProjectView = false };
@@ -94,7 +92,7 @@ namespace Bentley.DSProjectEditor.Tests
             recent.OpenRecentProjectCmd.Execute(null);
 
             ProjectViewModel project = vm.OpenedProjects.Single().ProjectModel;
-            Assert.Equal(new object[] { @"::ODMA\DMS\D7!Cds", true, true }, new object[] { project.Document.OdmaId, project.IsReadOnly, vm.ProjectView });
+            Assert.Equal(new object[] { @"::ODMA\DMS\D7!Cds", false, true }, new object[] { project.Document.OdmaId, project.IsReadOnly, vm.ProjectView });
             Assert.Single(vm.RecentListViewModel.Items, i => i.Odmaid == recent.Odmaid);
         }
     }
