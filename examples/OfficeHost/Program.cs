@@ -1,16 +1,22 @@
 // Example host of the Office add-in PWOfficeAddInImpl (045) and the design-map add-in that extends it (051's
-// WordConnect): does Office's part with the Word stand-in (stubs/Microsoft.Office.Interop.Word). It starts Word,
-// creates the add-in by its ProgId (as the add-in's registered COM shim does), connects it (OnConnection,
-// OnStartupComplete: the add-in loads its custom events processors from the registry), loads its ribbon (GetCustomUI,
-// onLoad) and then does what the arguments say, in their order: an ODMA id is opened as the DMS client opens a
-// document in Word (through the add-in's integrator); --select TEXT selects that text in the active document;
-// --pick NAME is the item the user picks in the chooser windows and drop-downs from then on (else the user cancels
-// them); any other argument is a ribbon control's id, whose onAction callback (named by the add-in's ribbon XML)
-// Office calls. The windows the add-in opens are printed and answered (messages with OK). Last it prints the ribbon's
-// DMS controls and quits Word, which closes the documents (the add-in reports a DMS document's close to the DMS
-// client, which checks it in), then disconnects the add-in. Run under Xvfb with
-// LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
-// Arguments: [--progid PROGID] (ODMA id | --select TEXT | --pick NAME | control id) ...
+// WordConnect and ExcelConnect): does Office's part with the stand-in of the application --app names (Word, the
+// default, Excel, PowerPoint, Visio, Project or Outlook: Applications.cs). It starts the application, creates the
+// add-in by its ProgId (as the add-in's registered COM shim does), connects it (OnConnection, OnStartupComplete: the
+// add-in loads its custom events processors from the registry), loads its ribbon (GetCustomUI, onLoad) and then does
+// what the arguments say, in their order: an ODMA id is opened as the DMS client opens a document in the application
+// (through the add-in's integrator); --select WHAT selects in the application (Word: that text of the active
+// document; Excel: the cells of that address; Outlook: the mail of that subject); --type TEXT is what the user types
+// (Word: in place of the selection; Excel: into the active cell; PowerPoint, Visio, Project: a slide, shape or task
+// of the text); --pick NAME is the item the user picks in the chooser windows and drop-downs from then on (else the
+// user cancels them); any other argument is a ribbon control's id, whose onAction callback (named by the add-in's
+// ribbon XML) Office calls: for a built-in command that the add-in takes over (FileSave, FileClose, ...), Office
+// then runs the command itself unless the callback cancelled it (Save and Close; its own dialogs, Open and Save As,
+// are not rebuilt). The windows the add-in opens are printed and answered (messages with OK, a list of items with
+// its items selected). Last it prints the ribbon's DMS controls and quits the application, which closes the
+// documents (the add-in reports a DMS document's close to the DMS client, which checks it in), then disconnects the
+// add-in. Run under Xvfb with LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE
+// set (DMS on).
+// Arguments: [--app NAME] (ODMA id | --select WHAT | --type TEXT | --pick NAME | control id) ...
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -19,7 +25,6 @@ using System.Windows.Forms;
 using System.Xml.Linq;
 using Extensibility;
 using Microsoft.Office.Core;
-using Word = Microsoft.Office.Interop.Word;
 
 namespace OfficeHost
 {
@@ -48,7 +53,7 @@ namespace OfficeHost
 
     static class Program
     {
-        static Word.Application s_word;
+        static OfficeApplication s_application;
         static object s_addIn;
         static readonly AddInEntry s_entry = new AddInEntry { ProgId = "PWOfficeAddIn.ConnectProxy_15", Connect = true };
         static XElement s_ui;
@@ -58,21 +63,20 @@ namespace OfficeHost
         static int Main(string[] args)
         {
             var arguments = args.ToList();
-            int progIdAt = arguments.IndexOf("--progid");
-            string progId = progIdAt < 0 ? "PWOfficeAddIn.Office15Connector" : arguments[progIdAt + 1];
-            if (progIdAt >= 0)
-                arguments.RemoveRange(progIdAt, 2);
+            int appAt = arguments.IndexOf("--app");
+            string name = appAt < 0 ? "Word" : arguments[appAt + 1];
+            if (appAt >= 0)
+                arguments.RemoveRange(appAt, 2);
 
-            // Word starts; the add-in's COM shim creates the add-in by its ProgId, and Office connects it
-            s_word = (Word.Application)Microsoft.VisualBasic.Interaction.CreateObject("Word.Application");
-            s_word.Visible = true;
-            s_addIn = Microsoft.VisualBasic.Interaction.CreateObject(progId);
+            // the application starts; the add-in's COM shim creates the add-in by its ProgId, and Office connects it
+            s_application = OfficeApplication.Start(name, s_entry);
+            s_addIn = Microsoft.VisualBasic.Interaction.CreateObject("PWOfficeAddIn.Office15Connector");
             Array custom = new object[0];
-            ((IDTExtensibility2)s_addIn).OnConnection(s_word, ext_ConnectMode.ext_cm_Startup, s_entry, ref custom);
+            ((IDTExtensibility2)s_addIn).OnConnection(s_application.Application, ext_ConnectMode.ext_cm_Startup, s_entry, ref custom);
             ((IDTExtensibility2)s_addIn).OnStartupComplete(ref custom);
-            s_ui = XElement.Parse(((IRibbonExtensibility)s_addIn).GetCustomUI("Microsoft.Word.Document"));
+            s_ui = XElement.Parse(((IRibbonExtensibility)s_addIn).GetCustomUI(s_application.RibbonId));
             Call((string)s_ui.Attribute("onLoad"), new Ribbon());
-            Console.WriteLine("connected " + progId + "; DMS tab: " + string.Join(", ", Tab().Elements().Select(g => (string)g.Attribute("label"))));
+            Console.WriteLine("connected to " + name + "; DMS tab: " + string.Join(", ", Tab().Elements().Select(g => (string)g.Attribute("label"))));
 
             var user = new Timer { Interval = 100 };
             user.Tick += (sender, e) => AnswerWindows();
@@ -82,7 +86,9 @@ namespace OfficeHost
                 if (arguments[i].StartsWith("::ODMA", StringComparison.OrdinalIgnoreCase))
                     Open(arguments[i]);
                 else if (arguments[i] == "--select" && i + 1 < arguments.Count)
-                    Select(arguments[++i]);
+                    Console.WriteLine(s_application.Select(arguments[++i]));
+                else if (arguments[i] == "--type" && i + 1 < arguments.Count)
+                    Type(arguments[++i]);
                 else if (arguments[i] == "--pick" && i + 1 < arguments.Count)
                     s_pick = arguments[++i];
                 else
@@ -91,10 +97,13 @@ namespace OfficeHost
 
             Console.WriteLine("ribbon: " + string.Join(", ", Tab().Descendants().Where(c => c.Attribute("getEnabled") != null)
                 .Select(c => Id(c) + (true.Equals(Get(c, "getEnabled")) ? "" : " (disabled)"))));
-            // Word quits: its documents close (the add-in reports a DMS document's close to the DMS client, which
-            // checks it in), then Office disconnects the add-in
-            Console.WriteLine("quit: Word closes " + string.Join(", ", s_word.Documents.Cast<Word.Document>().Select(d => d.Name)));
-            ((Word._Application)s_word).Quit();
+            // the application quits: its documents close (the add-in reports a DMS document's close to the DMS
+            // client, which checks it in) while Office's message loop runs on a moment, then Office disconnects the
+            // add-in
+            Console.WriteLine("quit: " + name + " closes " + string.Join(", ", s_application.Documents));
+            s_application.Quit();
+            for (DateTime end = DateTime.Now.AddSeconds(1); DateTime.Now < end; System.Threading.Thread.Sleep(50))
+                Application.DoEvents();
             ((IDTExtensibility2)s_addIn).OnBeginShutdown(ref custom);
             try
             {
@@ -102,7 +111,7 @@ namespace OfficeHost
             }
             catch (ArgumentException)
             {
-                // Marshal.ReleaseComObject of Word's objects: they are no COM objects here
+                // Marshal.ReleaseComObject of the application's objects: they are no COM objects here
             }
             user.Dispose();
             return 0;
@@ -127,42 +136,43 @@ namespace OfficeHost
 
         static object Get(XElement control, string callback)
         {
-            return Call((string)control.Attribute(callback), new RibbonControl { Id = Id(control) });
+            return Call((string)control.Attribute(callback), new RibbonControl { Id = Id(control), Context = s_application.Context });
         }
 
-        /// <summary>The DMS client opens the document in Word through the add-in's integrator (its DDE server).</summary>
+        /// <summary>The DMS client opens the document in the application through the add-in's integrator (its DDE
+        /// server).</summary>
         static void Open(string odmaId)
         {
-            Word.Document before = s_word.ActiveDocument;
+            string before = s_application.Active;
             try
             {
                 ((pwintegrator.Interop.PWIntegratorClass)s_entry.Object).OpenThroughDde(odmaId, false);
             }
             catch (ArgumentException)
             {
-                // Marshal.ReleaseComObject of Word's document: no COM object here
+                // Marshal.ReleaseComObject of the application's document: no COM object here
             }
-            Word.Document doc = s_word.ActiveDocument;
-            Console.WriteLine("open " + odmaId + ": " + (doc == null || doc == before ? "nothing opened" : doc.FullName + (doc.ReadOnly ? " (read-only)" : "")));
+            string opened = s_application.Active;
+            Console.WriteLine("open " + odmaId + ": " + (opened == "" || opened == before ? "nothing opened" : opened));
         }
 
-        /// <summary>The user selects the first place of the text in the active document.</summary>
-        static void Select(string text)
+        static void Type(string text)
         {
-            Word.Document doc = s_word.ActiveDocument;
-            int at = doc == null ? -1 : doc.Range().Text.IndexOf(text, StringComparison.Ordinal);
-            if (at < 0)
+            try
             {
-                Console.WriteLine("select: \"" + text + "\" is not in the document");
-                return;
+                s_application.Type(text);
+                Console.WriteLine("typed \"" + text + "\" in " + s_application.Active);
             }
-            doc.Range(at, at + text.Length).Select();
-            Console.WriteLine("selected \"" + text + "\"");
+            catch (Exception e)
+            {
+                Console.WriteLine("type: " + e.Message);
+            }
         }
 
         /// <summary>Office shows the ribbon's state (the add-in's drop-downs, the control's enabled state), then the user
-        /// clicks the control: Office calls its onAction; the marks the add-in leaves in the document and the control's
-        /// supertip are printed.</summary>
+        /// clicks the control: Office calls its onAction (for a built-in command it took over, then runs the command
+        /// unless the add-in cancelled it); the marks the add-in leaves in the document and the control's supertip are
+        /// printed.</summary>
         static void Click(string id)
         {
             XElement control = s_ui.Descendants().FirstOrDefault(c => Id(c) == id && c.Attribute("onAction") != null);
@@ -179,9 +189,9 @@ namespace OfficeHost
                 return;
             }
             Console.WriteLine("click " + id);
-            string marks = Marks();
+            string marks = s_application.Marks();
             MethodInfo action = s_addIn.GetType().GetMethod((string)control.Attribute("onAction"));
-            var ribbonControl = new RibbonControl { Id = id };
+            var ribbonControl = new RibbonControl { Id = id, Context = s_application.Context };
             object[] arguments = action.GetParameters().Length == 1 ? new object[] { ribbonControl } : new object[] { ribbonControl, false };
             if (control.Attribute("getItemCount") != null)
             {
@@ -197,6 +207,8 @@ namespace OfficeHost
             try
             {
                 action.Invoke(s_addIn, arguments);
+                if (control.Name.LocalName == "command" && false.Equals(arguments[1]))
+                    BuiltIn(id);
             }
             catch (TargetInvocationException e)
             {
@@ -204,33 +216,44 @@ namespace OfficeHost
                 Console.WriteLine("  " + id + " failed: " + e.InnerException.GetType().Name + ": " + e.InnerException.Message);
             }
             Application.DoEvents();
-            if (Marks() != marks)
-                Console.Write(Marks());
+            if (s_application.Marks() != marks)
+                Console.Write(s_application.Marks());
             if (control.Attribute("getSupertip") != null)
                 Console.WriteLine("  " + id + ": " + Get(control, "getSupertip"));
         }
 
-        /// <summary>The bookmarks and comments of the active document.</summary>
-        static string Marks()
+        /// <summary>The application's own command, which the add-in did not cancel: Save and Close of the active
+        /// document; the others show dialogs of the application's own, which are not rebuilt.</summary>
+        static void BuiltIn(string id)
         {
-            Word.Document doc = s_word.ActiveDocument;
-            if (doc == null)
-                return "";
-            var marks = new System.Text.StringBuilder();
-            foreach (Word.Bookmark bookmark in doc.Bookmarks)
-                marks.AppendLine("  bookmark " + bookmark.Name + ": \"" + bookmark.Range.Text + "\"");
-            foreach (Word.Comment comment in (System.Collections.IEnumerable)doc.Comments)
-                marks.AppendLine("  comment " + comment.Range.Text + " by " + comment.Author);
-            return marks.ToString();
+            string active = s_application.Active;
+            if (id == "FileSave")
+                s_application.Save();
+            else if (id == "FileClose")
+                s_application.Close();
+            else
+            {
+                Console.WriteLine("  " + id + ": the application's own dialog, not rebuilt (cancelled)");
+                return;
+            }
+            Console.WriteLine("  " + id + ": " + active);
         }
 
         /// <summary>The user answers the windows the add-in opens: a chooser picks the item that --pick named, else it
-        /// is cancelled; a message is read and closed.</summary>
+        /// is cancelled; a list of items is accepted with the items it selects (its OK button); a message is read and
+        /// closed.</summary>
         static void AnswerWindows()
         {
             foreach (Form form in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToArray())
             {
                 TreeView tree = Controls(form).OfType<TreeView>().FirstOrDefault();
+                ListBox list = Controls(form).OfType<ListBox>().FirstOrDefault();
+                if (tree == null && list != null)
+                {
+                    Console.WriteLine("  window \"" + form.Text + "\": " + string.Join(", ", list.SelectedItems.Cast<object>()) + " selected; OK");
+                    Controls(form).OfType<Button>().First(b => b.DialogResult == DialogResult.OK).PerformClick();
+                    continue;
+                }
                 if (tree == null)
                 {
                     Console.WriteLine("  message \"" + form.Text + "\": " + string.Join(" ", form.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic)

@@ -1,7 +1,7 @@
 // Stand-in for the Excel automation interfaces (Office primary interop assembly, not served): the interfaces, events
-// and enumerations that the application linker (044) and the Office add-in (045) call. Excel itself cannot be had,
-// so nothing here implements them (a test may); members whose results the linker goes on using late-bound are typed
-// object, as Excel's automation hands them back. Optional parameters let Visual Basic callers leave them out.
+// and enumerations that the application linker (044) and the Office add-in (045) call (Excel itself: ApplicationClass.cs);
+// members whose results the linker goes on using late-bound are typed object, as Excel's automation hands them back.
+// Optional parameters let Visual Basic callers leave them out.
 using System.Collections;
 using System.Runtime.InteropServices;
 using Microsoft.Office.Core;
@@ -152,21 +152,16 @@ namespace Microsoft.Office.Interop.Excel
         Application Application { get; }
         object Cells { get; }
         int Column { get; }
-        object End { get; }
         object Interior { get; }
         object Left { get; }
         object Next { get; }
         int Row { get; }
-        object Rows { get; }
         string Text { get; }
         object Top { get; }
         object Validation { get; }
         object Value { get; set; }
         object Worksheet { get; }
         void Activate();
-        void Copy(object destination = null);
-        void Cut(object destination = null);
-        void Paste();
         void Select();
         void Show();
     }

@@ -1,5 +1,5 @@
 // Stand-in for Microsoft Project's type library (Microsoft.Office.Interop.MSProject): the interfaces, events and
-// enums that the Office add-in (045) calls. Project is a host program that can't be had here: interfaces only.
+// enums that the Office add-in (045) calls (Project itself: ApplicationClass.cs).
 namespace Microsoft.Office.Interop.MSProject
 {
     using System.Collections;
@@ -55,6 +55,8 @@ namespace Microsoft.Office.Interop.MSProject
         bool FileOpenEx(object Name, object ReadOnly);
         bool FileCloseEx(PjSaveType Save, object NoAuto, object CheckIn);
         bool DocumentExport(string FileName, PjDocExportType FileType);
+        bool FileSave();
+        void Quit();
     }
 
     /// <summary>Project's application: its members and its events.</summary>

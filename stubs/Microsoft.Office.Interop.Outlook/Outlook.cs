@@ -1,5 +1,5 @@
 // Stand-in for Microsoft Outlook's type library (Microsoft.Office.Interop.Outlook): the interfaces, events and enums
-// that the Office add-in (045) calls. Outlook is a host program that can't be had here: interfaces only. The item
+// that the Office add-in (045) calls (Outlook itself: ApplicationClass.cs). The item
 // kinds share the members the add-in calls on each (Attachments, Subject, SaveAs) through OutlookItem.
 namespace Microsoft.Office.Interop.Outlook
 {
@@ -26,6 +26,7 @@ namespace Microsoft.Office.Interop.Outlook
         Explorers Explorers { get; }
         Explorer ActiveExplorer();
         COMAddIns COMAddIns { get; }
+        void Quit();
     }
 
     public delegate void ApplicationEvents_11_QuitEventHandler();

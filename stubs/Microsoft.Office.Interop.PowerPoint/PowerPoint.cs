@@ -1,5 +1,5 @@
 // Stand-in for Microsoft PowerPoint's type library (Microsoft.Office.Interop.PowerPoint): the interfaces, events and
-// enums that the Office add-in (045) calls. PowerPoint is a host program that can't be had here: interfaces only.
+// enums that the Office add-in (045) calls (PowerPoint itself: ApplicationClass.cs).
 namespace Microsoft.Office.Interop.PowerPoint
 {
     using System.Collections;
@@ -24,6 +24,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         Presentation ActivePresentation { get; }
         COMAddIns COMAddIns { get; }
         CommandBars CommandBars { get; }
+        void Quit();
     }
 
     /// <summary>PowerPoint's application: its members and its events.</summary>
@@ -44,6 +45,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         string Path { get; }
         MsoTriState ReadOnly { get; }
         MsoTriState Saved { get; set; }
+        void Save();
         void Close();
     }
 }

@@ -1,5 +1,5 @@
 // Stand-in for Microsoft Visio's type library (Microsoft.Office.Interop.Visio): the interfaces, events and enums that
-// the Office add-in (045) calls. Visio is a host program that can't be had here: interfaces only.
+// the Office add-in (045) calls (Visio itself: ApplicationClass.cs).
 namespace Microsoft.Office.Interop.Visio
 {
     using System.Collections;
@@ -35,6 +35,7 @@ namespace Microsoft.Office.Interop.Visio
         Windows Windows { get; }
         COMAddIns COMAddIns { get; }
         CommandBars CommandBars { get; }
+        void Quit();
     }
 
     /// <summary>Visio's application: its members and its events.</summary>
@@ -58,6 +59,7 @@ namespace Microsoft.Office.Interop.Visio
         bool Saved { get; set; }
         Pages Pages { get; }
         short SaveAs(string FileName);
+        void Save();
         void Close();
     }
 

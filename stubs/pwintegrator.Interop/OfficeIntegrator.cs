@@ -355,10 +355,11 @@ namespace pwintegrator.Interop
             return OdmaPrefix + id;
         }
 
-        /// <summary>The local path under which a new document is saved.</summary>
+        /// <summary>ODMA's save-as of a new document, in the folder the client gives it: the ODMA id of the document
+        /// saved (where the document is none of the data source's, none).</summary>
         public string OdmaSaveAs(string odmaId, int flags)
         {
-            return GetDocumentPathByODMAId(odmaId);
+            return ById(odmaId) == null ? "" : odmaId;
         }
 
         public void GetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, ref string value)

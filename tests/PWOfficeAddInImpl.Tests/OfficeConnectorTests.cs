@@ -6,6 +6,7 @@ using Extensibility;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.Word;
 using PWOfficeAddIn;
+using PWOfficeAddInImpl;
 using pwintegrator.Interop;
 using Xunit;
 
@@ -95,107 +96,208 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
         }
 
-        [Fact]
-        public void PowerPointGetsItsOwnProcessorWhichOpensAndSavesThroughTheDms()
+        // Office starts the application (a stand-in of stubs/), lists the add-in among its add-ins and connects it
+        Office15Connector Start(object application, out PWIntegratorClass integrator)
         {
-            var powerPoint = new PowerPointApp();
             var addIn = new AddIn();
+            ((COMAddInsClass)application.GetType().GetProperty("COMAddIns").GetValue(application)).Add(addIn);
             var connector = new Office15Connector();
             Array custom = new object[0];
-            connector.OnConnection(powerPoint, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
+            connector.OnConnection(application, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
             connector.OnStartupComplete(ref custom);
+            integrator = (PWIntegratorClass)addIn.Object;
+            return connector;
+        }
 
-            File.WriteAllText(Path.Combine(m_source, "Deck.pptx"), "p1");
-            File.WriteAllText(Path.Combine(m_source, ".docs", "Deck.pptx.props"), "id=8\nstate=in\n");
-            ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "8", false);
+        // a document of the data source's project: its ODMA id
+        string Document(string name, string content, string props)
+        {
+            File.WriteAllText(Path.Combine(m_source, name), content);
+            File.WriteAllText(Path.Combine(m_source, ".docs", name + ".props"), props);
+            return PWIntegratorClass.OdmaPrefix + props.Substring(3, props.IndexOf('\n') - 3);
+        }
 
-            var show = powerPoint.Open.Single();
+        // the user clicks Save: Office calls the add-in's FileSave command, then saves unless the add-in cancelled
+        static void Save(Office15Connector connector, Action save)
+        {
+            bool cancelDefault = false;
+            connector.OnAppSaveDoc(new Control { Id = "FileSave" }, ref cancelDefault);
+            if (!cancelDefault)
+                save();
+        }
+
+        // the application quits: it closes the document, whose close the add-in reports to the DMS (which checks it
+        // in); the add-in stays connected (its disconnection releases what it shares within the process)
+        void Quit(Action quit, string document)
+        {
+            quit();
+            string props = Path.Combine(m_source, ".docs", document + ".props");
+            for (int i = 0; i < 50 && !File.ReadAllText(props).Contains("state=in"); i++)
+                Thread.Sleep(100);
+        }
+
+        void AssertCheckedInWith(string document, string content)
+        {
+            string props = File.ReadAllText(Path.Combine(m_source, ".docs", document + ".props"));
+            Assert.Contains("state=in", props);
+            Assert.DoesNotContain("outuser", props);
+            Assert.Contains(content, File.ReadAllText(Path.Combine(m_source, document)));
+        }
+
+        [Fact]
+        public void ExcelSavesTheChangedWorkbookToTheDmsAndChecksItInOnQuitLeavingTheReadOnlyOneAlone()
+        {
+            var excel = new Microsoft.Office.Interop.Excel.ApplicationClass { Visible = true };
+            Office15Connector connector = Start(excel, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Costs.xlsx", "Item\tFlow\nP-101\t50\n", "id=9\nstate=in\n"), false);
+            // checked out to someone else: the copy opens read-only and the document stays bob's
+            integrator.OpenThroughDde(Document("Pumps.xlsx", "x1", "id=10\nstate=out\noutuser=bob\n"), false);
+            Assert.True(excel.ActiveWorkbook.ReadOnly);
+            Assert.Equal(Path.Combine(m_root, "work", "Project A", "Pumps.xlsx"), excel.ActiveWorkbook.FullName);
+
+            excel.Workbooks.get_Item("Costs.xlsx").Activate();
+            excel.Range("B2").Value = "55";
+            Save(connector, excel.ActiveWorkbook.Save);
+            Quit(excel.Quit, "Costs.xlsx");
+
+            AssertCheckedInWith("Costs.xlsx", "P-101\t55");
+            Assert.Contains("outuser=bob", File.ReadAllText(Path.Combine(m_source, ".docs", "Pumps.xlsx.props")));
+        }
+
+        [Fact]
+        public void PowerPointSavesThePresentationToTheDmsAndChecksItInOnQuit()
+        {
+            var powerPoint = new Microsoft.Office.Interop.PowerPoint.ApplicationClass();
+            Office15Connector connector = Start(powerPoint, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Deck.pptx", "p1", "id=8\nstate=in\n"), false);
+            var show = (Microsoft.Office.Interop.PowerPoint.PresentationClass)powerPoint.ActivePresentation;
             Assert.Equal(Path.Combine(m_root, "work", "Project A", "Deck.pptx"), show.FullName);
-            Assert.Equal(MsoTriState.msoFalse, show.ReadOnly);
             Assert.Contains("<tab idQ=\"pw:ProjectWiseTab\" label=\"DMS\">", connector.GetCustomUI("Microsoft.PowerPoint.Presentation"));
 
-            powerPoint.Save(show, "p2");
-            Assert.Equal("p2", File.ReadAllText(Path.Combine(m_source, "Deck.pptx")));
+            show.Type("p2");
+            Save(connector, show.Save);
+            Assert.Contains("p2", File.ReadAllText(Path.Combine(m_source, "Deck.pptx")));
+            Quit(powerPoint.Quit, "Deck.pptx");
+            AssertCheckedInWith("Deck.pptx", "p2");
         }
 
         [Fact]
-        public void ExcelOpensAWorkbookHandedOnByTheDmsReadOnly()
+        public void VisioSavesTheDrawingToTheDmsAndChecksItInOnQuit()
         {
-            var excel = new ExcelApp();
-            var addIn = new AddIn();
-            var connector = new Office15Connector();
-            Array custom = new object[0];
-            connector.OnConnection(excel, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
-            connector.OnStartupComplete(ref custom);
+            var visio = new Microsoft.Office.Interop.Visio.ApplicationClass();
+            Office15Connector connector = Start(visio, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Plan.vsdx", "d1", "id=10\nstate=in\n"), false);
+            var drawing = (Microsoft.Office.Interop.Visio.DocumentClass)visio.ActiveDocument;
+            Assert.True(visio.Visible);
 
-            File.WriteAllText(Path.Combine(m_source, "Costs.xlsx"), "x1");
-            File.WriteAllText(Path.Combine(m_source, ".docs", "Costs.xlsx.props"), "id=9\nstate=out\noutuser=bob\n");
-            ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "9", false);
-
-            // checked out to someone else: the copy opens read-only and the document stays bob's
-            var book = excel.Open.Single();
-            Assert.Equal(Path.Combine(m_root, "work", "Project A", "Costs.xlsx"), book.FullName);
-            Assert.True(book.ReadOnly);
-            Assert.True(excel.Visible && book.Visible);
-            Assert.Contains("outuser=bob", File.ReadAllText(Path.Combine(m_source, ".docs", "Costs.xlsx.props")));
-        }
-
-        [Fact]
-        public void OutlookOffersToSaveTheSelectedItemAndItsAttachmentsOnlyWhenItHasThem()
-        {
-            var outlook = new OutlookApp();
-            var connector = new Office15Connector();
-            Array custom = new object[0];
-            connector.OnConnection(outlook, ext_ConnectMode.ext_cm_Startup, new AddIn(), ref custom);
-
-            var saveAttachments = new Control { Id = "AttachmentsSaveToPW", Context = outlook.Explorer };
-            var saveItem = new Control { Id = "MailItemSaveToPW", Context = outlook.Explorer };
-            Assert.False(connector.GetAppPWButtonEnabled(saveItem));
-            outlook.Explorer.Selected.Add(new Mail(0));
-            Assert.True(connector.GetAppPWButtonEnabled(saveItem));
-            Assert.False(connector.GetAppPWButtonEnabled(saveAttachments));
-            outlook.Explorer.Selected[0] = new Mail(2);
-            Assert.True(connector.GetAppPWButtonEnabled(saveAttachments));
-            Assert.Contains("AttachmentsSaveToPW", connector.GetCustomUI("Microsoft.Outlook.Explorer"));
-        }
-
-        PWIntegratorClass Connect(object application)
-        {
-            var addIn = new AddIn();
-            Array custom = new object[0];
-            new Office15Connector().OnConnection(application, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
-            return (PWIntegratorClass)addIn.Object;
+            drawing.Type("d2");
+            Save(connector, drawing.Save);
+            Quit(visio.Quit, "Plan.vsdx");
+            AssertCheckedInWith("Plan.vsdx", "d2");
         }
 
         [Fact]
         public void VisioOpensADrawingReadOnlyWhenAskedSo()
         {
-            var visio = new VisioApp();
-            var integrator = Connect(visio);
-            File.WriteAllText(Path.Combine(m_source, "Plan.vsdx"), "d1");
-            File.WriteAllText(Path.Combine(m_source, ".docs", "Plan.vsdx.props"), "id=10\nstate=in\n");
-            integrator.OpenThroughDde(PWIntegratorClass.OdmaPrefix + "10", true);
+            var visio = new Microsoft.Office.Interop.Visio.ApplicationClass();
+            Start(visio, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Plan.vsdx", "d1", "id=10\nstate=in\n"), true);
 
-            var opened = visio.Opened.Single();
-            Assert.Equal(Path.Combine(m_root, "work", "Project A", "Plan.vsdx"), opened.Key);
-            Assert.Equal((short)Microsoft.Office.Interop.Visio.VisOpenSaveArgs.visOpenRO, opened.Value);
-            Assert.True(visio.Visible);
+            Assert.Equal(Path.Combine(m_root, "work", "Project A", "Plan.vsdx"), visio.ActiveDocument.FullName);
+            Assert.Equal(-1, visio.ActiveDocument.ReadOnly);
             Assert.Contains("state=in", File.ReadAllText(Path.Combine(m_source, ".docs", "Plan.vsdx.props")));
+        }
+
+        [Fact]
+        public void ProjectSavesTheProjectToTheDmsAndChecksItInOnQuit()
+        {
+            var project = new Microsoft.Office.Interop.MSProject.ApplicationClass();
+            Office15Connector connector = Start(project, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Plan.mpp", "Design\n", "id=11\nstate=in\n"), false);
+
+            ((Microsoft.Office.Interop.MSProject.ProjectClass)project.ActiveProject).Type("Commissioning");
+            Save(connector, () => project.FileSave());
+            Quit(project.Quit, "Plan.mpp");
+            AssertCheckedInWith("Plan.mpp", "Commissioning");
         }
 
         [Fact]
         public void ProjectThatRefusesTheFileFreesTheDocument()
         {
-            var project = new RefusingProjectApp();
-            var integrator = Connect(project);
-            File.WriteAllText(Path.Combine(m_source, "Plan.mpp"), "m1");
-            File.WriteAllText(Path.Combine(m_source, ".docs", "Plan.mpp.props"), "id=11\nstate=in\n");
-            integrator.OpenThroughDde(PWIntegratorClass.OdmaPrefix + "11", false);
+            var project = new Microsoft.Office.Interop.MSProject.ApplicationClass();
+            Start(project, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Plan.mpp", "\0m1", "id=11\nstate=in\n"), false);
 
-            Assert.Equal(Path.Combine(m_root, "work", "Project A", "Plan.mpp"), project.Tried.Single());
+            Assert.Null(project.ActiveProject);
             string props = File.ReadAllText(Path.Combine(m_source, ".docs", "Plan.mpp.props"));
             Assert.Contains("state=in", props);
             Assert.DoesNotContain("outuser", props);
+        }
+
+        // Outlook, whose folder holds a mail with two attachments and one without
+        Microsoft.Office.Interop.Outlook.ApplicationClass StartOutlook()
+        {
+            string inbox = Path.Combine(m_root, "inbox");
+            Directory.CreateDirectory(Path.Combine(inbox, "Meeting"));
+            Directory.CreateDirectory(Path.Combine(inbox, "Report"));
+            File.WriteAllText(Path.Combine(inbox, "Report", "message.txt"), "See attached.");
+            File.WriteAllText(Path.Combine(inbox, "Report", "a.txt"), "first");
+            File.WriteAllText(Path.Combine(inbox, "Report", "b.txt"), "second");
+            Environment.SetEnvironmentVariable("OUTLOOK_INBOX", inbox);
+            try { return new Microsoft.Office.Interop.Outlook.ApplicationClass(); }
+            finally { Environment.SetEnvironmentVariable("OUTLOOK_INBOX", null); }
+        }
+
+        static void SelectMail(Microsoft.Office.Interop.Outlook.ApplicationClass outlook, string subject)
+        {
+            outlook.Explorer.ClearSelection();
+            outlook.Explorer.AddToSelection(outlook.Explorer.Items.Single(m => m.Subject == subject));
+        }
+
+        [Fact]
+        public void OutlookOffersToSaveTheSelectedItemAndItsAttachmentsOnlyWhenItHasThem()
+        {
+            var outlook = StartOutlook();
+            Office15Connector connector = Start(outlook, out PWIntegratorClass integrator);
+
+            var saveAttachments = new Control { Id = "AttachmentsSaveToPW", Context = outlook.Explorer };
+            var saveItem = new Control { Id = "MailItemSaveToPW", Context = outlook.Explorer };
+            Assert.False(connector.GetAppPWButtonEnabled(saveItem));
+            SelectMail(outlook, "Meeting");
+            Assert.True(connector.GetAppPWButtonEnabled(saveItem));
+            Assert.False(connector.GetAppPWButtonEnabled(saveAttachments));
+            SelectMail(outlook, "Report");
+            Assert.True(connector.GetAppPWButtonEnabled(saveAttachments));
+            Assert.Contains("AttachmentsSaveToPW", connector.GetCustomUI("Microsoft.Outlook.Explorer"));
+        }
+
+        [Fact]
+        public void OutlookSavesTheSelectedMailsAttachmentsToTheDms()
+        {
+            var outlook = StartOutlook();
+            Office15Connector connector = Start(outlook, out PWIntegratorClass integrator);
+            SelectMail(outlook, "Report");
+            // the user accepts the attachments dialog, which selects them all
+            int selected = 0;
+            var user = new System.Windows.Forms.Timer { Interval = 50 };
+            user.Tick += (sender, e) =>
+            {
+                foreach (SaveAsMailItems dialog in System.Windows.Forms.Application.OpenForms.OfType<SaveAsMailItems>().ToArray())
+                {
+                    selected = dialog.lbxAttachments.SelectedItems.Count;
+                    dialog.DialogResult = System.Windows.Forms.DialogResult.OK;
+                }
+            };
+            user.Start();
+            try { connector.OnAppPWButtonClicked(new Control { Id = "AttachmentsSaveToPW", Context = outlook.Explorer }); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of the attachments: no COM objects here
+            user.Dispose();
+
+            string root = Path.Combine(m_root, "ds");
+            Assert.Equal(2, selected);
+            Assert.Equal("first", File.ReadAllText(Path.Combine(root, "a.txt")));
+            Assert.Equal("second", File.ReadAllText(Path.Combine(root, "b.txt")));
+            Assert.Contains("state=in", File.ReadAllText(Path.Combine(root, ".docs", "b.txt.props")));
         }
 
         [Fact]

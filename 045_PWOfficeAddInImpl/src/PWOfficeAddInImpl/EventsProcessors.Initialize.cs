@@ -39,6 +39,10 @@ namespace PWOfficeAddInImpl
                 m_documentsAutoCloseTimer.Tick += DocumentsAutoCloseTimer_Tick;
                 m_DDEdocumentOpenTimer = new System.Windows.Forms.Timer { Interval = DDE_OPEN_DELAY_PERIOD };
                 m_DDEdocumentOpenTimer.Tick += DocumentDDEOpenTimer_Tick;
+                m_oleTmpDocCollectorTimer = new System.Windows.Forms.Timer { Interval = OLE_TMPDOC_COLLECTOR_PERIOD };
+                m_oleTmpDocCollectorTimer.Tick += OLETmpDocCollectorTimerCallback;
+                m_oleTmpDocCollectorTimer.Start();
+                m_application.WorkbookDeactivate += m_workbookDeactivateEventHandler;
                 EnableEvents(true);
             }
         }
