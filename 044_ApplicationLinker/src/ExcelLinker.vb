@@ -256,7 +256,7 @@ Public Class ExcelLinker
 
         Dim app As Excel.Application = Nothing
 
-        app = CType(VB.Interaction.GetObject(, "Excel.Application"), Excel.Application)
+        app = CType(GetObject(, "Excel.Application"), Excel.Application)
         If app Is Nothing Then
             Return Nothing
         End If
@@ -417,7 +417,7 @@ Public Class ExcelLinker
 
     Public Overrides Sub CloseDocument()
         On Error Resume Next
-        Dim app As Excel.Application = CType(VB.Interaction.GetObject(, "Excel.Application"), Excel.Application)
+        Dim app As Excel.Application = CType(GetObject(, "Excel.Application"), Excel.Application)
         If app Is Nothing Then
             Exit Sub
         End If
@@ -467,7 +467,7 @@ Public Class ExcelLinker
 
         Try
             Dim app As Excel.Application = Nothing
-            app = CType(VB.Interaction.GetObject(, "Excel.Application"), Excel.Application)
+            app = CType(GetObject(, "Excel.Application"), Excel.Application)
             If app Is Nothing Then
                 Return Nothing
             End If

@@ -38,29 +38,36 @@ namespace PWOfficeAddInImpl.Tests
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", Path.Combine(m_root, "ds"));
             Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(m_root, "work"));
             Environment.SetEnvironmentVariable("DMS_USER", "ann");
-            // the installed design-map add-in registers its Word processor
+            // the installed design-map add-in registers its Word and Excel processors
             using (RegistryKey key = Registry.CurrentUser.CreateSubKey(EventsProcessor.CustomProcessorsKey))
-                key.SetValue("DMAddin4Office.Word", "DMAddin4Office.WordConnect, DMAddin4Office");
-            // the user picks the first container of the chooser and accepts; any other window (a message) is noted
-            // and closed
-            m_user.Tick += (sender, e) =>
             {
-                foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().ToArray())
-                {
-                    if (form.GetType().Name == "frmSelectContainer")
-                    {
-                        TreeView tree = (TreeView)form.Controls.Find("TvwContainers", true).Single();
-                        tree.SelectedNode = tree.Nodes[0].Nodes[0];
-                        ((Button)form.Controls.Find("cmdOK", true).Single()).PerformClick();
-                    }
-                    else if (form.Modal)
-                    {
-                        m_dialogs += form.Text + ": " + string.Join(" ", form.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic).Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(form))) + "\n";
-                        form.Close();
-                    }
-                }
-            };
+                key.SetValue("DMAddin4Office.Word", "DMAddin4Office.WordConnect, DMAddin4Office");
+                key.SetValue("DMAddin4Office.Excel", "DMAddin4Office.ExcelConnect, DMAddin4Office");
+            }
+            m_user.Tick += (sender, e) => m_dialogs += AnswerTheWindows();
             m_user.Start();
+        }
+
+        // the user picks the first container of the chooser and accepts; any other window (a message) is noted
+        // and closed
+        static string AnswerTheWindows()
+        {
+            string dialogs = "";
+            foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().ToArray())
+            {
+                if (form.GetType().Name == "frmSelectContainer")
+                {
+                    TreeView tree = (TreeView)form.Controls.Find("TvwContainers", true).Single();
+                    tree.SelectedNode = tree.Nodes[0].Nodes[0];
+                    ((Button)form.Controls.Find("cmdOK", true).Single()).PerformClick();
+                }
+                else if (form.Modal)
+                {
+                    dialogs += form.Text + ": " + string.Join(" ", form.GetType().GetFields(BindingFlags.Instance | BindingFlags.NonPublic).Where(f => f.FieldType == typeof(string)).Select(f => f.GetValue(form))) + "\n";
+                    form.Close();
+                }
+            }
+            return dialogs;
         }
 
         public void Dispose()
@@ -83,6 +90,7 @@ namespace PWOfficeAddInImpl.Tests
             linkerType.SetupData = nodeType.ID;
             Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
 
+            NewOfficeProcess();
             var word = new ApplicationClass { Visible = true };
             addIn = new AddIn();
             var connector = new Office15Connector();
@@ -146,6 +154,70 @@ namespace PWOfficeAddInImpl.Tests
             {
                 var session = (Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName);
                 Assert.Equal(new[] { "Spec.docx MKT.1: Pump P-101 delivers 50 m3/h." }, session.BlocksOf("1", "Design"));
+            }
+            finally
+            {
+                AppDomain.Unload(restart);
+            }
+        }
+
+        // a new Office process: the design-map document that the add-in's processors share within one is not made yet
+        static void NewOfficeProcess()
+        {
+            typeof(DMAddin4Office.ConnectBase).GetField("m_AddInDoc", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
+        }
+
+        // Excel starts with the add-in connected and opens the DMS workbook; the user selects the range and creates a
+        // block on it; Excel quits, and the add-in reports the workbook's close (the DMS checks it in). The workbook's
+        // defined names.
+        string CreateABlockInExcel(string range)
+        {
+            NewOfficeProcess();
+            var excel = new Microsoft.Office.Interop.Excel.ApplicationClass { Visible = true };
+            var addIn = new AddIn();
+            ((COMAddInsClass)excel.COMAddIns).Add(addIn);
+            var connector = new Office15Connector();
+            Array custom = new object[0];
+            connector.OnConnection(excel, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
+            connector.OnStartupComplete(ref custom);
+            connector.OnLoad(new OfficeConnectorTests.Ribbon());
+            ((PWIntegratorClass)addIn.Object).OpenThroughDde(PWIntegratorClass.OdmaPrefix + "9", false);
+            Assert.Equal(0, connector.GetAppCustDropDownSelItemIdx(new OfficeConnectorTests.Control { Id = "ObbeRix_block_type" }));
+            excel.Range(range).Select();
+            connector.OnAppCustomButtonClicked(new OfficeConnectorTests.Control { Id = "ObbeRix_createBlock" });
+            Assert.True("" == m_dialogs, m_dialogs);
+            string names = string.Join(" ", ((System.Collections.IEnumerable)excel.ActiveWorkbook.Names).Cast<Microsoft.Office.Interop.Excel.Name>().Select(n => n.Name));
+            excel.Quit();
+            string props = Path.Combine(m_root, "ds", "Project A", ".docs", "Costs.xlsx.props");
+            for (int i = 0; i < 50 && !File.ReadAllText(props).Contains("state=in"); i++)
+                System.Threading.Thread.Sleep(100);
+            return names;
+        }
+
+        [Fact]
+        public void ABlockOfTheSelectedRangeInExcelIsStoredAndTheNextIsNumberedAfterIt()
+        {
+            var sys = new KNSystem();
+            sys.InitializeClient();
+            var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
+            KNNodeType nodeType = sys.GetClient().AddNodeType(ref requirement);
+            var linkerType = new KNLegacyObjectType { Name = "ExcelLinker", ClassName = "ApplicationLinker.ExcelLinker", Type = "Linker" };
+            linkerType.SetupData = nodeType.ID;
+            Assert.NotNull(sys.GetClient().AddLegacyObjectType(ref linkerType));
+            new PWUtil.PWRepository(sys).GetProjectByID("1").AddContainer("Design");
+            string project = Path.Combine(m_root, "ds", "Project A");
+            File.WriteAllText(Path.Combine(project, "Costs.xlsx"), "Item\tFlow\tUnit\nP-101\t50\tm3/h\nP-102\t35\tm3/h\n");
+            File.WriteAllText(Path.Combine(project, ".docs", "Costs.xlsx.props"), "id=9\nstate=in\n");
+
+            Assert.Equal("MKT_P_101_2_1 MKT_P_102_3_1 MKT_0", CreateABlockInExcel("A2:C3"));
+            Assert.Contains("[names]", File.ReadAllText(Path.Combine(project, "Costs.xlsx")));
+            Assert.EndsWith("MKT_Item_1_1 MKT_1", CreateABlockInExcel("A1:C1"));
+
+            AppDomain restart = AppDomain.CreateDomain("restart", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                var session = (Session)restart.CreateInstanceAndUnwrap(typeof(Session).Assembly.FullName, typeof(Session).FullName);
+                Assert.Equal(new[] { "Costs.xlsx MKT_0: ", "Costs.xlsx MKT_1: " }, session.BlocksOf("1", "Design"));
             }
             finally
             {
