@@ -6,7 +6,8 @@ using Xunit;
 namespace KNAction.Tests
 {
     /// <summary>
-    /// DranoTo's Actions loads the question-and-answer action from the installation's Actions folder.
+    /// DranoTo's Actions loads the question-and-answer action from the installation's Actions folder, where the build
+    /// puts it.
     /// Needs the native DMS client stand-in (LD_LIBRARY_PATH=build/native), MONO_IOMAP=all and a display.
     /// </summary>
     public class ActionsTests : IDisposable
@@ -17,9 +18,7 @@ namespace KNAction.Tests
         {
             string installDir = KNSystem.GetEvsatorPath();
             Directory.CreateDirectory(Path.Combine(installDir, "Linkers"));
-            Directory.CreateDirectory(Path.Combine(installDir, "Actions"));
             File.Copy(Path.Combine(installDir, "ApplicationLinker.dll"), Path.Combine(installDir, "Linkers", "ApplicationLinker.dll"), true);
-            File.Copy(Path.Combine(installDir, "KNAction.dll"), Path.Combine(installDir, "Actions", "KNAction.dll"), true);
             m_dataSource = Path.Combine(Path.GetTempPath(), "knaction-ds-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(m_dataSource);
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_dataSource);
@@ -46,6 +45,28 @@ namespace KNAction.Tests
             Assert.IsType<KNQAAction>(action);
             Assert.Equal("Approve the change?", action.GetDisplayName());
             Assert.Same(action, actions.GetAction("Approval"));
+        }
+
+        // a block of the type added to a map runs these actions (KNDesignMapNodes.Add); under Mono the action's dialog
+        // stops in its diff view of the block's texts, which are empty for a new block (Mono's RichTextBox cannot
+        // take an RTF document without text)
+        [Fact]
+        public void TheOnCreateActionsOfABlockTypeAreTheLoadedActionsItNames()
+        {
+            var system = new KNSystem();
+            system.InitializeClient();
+            var requirement = new DranoTo.NorteVo.NodeType { name = "Requirement", allowedStatus = "" };
+            KNNodeType blockType = system.GetClient().AddNodeType(ref requirement);
+            Actions actions = system.GetActions();
+            var type = new KNLegacyObjectType { Name = "Block approval", ClassName = KNLegacyObjectType.CLASS_QUESTION_ANSWER, Type = "Action" };
+            DranoTo.Action approval = actions.AddAction(type, "Approve the block?|Yes|No");
+            actions.AddActionForNodeType(blockType.ID, "OnCreate", approval);
+
+            actions.Reload();
+            var onCreate = actions.GetActionsForNode(blockType.ID, "OnCreate");
+            KNQAAction loaded = Assert.IsType<KNQAAction>(Assert.Single(onCreate));
+            Assert.Equal("Approve the block?", loaded.GetDisplayName());
+            Assert.Empty(actions.GetActionsForNode(blockType.ID, "OnChange"));
         }
     }
 }
