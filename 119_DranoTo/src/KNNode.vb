@@ -1810,7 +1810,7 @@ Public Class KNNode
         If 0 < in_para.Count Then
             ReDim paraArray(in_para.Count - 1)
             For i = 0 To in_para.Count - 1
-                paraArray(i) = in_para(i).Stub
+                paraArray(i) = in_para.Item(i).Stub
             Next
             ParameterArray = paraArray
         Else
