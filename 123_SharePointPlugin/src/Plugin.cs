@@ -178,7 +178,7 @@ namespace SharePointPlugin
                     YammerAuthentication y = new YammerAuthentication();
 
                     // Construct Yammer Url
-                    string yammerWindowUrl = PluginConfigManager.yammerUrl + @"/dialog/oauth?client_id=" + PluginConfigManager.yammerClientID + @"&redirect_uri=" + PluginConfigManager.yammerRedirectUrl + @"&response_type=token";
+                    string yammerWindowUrl = @"https://www.yammer.com/dialog/oauth?client_id=" + PluginConfigManager.yammerClientID + @"&redirect_uri=" + PluginConfigManager.yammerRedirectUrl + @"&response_type=token";
 
                     y.Show(yammerWindowUrl);
                     PluginConfigManager.accessToken = y.accessToken;
@@ -362,7 +362,7 @@ namespace SharePointPlugin
             try
             {
                 // Construct Yammer File Content Url
-                string yammerFileContentKrl = PluginConfigManager.yammerUrl + @"/api/v1/uploaded_files/" + PluginConfigManager.yammerFileID + @"/download";
+                string yammerFileContentKrl = @"https://www.yammer.com/api/v1/uploaded_files/" + PluginConfigManager.yammerFileID + @"/download";
                 string responseFileContent = MakeGetRequest(yammerFileContentKrl, PluginConfigManager.accessToken);
 
                 if (!string.IsNullOrEmpty(responseFileContent))
@@ -987,12 +987,12 @@ namespace SharePointPlugin
             try
             {
                 s_logger.Info("In GetCompletePost method of Yammer.");
-                string currentUserId = MakeGetRequest(PluginConfigManager.yammerUrl + "/api/v1/users/current.json", PluginConfigManager.accessToken);
+                string currentUserId = MakeGetRequest("https://www.yammer.com/api/v1/users/current.json", PluginConfigManager.accessToken);
                 YammerUser user = currentUserId != string.Empty ? SerializedJson<YammerUser>.GetInstanceFromJson(currentUserId) : new YammerUser();
 
                 string responseStr = string.Empty;
                 // GetMessageThead
-                string url = PluginConfigManager.yammerUrl + "/api/v1/messages/in_thread/" + messageId + ".json";
+                string url = "https://www.yammer.com/api/v1/messages/in_thread/" + messageId + ".json";
                 responseStr = MakeGetRequest(url, PluginConfigManager.accessToken);
                 RootObject rootObj = JsonConvert.DeserializeObject<RootObject>(responseStr);
                 List<Message> messageList = rootObj.messages;
@@ -1060,7 +1060,7 @@ namespace SharePointPlugin
             string likeResponseStatus = string.Empty;
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/messages/liked_by/current.json?message_id=" + messageId;
+                string url = @"https://www.yammer.com/api/v1/messages/liked_by/current.json?message_id=" + messageId;
                 likeResponseStatus = MakePostRequest("POST", url, "like", "", messageId, PluginConfigManager.accessToken);
 
             }
@@ -1081,7 +1081,7 @@ namespace SharePointPlugin
             string unlikeResponseStatus = string.Empty;
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/messages/liked_by/current.json?message_id=" + messageId;
+                string url = @"https://www.yammer.com/api/v1/messages/liked_by/current.json?message_id=" + messageId;
                 unlikeResponseStatus = MakePostRequest("DELETE", url, "unlike", "", messageId, PluginConfigManager.accessToken);
 
 
@@ -1103,7 +1103,7 @@ namespace SharePointPlugin
             string replyResponseStatus = string.Empty;
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/messages.json";
+                string url = @"https://www.yammer.com/api/v1/messages.json";
                 replyResponseStatus = MakePostRequest("POST", url, "reply", body, messageId, PluginConfigManager.accessToken);
 
             }
@@ -1123,7 +1123,7 @@ namespace SharePointPlugin
             List<CAProperties> lstSocialData = new List<CAProperties>();
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/messages/in_group/";
+                string url = @"https://www.yammer.com/api/v1/messages/in_group/";
                 string responseStr = string.Empty;
                 bool bAccessTokenAssigned = true;
                 if (!string.IsNullOrEmpty(PluginConfigManager.accessToken))
@@ -1189,7 +1189,7 @@ namespace SharePointPlugin
             try
             {
                 string responceStr = string.Empty;
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/users/" + senderId + ".json";
+                string url = @"https://www.yammer.com/api/v1/users/" + senderId + ".json";
                 responceStr = MakeGetRequest(url, PluginConfigManager.accessToken);
                 var j = JObject.Parse(responceStr);
                 authorName = j["full_name"].ToString();
@@ -1211,7 +1211,7 @@ namespace SharePointPlugin
             List<CAProperties> lstAdapterProperties = new List<CAProperties>();
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/search.json?search=";
+                string url = @"https://www.yammer.com/api/v1/search.json?search=";
                 url = url + Uri.EscapeDataString(keyword ?? string.Empty);
                 string responseStr = string.Empty;
                 Dictionary<string, string> nameObjectsMap = new Dictionary<string, string>();
@@ -1285,7 +1285,7 @@ namespace SharePointPlugin
             string groupName = string.Empty;
             try
             {
-                string url = PluginConfigManager.yammerUrl + @"/api/v1/groups/" + groupId + ".json";
+                string url = @"https://www.yammer.com/api/v1/groups/" + groupId + ".json";
                 string responceStr = MakeGetRequest(url, PluginConfigManager.accessToken);
 
                 if (!string.IsNullOrEmpty(responceStr))
@@ -1313,6 +1313,7 @@ namespace SharePointPlugin
             string responseStr = string.Empty;
             try
             {
+                Url = Url.Replace("https://www.yammer.com", PluginConfigManager.yammerUrl);
                 HttpWebRequest request = WebRequest.CreateHttp(Url);
                 request.Method = "GET";
                 if (AddCookies)
@@ -1350,6 +1351,7 @@ namespace SharePointPlugin
             string response_status = string.Empty;
             try
             {
+                Url = Url.Replace("https://www.yammer.com", PluginConfigManager.yammerUrl);
                 HttpWebRequest request = WebRequest.CreateHttp(Url);
                 request.Method = method;
                 if (AddCookies)

@@ -44,7 +44,7 @@ namespace SharePointPlugin
         public static List<string> SharePointSupportedDoc = new List<string> { "pdf", "docx", "pptx", "xlsx" };
         public static List<string> SharePointSupportedVideo = new List<string> { "mp4", "wmv" };
 
-        // Yammer: the service's address (its API under /api/v1, its sign-in page under /dialog)
+        // Yammer: the address that the plug-in's requests to Yammer go to (default Yammer's own)
         public static string yammerUrl = "https://www.yammer.com";
         public static string yammerClientID;
         public static string yammerRedirectUrl;
