@@ -115,7 +115,7 @@ namespace SharePointPlugin.Tests
                 var icon = new byte[] { 0, 0, 1, 0, 42 };
                 site.Answer = (path, body) =>
                     path.EndsWith("/lists/GetByTitle('ProductMapping')/GetItems") ? Site.Results(
-                        new { ID = 1, Attachments = false, Bentley_Product = "1001_MicroStation", AssetLibrary = "MicroStationAssetLibrary", FileDirRef = "/sites/learn/Lists/ProductMapping" },
+                        new { ID = 1, Attachments = false, Bentley_Product = "1001_Modeler", AssetLibrary = "ModelerAssetLibrary", FileDirRef = "/sites/learn/Lists/ProductMapping" },
                         new { ID = 2, Attachments = true, Bentley_Product = "", AssetLibrary = "Icon", FileDirRef = "/sites/learn/Lists/ProductMapping" })
                     : path.EndsWith("/Attachments/2')/Files") ? Site.Results(new { Name = "pw.ico", ServerRelativeUrl = "/sites/learn/Lists/ProductMapping/Attachments/2/pw.ico" })
                     : path == "/sites/learn/Lists/ProductMapping/Attachments/2/pw.ico" ? icon
@@ -124,7 +124,7 @@ namespace SharePointPlugin.Tests
                 Assert.Equal("Learn", plugin.Name);
 
                 var mapping = plugin.GetAllProductLibraryMapping().Single();
-                Assert.Equal(new[] { "1001", "MicroStation", "MicroStationAssetLibrary", "AssetLibrary" },
+                Assert.Equal(new[] { "1001", "Modeler", "ModelerAssetLibrary", "AssetLibrary" },
                     new[] { mapping.ProductID, mapping.ProductName, mapping.LibraryName, mapping.LibraryType });
 
                 var iconPath = Path.GetTempFileName();
@@ -170,7 +170,7 @@ namespace SharePointPlugin.Tests
             {
                 site.Answer = (path, body) =>
                     path.EndsWith("/lists/GetByTitle('ProductMapping')/GetItems") && !body.Contains("UniqueId") ? Site.Results(
-                        new { ID = 1, Attachments = false, Bentley_Product = "1001_MicroStation", AssetLibrary = "Assets", FileDirRef = "/sites/learn/Lists/ProductMapping" })
+                        new { ID = 1, Attachments = false, Bentley_Product = "1001_Modeler", AssetLibrary = "Assets", FileDirRef = "/sites/learn/Lists/ProductMapping" })
                     : path.EndsWith("/lists/GetByTitle('Assets')/GetItems") ? Site.Results(Item(0, "Intro.pdf", "{F1000000-0000-0000-0000-000000000000}", "m1", "1", "pdf"))
                     : (object)Site.Results();
                 var plugin = Start(site);
@@ -245,8 +245,8 @@ namespace SharePointPlugin.Tests
             using (var site = new Site())
             {
                 site.Answer = (path, body) =>
-                    path == "/api/v1/uploaded_files/77/download" ? "1001_MicroStation,55\r\n1002_Viewer,66"
-                    : path == "/api/v1/groups/55.json" ? new JObject { ["full_name"] = "MicroStation users" }
+                    path == "/api/v1/uploaded_files/77/download" ? "1001_Modeler,55\r\n1002_Viewer,66"
+                    : path == "/api/v1/groups/55.json" ? new JObject { ["full_name"] = "Modeler users" }
                     : path.StartsWith("/api/v1/users/") ? User(path)
                     : path.StartsWith("/api/v1/messages/in_group/55.json") ? new JObject { ["messages"] = JArray.FromObject(new[] {
                         new { id = 10, sender_id = 2, body = new { plain = "How do I extrude?" }, notified_user_ids = new[] { 1, 3 }, created_at = "2024/03/05", web_url = "http://yammer/10" },
@@ -257,8 +257,8 @@ namespace SharePointPlugin.Tests
                 var groups = plugin.GetYammerGroupProductMapping("1001");
                 var feed = plugin.getYammerData();
 
-                Assert.Equal(new[] { "1001 MicroStation 55", "1002 Viewer 66" }, groups.Select(g => g.ProductID + " " + g.ProductName + " " + g.YammerGroupID));
-                Assert.Equal(new[] { "10 Ben => Ann and 1 more MicroStation users How do I extrude?", "12 Ann MicroStation users Update 5 is out" },
+                Assert.Equal(new[] { "1001 Modeler 55", "1002 Viewer 66" }, groups.Select(g => g.ProductID + " " + g.ProductName + " " + g.YammerGroupID));
+                Assert.Equal(new[] { "10 Ben => Ann and 1 more Modeler users How do I extrude?", "12 Ann Modeler users Update 5 is out" },
                     feed.Select(p => p.MessageID + " " + p.Title + " " + p.GroupName + " " + p.Description));
                 Assert.Contains(site.Requests, r => r.StartsWith("GET /api/v1/messages/in_group/55.json?threaded=true"));
             }
@@ -273,14 +273,14 @@ namespace SharePointPlugin.Tests
                     path == "/api/v1/search.json?search=solid profile" ? new JObject { ["messages"] = new JObject { ["messages"] = JArray.FromObject(new[] {
                         new { id = 10, sender_id = 2, group_id = 55, body = new { plain = "A solid from a profile" } },
                         new { id = 11, sender_id = 3, group_id = 55, body = new { plain = "Another solid profile" } } }) } }
-                    : path == "/api/v1/groups/55.json" ? new JObject { ["full_name"] = "MicroStation users" }
+                    : path == "/api/v1/groups/55.json" ? new JObject { ["full_name"] = "Modeler users" }
                     : path.StartsWith("/api/v1/users/") ? User(path)
                     : (object)404;
                 var plugin = StartYammer(site);
 
                 var found = plugin.getYammerSearchResults("solid profile");
 
-                Assert.Equal(new[] { "10 Ben MicroStation users", "11 Carla MicroStation users" }, found.Select(p => p.MessageID + " " + p.Author + " " + p.GroupName));
+                Assert.Equal(new[] { "10 Ben Modeler users", "11 Carla Modeler users" }, found.Select(p => p.MessageID + " " + p.Author + " " + p.GroupName));
                 Assert.Single(site.Requests, r => r.Contains("/groups/55.json"));
             }
         }
