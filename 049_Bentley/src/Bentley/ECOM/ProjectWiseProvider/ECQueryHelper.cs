@@ -51,8 +51,12 @@ namespace Bentley.ECOM.ProjectWiseProvider
         public static void SelectProperties(ECQuery query, IEnumerable<string> propertyNames)
             {
             foreach (string propertyName in propertyNames)
-                if (query.SearchClasses.Exists(searchClass => null != searchClass.Class[propertyName]))
-                    QueryHelper.SelectProperty(query, propertyName);
+                foreach (SearchClass searchClass in query.SearchClasses)
+                    if (null != searchClass.Class[propertyName])
+                        {
+                        QueryHelper.SelectProperty(query, propertyName);
+                        break;
+                        }
             }
 
         /// <summary>
