@@ -11,20 +11,22 @@
 // The dialogs' window is WPF with an embedded browser, which Mono lacks: the connector's window thread cannot start (it
 // hands the window's creation to WPF's dispatcher), so the host makes the window as that thread does, and the window
 // stops where it needs WPF; the host prints where, the page the window would load and the navigation data it hands
-// the page. The page is the portal's (a server not here): its part of an import (the bridge's StartImport, which
-// the window holds) is done here through the import source and callback handler that the bridge creates, its
-// questions answered as a user accepting them.
+// the page. The page is the portal's (a server not here): its calls of an import (StartImport, ResumeImport) are made
+// here on the bridge that the window creates, made as the window's constructor makes it, its questions answered as a
+// user accepting them.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Runtime.Serialization;
+using System.Threading;
 using System.Threading.Tasks;
-using Bentley.Deliverables.Common;
-using Bentley.Deliverables.Controller;
 using Bentley.Deliverables.Gateway;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
+using Bentley.Deliverables.Login;
 using Bentley.Deliverables.Storage;
 using Bentley.Deliverables.WebUI;
 using Bentley.Deliverables.WebUI.Dialogs;
@@ -73,7 +75,7 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
             else if (args[0] == "transmittal" && args.Length > 2)
                 connector.NewTransmittal(args[1], args.Skip(2));
             else if (args[0] == "import" && args.Length > 1)
-                Console.WriteLine("Import: {0}", connector.Import(args.Skip(1)));
+                connector.Import(args.Skip(1));
             else if (args[0] == "warning" && args.Length == 3)
                 connector.ShowWarning(uint.Parse(args[1]), args[2]);
             else
@@ -160,10 +162,11 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
     }
 
     /// <summary>
-    /// The portal page's import of a package (the bridge's StartImport): the files at the URLs, each bound to the
-    /// document whose id follows it, imported into the project's import folder.
+    /// The portal page's import of a package: the page calls the bridge that the package dialog's window creates
+    /// (StartImport) with the files at the URLs, each bound to the document whose id follows it, and answers its
+    /// questions (ResumeImport); the bridge imports them into the project's import folder on a thread of its own.
     /// </summary>
-    public ImportResult Import(IEnumerable<string> files)
+    public void Import(IEnumerable<string> files)
     {
         var attachments = new List<PackageAttachment>();
         foreach (string file in files)
@@ -179,31 +182,22 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
                 attachments.Add(new PackageAttachment { Uri = urlAndDocument[0], FileName = Path.GetFileName(new Uri(urlAndDocument[0]).LocalPath), FileSize = response.ContentLength, FileId = Guid.NewGuid(), Bindings = bindings });
         }
         var importData = new PackageImportData { Attachments = attachments, VersionPostfix = "-imported" };
+        // the window as far as its constructor runs before WPF stops it (its project set), which the bridge's import
+        // reads; the bridge made as the window's constructor makes it, the page its script executor
+        var window = (EmbeddedBrowserWindow)FormatterServices.GetUninitializedObject(typeof(EmbeddedBrowserWindow));
+        typeof(EmbeddedBrowserWindow).GetField("<PWProjectId>k__BackingField", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(window, m_projectId);
         var page = new PortalPage();
-        page.Handler = new ImportCallbackHandler("import-1", NullLogger.Instance, page);
-        using (var session = Activate())
-        {
-            ImportFolder folder = EnsureImportFolder(session, m_projectId, true, importData.RootPath, true);
-            using (var source = new PortalImportSource(true, true, importData, folder, page.Handler, path => EnsureImportSubfolder(folder.TargetFolderId, path)))
-            {
-                var result = new ImportPackage(source, new ProjectWiseDocumentStorage(false, false)).Import();
-                source.EnsureFinished();
-                page.Handler.Dispose();
-                return result;
-            }
-        }
-    }
-
-    private int EnsureImportSubfolder(int importFolderId, string subpath)
-    {
-        using (var session = Activate())
-            return EnsureImportSubfolder(session, importFolderId, subpath);
+        var navData = new NavigationDataForPortal { ClientId = ResourceRequestHandler.pwdmUserAgent, ActionData = new PackageListActionData() };
+        page.Bridge = new CallbackFromJSHandler(NullLogger.Instance, OidcLogin.Instance, window, navData, null, null, this, page, null, null, null);
+        page.Bridge.StartImport("import-1", Guid.NewGuid().ToString(), "IncomingTransmittal", false, JsonConvert.SerializeObject(importData));
+        page.Forgotten.WaitOne();
     }
 
     /// <summary>The portal's page in the import: prints what the import tells it and accepts what it asks.</summary>
     private class PortalPage : IJavascriptSafeExecutor
     {
-        public ImportCallbackHandler Handler;
+        public CallbackFromJSHandler Bridge;
+        public readonly ManualResetEvent Forgotten = new ManualResetEvent(false);
 
         public bool ExecuteJsAsync(string methodName, params object[] args)
         {
@@ -211,7 +205,9 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
             if (method != "setProgress")
                 Console.WriteLine("page: {0}({1})", method, string.Join(", ", args.Skip(1)));
             if (method.StartsWith("can") || method == "showImportWarnings")
-                Handler.Resume(UserChosenOption.Overwrite);
+                Bridge.ResumeImport((string)args[0], "Overwrite");
+            if (method == "forget")
+                Forgotten.Set();
             return true;
         }
 

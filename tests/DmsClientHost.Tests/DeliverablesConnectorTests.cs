@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Linq;
-using Bentley.Deliverables.Controller;
 using Bentley.Deliverables.Gateway;
 using Bentley.Deliverables.Gateway.Tests;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package.Transmittal;
@@ -78,9 +77,7 @@ namespace DmsClientHost.Tests
                 File.WriteAllText(Path.Combine(blobs, file.Split(':')[0]), file.Split(':')[1]);
             using (BlobService.Start(p => File.ReadAllBytes(Path.Combine(blobs, Path.GetFileName(p))), out string uri, new System.Collections.Generic.List<string>()))
             {
-                var result = new DeliverablesConnector(3).Import(new[] { uri + "package/new.txt", uri + "package/a.txt", uri + "package/c.txt=2" });
-
-                Assert.Equal(ImportResult.Imported, result);
+                new DeliverablesConnector(3).Import(new[] { uri + "package/new.txt", uri + "package/a.txt", uri + "package/c.txt=2" });
             }
             Assert.Equal("new", Read("new.txt"));
             Assert.Equal(new[] { "old a", "new a" }, new[] { Read("a.txt"), Read("a (1).txt") });
