@@ -419,8 +419,10 @@ namespace pwintegrator.Interop
             cancel = true;
         }
 
+        /// <summary>Cancelled: a new document the dialog was handed (its ODMA id) is not made.</summary>
         public void SaveDocumentAsDlg2(string documentName, ref uint formatIndex, ref string[] extensions, ref string[] descriptions, ref string filePath, out bool cancel)
         {
+            DeleteDocument(GetDocumentPathByODMAId(filePath));
             filePath = null;
             cancel = true;
         }
