@@ -124,7 +124,15 @@ namespace OfficeHost
         {
             if (m_excel.ActiveWorkbook == null)
                 return "select: no workbook is open";
-            m_excel.Range(address).Select();
+            try
+            {
+                m_excel.Range(address).Select();
+            }
+            catch (ArgumentException e)
+            {
+                // Excel: the reference is not valid
+                return "select: " + e.Message;
+            }
             return "selected " + address;
         }
 

@@ -227,6 +227,11 @@ namespace OfficeHost
         static void BuiltIn(string id)
         {
             string active = s_application.Active;
+            if (active == "")
+            {
+                Console.WriteLine("  " + id + ": no document is open");
+                return;
+            }
             if (id == "FileSave")
                 s_application.Save();
             else if (id == "FileClose")
