@@ -499,16 +499,15 @@ namespace pwintegrator.Interop
         }
 
         /// <summary>Fetches the new server copies of the master's references that changed since it took them, which
-        /// it takes now; their monikers (the silent flag concerns the client's dialog that lists them).</summary>
+        /// it takes now; their local copies (the silent flag concerns the client's dialog that lists them).</summary>
         public void DoReloadReferences(string masterDocumentPath, ref string[] finalReferences, bool silent)
         {
             Doc master = Master(masterDocumentPath);
             var reloaded = new System.Collections.Generic.List<string>();
             foreach (var reference in ChangedReferences(master))
             {
-                Fetch(reference.Value);
+                reloaded.Add(Fetch(reference.Value));
                 master.Values[RefVersionPrefix + reference.Key] = Version(reference.Value);
-                reloaded.Add(reference.Value.Path);
             }
             Write(master);
             finalReferences = reloaded.ToArray();

@@ -22,11 +22,11 @@ namespace PWRevitIntegr.Tests
             File.WriteAllText(ModelFile(".docs/plan.dwg.props"), "id=9\nversion=1\nstate=in\n");
         }
 
-        // another user checks a new version of site.rvt in
+        // another user checks a new version of site.rvt in (the user's local copy stays where it was)
         void NewSiteVersion()
         {
             File.WriteAllText(ModelFile("site.rvt"), "site model 2");
-            File.WriteAllText(ModelFile(".docs/site.rvt.props"), "id=8\nversion=2\nstate=in\n");
+            File.WriteAllText(ModelFile(".docs/site.rvt.props"), File.ReadAllText(ModelFile(".docs/site.rvt.props")).Replace("version=1", "version=2"));
         }
 
         // the documents the data source holds as references of tower.rvt
@@ -101,7 +101,7 @@ namespace PWRevitIntegr.Tests
         }
 
         // Polling: the model opened again after its reference changed in the data source polls its references; the
-        // poll names the changed one and, at the host's next idle moment, its link is reloaded.
+        // poll names the changed one (once) and, at the host's next idle moment, its link is reloaded.
         [Fact]
         public void PollingNamesTheReferenceChangedSinceTheModelTookIt()
         {
@@ -116,7 +116,7 @@ namespace PWRevitIntegr.Tests
                 doc = _session.OpenModel();
                 for (int i = 0; i < 50 && !RevitHost.Host.WindowsAnswered.Any(w => w.Contains(" - site.rvt")); i++)
                     RevitHost.Host.Idle(TimeSpan.FromMilliseconds(100));
-                Assert.Contains(RevitHost.Host.WindowsAnswered, w => w.Contains(DS.LocalizedStrings.ReferenceDocumentsModified) && w.Contains(" - site.rvt"));
+                Assert.Contains(RevitHost.Host.WindowsAnswered, w => w.Contains(DS.LocalizedStrings.ReferenceDocumentsModified) && w.IndexOf(" - site.rvt") >= 0 && w.IndexOf(" - site.rvt") == w.LastIndexOf(" - site.rvt"));
                 Assert.Equal("site.rvt", Path.GetFileName(RevitPlugin.Instance.UpdatedLinks.Single()));
             }
             finally
