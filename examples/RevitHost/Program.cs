@@ -436,6 +436,8 @@ namespace RevitHost
             }
             else if (step == "close" && doc != null)
                 Host.CloseActive();
+            else if (step == "save" || step == "close")
+                Console.WriteLine("  no model is open");
             else if (step.StartsWith("statusbar:"))
                 Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
             else if (step.StartsWith("select:") && doc != null)
@@ -455,8 +457,10 @@ namespace RevitHost
                 if (doc != null)
                     Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
             }
-            else
+            else if (Autodesk.Revit.UI.RibbonPanel.ExternalCommands.Any(c => c.Value.Text == step))
                 Host.ClickButton(step);
+            else
+                Console.WriteLine("  unknown step: no command or ribbon button of that name");
         }
     }
 }
