@@ -57,7 +57,7 @@ namespace PWRevitIntegr
         protected string GetLinkFilter()
         {
             if (null == LinkExtensions)
-                return DS.LocalizedStrings.RVTExt + " (*" + Constants.ProjectFileExtension + ")";
+                return DS.LocalizedStrings.RVTExt;
             string sFilter = "";
             foreach (string sExt in LinkExtensions)
                 sFilter += (0 == sFilter.Length ? "" : ";") + "(*" + sExt + ")";
@@ -403,7 +403,7 @@ namespace PWRevitIntegr
         {
             DS.DsDocument oDoc = null;
             DS.ErrStatus res = DS.DocStorage.Instance.OpenFileDialog(ref oDoc, true, DS.LocalizedStrings.GeneralDlgTitle,
-                DS.LocalizedStrings.RVTExt + " (*" + Constants.ProjectFileExtension + ")");
+                DS.LocalizedStrings.RVTExt);
             if (DS.ErrStatus.OpenFromDisk == res)
             {
                 DoStdCommandHandling();

@@ -1346,13 +1346,13 @@ namespace DS
             {
                 if (".jpg" == ext || ".jpeg" == ext)
                 {
-                    filter += LocalizedStrings.JPEGFilesExt + " (*.jpg, *.jpeg)";
+                    filter += LocalizedStrings.JPEGFilesExt;
                     alValidExt.Add(".jpeg");
                     alValidExt.Add(".jpg");
                 }
                 else
                 {
-                    filter += m_htFileExtensions[ext] + " (*" + ext + ")";
+                    filter += m_htFileExtensions[ext] + "|*" + ext + "||";
                     alValidExt.Add(ext);
                 }
             }
