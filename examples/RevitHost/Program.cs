@@ -328,6 +328,11 @@ namespace RevitHost
         public static void ClickStatusBar(int itemId)
         {
             IntPtr item = Win32.GetDlgItem(StatusBar, itemId);
+            if (item == IntPtr.Zero)
+            {
+                Console.WriteLine("  no status bar item " + itemId);
+                return;
+            }
             Win32.CallWindowProc(Win32.GetWindowLongPtr(item, Win32.GWL_WNDPROC), item, Win32.WM_LBUTTONUP, IntPtr.Zero, IntPtr.Zero);
             RunPostedCommands();
         }
