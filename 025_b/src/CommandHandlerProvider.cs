@@ -3,6 +3,7 @@
 // handlers (Module1: CompareInfoCmdHandler, CompareInsertInfoCmdHandler, PDFImportCmdHandler, the underlay form and
 // publish calls), whose bodies were native). As the ARX's command reactor it hears the commands run in each drawing;
 // the drawing compare of the start tab, which runs in none, reaches it through the ribbon (CompareCommandHandler).
+// No remaining code names the compare information commands: their names are made from their handlers' names.
 public class CommandHandlerProvider : ODMAManagedArx.ICommandHandlerProvider
 {
     public const string CompareInfoCommand = "COMPAREINFO";
