@@ -1,7 +1,8 @@
 // Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): a document holds its elements in memory (the host
 // adds them); transactions, parameters, model paths, SaveAs (which writes the file: the title, then a line
-// "<RevitLink|CADLink>\t<path>" a link, read back when the file is opened), exports (empty files) and CAD files
-// linked or imported (their content not read); linking changes the document. Only the members that built code calls.
+// "<RevitLink|CADLink>\t<path>\t<unique id>" a link, read back with its unique id when the file is opened), exports
+// (empty files) and CAD files linked or imported (their content not read); linking changes the document. Only the
+// members that built code calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -39,7 +40,9 @@ namespace Autodesk.Revit.DB
         /// <summary>The element's extent (set by the host for elements that have one).</summary>
         public BoundingBoxXYZ get_BoundingBox(View view) => BoundingBox;
         public BoundingBoxXYZ BoundingBox { get; set; }
-        public string UniqueId => (Document?.UniqueKey ?? Guid.Empty) + "-" + Id.IntegerValue.ToString("x8");
+        public string UniqueId => uniqueId ?? (Document?.UniqueKey ?? Guid.Empty) + "-" + Id.IntegerValue.ToString("x8");
+        /// <summary>The unique id the element had when its file was saved (read back when the file is opened).</summary>
+        internal string uniqueId;
     }
 
     public class ElementType : Element
@@ -206,7 +209,7 @@ namespace Autodesk.Revit.DB
             var lines = new List<string> { Title };
             foreach (var link in Elements.OfType<LinkElementType>())
                 if (link.ExternalFile != null && (link is RevitLinkType || link is CADLinkType))
-                    lines.Add(link.ExternalFile.ExternalFileReferenceType + "\t" + ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()));
+                    lines.Add(link.ExternalFile.ExternalFileReferenceType + "\t" + ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetPath()) + "\t" + link.UniqueId);
             System.IO.File.WriteAllLines(filepath, lines);
             PathName = filepath;
             Title = System.IO.Path.GetFileNameWithoutExtension(filepath);
@@ -222,11 +225,12 @@ namespace Autodesk.Revit.DB
             foreach (string line in System.IO.File.ReadAllLines(filepath).Skip(1))
             {
                 string[] parts = line.Split('\t');
-                if (parts.Length != 2 || !Enum.TryParse(parts[0], out ExternalFileReferenceType type)) continue;
+                if (parts.Length < 2 || parts.Length > 3 || !Enum.TryParse(parts[0], out ExternalFileReferenceType type)) continue;
                 LinkElementType link = type == ExternalFileReferenceType.RevitLink ? new RevitLinkType() : (LinkElementType)new CADLinkType();
                 link.Name = System.IO.Path.GetFileName(parts[1]);
                 link.ExternalFile = new ExternalFileReference(type, ModelPathUtils.ConvertUserVisiblePathToModelPath(parts[1]));
                 Add(link);
+                if (parts.Length == 3) link.uniqueId = parts[2];
             }
         }
 

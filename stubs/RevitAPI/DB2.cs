@@ -220,6 +220,7 @@ namespace Autodesk.Revit.DB
         public LinkLoadResult LoadFrom(ModelPath path, WorksetConfiguration config)
         {
             ExternalFile = new ExternalFileReference(ExternalFileReferenceType.RevitLink, path);
+            Name = System.IO.Path.GetFileName(ModelPathUtils.ConvertModelPathToUserVisiblePath(path));
             Document.IsModified = true;
             return LoadExisting();
         }
@@ -241,6 +242,7 @@ namespace Autodesk.Revit.DB
         public LinkLoadResult LoadFrom(string path)
         {
             ExternalFile = new ExternalFileReference(ExternalFileReferenceType.CADLink, ModelPathUtils.ConvertUserVisiblePathToModelPath(path));
+            Name = System.IO.Path.GetFileName(path);
             Document.IsModified = true;
             return LoadExisting();
         }

@@ -163,9 +163,9 @@ namespace PWRevitIntegr.Tests
             }
         }
 
-        // Reload From of the Manage Links dialog (menu id 1386) with a link selected: the document picked in the
-        // data source to replace it becomes the link's file and the model's reference; the drawing is no model and
-        // cannot replace it.
+        // Reload From of the Manage Links dialog (menu id 1386) with a link selected, in the model opened again: the
+        // document picked in the data source to replace it becomes the link's file and the model's reference in its
+        // place; the drawing is no model and cannot replace it.
         [Fact]
         public void ReloadFromReplacesTheSelectedLinkByThePickedDocument()
         {
@@ -174,6 +174,8 @@ namespace PWRevitIntegr.Tests
             File.WriteAllText(ModelFile(".docs/depot.rvt.props"), "id=10\nversion=1\nstate=in\n");
             RevitHost.Host.AnswerWindows = true;
             var doc = OpenTowerWithSiteLinked();
+            doc.Close();
+            doc = _session.OpenModel();
             try
             {
                 var link = new FilteredElementCollector(doc).OfClass(typeof(RevitLinkType)).Single();
