@@ -560,9 +560,9 @@ namespace pwintegrator.Interop
 
         public void UpdateReferenceCache(string masterOdmaId) { Master(masterOdmaId); }
 
-        /// <summary>The masters polled, by local path: when polling starts and then every given number of minutes the
-        /// references whose document changed since the master took them (and since they were last told) go to the
-        /// listener's sink
+        /// <summary>The masters polled, by local path: when polling starts (on the caller's thread) and then every given
+        /// number of minutes (on the timer's) the references whose document changed since the master took them (and
+        /// since they were last told) go to the listener's sink
         /// (IwpsWOdm_ReferencePollingSinkModified, found on the COM object by its IID) as ODMA ids.</summary>
         private static readonly System.Collections.Generic.Dictionary<string, System.Threading.Timer> s_polling = new System.Collections.Generic.Dictionary<string, System.Threading.Timer>();
         private static readonly Guid ReferencePollingSinkIID = new Guid("C226C952-E92E-442A-87BC-C7BC487113FD");
@@ -575,24 +575,32 @@ namespace pwintegrator.Interop
                 throw Failed("No reference polling sink");
             var told = new System.Collections.Generic.Dictionary<ulong, string>();
             StopReferencePolling(masterDocumentPath);
+            Poll(masterDocumentPath, listener, sink, told);
             lock (s_polling)
                 s_polling[System.IO.Path.GetFullPath(masterDocumentPath)] = new System.Threading.Timer(state => Poll(masterDocumentPath, listener, sink, told), null,
-                    0, minutesBetweenPolling * 60000);
+                    minutesBetweenPolling * 60000, minutesBetweenPolling * 60000);
         }
+
+        /// <summary>Taken by the polling, which reads the data source on its own thread, and by a request that writes
+        /// a document's properties: the server answers one at a time.</summary>
+        private static readonly object StorageLock = new object();
 
         private static void Poll(string masterDocumentPath, object listener, Type sink, System.Collections.Generic.Dictionary<ulong, string> told)
         {
-            Doc master = ByLocalPath(masterDocumentPath);
-            if (master == null)
-                return;
             var changed = new System.Collections.Generic.List<string>();
-            string version;
-            foreach (var reference in ChangedReferences(master))
-                if (!told.TryGetValue(reference.Key, out version) || version != Version(reference.Value))
-                {
-                    told[reference.Key] = Version(reference.Value);
-                    changed.Add(OdmaPrefix + reference.Value.Id);
-                }
+            lock (StorageLock)
+            {
+                Doc master = ByLocalPath(masterDocumentPath);
+                if (master == null)
+                    return;
+                string version;
+                foreach (var reference in ChangedReferences(master))
+                    if (!told.TryGetValue(reference.Key, out version) || version != Version(reference.Value))
+                    {
+                        told[reference.Key] = Version(reference.Value);
+                        changed.Add(OdmaPrefix + reference.Value.Id);
+                    }
+            }
             if (changed.Count == 0)
                 return;
             IntPtr[] strings = changed.Select(id => System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(id)).ToArray();

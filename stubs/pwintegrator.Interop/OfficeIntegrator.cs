@@ -161,7 +161,8 @@ namespace pwintegrator.Interop
         private static void Write(Doc doc)
         {
             Directory.CreateDirectory(Path.GetDirectoryName(doc.Props));
-            System.IO.File.WriteAllLines(doc.Props, doc.Values.Select(v => v.Key + "=" + v.Value));
+            lock (StorageLock)
+                System.IO.File.WriteAllLines(doc.Props, doc.Values.Select(v => v.Key + "=" + v.Value));
         }
 
         private static IEnumerable<Doc> Documents()
