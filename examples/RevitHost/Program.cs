@@ -328,6 +328,11 @@ namespace RevitHost
         public static void ClickStatusBar(int itemId)
         {
             IntPtr item = Win32.GetDlgItem(StatusBar, itemId);
+            if (item == IntPtr.Zero)
+            {
+                Console.WriteLine("  no status bar item " + itemId);
+                return;
+            }
             Win32.CallWindowProc(Win32.GetWindowLongPtr(item, Win32.GWL_WNDPROC), item, Win32.WM_LBUTTONUP, IntPtr.Zero, IntPtr.Zero);
             RunPostedCommands();
         }
@@ -436,6 +441,8 @@ namespace RevitHost
             }
             else if (step == "close" && doc != null)
                 Host.CloseActive();
+            else if (step == "save" || step == "close")
+                Console.WriteLine("  no model is open");
             else if (step.StartsWith("statusbar:"))
                 Host.ClickStatusBar(int.Parse(step.Substring("statusbar:".Length)));
             else if (step.StartsWith("select:") && doc != null)
@@ -455,8 +462,10 @@ namespace RevitHost
                 if (doc != null)
                     Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
             }
-            else
+            else if (Autodesk.Revit.UI.RibbonPanel.ExternalCommands.Any(c => c.Value.Text == step))
                 Host.ClickButton(step);
+            else
+                Console.WriteLine("  unknown step: no command or ribbon button of that name");
         }
     }
 }
