@@ -14,7 +14,8 @@
 //   binding in its place, the client's dialog picking that document), menu:<id>[=<ODMA id>] (the menu sends that
 //   command id to the main window (WM_COMMAND)), statusbar:<item id> (a click on that item of the status bar),
 //   select:<name> (the elements of that name in the active model are selected), idle:<seconds> (the host stays idle
-//   that long) or the text of one of the add-in's ribbon buttons
+//   that long) or the text of one of the add-in's ribbon buttons; after a command the active model's links are
+//   printed, and its path where the command saved it under another (Save As)
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -452,6 +453,7 @@ namespace RevitHost
                 Host.Idle(TimeSpan.FromSeconds(double.Parse(step.Substring("idle:".Length))));
             else if (step.StartsWith("ID_") || step.StartsWith("menu:"))
             {
+                string path = doc?.PathName;
                 if (command.Length > 1)
                     Host.Picks.Enqueue(command[1]);
                 if (step.StartsWith("menu:"))
@@ -461,6 +463,8 @@ namespace RevitHost
                 Host.Picks.Clear();
                 if (doc != null)
                     Console.WriteLine("links " + string.Join(", ", new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.LinkElementType)).Select(l => l.Name)));
+                if (doc != null && doc.PathName != path)
+                    Console.WriteLine("active " + doc.PathName);
             }
             else if (Autodesk.Revit.UI.RibbonPanel.ExternalCommands.Any(c => c.Value.Text == step))
                 Host.ClickButton(step);

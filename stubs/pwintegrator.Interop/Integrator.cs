@@ -6,7 +6,8 @@
 // lines, as the managed provider (stubs/idodma_mgd) keeps them, locked and unlocked all together; a folder is named by
 // the id of its ".project" (ODMA id "::ODMA\PWise\F<id>"), and the files of a local folder go into it as documents.
 // The client's dialogs answer as cancelled, except that the open, copy-out and attach dialogs pick the document
-// ChooseDocument names where their filter shows it, and the folder dialog the folder it names. A master's references
+// ChooseDocument names where their filter shows it, the folder dialog the folder it names, and the save-as dialog
+// (OfficeIntegrator.cs) makes the new document in that folder. A master's references
 // are its "ref.<element id>=" lines, as the ODMA client stand-in keeps them; a reload or the polling answers those
 // whose document has a version other than the one the master took. Locks and dialogs answer with the integer codes of
 // DS's FileDialogResult (PWIntegratorNet, 116's PWTypes.cs); the reference polling sink comes in as a COM object.
@@ -640,8 +641,9 @@ namespace pwintegrator.Interop
             return folderOdmaId == "" ? DialogCancel : DialogOK;
         }
         public void SelectDocumentDlgEx(out string odmaId, out bool readOnly, out bool openLocalExist, string title, string filter, uint flags) { odmaId = ""; readOnly = openLocalExist = false; }
-        /// <summary>The document (ODMA id) that the client's open dialog picks: named by a test or the host's
-        /// stand-in; when none is named, or the dialog's filter does not show it, the dialog answers Cancel.</summary>
+        /// <summary>The document (ODMA id) that the client's open dialog picks (its folder and save-as dialogs: the
+        /// folder): named by a test or the host's stand-in; when none is named, or the dialog's filter does not show
+        /// it, the dialog answers Cancel.</summary>
         public static Func<string, string, string> ChooseDocument;
 
         /// <summary>The document that ChooseDocument names, unless it is one of the data source whose file fits none of

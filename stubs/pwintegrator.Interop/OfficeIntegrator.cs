@@ -5,7 +5,8 @@
 // <folder>/.docs/<file>.props; local copies in $DMS_WORKDIR, default ~/dms_work, below the folder path relative to the
 // root). A document's ODMA id is "::ODMA\PWise\<document id>". The client's own dialogs (open, save as, insert,
 // select, properties) are its user interface, which can't be had here: they answer as if cancelled, except that the
-// Revit open dialog picks the document that ChooseDocument names and the properties dialog reports itself (DialogShown).
+// Revit open dialog picks the document that ChooseDocument names, the save-as dialog makes the new document in the
+// folder it names and the properties dialog reports itself (DialogShown).
 namespace pwintegrator.Interop
 {
     using System;
@@ -299,8 +300,11 @@ namespace pwintegrator.Interop
             SaveDocument(filePath);
         }
 
+        /// <summary>The application saved a document as the file (the local copy of a new document of the Save As
+        /// dialog): it goes to the data source.</summary>
         public void DocumentSavedAs(string filePath)
         {
+            SaveDocument(filePath);
         }
 
         /// <summary>Closing a document checked out to the user checks it in (with its local changes), as the client
@@ -363,16 +367,24 @@ namespace pwintegrator.Interop
         {
             string file = string.IsNullOrEmpty(name) ? "Document" : string.Concat(name.Split(Path.GetInvalidFileNameChars()));
             int id = Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1;
-            Directory.CreateDirectory(Root);
-            while (System.IO.File.Exists(Path.Combine(Root, file)))
-                file = "_" + file;
-            System.IO.File.WriteAllBytes(Path.Combine(Root, file), new byte[0]);
-            var doc = new Doc { Folder = Root, File = file, Props = Path.Combine(Root, ".docs", file + ".props"),
-                                Values = new Dictionary<string, string> { ["id"] = id.ToString(), ["state"] = "out", ["outuser"] = User } };
-            doc.Values["outpath"] = LocalPath(doc);
-            Write(doc);
+            Place(new Doc { Values = new Dictionary<string, string> { ["id"] = id.ToString(), ["state"] = "out", ["outuser"] = User } }, Root, file);
             m_newDocuments.Add(OdmaPrefix + id);
             return OdmaPrefix + id;
+        }
+
+        /// <summary>Puts the document into the folder, empty, under the file name ("_" put before it while the folder
+        /// holds one of that name); its local copy goes to its place in the working directory.</summary>
+        private static void Place(Doc doc, string folder, string file)
+        {
+            Directory.CreateDirectory(folder);
+            while (System.IO.File.Exists(Path.Combine(folder, file)))
+                file = "_" + file;
+            System.IO.File.WriteAllBytes(Path.Combine(folder, file), new byte[0]);
+            doc.Folder = folder;
+            doc.File = file;
+            doc.Props = Path.Combine(folder, ".docs", file + ".props");
+            doc.Values["outpath"] = LocalPath(doc);
+            Write(doc);
         }
 
         /// <summary>ODMA's save-as of a new document, in the folder the client gives it: the ODMA id of the document
@@ -412,7 +424,7 @@ namespace pwintegrator.Interop
             RecordedFeatures.Add(featureId);
         }
 
-        // ---- the client's dialogs: cancelled ----
+        // ---- the client's dialogs: cancelled, except Save As in the folder ChooseDocument names ----
 
         public void OpenDocumentDlg(ref string odmaId, ref bool readOnly, ref bool cancel)
         {
@@ -420,12 +432,32 @@ namespace pwintegrator.Interop
             cancel = true;
         }
 
-        /// <summary>Cancelled: a new document the dialog was handed (its ODMA id) is not made.</summary>
+        /// <summary>The client's Save As dialog, which takes the save from the application (the flag set): in the folder
+        /// ChooseDocument names ("::ODMA\PWise\F&lt;id&gt;"), a new document checked out to the user (the one the
+        /// dialog was handed, by its ODMA id, where it was), named after the proposed name with the extension of the
+        /// chosen format (the format index into the extensions, each an extension or "extension/description"), copied
+        /// out empty: its local copy's path. Where no folder is picked, cancelled: no path, and the new document the
+        /// dialog was handed is not made.</summary>
         public void SaveDocumentAsDlg2(string documentName, ref uint formatIndex, ref string[] extensions, ref string[] descriptions, ref string filePath, out bool cancel)
         {
-            DeleteDocument(GetDocumentPathByODMAId(filePath));
-            filePath = null;
+            string pick = ChooseDocument?.Invoke(documentName, null);
             cancel = true;
+            if (pick == null || !pick.StartsWith(FolderPrefix) || GetFolderPath(pick) == "")
+            {
+                DeleteDocument(GetDocumentPathByODMAId(filePath));
+                filePath = null;
+                return;
+            }
+            string name = string.IsNullOrEmpty(documentName) ? "Document" : Path.GetFileName(documentName);
+            if (extensions.Any(e => string.Equals(e.Split('/')[0], Path.GetExtension(name), StringComparison.OrdinalIgnoreCase)))
+                name = Path.GetFileNameWithoutExtension(name);
+            Doc doc = ById(filePath) ?? ById(NewDocument(0, null, null));
+            System.IO.File.Delete(doc.Props);
+            System.IO.File.Delete(doc.Path);
+            Place(doc, ServerFolder(GetFolderPath(pick)), string.Concat(name.Split(Path.GetInvalidFileNameChars())) + extensions[formatIndex].Split('/')[0]);
+            filePath = doc.Values["outpath"];
+            Directory.CreateDirectory(Path.GetDirectoryName(filePath));
+            System.IO.File.WriteAllBytes(filePath, new byte[0]);
         }
 
         public void InsertFileDlgEx(ref string odmaId, ref bool readOnly, string title, uint flags)

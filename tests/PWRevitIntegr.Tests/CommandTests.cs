@@ -101,6 +101,35 @@ namespace PWRevitIntegr.Tests
             }
         }
 
+        // Save As (menu id 57604): the model is saved as a new document, named after it, in the folder picked in the
+        // client's Save As dialog (its server copy the model), and checked in when it closes.
+        [Fact]
+        public void SaveAsMakesTheModelANewDocumentInThePickedFolder()
+        {
+            ResetModels();
+            string archive = Path.Combine(_session.DataSource, "Archive");
+            Directory.CreateDirectory(archive);
+            File.WriteAllText(Path.Combine(archive, ".project"), "id=2\nname=Archive\n");
+            var doc = _session.OpenModel();
+            try
+            {
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\F2");
+                RevitHost.Host.SendMenuCommand(57604);
+                Assert.Equal(Path.Combine("Archive", "tower.rvt"), Path.Combine(Path.GetFileName(Path.GetDirectoryName(doc.PathName)), Path.GetFileName(doc.PathName)));
+                Assert.Equal("tower", File.ReadAllText(Path.Combine(archive, "tower.rvt")).Trim());
+                RevitHost.Host.CloseActive();
+                Assert.Contains("state=in", File.ReadAllText(Path.Combine(archive, ".docs", "tower.rvt.props")));
+            }
+            finally
+            {
+                RevitHost.Host.Picks.Clear();
+                if (doc.IsValidObject)
+                    doc.Close(false);
+                Directory.Delete(archive, true);
+                ResetModels();
+            }
+        }
+
         // Start: the host's version tells DS which permission files the host writes (their names, longer from 2024
         // on, leave a workshared model's name less room).
         [Fact]
