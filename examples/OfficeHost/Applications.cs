@@ -30,6 +30,8 @@ namespace OfficeHost
         public abstract void Save();
         public abstract void Close();
         public abstract void Quit();
+        /// <summary>The application's Save As of the active document; false where it is not rebuilt.</summary>
+        public virtual bool SaveAs() { return false; }
         /// <summary>What an add-in left in the active document (bookmarks, comments, defined names).</summary>
         public virtual string Marks() { return ""; }
 
@@ -87,6 +89,7 @@ namespace OfficeHost
         /// <summary>The text takes the selection's place.</summary>
         public override void Type(string text) { m_word.Selection.Text = text; }
         public override void Save() { m_word.ActiveDocument.Save(); }
+        public override bool SaveAs() { ((Word.ApplicationClass)m_word).FileSaveAs(); return true; }
         public override void Close()
         {
             object missing = System.Reflection.Missing.Value;

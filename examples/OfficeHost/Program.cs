@@ -7,11 +7,12 @@
 // (through the add-in's integrator); --select WHAT selects in the application (Word: that text of the active
 // document; Excel: the cells of that address; Outlook: the mail of that subject); --type TEXT is what the user types
 // (Word: in place of the selection; Excel: into the active cell; PowerPoint, Visio, Project: a slide, shape or task
-// of the text); --pick NAME is the item the user picks in the chooser windows and drop-downs from then on (else the
-// user cancels them); any other argument is a ribbon control's id, whose onAction callback (named by the add-in's
-// ribbon XML) Office calls: for a built-in command that the add-in takes over (FileSave, FileClose, ...), Office
-// then runs the command itself unless the callback cancelled it (Save and Close; its own dialogs, Open and Save As,
-// are not rebuilt). The windows the add-in opens are printed and answered (messages with OK, a list of items with
+// of the text); --pick NAME is the item the user picks in the chooser windows and drop-downs from then on, and the
+// folder (::ODMA\PWise\F<id>) in the DMS client's Save As dialog (else the user cancels them); any other argument is
+// a ribbon control's id, whose onAction callback (named by the add-in's ribbon XML) Office calls: for a built-in
+// command that the add-in takes over (FileSave, FileClose, ...), Office then runs the command itself unless the
+// callback cancelled it (Save and Close; Word's Save As, which asks the add-in first; its own dialogs, Open and Save
+// As, are not rebuilt). The windows the add-in opens are printed and answered (messages with OK, a list of items with
 // its items selected). Last it prints the ribbon's DMS controls and quits the application, which closes the
 // documents (the add-in reports a DMS document's close to the DMS client, which checks it in), then disconnects the
 // add-in. Run under Xvfb with LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and DMS_DATASOURCE
@@ -71,6 +72,7 @@ namespace OfficeHost
             // the application starts; the add-in's COM shim creates the add-in by its ProgId, and Office connects it
             s_application = OfficeApplication.Start(name, s_entry);
             s_addIn = Microsoft.VisualBasic.Interaction.CreateObject("PWOfficeAddIn.Office15Connector");
+            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) => s_pick;
             Array custom = new object[0];
             ((IDTExtensibility2)s_addIn).OnConnection(s_application.Application, ext_ConnectMode.ext_cm_Startup, s_entry, ref custom);
             ((IDTExtensibility2)s_addIn).OnStartupComplete(ref custom);
@@ -223,7 +225,8 @@ namespace OfficeHost
         }
 
         /// <summary>The application's own command, which the add-in did not cancel: Save and Close of the active
-        /// document; the others show dialogs of the application's own, which are not rebuilt.</summary>
+        /// document, Word's Save As (the document it is then); the others show dialogs of the application's own, which
+        /// are not rebuilt.</summary>
         static void BuiltIn(string id)
         {
             string active = s_application.Active;
@@ -236,6 +239,13 @@ namespace OfficeHost
                 s_application.Save();
             else if (id == "FileClose")
                 s_application.Close();
+            else if (id == "FileSaveAs" && s_application.SaveAs())
+            {
+                // Office's message loop runs on a moment, in which the add-in reports the document saved as (its timer)
+                for (DateTime end = DateTime.Now.AddSeconds(0.5); DateTime.Now < end; System.Threading.Thread.Sleep(50))
+                    Application.DoEvents();
+                active += " -> " + s_application.Active;
+            }
             else
             {
                 Console.WriteLine("  " + id + ": the application's own dialog, not rebuilt (cancelled)");

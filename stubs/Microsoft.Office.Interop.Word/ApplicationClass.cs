@@ -1,6 +1,7 @@
 // Stand-in for Word itself (a host program, not rebuilt): a plain application that a host or a test starts. It
 // registers itself as the running "Word.Application" (stubs/RunningObjectTable), opens documents as plain text
-// (paragraphs end with "\r", as in Word's text) and saves them back as text, raising DocumentBeforeSave first. While a
+// (paragraphs end with "\r", as in Word's text) and saves them back as text, raising DocumentBeforeSave first (its
+// Save As command, which the host runs, raises it with the dialog to show; the dialog is not rebuilt). While a
 // document is open it keeps its window (a top-level window of the user32 stand-in's table, titled by its caption, so
 // that add-ins find it as they find Word's), selection, bookmarks and comments; ranges stay on their text as it is
 // edited.
@@ -66,6 +67,15 @@ namespace Microsoft.Office.Interop.Word
             m_active = doc;
             if (doc != null)
                 WindowActivate?.Invoke(doc, doc.ActiveWindow);
+        }
+
+        /// <summary>Word's Save As command, which the host runs as the user does: DocumentBeforeSave of the active
+        /// document with the dialog to show; Word's dialog is not rebuilt (cancelled) where a handler did not cancel.</summary>
+        public void FileSaveAs()
+        {
+            bool saveAsUI = true, cancel = false;
+            if (m_active != null)
+                DocumentBeforeSave?.Invoke(m_active, ref saveAsUI, ref cancel);
         }
 
         /// <summary>A document never saved asks for a name (SaveAsUI), which nobody gives here.</summary>
@@ -203,6 +213,7 @@ namespace Microsoft.Office.Interop.Word
             string path = System.IO.Path.GetFullPath((string)fileName);
             m_path = System.IO.Path.GetDirectoryName(path);
             m_name = System.IO.Path.GetFileName(path);
+            m_window.Retitle();
             ReadOnly = false;
             Save();
         }
@@ -240,6 +251,9 @@ namespace Microsoft.Office.Interop.Word
         [DllImport("user32.dll")]
         static extern bool DestroyWindow(IntPtr hWnd);
 
+        [DllImport("user32.dll", CharSet = CharSet.Unicode)]
+        static extern bool SetWindowTextW(IntPtr hWnd, string text);
+
         internal WindowClass(DocumentClass doc)
         {
             m_doc = doc;
@@ -247,6 +261,9 @@ namespace Microsoft.Office.Interop.Word
             WindowSelection = new SelectionClass(doc.Main);
             m_handle = CreateWindowExW(0, null, Caption, 0, 0, 0, 0, 0, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero);
         }
+
+        /// <summary>The document was saved under another name: its window is titled by the new caption.</summary>
+        internal void Retitle() { SetWindowTextW(m_handle, Caption); }
 
         /// <summary>The document has closed: its window goes.</summary>
         internal void Destroy()

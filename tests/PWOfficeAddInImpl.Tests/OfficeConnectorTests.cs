@@ -96,6 +96,36 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Equal("v2", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
         }
 
+        // Save As: Word's Save As command asks the add-in, which saves the document as a new one in the folder picked
+        // in the DMS client's dialog; once Word has saved it there, the original is checked in
+        [Fact]
+        public void WordSavesADocumentAsANewOneInThePickedFolder()
+        {
+            string archive = Path.Combine(m_root, "ds", "Archive");
+            Directory.CreateDirectory(archive);
+            File.WriteAllText(Path.Combine(archive, ".project"), "id=2\n");
+            var doc = OpenThroughDms();
+            doc.Range().Text = "v2";
+            PWIntegratorClass.ChooseDocument = (title, filter) => PWIntegratorClass.OdmaPrefix + "F2";
+            try
+            {
+                bool cancelDefault = false;
+                m_connector.OnAppSaveAsDoc(new Control { Id = "FileSaveAs" }, ref cancelDefault);
+                m_word.FileSaveAs();
+            }
+            finally
+            {
+                PWIntegratorClass.ChooseDocument = null;
+            }
+            Assert.Equal(Path.Combine(m_root, "work", "Archive", "Spec.docx"), doc.FullName);
+            string props = Path.Combine(m_source, ".docs", "Spec.docx.props");
+            for (int i = 0; i < 50 && !File.ReadAllText(props).Contains("state=in"); i++)
+                Thread.Sleep(100);
+            Assert.Contains("state=in", File.ReadAllText(props));
+            Assert.Equal("v1", File.ReadAllText(Path.Combine(m_source, "Spec.docx")));
+            Assert.Equal("v2", File.ReadAllText(Path.Combine(archive, "Spec.docx")));
+        }
+
         // Office starts the application (a stand-in of stubs/), lists the add-in among its add-ins and connects it
         Office15Connector Start(object application, out PWIntegratorClass integrator)
         {

@@ -90,7 +90,7 @@ namespace PWOfficeAddInImpl
                 {
                     m_bReenter = false;
                 }
-                m_documentsToReportSavedAs.Add(new FileInformation(newPath, path));
+                m_documentsToReportSavedAs.Add(new FileInformation(newPath, document.ActiveWindow.Caption, false, path));
                 m_timer.Start();
             }
         }

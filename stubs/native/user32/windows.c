@@ -3,11 +3,11 @@
  * window procedure, class and title, the thread that made it) and the thread's hooks; a CBT hook is called when a
  * top-level window is shown (activated). A window of Mono's Windows Forms (the host's main window) is a window too,
  * and may be a parent in the table. The Office add-in (045) finds the application's window by its title (FindWindowEx)
- * and checks that it is its own process's. A window of Windows Forms may be subclassed too (the Revit add-in's hook on
- * the host's main window): SendMessage then hands its messages to that procedure first, whose original procedure is
- * Windows Forms' own (forms_window_proc, user32.c). The CAD plug-in's file dialog hook sets and reads a dialog's texts,
- * and its messages go to the window's procedure at once. No drawing, no message queue. Handles are table slots above
- * WINDOW_BASE. */
+ * and checks that it is its own process's and enabled. A window of Windows Forms may be subclassed too (the Revit
+ * add-in's hook on the host's main window): SendMessage then hands its messages to that procedure first, whose
+ * original procedure is Windows Forms' own (forms_window_proc, user32.c). The CAD plug-in's file dialog hook sets and
+ * reads a dialog's texts, and its messages go to the window's procedure at once. No drawing, no message queue. Handles
+ * are table slots above WINDOW_BASE. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <stdint.h>
@@ -20,6 +20,7 @@
 #define WINDOW_BASE 0x10000
 #define WS_CHILD 0x40000000u
 #define WS_VISIBLE 0x10000000u
+#define WS_DISABLED 0x08000000u
 #define WH_CBT 5
 #define HCBT_ACTIVATE 5
 #define GWL_WNDPROC (-4)
@@ -113,6 +114,13 @@ int DestroyWindow(uintptr_t hWnd)
 }
 
 int IsWindow(uintptr_t hWnd) { return find(hWnd) != 0 || forms_window(hWnd); }
+
+/* A window takes input unless made with the disabled style; a window of Windows Forms does. */
+int IsWindowEnabled(uintptr_t hWnd)
+{
+    struct window *w = find(hWnd);
+    return w ? !(w->style & WS_DISABLED) : forms_window(hWnd);
+}
 
 /* Every window of the table below the parent (children, their children, ...) until the callback answers 0. */
 int EnumChildWindows(uintptr_t parent, WNDENUMPROC proc, intptr_t lParam)
