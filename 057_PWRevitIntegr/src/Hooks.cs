@@ -191,7 +191,7 @@ namespace PWRevitIntegr
         }
 
         /// <summary>The main window's hook: the host's main window is subclassed.</summary>
-        private static RevitWndHookHandler* NewMainWindowHook(IntPtr hMainWnd)
+        internal static RevitWndHookHandler* NewRevitWndHook(IntPtr hMainWnd)
         {
             RevitWndHookHandler* handler = New<RevitWndHookHandler>(HookKind.RevitWnd);
             ((HookHandlerBase*)handler)->Window = hMainWnd;
@@ -425,10 +425,6 @@ namespace PWRevitIntegr
         internal static SaveOptionsHookHandler* NewSaveOptionsHook()
         {
             return New<SaveOptionsHookHandler>(HookKind.SaveOptions, true);
-        }
-        internal static RevitWndHookHandler* NewRevitWndHook(IntPtr hMainWnd)
-        {
-            return NewMainWindowHook(hMainWnd);
         }
         internal static StatusBarWorksetsHook* NewStatusBarWorksetsHook(IntPtr hMainWnd)
         {
