@@ -27,8 +27,11 @@ namespace CivilDataShortcut
         private readonly Dictionary<string, IntPtr> m_handles = new Dictionary<string, IntPtr>();
         private bool m_bCacheEnabled;
 
-        private static class NativeMethods
+        // the client's functions, for the export services too
+        internal static class NativeMethods
         {
+            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaSelectFolderW")]
+            public static extern uint odmaSelectFolder(StringBuilder folderOdmaId, ref uint dwFlags);
             [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_NewDocumentW")]
             public static extern int NewDocument(StringBuilder docOdmaID, uint flags, string format, string location);
             [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaDocumentLockW")]

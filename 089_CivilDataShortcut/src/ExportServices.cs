@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using System.Runtime.InteropServices;
 using System.Text;
 using ODMAManagedArx.MgdUtils;
 using ProjectWise.Integrations.Common.Utils;
@@ -29,20 +28,6 @@ namespace CivilDataShortcut
         private WinHooks m_fileSelectionHook;
         private string m_selectedFile = "";
 
-        private static class NativeMethods
-        {
-            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaSelectFolderW")]
-            public static extern uint odmaSelectFolder(StringBuilder folderOdmaId, ref uint dwFlags);
-            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaFolderGetInfoW")]
-            public static extern int odmaFolderGetInfo(string folderOdmaId, int propertyType, StringBuilder propertyValue, int bufferSize);
-            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentSelectAndOpenW")]
-            public static extern uint documentSelectAndOpen(StringBuilder path, int bufferSize, ref int pOpenMode, int docType, string dialogTitle, string sFilter);
-            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_GetOdmaIdByLocalPath")]
-            public static extern bool GetOdmaIdByLocalPath(string path, StringBuilder odmaId);
-            [DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_odmaDocumentCloseW")]
-            public static extern uint odmaDocumentClose(string documentOdmaId, bool silent);
-        }
-
         /// <summary>The user picks a DMS folder: its working folder (with its documents fetched when asked); FromDisk where
         /// the user chose the host's own folder selection.</summary>
         public Presentation.PwDialogResult SelectFolder(string intialPath, bool fetchFolderContent, out string selectedPath)
@@ -62,8 +47,8 @@ namespace CivilDataShortcut
             var folder = new StringBuilder(255);
             var path = new StringBuilder("ODM_PW_FULLPATH", 1024);
             uint flags = fetchFolderContent ? FetchFolderDocuments : 0;
-            uint result = NativeMethods.odmaSelectFolder(folder, ref flags);
-            if (result == 0 && NativeMethods.odmaFolderGetInfo(folder.ToString(), ODM_DMS_DEFINED, path, path.Capacity) != 0)
+            uint result = DmsServices.NativeMethods.odmaSelectFolder(folder, ref flags);
+            if (result == 0 && DmsServices.NativeMethods.odmaFolderGetInfo(folder.ToString(), ODM_DMS_DEFINED, path, path.Capacity) != 0)
                 result = unchecked((uint)ODMACL_NotFound);
             folderOdmaId = folder.ToString();
             workingFolder = result == 0 ? path.ToString() : null;
@@ -138,10 +123,10 @@ namespace CivilDataShortcut
                 var path = new StringBuilder(1024);
                 var odmaId = new StringBuilder(255);
                 int mode = DOCUMENTOPEN_ReadOnly;
-                if (NativeMethods.documentSelectAndOpen(path, path.Capacity, ref mode, 0, null, "") != 0)
+                if (DmsServices.NativeMethods.documentSelectAndOpen(path, path.Capacity, ref mode, 0, null, "") != 0)
                     return;
-                if (NativeMethods.GetOdmaIdByLocalPath(path.ToString(), odmaId))
-                    NativeMethods.odmaDocumentClose(odmaId.ToString(), true);
+                if (DmsServices.NativeMethods.GetOdmaIdByLocalPath(path.ToString(), odmaId))
+                    DmsServices.NativeMethods.odmaDocumentClose(odmaId.ToString(), true);
                 m_services.m_selectedFile = path.ToString();
                 var fill = new FileNameHook(FileNameCombo) { FileNameToSelect = path.ToString() };
                 using (new WinHooks(fill))
