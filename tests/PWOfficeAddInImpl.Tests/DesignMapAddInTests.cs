@@ -168,8 +168,8 @@ namespace PWOfficeAddInImpl.Tests
         }
 
         // Excel starts with the add-in connected and opens the DMS workbook; the user selects the range and creates a
-        // block on it; Excel quits, and the add-in reports the workbook's close (the DMS checks it in). The workbook's
-        // defined names.
+        // block on it; Excel quits, the add-in reports the workbook's close (the DMS checks it in) and Office
+        // disconnects it. The workbook's defined names.
         string CreateABlockInExcel(string range)
         {
             NewOfficeProcess();
@@ -191,6 +191,10 @@ namespace PWOfficeAddInImpl.Tests
             string props = Path.Combine(m_root, "ds", "Project A", ".docs", "Costs.xlsx.props");
             for (int i = 0; i < 50 && !File.ReadAllText(props).Contains("state=in"); i++)
                 System.Threading.Thread.Sleep(100);
+            // then Office disconnects the add-in, whose timers would act on the next Excel's workbook
+            connector.OnBeginShutdown(ref custom);
+            try { connector.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom); }
+            catch (ArgumentException) { } // Marshal.ReleaseComObject of Excel's objects: no COM objects here
             return names;
         }
 
