@@ -302,7 +302,7 @@ namespace pwintegrator.Interop
             Write(master);
         }
         /// <summary>Puts the files of a local folder into the data source folder (named by its place in the working
-        /// directory) as documents, checked in: new ones, or new server copies of the documents already there.</summary>
+        /// directory) as documents, checked in: new ones, or new versions of the documents already there.</summary>
         public void ImportLocalFolderToPW(string folderPath, string localFolderPath)
         {
             string folder = ServerFolder(folderPath);
@@ -314,7 +314,10 @@ namespace pwintegrator.Interop
                 doc.Props = System.IO.Path.Combine(folder, ".docs", doc.File + ".props");
                 doc.Values = Read(doc.Props);
                 if (!doc.Values.ContainsKey("id"))
-                    doc.Values = new System.Collections.Generic.Dictionary<string, string> { ["id"] = (Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1).ToString(), ["version"] = "1", ["state"] = "in" };
+                    doc.Values = new System.Collections.Generic.Dictionary<string, string> { ["id"] = (Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1).ToString(), ["state"] = "in" };
+                int version;
+                int.TryParse(Version(doc), out version);
+                doc.Values["version"] = (version + 1).ToString();
                 System.IO.File.Copy(file, doc.Path, true);
                 Write(doc);
             }

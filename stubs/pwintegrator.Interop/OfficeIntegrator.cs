@@ -367,7 +367,7 @@ namespace pwintegrator.Interop
         {
             string file = string.IsNullOrEmpty(name) ? "Document" : string.Concat(name.Split(Path.GetInvalidFileNameChars()));
             int id = Documents().Select(d => d.Id).DefaultIfEmpty(0).Max() + 1;
-            Place(new Doc { Values = new Dictionary<string, string> { ["id"] = id.ToString(), ["state"] = "out", ["outuser"] = User } }, Root, file);
+            Place(new Doc { Values = new Dictionary<string, string> { ["id"] = id.ToString(), ["version"] = "1", ["state"] = "out", ["outuser"] = User } }, Root, file);
             m_newDocuments.Add(OdmaPrefix + id);
             return OdmaPrefix + id;
         }

@@ -60,7 +60,8 @@ namespace PWRevitIntegr.Tests
         // Load as Group: the model picked in the data source is shown in the add-in's load dialog and the host's Load
         // as Group dialog gets its copy and the dialog's options; Reload Family (menu id 782) gives the host's file
         // dialog the family picked in the data source; a family the filter does not show is not taken. Save Group from
-        // the ribbon: the host's posted command saves it, and at its next idle moment it goes into the data source.
+        // the ribbon: the host's posted command saves it, and at its next idle moment it goes into the data source; saved
+        // again under that name, as a new version.
         [Fact]
         public void HostFileDialogsGetTheDocumentsPickedInTheDataSource()
         {
@@ -87,6 +88,8 @@ namespace PWRevitIntegr.Tests
 
                 RevitHost.Host.RunCommand("ID_SAVE_GROUP_TO_LIBRARY");
                 Assert.Equal("Group 1", File.ReadAllText(ModelFile("Group 1.rvt")));
+                RevitHost.Host.RunCommand("ID_SAVE_GROUP_TO_LIBRARY");
+                Assert.Contains("version=2", File.ReadAllText(ModelFile(".docs/Group 1.rvt.props")));
             }
             finally
             {
