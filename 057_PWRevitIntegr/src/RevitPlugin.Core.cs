@@ -241,6 +241,18 @@ namespace PWRevitIntegr
         /// references are polled.</summary>
         internal void InitializeLinks(DS.DsDocument oDoc, Document pDoc)
         {
+            List<DS.RefInfo> links = GetLinks(pDoc);
+            oDoc.InitializeReferences(new List<DS.RefInfo>(links));
+            List<DS.RefInfo> unresolved = new List<DS.RefInfo>();
+            oDoc.ValidateReferences(links, ref unresolved);
+            if (0 < unresolved.Count && DS.Configuration.ResolveLinksOnOpen)
+                ResolveLinks(oDoc, pDoc, links, unresolved);
+            oDoc.StartReferencePolling();
+        }
+
+        /// <summary>The model's links (of Revit models and CAD files) as the references saved in it.</summary>
+        internal static List<DS.RefInfo> GetLinks(Document pDoc)
+        {
             List<DS.RefInfo> links = new List<DS.RefInfo>();
             foreach (Element pElem in new FilteredElementCollector(pDoc).OfClass(typeof(LinkElementType)))
             {
@@ -253,12 +265,7 @@ namespace PWRevitIntegr
                 info.ElementID = pLink.Id;
                 links.Add(info);
             }
-            oDoc.InitializeReferences(new List<DS.RefInfo>(links));
-            List<DS.RefInfo> unresolved = new List<DS.RefInfo>();
-            oDoc.ValidateReferences(links, ref unresolved);
-            if (0 < unresolved.Count && DS.Configuration.ResolveLinksOnOpen)
-                ResolveLinks(oDoc, pDoc, links, unresolved);
-            oDoc.StartReferencePolling();
+            return links;
         }
 
         /// <summary>The resolve-links dialog for the model's links that are not resolved in the data source (the

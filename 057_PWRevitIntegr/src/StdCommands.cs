@@ -596,11 +596,12 @@ namespace PWRevitIntegr
 
     public partial class SaveAs
     {
-        //The model is saved as a new document of the data source, named in the client's Save As dialog; to disk,
-        //the host's command
+        //The model is saved as a new document of the data source, named in the client's Save As dialog, which takes
+        //the model's references; to disk, the host's command
         public override Result Execute()
         {
             Document pDoc = Utils.GetCurrentDocument();
+            DS.DsDocument oDoc = Utils.GetActiveDsDocument();
             DS.DsDocument oNewDoc = null;
             DS.ErrStatus res = DS.ErrStatus.OpenFromDisk;
             if (null != pDoc)
@@ -618,6 +619,8 @@ namespace PWRevitIntegr
             pDoc.SaveAs(oNewDoc.AppFilePath, options);
             oNewDoc.AppID = Utils.GetDocumentID(pDoc);
             oNewDoc.UpdateServerCopy(false, DS.ARecType.None);
+            if (null != oDoc)
+                oDoc.SynchronizeReferencesAfterSaveAs(RevitPlugin.GetLinks(pDoc), oNewDoc);
             return Result.Succeeded;
         }
 

@@ -163,6 +163,44 @@ namespace PWRevitIntegr.Tests
             }
         }
 
+        // Save As (menu id 57604) of a model with a link: the new document records the model's reference to the linked
+        // document (DS's SynchronizeReferencesAfterSaveAs), lists it when opened again, and its reload of links names
+        // the linked document's new version.
+        [Fact]
+        public void SaveAsCarriesTheReferencesOverToTheNewDocument()
+        {
+            ResetModels();
+            string archive = Path.Combine(_session.DataSource, "Archive");
+            Directory.CreateDirectory(archive);
+            File.WriteAllText(Path.Combine(archive, ".project"), "id=2\nname=Archive\n");
+            RevitHost.Host.AnswerWindows = true;
+            var doc = OpenTowerWithSiteLinked();
+            try
+            {
+                RevitHost.Host.Picks.Enqueue(@"::ODMA\PWise\F2");
+                RevitHost.Host.SendMenuCommand(57604);
+                doc.Close();
+                string[] props = File.ReadAllLines(Path.Combine(archive, ".docs", "tower.rvt.props"));
+                Assert.Contains("version=1", props);
+
+                doc = _session.OpenModel(@"::ODMA\PWise\" + props.First(l => l.StartsWith("id=")).Substring(3));
+                Assert.Equal(@"::ODMA\PWise\8", DS.DocStorage.Instance.GetDocumentByAppPath(doc.PathName).GetReferences().Single().ReferenceODMAID);
+                NewSiteVersion();
+                RevitHost.Host.WindowsAnswered.Clear();
+                RevitHost.Host.ClickButton(DS.LocalizedStrings.RibbonBtnReloadXref);
+                Assert.Contains(RevitHost.Host.WindowsAnswered, w => w.Contains(DS.LocalizedStrings.ReferenceDocumentsModified) && w.Contains(" - site.rvt"));
+            }
+            finally
+            {
+                RevitHost.Host.AnswerWindows = false;
+                RevitHost.Host.Picks.Clear();
+                if (doc.IsValidObject)
+                    doc.Close(false);
+                Directory.Delete(archive, true);
+                ResetModels();
+            }
+        }
+
         // Reload From of the Manage Links dialog (menu id 1386) with a link selected, in the model opened again: the
         // document picked in the data source to replace it becomes the link's file and the model's reference in its
         // place; the drawing is no model and cannot replace it.
