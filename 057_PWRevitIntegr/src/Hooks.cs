@@ -55,7 +55,6 @@ namespace PWRevitIntegr
     internal static unsafe class NativeHooks
     {
         private const int SW_HIDE = 0;
-        private const uint WM_CHAR = 0x0102;
         private const int IDC_FILE_NAME = 13006;
 
         private static class NativeMethods
@@ -324,12 +323,6 @@ namespace PWRevitIntegr
             Win32.SendMessage(hWnd, Win32.WM_COMMAND, (IntPtr)Win32.IDOK, IntPtr.Zero);
         }
 
-        /// <summary>Types a space into the file dialog's file name box.</summary>
-        internal static void SendSpaceToFileName(FileDialogHookHandler* self, IntPtr hWnd)
-        {
-            Win32.SendMessage(Win32.GetDlgItem(hWnd, IDC_FILE_NAME), WM_CHAR, (IntPtr)' ', IntPtr.Zero);
-        }
-
         /// <summary>The status-bar item a status-bar hook subclasses.</summary>
         internal static int GetItemId(HookHandlerBase* self)
         {
@@ -413,10 +406,6 @@ namespace PWRevitIntegr
         internal static FileLoadGRPHookHandler* NewFileLoadGRPHook()
         {
             return New<FileLoadGRPHookHandler>(HookKind.FileLoadGRP);
-        }
-        internal static FileRVTRefHookHandler* NewFileRVTRefHook()
-        {
-            return New<FileRVTRefHookHandler>(HookKind.FileRVTRef);
         }
         internal static FileOpenHookHandler* NewFileOpenHook()
         {
