@@ -5,8 +5,8 @@
 // <folder>/.docs/<file>.props; local copies in $DMS_WORKDIR, default ~/dms_work, below the folder path relative to the
 // root). A document's ODMA id is "::ODMA\PWise\<document id>". The client's own dialogs (open, save as, insert,
 // select, properties) are its user interface, which can't be had here: they answer as if cancelled, except that the
-// Revit open dialog picks the document that ChooseDocument names, the save-as dialog makes the new document in the
-// folder it names and the properties dialog reports itself (DialogShown).
+// Revit open dialog picks the document that ChooseDocument names, the save-as dialog (also ODMA's save-as) makes the
+// new document in the folder it names and the properties dialog reports itself (DialogShown).
 namespace pwintegrator.Interop
 {
     using System;
@@ -270,6 +270,8 @@ namespace pwintegrator.Interop
             filePath = LocalPath(doc);
             Directory.CreateDirectory(Path.GetDirectoryName(filePath));
             System.IO.File.Copy(doc.Path, filePath, true);
+            if (!IsDocumentWriteable(odmaId))
+                return; // a read-only copy of a document out to another user: the check-out stays as it was
             doc.Values["outpath"] = filePath;
             if (!readOnly)
             {
@@ -387,11 +389,31 @@ namespace pwintegrator.Interop
             Write(doc);
         }
 
-        /// <summary>ODMA's save-as of a new document, in the folder the client gives it: the ODMA id of the document
-        /// saved (where the document is none of the data source's, none).</summary>
+        /// <summary>ODMA's save-as of a new document: the client's Save As dialog, with the title the caller set
+        /// (ODM_PW_SAVEAS_TITLE), puts it into the folder ChooseDocument names ("::ODMA\PWise\F&lt;id&gt;"), which is
+        /// then its vault (ODM_PW_VAULT); with flag 1 and a vault set, the document goes there without the dialog. The
+        /// ODMA id of the document saved (where the document is none of the data source's, none); cancelled, the
+        /// document is not made and the call fails with ODMA's ODM_E_CANCEL (2).</summary>
         public string OdmaSaveAs(string odmaId, int flags)
         {
-            return ById(odmaId) == null ? "" : odmaId;
+            Doc doc = ById(odmaId);
+            if (doc == null)
+                return "";
+            string title = null, folder = "";
+            GetDocumentInfo(odmaId, OdmaDocumentInfoTypes.ODM_PW_SAVEAS_TITLE, ref title);
+            GetDocumentInfo(odmaId, OdmaDocumentInfoTypes.ODM_PW_VAULT, ref folder);
+            if ((flags & 1) == 0 || folder == "")
+                folder = ChooseDocument?.Invoke(title, null);
+            if (folder == null || !folder.StartsWith(FolderPrefix) || GetFolderPath(folder) == "")
+            {
+                DeleteDocument(GetDocumentPathByODMAId(odmaId));
+                throw new System.Runtime.InteropServices.COMException("Cancelled", unchecked((int)0x80040002));
+            }
+            System.IO.File.Delete(doc.Props);
+            System.IO.File.Delete(doc.Path);
+            Place(doc, ServerFolder(GetFolderPath(folder)), doc.File);
+            SetDocumentInfo(odmaId, OdmaDocumentInfoTypes.ODM_PW_VAULT, folder);
+            return odmaId;
         }
 
         public void GetDocumentInfo(string odmaId, OdmaDocumentInfoTypes item, ref string value)

@@ -191,7 +191,7 @@ namespace PWOfficeAddInImpl.Tests
             Quit(excel.Quit, "Costs.xlsx");
 
             AssertCheckedInWith("Costs.xlsx", "P-101\t55");
-            Assert.Contains("outuser=bob", File.ReadAllText(Path.Combine(m_source, ".docs", "Pumps.xlsx.props")));
+            Assert.Equal("id=10\nstate=out\noutuser=bob\n", File.ReadAllText(Path.Combine(m_source, ".docs", "Pumps.xlsx.props")));
         }
 
         [Fact]
@@ -301,14 +301,16 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Contains("AttachmentsSaveToPW", connector.GetCustomUI("Microsoft.Outlook.Explorer"));
         }
 
+        // the DMS client's Save As dialog asks for the first attachment's folder, where the other goes too; cancelled,
+        // nothing is made
         [Fact]
-        public void OutlookSavesTheSelectedMailsAttachmentsToTheDms()
+        public void OutlookSavesTheSelectedMailsAttachmentsIntoThePickedFolder()
         {
             var outlook = StartOutlook();
             Office15Connector connector = Start(outlook, out PWIntegratorClass integrator);
             SelectMail(outlook, "Report");
             // the user accepts the attachments dialog, which selects them all
-            int selected = 0;
+            int selected = 0, asked = 0;
             var user = new System.Windows.Forms.Timer { Interval = 50 };
             user.Tick += (sender, e) =>
             {
@@ -319,15 +321,30 @@ namespace PWOfficeAddInImpl.Tests
                 }
             };
             user.Start();
-            try { connector.OnAppPWButtonClicked(new Control { Id = "AttachmentsSaveToPW", Context = outlook.Explorer }); }
-            catch (ArgumentException) { } // Marshal.ReleaseComObject of the attachments: no COM objects here
-            user.Dispose();
+            string pick = null;
+            PWIntegratorClass.ChooseDocument = (title, filter) => { asked++; return pick; };
+            try
+            {
+                foreach (string folder in new[] { null, PWIntegratorClass.OdmaPrefix + "F1" })
+                {
+                    pick = folder;
+                    try { connector.OnAppPWButtonClicked(new Control { Id = "AttachmentsSaveToPW", Context = outlook.Explorer }); }
+                    catch (ArgumentException) { } // Marshal.ReleaseComObject of the attachments: no COM objects here
+                    if (folder == null)
+                        Assert.DoesNotContain(Directory.GetFiles(Path.Combine(m_root, "ds"), "*", SearchOption.AllDirectories), f => !f.StartsWith(m_source));
+                }
+            }
+            finally
+            {
+                PWIntegratorClass.ChooseDocument = null;
+                user.Dispose();
+            }
 
-            string root = Path.Combine(m_root, "ds");
             Assert.Equal(2, selected);
-            Assert.Equal("first", File.ReadAllText(Path.Combine(root, "a.txt")));
-            Assert.Equal("second", File.ReadAllText(Path.Combine(root, "b.txt")));
-            Assert.Contains("state=in", File.ReadAllText(Path.Combine(root, ".docs", "b.txt.props")));
+            Assert.Equal(2, asked);
+            Assert.Equal("first", File.ReadAllText(Path.Combine(m_source, "a.txt")));
+            Assert.Equal("second", File.ReadAllText(Path.Combine(m_source, "b.txt")));
+            Assert.Contains("state=in", File.ReadAllText(Path.Combine(m_source, ".docs", "b.txt.props")));
         }
 
         [Fact]
