@@ -30,8 +30,9 @@ namespace OfficeHost
         public abstract void Save();
         public abstract void Close();
         public abstract void Quit();
-        /// <summary>The application's Save As of the active document; false where it is not rebuilt.</summary>
-        public virtual bool SaveAs() { return false; }
+        /// <summary>The application's Save As of the active document: whether it was saved as (a cancelled dialog:
+        /// false); null where it is not rebuilt.</summary>
+        public virtual bool? SaveAs() { return null; }
         /// <summary>What an add-in left in the active document (bookmarks, comments, defined names).</summary>
         public virtual string Marks() { return ""; }
 
@@ -48,7 +49,7 @@ namespace OfficeHost
                 case "Visio": application = new VisioApplication(); break;
                 case "Project": application = new ProjectApplication(); break;
                 case "Outlook": application = new OutlookApplication(); break;
-                default: throw new ArgumentException("no Office application " + name + " (Word, Excel, PowerPoint, Visio, Project, Outlook)");
+                default: throw new ArgumentException("no Office application \"" + name + "\" (Word, Excel, PowerPoint, Visio, Project, Outlook)");
             }
             (application.Application.GetType().GetProperty("COMAddIns").GetValue(application.Application) as COMAddInsClass)?.Add(addIn);
             return application;
@@ -89,7 +90,7 @@ namespace OfficeHost
         /// <summary>The text takes the selection's place.</summary>
         public override void Type(string text) { m_word.Selection.Text = text; }
         public override void Save() { m_word.ActiveDocument.Save(); }
-        public override bool SaveAs() { ((Word.ApplicationClass)m_word).FileSaveAs(); return true; }
+        public override bool? SaveAs() { string before = Active; ((Word.ApplicationClass)m_word).FileSaveAs(); return Active != before; }
         public override void Close()
         {
             object missing = System.Reflection.Missing.Value;

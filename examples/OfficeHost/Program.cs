@@ -65,14 +65,26 @@ namespace OfficeHost
         {
             var arguments = args.ToList();
             int appAt = arguments.IndexOf("--app");
-            string name = appAt < 0 ? "Word" : arguments[appAt + 1];
+            string name = appAt < 0 ? "Word" : appAt + 1 < arguments.Count ? arguments[appAt + 1] : "";
             if (appAt >= 0)
-                arguments.RemoveRange(appAt, 2);
+                arguments.RemoveRange(appAt, Math.Min(2, arguments.Count - appAt));
 
             // the application starts; the add-in's COM shim creates the add-in by its ProgId, and Office connects it
-            s_application = OfficeApplication.Start(name, s_entry);
+            try
+            {
+                s_application = OfficeApplication.Start(name, s_entry);
+            }
+            catch (ArgumentException e)
+            {
+                Console.WriteLine("--app: " + e.Message);
+                return 1;
+            }
             s_addIn = Microsoft.VisualBasic.Interaction.CreateObject("PWOfficeAddIn.Office15Connector");
-            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) => s_pick;
+            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) =>
+            {
+                Console.WriteLine("  DMS dialog \"" + title + "\": " + (s_pick == null ? "cancelled" : "picked " + s_pick));
+                return s_pick;
+            };
             Array custom = new object[0];
             ((IDTExtensibility2)s_addIn).OnConnection(s_application.Application, ext_ConnectMode.ext_cm_Startup, s_entry, ref custom);
             ((IDTExtensibility2)s_addIn).OnStartupComplete(ref custom);
@@ -239,8 +251,13 @@ namespace OfficeHost
                 s_application.Save();
             else if (id == "FileClose")
                 s_application.Close();
-            else if (id == "FileSaveAs" && s_application.SaveAs())
+            else if (id == "FileSaveAs" && s_application.SaveAs() is bool savedAs)
             {
+                if (!savedAs)
+                {
+                    Console.WriteLine("  " + id + ": " + active + " not saved as (cancelled)");
+                    return;
+                }
                 // Office's message loop runs on a moment, in which the add-in reports the document saved as (its timer)
                 for (DateTime end = DateTime.Now.AddSeconds(0.5); DateTime.Now < end; System.Threading.Thread.Sleep(50))
                     Application.DoEvents();
