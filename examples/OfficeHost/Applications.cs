@@ -24,6 +24,7 @@ namespace OfficeHost
         public virtual object Context { get { return null; } }
         /// <summary>The active document: its full name, and whether it is read-only; "" where none is open.</summary>
         public abstract string Active { get; }
+        /// <summary>The open documents' full names.</summary>
         public abstract IEnumerable<string> Documents { get; }
         public abstract string Select(string what);
         public abstract void Type(string text);
@@ -74,7 +75,7 @@ namespace OfficeHost
 
         public override string RibbonId { get { return "Microsoft.Word.Document"; } }
         public override string Active { get { Word.Document doc = m_word.ActiveDocument; return doc == null ? "" : Name(doc.FullName, doc.ReadOnly); } }
-        public override IEnumerable<string> Documents { get { return m_word.Documents.Cast<Word.Document>().Select(d => d.Name); } }
+        public override IEnumerable<string> Documents { get { return m_word.Documents.Cast<Word.Document>().Select(d => d.FullName); } }
 
         /// <summary>The user selects the first place of the text in the active document.</summary>
         public override string Select(string text)
@@ -121,7 +122,7 @@ namespace OfficeHost
 
         public override string RibbonId { get { return "Microsoft.Excel.Workbook"; } }
         public override string Active { get { Excel.Workbook book = m_excel.ActiveWorkbook; return book == null ? "" : Name(book.FullName, book.ReadOnly); } }
-        public override IEnumerable<string> Documents { get { return m_excel.Workbooks.Cast<Excel.Workbook>().Select(b => b.Name); } }
+        public override IEnumerable<string> Documents { get { return m_excel.Workbooks.Cast<Excel.Workbook>().Select(b => b.FullName); } }
 
         /// <summary>The user selects the cells of the address (A2:C3) in the active workbook.</summary>
         public override string Select(string address)
@@ -168,7 +169,7 @@ namespace OfficeHost
         {
             get { PowerPoint.Presentation show = m_powerPoint.ActivePresentation; return show == null ? "" : Name(show.FullName, show.ReadOnly == MsoTriState.msoTrue); }
         }
-        public override IEnumerable<string> Documents { get { return m_powerPoint.Presentations.Cast<PowerPoint.Presentation>().Select(p => p.Name); } }
+        public override IEnumerable<string> Documents { get { return m_powerPoint.Presentations.Cast<PowerPoint.Presentation>().Select(p => p.FullName); } }
         public override string Select(string what) { return "select: PowerPoint selects no text here"; }
         /// <summary>A slide of the text.</summary>
         public override void Type(string text) { ((PowerPoint.PresentationClass)m_powerPoint.ActivePresentation).Type(text); }
@@ -185,7 +186,7 @@ namespace OfficeHost
 
         public override string RibbonId { get { return "Microsoft.Visio.Drawing"; } }
         public override string Active { get { Visio.Document doc = m_visio.ActiveDocument; return doc == null ? "" : Name(doc.FullName, doc.ReadOnly != 0); } }
-        public override IEnumerable<string> Documents { get { return m_visio.Documents.Cast<Visio.Document>().Select(d => d.Name); } }
+        public override IEnumerable<string> Documents { get { return m_visio.Documents.Cast<Visio.Document>().Select(d => d.FullName); } }
         public override string Select(string what) { return "select: Visio selects no text here"; }
         /// <summary>A shape of the text.</summary>
         public override void Type(string text) { ((Visio.DocumentClass)m_visio.ActiveDocument).Type(text); }
@@ -202,7 +203,7 @@ namespace OfficeHost
 
         public override string RibbonId { get { return "Microsoft.Project.Project"; } }
         public override string Active { get { MSProject.Project project = m_project.ActiveProject; return project == null ? "" : Name(project.FullName, project.ReadOnly); } }
-        public override IEnumerable<string> Documents { get { return m_project.Projects.Cast<MSProject.Project>().Select(p => p.Name); } }
+        public override IEnumerable<string> Documents { get { return m_project.Projects.Cast<MSProject.Project>().Select(p => p.FullName); } }
         public override string Select(string what) { return "select: Project selects no text here"; }
         /// <summary>A task of the text.</summary>
         public override void Type(string text) { ((MSProject.ProjectClass)m_project.ActiveProject).Type(text); }

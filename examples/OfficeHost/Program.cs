@@ -111,11 +111,16 @@ namespace OfficeHost
 
             Console.WriteLine("ribbon: " + string.Join(", ", Tab().Descendants().Where(c => c.Attribute("getEnabled") != null)
                 .Select(c => Id(c) + (true.Equals(Get(c, "getEnabled")) ? "" : " (disabled)"))));
-            // the application quits: its documents close (the add-in reports a DMS document's close to the DMS
-            // client, which checks it in) while Office's message loop runs on a moment, then Office disconnects the
-            // add-in
-            Console.WriteLine("quit: " + name + " closes " + string.Join(", ", s_application.Documents));
+            // the application quits: its documents close (the add-in's timer reports a DMS document's close to the DMS
+            // client, which checks it in) while Office's message loop runs on until the client holds no local copy of
+            // them (at most 10 s) and a moment more, then Office disconnects the add-in
+            string[] documents = s_application.Documents.ToArray();
+            Console.WriteLine("quit: " + name + " closes " + string.Join(", ", documents.Select(System.IO.Path.GetFileName)));
             s_application.Quit();
+            var client = (pwintegrator.Interop.PWIntegratorClass)s_entry.Object;
+            for (DateTime end = DateTime.Now.AddSeconds(10); DateTime.Now < end
+                 && documents.Any(d => client.GetDocumentPathByODMAId(client.GetDocumentODMAId(d)) != null); System.Threading.Thread.Sleep(50))
+                Application.DoEvents();
             for (DateTime end = DateTime.Now.AddSeconds(1); DateTime.Now < end; System.Threading.Thread.Sleep(50))
                 Application.DoEvents();
             ((IDTExtensibility2)s_addIn).OnBeginShutdown(ref custom);
