@@ -191,7 +191,7 @@ namespace PWOfficeAddInImpl.Tests
             string props = Path.Combine(m_root, "ds", "Project A", ".docs", "Costs.xlsx.props");
             for (int i = 0; i < 50 && !File.ReadAllText(props).Contains("state=in"); i++)
                 System.Threading.Thread.Sleep(100);
-            // then Office disconnects the add-in, whose timers would act on the next Excel's workbook
+            // then Office disconnects the add-in, which stops its timers
             connector.OnBeginShutdown(ref custom);
             try { connector.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom); }
             catch (ArgumentException) { } // Marshal.ReleaseComObject of Excel's objects: no COM objects here
