@@ -65,14 +65,26 @@ namespace OfficeHost
         {
             var arguments = args.ToList();
             int appAt = arguments.IndexOf("--app");
-            string name = appAt < 0 ? "Word" : arguments[appAt + 1];
+            string name = appAt < 0 ? "Word" : appAt + 1 < arguments.Count ? arguments[appAt + 1] : "";
             if (appAt >= 0)
-                arguments.RemoveRange(appAt, 2);
+                arguments.RemoveRange(appAt, Math.Min(2, arguments.Count - appAt));
 
             // the application starts; the add-in's COM shim creates the add-in by its ProgId, and Office connects it
-            s_application = OfficeApplication.Start(name, s_entry);
+            try
+            {
+                s_application = OfficeApplication.Start(name, s_entry);
+            }
+            catch (ArgumentException e)
+            {
+                Console.WriteLine("--app: " + e.Message);
+                return 1;
+            }
             s_addIn = Microsoft.VisualBasic.Interaction.CreateObject("PWOfficeAddIn.Office15Connector");
-            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) => s_pick;
+            pwintegrator.Interop.PWIntegratorClass.ChooseDocument = (title, filter) =>
+            {
+                Console.WriteLine("  DMS dialog \"" + title + "\": " + (s_pick == null ? "cancelled" : "picked " + s_pick));
+                return s_pick;
+            };
             Array custom = new object[0];
             ((IDTExtensibility2)s_addIn).OnConnection(s_application.Application, ext_ConnectMode.ext_cm_Startup, s_entry, ref custom);
             ((IDTExtensibility2)s_addIn).OnStartupComplete(ref custom);
@@ -99,11 +111,16 @@ namespace OfficeHost
 
             Console.WriteLine("ribbon: " + string.Join(", ", Tab().Descendants().Where(c => c.Attribute("getEnabled") != null)
                 .Select(c => Id(c) + (true.Equals(Get(c, "getEnabled")) ? "" : " (disabled)"))));
-            // the application quits: its documents close (the add-in reports a DMS document's close to the DMS
-            // client, which checks it in) while Office's message loop runs on a moment, then Office disconnects the
-            // add-in
-            Console.WriteLine("quit: " + name + " closes " + string.Join(", ", s_application.Documents));
+            // the application quits: its documents close (the add-in's timer reports a DMS document's close to the DMS
+            // client, which checks it in) while Office's message loop runs on until the client holds no local copy of
+            // them (at most 10 s) and a moment more, then Office disconnects the add-in
+            string[] documents = s_application.Documents.ToArray();
+            Console.WriteLine("quit: " + name + " closes " + string.Join(", ", documents.Select(System.IO.Path.GetFileName)));
             s_application.Quit();
+            var client = (pwintegrator.Interop.PWIntegratorClass)s_entry.Object;
+            for (DateTime end = DateTime.Now.AddSeconds(10); DateTime.Now < end
+                 && documents.Any(d => client.GetDocumentPathByODMAId(client.GetDocumentODMAId(d)) != null); System.Threading.Thread.Sleep(50))
+                Application.DoEvents();
             for (DateTime end = DateTime.Now.AddSeconds(1); DateTime.Now < end; System.Threading.Thread.Sleep(50))
                 Application.DoEvents();
             ((IDTExtensibility2)s_addIn).OnBeginShutdown(ref custom);
@@ -239,8 +256,13 @@ namespace OfficeHost
                 s_application.Save();
             else if (id == "FileClose")
                 s_application.Close();
-            else if (id == "FileSaveAs" && s_application.SaveAs())
+            else if (id == "FileSaveAs" && s_application.SaveAs() is bool savedAs)
             {
+                if (!savedAs)
+                {
+                    Console.WriteLine("  " + id + ": " + active + " not saved as (cancelled)");
+                    return;
+                }
                 // Office's message loop runs on a moment, in which the add-in reports the document saved as (its timer)
                 for (DateTime end = DateTime.Now.AddSeconds(0.5); DateTime.Now < end; System.Threading.Thread.Sleep(50))
                     Application.DoEvents();
