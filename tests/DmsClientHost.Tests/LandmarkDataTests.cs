@@ -135,6 +135,7 @@ namespace DmsClientHost.Tests
             Assert.Contains("Pumps", File.ReadAllText(target));
 
             // into the folder Copy: the map becomes a design map there, with the folder's archived documents
+            string shown = "";   // what the import page's status line showed
             RunWizard(() => LandmarkDataMenu.Import(system, 2), wizard =>
             {
                 ((ImportProcessor)wizard.Processor).m_filePath = "landmarks";
@@ -142,7 +143,10 @@ namespace DmsClientHost.Tests
                 Click(wizard, "btnBrowseImportFile");
                 Assert.Equal(target, ((ImportProcessor)wizard.Processor).m_filePath);
                 wizard.btnNext.PerformClick();
+                Control status = wizard.CurrentPage.Controls.Find("lblCurrentStatus", true)[0];
+                status.TextChanged += delegate { shown += status.Text + "|"; };
                 WaitFor(() => !wizard.btnCancel.Enabled);   // done importing
+                Assert.Contains("|    Block: P-101|        Mapname: Pumps", shown);   // the status line's texts, indented
                 Assert.Equal("Done.", wizard.CurrentPage.Controls.Find("lblCurrentStatus", true)[0].Text);
             });
             KNProject copy = system.Repository.GetProjectByID("2");

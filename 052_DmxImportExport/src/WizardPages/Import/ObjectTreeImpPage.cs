@@ -145,7 +145,7 @@ namespace DmxImportExport.WizardPages.Import
                     strFormat = m_strFormatProcBlock;
                     break;
             }
-            lblCurrentStatus.Text = String.Format(strFormat, m_wizardForm.Processor.m_currentObjInfo.objName);
+            lblCurrentStatus.Text = String.Format(WizardForm.FromMarkup(strFormat), m_wizardForm.Processor.m_currentObjInfo.objName);
         }
 
         public override void OnData(System.IntPtr wParam, System.IntPtr lParam)
