@@ -75,6 +75,7 @@ public static class DesignerPaneHost
     {
         int folderId = int.Parse(args[1]);
         var window = new Form { Text = "DMS client", Width = 900, Height = 650 };
+        LandmarkDataMenu.Connect();   // the plug-in's dependency system over the data source, which its pane shares
         DesignerPane pane = Start(window);
         window.Show();
         for (int i = 2; null != pane && i < args.Length; i++)

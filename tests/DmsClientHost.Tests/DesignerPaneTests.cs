@@ -1,5 +1,8 @@
 using System;
 using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Windows.Forms;
 using DranoTo;
 using ObbeRix;
@@ -49,36 +52,66 @@ namespace DmsClientHost.Tests
             Assert.Contains("'DmWpfControls.", said.ToString());
         }
 
-        // the map's graph as the pane opens a map: for editing in DesignMode, read-only in ViewOnlyMode
-        // (DesignerPane.OpenExistingDesignMap); the client's document list drags a document, then it and the map
+        // the map's graph as the pane opens a map: its local copy fetched, for editing in DesignMode, read-only in
+        // ViewOnlyMode (DesignerPane.OpenExistingDesignMap), its drop handed to the pane (AddNewKDMTab); the pane where
+        // the plug-in's start stops under Mono, with the fields its load sets (OnFormLoad); the map stored as the tab's
+        // close stores it (CommitKDM); the DM tables hold a block type and the plug-in's document linker's type, whose
+        // blocks are of that type
         [Fact]
-        public void ADragFromTheClientsDocumentListIsTakenByAMapOpenedForEditingAndRefusedByAReadOnlyOne()
+        public void DocumentsDroppedOnAMapOpenedForEditingBecomeBlocksLinkedToThemAndAReadOnlyMapRefusesTheDrag()
         {
             string installDir = KNSystem.GetEvsatorPath();
             Directory.CreateDirectory(Path.Combine(installDir, "Linkers"));
             File.Copy(Path.Combine(installDir, "ApplicationLinker.dll"), Path.Combine(installDir, "Linkers", "ApplicationLinker.dll"), true);
-            File.WriteAllText(Path.Combine(m_datasource, "Plant", "Valves.dgn"), "");
-            File.WriteAllText(Path.Combine(m_datasource, "Plant", ".docs", "Valves.dgn.props"), "id=8\nversion=1\nstate=in\n");
+            foreach (string doc in new[] { "Valves.dgn:8", "Pipes.dgn:9" })
+            {
+                File.WriteAllText(Path.Combine(m_datasource, "Plant", doc.Split(':')[0]), "");
+                File.WriteAllText(Path.Combine(m_datasource, "Plant", ".docs", doc.Split(':')[0] + ".props"), "id=" + doc.Split(':')[1] + "\nversion=1\nstate=in\n");
+            }
             KNSystem system = LandmarkDataMenu.Connect();
+            var block = new DranoTo.NorteVo.NodeType { name = "Drawing", allowedStatus = "" };
+            var linker = new KNLegacyObjectType { Name = "PWDocLinker", ClassName = KNLegacyObjectType.CLASS_PWDOC_LINKER, Type = "Linker" };
+            linker.SetupData = system.GetClient().AddNodeType(ref block).ID;
+            system.GetClient().AddLegacyObjectType(ref linker);
+            using (var window = new Form())
+                DesignerPaneHost.Start(window);
+            var pane = (DesignerPane)FormatterServices.GetUninitializedObject(typeof(DesignerPane));
+            GC.SuppressFinalize(pane);
             KNProject plant = system.Repository.GetProjectByID("1");
-            string storeId = plant.ID, name = "Pumps.dmx", docId = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx").ID;
+            KNDocument mapDoc = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx");
+            string storeId = plant.ID, name = "Pumps.dmx", docId = mapDoc.ID;
             bool kdm = true;
+            system.Repository.GetLatestVersion(mapDoc, false);
             using (var graph = new ObteNix.ObteNix())
             {
+                Set(pane, "m_knSystem", system);
+                Set(pane, "m_legacyType", KNSystem.DefaultLegacyObjectType);
+                Set(pane, "m_currentObteNix", graph);
+                graph.DragDrop += (ObteNix.ObteNix.DragDropEventHandler)Delegate.CreateDelegate(typeof(ObteNix.ObteNix.DragDropEventHandler), pane, "OnGraphDragDrop");
                 graph.SetupKNSystem(system);
                 graph.DesignMap = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
+                graph.DesignMap.Document = mapDoc;
                 graph.GraphMode = EnumGraphMode.DesignMode;
                 graph.Show(true, false);
                 Control canvas = graph.Controls.Find("AddFlow1", true)[0];
                 try
                 {
-                    DesignerPaneHost.Drag(1, 8);
-                    Assert.Equal(1, system.Repository.GetDragNDropItemCount(ref kdm));
+                    DesignerPaneHost.Drag(1, 8, 9);
+                    Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
                     Assert.False(kdm);
+                    Assert.Equal(DragDropEffects.Copy, DesignerPaneHost.Enter(canvas));
+                    Drop(canvas);
+                    Assert.True(graph.DesignMap.Save() && graph.DesignMap.Commit());
+                    Assert.Equal(new[] { "Pipes.dgn: Pipes.dgn", "Valves.dgn: Valves.dgn" }, Blocks(new KNDesignMap(), mapDoc));
+
+                    // a document already on the map: the first commit's message, no block
+                    DesignerPaneHost.Drag(1, 8);
+                    Assert.Equal("The document Valves.dgn is already linked in this map by the block Valves.dgn.", Answered(() => Drop(canvas)));
+                    Assert.Equal(2, graph.DesignMap.Nodes.Count);
+
                     DesignerPaneHost.Drag(1, 8, 7);
                     Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
                     Assert.True(kdm);
-                    Assert.Equal(DragDropEffects.Copy, DesignerPaneHost.Enter(canvas));
                     graph.GraphMode = EnumGraphMode.ViewOnlyMode;
                     Assert.Equal(DragDropEffects.None, DesignerPaneHost.Enter(canvas));
                 }
@@ -88,6 +121,45 @@ namespace DmsClientHost.Tests
                 }
             }
             Assert.Equal(0, system.Repository.GetDragNDropItemCount(ref kdm));
+        }
+
+        static void Set(DesignerPane pane, string field, object value)
+        {
+            typeof(DesignerPane).GetField(field, BindingFlags.Instance | BindingFlags.NonPublic).SetValue(pane, value);
+        }
+
+        // the drop as the window system hands it on where the drag entered and took it
+        static void Drop(Control window)
+        {
+            var drop = new DragEventArgs(new DataObject(), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy);
+            typeof(Control).GetMethod("OnDragDrop", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(window, new object[] { drop });
+        }
+
+        // the map's blocks as the map, opened again, holds them: their text and linked document's id
+        static string[] Blocks(KNDesignMap map, KNDocument mapDoc)
+        {
+            Assert.True(map.Load(mapDoc));
+            return map.Nodes.Cast<KNDesignMapNode>().Select(n => n.KNNode.ShortText + ": " + n.KNNode.LegacyObject.Document.Name).OrderBy(t => t).ToArray();
+        }
+
+        // what the message box that the call shows says; the box is closed
+        static string Answered(System.Action call)
+        {
+            string said = null;
+            using (var timer = new Timer { Interval = 100 })
+            {
+                timer.Tick += delegate
+                {
+                    foreach (Form box in Application.OpenForms.Cast<Form>().ToArray())
+                    {
+                        said = (string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box);
+                        box.Close();
+                    }
+                };
+                timer.Start();
+                call();
+            }
+            return said;
         }
 
         [Fact]

@@ -23,6 +23,10 @@ namespace ObbeRix
         /// pane that the plug-in's classes reach (Module1.GetDesignPaneObject).</summary>
         public static DesignerPane CreateDesignerPane(System.Windows.Forms.Control place)
         {
+            // the pane's blocks stand for the client's documents: an object's type is, by default, the plug-in's
+            // document linker's, as the DM tables hold it
+            string type = DranoTo.KNLegacyObjectType.TYPE_LINKER, linker = new PWDocLinker().GetLinkerName();
+            DranoTo.KNSystem.DefaultLegacyObjectType = new DranoTo.KNSystem().GetClient().GetLegacyObjectType(ref type, ref linker);
             DesignerPane pane = new DesignerPane();
             pane.Dock = System.Windows.Forms.DockStyle.Fill;
             place.Controls.Add(pane);

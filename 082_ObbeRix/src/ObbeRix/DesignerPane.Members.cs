@@ -221,14 +221,12 @@ namespace ObbeRix
                 System.Diagnostics.Process.Start(Path.GetDirectoryName(localPath));
         }
 
-        /// <summary>Documents dropped on a map become blocks linked to their documents.</summary>
+        /// <summary>Documents dropped on a map become blocks linked to their documents (the node dropped on, where the
+        /// graph took the drop on one, is linked to the document).</summary>
         protected void OnGraphDragDrop(DragEventArgs e, ref KNNode out_node)
         {
-            int count;
-            bool containsKDM = false;
-            count = m_knSystem.Repository.GetDragNDropItemCount(ref containsKDM);
-            if (0 < count && containsKDM)
-                out_node = null;
+            foreach (KNDocument doc in ((PWUtil.PWRepository)m_knSystem.Repository).GetDraggedDocuments())
+                AddLinkedDesigBlock(doc, out_node);
         }
 
         /// <summary>Copies the template's documents into the target project; old document id to new.</summary>

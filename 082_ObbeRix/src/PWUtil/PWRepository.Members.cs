@@ -362,15 +362,22 @@ namespace PWUtil
 		/// whether one of them is a design map.</summary>
 		public int GetDragNDropItemCount(ref bool out_containsKDM)
 		{
+			ArrayList dragged = GetDraggedDocuments();
+			out_containsKDM = false;
+			foreach (DranoTo.KNDocument doc in dragged)
+				out_containsKDM |= null != doc && doc.IsDesignMap();
+			return dragged.Count;
+		}
+
+		/// <summary>The documents that the DMS client's document list is dragging.</summary>
+		public ArrayList GetDraggedDocuments()
+		{
 			Guid[] dragged = new Guid[PWUtil_Globals.aaApi_GetDraggedDocuments(0, null)];
 			PWUtil_Globals.aaApi_GetDraggedDocuments(dragged.Length, dragged);
-			out_containsKDM = false;
+			ArrayList docs = new ArrayList();
 			foreach (Guid guid in dragged)
-			{
-				DranoTo.KNDocument doc = GetDocument(IdOf(guid));
-				out_containsKDM |= null != doc && doc.IsDesignMap();
-			}
-			return dragged.Length;
+				docs.Add(GetDocument(IdOf(guid)));
+			return docs;
 		}
 
 		/// <summary>The document, its type a design map where the DM database holds a map of it.</summary>
