@@ -34,9 +34,13 @@ static class Program
                 LandmarkDataMenu.Import(LandmarkDataMenu.Connect(), int.Parse(args[1]));
             return;
         }
-        if (args.Length > 2 && args[0] == "designer")
+        if (args.Length > 0 && args[0] == "designer")
         {
-            DesignerPaneHost.Run(args);
+            int id;
+            if (args.Length > 2 && args.Skip(1).All(arg => int.TryParse(arg, out id)))
+                DesignerPaneHost.Run(args);
+            else
+                Console.Error.WriteLine("usage: designer <folder id> <map document id> [<map document id> ...]");
             return;
         }
         if (args.Length > 1 && args[0] == "properties")
