@@ -6,6 +6,9 @@
 //   PluginCAHost.exe <settings file> folders <library> [<generation> <release label>]   root folders (GetRootFolderList)
 //   PluginCAHost.exe <settings file> search <keyword> <library> [<library> ...]          files found (GetSharePointSearchResults)
 //   PluginCAHost.exe <settings file> items <unique id> [<unique id> ...]                 items by unique id (getItemsByUniqueId)
+//   PluginCAHost.exe <settings file> suggestions <library> <generation> <release label> <tag> [<tag> ...]   files by tags (GetSharepointSuggestionsBasedonTags)
+//   PluginCAHost.exe <settings file> tree-search <keyword> <library> [<library> ...]     files and folders found (GetSharePointSearchResultsForTreeView)
+//   PluginCAHost.exe <settings file> trainings <course link> [<course link> ...]         the courses (GetSharepointOngoingTrainings)
 //   PluginCAHost.exe <settings file> tree <library> <folder URL> <folder unique id>      a folder's tree (getFolderData)
 //   PluginCAHost.exe <settings file> modules <library> <folder URL> <folder unique id>   a folder's modules (GetModulesList)
 //   PluginCAHost.exe <settings file> mapping <icon file>     products and libraries (GetAllProductLibraryMapping), the icon (DownloadSharePointIcon)
@@ -15,7 +18,8 @@
 //   PluginCAHost.exe <settings file> post <message id>       a post's thread (GetCompletePost)
 //   PluginCAHost.exe <settings file> like|unlike <message id>, reply <message id> <text>   (LikeYammerPost, UnlikeYammerPost,
 //                                                            ReplyYammerPost), then the post's thread as the host shows it again
-// The setting siteUrl names the site, yammerUrl the Yammer service; the plug-in's failures are logged on the console (App.config).
+// A member given fewer arguments than it needs is answered with its usage. The setting siteUrl names the site,
+// yammerUrl the Yammer service; the plug-in's failures are logged on the console (App.config).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -30,7 +34,7 @@ namespace PluginCAHost
         {
             if (args.Length < 2)
             {
-                Console.Error.WriteLine("usage: PluginCAHost.exe <settings file> folders|search|items|tree|modules|mapping|login|feed|yammer-search|post|like|unlike|reply <argument> ...");
+                Console.Error.WriteLine("usage: PluginCAHost.exe <settings file> folders|search|items|suggestions|tree-search|trainings|tree|modules|mapping|login|feed|yammer-search|post|like|unlike|reply <argument> ...");
                 return 2;
             }
             var settings = File.ReadAllLines(args[0])
@@ -44,6 +48,15 @@ namespace PluginCAHost
             Console.WriteLine("plug-in " + plugin.Name + " at " + plugin.DomainUrl + ", session taken: " + plugin.TestPluginCookie());
 
             List<string> rest = args.Skip(2).ToList();
+            var needed = new Dictionary<string, string> { { "suggestions", "<library> <generation> <release label> <tag>" }, { "tree-search", "<keyword> <library>" },
+                { "trainings", "<course link>" }, { "tree", "<library> <folder URL> <folder unique id>" }, { "modules", "<library> <folder URL> <folder unique id>" },
+                { "mapping", "<icon file>" }, { "feed", "<product id>" }, { "yammer-search", "<keyword>" }, { "post", "<message id>" }, { "like", "<message id>" },
+                { "unlike", "<message id>" }, { "reply", "<message id> <text>" } };
+            if (needed.ContainsKey(args[1]) && rest.Count < needed[args[1]].Count(c => c == '<'))
+            {
+                Console.Error.WriteLine(args[1] + " needs " + needed[args[1]] + ", given " + (rest.Count == 0 ? "none" : string.Join(" ", rest)));
+                return 2;
+            }
             List<CAProperties> items;
             switch (args[1])
             {
@@ -55,6 +68,15 @@ namespace PluginCAHost
                     break;
                 case "items":
                     items = plugin.getItemsByUniqueId(null, rest);
+                    break;
+                case "suggestions":
+                    items = plugin.GetSharepointSuggestionsBasedonTags(rest[0], rest[1], rest[2], rest.Skip(3).ToList());
+                    break;
+                case "tree-search":
+                    items = plugin.GetSharePointSearchResultsForTreeView(rest[0], rest.Skip(1).ToList());
+                    break;
+                case "trainings":
+                    items = plugin.GetSharepointOngoingTrainings(rest);
                     break;
                 case "tree":
                     Print(plugin.getFolderData(null, rest[0], rest[1].Substring(rest[1].LastIndexOf('/') + 1), rest[1], rest[2]), "");
@@ -97,7 +119,7 @@ namespace PluginCAHost
                     Posts(plugin.GetCompletePost(rest[0]));
                     return 0;
                 default:
-                    Console.Error.WriteLine("unknown member " + args[1] + " (folders, search, items, tree, modules, mapping, login, feed, yammer-search, post, like, unlike, reply)");
+                    Console.Error.WriteLine("unknown member " + args[1] + " (folders, search, items, suggestions, tree-search, trainings, tree, modules, mapping, login, feed, yammer-search, post, like, unlike, reply)");
                     return 2;
             }
             foreach (CAProperties item in items ?? new List<CAProperties>())

@@ -182,6 +182,30 @@ namespace SharePointPlugin.Tests
         }
 
         [Fact]
+        public void SuggestionsTreeSearchAndTrainingsAskTheirLibrariesForTagsKeywordAndCourseLinks()
+        {
+            using (var site = new Site())
+            {
+                site.Answer = (path, body) => Site.Results(Item(0, "Intro.pdf", "f1", "m1", "1", "pdf"));
+                var plugin = Start(site);
+
+                Assert.Single(plugin.GetSharepointSuggestionsBasedonTags("Assets", "", "", new List<string> { "solids", "video" }));
+                Assert.Equal(new[] { "Assets", "Docs" }, plugin.GetSharePointSearchResultsForTreeView("extrude", new List<string> { "Assets", "Docs" }).Select(i => i.LibraryName));
+                Assert.Equal(new[] { "Assets", "Docs" }, plugin.GetSharepointOngoingTrainings(new List<string> { "/sites/learn/Assets/Course", "/sites/learn/Docs/Basics" }).Select(i => i.LibraryName));
+
+                // suggestions: the files of any folder whose keywords hold one of the tags
+                Assert.Contains("Scope='RecursiveAll'><Query><Where><And><Eq><FieldRef Name='FSObjType'/><Value Type='Integer'>0</Value></Eq><Or>"
+                    + "<Contains><FieldRef Name='Keywords'/><Value Type='Text'>solids</Value></Contains><Contains><FieldRef Name='Keywords'/><Value Type='Text'>video</Value></Contains></Or>", site.Requests[0]);
+                // the tree's search: files and folders alike, in each library
+                Assert.Contains("GetByTitle('Docs')", site.Requests[2]);
+                Assert.DoesNotContain("FSObjType", site.Requests[2]);
+                // a training: its course, in the library that its link names
+                Assert.Contains("GetByTitle('Docs')", site.Requests[4]);
+                Assert.Contains("<Eq><FieldRef Name='FileRef'/><Value Type='Text'>/sites/learn/Docs/Basics</Value></Eq>", site.Requests[4]);
+            }
+        }
+
+        [Fact]
         public void RootFoldersOfADocumentLibraryAreAskedForTheProductRelease()
         {
             using (var site = new Site())
