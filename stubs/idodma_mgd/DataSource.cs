@@ -247,7 +247,7 @@ namespace PwIntegrationProvider
         public string Moniker(string serverPath)
         {
             string rel = RelativePath(serverPath);
-            return rel == null ? null : (Name + "/" + rel.Replace(Path.DirectorySeparatorChar, '/')).TrimEnd('/');
+            return rel == null ? null : (Name + "\\" + rel.Replace(Path.DirectorySeparatorChar, '\\')).TrimEnd('\\');
         }
 
         public string FromMoniker(string moniker)

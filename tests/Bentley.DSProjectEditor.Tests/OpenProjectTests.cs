@@ -37,18 +37,24 @@ namespace Bentley.DSProjectEditor.Tests
 
         public OpenProjectTests()
         {
-            string project = Path.Combine(_datasource, "Project A");
+            WriteProject("Project A", 1, "Road", 7, ProjectId, "road works");
+            WriteProject("Project B", 2, "Bridge", 8, "Bridge-6a2f41a3-c54c-4b0e-9d3a-13a2b9f6e8d1", "bridge works");
+            Environment.SetEnvironmentVariable("DMS_DATASOURCE", _datasource);
+            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(s_root, "work"));
+        }
+
+        void WriteProject(string folder, int folderId, string name, int documentId, string projectId, string description)
+        {
+            string project = Path.Combine(_datasource, folder);
             Directory.CreateDirectory(Path.Combine(project, ".docs"));
-            File.WriteAllText(Path.Combine(project, ".project"), "id=1\nname=Project A\n");
-            using (Package package = Package.Open(Path.Combine(project, "Road.CivilDSProj"), FileMode.Create))
+            File.WriteAllText(Path.Combine(project, ".project"), "id=" + folderId + "\nname=" + folder + "\n");
+            using (Package package = Package.Open(Path.Combine(project, name + ".CivilDSProj"), FileMode.Create))
             {
                 PackagePart part = package.CreatePart(new Uri("/_Shortcuts/ShortcutsHistory.xml", UriKind.Relative), "text/xml");
                 using (var writer = new StreamWriter(part.GetStream()))
-                    writer.Write("<History><ShortProjectID uuid=\"" + ProjectId + "\" desc=\"road works\" /></History>");
+                    writer.Write("<History><ShortProjectID uuid=\"" + projectId + "\" desc=\"" + description + "\" /></History>");
             }
-            File.WriteAllText(Path.Combine(project, ".docs", "Road.CivilDSProj.props"), "id=7\nversion=1\nstate=in\n");
-            Environment.SetEnvironmentVariable("DMS_DATASOURCE", _datasource);
-            Environment.SetEnvironmentVariable("DMS_WORKDIR", Path.Combine(s_root, "work"));
+            File.WriteAllText(Path.Combine(project, ".docs", name + ".CivilDSProj.props"), "id=" + documentId + "\nversion=1\nstate=in\n");
         }
 
         public void Dispose()
@@ -82,12 +88,16 @@ namespace Bentley.DSProjectEditor.Tests
         {
             var app = new App { MainWindow = new System.Windows.Window() };
             object ui = Dms.Provider.UI;
-            ui.GetType().GetProperty("Selection").SetValue(ui, new List<string> { @"::ODMA\DMS\D7!Cds" });
             using (var first = new ProjectEditorViewModel())
-                first.OpenProjectCmdExecute(null);
+                foreach (string odmaid in new[] { @"::ODMA\DMS\D7!Cds", @"::ODMA\DMS\D8!Cds" })
+                {
+                    ui.GetType().GetProperty("Selection").SetValue(ui, new List<string> { odmaid });
+                    first.OpenProjectCmdExecute(null);
+                }
 
-            // the next session reads the recent projects from the settings that the first one saved
+            // the next session reads the recent projects from the settings that the first one saved; the menu names each by its file
             var vm = new ProjectEditorViewModel { ProjectView = false };
+            Assert.Equal(new[] { "Road.CivilDSProj", "Bridge.CivilDSProj" }, vm.RecentListViewModel.Items.Select(i => i.Name));
             RecentListItem recent = vm.RecentListViewModel.Items.Single(i => i.Odmaid == @"::ODMA\DMS\D7!Cds");
             recent.OpenRecentProjectCmd.Execute(null);
 

@@ -191,7 +191,7 @@ namespace DmsApi.Tests
                 Assert.Null(ds.Provider.Storage.OpenByPath(Path.Combine(Path.GetTempPath(), "elsewhere.txt"), OpenDocumentMode.ReadOnly));
                 DmsDocument plan = ds.Provider.Storage.OpenByPath(Path.Combine(ds.WorkDir, "Proj", "plan.txt"), OpenDocumentMode.ReadOnly);
                 Assert.Equal(DataSourceFixture.Doc(5), plan.OdmaId);
-                Assert.Equal("ds/Proj/plan.txt", plan.Moniker);
+                Assert.Equal(@"ds\Proj\plan.txt", plan.Moniker);
                 Assert.Equal(DataSourceFixture.Folder(1), plan.Folder.OdmaId);
                 Assert.Equal(1, plan.Folder.Id);
             }
