@@ -114,7 +114,7 @@ namespace AttributeExchangeOffice.Tests
             Assert.Equal(42, read["CustProperties/PW_Number"]);
             Assert.Equal("Pump house", read["CustProperties/PW_Title"]);
             Assert.Equal(0.5, read["CustProperties/PW_Scale"]);
-            // a date is handed back as the file holds it, once marked as universal time
+            // a date is handed back as the file holds it, in universal time
             Assert.Equal("2024-03-04T10:30:00Z", read["CustProperties/PW_Issued"]);
             Assert.Equal("Acme", read["BuiltinProperties/Company"]);
 
