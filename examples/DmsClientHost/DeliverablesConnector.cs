@@ -7,12 +7,14 @@
 //     recipients made through the gateway (104), the package dialog opened on it, then the draft issued;
 //   "deliverables <project id> import <file URL>[=<document id>]...": a package of the files imported into the project
 //     as the portal's page starts it (each file bound to the project's document whose id follows it);
-//   "deliverables <project id> warning <period in seconds> <message URL>": the server's warning dialog for the user.
+//   "deliverables <project id> warning <period in seconds> <message URL>": the server's warning dialog for the user;
+//   "deliverables <project id> versions <document id>...", "... references <document id>": the portal page's questions
+//     about documents of the project (their versions, a document's references), answered through the client's callbacks.
 // The dialogs' window is WPF with an embedded browser, which Mono lacks: the connector's window thread cannot start (it
 // hands the window's creation to WPF's dispatcher), so the host makes the window as that thread does, and the window
 // stops where it needs WPF; the host prints where, the page the window would load and the navigation data it hands
-// the page. The page is the portal's (a server not here): its calls of an import (StartImport, ResumeImport) are made
-// here on the bridge that the window creates, made as the window's constructor makes it, its questions answered as a
+// the page. The page is the portal's (a server not here): its calls of an import (StartImport, ResumeImport) and its
+// questions about documents are made here on the bridge that the window creates, made as the window's constructor makes it, its questions answered as a
 // user accepting them.
 using System;
 using System.Collections.Generic;
@@ -24,6 +26,7 @@ using System.Runtime.InteropServices;
 using System.Runtime.Serialization;
 using System.Threading;
 using System.Threading.Tasks;
+using Bentley.Deliverables.Common;
 using Bentley.Deliverables.Gateway;
 using Bentley.Deliverables.Gateway.TransmittalTypes;
 using Bentley.Deliverables.Login;
@@ -78,6 +81,8 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
                 connector.Import(args.Skip(1));
             else if (args[0] == "warning" && args.Length == 3)
                 connector.ShowWarning(uint.Parse(args[1]), args[2]);
+            else if ((args[0] == "versions" && args.Length > 1) || (args[0] == "references" && args.Length == 2))
+                Console.WriteLine("page: {0}", connector.AskAboutDocuments(args[0], args.Skip(1)));
             else
                 Console.WriteLine("Unknown command: {0}", string.Join(" ", args));
         }
@@ -182,15 +187,38 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
                 attachments.Add(new PackageAttachment { Uri = urlAndDocument[0], FileName = Path.GetFileName(new Uri(urlAndDocument[0]).LocalPath), FileSize = response.ContentLength, FileId = Guid.NewGuid(), Bindings = bindings });
         }
         var importData = new PackageImportData { Attachments = attachments, VersionPostfix = "-imported" };
-        // the window as far as its constructor runs before WPF stops it (its project set), which the bridge's import
-        // reads; the bridge made as the window's constructor makes it, the page its script executor
-        var window = (EmbeddedBrowserWindow)FormatterServices.GetUninitializedObject(typeof(EmbeddedBrowserWindow));
-        typeof(EmbeddedBrowserWindow).GetField("<PWProjectId>k__BackingField", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(window, m_projectId);
         var page = new PortalPage();
-        var navData = new NavigationDataForPortal { ClientId = ResourceRequestHandler.pwdmUserAgent, ActionData = new PackageListActionData() };
-        page.Bridge = new CallbackFromJSHandler(NullLogger.Instance, OidcLogin.Instance, window, navData, null, null, this, page, null, null, null);
+        page.Bridge = CreateBridge(page);
         page.Bridge.StartImport("import-1", Guid.NewGuid().ToString(), "IncomingTransmittal", false, JsonConvert.SerializeObject(importData));
         page.Forgotten.WaitOne();
+    }
+
+    /// <summary>
+    /// The portal page's questions about documents of the project, asked on the bridge that the package dialog's window
+    /// creates: the versions of the documents, or the references of a document; the bridge's answer.
+    /// </summary>
+    public string AskAboutDocuments(string question, IEnumerable<string> documentIds)
+    {
+        var documents = new List<Guid>();
+        foreach (string id in documentIds)
+        {
+            Guid document;
+            documents.Add(aaApi_GetDocumentGUIDsByIds(1, new[] { m_projectId, int.Parse(id) }, out document) ? document : Guid.Empty);
+        }
+        CallbackFromJSHandler bridge = CreateBridge(new PortalPage());
+        return question == "versions" ? bridge.DocumentsGetVersions(JsonConvert.SerializeObject(documents)) : bridge.DocumentGetAllReferences(documents[0].ToString());
+    }
+
+    /// <summary>
+    /// The bridge made as the package dialog window's constructor makes it, the page its script executor, for the window
+    /// as far as that constructor runs before WPF stops it (its project set), which the bridge's import reads.
+    /// </summary>
+    private CallbackFromJSHandler CreateBridge(PortalPage page)
+    {
+        var window = (EmbeddedBrowserWindow)FormatterServices.GetUninitializedObject(typeof(EmbeddedBrowserWindow));
+        typeof(EmbeddedBrowserWindow).GetField("<PWProjectId>k__BackingField", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(window, m_projectId);
+        var navData = new NavigationDataForPortal { ClientId = ResourceRequestHandler.pwdmUserAgent, ActionData = new PackageListActionData() };
+        return new CallbackFromJSHandler(NullLogger.Instance, OidcLogin.Instance, window, navData, null, null, this, page, null, null, null);
     }
 
     /// <summary>The portal's page in the import: prints what the import tells it and accepts what it asks.</summary>
@@ -322,13 +350,25 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
         return @"HKEY_CURRENT_USER\Software\Bentley\ProjectWise Deliverables Management connector for ProjectWise\Positions\";
     }
 
+    /// <summary>Each document's versions in the data source (its original and the versions made of it), with their numbers.</summary>
     public Dictionary<Guid, IEnumerable<DocumentVersion>> DocumentsGetVersions(ISession session, ICollection<Guid> documentIds)
     {
-        throw new NotSupportedException("The example's DMS client keeps no version histories for the connector.");
+        var storage = new ProjectWiseDocumentStorage(false, false);
+        var versions = new Dictionary<Guid, IEnumerable<DocumentVersion>>();
+        foreach (Guid documentId in documentIds)
+        {
+            IStorageDocuments found = storage.GetDocumentVersions(documentId);
+            var ids = new Guid[found.GetCount()];
+            for (uint i = 0; i < ids.Length; i++)
+                ids[i] = found.GetDocumentId(i);
+            versions[documentId] = storage.GetDocumentVersionNumbers(ids).Select(v => new DocumentVersion { DocumentId = v.Key, VersionNumber = v.Value }).ToList();
+        }
+        return versions;
     }
 
+    /// <summary>The documents that the document references in the data source.</summary>
     public IEnumerable<Guid> DocumentGetAllReferences(ISession session, Guid documentId)
     {
-        throw new NotSupportedException("The example's DMS client keeps no references for the connector.");
+        return Datasource.CreateFromActive().Documents.References.Select(new DocumentId(documentId), -1, 0).Select(r => r.ReferencedDocument.PersistentId).ToList();
     }
 }

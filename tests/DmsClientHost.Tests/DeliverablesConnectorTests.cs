@@ -6,6 +6,7 @@ using Bentley.Deliverables.Gateway.Tests;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package.Transmittal;
 using BRIRIBEX.Model.Enum;
 using Microsoft.Win32;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace DmsClientHost.Tests
@@ -84,6 +85,22 @@ namespace DmsClientHost.Tests
             Assert.Contains("original=1", File.ReadAllLines(Path.Combine(m_root, "Bridge", ".docs", "a (1).txt.props")));
             Assert.Equal("old c", Read("c.txt"));
             Assert.False(File.Exists(Path.Combine(m_root, "Bridge", "c (1).txt")));
+        }
+
+        [Fact]
+        public void ThePageAskingAboutDocumentsIsAnsweredFromTheDataSource()
+        {
+            File.WriteAllText(Path.Combine(m_root, "Bridge", "a (1).txt"), "new a");
+            File.WriteAllText(Path.Combine(m_root, "Bridge", ".docs", "a (1).txt.props"), "id=3\nstate=in\noriginal=1\nversionno=1\n");
+            File.AppendAllText(Path.Combine(m_root, "Bridge", ".docs", "c.txt.props"), "ref.11=1\nref.12=9\n");
+            var connector = new DeliverablesConnector(3);
+            string Document(int id) => new Guid(id, 0, 0, 0x44, 0x4d, 0x53, 0x44, 0x4f, 0x43, 0, 0).ToString();
+
+            // a.txt with the version made of it, c.txt alone; c.txt references a.txt (and a document the data source lacks)
+            var versions = JObject.Parse(connector.AskAboutDocuments("versions", new[] { "1", "2" }))["DocumentVersions"];
+            Assert.Equal(new[] { Document(1) + " 0", Document(3) + " 1" }, versions[Document(1)].Select(v => v["DocumentId"] + " " + v["VersionNumber"]).OrderBy(v => v));
+            Assert.Equal(new[] { Document(2) + " 0" }, versions[Document(2)].Select(v => v["DocumentId"] + " " + v["VersionNumber"]));
+            Assert.Equal(new[] { Document(1) }, JObject.Parse(connector.AskAboutDocuments("references", new[] { "2" }))["AllReferences"].Select(r => (string)r));
         }
 
         [Fact]

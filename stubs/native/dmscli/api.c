@@ -2,7 +2,8 @@
  * Stand-in for more of dmscli, the DMS client's document API: the functions the managed API (085, assembly DMS)
  * calls for sign-in, data buffers of data sources, projects and documents, ids and GUIDs, fetching, creating,
  * changing, moving and deleting documents, creating and changing projects, monikers, documents' attributes (their
- * "attr.<name>=" properties, as records of one attribute table), users, and the server's version that the WCF
+ * "attr.<name>=" properties, as records of one attribute table), a master document's references (its props' lines
+ * "ref.<element id>=<document id>", as idodmacl writes them), users, and the server's version that the WCF
  * transport (069) asks for; beside dmscli.c and datasource.c, over the same folder-tree data source
  * (root $DMS_DATASOURCE; every folder with a ".project" file holding id= is a project; every other file in a project
  * is a document, its properties in <folder>/.docs/<file name>.props). GUIDs as in dmscli.c: a document's Data1 = its
@@ -301,11 +302,13 @@ void *aaApi_ActivateDatasourceByHandle(void *handle) { return handle; }
 
 /* ---------- data buffers ---------- */
 
-enum { BUF_DATASOURCE = 8, BUF_PROJECT = 18, BUF_DOCUMENT = 7, BUF_COLUMN = 5, BUF_LINKDATA = 34, BUF_USER = 27 };
+enum { BUF_DATASOURCE = 8, BUF_PROJECT = 18, BUF_DOCUMENT = 7, BUF_COLUMN = 5, BUF_LINKDATA = 34, BUF_USER = 27,
+       BUF_REFERENCE = 1000 /* made by aaApi_SelectReferenceInformation2 only */ };
 
 #define BUFFER_MAGIC 0x42534D44u   /* "DMSB": a buffer made here */
 
-typedef struct { uint32_t magic; int type; list_t rows; GUID original; int ncols; char (*cols)[128]; int table; } buffer_t;
+/* a reference buffer's rows are the referenced documents, with their element ids and the master's GUID */
+typedef struct { uint32_t magic; int type; list_t rows; GUID original; int ncols; char (*cols)[128]; int table; uint64_t *elements; GUID master; } buffer_t;
 
 static buffer_t *new_buffer(int type)
 {
@@ -364,6 +367,7 @@ void aaApi_DmsDataBufferFree(void *buffer)
     if (sql_is_buffer(buffer)) { sql_buffer_free(buffer); return; }
     if (!mine(buffer)) { deliverables_DmsDataBufferFree(buffer); return; }
     free(((buffer_t *)buffer)->cols);
+    free(((buffer_t *)buffer)->elements);
     free(((buffer_t *)buffer)->rows.items);
     free(buffer);
 }
@@ -540,6 +544,8 @@ int aaApi_DmsDataBufferGetNumericProperty(void *buffer, int propertyId, int inde
 
 uint64_t aaApi_DmsDataBufferGetUint64Property(void *buffer, int propertyId, int index)
 {
+    if (mine(buffer) && ((buffer_t *)buffer)->type == BUF_REFERENCE && propertyId == 1)
+        return row(buffer, index) ? ((buffer_t *)buffer)->elements[index] : 0;
     return (uint64_t)(uint32_t)aaApi_DmsDataBufferGetNumericProperty(buffer, propertyId, index);
 }
 
@@ -550,6 +556,7 @@ const GUID *aaApi_DmsDataBufferGetGuidProperty(void *buffer, int propertyId, int
     if (!it) return NULL;
     switch (((buffer_t *)buffer)->type) {
     case BUF_PROJECT: return propertyId == 25 ? &it->guid : propertyId == 26 ? &it->parent_guid : NULL;
+    case BUF_REFERENCE: return propertyId == 2 ? &((buffer_t *)buffer)->master : propertyId == 4 ? &it->guid : NULL;
     case BUF_DOCUMENT:
         if (propertyId == 47) return &it->guid;
         if (propertyId == 48) return &it->project_guid;
@@ -763,6 +770,30 @@ void *aaApi_GUIDSelectDocumentDataBufferByNameProp(const GUID *projectGuid, cons
         const char *doc_name = *props_get(&it->props, "name") ? props_get(&it->props, "name") : it->file;
         if (like(it->file, f) && like(doc_name, n) && like(props_get(&it->props, "description"), d) && like(props_get(&it->props, "version"), v))
             add(&b->rows, it);
+    }
+    free(l.items);
+    return b;
+}
+
+/* the references of a master document, of one element (0: all) and to one document (NULL: any); the data source
+   keeps no models, nest depths or reference types (0) */
+void *aaApi_SelectReferenceInformation2(uint64_t element, const GUID *masterGuid, int masterModelId, const GUID *referenceGuid,
+                                        int referenceModelId, int nestDepth, int referenceType, int flags)
+{
+    buffer_t *b = new_buffer(BUF_REFERENCE);
+    list_t l = load();
+    item_t *master = by_guid(&l, 0, masterGuid), *ref;
+    (void)masterModelId; (void)referenceModelId; (void)nestDepth; (void)referenceType; (void)flags;
+    if (!master) fail(E_NOT_FOUND, "No such document.");
+    else b->master = master->guid;
+    for (int i = 0; master && i < master->props.n; ++i) {
+        uint64_t id = strtoull(master->props.key[i] + 4, NULL, 10);
+        GUID g = document_guid(atoi(master->props.val[i]));
+        if (strncmp(master->props.key[i], "ref.", 4) || (element && id != element) || !(ref = by_guid(&l, 0, &g))) continue;
+        if (referenceGuid && !is_guid_empty(referenceGuid) && memcmp(&ref->guid, referenceGuid, sizeof(GUID))) continue;
+        b->elements = realloc(b->elements, sizeof(uint64_t) * (b->rows.n + 1));
+        b->elements[b->rows.n] = id;
+        add(&b->rows, ref);
     }
     free(l.items);
     return b;
