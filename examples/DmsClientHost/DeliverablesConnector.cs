@@ -150,7 +150,8 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
         try
         {
             EmbeddedBrowserWindowFactory.CreateWarningDlg(IntPtr.Zero, key, periodInSeconds, messageUrl);
-            Console.WriteLine("The warning dialog is not shown: it was shown less than {0} s ago", periodInSeconds);
+            Console.WriteLine(periodInSeconds == 0 || string.IsNullOrEmpty(messageUrl) ? "The warning dialog is not shown: a period of 0 or no message turns it off"
+                : "The warning dialog is not shown: it was shown less than {0} s ago", periodInSeconds);
             return false;
         }
         catch (Exception window) when (IsWpf(window))

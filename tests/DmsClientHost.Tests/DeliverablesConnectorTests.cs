@@ -109,6 +109,8 @@ namespace DmsClientHost.Tests
             Registry.CurrentUser.DeleteSubKeyTree(@"Software\Bentley\ProjectWise Deliverables Management connector for ProjectWise\Positions\ServerWarning", false);
             var connector = new DeliverablesConnector(3);
 
+            // a period of 0 turns the warning off: neither shown nor counted as shown
+            Assert.False(connector.ShowWarning(0, "http://127.0.0.1:1/announcement"));
             Assert.True(connector.ShowWarning(3600, "http://127.0.0.1:1/announcement"));
             Assert.False(connector.ShowWarning(3600, "http://127.0.0.1:1/announcement"));
         }
