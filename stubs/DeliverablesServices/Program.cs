@@ -4,14 +4,17 @@
 // the blob storage of the packages' files: the folder's files by name (BlobService.cs). It signs in its user on this
 // machine (the refresh token that the sign-in window leaves), prints each request and runs until it is ended. The
 // connector finds it through the discovery address, the setting Features\Buddi\Uri.
-using System;
-using System.Collections.Generic;
-using System.IO;
-using System.Threading;
-using Bentley.Deliverables.Tests;
-
-namespace Bentley.Deliverables.Gateway.Tests
+namespace DeliverablesServices
 {
+    // inside the namespace: the class DeliverablesServices of the services' file (which the tests compile too, in
+    // their namespaces) is found before this namespace of the same name
+    using System;
+    using System.Collections.Generic;
+    using System.IO;
+    using System.Threading;
+    using Bentley.Deliverables.Gateway.Tests;
+    using Bentley.Deliverables.Tests;
+
     public static class Program
     {
         public static int Main(string[] args)
