@@ -6,6 +6,8 @@ using Bentley.Deliverables.Gateway.Tests;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package.Transmittal;
 using BRIRIBEX.Model.Enum;
 using Microsoft.Win32;
+using Mono.Data.Sqlite;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace DmsClientHost.Tests
@@ -30,8 +32,16 @@ namespace DmsClientHost.Tests
             File.WriteAllText(Path.Combine(m_root, "Bridge", "c.txt"), "old c");
             File.WriteAllText(Path.Combine(m_root, "Bridge", ".docs", "c.txt.props"), "id=2\nstate=out\noutuser=bob\n");
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_root);
-            ProjectWise.Datasource.CreateFromActive().SQL.Execute("insert into dms_projprop (o_projguid, o_classguid, o_propid, o_stringval) values "
-                + "('00000003-0000-0000-444d-5350524f4a00', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, '" + DeliverablesServices.ProjectKey + "')");
+            // the Bridge's CONNECT key, as the data source's administrator enters it (README)
+            using (var database = new SqliteConnection("Data Source=" + Path.Combine(m_root, ".dms.db")))
+            using (SqliteCommand insert = database.CreateCommand())
+            {
+                database.Open();
+                insert.CommandText = "create table dms_projprop (o_projguid text collate nocase, o_classguid text collate nocase, o_propid integer, o_stringval text);"
+                    + "insert into dms_projprop values ('00000003-0000-0000-444d-5350524f4a00', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, @key)";
+                insert.Parameters.AddWithValue("@key", DeliverablesServices.ProjectKey);
+                insert.ExecuteNonQuery();
+            }
             DeliverablesServices.Start();
         }
 
@@ -87,11 +97,29 @@ namespace DmsClientHost.Tests
         }
 
         [Fact]
+        public void ThePageAskingAboutDocumentsIsAnsweredFromTheDataSource()
+        {
+            File.WriteAllText(Path.Combine(m_root, "Bridge", "a (1).txt"), "new a");
+            File.WriteAllText(Path.Combine(m_root, "Bridge", ".docs", "a (1).txt.props"), "id=3\nstate=in\noriginal=1\nversionno=1\n");
+            File.AppendAllText(Path.Combine(m_root, "Bridge", ".docs", "c.txt.props"), "ref.11=1\nref.12=9\n");
+            var connector = new DeliverablesConnector(3);
+            string Document(int id) => new Guid(id, 0, 0, 0x44, 0x4d, 0x53, 0x44, 0x4f, 0x43, 0, 0).ToString();
+
+            // a.txt with the version made of it, c.txt alone; c.txt references a.txt (and a document the data source lacks)
+            var versions = JObject.Parse(connector.AskAboutDocuments("versions", new[] { "1", "2" }))["DocumentVersions"];
+            Assert.Equal(new[] { Document(1) + " 0", Document(3) + " 1" }, versions[Document(1)].Select(v => v["DocumentId"] + " " + v["VersionNumber"]).OrderBy(v => v));
+            Assert.Equal(new[] { Document(2) + " 0" }, versions[Document(2)].Select(v => v["DocumentId"] + " " + v["VersionNumber"]));
+            Assert.Equal(new[] { Document(1) }, JObject.Parse(connector.AskAboutDocuments("references", new[] { "2" }))["AllReferences"].Select(r => (string)r));
+        }
+
+        [Fact]
         public void TheWarningIsShownOnceInItsPeriod()
         {
             Registry.CurrentUser.DeleteSubKeyTree(@"Software\Bentley\ProjectWise Deliverables Management connector for ProjectWise\Positions\ServerWarning", false);
             var connector = new DeliverablesConnector(3);
 
+            // a period of 0 turns the warning off: neither shown nor counted as shown
+            Assert.False(connector.ShowWarning(0, "http://127.0.0.1:1/announcement"));
             Assert.True(connector.ShowWarning(3600, "http://127.0.0.1:1/announcement"));
             Assert.False(connector.ShowWarning(3600, "http://127.0.0.1:1/announcement"));
         }
