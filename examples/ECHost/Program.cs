@@ -126,6 +126,12 @@ namespace ECHost
                         Console.Error.WriteLine("no " + (key.ClassName == "DMSFolder" ? "folder" : key.ClassName) + " " + key.InstanceId);
                         return 1;
                     }
+                    if (arguments[0] == "query" && key.ClassName != "DMSFolder")
+                    {
+                        // an instance of another class: its properties
+                        Print(instance);
+                        return 0;
+                    }
                     return arguments[0] == "query" ? Query(connection, schema, key.InstanceId) : Change(connection, instance, arguments, obtainLock);
                 }
                 // an environment's key names a document: the node of its attributes is the client's own, of the document's

@@ -64,6 +64,22 @@ namespace DMSServerExtension.Tests
             }
         }
 
+        [Fact]
+        public void ASavedQuery_HasItsName_Description_AndFolders_AsStored()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSSavedQuery");
+                query.SelectClause.SelectAllProperties = true;
+                query.WhereClause.Add(new ECInstanceIdExpression("1"));
+                using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                {
+                    IECInstance saved = Assert.Single(results);
+                    Assert.Equal(new[] { "The road", "Road documents", "1" }, new[] { "Name", "Description", "Folders" }.Select(saved.GetAsString));
+                }
+            }
+        }
+
         /// <summary>Whether the provider lets a new document be inserted into the folder.</summary>
         private static bool Insertable(DataSource ds, string folderId)
         {

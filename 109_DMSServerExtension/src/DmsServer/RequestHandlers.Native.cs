@@ -195,7 +195,7 @@ namespace DMSServerExtension
             return null != ids && 1 == ids.Count && "-1" == ids[0];
         }
 
-        /// <summary>The folders a saved query lists (column 3 of its row: their ids, separated by commas).</summary>
+        /// <summary>The folders a saved query lists (column 7 of its row: their ids, separated by commas).</summary>
         private unsafe DmsFindItemBuffer LoadFromSavedQuery(Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins, ref int pTotalCount)
         {
             List<int> folders = new List<int>();
@@ -204,7 +204,7 @@ namespace DMSServerExtension
             try
             {
                 for (int i = 0; i < Module1.aaApi_DmsDataBufferGetCount(queries); i++)
-                    foreach (string id in new string(Module1.aaApi_DmsDataBufferGetStringProperty(queries, 3, i)).Split(','))
+                    foreach (string id in new string(Module1.aaApi_DmsDataBufferGetStringProperty(queries, 7, i)).Split(','))
                     {
                         int folderId;
                         if (int.TryParse(id, out folderId))
