@@ -112,7 +112,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
-        public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent()
+        public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent_AndOfAnotherDataSourceNone()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
             {
@@ -124,6 +124,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 site.ExtendedDataValueSetter["LightWeightNodes"] = true;
                 Assert.Equal("Plans", navigation.GetParent(ds.Connection, site, null).Label);
                 Assert.Null(navigation.GetNodeByMoniker(ds.Connection, moniker.Replace("{00000001-", "{00000009-"), null));
+                Assert.Null(navigation.GetNodeByMoniker(ds.Connection, moniker.Replace("pw://ds/", "pw://otherds/"), null));
             }
         }
 

@@ -42,7 +42,7 @@ namespace DMSServerExtension
     public partial class MonikerRequestHandler
     {
         /// <summary>
-        /// The monikers that the criteria name: by URI (pw://&lt;data source&gt;/Documents/D{guid} a document's,
+        /// The monikers that the criteria name: by URI of this data source (pw://&lt;data source&gt;/Documents/D{guid} a document's,
         /// .../P{guid} a folder's), by the document or folder joined through MonikerDocument or MonikerFolder, or by
         /// ObjectGuid and ObjectType (DMSDocument or DMSFolder); each with its object's GUID, type and URI.
         /// </summary>
@@ -58,10 +58,10 @@ namespace DMSServerExtension
                 if (ExpressionEquals(expression.LeftSide, "URI"))
                 {
                     string uri = expression.RightSideString ?? "";
-                    int documents = uri.IndexOf("/Documents/", StringComparison.OrdinalIgnoreCase) + "/Documents/".Length;
+                    string documents = string.Format(CultureInfo.InvariantCulture, "pw://{0}/Documents/", m_connection.RepositoryIdentifier.Location);
                     Guid parsed;
-                    if (documents >= "/Documents/".Length && documents < uri.Length && Guid.TryParse(uri.Substring(documents + 1), out parsed))
-                        monikers.Add(CreateMoniker(parsed, 'D' == char.ToUpperInvariant(uri[documents]) ? "DMSDocument" : "DMSFolder"));
+                    if (uri.Length > documents.Length && uri.StartsWith(documents, StringComparison.OrdinalIgnoreCase) && Guid.TryParse(uri.Substring(documents.Length + 1), out parsed))
+                        monikers.Add(CreateMoniker(parsed, 'D' == char.ToUpperInvariant(uri[documents.Length]) ? "DMSDocument" : "DMSFolder"));
                 }
                 else if (ExpressionEquals(expression.LeftSide, "ObjectGuid"))
                     guid = expression.RightSideString;
