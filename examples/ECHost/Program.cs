@@ -222,7 +222,10 @@ namespace ECHost
             return PersistenceServiceFactory.GetService().LocateSchema(connection, key.SchemaName, 1, 0, SchemaMatchType.Exact)?[key.ClassName];
         }
 
-        /// <summary>The instance of a key with all its properties, as the persistence service finds it; null where there is none.</summary>
+        /// <summary>
+        /// The instance of a key with all its properties, as the persistence service finds it; null where there is none (the
+        /// template of a new instance that the provider answers for id -1, marked PWTemplateInstance, is none).
+        /// </summary>
         static IECInstance Find(RepositoryConnection connection, ECTypedKey key)
         {
             IECClass ecClass = ClassOf(connection, key);
@@ -232,7 +235,7 @@ namespace ECHost
             query.SelectClause.SelectAllProperties = true;
             query.WhereClause.Add(new ECInstanceIdExpression(key.InstanceId));
             using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(connection, query, -1))
-                return results.FirstOrDefault(i => i.InstanceId == key.InstanceId);
+                return results.FirstOrDefault(i => i.InstanceId == key.InstanceId && !i.ExtendedData.GetValueAs<bool>("PWTemplateInstance", false));
         }
 
         /// <summary>

@@ -53,7 +53,7 @@ namespace DMSServerExtension.Tests
         }
 
         [Fact]
-        public void AFolderThatIsNotThere_HoldsNothing_AndTakesNoNewDocument()
+        public void AFolderThatIsNotThere_HoldsNothing_AndTakesNoNewDocument_AndFolderMinusOneIsANewFoldersTemplate()
         {
             using (DataSource ds = new DataSource())
             {
@@ -61,6 +61,13 @@ namespace DMSServerExtension.Tests
 
                 Assert.False(Insertable(ds, "99"));
                 Assert.True(Insertable(ds, "1"));
+
+                // what a client tells a template by, that it takes for no folder of the data source
+                ECQuery folder = QueryHelper.CreateQuery(ds.Schema, "DMSFolder");
+                folder.SelectClause.SelectAllProperties = true;
+                folder.WhereClause.Add(new ECInstanceIdExpression("-1"));
+                using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, folder, -1))
+                    Assert.True(Assert.Single(results).ExtendedData.GetValueAs<bool>("PWTemplateInstance", false));
             }
         }
 
