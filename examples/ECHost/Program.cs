@@ -8,12 +8,13 @@
 // providers answer. Run with LD_LIBRARY_PATH=build/native (the DMS server API's stand-in) and MONO_IOMAP=all (the server
 // extension finds its schema by a backslash path).
 // Arguments: [--client] [--lock] one of
-//   query <folder> | children <folder> | picker <folder> | view <key> [<display type>] | image <type>://<id> |
+//   query <key> | children <folder> | picker <folder> | view <key> [<display type>] | image <type>://<id> |
 //   spatial <document> | mapdef <folder> | moniker <key> | node <moniker> | retrieve <document> |
 //   export <document> <directory> | checkin <document> | version <document> <label> | code <document> |
 //   clearcode <document> | removefile <document> | password <old> <new> | insert <folder> <name> [<description>] |
 //   update <key> <property>=<value>... | delete <key> | import <schema file>
-// A key is a folder's id, a document's <folder id>_<document id> or <class>:<id> (an environment's: <environment>:<document>);
+// A key is a folder's id, a document's <folder id>_<document id> or <class>:<id> (an environment's: <environment>:<document>;
+// a search's, a custom search's (of a folder's content) or an ODS node's: a node of the GUI's own);
 // --lock checks the document out with the operation (retrieve, export, mapdef).
 using System;
 using System.Collections.Generic;
@@ -134,9 +135,18 @@ namespace ECHost
                     }
                     return arguments[0] == "query" ? Query(connection, schema, key.InstanceId) : Change(connection, instance, arguments, obtainLock);
                 }
-                // an environment's key names a document: the node of its attributes is the client's own, of the document's
-                bool environment = key.SchemaName != schema.Name;
-                NavNode node = environment && ClassOf(connection, key) == null ? null
+                // an environment's key names a document: the node of its attributes is the client's own, of the document's;
+                // a class of neither schema whose views the plug-ins register is one of the GUI's own nodes (a search, a
+                // custom search, an ODS component)
+                bool environment = key.SchemaName != schema.Name && ClassOf(connection, key) != null;
+                if (key.SchemaName != schema.Name && !environment && DMSServerExtension.DmsObjectClassFactory.GetInstance().GetRegisteredViewRetrieverClassFactory(key.ClassName) != null)
+                    key = new ECTypedKey("pwgui", key.ClassName, key.InstanceId);
+                // a custom search of a folder: the queries of its sub-folders and documents (as query sends them), which
+                // the search's key hands to the view in its context
+                IExtendedParameters context = ExtendedParameters.Create();
+                if (key.ClassName == "DMSCustomSearch")
+                    key = Bentley.ECOM.ProjectWiseProvider.Utility.CreateCustomSearchKey(ChildQueries(schema, key.InstanceId), context);
+                NavNode node = key.SchemaName != schema.Name && key.TypeSystem != "pwgui" && !environment ? null
                     : NavigationServiceFactory.GetService().GetNodeFromKey(connection, null, environment ? Key(schema, key.InstanceId) : key, null);
                 if (node != null && environment)
                     node = new NavNode(key) { Label = node.Label };
@@ -148,14 +158,13 @@ namespace ECHost
                 switch (arguments[0])
                 {
                     case "view":
-                        return View(connection, node, arguments.Count > 2 ? arguments[2] : null);
+                        return View(connection, node, arguments.Count > 2 ? arguments[2] : null, context);
                     case "mapdef":
                         return MapDefinitionOf(connection, key.InstanceId, obtainLock);
                     case "moniker":
                         Console.WriteLine(node.Label + ": " + NavigationServiceFactory.GetService().GetMonikerByNode(connection, node, null));
                         return 0;
                 }
-                IExtendedParameters context = ExtendedParameters.Create();
                 if (arguments[0] == "picker")
                 {
                     // the folder picker asks for the folders only, with the counts that show which it can open
@@ -192,6 +201,16 @@ namespace ECHost
         /// <summary>The sub-folders and documents of a folder, with their properties: both queries sent at once.</summary>
         static int Query(RepositoryConnection connection, IECSchema schema, string folderId)
         {
+            foreach (QueryResults results in PersistenceServiceFactory.GetService().ExecuteQueries(connection, ChildQueries(schema, folderId), -1, LoadModifiers.None, null))
+                using (results)
+                    foreach (IECInstance instance in results)
+                        Print(instance);
+            return 0;
+        }
+
+        /// <summary>The queries of a folder's sub-folders and of its documents, with all their properties.</summary>
+        static List<ECQuery> ChildQueries(IECSchema schema, string folderId)
+        {
             List<ECQuery> queries = new List<ECQuery>();
             foreach (string[] child in new[] { new[] { "DMSFolder", "FolderParent" }, new[] { "DMSDocument", "DocumentParent" } })
             {
@@ -202,11 +221,7 @@ namespace ECHost
                 query.WhereClause.Add(new RelatedCriterion(new RelatedClassSpecifier(schema, null, child[1], RelatedInstanceDirection.Forward, "DMSFolder"), folder));
                 queries.Add(query);
             }
-            foreach (QueryResults results in PersistenceServiceFactory.GetService().ExecuteQueries(connection, queries, -1, LoadModifiers.None, null))
-                using (results)
-                    foreach (IECInstance instance in results)
-                        Print(instance);
-            return 0;
+            return queries;
         }
 
         /// <summary>An instance with the values it holds.</summary>
@@ -242,9 +257,8 @@ namespace ECHost
         /// The view of a node (of the display type given, else its own), and each content group's content in its visible
         /// columns, as the view's mappers make the rows.
         /// </summary>
-        static int View(RepositoryConnection connection, NavNode node, string displayType)
+        static int View(RepositoryConnection connection, NavNode node, string displayType, IExtendedParameters context)
         {
-            IExtendedParameters context = ExtendedParameters.Create();
             if (displayType != null)
                 context["DisplayType"] = displayType;
             ECView view = ViewServiceFactory.GetService().GetView(connection, node, null, context);

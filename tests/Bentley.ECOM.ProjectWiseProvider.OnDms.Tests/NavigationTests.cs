@@ -4,6 +4,7 @@ using System.Data;
 using System.Drawing;
 using System.Linq;
 using Bentley.Collections;
+using Bentley.EC.Persistence.Query;
 using Bentley.EC.Presentation.Content;
 using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.Navigation;
@@ -112,6 +113,23 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
+        public void TheViewsOfASearch_AndACustomSearch_ShowTheirContent()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                NavigationService navigation = NavigationServiceFactory.GetService();
+                NavNode search = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateSearchKey(new Dictionary<string, string> { { "DMSDocument#Name", "R*" } }), null);
+                Assert.Equal(new[] { "Road" }, Names(ds, search, null));
+
+                IExtendedParameters context = ExtendedParameters.Create();
+                ECQuery plans = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+                ECQueryHelper.WhereRelatedExpressions(plans.WhereClause, ds.Schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
+                NavNode custom = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateCustomSearchKey(new[] { plans }, context), null);
+                Assert.Equal(new[] { "Road", "Site" }, Names(ds, custom, context).OrderBy(n => n));
+            }
+        }
+
+        [Fact]
         public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent_AndOfAnotherDataSourceNone()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
@@ -139,6 +157,10 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         private static NavNode Node(string schema, string className, string id) => new NavNode(new ECTypedKey("ECObjects", schema, className, id));
+
+        /// <summary>The names in the rows of a node's view, group by group.</summary>
+        private static string[] Names(DataSource ds, NavNode node, IExtendedParameters context) =>
+            Groups(ViewServiceFactory.GetService().GetView(ds.Connection, node, null, context).ContentGroups).SelectMany(g => Rows(ds, g, node)).Select(r => (string)r["Name"]).ToArray();
 
         /// <summary>The content groups and all the groups within them.</summary>
         private static IEnumerable<ContentGroup> Groups(IEnumerable<ContentGroup> groups) => groups.SelectMany(g => new[] { g }.Concat(Groups(g.ContentGroups)));
