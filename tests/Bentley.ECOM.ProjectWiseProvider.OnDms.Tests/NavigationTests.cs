@@ -113,7 +113,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
-        public void TheViewsOfASearch_AndACustomSearch_ShowTheirContent()
+        public void TheViewsOfASearch_ACustomSearch_AndAComponent_ShowTheirContent()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
             {
@@ -126,6 +126,10 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 ECQueryHelper.WhereRelatedExpressions(plans.WhereClause, ds.Schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
                 NavNode custom = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateCustomSearchKey(new[] { plans }, context), null);
                 Assert.Equal(new[] { "Road", "Site" }, Names(ds, custom, context).OrderBy(n => n));
+
+                // the pump, and the road drawing that holds it (linked, and related by its document)
+                NavNode pump = navigation.GetNodeFromKey(ds.Connection, null, new ECTypedKey("pwgui", "ODSComponent", "4/1/1/1/1/0/0"), null);
+                Assert.Equal(new[] { "P1", "Road", "Road" }, Names(ds, pump, null));
             }
         }
 

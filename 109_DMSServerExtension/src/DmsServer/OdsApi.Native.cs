@@ -128,12 +128,12 @@ namespace DMSServerExtension
             return rows;
         }
 
-        /// <summary>The key of an ODS-backed instance: "classId_instanceId".</summary>
-        internal static bool TryParseInstanceKey(string instanceId, out int classId, out int odsInstanceId)
+        /// <summary>The ODS class (of the instance's class) and instance (its id) of an ODS-backed instance.</summary>
+        internal static unsafe bool TryParseInstanceKey(IECInstance instance, out int classId, out int odsInstanceId)
         {
-            classId = odsInstanceId = 0;
-            string[] parts = (instanceId ?? "").Split('_');
-            return parts.Length == 2 && int.TryParse(parts[0], out classId) && int.TryParse(parts[1], out odsInstanceId);
+            classId = null == instance ? 0 : Module1.aaOApi_GetClassId(GetOdsClassByECName(instance.ClassDefinition.Name));
+            odsInstanceId = 0;
+            return 0 != classId && int.TryParse(instance.InstanceId, NumberStyles.Integer, CultureInfo.InvariantCulture, out odsInstanceId);
         }
 
         /// <summary>Inserts, updates or deletes the ODS instances as the operations ask.</summary>
@@ -152,7 +152,7 @@ namespace DMSServerExtension
                 {
                     ECOperation operation = operationSequence[i];
                     int keyClass, odsInstanceId;
-                    bool known = TryParseInstanceKey(instance.InstanceId, out keyClass, out odsInstanceId);
+                    bool known = TryParseInstanceKey(instance, out keyClass, out odsInstanceId);
                     if (operation is DeleteOperation)
                     {
                         if (!known || 0 == Module1.aaApi_TableReplaceRow(InstanceTable, string.Format(CultureInfo.InvariantCulture, "{0}\t{1}", keyClass, odsInstanceId), null))
@@ -178,7 +178,7 @@ namespace DMSServerExtension
                         }
                         row.Label = row.Values.ContainsKey("Name") ? row.Values["Name"] : row.Label;
                         Module1.aaApi_TableReplaceRow(InstanceTable, row.Key, row.ToLine());
-                        instance.InstanceId = string.Format(CultureInfo.InvariantCulture, "{0}_{1}", row.ClassId, row.InstanceId);
+                        instance.InstanceId = row.InstanceId.ToString(CultureInfo.InvariantCulture);
                     }
                 }
             }
@@ -192,7 +192,7 @@ namespace DMSServerExtension
                 batchExecutionController.ThrowIfCanceled();
                 IECRelationshipInstance relationship = instance as IECRelationshipInstance;
                 int classId, odsInstanceId, projectId;
-                if (null == relationship || !TryParseInstanceKey(relationship.Source?.InstanceId, out classId, out odsInstanceId))
+                if (null == relationship || !TryParseInstanceKey(relationship.Source, out classId, out odsInstanceId))
                     throw new ArgumentException("An ODS instance to project relationship relates an ODS instance");
                 bool delete = false;
                 foreach (ECOperation operation in operationSequence)

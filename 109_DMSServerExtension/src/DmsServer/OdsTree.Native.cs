@@ -53,7 +53,7 @@ namespace DMSServerExtension
         public static OdsNode GetNodeForOdsInstance(RepositoryConnection connection, IECInstance instance)
         {
             int classId, instanceId;
-            if (!TryParseInstanceKey(instance.InstanceId, out classId, out instanceId))
+            if (!TryParseInstanceKey(instance, out classId, out instanceId))
                 return null;
             OdsInstanceRow row = ReadInstances(classId).Find(r => r.InstanceId == instanceId);
             return null == row ? null : ToNode(connection, row);
@@ -135,7 +135,7 @@ namespace DMSServerExtension
             return related;
         }
 
-        /// <summary>The components of a document by ODS class: for each class, the keys of its instances that belong to the document.</summary>
+        /// <summary>The components of a document by ODS class: for each class, the ids of its instances that belong to the document.</summary>
         public static unsafe Dictionary<int, List<string>> GetDocumentComponents(RepositoryConnection connection, ECTypedKey documentKey)
         {
             int projectId, documentId;
@@ -159,7 +159,7 @@ namespace DMSServerExtension
                     continue;
                 if (!components.ContainsKey(row.ClassId))
                     components[row.ClassId] = new List<string>();
-                components[row.ClassId].Add(string.Format(CultureInfo.InvariantCulture, "{0}_{1}", row.ClassId, row.InstanceId));
+                components[row.ClassId].Add(row.InstanceId.ToString(CultureInfo.InvariantCulture));
             }
             return components;
         }
@@ -174,7 +174,7 @@ namespace DMSServerExtension
             try
             {
                 string format = Module1.aaApi_DmsDataBufferGetCount(rows) > 0 ? new string(Module1.aaApi_DmsDataBufferGetStringProperty(rows, 5, 0)) : null;
-                return string.IsNullOrEmpty(format) ? "{Name}" : OdsToECFormatString(connection, format);
+                return string.IsNullOrEmpty(format) ? "${Name}" : OdsToECFormatString(connection, format);
             }
             finally
             {
@@ -182,13 +182,13 @@ namespace DMSServerExtension
             }
         }
 
-        /// <summary>An ODS format (#n, @name, @"name") as an EC format string ({name}).</summary>
+        /// <summary>An ODS format (#n, @name, @"name") as an EC format string (${name}), as the mapper reads it.</summary>
         public static string OdsToECFormatString(RepositoryConnection connection, string odsFormat)
         {
             if (null == odsFormat)
                 return null;
             return odsFormatStrParser.Replace(odsFormat, match =>
-                "{" + (match.Groups[2].Success ? match.Groups[2].Value : match.Groups[3].Success ? match.Groups[3].Value : "#" + match.Groups[1].Value) + "}");
+                "${" + (match.Groups[2].Success ? match.Groups[2].Value : match.Groups[3].Success ? match.Groups[3].Value : "#" + match.Groups[1].Value) + "}");
         }
 
         public static Image GetClassImage(RepositoryConnection connection, string className) => IconFile("odsclass_" + className);

@@ -225,11 +225,11 @@ namespace DMSServerExtension
 
     public partial class ODSApi
     {
-        /// <summary>An ODS instance row as an instance of its class: id "classId_instanceId", its values by property name.</summary>
+        /// <summary>An ODS instance row as an instance of its class: the ODS instance's id, its values by property name.</summary>
         internal static IECInstance ToInstance(IECClass ecClass, OdsInstanceRow row)
         {
             IECInstance instance = ecClass.CreateInstance();
-            instance.InstanceId = string.Format(CultureInfo.InvariantCulture, "{0}_{1}", row.ClassId, row.InstanceId);
+            instance.InstanceId = row.InstanceId.ToString(CultureInfo.InvariantCulture);
             foreach (KeyValuePair<string, string> value in row.Values)
             {
                 if (null != ecClass[value.Key])

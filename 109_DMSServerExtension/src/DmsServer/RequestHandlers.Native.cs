@@ -352,8 +352,8 @@ namespace DMSServerExtension
 
         /// <summary>
         /// Searches the documents: those of the folder joined through DocumentParent (else of every folder), with the ids
-        /// given (or the documents that the set members joined through MemberDocument name), whose properties meet the
-        /// criteria.
+        /// given (or the documents that the set members joined through MemberDocument name, or that hold the components
+        /// joined through DocumentIndexedComponents), whose properties meet the criteria.
         /// </summary>
         protected unsafe DmsFindDocBuffer ExecuteDocumentSearch(WhereCriteria whereCriteria, ref int pTotalCount, IExtendedParameters requestCache)
         {
@@ -375,7 +375,7 @@ namespace DMSServerExtension
                     if (projectId < 0 || projectId == member["ProjectID"].IntValue)
                         keys.Add(new[] { member["ProjectID"].IntValue, member["DocumentID"].IntValue });
             }
-            else if (null != ids)
+            else if (null != (ids = RelatedDocumentKeys(whereCriteria, joins) ?? ids))
             {
                 foreach (string id in ids)
                 {
@@ -399,6 +399,21 @@ namespace DMSServerExtension
                 find.AddFound(Module1.aaApi_SelectDocumentDataBuffer(key[0], key[1]));
             pTotalCount = find.GetTotalCount();
             return find;
+        }
+
+        /// <summary>The keys of the documents that hold the components joined through DocumentIndexedComponents; null where the criteria relate none.</summary>
+        private List<string> RelatedDocumentKeys(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> joins)
+        {
+            ArrayListDataSupplier components;
+            int classId, odsInstanceId;
+            if (!joins.TryGetValue(new JoinRelationId("DocumentIndexedComponents", RelatedInstanceDirection.Forward), out components) && !IsRelatedThrough(whereCriteria, "DocumentIndexedComponents"))
+                return null;
+            List<string> keys = new List<string>();
+            foreach (IECInstance component in null == components ? new IECInstance[0] : components.Items)
+                if (ODSApi.TryParseInstanceKey(component, out classId, out odsInstanceId))
+                    foreach (OdsRelatedDocuments related in ODSApi.GetRelatedDocuments(m_connection, classId, odsInstanceId))
+                        keys.AddRange(related.documentIds);
+            return keys;
         }
 
         /// <summary>Whether the criteria relate the instances through the relationship named.</summary>
