@@ -113,7 +113,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
-        public void TheViewsOfASearch_ACustomSearch_AndAComponent_ShowTheirContent()
+        public void TheViewsOfASearch_ACustomSearch_ACustomFolder_AndAComponent_ShowTheirContent_AndACustomFolderThatIsNotThereHasNoNode()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
             {
@@ -126,6 +126,11 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 ECQueryHelper.WhereRelatedExpressions(plans.WhereClause, ds.Schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
                 NavNode custom = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateCustomSearchKey(new[] { plans }, context), null);
                 Assert.Equal(new[] { "Road", "Site" }, Names(ds, custom, context).OrderBy(n => n));
+
+                NavNode works = navigation.GetNodeFromKey(ds.Connection, null, Node("Bentley_DMS", "DMSCustomFolder", "P_1").Key, null);
+                Assert.Equal("Road works", works.Label);
+                Assert.Equal(new[] { "Details", "Project site", "Road" }, Names(ds, works, null).OrderBy(n => n));
+                Assert.Null(navigation.GetNodeFromKey(ds.Connection, null, Node("Bentley_DMS", "DMSCustomFolder", "P_9").Key, null));
 
                 // the pump, and the road drawing that holds it (linked, and related by its document)
                 NavNode pump = navigation.GetNodeFromKey(ds.Connection, null, new ECTypedKey("pwgui", "ODSComponent", "4/1/1/1/1/0/0"), null);

@@ -136,7 +136,47 @@ namespace DMSServerExtension
         protected unsafe _DMSBUFFER* LoadViewBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSView", whereCriteria, pResolvedJoins);
         protected unsafe _DMSBUFFER* LoadSavedQueryBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSSavedQuery", whereCriteria, pResolvedJoins);
         protected unsafe _DMSBUFFER* LoadCustomLinkBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSCustomLink", whereCriteria, pResolvedJoins);
-        protected unsafe _DMSBUFFER* LoadCustomFolderBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSCustomFolder", whereCriteria, pResolvedJoins);
+
+        /// <summary>
+        /// The custom folders that the criteria select: by id ("P_&lt;number&gt;" a personal one, "G_&lt;number&gt;" a global
+        /// one), and by the properties that they compare, each of which must be equal (a parent, a number and its scope).
+        /// </summary>
+        protected unsafe _DMSBUFFER* LoadCustomFolderBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins)
+        {
+            StringBuilder filter = new StringBuilder(TableFilter(whereCriteria, pResolvedJoins));
+            List<string> ids = InstanceIdsOf(whereCriteria);
+            if (null != ids)
+                filter.AppendFormat("2={0};", string.Join(",", ids.ConvertAll(id => id.Length > 2 ? id.Substring(2) : "")));
+            if (null != ids && (ids.TrueForAll(id => id.StartsWith("G", StringComparison.Ordinal)) || ids.TrueForAll(id => id.StartsWith("P", StringComparison.Ordinal))))
+                filter.AppendFormat("6={0};", ids[0].StartsWith("G", StringComparison.Ordinal) ? 1 : 0);
+            for (int i = 0; null != whereCriteria && i < whereCriteria.Count; i++)
+            {
+                Expression expression = whereCriteria[i] as Expression;
+                IECProperty property = null == expression || IsInstanceIdExpression(expression) || RelationalOperator.EQ != expression.Operator ? null : m_classInfo[expression.LeftSideString];
+                int column = null == property ? 0 : new ClassCustomAttributeCache.CachedProperty(ClassCustomAttributeCache.GetCachedClass(m_classInfo), property).ColumnId;
+                if (column > 0)
+                    filter.AppendFormat(CultureInfo.InvariantCulture, "{0}={1};", column, Bentley.ECObjects.ECObjects.BooleanType == property.Type ? (Convert.ToBoolean(expression.RightSideString) ? "1" : "0") : expression.RightSideString);
+            }
+            return Module1.aaApi_SelectTableFiltered("DMSCustomFolder", filter.ToString());
+        }
+
+        /// <summary>What a custom folder (its number and scope) lists in a column of its row: 9 the folders' ids, 10 the documents' keys.</summary>
+        protected unsafe List<string> CustomFolderItems(bool isGlobal, int number, int column)
+        {
+            List<string> items = new List<string>();
+            _DMSBUFFER* rows = Module1.aaApi_SelectTableFiltered("DMSCustomFolder", string.Format(CultureInfo.InvariantCulture, "2={0};6={1}", number, isGlobal ? 1 : 0));
+            try
+            {
+                for (int i = 0; i < Module1.aaApi_DmsDataBufferGetCount(rows); i++)
+                    items.AddRange(new string(Module1.aaApi_DmsDataBufferGetStringProperty(rows, column, i)).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries));
+            }
+            finally
+            {
+                Module1.aaApi_DmsDataBufferFree(rows);
+            }
+            return items;
+        }
+
         protected unsafe _DMSBUFFER* LoadWebViewerBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSViewer", whereCriteria, pResolvedJoins);
         protected unsafe _DMSBUFFER* LoadInterfacesBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins) => LoadTableFromQuery("DMSInterface", whereCriteria, pResolvedJoins);
 
@@ -220,11 +260,16 @@ namespace DMSServerExtension
         }
 
         /// <summary>
-        /// The folders whose properties meet the criteria (below the parent folder joined, where there is one); null where
-        /// the criteria name no property, which the folder query answers.
+        /// The folders that the custom folder related through CustomFolderFolders lists, or whose properties meet the
+        /// criteria (below the parent folder joined, where there is one); null where the criteria name no property, which
+        /// the folder query answers.
         /// </summary>
         private unsafe DmsFindItemBuffer ExecuteFolderSearch(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins)
         {
+            bool isGlobal;
+            int customFolder;
+            if (GetRelatedCustomFolderQueryInstanceId(whereCriteria, new JoinRelationId("CustomFolderFolders", RelatedInstanceDirection.Backward), &isGlobal, &customFolder))
+                return FindItems(CustomFolderItems(isGlobal, customFolder, 9).ConvertAll(id => int.Parse(id, CultureInfo.InvariantCulture)), InstanceIdsOf(whereCriteria));
             bool hasPropertyCriteria = false;
             for (int i = 0; null != whereCriteria && i < whereCriteria.Count; i++)
                 hasPropertyCriteria |= whereCriteria[i] is Expression && !IsInstanceIdExpression(whereCriteria[i]);
@@ -352,8 +397,9 @@ namespace DMSServerExtension
 
         /// <summary>
         /// Searches the documents: those of the folder joined through DocumentParent (else of every folder), with the ids
-        /// given (or the documents that the set members joined through MemberDocument name, or that hold the components
-        /// joined through DocumentIndexedComponents), whose properties meet the criteria.
+        /// given (or the documents that the set members joined through MemberDocument name, that hold the components joined
+        /// through DocumentIndexedComponents, or that the custom folder related through CustomFolderDocuments lists), whose
+        /// properties meet the criteria.
         /// </summary>
         protected unsafe DmsFindDocBuffer ExecuteDocumentSearch(WhereCriteria whereCriteria, ref int pTotalCount, IExtendedParameters requestCache)
         {
@@ -401,11 +447,17 @@ namespace DMSServerExtension
             return find;
         }
 
-        /// <summary>The keys of the documents that hold the components joined through DocumentIndexedComponents; null where the criteria relate none.</summary>
-        private List<string> RelatedDocumentKeys(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> joins)
+        /// <summary>
+        /// The keys of the documents that the custom folder related through CustomFolderDocuments lists, or that hold the
+        /// components joined through DocumentIndexedComponents; null where the criteria relate neither.
+        /// </summary>
+        private unsafe List<string> RelatedDocumentKeys(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> joins)
         {
             ArrayListDataSupplier components;
-            int classId, odsInstanceId;
+            bool isGlobal;
+            int customFolder, classId, odsInstanceId;
+            if (GetRelatedCustomFolderQueryInstanceId(whereCriteria, new JoinRelationId("CustomFolderDocuments", RelatedInstanceDirection.Backward), &isGlobal, &customFolder))
+                return CustomFolderItems(isGlobal, customFolder, 10);
             if (!joins.TryGetValue(new JoinRelationId("DocumentIndexedComponents", RelatedInstanceDirection.Forward), out components) && !IsRelatedThrough(whereCriteria, "DocumentIndexedComponents"))
                 return null;
             List<string> keys = new List<string>();
