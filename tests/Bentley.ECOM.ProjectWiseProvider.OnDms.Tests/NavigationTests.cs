@@ -4,6 +4,7 @@ using System.Data;
 using System.Drawing;
 using System.Linq;
 using Bentley.Collections;
+using Bentley.EC.Persistence.Query;
 using Bentley.EC.Presentation.Content;
 using Bentley.EC.Presentation.Image;
 using Bentley.EC.Presentation.Navigation;
@@ -112,7 +113,33 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         [Fact]
-        public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent()
+        public void TheViewsOfASearch_ACustomSearch_ACustomFolder_AndAComponent_ShowTheirContent_AndACustomFolderThatIsNotThereHasNoNode()
+        {
+            using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
+            {
+                NavigationService navigation = NavigationServiceFactory.GetService();
+                NavNode search = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateSearchKey(new Dictionary<string, string> { { "DMSDocument#Name", "R*" } }), null);
+                Assert.Equal(new[] { "Road" }, Names(ds, search, null));
+
+                IExtendedParameters context = ExtendedParameters.Create();
+                ECQuery plans = QueryHelper.CreateQuery(ds.Schema, "DMSDocument");
+                ECQueryHelper.WhereRelatedExpressions(plans.WhereClause, ds.Schema, "DocumentParent", RelatedInstanceDirection.Forward, "DMSFolder", new ECInstanceIdExpression("1"));
+                NavNode custom = navigation.GetNodeFromKey(ds.Connection, null, Utility.CreateCustomSearchKey(new[] { plans }, context), null);
+                Assert.Equal(new[] { "Road", "Site" }, Names(ds, custom, context).OrderBy(n => n));
+
+                NavNode works = navigation.GetNodeFromKey(ds.Connection, null, Node("Bentley_DMS", "DMSCustomFolder", "P_1").Key, null);
+                Assert.Equal("Road works", works.Label);
+                Assert.Equal(new[] { "Details", "Project site", "Road" }, Names(ds, works, null).OrderBy(n => n));
+                Assert.Null(navigation.GetNodeFromKey(ds.Connection, null, Node("Bentley_DMS", "DMSCustomFolder", "P_9").Key, null));
+
+                // the pump, and the road drawing that holds it (linked, and related by its document)
+                NavNode pump = navigation.GetNodeFromKey(ds.Connection, null, new ECTypedKey("pwgui", "ODSComponent", "4/1/1/1/1/0/0"), null);
+                Assert.Equal(new[] { "P1", "Road", "Road" }, Names(ds, pump, null));
+            }
+        }
+
+        [Fact]
+        public void ADocumentsMoniker_FindsItsNode_AndTheNodesParent_AndOfAnotherDataSourceNone()
         {
             using (DataSource ds = new DataSource(typeof(PWNavigationProviderOnDms).Assembly))
             {
@@ -124,6 +151,7 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
                 site.ExtendedDataValueSetter["LightWeightNodes"] = true;
                 Assert.Equal("Plans", navigation.GetParent(ds.Connection, site, null).Label);
                 Assert.Null(navigation.GetNodeByMoniker(ds.Connection, moniker.Replace("{00000001-", "{00000009-"), null));
+                Assert.Null(navigation.GetNodeByMoniker(ds.Connection, moniker.Replace("pw://ds/", "pw://otherds/"), null));
             }
         }
 
@@ -138,6 +166,10 @@ namespace Bentley.ECOM.ProjectWiseProvider.OnDms.Tests
         }
 
         private static NavNode Node(string schema, string className, string id) => new NavNode(new ECTypedKey("ECObjects", schema, className, id));
+
+        /// <summary>The names in the rows of a node's view, group by group.</summary>
+        private static string[] Names(DataSource ds, NavNode node, IExtendedParameters context) =>
+            Groups(ViewServiceFactory.GetService().GetView(ds.Connection, node, null, context).ContentGroups).SelectMany(g => Rows(ds, g, node)).Select(r => (string)r["Name"]).ToArray();
 
         /// <summary>The content groups and all the groups within them.</summary>
         private static IEnumerable<ContentGroup> Groups(IEnumerable<ContentGroup> groups) => groups.SelectMany(g => new[] { g }.Concat(Groups(g.ContentGroups)));
