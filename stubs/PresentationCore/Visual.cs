@@ -69,6 +69,20 @@ namespace System.Windows
         public bool Handled { get; set; }
     }
 
+    public delegate void RoutedEventHandler(object sender, RoutedEventArgs e);
+
+    // a handler of an element's routed event: the type of the handlers that the Civil export hook takes from the
+    // Civil export dialog's buttons (which no host here shows)
+    public struct RoutedEventHandlerInfo
+    {
+        public Delegate Handler { get; }
+
+        internal void InvokeHandler(object target, RoutedEventArgs routedEventArgs)
+        {
+            Handler.DynamicInvoke(target, routedEventArgs);
+        }
+    }
+
     public class UIElement : Media.Visual
     {
         private readonly Dictionary<RoutedEvent, Delegate> _handlers = new Dictionary<RoutedEvent, Delegate>();

@@ -212,6 +212,11 @@ namespace System.Windows.Controls
     {
     }
 
+    // the type of the Civil export settings' text boxes that the Civil export hook watches (no host here shows them)
+    public class TextBox : Primitives.TextBoxBase
+    {
+    }
+
     public class TextChangedEventArgs : RoutedEventArgs
     {
         public TextChangedEventArgs(RoutedEvent id) : base(id)

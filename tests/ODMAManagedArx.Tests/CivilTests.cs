@@ -87,6 +87,16 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
+        public void CivilFlavour_HandsEachWindowToTheExportHook_AndTheHostsDialogsGoOnAsOnThePlainFlavour()
+        {
+            Start("Civil 3D");
+            Host.OpenDrawing("::ODMA\\PWise\\1");
+
+            Assert.True(Host.Run("PDFIMPORT"));
+            Assert.True(Host.Run("PDFATTACH " + Path.Combine(_root, "Survey.pdf")));
+        }
+
+        [Fact]
         public void OtherFlavours_GetNoDataShortcutPanel()
         {
             RibbonTab tab = Start("AutoCAD");
