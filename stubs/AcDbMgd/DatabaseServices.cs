@@ -269,7 +269,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         }
 
         /// <summary>Reads a drawing file into this database (made without its default drawing); a drawing lacks no
-        /// model space, paper space or layouts after it.</summary>
+        /// model space or paper space after it, and has the layouts of the spaces its file holds (Model, and Layout1
+        /// where it holds paper space).</summary>
         public void ReadDwgFile(string fileName, FileShare fileSharing, bool allowCPConversion, string password)
         {
             var table = (BlockTable)BlockTableId.Target;
@@ -291,13 +292,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 else if (fields[0] == "attribute" && fields.Length == 3 && block != null)
                     block.AppendAttribute(new AttributeReference { Tag = fields[1], TextString = fields[2] });
             }
+            var layouts = (DBDictionary)LayoutDictionaryId.Target;
+            foreach (string layout in table.Has(BlockTableRecord.PaperSpace) ? new[] { "Model", "Layout1" } : new[] { "Model" })
+                if (!layouts.Contains(layout))
+                    layouts.SetAt(layout, new DBObject());
             foreach (string space in new[] { BlockTableRecord.ModelSpace, BlockTableRecord.PaperSpace })
                 if (!table.Has(space))
                     table.Add(new BlockTableRecord { Name = space });
-            var layouts = (DBDictionary)LayoutDictionaryId.Target;
-            foreach (string layout in new[] { "Model", "Layout1" })
-                if (!layouts.Contains(layout))
-                    layouts.SetAt(layout, new DBObject());
             Filename = fileName;
         }
 

@@ -311,6 +311,10 @@ namespace ODMAManagedArx.Tests
             File.WriteAllText(detail, "record\t*Paper_Space\t\n");
             Host.ImportLayoutAsSheet(detail);
             Host.ImportLayoutAsSheet("::ODMA\\PWise\\2");
+            // a drawing that holds only model space has no layout to import
+            string model = Path.Combine(_root, "Model.dwg");
+            File.WriteAllText(model, "record\t*Model_Space\t\n");
+            Assert.Null(Host.ImportLayoutAsSheet(model));
             var hostManager = new AcSmSheetSetMgr();
             hostManager.Close(db);
 
@@ -320,6 +324,7 @@ namespace ODMAManagedArx.Tests
             db = Host.OpenSheetSet("::ODMA\\PWise\\4");
             IAcSmEnumComponent sheets = db.GetSheetSet().GetSheetEnumerator();
             var added = new[] { sheets.Next(), sheets.Next(), sheets.Next(), sheets.Next() }.Cast<AcSmSheet>().Skip(2).ToList();
+            Assert.Null(sheets.Next());
             string folder = @"pw:\\" + Path.GetFileName(_root) + @"\Documents\Project A\";
             Assert.Equal(new[] { folder + "Detail.dwg", folder + "Base.dwg" }, added.Select(a => a.GetCustomPropertyBag().GetProperty("Dms Location").GetValue()));
             string sheetId = (string)added[0].GetCustomPropertyBag().GetProperty("SheetID").GetValue();
