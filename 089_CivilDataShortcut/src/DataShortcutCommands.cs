@@ -55,12 +55,12 @@ namespace CivilDataShortcut
             string dmsFolder = WDManager.Dms.GetDmsLocationByFolderPath(Path.Combine(folder, "filename"), out actualPath);
             if (string.IsNullOrEmpty(dmsFolder))
                 return;
-            var wd = new WorkingDirectory(folder, dmsFolder);
+            WorkingDirectory wd = new WorkingDirectory(folder, dmsFolder);
             wd.Reload();
             WDManager.WriteLog("dsimport: " + wd.Projects.Count + " project(s) in " + folder);
             if (drawingFolder == null || !string.IsNullOrEmpty(WDManager.Dms.GetDmsLocationByFolderPath(Path.Combine(drawingFolder, "filename"), out actualPath)))
                 return;
-            var local = new WorkingDirectory(drawingFolder);
+            WorkingDirectory local = new WorkingDirectory(drawingFolder);
             local.Reload();
             foreach (DataShortcutProject project in local.Projects.Values)
                 WDManager.WriteLog("dsimport: " + project.Name + (ImportProject(project, wd) == null ? " not imported" : " imported into " + dmsFolder));
@@ -74,9 +74,9 @@ namespace CivilDataShortcut
             DataShortcutProject imported = project.StartImportProject(target);
             if (imported == null)
                 return null;
-            var changedPaths = new Dictionary<string, string>();
-            var documents = new Dictionary<string, string>();
-            var unresolved = new List<DsResolveItemVm>();
+            Dictionary<string, string> changedPaths = new Dictionary<string, string>();
+            Dictionary<string, string> documents = new Dictionary<string, string>();
+            List<DsResolveItemVm> unresolved = new List<DsResolveItemVm>();
             foreach (DataShortcut ds in imported.Shortcuts)
             {
                 if (!changedPaths.ContainsKey(ds.Filename) && File.Exists(ds.Filename))
@@ -127,7 +127,7 @@ namespace CivilDataShortcut
         private static bool Resolve(DataShortcutProject imported, List<DsResolveItemVm> items, WorkingDirectory target,
                                     Dictionary<string, string> changedPaths, Dictionary<string, string> documents)
         {
-            var dialog = new Presentation.DsResolve.DsResolve();
+            Presentation.DsResolve.DsResolve dialog = new Presentation.DsResolve.DsResolve();
             dialog.VM = new DsResolveVm(imported, items, dialog, BrowseToNewInDms, BrowseToExistingInDms);
             if (dialog.ShowDialog() != true || dialog.VM.IsCancelImport)
                 return false;

@@ -88,7 +88,7 @@ namespace CivilDataShortcut
 
         public string ImportDocument(string localPath, bool leaveOut)
         {
-            var odmaId = new StringBuilder(255);
+            StringBuilder odmaId = new StringBuilder(255);
             if (NativeMethods.NewDocument(odmaId, ODM_SILENT, null, localPath) != 0)
                 return "";
             if (leaveOut && NativeMethods.odmaDocumentLock(odmaId.ToString(), 0) != 0)
@@ -119,7 +119,7 @@ namespace CivilDataShortcut
 
         public string GetFilePathByOdmaid(string odmaid)
         {
-            var path = new StringBuilder(1024);
+            StringBuilder path = new StringBuilder(1024);
             return NativeMethods.getDocumentPathByOdmaId(odmaid, path, path.Capacity) == 0 ? path.ToString() : "";
         }
 
@@ -143,13 +143,13 @@ namespace CivilDataShortcut
 
         public string CopyOutDocument(string documentOdmaid)
         {
-            var path = new StringBuilder(1024);
+            StringBuilder path = new StringBuilder(1024);
             return NativeMethods.DocumentUpdateLocalCopy(documentOdmaid, path, true) == 0 ? path.ToString() : "";
         }
 
         public string GetOdmaidByFilename(string filename)
         {
-            var odmaId = new StringBuilder(255);
+            StringBuilder odmaId = new StringBuilder(255);
             if (NativeMethods.GetOdmaIdByLocalPath(filename, odmaId))
                 return odmaId.ToString();
             int folderId = FolderIdOfPath(filename);
@@ -161,20 +161,20 @@ namespace CivilDataShortcut
         public string GetDmsLocationByFolderPath(string filename, out string actualPath)
         {
             actualPath = filename;
-            var folderOdmaId = new StringBuilder(255);
+            StringBuilder folderOdmaId = new StringBuilder(255);
             int folderId = FolderIdOfPath(filename);
             return folderId != 0 && NativeMethods.odmaGetFolderODMAID(folderId, folderOdmaId, 255) ? folderOdmaId.ToString() : "";
         }
 
         public string GetFolderMoniker(string odmaid)
         {
-            var moniker = new StringBuilder(1024);
+            StringBuilder moniker = new StringBuilder(1024);
             return NativeMethods.odmaFolderGetInfo(odmaid, ODM_PW_MONIKER, moniker, moniker.Capacity) == 0 ? moniker.ToString() : "";
         }
 
         public string GetFileMoniker(string odmaid)
         {
-            var moniker = new StringBuilder(PwMonikerRequest, 1024);
+            StringBuilder moniker = new StringBuilder(PwMonikerRequest, 1024);
             return NativeMethods.odmaDocumentGetInfo(odmaid, ODM_PW_MONIKER, moniker, moniker.Capacity) == 0 ? moniker.ToString() : "";
         }
 
@@ -184,7 +184,7 @@ namespace CivilDataShortcut
             IntPtr handle;
             if (!m_handles.TryGetValue(masterOdmaid, out handle))
             {
-                var path = new StringBuilder(1024);
+                StringBuilder path = new StringBuilder(1024);
                 int mode = DOCUMENTOPEN_ReadOnly;
                 if (NativeMethods.documentOpen(masterOdmaid, path, path.Capacity, ODM_SILENT, ref mode, 0) != 0)
                     return null;
@@ -193,7 +193,7 @@ namespace CivilDataShortcut
                 if (m_bCacheEnabled)
                     m_handles[masterOdmaid] = handle;
             }
-            var odmaId = new StringBuilder(255);
+            StringBuilder odmaId = new StringBuilder(255);
             return NativeMethods.documentReferenceGetODMAID(handle, refelmId, "", odmaId, 255) == 0 ? odmaId.ToString() : null;
         }
 
@@ -252,12 +252,12 @@ namespace CivilDataShortcut
         // The client's selection dialog opens the chosen document; its ODMA id is that of the opened local copy.
         public List<string> SelectAndOpenDocuments(string title, string filter)
         {
-            var selected = new List<string>();
-            var path = new StringBuilder(1024);
+            List<string> selected = new List<string>();
+            StringBuilder path = new StringBuilder(1024);
             int mode = 0;
             if (NativeMethods.documentSelectAndOpen(path, path.Capacity, ref mode, 0, title, filter) == 0)
             {
-                var odmaId = new StringBuilder(255);
+                StringBuilder odmaId = new StringBuilder(255);
                 if (NativeMethods.GetOdmaIdByLocalPath(path.ToString(), odmaId))
                     selected.Add(odmaId.ToString());
             }

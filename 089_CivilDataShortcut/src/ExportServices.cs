@@ -44,8 +44,8 @@ namespace CivilDataShortcut
         /// one, else what the client answered.</summary>
         internal static uint SelectDmsFolder(bool fetchFolderContent, out string folderOdmaId, out string workingFolder)
         {
-            var folder = new StringBuilder(255);
-            var path = new StringBuilder("ODM_PW_FULLPATH", 1024);
+            StringBuilder folder = new StringBuilder(255);
+            StringBuilder path = new StringBuilder("ODM_PW_FULLPATH", 1024);
             uint flags = fetchFolderContent ? FetchFolderDocuments : 0;
             uint result = DmsServices.NativeMethods.odmaSelectFolder(folder, ref flags);
             if (result == 0 && DmsServices.NativeMethods.odmaFolderGetInfo(folder.ToString(), ODM_DMS_DEFINED, path, path.Capacity) != 0)
@@ -120,15 +120,15 @@ namespace CivilDataShortcut
             {
                 if (!Win32.IsDialog(hWnd) || Win32.GetDlgItem(hWnd, FileNameCombo) == IntPtr.Zero)
                     return;
-                var path = new StringBuilder(1024);
-                var odmaId = new StringBuilder(255);
+                StringBuilder path = new StringBuilder(1024);
+                StringBuilder odmaId = new StringBuilder(255);
                 int mode = DOCUMENTOPEN_ReadOnly;
                 if (DmsServices.NativeMethods.documentSelectAndOpen(path, path.Capacity, ref mode, 0, null, "") != 0)
                     return;
                 if (DmsServices.NativeMethods.GetOdmaIdByLocalPath(path.ToString(), odmaId))
                     DmsServices.NativeMethods.odmaDocumentClose(odmaId.ToString(), true);
                 m_services.m_selectedFile = path.ToString();
-                var fill = new FileNameHook(FileNameCombo) { FileNameToSelect = path.ToString() };
+                FileNameHook fill = new FileNameHook(FileNameCombo) { FileNameToSelect = path.ToString() };
                 using (new WinHooks(fill))
                     fill.ProcessWindow(hWnd);
             }
