@@ -68,9 +68,12 @@ namespace CivilDataShortcut
 
         // A local project imported into the DMS working folder (StartImportProject, FinishImportProject): the source
         // drawing of each shortcut is imported into the DMS folder; those not found the user resolves in the resolution
-        // window (a new document from another source, or an existing one).
+        // window (a new document from another source, or an existing one). A project that is already a document of its
+        // name in the DMS folder is not imported again.
         private static DataShortcutProject ImportProject(DataShortcutProject project, WorkingDirectory target)
         {
+            if (WDManager.Dms.GetOdmaidByFilename(Path.Combine(target.Folder, project.Name + DataShortcutProject.Ext)).Length > 0)
+                return null;
             DataShortcutProject imported = project.StartImportProject(target);
             if (imported == null)
                 return null;

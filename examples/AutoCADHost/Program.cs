@@ -3,8 +3,9 @@
 // opens the drawings it is given as the host with the DMS integration opens them (a DMS document by its ODMA id,
 // checked out through the DMS client's ODMA library, which hands it to the session file manager), loads the
 // plug-ins, starts them (IExtensionApplication), runs the commands in one session, prints the ribbon's panels and
-// the palettes, closes the drawings (checked back in) and unloads the plug-ins. Run with LD_LIBRARY_PATH=build/native
-// (the DMS client's library stand-ins) and DMS_DATASOURCE set (DMS on).
+// the palettes, closes the drawings (checked back in) and unloads the plug-ins, and the DMS integration closes the
+// documents still open in its session. Run with LD_LIBRARY_PATH=build/native (the DMS client's library stand-ins) and
+// DMS_DATASOURCE set (DMS on).
 // Arguments: [--civil] [commands] [drawing or ODMA id ...]. The commands (default sfm, the session file manager
 // palette) are separated by ';', as in a menu macro; each is a plug-in's command, a ribbon button's id (the button
 // sends its commands to the active drawing, which run in turn) or one of the host's own, with its input after a space:
@@ -80,6 +81,10 @@ namespace AutoCADHost
         static extern uint OdmaDocumentClose(string odmaId, int silent);
         [DllImport("idodmacl", EntryPoint = "odmaClient_documentClose")]
         static extern uint DocumentClose(IntPtr docId);
+        [DllImport("idodmacl", EntryPoint = "odmaClient_haveDocumentsToClose")]
+        static extern uint HaveDocumentsToClose();
+        [DllImport("idodmacl", EntryPoint = "odmaClient_documentsCloseAll")]
+        static extern uint DocumentsCloseAll();
         [DllImport("dmscli", EntryPoint = "aaApi_GetDocumentGUIDsByIds")]
         static extern bool GetDocumentGUIDsByIds(int count, AADOC_ITEM[] ids, [Out] Guid[] guids);
 
@@ -162,13 +167,8 @@ namespace AutoCADHost
             }
             RibbonItem button = RibbonServices.RibbonPaletteSet.RibbonControl.Tabs.SelectMany(t => t.Panels)
                 .SelectMany(p => p.Source.Items).FirstOrDefault(i => i.Id == name);
-            if (button == null && !RunCommand(name))
-            {
-                Console.Error.WriteLine("unknown command " + command);
-                return false;
-            }
             if (button == null)
-                return true;
+                return RunCommand(name);
             Document active = AcCoreApp.DocumentManager.MdiActiveDocument;
             int sent = active == null ? 0 : active.CommandLine.Count;
             ComponentManager.Execute(button);
@@ -219,21 +219,37 @@ namespace AutoCADHost
             }
         }
 
+        // a plug-in's command; false, told on the error output, when there is none of that name or it fails (stops
+        // where it needs what Mono lacks, such as a WPF window's ShowDialog)
         static bool RunCommand(string command)
         {
             MethodInfo method = Types.SelectMany(t => Members(() => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
                 .FirstOrDefault(m => Members(() => m.GetCustomAttributes<CommandMethodAttribute>().ToArray())
                     .Any(a => string.Equals(a.GlobalName, command, StringComparison.OrdinalIgnoreCase)));
             if (method == null)
+            {
+                Console.Error.WriteLine("unknown command " + command);
                 return false;
+            }
             Document doc = AcCoreApp.DocumentManager.MdiActiveDocument;
             if (doc != null)
                 doc.RaiseCommandWillStart(command.ToUpperInvariant());
-            method.Invoke(null, null);
-            if (doc != null)
-                doc.RaiseCommandEnded(command.ToUpperInvariant());
-            Console.WriteLine("ran " + command);
-            return true;
+            try
+            {
+                method.Invoke(null, null);
+                Console.WriteLine("ran " + command);
+                return true;
+            }
+            catch (TargetInvocationException e)
+            {
+                Console.Error.WriteLine(command + " failed: " + e.InnerException.Message);
+                return false;
+            }
+            finally
+            {
+                if (doc != null)
+                    doc.RaiseCommandEnded(command.ToUpperInvariant());
+            }
         }
 
         // a DMS document's local copy, opened (checked out) through the DMS client's ODMA library; null when it cannot
@@ -507,12 +523,16 @@ namespace AutoCADHost
                                   string.Join(", ", palette.Palettes.Select(p => p.Value.GetType().Name)));
         }
 
-        /// <summary>Closes the drawings (the DMS integration checks them back in) and unloads the plug-ins.</summary>
+        /// <summary>Closes the drawings (the DMS integration checks them back in) and unloads the plug-ins; then, as the
+        /// host quits, the DMS integration closes the documents still open in its session (checked back in), such as
+        /// the data-shortcut packages that the Civil plug-in opened or imported.</summary>
         public static void Shutdown(IEnumerable<Document> opened, IEnumerable<IExtensionApplication> apps)
         {
             foreach (var doc in opened)
                 Console.WriteLine("closed " + doc.Name + (DocumentClose(doc.Window.Handle) == 0 ? "" : " (not checked in)"));
             foreach (var app in apps) app.Terminate();
+            if (HaveDocumentsToClose() != 0)
+                Console.WriteLine("closed the DMS session's other documents" + (DocumentsCloseAll() == 0 ? "" : " (not checked in)"));
         }
 
         static Type[] LoadableTypes(Assembly plugin)

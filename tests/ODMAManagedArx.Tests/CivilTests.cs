@@ -169,7 +169,13 @@ namespace ODMAManagedArx.Tests
             AcCoreApp.DocumentManager.Add(new Document(Path.Combine(local, "Site.dwg")));
 
             DataShortcutCommands.ImportProjects();
-            DocumentsCloseAll();
+            int documents = Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length;
+            // imported again: the project is a document of its name already, nothing new is imported
+            DataShortcutCommands.ImportProjects();
+            Assert.Equal(documents, Directory.GetFiles(Path.Combine(_root, "Project A", ".docs")).Length);
+            // the host quits: the plug-ins unload, the DMS integration closes the documents still open
+            Host.Shutdown(new Document[0], new[] { _civil, _odma });
+            _civil = _odma = null;
 
             string copy = Path.Combine(_workdir, "d0000001", "Ground.dwg");
             Assert.Equal(File.ReadAllText(ground), File.ReadAllText(Path.Combine(_root, "Project A", "Ground.dwg")));
@@ -177,6 +183,7 @@ namespace ODMAManagedArx.Tests
             string package = Props("Tunnel.CivilDSProj");
             string groundId = Props("Ground.dwg").Split('\n').Single(l => l.StartsWith("id=")).Substring(3);
             Assert.Contains("=" + groundId, package);
+            Assert.Contains("state=in", package);
             Assert.Equal(File.ReadAllBytes(Path.Combine(_workdir, "d0000001", "Tunnel.CivilDSProj")), File.ReadAllBytes(Path.Combine(_root, "Project A", "Tunnel.CivilDSProj")));
         }
 
