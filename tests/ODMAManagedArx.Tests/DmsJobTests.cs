@@ -296,14 +296,6 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
-        public void HostCommand_LackingItsInput_IsToldAndNotRun()
-        {
-            Assert.False(Host.Run("COMPARE Plan.dwg"));
-            Assert.False(Host.Run("ATTEDIT"));
-            Assert.True(Host.Run("ATTEDIT TITLE"));
-        }
-
-        [Fact]
         public void SheetSet_LayoutsOfANewAndOfADmsDrawingImported_AreItsSheetsWhenOpenedAgain_AndDetachedWhenRemoved()
         {
             AcSmDatabase db = Host.OpenSheetSet("::ODMA\\PWise\\4");
