@@ -135,8 +135,9 @@ namespace AutoCADHost
         };
 
         /// <summary>Runs a command: one of the host's own, a ribbon button (the commands it sends are run in turn) or a
-        /// plug-in's command. False, told on the error output, when there is none of that name or the host's command
-        /// lacks its input. A command run in a drawing is told to the drawing's command reactors as it starts and ends.</summary>
+        /// plug-in's command. False, told on the error output, when there is none of that name, the host's command
+        /// lacks its input or a plug-in's command fails. A command run in a drawing is told to the drawing's command
+        /// reactors as it starts and ends.</summary>
         public static bool Run(string command)
         {
             string[] words = command.Split(new[] { ' ' }, 3, StringSplitOptions.RemoveEmptyEntries);
@@ -427,7 +428,7 @@ namespace AutoCADHost
             return sheet;
         }
 
-        // the paper-space layout of a drawing (a drawing of the stand-in has this one)
+        // the paper-space layout of a drawing (a drawing of the stand-in that holds paper space has this one)
         const string PaperSpaceLayout = "Layout1";
 
         // The host's compare dialog, as the compare hook meets it: its two drawings' combo boxes, its options (the
