@@ -48,8 +48,8 @@ namespace KNAction.Tests
         }
 
         // a block of the type added to a map runs these actions (KNDesignMapNodes.Add); under Mono the action's dialog
-        // stops in its diff view of the block's texts, which are empty for a new block (Mono's RichTextBox cannot
-        // take an RTF document without text)
+        // stops in its diff view of the block's texts, whatever they hold: its ini diff first puts an RTF document
+        // without text into a RichTextBox, whose SelectedRtf Mono's takes only with text ({\rtf1} throws)
         [Fact]
         public void TheOnCreateActionsOfABlockTypeAreTheLoadedActionsItNames()
         {
