@@ -25,8 +25,7 @@ namespace ObbeRix
         {
             // the pane's blocks stand for the client's documents: an object's type is, by default, the plug-in's
             // document linker's, as the DM tables hold it
-            string type = DranoTo.KNLegacyObjectType.TYPE_LINKER, linker = new PWDocLinker().GetLinkerName();
-            DranoTo.KNSystem.DefaultLegacyObjectType = new DranoTo.KNSystem().GetClient().GetLegacyObjectType(ref type, ref linker);
+            DranoTo.KNSystem.DefaultLegacyObjectType = new DranoTo.KNSystem().GetApplicationLinkers().GetLegacyTypeForLinker(new PWDocLinker().GetLinkerName());
             DesignerPane pane = new DesignerPane();
             pane.Dock = System.Windows.Forms.DockStyle.Fill;
             place.Controls.Add(pane);
