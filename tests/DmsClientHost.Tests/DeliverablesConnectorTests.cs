@@ -6,6 +6,7 @@ using Bentley.Deliverables.Gateway.Tests;
 using Bentley.Deliverables.WebUI.JSCommunicationData.NavigationForPortal.Actions.Package.Transmittal;
 using BRIRIBEX.Model.Enum;
 using Microsoft.Win32;
+using Mono.Data.Sqlite;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -31,9 +32,16 @@ namespace DmsClientHost.Tests
             File.WriteAllText(Path.Combine(m_root, "Bridge", "c.txt"), "old c");
             File.WriteAllText(Path.Combine(m_root, "Bridge", ".docs", "c.txt.props"), "id=2\nstate=out\noutuser=bob\n");
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_root);
-            // the Bridge's CONNECT key (the services' project key), as the data source's administrator enters it (README)
-            ProjectWise.Datasource.CreateFromActive().SQL.Execute("insert into dms_projprop (o_projguid, o_classguid, o_propid, o_stringval) values "
-                + "('00000003-0000-0000-444d-5350524f4a00', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, '11111111-2222-3333-4444-555555555555')");
+            // the Bridge's CONNECT key, as the data source's administrator enters it (README)
+            using (var database = new SqliteConnection("Data Source=" + Path.Combine(m_root, ".dms.db")))
+            using (SqliteCommand insert = database.CreateCommand())
+            {
+                database.Open();
+                insert.CommandText = "create table dms_projprop (o_projguid text collate nocase, o_classguid text collate nocase, o_propid integer, o_stringval text);"
+                    + "insert into dms_projprop values ('00000003-0000-0000-444d-5350524f4a00', 'dd2c0aef-4df8-4a4a-a576-8cca385ad3e0', 4, @key)";
+                insert.Parameters.AddWithValue("@key", DeliverablesServices.ProjectKey);
+                insert.ExecuteNonQuery();
+            }
             DeliverablesServices.Start();
         }
 
