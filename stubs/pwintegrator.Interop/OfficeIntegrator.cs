@@ -389,6 +389,20 @@ namespace pwintegrator.Interop
             Write(doc);
         }
 
+        /// <summary>Whether a dialog's pick names a folder of the data source ("::ODMA\PWise\F&lt;id&gt;").</summary>
+        private bool IsFolder(string pick)
+        {
+            return pick != null && pick.StartsWith(FolderPrefix) && GetFolderPath(pick) != "";
+        }
+
+        /// <summary>A new document moved into the folder of its ODMA id, as the file named.</summary>
+        private void Move(Doc doc, string folderOdmaId, string file)
+        {
+            System.IO.File.Delete(doc.Props);
+            System.IO.File.Delete(doc.Path);
+            Place(doc, ServerFolder(GetFolderPath(folderOdmaId)), file);
+        }
+
         /// <summary>ODMA's save-as of a new document: the client's Save As dialog, with the title the caller set
         /// (ODM_PW_SAVEAS_TITLE), puts it into the folder ChooseDocument names ("::ODMA\PWise\F&lt;id&gt;"), which is
         /// then its vault (ODM_PW_VAULT); with flag 1 and a vault set, the document goes there without the dialog. The
@@ -404,14 +418,12 @@ namespace pwintegrator.Interop
             GetDocumentInfo(odmaId, OdmaDocumentInfoTypes.ODM_PW_VAULT, ref folder);
             if ((flags & 1) == 0 || folder == "")
                 folder = ChooseDocument?.Invoke(title, null);
-            if (folder == null || !folder.StartsWith(FolderPrefix) || GetFolderPath(folder) == "")
+            if (!IsFolder(folder))
             {
                 DeleteDocument(GetDocumentPathByODMAId(odmaId));
                 throw new System.Runtime.InteropServices.COMException("Cancelled", unchecked((int)0x80040002));
             }
-            System.IO.File.Delete(doc.Props);
-            System.IO.File.Delete(doc.Path);
-            Place(doc, ServerFolder(GetFolderPath(folder)), doc.File);
+            Move(doc, folder, doc.File);
             SetDocumentInfo(odmaId, OdmaDocumentInfoTypes.ODM_PW_VAULT, folder);
             return odmaId;
         }
@@ -464,7 +476,7 @@ namespace pwintegrator.Interop
         {
             string pick = ChooseDocument?.Invoke(documentName, null);
             cancel = true;
-            if (pick == null || !pick.StartsWith(FolderPrefix) || GetFolderPath(pick) == "")
+            if (!IsFolder(pick))
             {
                 DeleteDocument(GetDocumentPathByODMAId(filePath));
                 filePath = null;
@@ -474,9 +486,7 @@ namespace pwintegrator.Interop
             if (extensions.Any(e => string.Equals(e.Split('/')[0], Path.GetExtension(name), StringComparison.OrdinalIgnoreCase)))
                 name = Path.GetFileNameWithoutExtension(name);
             Doc doc = ById(filePath) ?? ById(NewDocument(0, null, null));
-            System.IO.File.Delete(doc.Props);
-            System.IO.File.Delete(doc.Path);
-            Place(doc, ServerFolder(GetFolderPath(pick)), string.Concat(name.Split(Path.GetInvalidFileNameChars())) + extensions[formatIndex].Split('/')[0]);
+            Move(doc, pick, string.Concat(name.Split(Path.GetInvalidFileNameChars())) + extensions[formatIndex].Split('/')[0]);
             filePath = doc.Values["outpath"];
             Directory.CreateDirectory(Path.GetDirectoryName(filePath));
             System.IO.File.WriteAllBytes(filePath, new byte[0]);
