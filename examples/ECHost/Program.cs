@@ -144,13 +144,15 @@ namespace ECHost
                 // a custom search of a folder: the queries of its sub-folders and documents (as query sends them), which
                 // the search's key hands to the view in its context; of a folder that is not there, refused as query refuses it
                 IExtendedParameters context = ExtendedParameters.Create();
-                if (key.ClassName == "DMSCustomSearch" && Find(connection, Key(schema, key.InstanceId)) == null)
-                {
-                    Console.Error.WriteLine("no folder " + key.InstanceId);
-                    return 1;
-                }
                 if (key.ClassName == "DMSCustomSearch")
+                {
+                    if (Find(connection, Key(schema, key.InstanceId)) == null)
+                    {
+                        Console.Error.WriteLine("no folder " + key.InstanceId);
+                        return 1;
+                    }
                     key = Bentley.ECOM.ProjectWiseProvider.Utility.CreateCustomSearchKey(ChildQueries(schema, key.InstanceId), context);
+                }
                 NavNode node = key.SchemaName != schema.Name && key.TypeSystem != "pwgui" && !environment ? null
                     : NavigationServiceFactory.GetService().GetNodeFromKey(connection, null, environment ? Key(schema, key.InstanceId) : key, null);
                 if (node != null && environment)
