@@ -14,6 +14,7 @@ namespace CivilDataShortcut
     internal class DmsServices : DmsInterface
     {
         private const int ODM_SILENT = 16;
+        private const int ODM_DMS_DEFINED = 5;
         private const int ODM_PW_MONIKER = 0x12;
         private const int REFERENCETYPE_Attachment = 0;
         private const int REFERENCETYPE_Datalink = 5;
@@ -101,13 +102,17 @@ namespace CivilDataShortcut
             return ImportDocument(dmsFolder, localPath, leaveOut, bCopy, bIncludeExtIntoName, true);
         }
 
-        // A file outside the folder's working copy is copied there first, as the client imports it into that folder.
+        // A file outside the folder's working copy (as the client gives it) is copied there first, as the client imports
+        // it into that folder.
         public string ImportDocument(string dmsFolder, string localPath, bool leaveOut, bool bCopy, bool bIncludeExtIntoName, bool forceSilent)
         {
             int folderId = FolderIdOfOdmaId(dmsFolder ?? "");
-            if (folderId != 0 && FolderIdOfPath(localPath) != folderId)
+            StringBuilder workingFolder = new StringBuilder("ODM_PW_FULLPATH", 1024);
+            if (folderId != 0 && NativeMethods.odmaFolderGetInfo(dmsFolder, ODM_DMS_DEFINED, workingFolder, workingFolder.Capacity) != 0)
+                return "";
+            if (folderId != 0 && !string.Equals(Path.GetFullPath(Path.GetDirectoryName(localPath)), Path.GetFullPath(workingFolder.ToString()), StringComparison.OrdinalIgnoreCase))
             {
-                string target = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(localPath)), "d" + folderId.ToString("D7"), Path.GetFileName(localPath));
+                string target = Path.Combine(workingFolder.ToString(), Path.GetFileName(localPath));
                 Directory.CreateDirectory(Path.GetDirectoryName(target));
                 File.Copy(localPath, target, true);
                 if (!bCopy)

@@ -177,7 +177,10 @@ namespace ODMAManagedArx.Tests
             Host.Shutdown(new Document[0], new[] { _civil, _odma });
             _civil = _odma = null;
 
+            // the source's local copy is the DMS folder's working copy, and nothing is written beside the user's folder
             string copy = Path.Combine(_workdir, "d0000001", "Ground.dwg");
+            Assert.Equal(File.ReadAllText(ground), File.ReadAllText(copy));
+            Assert.False(Directory.Exists(Path.Combine(_root, "d0000001")));
             Assert.Equal(File.ReadAllText(ground), File.ReadAllText(Path.Combine(_root, "Project A", "Ground.dwg")));
             Assert.Contains("<File name=\"" + copy + "\"", File.ReadAllText(Directory.GetFiles(_workdir, "EG_*.xml", SearchOption.AllDirectories).Single()));
             string package = Props("Tunnel.CivilDSProj");
