@@ -87,6 +87,27 @@ namespace DMSServerExtension.Tests
             }
         }
 
+        [Fact]
+        public void CustomFolders_AreSelectedByTheirIds_EachInItsOwnScope_AndAnIdOfAnotherFormSelectsNone()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                // a personal and a global custom folder, both of number 1
+                Assert.Equal(new[] { "P_1 Road works", "G_1 Standards" }, CustomFolders(ds, "P_1", "G_1"));
+                Assert.Equal(new[] { "G_1 Standards" }, CustomFolders(ds, "G_1", "P_2"));
+                Assert.Empty(CustomFolders(ds, "X_1", "P1", "G_2"));
+            }
+        }
+
+        private static string[] CustomFolders(DataSource ds, params string[] ids)
+        {
+            ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSCustomFolder");
+            query.SelectClause.SelectAllProperties = true;
+            query.WhereClause.Add(new ECInstanceIdExpression(ids));
+            using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                return results.Select(f => f.InstanceId + " " + f.GetAsString("Name")).ToArray();
+        }
+
         /// <summary>Whether the provider lets a new document be inserted into the folder.</summary>
         private static bool Insertable(DataSource ds, string folderId)
         {

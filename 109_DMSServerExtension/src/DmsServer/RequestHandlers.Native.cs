@@ -4,6 +4,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Text;
+using System.Text.RegularExpressions;
 using Bentley.Collections;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Query;
@@ -139,16 +140,12 @@ namespace DMSServerExtension
 
         /// <summary>
         /// The custom folders that the criteria select: by id ("P_&lt;number&gt;" a personal one, "G_&lt;number&gt;" a global
-        /// one), and by the properties that they compare, each of which must be equal (a parent, a number and its scope).
+        /// one, each number in its own scope; an id of another form selects none), and by the properties that they compare,
+        /// each of which must be equal (a parent, a number and its scope).
         /// </summary>
         protected unsafe _DMSBUFFER* LoadCustomFolderBufferFromQuery(WhereCriteria whereCriteria, Dictionary<JoinRelationId, ArrayListDataSupplier> pResolvedJoins)
         {
             StringBuilder filter = new StringBuilder(TableFilter(whereCriteria, pResolvedJoins));
-            List<string> ids = InstanceIdsOf(whereCriteria);
-            if (null != ids)
-                filter.AppendFormat("2={0};", string.Join(",", ids.ConvertAll(id => id.Length > 2 ? id.Substring(2) : "")));
-            if (null != ids && (ids.TrueForAll(id => id.StartsWith("G", StringComparison.Ordinal)) || ids.TrueForAll(id => id.StartsWith("P", StringComparison.Ordinal))))
-                filter.AppendFormat("6={0};", ids[0].StartsWith("G", StringComparison.Ordinal) ? 1 : 0);
             for (int i = 0; null != whereCriteria && i < whereCriteria.Count; i++)
             {
                 Expression expression = whereCriteria[i] as Expression;
@@ -157,7 +154,17 @@ namespace DMSServerExtension
                 if (column > 0)
                     filter.AppendFormat(CultureInfo.InvariantCulture, "{0}={1};", column, Bentley.ECObjects.ECObjects.BooleanType == property.Type ? (Convert.ToBoolean(expression.RightSideString) ? "1" : "0") : expression.RightSideString);
             }
-            return Module1.aaApi_SelectTableFiltered("DMSCustomFolder", filter.ToString());
+            List<string> ids = InstanceIdsOf(whereCriteria);
+            if (null == ids)
+                return Module1.aaApi_SelectTableFiltered("DMSCustomFolder", filter.ToString());
+            // the personal folders' numbers or the global folders' ones (two filters, either of which a row passes)
+            List<string> scopes = new List<string>();
+            foreach (string scope in new[] { "P", "G" })
+            {
+                List<string> numbers = ids.FindAll(id => Regex.IsMatch(id, "^" + scope + "_[0-9]+$")).ConvertAll(id => id.Substring(2));
+                scopes.Add(string.Format(CultureInfo.InvariantCulture, "{0}2={1};6={2};", filter, string.Join(",", numbers), "G" == scope ? 1 : 0));
+            }
+            return Module1.aaApi_SelectTableFiltered("DMSCustomFolder", string.Join("|", scopes));
         }
 
         /// <summary>What a custom folder (its number and scope) lists in a column of its row: 9 the folders' ids, 10 the documents' keys.</summary>

@@ -790,7 +790,7 @@ int aaApi_TableReplaceRow(const WCHAR *name, const WCHAR *key, const WCHAR *line
 }
 
 /* the rows of table "<root>/.<name>" that pass a filter: "<column>=<value>,<value>;<column>=..." (every listed column
-   must hold one of its values; NULL or empty: all rows) */
+   must hold one of its values; NULL or empty: all rows), or any of several such filters separated by '|' */
 void *aaApi_SelectTableFiltered(const WCHAR *name, const WCHAR *filter)
 {
     buffer_t *b = aaApi_SelectTable(name);
@@ -799,18 +799,21 @@ void *aaApi_SelectTableFiltered(const WCHAR *name, const WCHAR *filter)
     utf16_to_utf8(filter, spec, sizeof spec);
     if (!*spec) return b;
     for (int i = 0; i < b->n; ++i) {
-        int pass = 1;
-        char copy_spec[4096], *clause, *save = NULL;
+        int pass = 0;
+        char copy_spec[4096], *alternative, *clause, *save0 = NULL, *save = NULL;
         snprintf(copy_spec, sizeof copy_spec, "%s", spec);
-        for (clause = strtok_r(copy_spec, ";", &save); clause && pass; clause = strtok_r(NULL, ";", &save)) {
-            char *eq = strchr(clause, '='), *v, *save2 = NULL;
-            int any = 0;
-            if (!eq) continue;
-            *eq = 0;
-            field(b->lines[i], atoi(clause), value, sizeof value);
-            for (v = strtok_r(eq + 1, ",", &save2); v; v = strtok_r(NULL, ",", &save2))
-                if (!strcmp(v, value)) any = 1;
-            pass = any;
+        for (alternative = strtok_r(copy_spec, "|", &save0); alternative && !pass; alternative = strtok_r(NULL, "|", &save0)) {
+            pass = 1;
+            for (clause = strtok_r(alternative, ";", &save); clause && pass; clause = strtok_r(NULL, ";", &save)) {
+                char *eq = strchr(clause, '='), *v, *save2 = NULL;
+                int any = 0;
+                if (!eq) continue;
+                *eq = 0;
+                field(b->lines[i], atoi(clause), value, sizeof value);
+                for (v = strtok_r(eq + 1, ",", &save2); v; v = strtok_r(NULL, ",", &save2))
+                    if (!strcmp(v, value)) any = 1;
+                pass = any;
+            }
         }
         if (pass) b->lines[kept++] = b->lines[i];
         else free(b->lines[i]);
