@@ -68,23 +68,35 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
         NativeCallbackHandler.RegisterCallbackHandler(this);
     }
 
+    public const string Usage = "usage: deliverables <project id> [transmittal <subject> <e-mail>... | import <file URL>[=<document id>]... "
+        + "| warning <period in seconds> <message URL> | versions <document id>... | references <document id>]";
+
     public static void Run(int projectId, string[] args)
     {
+        int id;
+        uint period;
+        if (args.Length > 0
+            && !(args[0] == "transmittal" && args.Length > 2)
+            && !(args[0] == "import" && args.Length > 1 && args.Skip(1).All(file => IsFileAndDocument(file.Split('='))))
+            && !(args[0] == "warning" && args.Length == 3 && uint.TryParse(args[1], out period))
+            && !(((args[0] == "versions" && args.Length > 1) || (args[0] == "references" && args.Length == 2)) && args.Skip(1).All(document => int.TryParse(document, out id))))
+        {
+            Console.Error.WriteLine(Usage);
+            return;
+        }
         var connector = new DeliverablesConnector(projectId);
         try
         {
             if (args.Length == 0)
                 connector.OpenPackageDialog(new PackageListActionData());
-            else if (args[0] == "transmittal" && args.Length > 2)
+            else if (args[0] == "transmittal")
                 connector.NewTransmittal(args[1], args.Skip(2));
-            else if (args[0] == "import" && args.Length > 1)
+            else if (args[0] == "import")
                 connector.Import(args.Skip(1));
-            else if (args[0] == "warning" && args.Length == 3)
+            else if (args[0] == "warning")
                 connector.ShowWarning(uint.Parse(args[1]), args[2]);
-            else if ((args[0] == "versions" && args.Length > 1) || (args[0] == "references" && args.Length == 2))
-                Console.WriteLine("page: {0}", connector.AskAboutDocuments(args[0], args.Skip(1)));
             else
-                Console.WriteLine("Unknown command: {0}", string.Join(" ", args));
+                Console.WriteLine("page: {0}", connector.AskAboutDocuments(args[0], args.Skip(1)));
         }
         catch (Exception e)
         {
@@ -159,6 +171,14 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
             Console.WriteLine("The warning dialog is shown; its window stops under Mono (WPF): {0}", window.Message);
             return true;
         }
+    }
+
+    /// <summary>An import's file: its URL, and the id of the document it is bound to where one follows.</summary>
+    private static bool IsFileAndDocument(string[] urlAndDocument)
+    {
+        int id;
+        return Uri.IsWellFormedUriString(urlAndDocument[0], UriKind.Absolute)
+            && (urlAndDocument.Length == 1 || (urlAndDocument.Length == 2 && int.TryParse(urlAndDocument[1], out id)));
     }
 
     /// <summary>Where WPF, which Mono lacks, stops the connector's window: a member or type that it does not have.</summary>

@@ -19,33 +19,48 @@ static class Program
 {
     static void Main(string[] args)
     {
-        if (args.Length > 1 && args[0] == "preview")
+        int id;
+        if (args.Length > 0 && args[0] == "preview")
         {
-            PreviewPaneHost.LoadPlugins();
-            foreach (var tab in PreviewPaneHost.SelectFolder(int.Parse(args[1])))
-                Console.WriteLine("{0}: {1}", tab.Key, tab.Value != null ? tab.Value.ToString() : "(no page: nobody is signed in)");
+            if (args.Length == 2 && int.TryParse(args[1], out id))
+            {
+                PreviewPaneHost.LoadPlugins();
+                foreach (var tab in PreviewPaneHost.SelectFolder(id))
+                    Console.WriteLine("{0}: {1}", tab.Key, tab.Value != null ? tab.Value.ToString() : "(no page: nobody is signed in)");
+            }
+            else
+                Console.Error.WriteLine("usage: preview <folder id>");
             return;
         }
-        if (args.Length > 1 && (args[0] == "export" || args[0] == "import"))
+        if (args.Length > 0 && (args[0] == "export" || args[0] == "import"))
         {
-            if (args[0] == "export")
-                LandmarkDataMenu.Export(LandmarkDataMenu.Connect(), int.Parse(args[1]));
+            if (args.Length != 2 || !int.TryParse(args[1], out id))
+                Console.Error.WriteLine("usage: {0} <folder id>", args[0]);
+            else if (args[0] == "export")
+                LandmarkDataMenu.Export(LandmarkDataMenu.Connect(), id);
             else
-                LandmarkDataMenu.Import(LandmarkDataMenu.Connect(), int.Parse(args[1]));
+                LandmarkDataMenu.Import(LandmarkDataMenu.Connect(), id);
             return;
         }
         if (args.Length > 0 && args[0] == "designer")
         {
-            int id;
             if (args.Length > 2 && args.Skip(1).All(arg => int.TryParse(arg, out id)))
                 DesignerPaneHost.Run(args);
             else
                 Console.Error.WriteLine("usage: designer <folder id> <map document id> [<map document id> ...]");
             return;
         }
-        if (args.Length > 1 && args[0] == "properties")
+        if (args.Length > 0 && args[0] == "properties")
         {
-            var page = new ProjectPropertyPage(int.Parse(args[1]));
+            Guid project;
+            if (args.Length < 2 || args.Length > 4 || !int.TryParse(args[1], out id)
+                || (args.Length > 2 && args[2] != "none" && !Guid.TryParse(args[2], out project))
+                || (args.Length > 3 && args[3] != "ok" && args[3] != "cancel"))
+            {
+                Console.Error.WriteLine("usage: properties <project id> [<CONNECT project GUID>|none [ok|cancel]]");
+                return;
+            }
+            var page = new ProjectPropertyPage(id);
             Console.WriteLine("CONNECT project: {0}", page.ConnectProjectId.HasValue ? page.ConnectProjectId.ToString() : "none");
             if (args.Length > 2)
             {
@@ -58,9 +73,12 @@ static class Program
             }
             return;
         }
-        if (args.Length > 1 && args[0] == "deliverables")
+        if (args.Length > 0 && args[0] == "deliverables")
         {
-            DeliverablesConnector.Run(int.Parse(args[1]), args.Skip(2).ToArray());
+            if (args.Length > 1 && int.TryParse(args[1], out id))
+                DeliverablesConnector.Run(id, args.Skip(2).ToArray());
+            else
+                Console.Error.WriteLine(DeliverablesConnector.Usage);
             return;
         }
 
