@@ -23,7 +23,7 @@ namespace DmsClientHost.Tests
             Directory.CreateDirectory(Path.Combine(m_datasource, "Plant", ".docs"));
             File.WriteAllText(Path.Combine(m_datasource, "Plant", ".project"), "id=1\nname=Plant\n");
             File.WriteAllText(Path.Combine(m_datasource, "Plant", "Pumps.dmx"), "");
-            File.WriteAllText(Path.Combine(m_datasource, "Plant", ".docs", "Pumps.dmx.props"), "id=7\nversion=1\nstate=out\ndescription=Pump station\n");
+            File.WriteAllText(Path.Combine(m_datasource, "Plant", ".docs", "Pumps.dmx.props"), "id=7\nversion=1\nstate=out\noutuser=user\ndescription=Pump station\n");
             Environment.SetEnvironmentVariable("DMS_DATASOURCE", m_datasource);
         }
 
@@ -52,11 +52,11 @@ namespace DmsClientHost.Tests
             Assert.Contains("'DmWpfControls.", said.ToString());
         }
 
-        // the map's graph as the pane opens a map: its local copy fetched, for editing in DesignMode, read-only in
-        // ViewOnlyMode (DesignerPane.OpenExistingDesignMap), its drop handed to the pane (AddNewKDMTab); the pane where
-        // the plug-in's start stops under Mono, with the fields its load sets (OnFormLoad); the map stored as the tab's
-        // close stores it (CommitKDM); the DM tables hold a block type and the plug-in's document linker's type, whose
-        // blocks are of that type
+        // the pane where the plug-in's start stops under Mono, with its Windows Forms controls and the fields its load
+        // sets (OnFormLoad), opens the map as the client's Open does, for editing, then, its tab closed, read-only
+        // (OpenExistingDesignMap; WPF stops it once the map's tab shows, where the pane's panels would follow the tab):
+        // the map's tab takes the drop (AddNewKDMTab) and the pane stores the map (CommitKDM); the DM tables hold a block
+        // type and the plug-in's document linker's type, whose blocks are of that type
         [Fact]
         public void DocumentsDroppedOnAMapOpenedForEditingBecomeBlocksLinkedToThemAndAReadOnlyMapRefusesTheDrag()
         {
@@ -75,50 +75,58 @@ namespace DmsClientHost.Tests
             system.GetClient().AddLegacyObjectType(ref linker);
             using (var window = new Form())
                 DesignerPaneHost.Start(window);
-            var pane = (DesignerPane)FormatterServices.GetUninitializedObject(typeof(DesignerPane));
-            GC.SuppressFinalize(pane);
+
+            // the map document, checked out to the user, holds a map without blocks
             KNProject plant = system.Repository.GetProjectByID("1");
             KNDocument mapDoc = system.Repository.FindProjectDocumentByName(plant, "Pumps.dmx");
             string storeId = plant.ID, name = "Pumps.dmx", docId = mapDoc.ID;
-            bool kdm = true;
             system.Repository.GetLatestVersion(mapDoc, false);
-            using (var graph = new ObteNix.ObteNix())
+            KNDesignMap empty = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
+            empty.Document = mapDoc;
+            Assert.True(empty.Save() && empty.Commit() && 0 == mapDoc.CommitChange(""));
+
+            var pane = (DesignerPane)FormatterServices.GetUninitializedObject(typeof(DesignerPane));
+            GC.SuppressFinalize(pane);
+            foreach (FieldInfo field in typeof(DesignerPane).GetFields(BindingFlags.Instance | BindingFlags.NonPublic))
+                if (field.FieldType.Assembly == typeof(Control).Assembly && null != field.FieldType.GetConstructor(Type.EmptyTypes))
+                    field.SetValue(pane, Activator.CreateInstance(field.FieldType));
+            Set(pane, "m_knSystem", system);
+            Set(pane, "m_legacyType", KNSystem.DefaultLegacyObjectType);
+            var tabs = (TabControl)typeof(DesignerPane).GetField("tabControlLeftSide", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(pane);
+            string datasource = Path.GetFileName(m_datasource);
+            bool kdm = true;
+            pane.OpenExistingDesignMap(datasource, 1, 7, false);
+            var graph = (ObteNix.ObteNix)tabs.SelectedTab.Controls[0];
+            // taken off: the handler that has the pane's property panel, a WPF control, follow the map's changes
+            graph.DesignMapUpdate -= (ObteNix.ObteNix.DesignMapUpdateEventHandler)Delegate.CreateDelegate(typeof(ObteNix.ObteNix.DesignMapUpdateEventHandler), pane, "OnGraphUpdate");
+            Control canvas = graph.Controls.Find("AddFlow1", true)[0];
+            try
             {
-                Set(pane, "m_knSystem", system);
-                Set(pane, "m_legacyType", KNSystem.DefaultLegacyObjectType);
-                Set(pane, "m_currentObteNix", graph);
-                graph.DragDrop += (ObteNix.ObteNix.DragDropEventHandler)Delegate.CreateDelegate(typeof(ObteNix.ObteNix.DragDropEventHandler), pane, "OnGraphDragDrop");
-                graph.SetupKNSystem(system);
-                graph.DesignMap = system.GetClient().AddDesignMap(ref storeId, ref name, ref docId);
-                graph.DesignMap.Document = mapDoc;
-                graph.GraphMode = EnumGraphMode.DesignMode;
-                graph.Show(true, false);
-                Control canvas = graph.Controls.Find("AddFlow1", true)[0];
-                try
-                {
-                    DesignerPaneHost.Drag(1, 8, 9);
-                    Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
-                    Assert.False(kdm);
-                    Assert.Equal(DragDropEffects.Copy, DesignerPaneHost.Enter(canvas));
-                    Drop(canvas);
-                    Assert.True(graph.DesignMap.Save() && graph.DesignMap.Commit());
-                    Assert.Equal(new[] { "Pipes.dgn: Pipes.dgn", "Valves.dgn: Valves.dgn" }, Blocks(new KNDesignMap(), mapDoc));
+                DesignerPaneHost.Drag(1, 8, 9);
+                Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
+                Assert.False(kdm);
+                Assert.Equal(DragDropEffects.Copy, DesignerPaneHost.Enter(canvas));
+                Drop(canvas);
+                typeof(DesignerPane).GetMethod("CommitKDM", BindingFlags.Instance | BindingFlags.NonPublic, null, Type.EmptyTypes, null).Invoke(pane, null);
+                system.Repository.GetLatestVersion(mapDoc, true);
+                Assert.Equal(new[] { "Pipes.dgn: Pipes.dgn", "Valves.dgn: Valves.dgn" }, Blocks(new KNDesignMap(), mapDoc));
 
-                    // a document already on the map: the first commit's message, no block
-                    DesignerPaneHost.Drag(1, 8);
-                    Assert.Equal("The document Valves.dgn is already linked in this map by the block Valves.dgn.", Answered(() => Drop(canvas)));
-                    Assert.Equal(2, graph.DesignMap.Nodes.Count);
+                // a document already on the map: the first commit's message, no block
+                DesignerPaneHost.Drag(1, 8);
+                Assert.Equal("The document Valves.dgn is already linked in this map by the block Valves.dgn.", Answered(() => Drop(canvas)));
+                Assert.Equal(2, graph.DesignMap.Nodes.Count);
 
-                    DesignerPaneHost.Drag(1, 8, 7);
-                    Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
-                    Assert.True(kdm);
-                    graph.GraphMode = EnumGraphMode.ViewOnlyMode;
-                    Assert.Equal(DragDropEffects.None, DesignerPaneHost.Enter(canvas));
-                }
-                finally
-                {
-                    DesignerPaneHost.Drag(1);
-                }
+                DesignerPaneHost.Drag(1, 8, 7);
+                Assert.Equal(2, system.Repository.GetDragNDropItemCount(ref kdm));
+                Assert.True(kdm);
+                tabs.TabPages.Clear();
+                Assert.Null(Answered(() => pane.OpenExistingDesignMap(datasource, 1, 7, true)));
+                Assert.Equal(DragDropEffects.None, DesignerPaneHost.Enter(tabs.SelectedTab.Controls[0].Controls.Find("AddFlow1", true)[0]));
+            }
+            finally
+            {
+                DesignerPaneHost.Drag(1);
+                tabs.Dispose();
             }
             Assert.Equal(0, system.Repository.GetDragNDropItemCount(ref kdm));
         }

@@ -67,8 +67,8 @@ namespace ObbeRix
             }
         }
 
-        /// <summary>Takes the DMS client's selection (a document of a project); true when the selected document changed.
-        /// False also when the selection is in another data source than the active one.</summary>
+        /// <summary>Takes the DMS client's selection (a document of a project); false when the selection is in another
+        /// data source than the active one (the client's Open of a map refuses it).</summary>
         protected bool UpdateByPWSelection(string datasource, Int32 projectId, Int32 documentId)
         {
             if (!String.IsNullOrEmpty(m_pwDataSourceName) && !String.IsNullOrEmpty(datasource) &&
@@ -77,7 +77,6 @@ namespace ObbeRix
                 return false;
             }
             m_pwDataSourceName = datasource;
-            object previous = m_pwSelDocGuid;
             Guid docGuid = Guid.Empty;
             if (0 < documentId)
             {
@@ -87,7 +86,7 @@ namespace ObbeRix
                     docGuid = guids[0];
             }
             m_pwSelDocGuid = (Guid.Empty == docGuid) ? null : (ValueType)docGuid;
-            return !Equals(previous, m_pwSelDocGuid);
+            return true;
         }
 
         [System.Runtime.InteropServices.DllImport("dmscli", EntryPoint = "aaApi_GetDocumentGUIDsByIds")]
