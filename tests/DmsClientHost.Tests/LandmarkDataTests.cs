@@ -206,9 +206,12 @@ namespace DmsClientHost.Tests
                     wizard.btnNext.PerformClick();
                     wizard.btnNext.PerformClick();
                     WaitFor(() => s_asked != "");   // the question comes once the data is collected
-                    WaitFor(() => !wizard.Visible || wizard.btnNext.Enabled);
-                    if (!wizard.Visible)
-                        return;   // stopped
+                    if (DialogResult.No == answer)
+                    {
+                        WaitFor(() => !wizard.Visible);   // stopped
+                        return;
+                    }
+                    WaitFor(() => wizard.btnNext.Enabled);
                     wizard.btnNext.PerformClick();
                     WaitFor(() => !wizard.btnCancel.Enabled);   // done exporting
                 }, answer);
