@@ -75,11 +75,18 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
     {
         int id;
         uint period;
-        if (args.Length > 0
-            && !(args[0] == "transmittal" && args.Length > 2)
-            && !(args[0] == "import" && args.Length > 1 && args.Skip(1).All(file => IsFileAndDocument(file.Split('='))))
-            && !(args[0] == "warning" && args.Length == 3 && uint.TryParse(args[1], out period))
-            && !(((args[0] == "versions" && args.Length > 1) || (args[0] == "references" && args.Length == 2)) && args.Skip(1).All(document => int.TryParse(document, out id))))
+        Action<DeliverablesConnector> command = null;
+        if (args.Length == 0)
+            command = connector => connector.OpenPackageDialog(new PackageListActionData());
+        else if (args[0] == "transmittal" && args.Length > 2)
+            command = connector => connector.NewTransmittal(args[1], args.Skip(2));
+        else if (args[0] == "import" && args.Length > 1 && args.Skip(1).All(file => IsFileAndDocument(file.Split('='))))
+            command = connector => connector.Import(args.Skip(1));
+        else if (args[0] == "warning" && args.Length == 3 && uint.TryParse(args[1], out period))
+            command = connector => connector.ShowWarning(period, args[2]);
+        else if (((args[0] == "versions" && args.Length > 1) || (args[0] == "references" && args.Length == 2)) && args.Skip(1).All(document => int.TryParse(document, out id)))
+            command = connector => Console.WriteLine("page: {0}", connector.AskAboutDocuments(args[0], args.Skip(1)));
+        if (command == null)
         {
             Console.Error.WriteLine(Usage);
             return;
@@ -87,16 +94,7 @@ public class DeliverablesConnector : ICallbackHandler, ISessionManager
         var connector = new DeliverablesConnector(projectId);
         try
         {
-            if (args.Length == 0)
-                connector.OpenPackageDialog(new PackageListActionData());
-            else if (args[0] == "transmittal")
-                connector.NewTransmittal(args[1], args.Skip(2));
-            else if (args[0] == "import")
-                connector.Import(args.Skip(1));
-            else if (args[0] == "warning")
-                connector.ShowWarning(uint.Parse(args[1]), args[2]);
-            else
-                Console.WriteLine("page: {0}", connector.AskAboutDocuments(args[0], args.Skip(1)));
+            command(connector);
         }
         catch (Exception e)
         {
