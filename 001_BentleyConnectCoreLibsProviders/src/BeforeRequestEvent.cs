@@ -43,13 +43,13 @@ namespace Bentley.ConnectCoreLibs.Providers
         {
             return request =>
             {
-                return DoBeforeRequest(request, httpAccessor?.HttpContext.RequestServices, authHandler);
+                return DoBeforeRequest(request, httpAccessor?.HttpContext?.RequestServices, authHandler);
             };
         }
 
         private static Task DoBeforeRequest(HttpRequestMessage request, IServiceProvider serviceProvider, AuthorizationHandler authHandler)
         {
-            var correlationIdAccessor = serviceProvider.GetService<ICorrelationIdAccessor>();
+            var correlationIdAccessor = serviceProvider?.GetService<ICorrelationIdAccessor>();
             if (correlationIdAccessor != null)
             {
                 request.Headers.Add("x-correlation-id", correlationIdAccessor.GetCorrelationId());
