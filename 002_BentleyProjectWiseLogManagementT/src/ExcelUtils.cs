@@ -27,7 +27,7 @@ namespace Bentley.ProjectWise.LogManagementTool
 
             public LogFileLine(string line)
             {
-                string[] buffer = line.Split(new string[] { " - " }, StringSplitOptions.RemoveEmptyEntries);
+                string[] buffer = line.Split(new string[] { " - " }, 2, StringSplitOptions.None);
 
                 string[] pretext = buffer[0].Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                 var date = pretext[0] + " " + pretext[1];
@@ -255,7 +255,8 @@ namespace Bentley.ProjectWise.LogManagementTool
                     DateTime timestamp;
                     if (DateTime.TryParseExact(buffer.Substring(0, 23), "yyyy-MM-dd HH:mm:ss,FFF", new CultureInfo("en-US"), DateTimeStyles.None, out timestamp))
                     {
-                        if (output.Length > 0)
+                        DateTime previousTimestamp;
+                        if (output.Length >= 23 && DateTime.TryParseExact(output.Substring(0, 23), "yyyy-MM-dd HH:mm:ss,FFF", new CultureInfo("en-US"), DateTimeStyles.None, out previousTimestamp))
                         {
                             lines.Add(new LogFileLine(output));
                         }
