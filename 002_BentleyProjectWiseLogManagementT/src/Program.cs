@@ -70,8 +70,19 @@ namespace Bentley.ProjectWise.LogManagementTool
                         // Opens an existing zip file for updating
                         using (ZipArchive aZip = System.IO.Compression.ZipFile.Open(zipFilePath, ZipArchiveMode.Update))
                         {
-                            // Add the entry for each file            
-                            aZip.CreateEntryFromFile(strFilePath, Path.GetFileName(strFilePath));
+                            try
+                            {
+                                // Add the entry for each file            
+                                aZip.CreateEntryFromFile(strFilePath, Path.GetFileName(strFilePath));
+                            }
+                            catch (Exception)
+                            {
+                                // File Copy
+                                string destinationFilePath = Path.Combine(dirToCompress, Path.GetFileName(strFilePath));
+                                File.Copy(strFilePath, destinationFilePath);
+                                aZip.CreateEntryFromFile(destinationFilePath, Path.GetFileName(destinationFilePath));
+                                File.Delete(destinationFilePath);
+                            }
                         }
                     }
                 }
