@@ -40,7 +40,7 @@ namespace PWRevitIntegr
             {
                 ds.ShowProperties();
             }
-            else if (DocumentStorage.DocType.LocalFile == ds.DocType)
+            else if (DocumentStorage.DocType.LocalFile == ds.DocType && null != ds.CentralFile)
             {
                 ds.CentralFile.ShowProperties();
             }

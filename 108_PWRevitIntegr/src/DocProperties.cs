@@ -55,7 +55,7 @@ namespace PWRevitIntegr
       }
       else
       {
-        if (DS.DocType.LocalCopy == dsDoc.DocType)
+        if (DS.DocType.LocalCopy == dsDoc.DocType && null != dsDoc.CentralFile)
         {
           // show properties of the linked remote central file
           dsDoc.CentralFile.ShowProperties();
