@@ -63,6 +63,9 @@ namespace PWRevitIntegr
 				m_isState = ImportUnitsState.eAutoDetect;
 				m_oDoc = oDocToAttach;
 				m_bIsLink = bIsLink;
+				rbtManualCenter.Enabled = !bDisableManualPositioning;
+				rbtManualBasePoint.Enabled = !bDisableManualPositioning;
+				rbtManualOrigin.Enabled = !bDisableManualPositioning;
 
 				if(!String.IsNullOrEmpty(sPlaceAtItems))
 				{
@@ -80,7 +83,8 @@ namespace PWRevitIntegr
 						}
 					}
 
-					cmbPlaceAt.SelectedIndex = 0;
+					if(cmbPlaceAt.Items.Count > 0)
+						cmbPlaceAt.SelectedIndex = 0;
 				}
 			}
 			catch
