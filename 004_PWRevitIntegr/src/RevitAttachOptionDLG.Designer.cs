@@ -24,6 +24,9 @@ namespace PWRevitIntegr
                 m_psState = PositioningState.PW_RVT_ATTACH_POSITIONING_CENTER_TO_CENTER;
 
                 m_oDoc = oDocToAttach;
+                rbtManualCenter.Enabled = !bDisableManualPositioning;
+                rbtManualBasePoint.Enabled = !bDisableManualPositioning;
+                rbtManualOrigin.Enabled = !bDisableManualPositioning;
                 bSucceeded = true;
             }
             finally
