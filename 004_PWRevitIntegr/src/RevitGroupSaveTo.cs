@@ -188,8 +188,7 @@ namespace PWRevitIntegr
         // +
         ///////////////////////////////////////////////////////////////////////////
         // Name:            GetFileName
-        // Description:     Returns a file name of format <current file name (without 
-        //                  extension)>.pwx(z).
+        // Description:     Returns a file name of format <current file name>.pwx(z).
         // Parameters:      IN sCurrentFileName - name of current file.
         // Returns:         string
         // Throws:          
@@ -207,7 +206,7 @@ namespace PWRevitIntegr
             {
                 return sTmpStr;
             }
-            sTmpStr = Path.GetFileNameWithoutExtension(sCurrentFileName);
+            sTmpStr = Path.GetFileName(sCurrentFileName);
             if (!sTmpStr.EndsWith(m_sFileExt, StringComparison.CurrentCultureIgnoreCase))
             {
                 sTmpStr += m_sFileExt;

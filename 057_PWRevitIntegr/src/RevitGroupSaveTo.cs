@@ -269,7 +269,7 @@ namespace PWRevitIntegr
       if (String.IsNullOrEmpty(sCurrentFileName))
         return sFileName;
 
-      sFileName = Path.GetFileNameWithoutExtension(sCurrentFileName);
+      sFileName = Path.GetFileName(sCurrentFileName);
       if (!sFileName.EndsWith(m_sFileExt, StringComparison.CurrentCultureIgnoreCase))
         sFileName += m_sFileExt;
 
