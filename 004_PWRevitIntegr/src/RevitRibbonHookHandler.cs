@@ -88,8 +88,8 @@ namespace PWRevitIntegr
                 CommandBase execCmd = CommandsRegistry.GetCommand(sId);
                 DocumentStorage.Logger.WriteTrace("CMD STARTED: " + execCmd.GetType().Name);
                 RevitPlugin.Instance.CommandInProgress = true;
-                execCmd.Execute();
-                RevitPlugin.Instance.CommandInProgress = false;
+                try { execCmd.Execute(); }
+                finally { RevitPlugin.Instance.CommandInProgress = false; }
                 DocumentStorage.Logger.WriteTrace("CMD ENDED: " + execCmd.GetType().Name);   
                 return;
             }
@@ -107,8 +107,8 @@ namespace PWRevitIntegr
                         CommandBase execCmd = CommandsRegistry.GetCommand(helper.CommandId);
                         DocumentStorage.Logger.WriteTrace("CMD STARTED: " + execCmd.GetType().Name);
                         RevitPlugin.Instance.CommandInProgress = true;
-                        execCmd.Execute();
-                        RevitPlugin.Instance.CommandInProgress = false;
+                        try { execCmd.Execute(); }
+                        finally { RevitPlugin.Instance.CommandInProgress = false; }
                         DocumentStorage.Logger.WriteTrace("CMD ENDED: " + execCmd.GetType().Name);   
                         RevitUI.ValidateRibbonState();
                         return;
