@@ -134,7 +134,7 @@ namespace PWRevitIntegr
             }
 
 			// We deal with project or family file
-			if ( false == String.IsNullOrEmpty(pDoc.PathName) ) {
+			if ( null != pDoc && false == String.IsNullOrEmpty(pDoc.PathName) ) {
                 return GetDocumentTypeByPath(pDoc.PathName);
 			}
 
