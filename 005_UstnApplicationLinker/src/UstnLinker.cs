@@ -604,8 +604,16 @@ namespace UstnApplicationLinker
         {
             if ((int)System.Threading.Interlocked.Exchange(ref usingTimerProc, 1) == 0)
             {
-                OnSelectObjectTimer_priv(data);
-                System.Threading.Interlocked.Exchange(ref usingTimerProc, 0);
+                try
+                {
+                    OnSelectObjectTimer_priv(data);
+                }
+                catch (Exception)
+                {}
+                finally
+                {
+                    System.Threading.Interlocked.Exchange(ref usingTimerProc, 0);
+                }
             }
         }
         private void OnSelectObjectTimer_priv(object data)
