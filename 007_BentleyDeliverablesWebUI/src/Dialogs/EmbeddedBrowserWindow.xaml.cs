@@ -421,7 +421,7 @@ namespace Bentley.Deliverables.WebUI.Dialogs
             m_documentDownloadPathStorage?.Dispose();
             m_callbackFromJsHandler?.Dispose();
             m_jsExecutor?.Dispose();
-            m_scheduledIdentifierUpdateTask?.Dispose();
+            if (m_scheduledIdentifierUpdateTask?.IsCompleted == true) m_scheduledIdentifierUpdateTask.Dispose();
             m_scheduledIdentifierUpdateTaskCancellationToken?.Dispose();
             Browser?.Dispose();
             m_loggerScopeHolder?.Dispose();
