@@ -51,8 +51,8 @@ namespace Bentley.Deliverables.WebUI.Dialogs
 
             // Determine where we should place the window, translating to coordinates on the new
             // screen.
-            window.Left = (window.Left / widthScale) + targetScreen.WorkingArea.X;
-            window.Top = (window.Top / heightScale) + targetScreen.WorkingArea.Y;
+            window.Left = ((window.Left - activeScreen.WorkingArea.X) / widthScale) + targetScreen.WorkingArea.X;
+            window.Top = ((window.Top - activeScreen.WorkingArea.Y) / heightScale) + targetScreen.WorkingArea.Y;
 
             ClampWindowCoordinatesToScreen(window, targetScreen);
 
