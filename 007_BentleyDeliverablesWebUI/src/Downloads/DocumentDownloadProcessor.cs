@@ -60,6 +60,7 @@ namespace Bentley.Deliverables.WebUI.Downloads
                     using (var downloader = new DocumentDownloader())
                     {
                         m_logger.LogTrace($"{nameof(DocumentDownloadProcessor)}[{Id}].{nameof(StartDocumentDownload)}({documentId}) - Created downloader");
+                        token.ThrowIfCancellationRequested();
                         var tempDir = downloader.CreateNewTempDir();
                         var tempDirId = m_documentDownloadPathStorage.AddDirectory(tempDir);
                         m_logger.LogTrace($"{nameof(DocumentDownloadProcessor)}[{Id}].{nameof(StartDocumentDownload)}({documentId}) - Directory created: {tempDirId} - {tempDir}");
@@ -67,6 +68,7 @@ namespace Bentley.Deliverables.WebUI.Downloads
                         m_logger.LogTrace($"{nameof(DocumentDownloadProcessor)}[{Id}].{nameof(StartDocumentDownload)}({documentId}) - Starting download");
                         var downloadedPath = downloader.DownloadDocument(documentId, tempDir);
                         m_logger.LogTrace($"{nameof(DocumentDownloadProcessor)}[{Id}].{nameof(StartDocumentDownload)}({documentId}) - Download completed");
+                        token.ThrowIfCancellationRequested();
                         m_callbacks.OnDocumentDownloadProgress(documentId, 100);
                         var downloadedPathId = m_documentDownloadPathStorage.AddFile(downloadedPath);
                         documentProcess.downloadedPathId = downloadedPathId;
@@ -77,7 +79,13 @@ namespace Bentley.Deliverables.WebUI.Downloads
                 }
                 finally
                 {
-                    m_semaphore.Release();
+                    try
+                    {
+                        m_semaphore.Release();
+                    }
+                    catch (ObjectDisposedException)
+                    {
+                    }
                 }
             }, token).ConfigureAwait(false);
 
@@ -128,7 +136,7 @@ namespace Bentley.Deliverables.WebUI.Downloads
                 {
                     ids = CurrentDownloads.Select(d => d.documentId).ToList();
                 }
-                return ids.Select(id => CleanupByPathId(id)).All(s => s);
+                return ids.Select(id => CleanupByPathId(id)).ToList().All(s => s);
             }
 
             DocumentDownloading download;
@@ -172,14 +180,15 @@ namespace Bentley.Deliverables.WebUI.Downloads
             {
                 if (disposing)
                 {
-                    m_semaphore.Dispose();
                     lock (CurrentDownloads)
                     {
                         CurrentDownloads.ForEach(d =>
                         {
+                            d.tokenSource.Cancel();
                             d.tokenSource.Dispose();
                         });
                     }
+                    m_semaphore.Dispose();
                 }
 
                 TryToDeleteFiles();
