@@ -29,7 +29,7 @@ namespace Bentley.Deliverables.WebUI
 
         public void SetProgress(Guid stageId, ulong bytesSent, ulong totalBytes)
         {
-            m_callbackHandler.OnProgress(stageId.ToString(), Convert.ToInt32(100.0 * bytesSent / totalBytes));
+            m_callbackHandler.OnProgress(stageId.ToString(), totalBytes == 0 ? 100 : Convert.ToInt32(100.0 * bytesSent / totalBytes));
         }
 
         public void SetCancellationListener(ICancellationListener listener)
