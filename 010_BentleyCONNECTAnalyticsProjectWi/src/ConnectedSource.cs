@@ -175,7 +175,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin
                 .Where(g => g.Key != KnownFeatures.AuditTrailSubscription)
                 .Select(g =>
                         {
-                            Guid rootObjectGuid = g.First().RootSubscription.SubscriptionId;
+                            Guid rootObjectGuid = g.First().RootSubscription.RootObjectGuid;
                             return new SubscriptionRecords(
                                 rootObjectGuid.ToString("D"),
                                 g.Key.ToString(),
