@@ -44,7 +44,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao
             this.m_objectType = template.m_objectType;
             this.m_uniqueContext = template.m_uniqueContext;
             this.m_table = template.m_table;
-            this.m_ids = template.m_ids;
+            this.m_ids = (object[])template.m_ids.Clone();
             this.m_idIndexes = template.m_idIndexes;
         }
 
