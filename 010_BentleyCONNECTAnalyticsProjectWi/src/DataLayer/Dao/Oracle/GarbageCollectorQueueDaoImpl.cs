@@ -65,7 +65,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
 
                     ulong entryId = (ulong)reader.GetDecimal(entryIdPos);
 
-                    return entryId;
+                    return (ulong?)entryId;
                 }
             });
 
