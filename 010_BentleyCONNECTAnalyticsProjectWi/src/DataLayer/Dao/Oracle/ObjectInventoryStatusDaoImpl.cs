@@ -355,6 +355,11 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
             ulong maxSafeOrdinalNo1 = 0;
             bool isInvComplete = false;
             string types = string.Join(",", tables.Where(t => !t.TableInfo.IsPseudoTable).Select(t => objectTypeMap[t.ObjectType].ToString()));
+            if (types.Length == 0)
+            {
+                maxSafeOrdinalNo = maxSafeOrdinalNo1;
+                return isInvComplete;
+            }
 
             ScopedCommand.Process(connection, cmd =>
             {
