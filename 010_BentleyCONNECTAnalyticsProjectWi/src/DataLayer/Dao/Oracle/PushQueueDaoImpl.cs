@@ -18,14 +18,14 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                                                      {
                                                          cmd.CommandText = @"
                         select q.*, a.*, r.*
-                            from rev_push_queue as q
+                            from rev_push_queue q
                             join rev_event_assgnmt a on q.o_eventid = a.o_eventid
                             join rev_distr_records r on a.o_distrrecid = r.o_distrrecid
                             where q.o_entryid in 
-                                (select top (1) o_entryid from rev_push_queue order by o_entryid asc
+                                (select min(o_entryid) from rev_push_queue
                                  union all
-                                 select top (1) o_entryid from rev_push_queue order by o_entryid desc
-                                 );";
+                                 select max(o_entryid) from rev_push_queue
+                                 )";
 
                                                          var results = new List<PushQueueDaoJoinedEntry>();
                                                          using (var reader = cmd.ExecuteReader())
@@ -100,10 +100,10 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
             
             var sql = string.Format(@"
                         SELECT q.*, a.*, r.*
-                            FROM (SELECT r.*,ROW_NUMBER() OVER (ORDER BY o_entryid ASC) r_nr FROM rev_push_queue r) q
+                            FROM (SELECT r.*,ROW_NUMBER() OVER (ORDER BY o_entryid ASC) r_nr FROM rev_push_queue r WHERE r.o_subscrid = :subscrid) q
                             JOIN rev_event_assgnmt a ON q.o_eventid = a.o_eventid
                             JOIN rev_distr_records r ON a.o_distrrecid = r.o_distrrecid
-                            WHERE q.o_subscrid = :subscrid AND q.r_nr <= {0}", maxCount);
+                            WHERE q.r_nr <= {0}", maxCount);
 
                                                          cmd.CommandText = sql;
 
