@@ -338,6 +338,11 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
             var isInvComplete = false;
 
             var types = string.Join(",", tables.Where(t => !t.TableInfo.IsPseudoTable).Select(t => objectTypeMap[t.ObjectType].ToString()));
+            if (types.Length == 0)
+            {
+                maxSafeOrdinalNo = maxSafeOrdinalNoVar;
+                return isInvComplete;
+            }
 
             ScopedCommand.Process(connection, cmd =>
             {
