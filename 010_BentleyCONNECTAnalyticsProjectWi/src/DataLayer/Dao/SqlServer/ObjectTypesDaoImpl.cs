@@ -143,11 +143,11 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
             });
 
             // did we find everything?
-            if (results.Count == objectTypeNames.Count)
+            if (results.Count == typeNamesWanted.Count)
                 return results;
 
             // we didn't, so make the missing records:
-            var missingTypes = objectTypeNames.Where(t => results.ContainsKey(t) == false).ToList();
+            var missingTypes = typeNamesWanted.Where(t => results.ContainsKey(t) == false).ToList();
             
             ScopedCommand.Process(connection, cmd =>
             {
