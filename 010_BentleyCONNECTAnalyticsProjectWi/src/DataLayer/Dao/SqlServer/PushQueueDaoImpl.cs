@@ -45,9 +45,9 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                             join rev_event_assgnmt a on q.o_eventid = a.o_eventid
                             join rev_distr_records r on a.o_distrrecid = r.o_distrrecid
                             where q.o_entryid in 
-                                (select top (1) o_entryid from rev_push_queue order by o_entryid asc
+                                (select min(o_entryid) from rev_push_queue
                                  union all
-                                 select top (1) o_entryid from rev_push_queue order by o_entryid desc
+                                 select max(o_entryid) from rev_push_queue
                                  );";
                 var result = new List<PushQueueDaoJoinedEntry>();
                 using (var reader = cmd.ExecuteReader())
