@@ -36,7 +36,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables
                         }
 
                         return false;
-                    })).All(oki => oki);
+                    })).ToList().All(oki => oki);
                 });
             someSuccess = someSuccessLocal;
             return allSucess;
