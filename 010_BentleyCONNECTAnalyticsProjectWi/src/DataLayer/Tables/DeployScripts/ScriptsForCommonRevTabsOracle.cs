@@ -569,7 +569,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
                                 SELECT ROWID BULK COLLECT INTO candidates 
                                         FROM rev_subscriber 
                                         WHERE (o_rechecktimestamp IS NULL 
-                                            OR EXTRACT(MINUTE FROM (SYS_EXTRACT_UTC(SYSTIMESTAMP) - o_rechecktimestamp)) > maxAge)
+                                            OR (SYS_EXTRACT_UTC(SYSTIMESTAMP) - o_rechecktimestamp) > NUMTODSINTERVAL(maxAge, 'MINUTE'))
                                         AND ROWNUM <= maxRows
                                         FOR UPDATE OF o_rechecktimestamp
                                         SKIP LOCKED;
