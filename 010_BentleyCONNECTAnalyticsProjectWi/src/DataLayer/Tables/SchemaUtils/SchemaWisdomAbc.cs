@@ -142,7 +142,11 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
             {
                 if (i > 0)
                 {
-                    sb.AppendFormat(" or r2.{0} = {2}id{1} and ", cols[i - 1].Name,i - 1, VarPrefix);
+                    sb.Append(" or ");
+                    for (int j = 0; j < i; j++)
+                    {
+                        sb.AppendFormat("r2.{0} = {2}id{1} and ", cols[j].Name, j, VarPrefix);
+                    }
                 }
 
                 sb.AppendFormat("r2.{0} {2} {3}id{1}", cols[i].Name, i, cols[i].Order == OrderingDirection.Ascending? ">":"<",VarPrefix);
@@ -165,8 +169,13 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
 
                 if (prev != null)
                 {
-                    start1.AppendFormat(" or r.{0} = r5.i{1}b and ",prev,i - 1);
-                    end1.AppendFormat(" or r.{0} = r5.i{1}e and ", prev, i - 1);
+                    start1.Append(" or ");
+                    end1.Append(" or ");
+                    for (int j = 0; j < i; j++)
+                    {
+                        start1.AppendFormat("r.{0} = r5.i{1}b and ", cols[j].Name, j);
+                        end1.AppendFormat("r.{0} = r5.i{1}e and ", cols[j].Name, j);
+                    }
                 }
 
 
