@@ -714,7 +714,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
                         DATA_LENGTH, 
                         DATA_SCALE, 
                         NULLABLE 
-                FROM USER_TAB_COLS WHERE TABLE_NAME = UPPER(:tableName)
+                FROM USER_TAB_COLUMNS WHERE TABLE_NAME = UPPER(:tableName)
                 ORDER BY COLUMN_NAME";
                                                                                                                                     DbParameter tableNameParam = cmd.CreateParameter();
                                                                                                                                     tableNameParam.ParameterName = "tableName";
@@ -756,9 +756,12 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
                                                                                                                                                    data_type.Equals("number", StringComparison.InvariantCultureIgnoreCase))
                                                                                                                                           {
                                                                                                                                              // Numerical values needs PRECISION and SCALE
-                                                                                                                                             int precision = (int)reader.GetDecimal(3);
-                                                                                                                                             int scale = (int)reader.GetDecimal(5);
-                                                                                                                                             colDeclList.AppendFormat("({0},{1})", precision, scale);
+                                                                                                                                             if (!reader.IsDBNull(3) && !reader.IsDBNull(5))
+                                                                                                                                             {
+                                                                                                                                                int precision = (int)reader.GetDecimal(3);
+                                                                                                                                                int scale = (int)reader.GetDecimal(5);
+                                                                                                                                                colDeclList.AppendFormat("({0},{1})", precision, scale);
+                                                                                                                                             }
                                                                                                                                           }
 
                                                                                                                                           bool isNullable = reader.GetString(6).Equals("Y", StringComparison.InvariantCultureIgnoreCase);
