@@ -40,7 +40,7 @@ namespace PWAssemblyHosting
         {
             var type = Instance.GetType();
             var valueFromField = type.GetField(field).GetValue(Instance);
-            return (T)Convert.ChangeType(valueFromField, typeof(T));
+            return valueFromField is T ? (T)valueFromField : (T)Convert.ChangeType(valueFromField, typeof(T));
         }
 
         public void SetFieldValue<T>(string field, T value)

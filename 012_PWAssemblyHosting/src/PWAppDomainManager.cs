@@ -159,7 +159,7 @@ namespace PWAssemblyHosting
                 string key = (string)CallContext.LogicalGetData("proxyId");
                 CallContext.LogicalSetData("get_value", Proxies[key].GetFieldValue<T>((string)CallContext.LogicalGetData("field")));      
             });
-            T ret = (T)Convert.ChangeType(CallContext.LogicalGetData("get_value"), typeof(T));
+            T ret = (T)CallContext.LogicalGetData("get_value");
             CallContext.FreeNamedDataSlot("proxyId");
             CallContext.FreeNamedDataSlot("get_value");
             CallContext.FreeNamedDataSlot("field");
