@@ -8,7 +8,7 @@ namespace SupplyChain.Extensions.Caching
 
         public JsonSerializerSettings SerializerSettings { get; set; } = new JsonSerializerSettings()
         {
-            MaxDepth = 1,
+            MaxDepth = null,
             ReferenceLoopHandling = ReferenceLoopHandling.Error
         };
     }
