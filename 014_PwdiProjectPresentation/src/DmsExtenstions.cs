@@ -387,6 +387,21 @@ namespace PwdiProjectPresentation
 			}
 		}
 
+		private static void RestoreMovedFile(string tempName, string fileName)
+		{
+			try
+			{
+				if (!System.IO.File.Exists(fileName) && System.IO.File.Exists(tempName))
+				{
+					System.IO.File.Move(tempName, fileName);
+				}
+			}
+			catch
+			{
+				PwdiProjectPresentationDms.Dms.Provider.WriteError("Cannot restore the file from temporary location: " + fileName);
+			}
+		}
+
 		public static string ImportFileCreateVersion(this DmsApi.Folder f, string sourceFileName, out string versionCreated,bool allowCreateVersion, bool unlock = true, string versionName = null)
 		{
 			using (new ScopesLogger())
@@ -403,6 +418,7 @@ namespace PwdiProjectPresentation
 					string tempName = Path.GetTempFileName();
 					System.IO.File.Delete(tempName);
 					string existingName = PwdiProjectPresentationDms.Dms.Provider.PathFromOdmaId(odmaid);
+					string originalName = sourceFileName;
 					if (Path.GetFullPath(sourceFileName).ToLower() != Path.GetFullPath(existingName).ToLower())
 					{
 						System.IO.File.Copy(sourceFileName, tempName);
@@ -434,6 +450,7 @@ namespace PwdiProjectPresentation
 						Ump.Provider.WriteError(
 							string.Format(LocalizedStrings.DmsExtensions_ImportFileCreateVersion_Cannot_lock_existing_document_while_import_for__0,
 								sourceFileName), true);
+						RestoreMovedFile(tempName, originalName);
 						return null;
 					}
 					if (allowCreateVersion)
@@ -444,6 +461,7 @@ namespace PwdiProjectPresentation
 							Ump.Provider.WriteError(
 					string.Format(LocalizedStrings.DmsExtensions_ImportFileCreateVersion_Failed_to_create_version_while_import_for__0, sourceFileName), true);
 							PwdiProjectPresentationDms.Dms.Provider.Document.UnLock(odmaid, true);
+							RestoreMovedFile(tempName, originalName);
 							return null;
 						}
 						versionCreated = res;
@@ -451,8 +469,11 @@ namespace PwdiProjectPresentation
 
 					try
 					{
-						System.IO.File.Delete(sourceFileName);
-						System.IO.File.Move(tempName, sourceFileName);
+						if (System.IO.File.Exists(tempName))
+						{
+							System.IO.File.Delete(sourceFileName);
+							System.IO.File.Move(tempName, sourceFileName);
+						}
 					}
 					catch
 					{
