@@ -214,6 +214,9 @@ namespace PwdiProjectPresentation.Editors
                 if (ConnectProjectDocument != null)
                     return false;
 
+                if (ProjectFolder == null)
+                    return true;
+
                 string projectDataSource = ProjectFolder.OdmaId.GetDatasource();
 
                 if (PwFolder != null)

@@ -242,6 +242,9 @@ namespace PwdiProjectPresentation.Editors
                 if (ConnectProjectDocument != null)
                     return false;
 
+                if (ProjectFolder == null)
+                    return true;
+
                 var projectDataSource = ProjectFolder.OdmaId.GetDatasource();
 
                 if (PwFolder != null)
