@@ -508,6 +508,7 @@ namespace PwdiProjectPresentation.Editors
 
         private List<RepositoryType> _locations;
 		private RepositoryType _location;
+		private bool _locationInitialized;
 
 		public List<RepositoryType> Locations
         {
@@ -529,8 +530,9 @@ namespace PwdiProjectPresentation.Editors
 		{
 			get
 			{
-				if (_locations == null)
+				if (!_locationInitialized)
 				{
+					_locationInitialized = true;
 					if (IsMapped)
 						_location = RepositoryType.MappedDrive;
 					if (IsProjectShareMapped)

@@ -339,12 +339,14 @@ namespace PwdiProjectPresentation.Editors
             }
         }
         private RepositoryType _location;
+        private bool _locationInitialized;
         public RepositoryType Location
         {
             get
             {
-                if (_locations == null)
+                if (!_locationInitialized)
                 {
+                    _locationInitialized = true;
                     if (IsMapped)
                     {
                         _location = RepositoryType.LocalFile;

@@ -606,13 +606,15 @@ namespace PwdiProjectPresentation.Editors
         }
 
         private RepositoryType _location;
+        private bool _locationInitialized;
 
         public RepositoryType Location
         {
             get
             {
-                if (_locations == null)
+                if (!_locationInitialized)
                 {
+                    _locationInitialized = true;
                     // are there any locations
                     if (IsMapped)
                     {

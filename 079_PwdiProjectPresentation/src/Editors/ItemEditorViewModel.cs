@@ -23,6 +23,7 @@ namespace PwdiProjectPresentation.Editors
     {
         private List<RepositoryType> _locations = null;
         private RepositoryType _location;
+        private bool _locationInitialized;
         private bool _cannotResolveLocation;
         private const string _revitPrefix = "Revit ";
         public ProjectItem Item { get; set; }
@@ -357,8 +358,9 @@ namespace PwdiProjectPresentation.Editors
         {
             get
             {
-                if (_locations == null)
+                if (!_locationInitialized)
                 {
+                    _locationInitialized = true;
                     if (IsMapped)
                     {
                         _location = RepositoryType.Path;
