@@ -6,6 +6,7 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Interop;
 using System.Windows.Shapes;
+using Path = System.IO.Path;
 using PwdiProject;
 using PwdiProjectPresentation.Parameters;
 using PwdiProjectPresentation.ProjectPresentation;
