@@ -86,7 +86,8 @@ namespace PwdiProjectPresentation.NodeViewModels
                 {
                     if(!item.IsSeparator)
                     {
-                        item.ItemCommand.Paramater = realObject;
+                        if (item.ItemCommand != null)
+                            item.ItemCommand.Paramater = realObject;
                         item.Parameter = realObject;
                     }
                 }
@@ -136,7 +137,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                 if (childEx != null)
                 {
 
-                    if (!actualObjects.ContainsKey(childEx.Object.Id))
+                    if (!actualObjects.ContainsKey(childEx.Object.Id) || !realObjects.Any(o => o.Id == childEx.Object.Id))
                     {
                         nodesToDelete.Add(childEx);
                     }
@@ -172,7 +173,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             get
             {
-                Window w = ObservableCommand.Observer.GetCustomEditor(this.Object);
+                Window w = ObservableCommand.Observer != null ? ObservableCommand.Observer.GetCustomEditor(this.Object) : null;
                 if (w != null)
                     return w;
 

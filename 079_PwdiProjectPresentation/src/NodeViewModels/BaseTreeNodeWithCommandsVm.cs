@@ -102,7 +102,7 @@ namespace PwdiProjectPresentation.NodeViewModels
       foreach (var item in _children)
       {
         if (!(item is NT i)) continue;
-        if (!actualObjects.ContainsKey(i.Object.Id))
+        if (!actualObjects.ContainsKey(i.Object.Id) || !realObjects.Any(o => o.Id == i.Object.Id))
         {
           objectsToDelete.Add(i);
         }
