@@ -237,7 +237,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                             _ph.RaiseCurrentObjectUpdated(Object);
                             if (_parent != null)
                             {
-                                parent._children = null;
+                                _parent._children = null;
                                 _parent.OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
                             }
 
