@@ -65,7 +65,8 @@ namespace PwdiProjectPresentation.NodeViewModels {
           if (pew.ShowDialog() == true) {
             _ph.ProjectDocManager.TrackFeature(FeatureTrackingIds.CreatePerson);
             Project.Add(u);
-            _children.Add(new PersonNodeViewModel(this, u, _ph));
+            if (_children != null)
+              _children.Add(new PersonNodeViewModel(this, u, _ph));
             l.NeedUpdate = true;
             this.OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
           }
