@@ -85,10 +85,11 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void ExecCreateLocation(object parameter)
         {
+            var children = Children;
             var f = ProjInfo.AddFolder(Pfolder);
             if (f != null)
             {
-                _children.Add(new TemplateFolderNodeVM(this, ProjInfo, f));
+                children.Add(new TemplateFolderNodeVM(this, ProjInfo, f));
             }
         }
 

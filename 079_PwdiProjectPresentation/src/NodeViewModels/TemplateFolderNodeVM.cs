@@ -61,10 +61,11 @@ namespace PwdiProjectPresentation.NodeViewModels
 
         public void ExecCreateLocation(object parameter)
         {
+            var children = Children;
             ProjectFolder new_folder = ProjInfo.AddFolder(Pfolder);
             if (new_folder != null)
             {
-                _children.Add(new TemplateFolderNodeVM(this, ProjInfo, new_folder));
+                children.Add(new TemplateFolderNodeVM(this, ProjInfo, new_folder));
             }
         }
 
