@@ -87,9 +87,8 @@ namespace PwdiProjectPresentation.NodeViewModels
 						_ph.ProjectDocManager.TrackFeature(FeatureTrackingIds.CreateAsset);
 						_ph.ProjectDocument.Project.Add(l);
 						Zone.Add(l);
-						if (_children == null)
-							_children = new ObservableCollection<BaseTreeNodeVm>();
-						_children.Add(new LocationNodeViewModel(this, l, _ph));
+						if (_children != null)
+							_children.Add(new LocationNodeViewModel(this, l, _ph));
 						projectLocker.NeedUpdate = true;
 						OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
 					}
