@@ -441,7 +441,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
                         if (Pfolder.FolderRole == FolderRole.History)
                         {
-                            var itms = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder.FolderRole == FolderRole.Master);
+                            var itms = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder != null && i.ParentFolder.FolderRole == FolderRole.Master);
                             if (itms.Any())
                             {
                                 var atts = itms.SelectMany(itm => itm.Attachments).Where(att => att.ProjectItem != null && att.ProjectItem.ParentFolder.Id == Pfolder.Id);

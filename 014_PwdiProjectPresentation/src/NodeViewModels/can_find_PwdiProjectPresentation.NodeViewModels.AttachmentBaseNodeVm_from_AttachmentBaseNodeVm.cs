@@ -127,7 +127,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             bool isRead = false;
             ProjectItem masterItemCopy = null;
-            var allMasters = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder.FolderRole == FolderRole.MasterDocument);
+            var allMasters = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder != null && i.ParentFolder.FolderRole == FolderRole.MasterDocument);
             if (pi.IsPwMapped)
             {
                 masterItemCopy = allMasters.FirstOrDefault(i => i.Document.RepositoryId == pi.Document.RepositoryId);

@@ -386,7 +386,7 @@ namespace PwdiProjectPresentation.Utils
                 return new List<Attachment>();
             }
             var referenceItemIds = allVersions.Select(v => v.Id);
-            var attachmentsIn = pi.ParentFolder.Project.ItemsFlat.Where(itm => itm.ParentFolder.FolderRole == FolderRole.Intended)
+            var attachmentsIn = pi.ParentFolder.Project.ItemsFlat.Where(itm => itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.Intended)
                 .Select(itm => itm.Attachments.Where(att => att.ProjectItem != null && referenceItemIds.Contains(att.ProjectItem.Id)))
                 .SelectMany(a => a)
                 .Distinct();

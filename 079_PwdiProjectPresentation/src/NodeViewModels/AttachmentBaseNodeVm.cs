@@ -145,7 +145,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         {
             var res = false;
             ProjectItem mappedPi = null;
-            var mappedItems = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder.FolderRole == FolderRole.Mapped);
+            var mappedItems = _ph.ProjectDocument.Project.ItemsFlat.Where(i => i.ParentFolder != null && i.ParentFolder.FolderRole == FolderRole.Mapped);
             if (pi.IsPwMapped)
             {
                 mappedPi = mappedItems.FirstOrDefault(i => i.Document.RepositoryId == pi.Document.RepositoryId);

@@ -491,7 +491,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                         if (Pfolder.FolderRole == FolderRole.ProjectWiseFolder)
                         {
                             var orphaned = _ph.ProjectDocument.Project.ItemsFlat
-                                .Where(i => i.ParentFolder.FolderRole == FolderRole.StorageFolder);
+                                .Where(i => i.ParentFolder != null && i.ParentFolder.FolderRole == FolderRole.StorageFolder);
 
                             if (orphaned.Any())
                             {

@@ -484,7 +484,7 @@ namespace PwdiProjectPresentation.Utils
 
             var referenceItemIds = currentVersions.Select(v => v.Id);
 
-            return pi.ParentFolder.Project.ItemsFlat.Where(itm => itm.ParentFolder.FolderRole == FolderRole.MainFiles)
+            return pi.ParentFolder.Project.ItemsFlat.Where(itm => itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.MainFiles)
                          .Select(itm => itm.Attachments.Where(att => att.ProjectItem != null && referenceItemIds.Contains(att.ProjectItem.Id)))
                          .SelectMany(a => a).Distinct().ToList();
         }
