@@ -917,10 +917,13 @@ namespace PwdiProjectPresentation.ProjectPresentation
         public ObservableCollection<NotifyItem> Notifications { get; set; }
         public void AddNotification(NotifyItem notification)
         {
-            Notifications.Add(notification);
+            lock (_notificationsLock)
+            {
+                Notifications.Add(notification);
 
-            if (Notifications.Count > 1000)
-                Notifications.Remove(Notifications.First());
+                if (Notifications.Count > 1000)
+                    Notifications.Remove(Notifications.First());
+            }
 
             OnPropertyChanged(PropertySupport.ExtractPropertyName(() => HasNotifications));
             ClearIssuesCmd.RaiseCanExecuteChanged(); // Popup and Clear Issues button related.

@@ -1024,10 +1024,13 @@ namespace PwdiProjectPresentation.ProjectPresentation
 
         public void AddNotification(NotifyItem notification)
         {
-            Notifications.Add(notification);
-            if (Notifications.Count > 1000)
+            lock (_notificationsLock)
             {
-                Notifications.Remove(Notifications.First());
+                Notifications.Add(notification);
+                if (Notifications.Count > 1000)
+                {
+                    Notifications.Remove(Notifications.First());
+                }
             }
             OnPropertyChanged(PropertySupport.ExtractPropertyName(() => HasNotifications));
             ClearIssuesCmd.RaiseCanExecuteChanged();
