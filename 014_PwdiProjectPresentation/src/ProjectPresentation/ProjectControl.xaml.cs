@@ -359,6 +359,12 @@ namespace PwdiProjectPresentation.ProjectPresentation
 				return true;
 			}
 
+			// If parent node is folder node
+			if (parentNodeVm.Object is ProjectFolder)
+			{
+				return targetObjFolder != null;
+			}
+
 			return false;
 		}
 

@@ -332,6 +332,9 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 return true;
             }
 
+            if (parentNodeVm.Object is ProjectFolder)
+                return targetObjFolder != null;
+
             return false;
         }
 
