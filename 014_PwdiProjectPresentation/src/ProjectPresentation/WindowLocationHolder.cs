@@ -53,11 +53,16 @@ namespace PwdiProjectPresentation.ProjectPresentation
             if (loc == null)
                 return;
 
-            var value = _wnd.Left.ToString(CultureInfo.InvariantCulture) + Delimiter +
-                        _wnd.Top.ToString(CultureInfo.InvariantCulture) + Delimiter +
-                        _wnd.ActualWidth.ToString(CultureInfo.InvariantCulture) + Delimiter +
-                        _wnd.ActualHeight.ToString(CultureInfo.InvariantCulture) + Delimiter +
-                        _wnd.WindowState;
+            var bounds = _wnd.WindowState == WindowState.Normal || _wnd.RestoreBounds.IsEmpty
+                             ? new Rect(_wnd.Left, _wnd.Top, _wnd.ActualWidth, _wnd.ActualHeight)
+                             : _wnd.RestoreBounds;
+            var state = _wnd.WindowState == WindowState.Minimized ? WindowState.Normal : _wnd.WindowState;
+
+            var value = bounds.Left.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        bounds.Top.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        bounds.Width.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        bounds.Height.ToString(CultureInfo.InvariantCulture) + Delimiter +
+                        state;
 
             loc.SetValue(Properties.Settings.Default, value);
             Properties.Settings.Default.Save();
