@@ -103,7 +103,7 @@ namespace SolriLia
                 return _documentPath;
             }
         }
-        private string _documentPath = "";
+        private string _documentPath;
 
         internal ProjectDocument(IProjectDocument document)
         {

@@ -123,7 +123,7 @@ namespace SolriLia
             }
         }
 
-        private string _documentPath = "";
+        private string _documentPath;
 
 
         /// <summary>
