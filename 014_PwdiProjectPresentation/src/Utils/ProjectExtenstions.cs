@@ -186,7 +186,7 @@ namespace PwdiProjectPresentation.Utils
                     projectFolder.Add(newFld);
                 }
             }
-            var toDelete = projectFolder.Folders.Where(f => f.IsPwMapped && !(actualFolderIds.Contains(f.MappedRepositoryFolder.RepositoryId))).ToList();
+            var toDelete = projectFolder.Folders.Where(f => f.IsProjectShareMapped && !(actualFolderIds.Contains(f.MappedRepositoryFolder.RepositoryId))).ToList();
             if (toDelete.Any())
             {
                 project.DeleteFolders(projectFolder, toDelete);
@@ -249,8 +249,9 @@ namespace PwdiProjectPresentation.Utils
                 var localSubfolders = Directory.GetDirectories(localFolderPath);
                 foreach (var subfolderPath in localSubfolders)
                 {
-                    actualFolderIds.Add(subfolderPath);
-                    var fld = projectFolder.Folders.FirstOrDefault(f => (null != f.MappedRepositoryFolder) && f.MappedRepositoryFolder.RepositoryId == subfolderPath);
+                    var networkFolderPath = DmsExtenstions.GetNetworkPathFromMappedDrivePath(subfolderPath);
+                    actualFolderIds.Add(networkFolderPath);
+                    var fld = projectFolder.Folders.FirstOrDefault(f => (null != f.MappedRepositoryFolder) && f.MappedRepositoryFolder.RepositoryId == networkFolderPath);
                     if (fld != null)
                     {
                         project.PopulateLocalItems(fld);
@@ -258,7 +259,6 @@ namespace PwdiProjectPresentation.Utils
                     else
                     {
                         var folderName = Path.GetFileName(subfolderPath);
-                        var networkFolderPath = DmsExtenstions.GetNetworkPathFromMappedDrivePath(subfolderPath);
                         var newFld = new ProjectFolder
                         {
                             Name = folderName,
@@ -290,16 +290,16 @@ namespace PwdiProjectPresentation.Utils
                 var localDocuments = Directory.GetFiles(localFolderPath);
                 foreach (var docPath in localDocuments)
                 {
-                    actualDocumentIds.Add(docPath);
+                    var networkFilePath = DmsExtenstions.GetNetworkPathFromMappedDrivePath(docPath);
+                    actualDocumentIds.Add(networkFilePath);
                     var fileName = Path.GetFileName(docPath);
-                    var prItem = projectFolder.Items.FirstOrDefault(i => (null != i.Document) && i.Document.RepositoryId == docPath);
+                    var prItem = projectFolder.Items.FirstOrDefault(i => (null != i.Document) && i.Document.RepositoryId == networkFilePath);
                     if (prItem != null)
                     {
                         prItem.Name = fileName;
                     }
                     else
                     {
-                        var networkFilePath = DmsExtenstions.GetNetworkPathFromMappedDrivePath(docPath);
                         var newItem = new ProjectItem
                         {
                             Name = fileName,
@@ -404,7 +404,7 @@ namespace PwdiProjectPresentation.Utils
                 var itemsToReplace = headsWithOtherVersions.Where(pair => pair.Value.Any());
                 if (!ignoreProjectSettings && !projectDocument.Project.UseMostRecentLinks)
                 {
-                    itemsToReplace = itemsToReplace.Where(p => !p.Value.Any(pi => !pi.IsActive));
+                    itemsToReplace = itemsToReplace.Where(p => !p.Value.Any(pi => pi.IsActive));
                 }
                 var tmpItemsToReplace = gatedItemsWithOtherVersions.ToList();
                 tmpItemsToReplace.AddRange(itemsToReplace);

@@ -216,7 +216,7 @@ namespace PwdiProjectPresentation.Utils
             }
 
             //remove deleted folder
-            var toDeleteFolders = projectFolder.Folders.Where(f => f.IsPwMapped && !actualFolderIds.Contains(f.MappedRepositoryFolder.RepositoryId)).ToList();
+            var toDeleteFolders = projectFolder.Folders.Where(f => f.IsProjectShareMapped && !actualFolderIds.Contains(f.MappedRepositoryFolder.RepositoryId)).ToList();
 
             if (toDeleteFolders.Any())
                 DeleteFolders(project, projectFolder, toDeleteFolders);
@@ -300,9 +300,10 @@ namespace PwdiProjectPresentation.Utils
             {
                 foreach (var subfolderPath in System.IO.Directory.GetDirectories(physicalFolderPath))
                 {
-                    actualFolderIds.Add(subfolderPath);
+                    var folderNetworkPath = subfolderPath.GetNetworkPathFromMappedDrivePath();
+                    actualFolderIds.Add(folderNetworkPath);
 
-                    var projectSubFolder = projectFolder.Folders.FirstOrDefault(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.RepositoryId == subfolderPath);
+                    var projectSubFolder = projectFolder.Folders.FirstOrDefault(f => f.MappedRepositoryFolder != null && f.MappedRepositoryFolder.RepositoryId == folderNetworkPath);
                     if (projectSubFolder != null)
                     {
                         PopulateLocalItems(project, projectSubFolder);
@@ -310,8 +311,6 @@ namespace PwdiProjectPresentation.Utils
                     else
                     {
                         var folderName = System.IO.Path.GetFileName(subfolderPath);
-
-                        var folderNetworkPath = subfolderPath.GetNetworkPathFromMappedDrivePath();
 
                         var newProjectSubFolder = new ProjectFolder
                         {
@@ -348,18 +347,18 @@ namespace PwdiProjectPresentation.Utils
             {
                 foreach (var docPath in System.IO.Directory.GetFiles(physicalFolderPath))
                 {
-                    actualDocumentIds.Add(docPath);
+                    var docNetworkPath = docPath.GetNetworkPathFromMappedDrivePath();
+                    actualDocumentIds.Add(docNetworkPath);
 
                     var docName = System.IO.Path.GetFileName(docPath);
 
-                    var projectItem = projectFolder.Items.FirstOrDefault(i => i.Document != null && i.Document.RepositoryId == docPath);
+                    var projectItem = projectFolder.Items.FirstOrDefault(i => i.Document != null && i.Document.RepositoryId == docNetworkPath);
                     if (projectItem != null)
                     {
                         projectItem.Name = docName;
                     }
                     else
                     {
-                        var docNetworkPath = docPath.GetNetworkPathFromMappedDrivePath();
                         var newProjectItem = new ProjectItem
                         {
                             Name = docName,
@@ -508,7 +507,7 @@ namespace PwdiProjectPresentation.Utils
                 var resultOther = dic.Where(pair => pair.Value.Any());
 
                 if (!ignoreProjectSettings && !projectDocument.Project.UseMostRecentLinks)
-                    resultOther = resultOther.Where(p => !p.Value.Any(pi => !pi.IsActive));
+                    resultOther = resultOther.Where(p => !p.Value.Any(pi => pi.IsActive));
 
                 var resultFinal = result.ToList();
 
