@@ -68,7 +68,8 @@ namespace Bentley
             if ((null != xmlAttribute) && (!String.IsNullOrWhiteSpace(xmlAttribute.Value)))
             {
                 int timeout = trustedIssuer.Timeout;
-                int.TryParse(xmlAttribute.Value, out timeout);
+                if (int.TryParse(xmlAttribute.Value, out timeout))
+                    trustedIssuer.Timeout = timeout;
             }
 
             xmlAttribute = attributeCollection["retryMetadataUpdateAfter"];
@@ -196,15 +197,17 @@ namespace Bentley
                 {
                     if (null == m_configurationBasedIssuerNameRegistry)
                     {
-                        m_configurationBasedIssuerNameRegistry = new ConfigurationBasedIssuerNameRegistry();
+                        ConfigurationBasedIssuerNameRegistry registry = new ConfigurationBasedIssuerNameRegistry();
 
                         foreach (ITrustedIssuer trustedIssuer in m_trustedIssuers)
                         {
-                            if (!String.IsNullOrWhiteSpace(trustedIssuer.Thumbprint) && !m_configurationBasedIssuerNameRegistry.ConfiguredTrustedIssuers.ContainsKey(trustedIssuer.Thumbprint))
+                            if (!String.IsNullOrWhiteSpace(trustedIssuer.Thumbprint) && !registry.ConfiguredTrustedIssuers.ContainsKey(trustedIssuer.Thumbprint))
                             {
-                                m_configurationBasedIssuerNameRegistry.AddTrustedIssuer(trustedIssuer.Thumbprint, trustedIssuer.IssuerName);
+                                registry.AddTrustedIssuer(trustedIssuer.Thumbprint, trustedIssuer.IssuerName);
                             }
                         }
+
+                        System.Threading.Volatile.Write(ref m_configurationBasedIssuerNameRegistry, registry);
                     }
                 }
             }

@@ -200,14 +200,15 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
         {
             if (ConfigurationBasedIssuerNameRegistry == null)
             {
-                ConfigurationBasedIssuerNameRegistry = new ConfigurationBasedIssuerNameRegistry();
+                ConfigurationBasedIssuerNameRegistry registry = new ConfigurationBasedIssuerNameRegistry();
                 foreach (ITrustedIssuer ti in TrustedIssuers)
                 {
-                    if (!String.IsNullOrEmpty(ti.Thumbprint) && !ConfigurationBasedIssuerNameRegistry.ConfiguredTrustedIssuers.ContainsKey(ti.Thumbprint))
+                    if (!String.IsNullOrEmpty(ti.Thumbprint) && !registry.ConfiguredTrustedIssuers.ContainsKey(ti.Thumbprint))
                     {
-                        ConfigurationBasedIssuerNameRegistry.AddTrustedIssuer(ti.Thumbprint, ti.IssuerName);
+                        registry.AddTrustedIssuer(ti.Thumbprint, ti.IssuerName);
                     }  
                 }
+                ConfigurationBasedIssuerNameRegistry = registry;
                 
             }
             return ConfigurationBasedIssuerNameRegistry.GetIssuerName(securityToken);
