@@ -144,7 +144,7 @@ namespace Bentley
 				startIndex = response.Response.Docs.Count + startIndex;
 				rowsRetrieved = response.Response.NumFound - startIndex;
 				
-				if (users.Count == response.Response.NumFound)
+				if (0 == response.Response.Docs.Count || users.Count >= response.Response.NumFound)
 				{
 					break;
 				}

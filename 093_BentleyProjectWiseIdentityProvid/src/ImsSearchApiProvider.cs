@@ -159,7 +159,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 
                 startRow += searchApiResponse.Response.Docs.Count;
                 fetchRows = searchApiResponse.Response.NumFound - startRow;
-                ignoreWebExceptions = (availableMembers.Count != searchApiResponse.Response.NumFound);
+                ignoreWebExceptions = (0 != searchApiResponse.Response.Docs.Count && availableMembers.Count < searchApiResponse.Response.NumFound);
             }
 
             return availableMembers;
