@@ -35,11 +35,11 @@ namespace Bentley
                 {
                     if (string.IsNullOrEmpty(trustedIssuer.Thumbprint))
                     {
-                        m_metadataToNewThumbprint.Add(trustedIssuer.FederationMetadataLocation, c.Thumbprint);
+                        m_metadataToNewThumbprint[trustedIssuer.FederationMetadataLocation] = c.Thumbprint;
                     }
                     else
                     {
-                        m_oldToNewThumbprint.Add(trustedIssuer.Thumbprint, c.Thumbprint);
+                        m_oldToNewThumbprint[trustedIssuer.Thumbprint] = c.Thumbprint;
                     }
                     m_updatedTrustedIssuers.Add(c.Thumbprint, trustedIssuer.IssuerName);
                 }

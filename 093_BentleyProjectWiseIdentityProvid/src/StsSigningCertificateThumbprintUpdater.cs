@@ -41,9 +41,9 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
                     // Issuers without a configured thumbprint are recorded by their metadata location,
                     //  the others by their current thumbprint.
                     if (string.IsNullOrEmpty(trustedIssuer.Thumbprint))
-                        m_metadataToNewThumbprint.Add(trustedIssuer.FederationMetadataLocation, certificate.Thumbprint);
+                        m_metadataToNewThumbprint[trustedIssuer.FederationMetadataLocation] = certificate.Thumbprint;
                     else
-                        m_oldToNewThumbprint.Add(trustedIssuer.Thumbprint, certificate.Thumbprint);
+                        m_oldToNewThumbprint[trustedIssuer.Thumbprint] = certificate.Thumbprint;
 
                     m_updatedTrustedIssuers.Add(certificate.Thumbprint, trustedIssuer.IssuerName);
                 }
