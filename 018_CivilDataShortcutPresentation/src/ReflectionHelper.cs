@@ -64,6 +64,12 @@ namespace CivilDataShortcut.Presentation
     public static Type FindType(string typeName, Assembly assembly)
     {
 
+      Type exact = assembly.GetType(typeName);
+      if (exact != null)
+      {
+        return exact;
+      }
+
       foreach (Type t in assembly.GetTypes())
       {
         if (t.FullName.StartsWith(typeName))
@@ -148,11 +154,18 @@ namespace CivilDataShortcut.Presentation
 
       PropertyInfo piHandlerStore = control.GetType().GetProperty("EventHandlersStore", BindingFlags.Instance | BindingFlags.NonPublic);
       object HandlerStore = piHandlerStore.GetValue(control, null);
-      MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
 
-      RoutedEventHandlerInfo[] routedEventHandlers;
+      RoutedEventHandlerInfo[] routedEventHandlers = null;
 
-      routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
+      if (HandlerStore != null)
+      {
+        MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
+        routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
+      }
+      if (routedEventHandlers == null)
+      {
+        routedEventHandlers = new RoutedEventHandlerInfo[0];
+      }
 
       // Get the EventHandlersStore instance which holds event handlers for the control.
       // Use the GetRoutedEventHandlers method on the EventHandlersStore instance 
@@ -184,11 +197,18 @@ namespace CivilDataShortcut.Presentation
 
       PropertyInfo piHandlerStore = control.GetType().GetProperty("EventHandlersStore", BindingFlags.Instance | BindingFlags.NonPublic);
       object HandlerStore = piHandlerStore.GetValue(control, null);
-      MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
 
-      RoutedEventHandlerInfo[] routedEventHandlers;
+      RoutedEventHandlerInfo[] routedEventHandlers = null;
 
-      routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
+      if (HandlerStore != null)
+      {
+        MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
+        routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
+      }
+      if (routedEventHandlers == null)
+      {
+        routedEventHandlers = new RoutedEventHandlerInfo[0];
+      }
 
       // Get the EventHandlersStore instance which holds event handlers for the control.
       // Use the GetRoutedEventHandlers method on the EventHandlersStore instance 
