@@ -1,3 +1,4 @@
+using System;
 using System.Windows;
 using System.Windows.Ink;
 using System.Windows.Controls;
@@ -62,8 +63,18 @@ namespace CivilDataShortcut.Presentation
                 if(origin != null)
                 {
 
-                    string dms_moniker = m_services.GetDmsMonikerByFolderPath(origin.Text);
-                    string file_name = Path.GetFileName(origin.Text);;
+                    string dms_moniker;
+                    string file_name;
+                    try
+                    {
+                        dms_moniker = m_services.GetDmsMonikerByFolderPath(origin.Text);
+                        file_name = Path.GetFileName(origin.Text);;
+                    }
+                    catch (ArgumentException)
+                    {
+                        RemoveChildText(origin.Parent as StackPanel, origin);
+                        return;
+                    }
                     if (!string.IsNullOrEmpty(dms_moniker))
                     {
                         CreateChildText(origin.Parent as StackPanel, origin, dms_moniker + file_name);
