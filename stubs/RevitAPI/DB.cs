@@ -1,5 +1,5 @@
 // Stand-in for the CAD host's API (RevitAPI, Autodesk.Revit.DB): a document holds its elements in memory (the host
-// adds them); transactions, parameters, model paths, SaveAs (which writes the file: the title, then a line
+// adds them); transactions, parameters (a text one takes Set, another SetValueString), model paths, SaveAs (which writes the file: the title, then a line
 // "<RevitLink|CADLink>\t<path>\t<unique id>" a link, read back with its unique id when the file is opened), exports
 // (empty files) and CAD files linked or imported (their content not read); linking changes the document. Only the
 // members that built code calls.
@@ -13,6 +13,8 @@ namespace Autodesk.Revit.DB
     public enum ViewType { Undefined, FloorPlan, CeilingPlan, Elevation, ThreeD, Schedule, DrawingSheet, ProjectBrowser, Report, DraftingView, Legend, EngineeringPlan, AreaPlan, Section, Detail, Walkthrough, Rendering, Internal }
     public enum TransactionStatus { Uninitialized, Started, RolledBack, Committed }
     public enum CheckoutStatus { OwnedByCurrentUser, OwnedByOtherUser, NotOwned }
+
+    public enum StorageType { None, Integer, Double, String, ElementId }
 
     public class ElementId : IEquatable<ElementId>
     {
@@ -89,7 +91,9 @@ namespace Autodesk.Revit.DB
         string value;
         public string AsString() => value;
         public string AsValueString() => value;
-        public bool Set(string v) { if (IsReadOnly) return false; value = v; return true; }
+        public StorageType StorageType { get; set; } = StorageType.String;
+        public bool Set(string v) { if (IsReadOnly || StorageType != StorageType.String) return false; value = v; return true; }
+        public bool SetValueString(string v) { if (IsReadOnly || StorageType == StorageType.String) return false; value = v; return true; }
     }
 
     public class ParameterSet : IEnumerable

@@ -39,7 +39,13 @@ namespace ProjectPlugin.Attrs
         public string Value
         {
             get { return _paramater.AsValueString(); }
-            set { _paramater.Set(value); }
+            set
+            {
+                if (_paramater.StorageType == StorageType.String)
+                    _paramater.Set(value);
+                else
+                    _paramater.SetValueString(value);
+            }
         }
 
         /// <inheritdoc />

@@ -24,7 +24,13 @@ namespace ProjectPlugin.ProjectEditors
         public string Value
         {
             get { return _paramater.AsValueString(); }
-            set { _paramater.Set(value); }
+            set
+            {
+                if (_paramater.StorageType == StorageType.String)
+                    _paramater.Set(value);
+                else
+                    _paramater.SetValueString(value);
+            }
         }
     }
 }
