@@ -48,8 +48,13 @@ namespace ProjectPlugin.Cloud
                     {
 
                         // Close doc
+                        var docBeforeClose = Application.Instance.UIApp.ActiveUIDocument.Document;
                         Autodesk.Revit.UI.RevitCommandId commandById = Autodesk.Revit.UI.RevitCommandId.LookupPostableCommandId(Autodesk.Revit.UI.PostableCommand.Close);
                         SendMessage(Application.MainWindow, 0x0111, new IntPtr(commandById.Id), IntPtr.Zero);
+
+                        var activeAfterClose = Application.Instance.UIApp.ActiveUIDocument;
+                        if (activeAfterClose != null && activeAfterClose.Document.Equals(docBeforeClose))
+                            break;
 
                     }
                 }
