@@ -285,10 +285,11 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         {
                             // And then - the "default profile" - in case current user hasn't set it
                             RegistryKey defaultProfileKey = Registry.Users.OpenSubKey(defaultProfile + driverSettingsPath, false);
-                            if (defaultProfileKey == null)
-                                return;
-                            driverSettings = (byte[]) defaultProfileKey.GetValue(PrinterName);
-                            defaultProfileKey.Close();
+                            if (defaultProfileKey != null)
+                            {
+                                driverSettings = (byte[]) defaultProfileKey.GetValue(PrinterName);
+                                defaultProfileKey.Close();
+                            }
                         }
                         if (driverSettings != null) // May still be null in the case where Pdf printer has never been used by any user
                         {
