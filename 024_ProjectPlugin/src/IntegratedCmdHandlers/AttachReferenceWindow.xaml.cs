@@ -47,7 +47,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
         public static bool OnlyNumeric(string text)
         {
-            Regex regex = new Regex("([0-9]+[.])?[0-9]+");
+            Regex regex = new Regex("([0-9]+[.])?[0-9]+|[.]");
             return regex.IsMatch(text);
         }
 

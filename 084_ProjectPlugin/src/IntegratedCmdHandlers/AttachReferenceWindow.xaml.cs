@@ -35,7 +35,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
         public static bool OnlyNumeric(string text)
         {
-            var regex = new Regex("([0-9]+[.])?[0-9]+");
+            var regex = new Regex("([0-9]+[.])?[0-9]+|[.]");
             return regex.IsMatch(text);
         }
 

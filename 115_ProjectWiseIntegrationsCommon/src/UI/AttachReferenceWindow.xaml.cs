@@ -40,7 +40,7 @@ namespace ProjectWise.Integrations.Common.UI
 
         public static bool OnlyNumeric(string text)
         {
-            var regex = new Regex("([0-9]+[.])?[0-9]+");
+            var regex = new Regex("([0-9]+[.])?[0-9]+|[.]");
 
             return regex.IsMatch(text);
         }

@@ -40,7 +40,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
       
         public static Boolean OnlyNumeric(String text)
         {
-            Regex objNotIntPattern = new Regex("([0-9]+[.])?[0-9]+");
+            Regex objNotIntPattern = new Regex("([0-9]+[.])?[0-9]+|[.]");
             return objNotIntPattern.IsMatch(text);
         }
 
