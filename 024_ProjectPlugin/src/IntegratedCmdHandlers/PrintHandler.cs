@@ -217,7 +217,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 					var messageEnd = tDlg.Message.IndexOf(".pdf ");
 					if ( messageStart > 0 && messageEnd > 0 && messageEnd > messageStart)
 					{
-						replaceDlgProps["filename"] = tDlg.Message.Substring(messageStart, messageEnd - 1);
+						replaceDlgProps["filename"] = tDlg.Message.Substring(messageStart + 1, messageEnd - messageStart - 1);
 					}
 				} else
 				{
