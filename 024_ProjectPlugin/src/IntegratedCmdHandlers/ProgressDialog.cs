@@ -70,10 +70,11 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
             if (_progressWindow.InvokeRequired)
             {
-                _progressWindow.BeginInvoke(new Action(() =>
+                ProgressDlgWindow window = _progressWindow;
+                window.BeginInvoke(new Action(() =>
                 {
                     _closeEnabled = true;
-                    _progressWindow.Close();
+                    window.Close();
                 }));
             }
             else
