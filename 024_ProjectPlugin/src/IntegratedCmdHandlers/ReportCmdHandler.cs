@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Windows;
@@ -189,11 +190,12 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                     if (Double.TryParse(cellValua, out dObject))
                                     {
                                         dataType = CellValues.Number;
+                                        cellValua = dObject.ToString("R", CultureInfo.InvariantCulture);
                                     }
                                     DateTime dt;
-                                    if (DateTime.TryParse(cellValua, out dt))
+                                    if (dataType != CellValues.Number && DateTime.TryParse(cellValua, out dt))
                                     {
-                                        dataType = CellValues.Number;
+                                        dataType = CellValues.String;
                                     }
                                     uint style = 6;
                                     if (rowCounter == 2) style = 1;
@@ -332,12 +334,27 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             {
                 Id = doc.WorkbookPart.GetIdOfPart(worksheetPart),
                 SheetId = _lastUsedSheetId++,
-                Name = sheetName
+                Name = ToSheetName(sheetName)
             };
             sheets.Append(sheet);            
 
             worksheetPart.Worksheet = worksheet;
             return worksheetPart;
+        }
+
+        private static string ToSheetName(string name)
+        {
+            string result = name ?? string.Empty;
+            foreach (char c in new[] { ':', '\\', '/', '?', '*', '[', ']' })
+            {
+                result = result.Replace(c, '_');
+            }
+            result = result.Trim('\'');
+            if (result.Length > 31)
+            {
+                result = result.Substring(0, 31).TrimEnd('\'');
+            }
+            return result.Length == 0 ? "Sheet1" : result;
         }
 
         protected Stylesheet CreateStyles()
