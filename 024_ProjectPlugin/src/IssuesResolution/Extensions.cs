@@ -149,19 +149,22 @@ namespace ProjectPlugin.IssuesResolution
                 if (selectedIds.Any())
                 {
                     indicator.ElementId = selectedIds.Select(elmId => elmId.ToString()).ToList();
-                    var bBoxes = selectedIds.Select(elId => doc.Document.GetElement(elId).get_BoundingBox(doc.ActiveView)).ToList();
-                    cube.Min = new Point3D
+                    var bBoxes = selectedIds.Select(elId => doc.Document.GetElement(elId).get_BoundingBox(doc.ActiveView)).Where(b => b != null).ToList();
+                    if (bBoxes.Any())
                     {
-                        X = Convert.ToDouble(bBoxes.Min(b => b.Min.X)),
-                        Y = Convert.ToDouble(bBoxes.Min(b => b.Min.Y)),
-                        Z = Convert.ToDouble(bBoxes.Min(b => b.Min.Z))
-                    };
-                    cube.Max = new Point3D
-                    {
-                        X = Convert.ToDouble(bBoxes.Max(b => b.Max.X)),
-                        Y = Convert.ToDouble(bBoxes.Max(b => b.Max.Y)),
-                        Z = Convert.ToDouble(bBoxes.Max(b => b.Max.Z))
-                    };
+                        cube.Min = new Point3D
+                        {
+                            X = Convert.ToDouble(bBoxes.Min(b => b.Min.X)),
+                            Y = Convert.ToDouble(bBoxes.Min(b => b.Min.Y)),
+                            Z = Convert.ToDouble(bBoxes.Min(b => b.Min.Z))
+                        };
+                        cube.Max = new Point3D
+                        {
+                            X = Convert.ToDouble(bBoxes.Max(b => b.Max.X)),
+                            Y = Convert.ToDouble(bBoxes.Max(b => b.Max.Y)),
+                            Z = Convert.ToDouble(bBoxes.Max(b => b.Max.Z))
+                        };
+                    }
                 }
             }
 
@@ -269,7 +272,7 @@ namespace ProjectPlugin.IssuesResolution
                        Application.Instance.UIApp.ActiveUIDocument.Activate3DView(indicator.RevitView);
             }
 
-            if (Application.Instance.ProjectDocument.Odmaid != indicator.PwdiProject)
+            if (Application.Instance.ProjectDocument?.Odmaid != indicator.PwdiProject)
             {
                 if (!allowChangeProject || !Application.Instance.ProjectDocManager.OpenProject(indicator.PwdiProject, Application.Instance.ProjectViewModel.RecentListViewModel, false))
                     return false;

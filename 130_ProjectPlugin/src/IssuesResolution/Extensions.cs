@@ -109,19 +109,22 @@ namespace ProjectPlugin.IssuesResolution
                 if (elmIds.Any())
                 {
                     indicator.ElementId = elmIds.Select(elmId => elmId.ToString()).ToList();
-                    var boxes = elmIds.Select(elId => doc.Document.GetElement(elId).get_BoundingBox(doc.ActiveView)).ToList();
-                    cube.Min = new Point3D
-                                   {
-                                       X = Convert.ToDouble(boxes.Min(b => b.Min.X)),
-                                       Y = Convert.ToDouble(boxes.Min(b => b.Min.Y)),
-                                       Z = Convert.ToDouble(boxes.Min(b => b.Min.Z))
-                                   };
-                    cube.Max = new Point3D
-                                   {
-                                       X = Convert.ToDouble(boxes.Max(b => b.Max.X)),
-                                       Y = Convert.ToDouble(boxes.Max(b => b.Max.Y)),
-                                       Z = Convert.ToDouble(boxes.Max(b => b.Max.Z)),
-                                   };
+                    var boxes = elmIds.Select(elId => doc.Document.GetElement(elId).get_BoundingBox(doc.ActiveView)).Where(b => null != b).ToList();
+                    if (boxes.Any())
+                    {
+                        cube.Min = new Point3D
+                                       {
+                                           X = Convert.ToDouble(boxes.Min(b => b.Min.X)),
+                                           Y = Convert.ToDouble(boxes.Min(b => b.Min.Y)),
+                                           Z = Convert.ToDouble(boxes.Min(b => b.Min.Z))
+                                       };
+                        cube.Max = new Point3D
+                                       {
+                                           X = Convert.ToDouble(boxes.Max(b => b.Max.X)),
+                                           Y = Convert.ToDouble(boxes.Max(b => b.Max.Y)),
+                                           Z = Convert.ToDouble(boxes.Max(b => b.Max.Z)),
+                                       };
+                    }
                 }
             }
 
@@ -220,7 +223,7 @@ namespace ProjectPlugin.IssuesResolution
             }
 
                 //open the indicator's project if needed
-                if (Application.Instance.ProjectDocument.Odmaid != indicator.ZalteRen)
+                if (Application.Instance.ProjectDocument?.Odmaid != indicator.ZalteRen)
                 {
                     if (!allowChangeProject)
                         return false;
