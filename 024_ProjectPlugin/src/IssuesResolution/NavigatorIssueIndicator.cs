@@ -24,7 +24,7 @@ namespace ProjectPlugin.IssuesResolution
             }
             set
             {                
-                Params["RevitConnectorID"] = value.Aggregate((a, b) => a + ";" + b);
+                Params["RevitConnectorID"] = string.Join(";", value);
             }
         }
     }

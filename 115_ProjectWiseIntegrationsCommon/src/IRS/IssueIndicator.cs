@@ -54,7 +54,7 @@ namespace ProjectWise.Integrations.Common.IRS
                 return new List<string>();
             }
             set { 
-                Params["ElementId"] = value.Aggregate((a, b) => a + ";" + b);
+                Params["ElementId"] = string.Join(";", value);
             }
         }
     }
@@ -80,7 +80,7 @@ namespace ProjectWise.Integrations.Common.IRS
             }
             set
             {
-                Params["ElementIds"] = value.Aggregate((a, b) => a + " " + b);
+                Params["ElementIds"] = string.Join(" ", value);
             }
         }
 

@@ -69,7 +69,7 @@ namespace ProjectPlugin.IssuesResolution
 
             set
             {
-                Params["ElementId"] = value.Aggregate((a, b) => a + ";" + b);
+                Params["ElementId"] = string.Join(";", value);
             }
         }
     }
@@ -100,7 +100,7 @@ namespace ProjectPlugin.IssuesResolution
 
             set
             {
-                Params["RevitConnectorID"] = value.Aggregate((a, b) => a + ";" + b);
+                Params["RevitConnectorID"] = string.Join(";", value);
             }
         }
     }
