@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Linq;
+using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using Autodesk.Revit.DB;
@@ -278,14 +279,17 @@ namespace ProjectPlugin.ProjectEditors
                 if (_mappingItems == null)
                 {
                     _mappingItems = new List<MappingItem>();
-                    if (SelectedSource != null)
+                    var source = SelectedSource;
+                    var placeholder = _mappingItems;
+                    if (source != null)
                     {
                         var workerTask = Task.Factory.StartNew(() =>
                         {
                             MappingIsLoading = true;
-                            foreach (var attr in SelectedSource.Attributes)
+                            var items = new List<MappingItem>();
+                            foreach (var attr in source.Attributes)
                             {
-                                _mappingItems.Add(
+                                items.Add(
                                     new MappingItem
                                     {
                                         SourceName = attr.Name,
@@ -297,8 +301,11 @@ namespace ProjectPlugin.ProjectEditors
                                     }
                                 );
                             }
-                            OnPropertyChanged(PropertySupport.ExtractPropertyName(() => MappingItems));
-                            MappingIsLoading = false;
+                            if (ReferenceEquals(Interlocked.CompareExchange(ref _mappingItems, items, placeholder), placeholder))
+                            {
+                                OnPropertyChanged(PropertySupport.ExtractPropertyName(() => MappingItems));
+                                MappingIsLoading = false;
+                            }
                         }
                         );
                     }

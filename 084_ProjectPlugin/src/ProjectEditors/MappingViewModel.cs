@@ -10,6 +10,7 @@ using Autodesk.Revit.DB;
 using PwdiProject;
 using System.Linq;
 using System.Runtime.CompilerServices;
+using System.Threading;
 using Autodesk.Revit.UI;
 using DmsApi.Interfaces;
 using PwdiProjectPresentation;
@@ -303,14 +304,17 @@ namespace ProjectPlugin.ProjectEditors
                 if (null == _mappingItems)
                 {
                     _mappingItems = new List<MappingItem>();
-                    if (SelectedSource != null)
+                    var source = SelectedSource;
+                    var placeholder = _mappingItems;
+                    if (source != null)
                     {
                         Task.Factory.StartNew(() =>
                         {
                             MappingIsLoading = true;
-                            foreach (var newProp in SelectedSource.Attributes)
+                            var items = new List<MappingItem>();
+                            foreach (var newProp in source.Attributes)
                             {
-                                _mappingItems.Add(new MappingItem
+                                items.Add(new MappingItem
                                 {
                                     SourceName = newProp.Name,
                                     SourceType = newProp.AttributeType,
@@ -320,8 +324,11 @@ namespace ProjectPlugin.ProjectEditors
                                     AvailableAttributes = AttributesNotSet
                                 });
                             }
-                            OnPropertyChanged(PropertySupport.ExtractPropertyName(()=> MappingItems));
-                            MappingIsLoading = false;
+                            if (ReferenceEquals(Interlocked.CompareExchange(ref _mappingItems, items, placeholder), placeholder))
+                            {
+                                OnPropertyChanged(PropertySupport.ExtractPropertyName(()=> MappingItems));
+                                MappingIsLoading = false;
+                            }
                         });
                     }
                 }

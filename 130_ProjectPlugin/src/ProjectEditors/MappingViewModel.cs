@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using System.Linq.Expressions;
+using System.Threading;
 using System.Threading.Tasks;
 using DmsInterfaces;
 using ZalteRen;
@@ -289,14 +290,17 @@ namespace ProjectPlugin.ProjectEditors
                 if (null == _mappingItems)
                 {
                     _mappingItems = new List<MappingItem>();
+                    var source = SelectedSource;
+                    var placeholder = _mappingItems;
 
-                    if ( null != SelectedSource )
+                    if ( null != source )
                         Task.Factory.StartNew(()=>
                         {
                             MappingIsLoading = true;
-                            foreach( var attr in SelectedSource.Attributes)
+                            var items = new List<MappingItem>();
+                            foreach( var attr in source.Attributes)
                             {
-                                _mappingItems.Add(new MappingItem()
+                                items.Add(new MappingItem()
                                 {
                                     SourceName = attr.Name,
                                     SourceType = attr.AttributeType,
@@ -306,8 +310,11 @@ namespace ProjectPlugin.ProjectEditors
                                     AvailableAttributes = AttributesNotSet
                                 });
                             }
-                            OnPropertyChanged(ZalteRenPresentation.PropertySupport.ExtractPropertyName(() => MappingItems));
-                            MappingIsLoading = false;
+                            if (ReferenceEquals(Interlocked.CompareExchange(ref _mappingItems, items, placeholder), placeholder))
+                            {
+                                OnPropertyChanged(ZalteRenPresentation.PropertySupport.ExtractPropertyName(() => MappingItems));
+                                MappingIsLoading = false;
+                            }
                         });
                 }
                 if ( null != _grid)
