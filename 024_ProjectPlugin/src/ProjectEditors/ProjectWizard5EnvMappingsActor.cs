@@ -48,18 +48,18 @@ namespace ProjectPlugin.ProjectEditors
 
         public string OnNext()
         {
-            // Project mapping
+            // Environment mapping
             
             var res = Validate();
             if (!string.IsNullOrEmpty(res)) return res;
 
             if (!string.IsNullOrEmpty(_vm.Name))
             {
-                _vm.ProjInfo.ProjectMapping = _vm.GetMapping();
+                _vm.ProjInfo.EnvironmentMapping = _vm.GetMapping();
             }
             else
             {
-                _vm.ProjInfo.ProjectMapping = null;
+                _vm.ProjInfo.EnvironmentMapping = null;
             }
             return string.Empty;
         }
