@@ -354,7 +354,7 @@ namespace ProjectPlugin.Utils
                             MessageBoxButton.YesNo, MessageBoxImage.Question) ==
                         MessageBoxResult.Yes)
             {
-                var realDoc = Application.Instance.UIApp.ActiveUIDocument.Document;
+                var realDoc = doc;
                 if (realDoc.IsAssociateToProjectPossible())
                 {
                     if (realDoc.SetAssociatedProject(new ProjectId(Application.Instance.ProjectDocument).Id))

@@ -370,7 +370,7 @@ namespace ProjectPlugin.Utils
             {
                 if (Ump.Provider.MsgBox(LocalizedStrings.RevitUtils_GetProjectItem_, LocalizedStrings.RevitUtils_GetProjectItem_Project_association, MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes)
                 {
-                    var revitDoc = Application.Instance.UIApp.ActiveUIDocument.Document;
+                    var revitDoc = doc;
                     if (IsAssociateToProjectPossible(revitDoc, false))
                     {
                         if (revitDoc.SetAssociatedProject(new ProjectId(Application.Instance.ProjectDocument).Id))
