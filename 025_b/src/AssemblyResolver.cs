@@ -14,7 +14,7 @@ public class AssemblyResolver
     public static void Initialise()
     {
         Instance = new AssemblyResolver();
-        m_pReflectionAssemblyResHandler = new ResolveEventHandler(Instance.CurrentDomain_AssemblyResolve);
+        m_pReflectionAssemblyResHandler = new ResolveEventHandler(Instance.CurrentDomain_ReflectionOnlyAssemblyResolve);
         m_pAssemblyResHandler = new ResolveEventHandler(Instance.CurrentDomain_AssemblyResolve);
         AppDomain.CurrentDomain.ReflectionOnlyAssemblyResolve += m_pReflectionAssemblyResHandler;
         AppDomain.CurrentDomain.AssemblyResolve += m_pAssemblyResHandler;
@@ -57,5 +57,17 @@ public class AssemblyResolver
             result = ssmInterop;
         }
         return result;
+    }
+
+    private Assembly CurrentDomain_ReflectionOnlyAssemblyResolve(Object sender, ResolveEventArgs args)
+    {
+        if ((args.Name.StartsWith("idodma24_3mgd") && !args.Name.StartsWith("idodma24_3mgd.resources")) ||
+            (args.Name.StartsWith("Interop.ACSMCOMPONENTS24_3Lib") && !args.Name.StartsWith("Interop.ACSMCOMPONENTS24_3Lib.resources")))
+        {
+            String path = Path.GetDirectoryName(GetType().Assembly.CodeBase).Replace("file:\\", "");
+            String assemblyFile = args.Name.Substring(0, args.Name.IndexOf(',')) + ".dll";
+            return Assembly.ReflectionOnlyLoadFrom(Path.Combine(path, assemblyFile));
+        }
+        return null;
     }
 }
