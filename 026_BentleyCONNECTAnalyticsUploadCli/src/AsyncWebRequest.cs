@@ -184,6 +184,11 @@ namespace Bentley.CONNECT.Analytics.UploadClient
                     }
                 });
 
+            if (m_isFailed)
+            {
+                return;
+            }
+
             Task.Factory.StartNew(() => BeginGetResponse());
         }
         
