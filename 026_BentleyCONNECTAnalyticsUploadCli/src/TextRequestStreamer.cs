@@ -37,9 +37,9 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         {
             using (BinaryReader reader = new BinaryReader(stream))
             {
-                int length = (int)stream.Length;
-                byte[] response = new byte[length];
-                reader.Read(response, 0, length);
+                MemoryStream memory = new MemoryStream();
+                reader.BaseStream.CopyTo(memory);
+                byte[] response = memory.ToArray();
 
                 return response;
             }
