@@ -283,6 +283,7 @@ namespace ODMAManagedArx.DrawingCompare
                     cb.PreviewExecuted -= _previewExecutedHandler;
                     cb.Command.Execute (e.Parameter);
                     cb.PreviewExecuted += _previewExecutedHandler;
+                    e.Handled = true;
 
                     // restore the UI to proper values
                     RestoreCombo (_firstCombo);
