@@ -104,6 +104,11 @@ namespace ODMAManagedArx.DrawingCompare
                         {
                             newStr = AddNewLine(newStr, name, value + String.Format(" ({0})", info.Version1));
                         }
+                        else
+                        {
+                            newStr += line;
+                            newStr += "\r\n";
+                        }
                     }
                     else if (isLine1 && value.Equals(info.FileName2, StringComparison.OrdinalIgnoreCase) && !String.IsNullOrEmpty(info.Version2))
                     {
