@@ -21,7 +21,14 @@ namespace AttributeExchangeOffice
 
         ~AttrExchOfficeDocument()
         {
-            Close();
+            try
+            {
+                Close();
+            }
+            catch (Exception)
+            {
+                // Objects held by the document may already be finalized; nothing more can be done here.
+            }
         }
 
         //Open MS Office document
