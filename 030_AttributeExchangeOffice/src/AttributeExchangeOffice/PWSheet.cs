@@ -237,7 +237,7 @@ namespace AttributeExchangeOffice
                 cell.Value = String.Empty;
             else
             {
-                if( CheckAttributeValue(attributeValue, attribType) == false )
+                if( CheckAttributeValue(attributeValue.ToString(), attribType) == false )
                 {
                     Log.Error(LOGGER.NAME, this, "Ignore assigning attribute value " + attributeName + " because its value is not appropriate: "  + attributeValue.ToString());
                     return false;
