@@ -215,6 +215,7 @@ namespace AttributeExchangeOffice
             if (null == attributeValues)
                 return false;
 
+            _isFinal = null;
             if (!_isFinal.HasValue)
             {
                 _isFinal = false;
