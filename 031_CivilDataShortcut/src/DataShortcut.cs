@@ -159,9 +159,11 @@ namespace CivilDataShortcut
                 else if (this.UseToMatch == UseToMatch.HandleOnly)
                 {
                     objectNode.Attributes["useName"].Value = "0";
+                    objectNode.Attributes["useHandle"].Value = "-1";
                 }
                 else if (this.UseToMatch == UseToMatch.NameOnly)
                 {
+                    objectNode.Attributes["useName"].Value = "-1";
                     objectNode.Attributes["useHandle"].Value = "0";
                 }
 
@@ -273,7 +275,7 @@ namespace CivilDataShortcut
                 var pathName = Path.GetDirectoryName(this.ParentAlignmentShortcutName);
                 if (string.IsNullOrEmpty(pathName)) return null;
                 var parentAlignmentName = this.ParentAlignmentShortcutName.Remove(0, pathName.Length);
-                var idx = parentAlignmentName.IndexOf(':');
+                var idx = parentAlignmentName.LastIndexOf(':');
                 if (-1 == idx) return null;
                 return parentAlignmentName.Substring(idx + 1);
             }
@@ -355,6 +357,8 @@ namespace CivilDataShortcut
             newDs.Filename = this.Filename;
             newDs.Guid = this.Guid;
             newDs.Name = this.Name;
+            newDs.AeccType = this.AeccType;
+            newDs.UseToMatch = this.UseToMatch;
             newDs.ModelId = this.ModelId;
             newDs.HandleLow = this.HandleLow;
             newDs.HandleHigh = this.HandleHigh;

@@ -171,9 +171,11 @@ namespace CivilDataShortcut
                 else if (UseToMatch == CivilDataShortcut.UseToMatch.HandleOnly)
                 {
                     nodeObj.Attributes["useName"].Value = "0";
+                    nodeObj.Attributes["useHandle"].Value = "-1";
                 }
                 else if (UseToMatch == CivilDataShortcut.UseToMatch.NameOnly)
                 {
+                    nodeObj.Attributes["useName"].Value = "-1";
                     nodeObj.Attributes["useHandle"].Value = "0";
                 }
                 nodeObj.Attributes["name"].Value = Name;
@@ -302,7 +304,7 @@ namespace CivilDataShortcut
                     return null;
                 }
                 var objName = ParentAlignmentShortcutName.Remove(0, dirName.Length);
-                var ind = objName.IndexOf(':');
+                var ind = objName.LastIndexOf(':');
                 if (-1 == ind)
                 {
                     return null;
@@ -417,6 +419,7 @@ namespace CivilDataShortcut
             ds.AeccType = AeccType;
             ds.Guid = Guid;
             ds.Name = Name;
+            ds.UseToMatch = UseToMatch;
             ds.ModelId = ModelId;
             ds.HandleLow = HandleLow;
             ds.HandleHigh = HandleHigh;
