@@ -51,8 +51,10 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 {
                     dispProp = dispClass2Properties[sc.Class.Name];
                     if (dispProp != null)
+                    {
                         ECQueryHelper.SelectProperties(query, dispProp.Properties);
-                    dispProp.AddedRelatedClasses(query);
+                        dispProp.AddedRelatedClasses(query);
+                    }
                 }
             }
             contentGroup.FieldDisplayInfos = fieldInfos;
