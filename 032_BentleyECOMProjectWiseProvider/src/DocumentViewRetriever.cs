@@ -721,7 +721,10 @@ namespace Bentley.ECOM.ProjectWiseProvider
             IExtendedParameters contextMap)
         {
             ECTypedKey parentKey = contextMap.GetValueAs<ECTypedKey>("NewInstanceParent",null);
-            DmsUtility.Utilities.EnsureCanCreateItem(connection, parentKey.InstanceId, true);
+            if (null != parentKey)
+            {
+                DmsUtility.Utilities.EnsureCanCreateItem(connection, parentKey.InstanceId, true);
+            }
 
             // Obtain the ECInstance and ECClasses from Bentley_DMS and AttributeClass schemas.
             List<FieldDisplayInfo> fieldDisplayInfos = new List<FieldDisplayInfo>();
@@ -752,7 +755,8 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 readOnly, "Name", PresentationConstants.ACCESSORSYNTAX_ECEXPRESSION, typeof(string));
             fieldDisplayInfo.CustomAttributes.Add(documentPropertiesCategory.ClassDefinition.Name,
                 documentPropertiesCategory);
-            string docName = DmsUtility.Utilities.GenerateNewDocumentName(connection, parentKey.InstanceId);
+            string docName = null != parentKey
+                ? DmsUtility.Utilities.GenerateNewDocumentName(connection, parentKey.InstanceId) : null;
             if (null != docName)
             {
                 fieldDisplayInfo.CustomAttributes.Add(FieldDisplayInfo.DEFAULT_VALUE, docName);
@@ -778,8 +782,11 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 documentPropertiesCategory);
             ECQuery applicationQuery = QueryHelper.CreateQuery(schema, applicationClass.Name);
             applicationQuery.SelectProperties("Name");
-            applicationQuery.WhereClause.Add(new Bentley.EC.Persistence.Query.Expression(RelationalOperator.EQ,
-                "FolderID", parentKey.InstanceId));
+            if (null != parentKey)
+            {
+                applicationQuery.WhereClause.Add(new Bentley.EC.Persistence.Query.Expression(RelationalOperator.EQ,
+                    "FolderID", parentKey.InstanceId));
+            }
             applicationQuery.OrderBy.Add("Name", true);
             RelationshipModifierField.SetRelationshipModifierField(connection, fieldDisplayInfo, applicationQuery, false);
             fieldDisplayInfos.Add(fieldDisplayInfo);
@@ -791,8 +798,11 @@ namespace Bentley.ECOM.ProjectWiseProvider
                 documentPropertiesCategory);
             ECQuery departmentQuery = QueryHelper.CreateQuery(schema, departmentClass.Name);
             departmentQuery.SelectProperties("Label");
-            departmentQuery.WhereClause.Add(new Bentley.EC.Persistence.Query.Expression(RelationalOperator.EQ,
-                "FolderID", parentKey.InstanceId));
+            if (null != parentKey)
+            {
+                departmentQuery.WhereClause.Add(new Bentley.EC.Persistence.Query.Expression(RelationalOperator.EQ,
+                    "FolderID", parentKey.InstanceId));
+            }
             departmentQuery.OrderBy.Add("Label", true);
             RelationshipModifierField.SetRelationshipModifierField(connection, fieldDisplayInfo, departmentQuery, false);
             fieldDisplayInfos.Add(fieldDisplayInfo);
