@@ -507,7 +507,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
             {
                 JoinHierarchyItem item = joinArray[i];
                 string name = RelatedClassSpecifier.FormatString(item.JoinInfo.RelationClass, item.JoinInfo.Direction, item.JoinInfo.ClassTo);
-                AddedRelatedClasses(query, name + ".", item.RelPathJoins);
+                AddedRelatedClasses(query, parentAccessor + name + ".", item.RelPathJoins);
                 QueryHelper.SelectRelatedProperties(query, PersistenceServiceFactory.GetService().GetSchemaContext(m_connection),
                      parentAccessor + name, item.SimpleProperties.ToArray());
             }
