@@ -110,7 +110,7 @@ namespace SupplyChain.Authentication
 
         private async Task SetTokenToCacheAsync(string scope, AuthenticationToken token, CancellationToken cancellationToken)
         {
-            if (token.ValidUntil - m_options.CachingBuffer <= m_dateTimeProvider.UtcNow)
+            if (token is null || token.ValidUntil - m_options.CachingBuffer <= m_dateTimeProvider.UtcNow)
             {
                 // no point in storing expired or about to expire token
                 return;
