@@ -47,6 +47,10 @@ namespace SupplyChain.Authentication.TokenProviders
             })
             {
                 var response = await m_client.RequestClientCredentialsTokenAsync(request, cancellationToken).ConfigureAwait(false);
+                if (response.IsError)
+                {
+                    throw new TokenResponseException(response.Error, response.Exception);
+                }
 
                 return new AuthenticationToken(response.AccessToken, m_dateTimeProvider.UtcNow + TimeSpan.FromSeconds(response.ExpiresIn));
             }
