@@ -83,6 +83,7 @@ namespace SessionFileMgr
 							else
 								contextMenu.Items.Insert(0, I);
 							bAdded = true;
+							break;
 						}
 					}
 

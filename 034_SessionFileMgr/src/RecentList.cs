@@ -91,6 +91,7 @@ namespace SessionFileMgr
               else
                 contextMenu.Items.Insert(0, item);
               bAddedAtPos = true;
+              break;
             }
           }
         }
