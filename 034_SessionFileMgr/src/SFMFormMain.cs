@@ -643,7 +643,7 @@ namespace SessionFileMgr
                 {
                     splitContainer.Panel2Collapsed = !tsbPreview.Checked;
                     tsbPreview.Visible = true;
-                    if (tsbPreview.Checked && m_LastDocSelected != null)
+                    if (tsbPreview.Checked && m_LastDocSelected != null && m_preview != null)
                     {
                         m_preview.SetSelectedDocument(m_LastDocSelected);
                         m_preview.Refresh();
@@ -696,7 +696,7 @@ namespace SessionFileMgr
                     {
                         splitContainer.Panel2Collapsed = !tsbPreview.Checked;
                         tsbPreview.Visible = true;
-                        if (tsbPreview.Checked && m_LastDocSelected != null)
+                        if (tsbPreview.Checked && m_LastDocSelected != null && m_preview != null)
                         {
                             m_preview.SetSelectedDocument(m_LastDocSelected);
                             m_preview.Refresh();
