@@ -117,7 +117,7 @@ namespace SessionFileMgr
             CallingConvention = CallingConvention.StdCall)]
         public static extern System.IntPtr GetLastErrorMessage();
 
-        [DllImport("kernel32.dll", EntryPoint = "GetProcAddress", ExactSpelling = true, CharSet = CharSet.Unicode)]
+        [DllImport("kernel32.dll", EntryPoint = "GetProcAddress", ExactSpelling = true, CharSet = CharSet.Ansi)]
         internal static extern System.UIntPtr GetProcAddress(System.IntPtr hModule, string procName);
 
         // Return Type: bool
