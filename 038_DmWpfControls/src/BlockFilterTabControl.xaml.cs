@@ -709,7 +709,11 @@ namespace DmWpfControls
                 m_selectedBlockFilterNodes.Clear();
                 int iPrev = BlockFilterBlocksTreeView.Items.IndexOf(m_prevBlockFilterItemSelected);
                 int iSelCurrent = BlockFilterBlocksTreeView.Items.IndexOf((CheckBoxTreeItem)sender);
-                if (iPrev < iSelCurrent)
+                if (iPrev < 0 || iSelCurrent < 0)
+                {
+                    m_selectedBlockFilterNodes.Add((sender as CheckBoxTreeItem).m_nodeID);
+                }
+                else if (iPrev < iSelCurrent)
                 {
                     for (int i = iPrev; i <= iSelCurrent; ++i)
                     {
@@ -764,11 +768,13 @@ namespace DmWpfControls
             bool bError = m_system.Repository.SearchDocumentsInDesignMap(m_designMap, resultList);
             if (bError)
             {
+                EnableButtons();
                 return;
             }
             else if (resultList.Count == 0)
             {
                 MessageBox.Show(LocalizedStrings.MSG_NoDocumentsFound);
+                EnableButtons();
                 return;
             }
             HideBlocksEventArgs hideArgs = new HideBlocksEventArgs();
