@@ -1492,6 +1492,7 @@ using System.Threading;
                                                 continue;
                                             }
                                             m_documentsToReportClosed.RemoveAt(k);
+                                            --k;
                                             break;
                                         }
                                     }
@@ -1499,6 +1500,7 @@ using System.Threading;
                                 catch (Exception)
                                 {
                                     m_documentsToReportClosed.RemoveAt(k);
+                                    --k;
                                 }
                                 break;
                             }
@@ -1506,6 +1508,7 @@ using System.Threading;
                         if (!bPresence)
                         {
                             m_documentsToReportClosed.RemoveAt(k);
+                            --k;
                             OnDocumentClosed(documentPath);
                         }
                     }

@@ -699,7 +699,7 @@ namespace PWOfficeAddInImpl
                         }
                     }
 
-                    for (int i = 0; i < m_documentsToReportClosed.Count; i++)
+                    for (int i = m_documentsToReportClosed.Count - 1; i >= 0; i--) // from the last: a report removes its entry
                     {
                         string fileName = m_documentsToReportClosed[i].fileName;
                         bool projectFound = false;

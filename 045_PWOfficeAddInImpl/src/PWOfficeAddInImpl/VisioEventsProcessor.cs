@@ -707,7 +707,7 @@ namespace PWOfficeAddInImpl
                     }
 
                     // handle all document in closing
-                    for (int index = 0; index < m_documentsToReportClosed.Count; index++)
+                    for (int index = m_documentsToReportClosed.Count - 1; index >= 0; index--) // from the last: a report removes its entry
                     {
                         // try and determine if the document is still opened/being saved.
                         string fileName = m_documentsToReportClosed[index].fileName;
