@@ -173,7 +173,11 @@ namespace PWOfficeAddInImpl
         {
             using (new ScopesLogger())
             {
+                List<Project> projects = new List<Project>();
                 foreach (Project project in m_application.Projects)
+                    projects.Add(project);
+
+                foreach (Project project in projects)
                 {
                     project.Activate();
                     if (IsProjectWiseDocument())
