@@ -238,7 +238,8 @@ namespace PWOfficeAddInImpl
                         m_resManager.GetLocalizedString("PW MessageBox Title"), MessageBoxButtons.OK, MessageBoxIcon.Warning);
 
             try {
-			itemWrapper.SaveAs(docPath, oSaveAsType);
+			if (!itemWrapper.SaveAs(docPath, oSaveAsType))
+                throw new InvalidOperationException("Item could not be saved in the chosen format");
             } catch (System.Exception)
             {
                 // Save As in the chosen format is not supported - fall back on plain text save
@@ -924,7 +925,7 @@ namespace PWOfficeAddInImpl
         protected void OnPWSaveAttachments(Microsoft.Office.Core.IRibbonControl control, ref bool cancelDefault)
         {
             using (ScopesLogger logger = new ScopesLogger()) {
-            Microsoft.Office.Interop.Outlook.InspectorClass inspector = (Microsoft.Office.Interop.Outlook.InspectorClass)control.Context;
+            Microsoft.Office.Interop.Outlook.Inspector inspector = (Microsoft.Office.Interop.Outlook.Inspector)control.Context;
             if (null == inspector) return;
 
             OutlookItemWrapper itemWrapper = new OutlookItemWrapper(inspector);
