@@ -1436,7 +1436,12 @@ using System.Threading;
                                 {
                                     if (IsWindowEnabled(m_documentsToReportSavedAs[j].hWnd))
                                     {
-										FileStream fs = File.Open(oldPath, FileMode.Open, FileAccess.ReadWrite, FileShare.Read);
+                                        FileStream fs = null;
+                                        try
+                                        {
+                                            fs = File.Open(oldPath, FileMode.Open, FileAccess.ReadWrite, FileShare.Read);
+                                        }
+                                        catch (IOException) { } // still in use, check again on the next tick
 										
                                         if (null != fs)
 										{

@@ -689,7 +689,12 @@ namespace PWOfficeAddInImpl
                                 {
                                     if (IsWindowEnabled(m_documentsToReportSavedAs[i].hWnd))
                                     {
-                                        FileStream fs = File.Open(origFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read);
+                                        FileStream fs = null;
+                                        try
+                                        {
+                                            fs = File.Open(origFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read);
+                                        }
+                                        catch (IOException) { } // still in use, check again on the next tick
                                         if (fs != null)
                                         {
                                             fs.Close();

@@ -691,7 +691,12 @@ namespace PWOfficeAddInImpl
                                         // better solution for attribute confliction is implementing IPersistFile 
                                         // interface (10.58)
                                         System.IO.FileStream stream;
-                                        stream = System.IO.File.Open(origName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read); //attribute coonfliction here
+                                        stream = null;
+                                        try
+                                        {
+                                            stream = System.IO.File.Open(origName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read); //attribute coonfliction here
+                                        }
+                                        catch (System.IO.IOException) { } // still in use, check again on the next tick
                                         if (null != stream) // it is possible to write to the file
                                         {
                                             stream.Close();
@@ -794,8 +799,9 @@ namespace PWOfficeAddInImpl
                         bContinue = false;
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    ScopesLogger.WriteWarnException(ex, "VisioEventsProcessor.TimerCallback, Exception during document status processing");
                 }
                 finally
                 {
