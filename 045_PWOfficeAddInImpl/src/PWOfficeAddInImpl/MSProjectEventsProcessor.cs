@@ -765,6 +765,7 @@ namespace PWOfficeAddInImpl
                                 catch (Exception ze)
                                 {
                                     m_documentsToReportClosed.RemoveAt(i);
+                                    OnDocumentClosed(fileName);
                                     projectFound = true;
                                 }
                             }

@@ -780,6 +780,7 @@ namespace PWOfficeAddInImpl
                                 catch (Exception)
                                 {
                                     m_documentsToReportClosed.RemoveAt(index);
+                                    this.OnDocumentClosed(fileName);
                                     docIsOpen = true;
                                 }
                             }

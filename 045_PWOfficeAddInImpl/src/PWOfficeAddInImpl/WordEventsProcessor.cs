@@ -815,15 +815,26 @@ namespace PWOfficeAddInImpl
                             	{
                                 	if (EventsProcessor.IsWindowEnabled(m_documentsToReportSavedAs[i].hWnd)) // wait while the Save As window is closed
                                 	{
-                                    	FileStream fStream = File.Open(
+                                    	bool origReleased = string.IsNullOrEmpty(origFileName);
+                                    	FileStream fStream = null;
+                                    	if (!origReleased)
+                                    	{
+                                        	try
+                                        	{
+                                            	fStream = File.Open(
                                                             	origFileName,
                                                             	FileMode.Open,
                                                             	FileAccess.ReadWrite,
                                                             	FileShare.Read);
+                                        	}
+                                        	catch (IOException) { }
+                                        	catch (Exception) { origReleased = true; }
+                                    	}
 
-                                    	if (fStream != null)
+                                    	if (fStream != null || origReleased)
                                     	{
-                                        	fStream.Close();
+                                        	if (fStream != null)
+                                            	fStream.Close();
                                         	m_documentsToReportSavedAs.RemoveAt(i);
                                         	OnDocumentSavedAs(fileName, origFileName);
                                         	break;
@@ -905,6 +916,7 @@ namespace PWOfficeAddInImpl
 							    {
 								    System.Diagnostics.Debug.WriteLine(ex.Message);
 								    m_documentsToReportClosed.RemoveAt(i);
+								    OnDocumentClosed(fileName);
 								    continue;
 							    }
 						    }
