@@ -26,7 +26,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             }
 
             var uri = new Uri(settings.GatewayURL);
-            var resultUrl = string.Format("{0}://{1}", uri.Scheme, uri.Host);
+            var resultUrl = string.Format("{0}://{1}", uri.Scheme, uri.Authority);
 
             // filter out the Repository part from the URL
             for (int i = 0; i < uri.Segments.Length; i++)

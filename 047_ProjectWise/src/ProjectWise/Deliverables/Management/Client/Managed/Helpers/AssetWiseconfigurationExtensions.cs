@@ -18,7 +18,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
         {
             if (!settings.IsEnabled) return null;
             var url = new Uri(settings.GatewayURL);
-            var rootUrl = string.Format("{0}://{1}", url.Scheme, url.Host);
+            var rootUrl = string.Format("{0}://{1}", url.Scheme, url.Authority);
             for (var i = 0; i < url.Segments.Length; i++)
             {
                 var next = i + 1;
