@@ -302,7 +302,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     }
                     break;
                 case AuditOperationType.AddAdditionalReviewers:
-                    if (details is BRIRIBEX.Audit.AddAdditionalReviewers addReviewers && addReviewers.PackageItems.All(x => x.IsConsolidatorResponse))
+                    if (details is BRIRIBEX.Audit.AddAdditionalReviewers addReviewers && addReviewers.PackageItems != null && addReviewers.PackageItems.All(x => x.IsConsolidatorResponse))
                     {
                         history.Action = Properties.Resources.History_Reviewers_For_Consolidator;
                     }
@@ -1068,7 +1068,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             if (isDraftOperation)
             {
                 var additionalReviewers = addAdditionalReviewers as BRIRIBEX.Audit.AddAdditionalReviewers;
-                var consolidator = additionalReviewers.PackageItems.FirstOrDefault();
+                var consolidator = additionalReviewers.PackageItems?.FirstOrDefault();
                 if (consolidator != null && consolidator.IsConsolidatorResponse)
                 {
                     detailLines.Add(Properties.Resources.History_Assigned_Consolidator.Format(consolidator.Recipient.Email));

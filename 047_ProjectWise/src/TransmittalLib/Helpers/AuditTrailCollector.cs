@@ -892,7 +892,7 @@ namespace TransmittalLib.Helpers
 			foreach (SaveDraft.CreatedItem item in saveDraft.ItemsCreated)
 			{
 				Guid id = item.Id;
-				List<SaveDraft.Attribute> list = saveDraft.Attributes.Where((SaveDraft.Attribute a) => a.ItemId == id).ToList();
+				List<SaveDraft.Attribute> list = (saveDraft.Attributes ?? new SaveDraft.Attribute[0]).Where((SaveDraft.Attribute a) => a.ItemId == id).ToList();
 				hashSet.Add(id);
 				string text = item.Name;
 				if (string.IsNullOrEmpty(text))

@@ -190,7 +190,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                     break;
                 case AuditOperationType.AddAdditionalReviewers:
                     var addAdditionalReviewers = details as AddAdditionalReviewers;
-                    if (addAdditionalReviewers != null && addAdditionalReviewers.PackageItems.All(x => x.IsConsolidatorResponse))
+                    if (addAdditionalReviewers != null && addAdditionalReviewers.PackageItems != null && addAdditionalReviewers.PackageItems.All(x => x.IsConsolidatorResponse))
                     {
                         res.Action = Resources.History_Reviewers_For_Consolidator;
                     }
@@ -917,8 +917,8 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 string.Join(", ", addAdditionalReviewers.Reviewers.Select(r => r.User.Email).ToArray())));
             if (addAdditionalReviewers2 != null)
             {
-                var item = addAdditionalReviewers2.PackageItems.FirstOrDefault();
-                if (item.IsConsolidatorResponse)
+                var item = addAdditionalReviewers2.PackageItems != null ? addAdditionalReviewers2.PackageItems.FirstOrDefault() : null;
+                if (item != null && item.IsConsolidatorResponse)
                 {
                     detailLines.Add(AuditTrailHelpers.Format(Resources.History_Assigned_Consolidator, item.Recipient.Email));
                 }
@@ -1280,7 +1280,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
             foreach (var item in saveDraft.ItemsCreated)
             {
                 var id = item.Id;
-                var attributes = saveDraft.Attributes.Where(a => a.ItemId == id).ToList();
+                var attributes = (saveDraft.Attributes ?? new SaveDraft.Attribute[] { }).Where(a => a.ItemId == id).ToList();
                 justAdded.Add(id);
                 var itemName = item.Name;
                 if (string.IsNullOrEmpty(itemName))
@@ -1303,7 +1303,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 var newValues = String.Join("; ", context.ItemAttributes[id].Values.ToArray());
                 if (++index <= 5)
                 {
-                    detailLines.Add(String.Format(Resources.History_ItemCreated, context.ItemNames[item.Id], newValues));
+                    detailLines.Add(String.Format(Resources.History_ItemCreated, AuditTrailHelpers.Format("{0}", context.ItemNames[item.Id]), newValues));
                 }
                 else if (index == 6)
                 {
