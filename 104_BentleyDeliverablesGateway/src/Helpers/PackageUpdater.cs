@@ -415,7 +415,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             foreach (var attr in packageItem.Attributes)
             {
                 if (oldAttrs == null ||
-                    !oldAttrs.Any(x => x.Id == attr.Id && x.Value.Equals(attr.Value, StringComparison.Ordinal)))
+                    !oldAttrs.Any(x => x.PackageItemAttributeTemplate.Id == attr.PackageItemAttributeTemplate.Id && x.PackageItemAttributeTemplate.SequenceNumber == attr.PackageItemAttributeTemplate.SequenceNumber && x.Value.Equals(attr.Value, StringComparison.Ordinal)))
                 {
                     saveDraftRequest.Attributes.Add(new DraftAttribute
                     {

@@ -331,7 +331,7 @@ namespace TransmittalLib.Helpers
 
             foreach (var attr in packageItem.Attributes)
             {
-                if (oldAttrs != null && oldAttrs.Any(x => x.Id == attr.Id && x.Value.Equals(attr.Value)))
+                if (oldAttrs != null && oldAttrs.Any(x => x.PackageItemAttributeTemplate.Id == attr.PackageItemAttributeTemplate.Id && x.Value.Equals(attr.Value)))
                     continue;
 
                 saveDraftRequest.Attributes.Add(new DraftAttribute { Value = attr.Value, ItemId = packageItemId, TemplateSequenceNumber = null, TemplateId = attr.PackageItemAttributeTemplate.Id });

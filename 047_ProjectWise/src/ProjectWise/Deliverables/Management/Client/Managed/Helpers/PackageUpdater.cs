@@ -366,7 +366,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
 
             foreach (OutgoingPackageItemAttribute attr in packageItem.Attributes)
             {
-                if (oldAttrs != null && oldAttrs.Any(x => x.Id == attr.Id && x.Value.Equals(attr.Value)))
+                if (oldAttrs != null && oldAttrs.Any(x => Equals(x.PackageItemAttributeTemplate.Id, attr.PackageItemAttributeTemplate.Id) && x.PackageItemAttributeTemplate.SequenceNumber == attr.PackageItemAttributeTemplate.SequenceNumber && x.Value.Equals(attr.Value)))
                 {
                     continue;
                 }
