@@ -41,7 +41,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 IncomingDataStorage = PWDataStorage.GetObject(PWPackageBase.GetStringProjectAttribute(attributes, "PW_PROJ_STORAGE")),
                 PortalInfo = new PWPortalProjectInfo
                 {
-                    DocumentController = documentController?.UserInfo.Email,
+                    DocumentController = documentController?.UserInfo?.Email,
                     Manager = manager?.UserInfo?.Email,
                     Name = name,
                     SettingsUri = CreatePortalSettingsUri(portalUri, projectBentleyConnectKey, projectId),

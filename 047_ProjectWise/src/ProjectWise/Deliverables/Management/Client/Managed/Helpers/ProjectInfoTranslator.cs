@@ -53,7 +53,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 IsAnswerReviewRequired = isAnswerReviewRequired,
                 IncomingDataStorage = PWDataStorage.GetObject(PWPackageBase.GetStringProjectAttribute(attributes, "PW_PROJ_STORAGE")),
                 PortalInfo = new PWPortalProjectInfo() {
-                    DocumentController = documentController == null ? null : documentController.UserInfo.Email,
+                    DocumentController = documentController == null || documentController.UserInfo == null ? null : documentController.UserInfo.Email,
                     Manager = manager == null || manager.UserInfo == null ? null : manager.UserInfo.Email,
                     Name = name,
                     SettingsUri = CreatePortalSettingsUri(portalUri, projectBentleyConnectKey, projectId)
