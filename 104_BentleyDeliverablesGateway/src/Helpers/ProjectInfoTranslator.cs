@@ -61,7 +61,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 DefaultValue = "2",
                 Role = PWRFIAttributeRole.Priority
             };
-            var foundByUser = ret.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(currentUser, StringComparison.InvariantCultureIgnoreCase));
+            var foundByUser = ret.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, currentUser, StringComparison.InvariantCultureIgnoreCase));
             var rfiFoundByAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-24, AttributeDataType.Integer), Resources.Label_RFI_Found_By, PWViewColumnDataType.String)
             {
                 DefaultValue = foundByUser != null ? $"{foundByUser.Name} {foundByUser.Surname}".Trim() : currentUser

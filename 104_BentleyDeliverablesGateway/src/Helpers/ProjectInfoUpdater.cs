@@ -311,7 +311,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                         }
                         else
                         {
-                            var oldParticipant = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(email, StringComparison.InvariantCultureIgnoreCase));
+                            var oldParticipant = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, email, StringComparison.InvariantCultureIgnoreCase));
 
                             if (oldParticipant != null)
                             {
@@ -387,7 +387,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                         {
                             var oldUser =
                                 m_oldInfo.InternalParticipants.Users.FirstOrDefault(u =>
-                                    u.Email.Equals(updatedCurrentParticipant.Email.ToLower(), StringComparison.InvariantCultureIgnoreCase));
+                                    string.Equals(u.Email, updatedCurrentParticipant.Email.ToLower(), StringComparison.InvariantCultureIgnoreCase));
 
                             snapshotDelta.AddUpdatedParticipant(updatedCurrentParticipant.Email.ToLower(), new UserPermissionsWithMembership(linkedProjectId, updatedCurrentParticipant), new UserPermissionsWithMembership(linkedProjectId, oldUser));
                         }
@@ -579,7 +579,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 if (!m_isCurrentUserSet)
                 {
                     if (m_oldInfo.InternalParticipants?.Users != null)
-                        m_currentUser = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(m_oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
+                        m_currentUser = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, m_oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
                     m_isCurrentUserSet = true;
                 }
                 return m_currentUser;

@@ -213,7 +213,7 @@ namespace TransmittalLib.Helpers
         {
             var wsgProjGuid = wsgProject.Id;
 
-            var currentTeamMember = oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
+            var currentTeamMember = oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
             var currentUserIsAdmin = currentTeamMember!=null && currentTeamMember.IsAdmin;
 
             var projAttributes = new List<BTSTypes.Attribute>();
@@ -354,7 +354,7 @@ namespace TransmittalLib.Helpers
                     else
                     {
                         var oldParticipant = oldInfo.InternalParticipants.Users.FirstOrDefault(u =>
-                            u.Email.Equals(participant.Email, StringComparison.InvariantCultureIgnoreCase));
+                            string.Equals(u.Email, participant.Email, StringComparison.InvariantCultureIgnoreCase));
                         if (oldParticipant != null)
                         {
                             if (markedToRemove)

@@ -194,7 +194,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                           newParticipants.CreateRequests.Count, newParticipants.DeleteRequests.Count, newParticipants.UpdateRequests.Count);
             try
             {
-                return await m_wsgClient.Operations.SaveProjectParticipantsWithPollingAsync(m_repositoryId, newParticipants, null, null, cancellationTokenSource.Token);
+                return await m_wsgClient.Operations.SaveProjectParticipantsWithPollingAsync(m_repositoryId, newParticipants, null, null, cancellationTokenSource.Token).ConfigureAwait(false);
             }
             catch (AggregateException ex)
             {
@@ -210,7 +210,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
         private async Task UpdateProject(SyncSnapshotOldState snapshotState)
         {
             var children = new List<Task> { UpdateProjectAttributes(), UpdateProjectParticipants(snapshotState) };
-            await Task.WhenAll(children);
+            await Task.WhenAll(children).ConfigureAwait(false);
         }
 
         private void PostProcessAttributes(IEnumerable<object> response, List<Action> postRequestActions, List<Guid> newAttributeOrder)
@@ -339,7 +339,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                                 snapshotDelta.ParticipantsAdded.Add(updatedParticipant.Email.ToLower(), new UserPermissionsWithMembership(updatedParticipant));
                         }
                     }
-                    else if (m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(email, StringComparison.InvariantCultureIgnoreCase)) is PWTrInternalPerson originalUser)
+                    else if (m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, email, StringComparison.InvariantCultureIgnoreCase)) is PWTrInternalPerson originalUser)
                     {
                         if (!IsAdmin && originalUser.IsAdmin != updatedParticipant.IsAdmin)
                             throw new Exception(Resources.Error_CannotRevokeAdminPermissions);
@@ -398,7 +398,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
             if (updatedCurrentParticipant != null && CanAlterParticipants)
             {
                 if (!updatedCurrentParticipant.IsRightPublishTransmittal)
-                    await SaveSnapshot(snapshot, snapshotState);
+                    await SaveSnapshot(snapshot, snapshotState).ConfigureAwait(false);
 
                 requests.Add(m_wsgClient.ProjectParticipants.UpdateRequest(m_repositoryId, updatedCurrentParticipant.Id, new ProjectParticipant
                 {
@@ -412,7 +412,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
 
                 if (m_isSnapshotMissing)
                 {
-                    var oldParticipant = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(updatedCurrentParticipant.Email.ToLower(), StringComparison.InvariantCultureIgnoreCase));
+                    var oldParticipant = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, updatedCurrentParticipant.Email.ToLower(), StringComparison.InvariantCultureIgnoreCase));
                     snapshotDelta.AddUpdatedParticipant(updatedCurrentParticipant.Email.ToLower(), new UserPermissionsWithMembership(updatedCurrentParticipant), new UserPermissionsWithMembership(oldParticipant));
                 }
             }
@@ -752,7 +752,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                 if (!m_isCurrentUserSet)
                 {
                     if (m_oldInfo.InternalParticipants != null && m_oldInfo.InternalParticipants.Users != null)
-                        m_currentUser = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => u.Email.Equals(m_oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
+                        m_currentUser = m_oldInfo.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, m_oldInfo.CurrentUserEmail, StringComparison.CurrentCultureIgnoreCase));
 
                     m_isCurrentUserSet = true;
                 }
