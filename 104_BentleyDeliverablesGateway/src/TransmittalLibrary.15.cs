@@ -247,10 +247,9 @@ namespace Bentley.Deliverables.Gateway
 
         private string ReplaceEbObjectKey(Dictionary<EbObjectPropertyValue, string> originalIds, string value)
         {
-            var tempKey = new EbObjectPropertyValue
-                {RepositoryId = originalIds.First().Key.RepositoryId, ObjectId = value};
+            var tempKey = originalIds.Keys.FirstOrDefault(k => k.ObjectId == value);
                 
-            if (originalIds.ContainsKey(tempKey))
+            if (tempKey != null)
                 return originalIds[tempKey];
             return value;
         }

@@ -256,14 +256,17 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
 
         private string ReplaceEbObjectKey(Dictionary<EbObjectPropertyValue, string> originalIds, string value)
         {
-            var tmpId = new EbObjectPropertyValue()
+            foreach (var repositoryId in originalIds.Keys.Select(k => k.RepositoryId).Distinct())
             {
-                RepositoryId = originalIds.First().Key.RepositoryId,
-                ObjectId = value
-            };
-            if (originalIds.ContainsKey(tmpId))
-            {
-                return originalIds[tmpId];
+                var tmpId = new EbObjectPropertyValue()
+                {
+                    RepositoryId = repositoryId,
+                    ObjectId = value
+                };
+                if (originalIds.ContainsKey(tmpId))
+                {
+                    return originalIds[tmpId];
+                }
             }
             return value;
         }
