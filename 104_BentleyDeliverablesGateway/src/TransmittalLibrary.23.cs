@@ -222,7 +222,7 @@ namespace Bentley.Deliverables.Gateway
 
 
                             // Retry to upload documents
-                            return UploadPWDocumentsToBlobStorageInParallel(
+                            return await UploadPWDocumentsToBlobStorageInParallel(
                                 logScope,
                                 bentleyConnectKey,
                                 documentList,
@@ -230,7 +230,7 @@ namespace Bentley.Deliverables.Gateway
                                 parentToken,
                                 maxRamUsage,
                                 threadCountForFilesHalf,
-                                retryCounter).Result;
+                                retryCounter).ConfigureAwait(false);
                         }
                     }
                 }

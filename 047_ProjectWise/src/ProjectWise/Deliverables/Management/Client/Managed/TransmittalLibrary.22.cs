@@ -72,11 +72,20 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                             .ContinueWith(x =>
                             {
                                 semaphore.Release(); // Release the semaphore in a continuation
+                                x.GetAwaiter().GetResult();
                             }, localToken);
 
                         tasks.Add(task);
                     }
-                    await Task.WhenAll(tasks);
+                    var allTasks = Task.WhenAll(tasks);
+                    try
+                    {
+                        await allTasks;
+                    }
+                    catch (Exception) when (allTasks.Exception != null)
+                    {
+                        throw allTasks.Exception;
+                    }
                     logScope.Log("All files were successfully uploaded.");
                     return packageItemIdToNewFileIds;
                 }
@@ -120,7 +129,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
             var newMaxRamUsageForAllThreads = maxRamUsageForAllThreads / 2;
             var newThreadCountForFiles = Math.Max(1, numberOfThreads / 2);
             logScope.Log("UploadPWDocumentsToBlobStorageInParallel has failed with MaxRAM: {0} and threads for files: {1}\nRetrying with MaxRAM: {2} and threadCount: {3}", maxRamUsageForAllThreads, numberOfThreads, newMaxRamUsageForAllThreads, newThreadCountForFiles);
-            return this.UploadPWDocumentsToBlobStorageInParallel(logScope, bentleyConnectKey, documentList, parentToken, newMaxRamUsageForAllThreads, newThreadCountForFiles, retryCounter).Result;
+            return await this.UploadPWDocumentsToBlobStorageInParallel(logScope, bentleyConnectKey, documentList, parentToken, newMaxRamUsageForAllThreads, newThreadCountForFiles, retryCounter);
         }
 
         /// <summary>
