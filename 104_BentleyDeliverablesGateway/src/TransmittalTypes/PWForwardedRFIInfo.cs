@@ -80,7 +80,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 
         if (rfi.MainRecipient != null)
         {
-          if (package.Recipients.First().RejectedDate.HasValue)
+          if (rfi.MainRecipient.AckStatus == PWAckStatus.Rejected)
             rfi.RFIStatus = RFIStatuses.Rejected;
         }
       }

@@ -61,7 +61,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
                 trInfo.MainRecipient = recipients.FirstOrDefault(x => x.NeedsToRespond);
                 if (trInfo.MainRecipient != null)
                 {
-                    if (package.Recipients.First().RejectedDate != null)
+                    if (trInfo.MainRecipient.AckStatus == PWAckStatus.Rejected)
                     {
                         trInfo.RFIStatus = RFIStatuses.Rejected;
                     }
