@@ -911,7 +911,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 answer.AdvisorRecipient.Id
             };
 
-            var responses = CollectAdvisoryAnswers(logScope,
+            var responses = (CollectAdvisoryAnswers(logScope,
                 recipient.Person,
                 advisoryAnswersByIteration,
                 arr,
@@ -920,7 +920,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 answer.Answer.Iteration,
                 currentUserEmail,
                 hasRequesterAnswered || answer.AnsweredDate.HasValue,
-                newHierarchy).ToList();
+                newHierarchy) ?? []).ToList();
 
             if (answer.IsDeleted)
                 return responses;

@@ -244,7 +244,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
             get
             {
                 EnsureActiveAdvisorList();
-                return m_packageRecipients.Where(x => ((x.IsAdvisory && (!x.Person.RecipientId.HasValue || m_activeAdvisors.Contains(x.Person.RecipientId.Value))) || x.IsDelegate)).ToArray();
+                return PackageRecipients.Where(x => ((x.IsAdvisory && (!x.Person.RecipientId.HasValue || m_activeAdvisors.Contains(x.Person.RecipientId.Value))) || x.IsDelegate)).ToArray();
             }
         }
 
@@ -621,7 +621,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
             var packageRecipientsArray = packageRecipients.ToArray();
             var advisorRecipient       = packageRecipientsArray.First(x => x.Id == answer.AdvisorRecipient.Id);
             var newHierarchy           = new HashSet<Guid>(hierarchy) {answer.AdvisorRecipient.Id};
-            var advisoryAnswers = CollectAdvisoryAnswers(logScope, advisorRecipient.Person, advisoryAnswersByIteration, packageRecipientsArray, attributeTemplates, ebStorageSettings, answer.Answer.Iteration, currentUserEmail, hasRequesterAnswered || answer.AnsweredDate.HasValue, newHierarchy).ToList();
+            var advisoryAnswers = (CollectAdvisoryAnswers(logScope, advisorRecipient.Person, advisoryAnswersByIteration, packageRecipientsArray, attributeTemplates, ebStorageSettings, answer.Answer.Iteration, currentUserEmail, hasRequesterAnswered || answer.AnsweredDate.HasValue, newHierarchy) ?? new PWRFIAdvisoryResponse[0]).ToList();
             if (answer.IsDeleted)
                 return advisoryAnswers;
             advisoryAnswers.Add( new PWRFIAdvisoryResponse
