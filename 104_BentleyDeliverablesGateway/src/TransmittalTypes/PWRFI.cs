@@ -257,7 +257,15 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     try
                     {
                         var task = GetEbObjectLabels(logScope, ebStorageSettings, attr.Values, attr,
-                            (log, storage, ids) => GetEbObjectLabels(log, storage, ebClass, ids));
+                            (log, storage, ids) => GetEbObjectLabels(log, storage, ebClass, ids))
+                            .ContinueWith(t =>
+                            {
+                                if (!t.IsFaulted)
+                                    return;
+                                attr.Error = Resources.ErrorAssetWiseAttributeIdParsing;
+                                System.Diagnostics.Trace.WriteLine("Could not recognize RFI attribute values.");
+                                System.Diagnostics.Trace.WriteLine(t.Exception.ToString());
+                            });
 
                         logScope.Log("Scheduled GetEbObjectLabels tasks");
                         asyncTasks.Add(task);

@@ -215,7 +215,15 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
                     try
                     {
                         var task = GetEbObjectLabels(logScope, ebStorageSettings, attribute.Values, attribute,
-                            (log, storage, ids) => GetEbObjectLabels(log, storage, ebClass, ids));
+                            (log, storage, ids) => GetEbObjectLabels(log, storage, ebClass, ids))
+                            .ContinueWith(t =>
+                            {
+                                if (!t.IsFaulted)
+                                    return;
+                                attribute.Error = Properties.ErrorAssetWiseAttributeIdParsing;
+                                Trace.WriteLine("Could not recognize RFI attribute values.");
+                                Trace.WriteLine(t.Exception.ToString());
+                            });
                         logScope.Log("Scheduled GetEbObjectLabels tasks");
                         asyncTasks.Add(task);
                     }
