@@ -1731,7 +1731,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 {
                     detailLines.Add(Properties.Resources.History_AttachmentsCreated.Format(string.Join(", ", saveDraft.AttachementsCreated.Select(a => a.Name).ToArray())));
                 }
-                if (!string.IsNullOrWhiteSpace(saveDraft.Package.Name))
+                if (saveDraft.Package != null && !string.IsNullOrWhiteSpace(saveDraft.Package.Name))
                 {
                     detailLines.Add("{0}: {1}".Format(Properties.Resources.Prop_Subject, saveDraft.Package.Name));
                 }
@@ -1752,11 +1752,11 @@ namespace Bentley.Deliverables.Gateway.Helpers
                         detailLines.Add("{0}: {1}".Format(Properties.Resources.Prop_Priority, priorityLabel));
                     }
                 }
-                if (!string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
+                if (saveDraft.Package != null && !string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
                 {
                     detailLines.Add("{0}: {1}".Format(Properties.Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
                 }
-                if(saveDraft.Package.Properties != null && saveDraft.Package.Properties.Any())
+                if(saveDraft.Package != null && saveDraft.Package.Properties != null && saveDraft.Package.Properties.Any())
                 {
                     CheckPackagePropertiesChanges(context.LogScope, detailLines, saveDraft.Package.Properties, context.PackageProperties, context.EBStorageSettings);
                 }

@@ -1067,7 +1067,7 @@ namespace TransmittalLib.Helpers
 				{
 					list.Add(string.Format(Resources.History_AttachmentsCreated, string.Join(", ", saveDraft.AttachementsCreated.Select((SaveRFIDraft.Attachement a) => a.Name))));
 				}
-				if (!string.IsNullOrWhiteSpace(saveDraft.Package.Name))
+				if (null != saveDraft.Package && !string.IsNullOrWhiteSpace(saveDraft.Package.Name))
 				{
 					list.Add(string.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
 				}
@@ -1088,7 +1088,7 @@ namespace TransmittalLib.Helpers
 						list.Add(string.Format("{0}: {1}", Resources.Prop_Priority, priorityLabel));
 					}
 				}
-				if (!string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
+				if (null != saveDraft.Package && !string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
 				{
 					list.Add(string.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
 				}

@@ -1493,7 +1493,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                     detailLines.Add(AuditTrailHelpers.Format(Resources.History_AttachmentsCreated, String.Join(", ", saveDraft.AttachementsCreated.Select(a => a.Name))));
                 }
 
-                if (!string.IsNullOrWhiteSpace(saveDraft.Package.Name))
+                if (saveDraft.Package != null && !string.IsNullOrWhiteSpace(saveDraft.Package.Name))
                 {
                     detailLines.Add(AuditTrailHelpers.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
                 }
@@ -1520,12 +1520,12 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                     }
                 }
 
-                if (!string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
+                if (saveDraft.Package != null && !string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
                 {
                     detailLines.Add(AuditTrailHelpers.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
                 }
 
-                if (saveDraft.Package.Properties != null && saveDraft.Package.Properties.Any())
+                if (saveDraft.Package != null && saveDraft.Package.Properties != null && saveDraft.Package.Properties.Any())
                 {
                     CheckPackagePropertiesChanges(detailLines, saveDraft.Package.Properties, context.PackageProperties, context.EBStorageSettings);
                 }
