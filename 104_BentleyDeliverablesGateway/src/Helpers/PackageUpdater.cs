@@ -253,7 +253,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                              itemToMove.Type = packageItem.Type;
                                          }
 
-                                         if (existingDoc != null && m_folderIdToGuid[existingDoc.FolderId] != packageItem.Folder.Id)
+                                         if (existingDoc != null && (!m_folderIdToGuid.TryGetValue(existingDoc.FolderId, out var oldFolderGuid) || oldFolderGuid != packageItem.Folder.Id))
                                          {
                                              itemToMove.FolderId = packageItem.Folder.Id;
                                          }

@@ -198,7 +198,7 @@ namespace TransmittalLib.Helpers
                     if (oldDoc != null && ((oldDoc.DocumentType == PWTrDocType.Reference) != (packageItem.Type == PackageItemType.PwDocumentReference)))
                         move.Type = packageItem.Type;
 
-                    if (oldDoc != null && FolderIdToGuid[oldDoc.FolderId] != packageItem.Folder.Id)
+                    if (oldDoc != null && (!FolderIdToGuid.TryGetValue(oldDoc.FolderId, out var oldFolderGuid) || oldFolderGuid != packageItem.Folder.Id))
                         move.FolderId = packageItem.Folder.Id;
 
                     if (move.Type.HasValue || move.FolderId.HasValue)
@@ -425,7 +425,7 @@ namespace TransmittalLib.Helpers
                 || oldTr.ResponseDueDate.ReminderNumDays != newTr.ResponseDueDate.ReminderNumDays
                 || oldTr.ResponseDueDate.Date != newTr.ResponseDueDate.Date
                 || oldTr.ResponseDueDate.NumDays != newTr.ResponseDueDate.NumDays
-                || oldTr.CoverLetterTemplate.Id != newTr.CoverLetterTemplate.Id
+                || oldTr.CoverLetterTemplate?.Id != newTr.CoverLetterTemplate?.Id
                 || oldTr.DxmRowId != newTr.DxmRowId
                 || newTr.IsDxMatrixChanged);
 
@@ -434,7 +434,7 @@ namespace TransmittalLib.Helpers
                 package.Name, null, newTr.Classification, package.PurposeTemplate.Id,
                 package.Comment, package.IssueDueDate ?? DateTime.MinValue, package.IssueDueReminderDaysCount,
                 package.AcknowledgeDueActiveType, package.AcknowledgeDueDate, package.AcknowledgeDueDaysAfterIssue, package.AcknowledgeDueReminderDaysCount,
-                package.ResponseDueActiveType, package.ResponseDueDate, package.ResponseDueDaysAfterIssue, package.ResponseDueReminderDaysCount, coverLetterTemplateId: package.CoverLetterTemplate.Id,
+                package.ResponseDueActiveType, package.ResponseDueDate, package.ResponseDueDaysAfterIssue, package.ResponseDueReminderDaysCount, coverLetterTemplateId: package.CoverLetterTemplate?.Id,
                 dxMatrixRowId: (oldTr.DxmRowId != newTr.DxmRowId || newTr.IsDxMatrixChanged) ? package.DxMatrixRow.Id : (Guid?)null);
 
             var rootFolder = oldTr.Folders.Single(x => x.ParentId == -1);

@@ -213,7 +213,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                     {
                         moveItem.Type = packageItem.Type;
                     }
-                    if (oldDoc != null && m_folderIdToGuid[oldDoc.FolderId] != packageItem.Folder.Id)
+                    if (oldDoc != null && (!m_folderIdToGuid.TryGetValue(oldDoc.FolderId, out var oldFolderGuid) || oldFolderGuid != packageItem.Folder.Id))
                     {
                         moveItem.FolderId = packageItem.Folder.Id;
                     }
