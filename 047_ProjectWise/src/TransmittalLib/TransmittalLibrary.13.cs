@@ -7,7 +7,7 @@ namespace TransmittalLib
     using BtsAudit;
     using WSGSharp;
 
-    public class TransmittalLibrary
+    public partial class TransmittalLibrary
     {
         #region Singleton
         private static TransmittalLibrary Instance;
