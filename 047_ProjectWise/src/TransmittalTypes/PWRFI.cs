@@ -432,12 +432,14 @@ namespace TransmittalTypes
                         ReactedDate = qa.ReactedDate,
                         ReactionType = qa.ReactionType,
                         ReactionDueDate = qa.ReactionDueDate,
-                        ReactedBy = new PWTrExternalPerson
-                        {
-                            Email = qa.ReactedBy.Email,
-                            FirstName = qa.ReactedBy.Name,
-                            LastName = qa.ReactedBy.Surname
-                        }
+                        ReactedBy = qa.ReactedBy != null
+                            ? new PWTrExternalPerson
+                            {
+                                Email = qa.ReactedBy.Email,
+                                FirstName = qa.ReactedBy.Name,
+                                LastName = qa.ReactedBy.Surname
+                            }
+                            : null
                     })
                     .ToList();
 
