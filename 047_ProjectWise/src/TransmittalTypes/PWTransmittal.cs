@@ -248,7 +248,7 @@ namespace TransmittalTypes
         return tr.IssueStatus != IssueStatus.Issuing ? TransmittalStatuses.Draft : TransmittalStatuses.DispatchInProgress;
       if (tr.RecalledDate.HasValue)
         return TransmittalStatuses.Recalled;
-      return !tr.PackageRecipients.Any<OutgoingPackageRecipient>((Func<OutgoingPackageRecipient, bool>) (x => x.RejectedDate.HasValue)) ? TransmittalStatuses.DispatchCompleted : TransmittalStatuses.Rejected;
+      return tr.PackageRecipients == null || !tr.PackageRecipients.Any<OutgoingPackageRecipient>((Func<OutgoingPackageRecipient, bool>) (x => x.RejectedDate.HasValue)) ? TransmittalStatuses.DispatchCompleted : TransmittalStatuses.Rejected;
     }
 
     private static DraftIssuingStates GetDraftIssueState(OutgoingPackage tr)
@@ -331,6 +331,8 @@ namespace TransmittalTypes
       string userEmail)
     {
       IncomingPackageRecipient incomingPackageRecipient = recipients.SingleOrDefault<IncomingPackageRecipient>((Func<IncomingPackageRecipient, bool>) (r => string.Equals(r.ProjectParticipant.Account.Email, userEmail, StringComparison.InvariantCultureIgnoreCase)));
+      if (incomingPackageRecipient == null)
+        return Enumerable.Empty<PWDocResponse>();
       IDictionary<Guid, IDictionary<string, IncomingPackageItemResponseAdditionalReview>> additionalReviewsByDocAndUser = PWTransmittal.CollectAdditionalReviewsByDoc(recipients);
       return PWTransmittal.ConvertIncomingResponses(incomingPackageRecipient, additionalReviewsByDocAndUser);
     }

@@ -71,7 +71,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			}
 		}
 		public override IEnumerable<PWRelatedVersion> RelatedVersions => null;
-		public override TransmittalStatuses TransmittalStatus => GetTrStatus(m_package.IssuedDate, m_package.IssueStatus, m_package.RecalledDate, () => m_package.PackageRecipients.Any(x => x.RejectedDate.HasValue));
+		public override TransmittalStatuses TransmittalStatus => GetTrStatus(m_package.IssuedDate, m_package.IssueStatus, m_package.RecalledDate, () => m_package.PackageRecipients != null && m_package.PackageRecipients.Any(x => x.RejectedDate.HasValue));
 		public override TransmittalPurpose Purpose => m_purpose ?? (m_purpose = new TransmittalPurpose(m_package));
 
 		private Dictionary<Guid, int> GetFolderHierarchy()

@@ -187,7 +187,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.TransmittalTypes
                     m_package.IssuedDate,
                     m_package.IssueStatus,
                     m_package.RecalledDate,
-                    () => m_package.PackageRecipients.Any(x => x.RejectedDate.HasValue));
+                    () => m_package.PackageRecipients != null && m_package.PackageRecipients.Any(x => x.RejectedDate.HasValue));
             }
         }
 
