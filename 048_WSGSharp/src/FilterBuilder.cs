@@ -383,7 +383,15 @@ namespace WSGSharp
             }
             else
             {
-                select.AppendFormat("{0}'{1}'", op, Uri.EscapeDataString(value.ToString().Replace("'", "''")));
+                string text = Uri.EscapeDataString(Convert.ToString(value, CultureInfo.InvariantCulture).Replace("'", "''"));
+                if (op == " in " || op == " notin ")
+                {
+                    select.AppendFormat("{0}['{1}']", op, text);
+                }
+                else
+                {
+                    select.AppendFormat("{0}'{1}'", op, text);
+                }
             }
         }
     }
