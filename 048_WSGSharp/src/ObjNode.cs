@@ -46,7 +46,10 @@ namespace WSGSharp
         {
             foreach (var child in node.Childs)
             {
-                AddChild(child);
+                if (m_childs.TryGetValue(child.Name, out ObjNode existing))
+                    existing.MergeChilds(child);
+                else
+                    AddChild(child);
             }
         }
 
