@@ -292,16 +292,16 @@ namespace WSGSharp
 
         private static JToken ConvertWsgJsonToObjJson(JToken jToken, ObjNode objNode)
         {
-            var simplifiedJToken = SimplifyRelations(jToken);
+            var simplifiedJToken = objNode.IsArray ? null : SimplifyRelations(jToken);
 
             JToken result;
 
             if (objNode.IsArray)
             {
                 JArray childArray = new JArray();
-                foreach (JToken chilJToken in (JArray)simplifiedJToken)
+                foreach (JToken chilJToken in jToken as JArray ?? new JArray(jToken))
                 {
-                    childArray.Add(DeserializeObject((JObject)chilJToken, objNode));
+                    childArray.Add(DeserializeObject((JObject)SimplifyRelations(chilJToken), objNode));
                 }
                 result = childArray;
             }
