@@ -76,10 +76,13 @@ namespace WSGSharp
             }
 
             var securityTokenTask = m_refreshSecurityTokenTask;
-            var token = await securityTokenTask.ConfigureAwait(false);
+            if (!securityTokenTask.IsFaulted && !securityTokenTask.IsCanceled)
+            {
+                var token = await securityTokenTask.ConfigureAwait(false);
 
-            if (token.ValidTo >= DateTime.UtcNow + m_tokenExpirationBuffer)
-                return token;
+                if (token.ValidTo >= DateTime.UtcNow + m_tokenExpirationBuffer)
+                    return token;
+            }
 
             if (m_refreshSecurityTokenTask == securityTokenTask)
             {
