@@ -383,15 +383,18 @@ namespace WSGSharp
                 m_data.Add(new KeyValuePair<T, TreeBuilder>(input, treeBuilder));
             }
 
+            var target = treeBuilder.ObjNode;
             if (accessExpression == null)
                 treeBuilder.BuildSyntaxTreeByReflection(typeof(T));
             else
-                treeBuilder.BuildSyntaxTree((System.Linq.Expressions.LambdaExpression)accessExpression);
+            {
+                target = treeBuilder.BuildSyntaxTree((System.Linq.Expressions.LambdaExpression)accessExpression);
+                target.ClearChilds();
+            }
 
             foreach (var item in ((TreeBuilder<TExprBld>)expressionBuilder).Data)
             {
-                treeBuilder.ObjNode.Childs.First().ClearChilds();
-                treeBuilder.ObjNode.Childs.First().MergeChilds(item.Value.ObjNode);
+                target.MergeChilds(item.Value.ObjNode);
             }
         }
 
