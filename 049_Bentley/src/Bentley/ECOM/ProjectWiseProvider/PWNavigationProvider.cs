@@ -353,6 +353,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
                     node = CreateStaticNavNode(childKey, connection);
                     }
 
+                if (null == node) return null;
                 return GetParent(connection, node, contextMap);
                 }
             else
