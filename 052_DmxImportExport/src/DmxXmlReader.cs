@@ -257,6 +257,7 @@ namespace DmxImportExport
 				if ((!this.EOF)&&(this.Name == "Parameters"))
 				{
                     defaultParameters = new KNParameters();					
+					bool isEmpty = this.IsEmptyElement;
 					this.ReadStartElement("Parameters");
 					while ((!this.EOF)&&(this.Name == "Parameter"))
 					{
@@ -308,7 +309,8 @@ namespace DmxImportExport
 						}//end if
 						this.ReadStartElement();	
 					}//end while
-					this.ReadEndElement();		    		
+					if (!isEmpty)
+						this.ReadEndElement();		    		
 				}
 
 
