@@ -253,7 +253,10 @@ namespace DmxImportExport
                             else if("DesignMap" == node.LegacyObject.Document.DocumentType )
                             {
                                 // need to check the doc id and see if this node has the owning map, if the map is not in the doc list, add the doc
-                                docs.Add(node.LegacyObject.Document);
+                                if (!MapInList(docs, node.LegacyObject.Document.ID))
+                                {
+                                    docs.Add(node.LegacyObject.Document);
+                                }
                             }
                             else
                             { 
@@ -265,6 +268,11 @@ namespace DmxImportExport
                                 if (!m_mapsData.documents.ContainsKey(docGuidString))
                                 {
                                     RepositoryDoc reposDoc = m_knSystem.Repository.RepositoryDocFromKNDocument(node.LegacyObject.Document);
+                                    if (reposDoc == null)
+                                    {
+                                        PostMessage(m_hwndBuddy, MSG_OPERATION_ABORT, (int)Result.DocumentNotFound, 0);
+                                        return;
+                                    }
                                     m_mapsData.documents[docGuidString] = reposDoc;
                                     if (!m_mapsData.documentPaths.ContainsKey(docGuidString))
                                     {
