@@ -1016,11 +1016,15 @@ namespace DmxImportExport
         {
             string replacedString = text;
             int dollarIndex = text.IndexOf("$");
-            if(dollarIndex >= 0)
+            while(dollarIndex >= 0)
             {
-                int endIndex = text.IndexOf(")", dollarIndex);
-                string attrId = text.Substring(dollarIndex + 1, endIndex - dollarIndex - 1);
-                replacedString = string.Format("{0}{1}{2}", text.Substring(0, dollarIndex + 1), parmIDs[attrId], text.Substring(endIndex));
+                int endIndex = replacedString.IndexOf(")", dollarIndex);
+                if (endIndex < 0)
+                    break;
+                string attrId = replacedString.Substring(dollarIndex + 1, endIndex - dollarIndex - 1);
+                if (parmIDs.ContainsKey(attrId))
+                    replacedString = string.Format("{0}{1}{2}", replacedString.Substring(0, dollarIndex + 1), parmIDs[attrId], replacedString.Substring(endIndex));
+                dollarIndex = replacedString.IndexOf("$", dollarIndex + 1);
             }
             return replacedString;
         }
