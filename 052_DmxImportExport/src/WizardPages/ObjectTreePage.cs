@@ -64,7 +64,7 @@ namespace DmxImportExport.WizardPages
 		//
 		private void btnSaveToFile_Click(object sender, EventArgs e)
 		{
-			StringBuilder strName = new StringBuilder("", 260);
+			StringBuilder strName = new StringBuilder("", 1024);
 
 			int iRet = ImportExport.aaApi_FileDlg( System.IntPtr.Zero, false,
 										m_wizardForm.LocalizedResourceManager.GetLocalizedString("lblSaveLogFile"),
