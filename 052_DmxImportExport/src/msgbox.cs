@@ -166,7 +166,7 @@ namespace DmxImportExport
 					
 					AcceptButton = m_midButton;
 					CancelButton = m_rightButton;
-					m_midButton.Focus();
+					ActiveControl = m_midButton;
 					break;
 
 				case System.Windows.Forms.MessageBoxButtons.OK:
@@ -197,7 +197,7 @@ namespace DmxImportExport
 					m_rightButton.Show();
 
 					AcceptButton = m_leftButton;
-					m_leftButton.Focus();
+					ActiveControl = m_leftButton;
 					break;
 
 				case System.Windows.Forms.MessageBoxButtons.RetryCancel:
@@ -213,7 +213,7 @@ namespace DmxImportExport
 					
 					AcceptButton = m_midButton;
 					CancelButton = m_rightButton;
-					m_midButton.Focus();
+					ActiveControl = m_midButton;
 					break;
 				
 				case System.Windows.Forms.MessageBoxButtons.YesNo:
@@ -228,7 +228,7 @@ namespace DmxImportExport
 					m_rightButton.Show();
 					
 					AcceptButton = m_midButton;
-					m_midButton.Focus();
+					ActiveControl = m_midButton;
 					break;
 
 				case System.Windows.Forms.MessageBoxButtons.YesNoCancel:
@@ -247,7 +247,7 @@ namespace DmxImportExport
 					
 					AcceptButton = m_leftButton;
 					CancelButton = m_rightButton;
-					m_leftButton.Focus();
+					ActiveControl = m_leftButton;
 					break;
 
 
