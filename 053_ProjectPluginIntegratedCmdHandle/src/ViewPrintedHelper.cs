@@ -562,7 +562,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     if (_printDlgHook.PrintOutputHook.CreateSeparateFiles)
                     {
                         var doc = ProjectPlugin.Application.Instance.UIApp.ActiveUIDocument.Document;
-                        var viewsFilter = new ElementClassFilter(typeof(View));
+                        var viewsFilter = new ElementClassFilter(typeof(Autodesk.Revit.DB.View));
                         var vcol = new FilteredElementCollector(doc);
                         vcol = vcol.WherePasses(viewsFilter);
                         var fileParts = Path.GetFileNameWithoutExtension(file).Split('-');
@@ -687,7 +687,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 e.OverrideResult(taskDlgResult);
             }
 
-            if (string.IsNullOrEmpty(dlgID) && !string.IsNullOrEmpty(taskdlgArgs.Message))
+            if (string.IsNullOrEmpty(dlgID) && taskdlgArgs != null && !string.IsNullOrEmpty(taskdlgArgs.Message))
             {
                 const int IDS_EXPORT_PRINT_CANCEL_PUBLISH = 0x997C;
                 const int IDS_EXPORT_PRINT_CANCEL_PUBLISH2 = 0x1ddc;

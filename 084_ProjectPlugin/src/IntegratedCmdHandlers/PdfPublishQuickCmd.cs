@@ -577,7 +577,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 e.OverrideResult(result);
             }
 
-            if (string.IsNullOrEmpty(msgId) && !string.IsNullOrEmpty(taskDialog.Message))
+            if (string.IsNullOrEmpty(msgId) && taskDialog != null && !string.IsNullOrEmpty(taskDialog.Message))
             {
                 //Find confirmation for the print cancel
                 const int keyCancelPrint = 39292; /*"Do you want to cancel the printing or publishing process?"*/
