@@ -134,6 +134,7 @@ namespace Bentley.Deliverables.Login
                     if (ctx.Request.Path != m_urlPath)
                     {
                         ctx.Response.StatusCode = (int)HttpStatusCode.NotFound;
+                        return;
                     }
                     if (ctx.Request.Method == HttpMethods.Get)
                     {
