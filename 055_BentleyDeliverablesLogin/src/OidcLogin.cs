@@ -161,6 +161,14 @@ namespace Bentley.Deliverables.Login
             var userInfoResult = await m_oidcClient.GetUserInfoAsync(refreshTokenResponse.AccessToken).ConfigureAwait(false);
             m_logger.LogDebug("Fetch userInfo: {UserInfo}", new SerializableWrapper(userInfoResult));
 
+            if (userInfoResult == null || userInfoResult.IsError)
+            {
+                m_logger.LogWarning("Fetching userInfo has failed. Setting SavedToken to null and keeping the new refreshToken in registry");
+                this.SavedToken = null;
+                m_registryCache.SaveRefreshToken(refreshTokenResponse.RefreshToken);
+                return false;
+            }
+
             this.SavedToken = new SavedToken(refreshTokenResponse, userInfoResult);
             return true;
         }
@@ -193,7 +201,10 @@ namespace Bentley.Deliverables.Login
                     }
 
                     m_logger.LogDebug("Logging in using refreshToken from registry has failed, deleting entry in registry");
-                    m_registryCache.DeleteRefreshToken();
+                    if (m_registryCache.GetRefreshToken() == refreshTokenFromRegistry)
+                    {
+                        m_registryCache.DeleteRefreshToken();
+                    }
                     return false;
                 }
                 else
