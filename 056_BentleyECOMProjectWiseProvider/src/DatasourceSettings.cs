@@ -43,22 +43,21 @@ namespace Bentley.ECOM.ProjectWiseProvider
 			if (false == connection.ExtendedData.ContainsKey(KEY))
 			{
 				string datasourceName = connection.RepositoryIdentifier.Location;
-				if (false == s_datasourceNameToSettings.ContainsKey(datasourceName))
+				DatasourceSettings cachedSettings;
+				lock (s_datasourceNameToSettings)
 				{
-					lock (s_datasourceNameToSettings)
+					if (false == s_datasourceNameToSettings.ContainsKey(datasourceName))
 					{
-						if (false == s_datasourceNameToSettings.ContainsKey(datasourceName))
-						{
-							s_datasourceNameToSettings.Add(datasourceName, new DatasourceSettings());
-						}
+						s_datasourceNameToSettings.Add(datasourceName, new DatasourceSettings());
 					}
+					cachedSettings = s_datasourceNameToSettings[datasourceName];
 				}
 
 				lock (connection.ExtendedData)
 				{
 					if (false == connection.ExtendedData.ContainsKey(KEY))
 					{
-						connection.ExtendedDataValueSetter.Add(KEY, new DatasourceSettings(s_datasourceNameToSettings[datasourceName], connection));
+						connection.ExtendedDataValueSetter.Add(KEY, new DatasourceSettings(cachedSettings, connection));
 					}
 				}
 			}
