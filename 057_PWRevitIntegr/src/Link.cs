@@ -191,7 +191,7 @@ namespace PWRevitIntegr
             if (null == sRight)
                 return 1;
 
-            return m_name.CompareTo(sRight);
+            return string.Compare(m_name, sRight);
         }
         #endregion // IComparable implementation
 
