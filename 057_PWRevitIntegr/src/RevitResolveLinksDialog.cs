@@ -33,6 +33,7 @@ namespace PWRevitIntegr
     private List<Link> m_alreadyResolvedLinks;
 
     private List<Link> m_linksBackup;
+    private List<Link> m_linksBackupOrder;
 
 
 
@@ -79,6 +80,7 @@ namespace PWRevitIntegr
         UpdateLinks();
 
         m_linksBackup = new List<Link>();
+        m_linksBackupOrder = new List<Link>(m_links);
         foreach (Link link in m_links)
         {
           m_linksBackup.Add((Link)link.Clone());
@@ -314,12 +316,12 @@ namespace PWRevitIntegr
         return;
       }
 
-      for (int i = 0; i < m_links.Count; ++i)
+      for (int i = 0; i < m_linksBackupOrder.Count; ++i)
       {
-        m_links[i].OdmaId = m_linksBackup[i].OdmaId;
-        m_links[i].PathPW = m_linksBackup[i].PathPW;
-        m_links[i].PathPWMoniker = m_linksBackup[i].PathPWMoniker;
-        m_links[i].IsAutoResolved = m_linksBackup[i].IsAutoResolved;
+        m_linksBackupOrder[i].OdmaId = m_linksBackup[i].OdmaId;
+        m_linksBackupOrder[i].PathPW = m_linksBackup[i].PathPW;
+        m_linksBackupOrder[i].PathPWMoniker = m_linksBackup[i].PathPWMoniker;
+        m_linksBackupOrder[i].IsAutoResolved = m_linksBackup[i].IsAutoResolved;
       }
       this.UpdateLinks();
       this.btnResetAll.Enabled = false;
@@ -556,7 +558,7 @@ namespace PWRevitIntegr
         {
           ++autoResolvedCount;
         }
-        else if (!String.IsNullOrEmpty(link.PathPW))
+        else if (String.IsNullOrEmpty(link.PathPW))
         {
           ++unresolvedCount;
         }
