@@ -338,11 +338,17 @@ namespace PWRevitIntegr
             if (Win32.WM_LBUTTONUP != uMsg)
                 return false;
             RevitPlugin.Instance.CommandInProgress = true;
-            if (HookKind.StatusBarWorksets == self->Kind)
-                new Worksets().Execute();
-            else
-                new EditingRequests().Execute();
-            RevitPlugin.Instance.CommandInProgress = false;
+            try
+            {
+                if (HookKind.StatusBarWorksets == self->Kind)
+                    new Worksets().Execute();
+                else
+                    new EditingRequests().Execute();
+            }
+            finally
+            {
+                RevitPlugin.Instance.CommandInProgress = false;
+            }
             return true;
         }
 

@@ -54,8 +54,14 @@ namespace PWRevitIntegr
                     CommandBase cCommand = CommandsRegistry.GetCommand(sCommandId);
                     DS.Logger.WriteTrace("CMD STARTED: " + cCommand.GetType().Name);
                     RevitPlugin.Instance.CommandInProgress = true;
-                    cCommand.Execute();
-                    RevitPlugin.Instance.CommandInProgress = false;
+                    try
+                    {
+                        cCommand.Execute();
+                    }
+                    finally
+                    {
+                        RevitPlugin.Instance.CommandInProgress = false;
+                    }
                     DS.Logger.WriteTrace("CMD ENDED: " + cCommand.GetType().Name);
                 }
                 else
@@ -74,8 +80,14 @@ namespace PWRevitIntegr
                                     CommandBase cBase = CommandsRegistry.GetCommand(chltpr.CommandId);
                                     DS.Logger.WriteTrace("CMD STARTED: " + cBase.GetType().Name);
                                     RevitPlugin.Instance.CommandInProgress = true;
-                                    cBase.Execute();
-                                    RevitPlugin.Instance.CommandInProgress = false;
+                                    try
+                                    {
+                                        cBase.Execute();
+                                    }
+                                    finally
+                                    {
+                                        RevitPlugin.Instance.CommandInProgress = false;
+                                    }
                                     DS.Logger.WriteTrace("CMD ENDED: " + cBase.GetType().Name);
 
                                     RevitUI.ValidateRibbonState();
@@ -91,9 +103,15 @@ namespace PWRevitIntegr
                     {
                         RevitPlugin.Instance.CommandInProgress = true;
                         RevitPlugin.Instance.OpenFromDiskOrRecentListStarted = true;
-                        m_oOldHandler.Execute(parameter);
-                        RevitPlugin.Instance.OpenFromDiskOrRecentListStarted = false;
-                        RevitPlugin.Instance.CommandInProgress = false;
+                        try
+                        {
+                            m_oOldHandler.Execute(parameter);
+                        }
+                        finally
+                        {
+                            RevitPlugin.Instance.OpenFromDiskOrRecentListStarted = false;
+                            RevitPlugin.Instance.CommandInProgress = false;
+                        }
                     }
                     else
                         m_oOldHandler.Execute(parameter);
