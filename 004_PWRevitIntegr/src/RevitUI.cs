@@ -247,7 +247,7 @@ namespace PWRevitIntegr
                     if (null == lDoc)
                     {
                         // for case if we lalve doc in cache with WSCentral path but not new local path, like after 410 error if server not have data for this file
-                        lDoc = DS.DocStorage.Instance.GetDocumentByAppPath(Autodesk.Revit.DB.ModelPathUtils.ConvertModelPathToUserVisiblePath(pDocument.GetWorksharingCentralModelPath()));
+                        lDoc = pDocument.IsWorkshared ? DS.DocStorage.Instance.GetDocumentByAppPath(Autodesk.Revit.DB.ModelPathUtils.ConvertModelPathToUserVisiblePath(pDocument.GetWorksharingCentralModelPath())) : null;
 
                         if (null == lDoc)
                         {

@@ -195,7 +195,7 @@ namespace PWRevitIntegr
                 if (null == lDoc) //the doc is not registered
                 {
                     lDoc = DS.DocStorage.Instance.GetDocumentByAppPath(pDocument.PathName);
-                    if (null == lDoc)
+                    if (null == lDoc && pDocument.IsWorkshared)
                         lDoc = DS.DocStorage.Instance.GetDocumentByAppPath(ModelPathUtils.ConvertModelPathToUserVisiblePath(pDocument.GetWorksharingCentralModelPath()));
                     if (null == lDoc)
                     {

@@ -217,7 +217,7 @@ namespace PWRevitIntegr
                 doc = DocStorage.Instance.GetDocumentByAppPath(pDocument.PathName);
                 if (null == doc)
                 {
-                    doc = DocStorage.Instance.GetDocumentByAppPath(ModelPathUtils.ConvertModelPathToUserVisiblePath(pDocument.GetWorksharingCentralModelPath()));
+                    doc = pDocument.IsWorkshared ? DocStorage.Instance.GetDocumentByAppPath(ModelPathUtils.ConvertModelPathToUserVisiblePath(pDocument.GetWorksharingCentralModelPath())) : null;
                     if (null == doc)
                     {
                         m_pbDocProp.Enabled = false;
