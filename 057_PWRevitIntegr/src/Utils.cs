@@ -62,6 +62,8 @@ namespace PWRevitIntegr
         internal static DocType GetActiveDocumentType()
         {
             Document pActiveDoc = Utils.GetCurrentDocument();
+            if (null == pActiveDoc)
+                return DocType.Unknown;
             Document pActiveFamilyDoc = Utils.GetCurrentDocument();
             if (null != pActiveFamilyDoc && pActiveFamilyDoc.IsFamilyDocument)
                 return DocType.Family;
