@@ -333,7 +333,9 @@ namespace DmsApi.Storage
         {
             DmsDocument newDoc;
             if (IsStorageDocument) newDoc = Storage.Open(newDocumentOdmaid, OpenDocumentMode.ReadWrite);
-            else newDoc = Storage.OpenDetached(newDocumentOdmaid, OpenDocumentMode.ReadWrite);
+            else if (Storage != null) newDoc = Storage.OpenDetached(newDocumentOdmaid, OpenDocumentMode.ReadWrite);
+            else newDoc = FromOdmaid(DMS, newDocumentOdmaid);
+            if (newDoc == null) return null;
             if (References.Initialised) newDoc.References.Initialise();
             if (Satellites.Initialised) newDoc.Satellites.Initialise();
             return newDoc;
