@@ -49,7 +49,7 @@ namespace DmsApi.Storage
             {
                 if (Documents.ContainsKey(docOdmaid))
                 {
-                    if (mode == OpenDocumentMode.RefreshCopy) Documents[docOdmaid].UpdateLocalCopy();
+                    if ((mode & OpenDocumentMode.RefreshCopy) == OpenDocumentMode.RefreshCopy) Documents[docOdmaid].UpdateLocalCopy();
                 }
                 else
                 {
