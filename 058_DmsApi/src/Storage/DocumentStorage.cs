@@ -100,6 +100,7 @@ namespace DmsApi.Storage
                     doc.IsStorageDocument = true;
                     doc.IsReadOnly = (mode & OpenDocumentMode.ReadOnly) == OpenDocumentMode.ReadOnly;
                     DMS.Document.IncrementDocLockCounter(documentOdmaid);
+                    m_openedDocuments.Add(doc);
                     return doc;
                 }
             }
