@@ -86,7 +86,8 @@ namespace PWRevitIntegr
                         resId = resId >= 0 ? resId : 0;
                     }
                 }
-                this.cmbPlaceAt.SelectedIndex = resId;
+                if (this.cmbPlaceAt.Items.Count > 0)
+                    this.cmbPlaceAt.SelectedIndex = resId;
 
                 bSucceeded = true;
             }
