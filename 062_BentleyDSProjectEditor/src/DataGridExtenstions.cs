@@ -31,11 +31,14 @@ namespace Bentley.DSProjectEditor
                 grid.ScrollIntoView(items.Last());
                 grid.ScrollIntoView(items.First());
 
+                grid.UnselectAll();
                 foreach (var i in items)
                 {
                     DataGridRow selectedRow = grid.ItemContainerGenerator.ContainerFromItem(i) as DataGridRow;
                     if (selectedRow != null)
                         selectedRow.IsSelected = true;
+                    else
+                        grid.SelectedItems.Add(i);
                 }
             }
 
