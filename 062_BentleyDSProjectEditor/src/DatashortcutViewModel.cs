@@ -35,6 +35,8 @@ namespace Bentley.DSProjectEditor
 		{
 			_name = name;
 			_modelId = modelId;
+			DataShortcuts = allDatashortcuts;
+			ProjectViewModel = projectViewModel;
 		}
 
 		public DataShortcut DataShortcut { get; private set; }
