@@ -99,8 +99,8 @@ namespace Bentley.DSProjectEditor
                 ed.IsSelected = true;
             foreach (var v in newLast)
                 v.IsSelected = true;
-            _lastSelectedEdges = newLastEd;
-            _lastSelectedVertexes = newLast;
+            _lastSelectedEdges = newLastEd.Concat(de).ToList();
+            _lastSelectedVertexes = newLast.Concat(dv).ToList();
         }
 
         private void DatashortcutRelationsViewModel_RequestUpdateFilter(object sender, EventArgs e)
