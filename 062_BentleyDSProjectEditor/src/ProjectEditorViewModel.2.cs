@@ -432,7 +432,7 @@ namespace Bentley.DSProjectEditor
 
                 if (!hasChildrenOrUsage)
                 {
-                    toDelete.Remove(group.FirstOrDefault(ds => ds.ModelId == minModelId));
+                    toDelete.Remove(group.FirstOrDefault(ds => ds.ModelId == minModelId) ?? group.First());
                 }
             }
 
