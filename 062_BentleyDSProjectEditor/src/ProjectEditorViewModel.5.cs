@@ -35,7 +35,8 @@ namespace Bentley.DSProjectEditor
                                                 == MessageBoxResult.Yes)
             {
                 foreach (var similarDs in similarDataShortcuts)
-                    selectedShorts.Add(similarDs.Guid, new DatashortcutViewModel(similarDs, SelectedNode.ProjectModel.Project.Items.ToList(), SelectedNode.ProjectModel));
+                    if (!selectedShorts.ContainsKey(similarDs.Guid))
+                        selectedShorts.Add(similarDs.Guid, new DatashortcutViewModel(similarDs, SelectedNode.ProjectModel.Project.Items.ToList(), SelectedNode.ProjectModel));
             }                                                
 
             var allChildrenDatashortcuts = selectedShorts.Values.Select(dsvm => dsvm.DataShortcut).GetChildrenDatashortcut();
@@ -335,7 +336,7 @@ namespace Bentley.DSProjectEditor
                         existNode.IsSelected = true;
                         existNode.IsExpanded = true;
                         ExplorerView = true;
-                        return;
+                        continue;
                     }
 
                     OpenedForExploration.Remove(existNode);
