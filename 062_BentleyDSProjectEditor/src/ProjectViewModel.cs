@@ -58,6 +58,10 @@ namespace Bentley.DSProjectEditor
 
       if (reValidate || ProjectEditorViewModel.ValidateOnOpen)
       {
+        if (reValidate)
+        {
+          _errors = null;
+        }
         this.Validate();
       }
 
@@ -212,6 +216,8 @@ namespace Bentley.DSProjectEditor
       _associatedDocuments = null;
       _masterDocumentsUsage = null;
       _masterMissingRefs = null;
+      _masterDocumentMonikers = null;
+      _associatedOtherDocuments = null;
       OnPropertyChanged(PropertySupport.ExtractPropertyName(() => ReferencesToProject));
       OnPropertyChanged(PropertySupport.ExtractPropertyName(() => MasterDocuments));
       OnPropertyChanged(PropertySupport.ExtractPropertyName(() => MasterDocumentsUsage));
@@ -300,6 +306,7 @@ namespace Bentley.DSProjectEditor
     internal void ResetSourceDocumentMonikers()
     {
       _sourceDocumentMonikers = null;
+      _sourceDocumentUsage = null;
       _modelToDatashortcut = null;
       _monikerCache.Clear();
       OnPropertyChanged(PropertySupport.ExtractPropertyName(() => SourceDocumentMonikers));
