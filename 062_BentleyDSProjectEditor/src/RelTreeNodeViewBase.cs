@@ -383,7 +383,7 @@ namespace Bentley.DSProjectEditor
 				if (_children == null)
 				{
 					_children = new List<RelTreeNodeViewBase>();
-					if (!string.IsNullOrEmpty(DataShortcut.ReferenceODMAID))
+					if (DataShortcut != null && !string.IsNullOrEmpty(DataShortcut.ReferenceODMAID))
 					{
 						var sourceName = Dms.Provider.DocumentInfo.GetMoniker(DataShortcut.ReferenceODMAID);
 						if (!string.IsNullOrEmpty(sourceName))
@@ -395,7 +395,7 @@ namespace Bentley.DSProjectEditor
 							});
 						}
 					}
-					if (_children.Count == 0 && !string.IsNullOrEmpty(DataShortcut.DWGRelPath))
+					if (_children.Count == 0 && DataShortcut != null && !string.IsNullOrEmpty(DataShortcut.DWGRelPath))
 					{
 						_children.Add(new SourceTreeNodeView(this, string.Empty)
 						{
@@ -450,7 +450,7 @@ namespace Bentley.DSProjectEditor
         using (new WaitCursor())
         {
           _children = new List<RelTreeNodeViewBase>();
-          var prj = Pevm.OpenedProjects.Where(op => op.ProjectModel.Project.ODMAID == DataShortcut.Project.ODMAID).Select(op => op.ProjectModel).FirstOrDefault();
+          var prj = Pevm.OpenedProjects.Where(op => op.ProjectModel.Project.ODMAID == DataShortcut?.Project.ODMAID).Select(op => op.ProjectModel).FirstOrDefault();
           if (prj != null)
           {
             foreach (var masterOdmaId in prj.ReferencesToProject.Where(r => r.ModelId == DataShortcut.ModelId).Select(r => r.MasterOdmaid).Distinct().ToList().OrderBy(id => Dms.Provider.DocumentInfo.GetMoniker(id).GetFileName() + id.GetVersionSuffix()))
