@@ -307,7 +307,7 @@ public class RenameDialogViewModel : PropertyObservable, IDisposable
                 if (Dms.Provider.DocumentInfo.SetName(ds.DataShortcut.ReferenceODMAID, referenceSourceFileName) &&
                     Dms.Provider.DocumentInfo.SetFileName(ds.DataShortcut.ReferenceODMAID, referenceSourceFileName))
                 {
-                    ds.DataShortcut.SetSourceFileName(Path.Combine(ds.DataShortcut.Filename, referenceSourceFileName));
+                    ds.DataShortcut.SetSourceFileName(Path.Combine(Path.GetDirectoryName(ds.DataShortcut.Filename), referenceSourceFileName));
                     this.ProjectEditorViewModel.SelectedNode.ProjectModel
                         .InvalidateMoniker(ds.DataShortcut.ReferenceODMAID);
                     if (slaveDs.Any())
