@@ -119,7 +119,7 @@ namespace Bentley.Deliverables.Storage
                         foreach (DocumentPrimaryRevision response in responses)
                         {
                             Guid qidx = response.DocumentId;
-                            m_cache.Add(qidx, response);
+                            m_cache[qidx] = response;
                         }
                     }
                 }
@@ -135,7 +135,7 @@ namespace Bentley.Deliverables.Storage
             foreach (DocumentPrimaryRevision response in result)
             {
                 Guid qidx = response.DocumentId;
-                m_cache.Add(qidx, response);
+                m_cache[qidx] = response;
 
                 if (response.DocumentId == documentId)
                     document = response;
