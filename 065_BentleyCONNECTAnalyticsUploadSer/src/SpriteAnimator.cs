@@ -40,7 +40,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfigCommon
             var croppedBitmap = cropper.Source as CroppedBitmap;
             if (croppedBitmap == null) return;
             int newpos;
-            newpos = croppedBitmap.SourceRect.Width*Math.Max(0, Math.Min((int)(FrameCount*pos), FrameCount));
+            newpos = croppedBitmap.SourceRect.Width*Math.Max(0, Math.Min((int)(FrameCount*pos), FrameCount - 1));
             if (Pos == newpos) return;
             Pos = newpos;
             cropper.Source = new CroppedBitmap(croppedBitmap.Source, new Int32Rect(Pos, 0, croppedBitmap.SourceRect.Width, croppedBitmap.SourceRect.Height));
