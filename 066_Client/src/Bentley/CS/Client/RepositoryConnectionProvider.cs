@@ -88,17 +88,30 @@ namespace Bentley.CS.Client
                                                     IExtendedParameters extendedParameters)
         {
             RepositoryConnection localConnection = base.Open(session, location, connectionInfo, extendedParameters);
-            DMSSession dmsSession = localConnection.ExtendedData.GetValueAs<DMSSession>("DMSServerExtension.SessionHandle", null);
+            RepositoryConnectionService connectionService;
+            RepositoryConnection connection;
+            try
+            {
+                DMSSession dmsSession = localConnection.ExtendedData.GetValueAs<DMSSession>("DMSServerExtension.SessionHandle", null);
 
-            RepositoryConnectionService connectionService = m_get_Proxy(dmsSession);
-            ConnectionInfo emptyConnectionInfo = new ConnectionInfo();
+                connectionService = m_get_Proxy(dmsSession);
+                ConnectionInfo emptyConnectionInfo = new ConnectionInfo();
 
-            RepositoryConnection connection = connectionService.Open(session, Constants.PLUGIN_ID, location, emptyConnectionInfo, extendedParameters);
-            connection.ExtendedDataValueSetter.Add("DMSServerExtension.SessionHandle", dmsSession);
+                connection = connectionService.Open(session, Constants.PLUGIN_ID, location, emptyConnectionInfo, extendedParameters);
+                connection.ExtendedDataValueSetter.Add("DMSServerExtension.SessionHandle", dmsSession);
 
-            connection.ConnectionInfo.Fields = localConnection.ConnectionInfo.Fields;
-            ConnectionsHash.Add(connection.ConnectionID, new Pair<RepositoryConnection, RepositoryConnectionService>(localConnection, connectionService));
-            RemoteConnectionsHash.Add(localConnection.ConnectionID, connection);
+                connection.ConnectionInfo.Fields = localConnection.ConnectionInfo.Fields;
+            }
+            catch
+            {
+                base.Close(localConnection, extendedParameters);
+                throw;
+            }
+            lock (this)
+            {
+                ConnectionsHash.Add(connection.ConnectionID, new Pair<RepositoryConnection, RepositoryConnectionService>(localConnection, connectionService));
+                RemoteConnectionsHash.Add(localConnection.ConnectionID, connection);
+            }
             return connection;
         }
 
@@ -123,8 +136,11 @@ namespace Bentley.CS.Client
                 if (null != localConnection)
                 {
                     base.Close(localConnection, extendedParameters);
-                    ConnectionsHash.Remove(connection.ConnectionID);
-                    RemoteConnectionsHash.Remove(localConnection.ConnectionID);
+                    lock (this)
+                    {
+                        ConnectionsHash.Remove(connection.ConnectionID);
+                        RemoteConnectionsHash.Remove(localConnection.ConnectionID);
+                    }
                 }
             }
         }
