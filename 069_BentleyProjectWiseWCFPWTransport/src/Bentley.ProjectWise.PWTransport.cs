@@ -504,14 +504,17 @@ namespace Bentley.ProjectWise.WCF.PWTransport
             string keyString = GetChannelKeyString (dmsSession, configElement);
 
             IDuplexSessionChannel channel = null;
-            if (s_aliveChannels.ContainsKey (keyString))
+            lock (s_aliveChannelsLock)
             {
-                channel = s_aliveChannels[keyString];
-                if (channel.State != CommunicationState.Opened)
+                if (s_aliveChannels.ContainsKey (keyString))
                 {
-                    CloseChannel (channel);
-                    channel = null;
-                    s_aliveChannels.Remove (keyString);
+                    channel = s_aliveChannels[keyString];
+                    if (channel.State != CommunicationState.Opened)
+                    {
+                        CloseChannel (channel);
+                        channel = null;
+                        s_aliveChannels.Remove (keyString);
+                    }
                 }
             }
             if (channel == null)
@@ -521,12 +524,20 @@ namespace Bentley.ProjectWise.WCF.PWTransport
                 channel.Open ();
                 channel.Faulted += new EventHandler (channel_Faulted);
 
+                IDuplexSessionChannel existing = null;
                 lock (s_aliveChannelsLock)
                 {
-                    s_aliveChannels.Add (keyString, channel);
+                    if (!s_aliveChannels.TryGetValue (keyString, out existing))
+                        s_aliveChannels.Add (keyString, channel);
                 }
 
-                PerfCounters.ActiveConnections.Increment ();
+                if (existing != null)
+                {
+                    CloseChannel (channel);
+                    channel = existing;
+                }
+                else
+                    PerfCounters.ActiveConnections.Increment ();
             }
 
             return channel;
