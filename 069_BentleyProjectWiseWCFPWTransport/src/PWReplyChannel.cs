@@ -60,8 +60,7 @@ namespace Bentley.ProjectWise.WCF.PWTransport
 
         public bool TryReceiveRequest(TimeSpan timeout, out RequestContext context)
         {
-            context = Dequeue(timeout);
-            return true;
+            return EndTryReceiveRequest(BeginTryReceiveRequest(timeout, null, null), out context);
         }
 
         public IAsyncResult BeginWaitForRequest(TimeSpan timeout, AsyncCallback callback, object state)
