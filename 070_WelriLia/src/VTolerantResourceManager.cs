@@ -26,6 +26,7 @@ namespace WelriLia
             {
                 if (_localizedStringsRM == null || _cultureInfo != _loadedCultureInfo)
                 {
+                    _localizedStringsRM = null;
                     try
                     {
                         var location = Path.GetDirectoryName(new Uri(_assembly.GetName().CodeBase).LocalPath);
