@@ -62,6 +62,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
                         TimeSpan delta = DateTime.UtcNow - startTime;
                         if (taskIsComplete || (delta > jobState.MaxTimeSpan))
                             {
+                            jobState.TaskIsComplete = taskIsComplete;
                             break;
                             }
                         logger.debug(string.Format("Plugin scheduled task \"{0}\" will be repeted", "changeset publish"));
