@@ -88,7 +88,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             var proj = attachment.ProjectItem.ParentFolder.Project;
                             var references = ProjectPlugin.Utils.ReferenceUtils.GetReferencesForProject(doc, proj);
                             var theRef =
-                                references.FirstOrDefault(r => r.ProjectItem.Id == attachment.ProjectItem.Id);
+                                references.FirstOrDefault(r => r.ProjectItem != null && r.ProjectItem.Id == attachment.ProjectItem.Id);
                             if (null == theRef)
                                 continue;
 
