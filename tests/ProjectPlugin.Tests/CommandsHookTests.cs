@@ -1,7 +1,11 @@
 using System;
 using System.Collections.Generic;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Windows.Input;
+using Autodesk.Revit.UI.Events;
 using Autodesk.Windows;
+using ProjectPlugin.IntegratedCmdHandlers;
 using ProjectPlugin.Utils;
 using Xunit;
 
@@ -63,6 +67,33 @@ namespace ProjectPlugin.Tests
             Assert.True(hook.ExecuteCommand("ID_TEST_PRINT", print));
             Assert.Equal(2, hostPrint.Runs);
             Assert.Same(print, hook.GetCommendRibonItem("ID_TEST_PRINT"));
+        }
+
+        // While the plug-in publishes, the host's replace-file question is put to the user again with the file
+        // named in the host's message (the line after its first line break, up to ".pdf").
+        [Fact]
+        public void PublishReplaceFileDialog_NamesTheFileOfTheHostMessage()
+        {
+            object asked = null;
+            UIFrameworkServices.TaskDialogService.Answer = (id, properties) => { asked = properties; return 6; };
+            try
+            {
+                // The output hook's print-queue monitor needs System.Printing, which Mono lacks: the hook is not constructed.
+                var output = (PrintOutputHookBase)FormatterServices.GetUninitializedObject(typeof(RevitNativeExportPdfLocationHook));
+                var handler = new PrintHandler();
+                typeof(PrintHandler).GetField("_printDlgHook", BindingFlags.Instance | BindingFlags.NonPublic)
+                    .SetValue(handler, new PrintPdfWndHook { PrintOutputHook = output });
+                var dialog = new TaskDialogShowingEventArgs("TaskDialog_Replace_File", "Replace the file?\nTower-A101.pdf already exists.");
+
+                typeof(PrintHandler).GetMethod("RevitDlgShowingHandler", BindingFlags.Instance | BindingFlags.NonPublic)
+                    .Invoke(handler, new object[] { null, dialog });
+
+                Assert.Equal("Tower-A101", ((Dictionary<string, string>)asked)["filename"]);
+            }
+            finally
+            {
+                UIFrameworkServices.TaskDialogService.Answer = null;
+            }
         }
     }
 }
