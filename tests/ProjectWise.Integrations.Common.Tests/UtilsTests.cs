@@ -83,6 +83,14 @@ namespace ProjectWise.Integrations.Common.Tests
         }
 
         [Fact]
+        public void CustomRatioBoxTakesTheDecimalPointTypedAlone()
+        {
+            Assert.True(AttachReferenceWindow.OnlyNumeric("."));
+            Assert.True(AttachReferenceWindow.OnlyNumeric("5"));
+            Assert.False(AttachReferenceWindow.OnlyNumeric("x"));
+        }
+
+        [Fact]
         public void SizesReadAsTheUserReadsThem()
         {
             Assert.Equal("512 B", Win32.BytesToUIString(512));
