@@ -61,7 +61,7 @@ namespace PWRevitIntegr.Tests
         // as Group dialog gets its copy and the dialog's options; Reload Family (menu id 782) gives the host's file
         // dialog the family picked in the data source; a family the filter does not show is not taken. Save Group from
         // the ribbon: the host's posted command saves it, and at its next idle moment it goes into the data source; saved
-        // again under that name, as a new version.
+        // again under that name, as a new version; a group whose name holds a period is saved under its whole name.
         [Fact]
         public void HostFileDialogsGetTheDocumentsPickedInTheDataSource()
         {
@@ -90,13 +90,16 @@ namespace PWRevitIntegr.Tests
                 Assert.Equal("Group 1", File.ReadAllText(ModelFile("Group 1.rvt")));
                 RevitHost.Host.RunCommand("ID_SAVE_GROUP_TO_LIBRARY");
                 Assert.Contains("version=2", File.ReadAllText(ModelFile(".docs/Group 1.rvt.props")));
+                new FilteredElementCollector(doc).OfClass(typeof(Group)).First().Name = "Level 1.2";
+                RevitHost.Host.RunCommand("ID_SAVE_GROUP_TO_LIBRARY");
+                Assert.Equal("Level 1.2", File.ReadAllText(ModelFile("Level 1.2.rvt")));
             }
             finally
             {
                 RevitHost.Host.AnswerWindows = false;
                 RevitHost.Host.Picks.Clear();
                 doc.Close(false);
-                foreach (string file in new[] { "chair.rfa", "Group 1.rvt" })
+                foreach (string file in new[] { "chair.rfa", "Group 1.rvt", "Level 1.2.rvt" })
                 {
                     File.Delete(ModelFile(file));
                     File.Delete(ModelFile(".docs/" + file + ".props"));
