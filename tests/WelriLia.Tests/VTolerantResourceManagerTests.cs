@@ -43,6 +43,7 @@ namespace WelriLia.Tests
             Assert.Equal("Goodbye", WithCulture("de", rm => rm.GetLocalizedString("Closing")));
             Assert.Equal("Hello", WithCulture("fr", rm => rm.GetLocalizedString("Greeting")));
             Assert.Equal("Hello", WithCulture(null, rm => rm.GetLocalizedString("Greeting")));
+            Assert.Equal("Hello", WithCulture("de", rm => { rm.GetLocalizedString("Greeting"); rm.SetCulture("fr"); return rm.GetLocalizedString("Greeting"); }));
         }
 
         [Fact]
