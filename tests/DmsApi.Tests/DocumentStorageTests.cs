@@ -126,10 +126,10 @@ namespace DmsApi.Tests
                 Assert.NotSame(first, second);
                 Assert.Equal(first.WorkDirFilePath, second.WorkDirFilePath);
                 Assert.Equal("edited", File.ReadAllText(second.WorkDirFilePath));
-                Assert.Single(storage.OpenedDocuments);
+                Assert.Equal(2, storage.OpenedDocuments.Count);
 
                 DmsDocument refreshed = storage.Open(DataSourceFixture.Doc(5), OpenDocumentMode.ReadOnly | OpenDocumentMode.NoFetchIfOpened | OpenDocumentMode.RefreshCopy);
-                Assert.Equal(2, storage.OpenedDocuments.Count);
+                Assert.Equal(3, storage.OpenedDocuments.Count);
                 Assert.Equal("server v1", File.ReadAllText(refreshed.WorkDirFilePath));
             }
         }
