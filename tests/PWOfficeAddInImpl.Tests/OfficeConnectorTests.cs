@@ -194,6 +194,21 @@ namespace PWOfficeAddInImpl.Tests
             Assert.Equal("id=10\nstate=out\noutuser=bob\n", File.ReadAllText(Path.Combine(m_source, ".docs", "Pumps.xlsx.props")));
         }
 
+        // Office shuts down with two DMS workbooks open: the add-in closes them and its timer reports each close once
+        [Fact]
+        public void ExcelChecksInEveryWorkbookItClosesOnShutdown()
+        {
+            var excel = new Microsoft.Office.Interop.Excel.ApplicationClass { Visible = true };
+            Office15Connector connector = Start(excel, out PWIntegratorClass integrator);
+            integrator.OpenThroughDde(Document("Costs.xlsx", "c1", "id=9\nstate=in\n"), false);
+            integrator.OpenThroughDde(Document("Pumps.xlsx", "p1", "id=10\nstate=in\n"), false);
+            Array custom = new object[0];
+            Quit(() => connector.OnBeginShutdown(ref custom), "Pumps.xlsx");
+
+            AssertCheckedInWith("Costs.xlsx", "c1");
+            AssertCheckedInWith("Pumps.xlsx", "p1");
+        }
+
         [Fact]
         public void PowerPointSavesThePresentationToTheDmsAndChecksItInOnQuit()
         {
