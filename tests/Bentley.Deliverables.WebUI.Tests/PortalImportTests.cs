@@ -164,6 +164,16 @@ namespace Bentley.Deliverables.WebUI.Tests
         }
 
         [Fact]
+        public void AnEmptyFileIsImported()
+        {
+            var page = new PortalPage();
+
+            Assert.Equal(ImportResult.Imported, Import(page, Attachment("empty.txt", "")));
+
+            Assert.Equal("", Read("empty.txt"));
+        }
+
+        [Fact]
         public void AFileImportedBeforeIsOverwrittenWhenTheUserSaysSo()
         {
             var page = new PortalPage();
