@@ -53,5 +53,21 @@ namespace Bentley.Deliverables.Login.Tests
             Assert.EndsWith("AfterLoginLanding?success=false&error=access_denied", failed.Headers.Location.AbsoluteUri);
             LoopbackHttpListener.GetOrCreate(port).Dispose();
         }
+
+        [Fact]
+        public async Task ARequestForAnotherPathIsNotFoundAndNotTakenForTheSignInRedirect()
+        {
+            OidcLoginTests.EnsureSignInService();
+            int port = FreePort();
+            var listener = LoopbackHttpListener.GetOrCreate(port, "oidc-signin");
+            var next = listener.WaitForNextRequestAsync(30);
+
+            using (var client = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false }))
+            {
+                Assert.Equal(HttpStatusCode.NotFound, (await client.GetAsync($"http://localhost:{port}/favicon.ico")).StatusCode);
+            }
+            Assert.False(next.IsCompleted);
+            listener.Dispose();
+        }
     }
 }
