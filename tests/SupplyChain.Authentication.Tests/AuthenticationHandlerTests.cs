@@ -14,18 +14,22 @@ using Xunit;
 
 namespace SupplyChain.Authentication.Tests
 {
-    // Answers in the test's place: the OIDC authority (discovery, keys, client-credentials tokens t1, t2, ...)
+    // Answers in the test's place: the OIDC authority (discovery, keys, client-credentials tokens t1, t2, ...; none when
+    // it refuses the client)
     // and the service called, which refuses the tokens in Refused with 401.
     class LocalHandler : HttpMessageHandler
     {
         public readonly List<string> Authorizations = new List<string>();
         public readonly HashSet<string> Refused = new HashSet<string>();
         public int TokensIssued;
+        public bool RefuseClient;
 
         protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
         {
             var path = request.RequestUri.AbsolutePath;
             string json = null;
+            if (path == "/connect/token" && RefuseClient)
+                return Task.FromResult(new HttpResponseMessage(HttpStatusCode.BadRequest) { Content = new StringContent("{\"error\":\"invalid_client\"}", Encoding.UTF8, "application/json") });
             if (path == "/.well-known/openid-configuration")
                 json = "{\"issuer\":\"https://idp.test\",\"token_endpoint\":\"https://idp.test/connect/token\",\"jwks_uri\":\"https://idp.test/jwks\"}";
             else if (path == "/jwks")
@@ -90,6 +94,16 @@ namespace SupplyChain.Authentication.Tests
             _local.Refused.Add("Bearer t2");
             Assert.Equal(HttpStatusCode.Unauthorized, Get());
             Assert.Equal(new[] { "Basic abc", "Bearer t1", "Bearer t2" }, _local.Authorizations);
+        }
+
+        [Fact]
+        public void ARefusedClientFailsTheCallInsteadOfSendingItWithoutCredentials()
+        {
+            _local.RefuseClient = true;
+
+            var error = Assert.Throws<AggregateException>(() => Get());
+            Assert.IsType<TokenResponseException>(error.GetBaseException());
+            Assert.Empty(_local.Authorizations);
         }
     }
 }
