@@ -98,6 +98,22 @@ namespace Bentley.ProjectWise.LogManagementTool.Tests
         }
 
         [Fact]
+        public void Excel_SkipsALeadingBlankLine_AndKeepsAMessageThatHoldsASpacedDash()
+        {
+            string log = write("client.log", "\n2021-05-06 07:08:09,123 INFO 12 Client.Main - copied a.dgn - b.dgn\n");
+            string xlsx = Path.Combine(dir, "client.xlsx");
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
+
+            ExcelUtils.SaveLogAsXLSXOpenXML(log, xlsx);
+
+            using (SpreadsheetDocument document = SpreadsheetDocument.Open(xlsx, false))
+            {
+                Row row = Assert.Single(document.WorkbookPart.WorksheetParts.First().Worksheet.GetFirstChild<SheetData>().Elements<Row>(), r => r.RowIndex.Value > 1);
+                Assert.Equal("copied a.dgn - b.dgn", row.Elements<Cell>().ElementAt(4).CellValue.Text);
+            }
+        }
+
+        [Fact]
         public void Presets_AreFound_AndApplyingOneSwapsTheLoggingFilesItHolds()
         {
             string presets = Path.Combine(dir, "presets", "Debug");
