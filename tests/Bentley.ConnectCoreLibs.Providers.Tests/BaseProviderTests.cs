@@ -62,6 +62,12 @@ namespace Bentley.ConnectCoreLibs.Providers.Tests
             public string GetCorrelationId() => "corr-42";
         }
 
+        // The accessor of a call made outside an HTTP request, from a background task: it has no context.
+        private class NoRequest : Microsoft.AspNetCore.Http.IHttpContextAccessor
+        {
+            public Microsoft.AspNetCore.Http.HttpContext HttpContext { get; set; }
+        }
+
         [Fact]
         public async Task AnOperationAppliesTheRequestOptionsAndReturnsTheResults()
         {
@@ -140,6 +146,26 @@ namespace Bentley.ConnectCoreLibs.Providers.Tests
                 await provider.GetWidgets(null);
 
                 Assert.Equal("corr-42", server.Requests.Single().Headers["x-correlation-id"]);
+                Assert.Equal("Bearer token-1", server.Requests.Single().Headers["Authorization"]);
+            }
+        }
+
+        [Fact]
+        public async Task OutsideAnHttpRequestTheBeforeRequestEventStillAuthorizesTheRequest()
+        {
+            using (var server = new LocalWsgServer { Respond = r => Tuple.Create(200, OneWidget) })
+            {
+                var provider = new WidgetProvider(server.BaseUri);
+                var authorize = new AuthorizationHandler((sp, request, context) =>
+                {
+                    request.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", "token-1");
+                    return Task.CompletedTask;
+                });
+                var beforeRequest = BeforeRequestEvent.Event(new NoRequest(), authorize);
+                provider.Context.Events.OnBeforeRequest = context => beforeRequest(context.Request);
+
+                await provider.GetWidgets(null);
+
                 Assert.Equal("Bearer token-1", server.Requests.Single().Headers["Authorization"]);
             }
         }
