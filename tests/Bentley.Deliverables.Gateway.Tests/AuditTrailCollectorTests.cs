@@ -92,5 +92,17 @@ namespace Bentley.Deliverables.Gateway.Tests
             Assert.Contains("History items deleted: Old.pdf", records[0].Details);
             Assert.Contains("History item version removed: New.pdf", records[0].Details);
         }
+
+        [Fact]
+        public void AFirstRFIDraftSavedWithoutItsPackageIsToldInTheHistory()
+        {
+            var rows = new[] { Row(1, AuditOperationType.SaveDraft, UserType.Person, "SaveRFIDraft", @"{""QuestionsCreated"":[{""Text"":""Which pump?""}]}") };
+
+            DeliverablesServices.Start();
+            var record = AuditTrailCollector.CreateModel(new LogScope("tests").Start("audit"), rows, false, null).Single();
+
+            Assert.Contains("History new draft", record.Details);
+            Assert.Contains("Which pump?", record.Details);
+        }
     }
 }
