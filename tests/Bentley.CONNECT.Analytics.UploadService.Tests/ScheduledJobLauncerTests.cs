@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Xml;
 using Bentley.CONNECT.Analytics.UploadPluginCommon;
 using Xunit;
 
@@ -20,6 +21,19 @@ namespace Bentley.CONNECT.Analytics.UploadService.Tests
                 MaxTimeSpan = taskState.MaxTimeSpan;
                 taskState.TaskIsComplete = CompletesTask;
             }
+        }
+
+        private class EmptyQueue : IUploadPlugin, IConnectedSource, IPayloadSinkFactory
+        {
+            public int Pops;
+            public IConnectedSource GetConnectedSource(XmlNode configuration) { return this; }
+            public IList<string> GetScheduledTaskNames() { return new string[0]; }
+            public void RunScheduledTask(string taskName, IProjectServiceStatusProvider statusProvider, out bool taskIsComplete) { throw new NotSupportedException(); }
+            public void PopOutgoingItems(uint maxCount, IPayloadSink sink, out bool eos) { Pops++; eos = true; }
+            public int BentleyProductId => 1016;
+            public long BentleySiteId => 0;
+            public IPayloadSink CreateSink(int productId) { return null; }
+            public void Dispose() { }
         }
 
         private static WeekdayFlags Today()
@@ -85,6 +99,22 @@ namespace Bentley.CONNECT.Analytics.UploadService.Tests
 
             Assert.Equal(1, Launch(AllDay(WeekdayFlags.AnyDay, sleepOnIdle: 60), job, state));
             Assert.Equal(2, Launch(AllDay(WeekdayFlags.AnyDay, sleepOnIdle: 0), job, state));
+        }
+
+        [Fact]
+        public void QueuePushThatFoundTheQueueEmptySleepsBeforeItRunsAgain()
+        {
+            var queue = new EmptyQueue();
+            var push = new QueueUploadJob(queue, new XmlDocument().CreateElement("source"), queue, 100);
+            var state = new ScheduledJobRunState();
+            for (int i = 0; i < 2; i++)
+            {
+                var factory = new TaskFactory();
+                new ScheduledJobLauncer(new List<ScheduledRuns> { AllDay(WeekdayFlags.AnyDay, sleepOnIdle: 60) }, factory, push).Execute(state);
+                factory.WaitAll();
+            }
+
+            Assert.Equal(1, queue.Pops);
         }
 
         [Fact]
