@@ -71,5 +71,30 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Tests
             public void PushItems(System.Collections.Generic.IList<UploadClient.IUploadItem> contents, Func<System.Collections.Generic.IList<UploadClient.IUploadItem>, UploadClient.IUploadContainer> containerFactory) { }
             public void Dispose() { }
         }
+
+        private class CapturingSink : IPayloadSink
+        {
+            public System.Collections.Generic.IList<UploadClient.IUploadItem> Pushed;
+            public void PushItems(System.Collections.Generic.IList<UploadClient.IUploadItem> contents, Func<System.Collections.Generic.IList<UploadClient.IUploadItem>, UploadClient.IUploadContainer> containerFactory) { Pushed = contents; }
+            public void Dispose() { }
+        }
+
+        [Fact]
+        public void PushedRecordsCarryTheirSubscriptionsRootObject()
+        {
+            var source = new UploadPlugin().GetConnectedSource(Source("<dbtype>SqlServer</dbtype><server>db1</server>"));
+            Guid subscription = Guid.NewGuid(), rootObject = Guid.NewGuid();
+            var record = new DataLayer.OutgoingQueueManager.OutgoingRecord
+            {
+                RootSubscription = new DataLayer.Dto.RootSubscriptionEntry(1, subscription, "project", rootObject, true, true, true, true, 1, UploadClient.UtcDateTime.Now, null)
+            };
+            var sink = new CapturingSink();
+
+            source.GetType().GetMethod("PushToSink", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(source, new object[] { new[] { record }, sink });
+
+            var pushed = Assert.IsType<UploadClient.SubscriptionRecords>(Assert.Single(sink.Pushed));
+            Assert.Equal(rootObject.ToString("D"), pushed.RootObjectGuid);
+            Assert.Equal(subscription.ToString(), pushed.SubscriptionId);
+        }
     }
 }
