@@ -2,6 +2,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using PwdiProject;
+using PwdiProjectPresentation.Utils;
 using SolriLia;
 using Xunit;
 
@@ -30,6 +31,43 @@ namespace PwdiProjectPresentation.Tests
             };
             project.Add(folder);
             return folder;
+        }
+
+        static ProjectItem DmsVersion(Project project, ProjectFolder folder, string path, int docId, bool active)
+        {
+            var item = new ProjectItem
+            {
+                Name = path, ParentFolder = folder, IsActive = active,
+                Document = new RepositoryObjectRef { RepositoryId = @"::ODMA\DMS\D" + docId + "!Cds", RepositoryPath = path, Repository = new Repository { RepositoryType = RepositoryType.PW } }
+            };
+            project.Add(item);
+            folder.Add(item);
+            return item;
+        }
+
+        [Fact]
+        public void WithoutTheMostRecentLinksSwitchingToActiveVersionsKeepsAChosenOlderVersion()
+        {
+            using (var host = new HostFixture())
+            {
+                var pdm = new ProjectDocumentManager();
+                Assert.True(pdm.OpenProject(host.ProjectOdmaid, null, true), string.Join("; ", host.Messages));
+                ProjectDocument document = pdm.CurrentProject;
+                document.Project.UseMostRecentLinks = false;
+                ProjectFolder incoming = DmsFolder(document.Project, "In", FolderRole.DmsIncoming, 4);
+                incoming.Project = document.Project;
+                ProjectItem chosenHead = DmsVersion(document.Project, incoming, @"ds\In\a.dgn", 11, false);
+                ProjectItem chosen = DmsVersion(document.Project, incoming, @"ds\In\a.dgn?version=1", 12, true);
+                ProjectItem head = DmsVersion(document.Project, incoming, @"ds\In\b.dgn", 13, false);
+                ProjectItem older = DmsVersion(document.Project, incoming, @"ds\In\b.dgn?version=1", 14, false);
+
+                document.SwitchToActiveVersions();
+
+                Assert.True(chosen.IsActive);
+                Assert.False(chosenHead.IsActive);
+                Assert.True(head.IsActive);
+                Assert.False(older.IsActive);
+            }
         }
 
         [Fact]
