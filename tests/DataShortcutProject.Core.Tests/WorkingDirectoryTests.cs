@@ -100,6 +100,22 @@ namespace DataShortcutProject.Core.Tests
         }
 
         [Fact]
+        public void Save_KeepsAChangedMatchModeThroughAReload()
+        {
+            var wd = new WorkingDirectory(_root) { CurrentProjectId = ProjectId };
+            wd.Reload();
+            var shortcut = wd.CurrentProject.GetDataShortcutByName("CL1");
+            shortcut.UseToMatch = UseToMatch.HandleOnly;
+            shortcut.Save();
+            shortcut.UseToMatch = UseToMatch.NameOnly;
+            shortcut.Save();
+
+            var reloaded = new WorkingDirectory(_root) { CurrentProjectId = ProjectId };
+            reloaded.Reload();
+            Assert.Equal(UseToMatch.NameOnly, reloaded.CurrentProject.GetDataShortcutByName("CL1").UseToMatch);
+        }
+
+        [Fact]
         public void Package_OpensElsewhereWithTheSameShortcuts()
         {
             var wd = new WorkingDirectory(_root);
