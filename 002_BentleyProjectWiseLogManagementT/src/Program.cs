@@ -49,20 +49,7 @@ namespace Bentley.ProjectWise.LogManagementTool
                         // Create and open a new ZIP file
                         using (ZipArchive aZip = System.IO.Compression.ZipFile.Open(zipFilePath, ZipArchiveMode.Create))
                         {
-                            try
-                            {
-                                // Add the entry for each file
-                                aZip.CreateEntryFromFile(strFilePath, Path.GetFileName(strFilePath));
-
-                            }
-                            catch (Exception)
-                            {
-                                // File Copy
-                                string destinationFilePath = Path.Combine(dirToCompress, Path.GetFileName(strFilePath));
-                                File.Copy(strFilePath, destinationFilePath);
-                                aZip.CreateEntryFromFile(destinationFilePath, Path.GetFileName(destinationFilePath));
-                                File.Delete(destinationFilePath);
-                            }
+                            AddEntryForFile(aZip, strFilePath, dirToCompress);
                         }
                     }
                     else       // A ZIP File exists
@@ -70,19 +57,7 @@ namespace Bentley.ProjectWise.LogManagementTool
                         // Opens an existing zip file for updating
                         using (ZipArchive aZip = System.IO.Compression.ZipFile.Open(zipFilePath, ZipArchiveMode.Update))
                         {
-                            try
-                            {
-                                // Add the entry for each file            
-                                aZip.CreateEntryFromFile(strFilePath, Path.GetFileName(strFilePath));
-                            }
-                            catch (Exception)
-                            {
-                                // File Copy
-                                string destinationFilePath = Path.Combine(dirToCompress, Path.GetFileName(strFilePath));
-                                File.Copy(strFilePath, destinationFilePath);
-                                aZip.CreateEntryFromFile(destinationFilePath, Path.GetFileName(destinationFilePath));
-                                File.Delete(destinationFilePath);
-                            }
+                            AddEntryForFile(aZip, strFilePath, dirToCompress);
                         }
                     }
                 }
@@ -92,6 +67,26 @@ namespace Bentley.ProjectWise.LogManagementTool
             if (Directory.Exists(dirToCompress))
             {
                 Directory.Delete(dirToCompress, true);
+            }
+        }
+
+        /// <summary>
+        /// Adds the file to the zip archive; a file that cannot be read in place (still locked by the process that writes it)
+        /// is added from a copy in dirToCompress. </summary>
+        static void AddEntryForFile(ZipArchive aZip, string strFilePath, string dirToCompress)
+        {
+            try
+            {
+                // Add the entry for each file
+                aZip.CreateEntryFromFile(strFilePath, Path.GetFileName(strFilePath));
+            }
+            catch (Exception)
+            {
+                // File Copy
+                string destinationFilePath = Path.Combine(dirToCompress, Path.GetFileName(strFilePath));
+                File.Copy(strFilePath, destinationFilePath);
+                aZip.CreateEntryFromFile(destinationFilePath, Path.GetFileName(destinationFilePath));
+                File.Delete(destinationFilePath);
             }
         }
     }
