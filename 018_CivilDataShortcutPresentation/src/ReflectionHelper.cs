@@ -144,6 +144,20 @@ namespace CivilDataShortcut.Presentation
     }
 
 
+    /// <summary>The handlers of the control's routed event; none while the control has no handler store yet.</summary>
+    static RoutedEventHandlerInfo[] GetRoutedEventHandlers(object control, object fieldInfoEvent)
+    {
+      PropertyInfo piHandlerStore = control.GetType().GetProperty("EventHandlersStore", BindingFlags.Instance | BindingFlags.NonPublic);
+      object HandlerStore = piHandlerStore.GetValue(control, null);
+      if (HandlerStore == null)
+      {
+        return new RoutedEventHandlerInfo[0];
+      }
+
+      MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
+      return (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent }) ?? new RoutedEventHandlerInfo[0];
+    }
+
     public static void SubscribeRoutedEvent(object control, string eventName, Delegate beforeHandler, Delegate afterHandler)
     {
       EventInfo eInfo = control.GetType().GetEvent(eventName);
@@ -152,20 +166,7 @@ namespace CivilDataShortcut.Presentation
 
       object fieldInfoEvent = GetPublicStaticField(control.GetType(), eventFieldName);
 
-      PropertyInfo piHandlerStore = control.GetType().GetProperty("EventHandlersStore", BindingFlags.Instance | BindingFlags.NonPublic);
-      object HandlerStore = piHandlerStore.GetValue(control, null);
-
-      RoutedEventHandlerInfo[] routedEventHandlers = null;
-
-      if (HandlerStore != null)
-      {
-        MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
-        routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
-      }
-      if (routedEventHandlers == null)
-      {
-        routedEventHandlers = new RoutedEventHandlerInfo[0];
-      }
+      RoutedEventHandlerInfo[] routedEventHandlers = GetRoutedEventHandlers(control, fieldInfoEvent);
 
       // Get the EventHandlersStore instance which holds event handlers for the control.
       // Use the GetRoutedEventHandlers method on the EventHandlersStore instance 
@@ -195,20 +196,7 @@ namespace CivilDataShortcut.Presentation
       string eventFieldName = eventName + "Event";
       object fieldInfoEvent = GetPublicStaticField(control.GetType(), eventFieldName);
 
-      PropertyInfo piHandlerStore = control.GetType().GetProperty("EventHandlersStore", BindingFlags.Instance | BindingFlags.NonPublic);
-      object HandlerStore = piHandlerStore.GetValue(control, null);
-
-      RoutedEventHandlerInfo[] routedEventHandlers = null;
-
-      if (HandlerStore != null)
-      {
-        MethodInfo MethodGetRoutedEventHandlers = HandlerStore.GetType().GetMethod("GetRoutedEventHandlers", BindingFlags.Instance | BindingFlags.Public);
-        routedEventHandlers = (RoutedEventHandlerInfo[])MethodGetRoutedEventHandlers.Invoke(HandlerStore, new object[] { fieldInfoEvent });
-      }
-      if (routedEventHandlers == null)
-      {
-        routedEventHandlers = new RoutedEventHandlerInfo[0];
-      }
+      RoutedEventHandlerInfo[] routedEventHandlers = GetRoutedEventHandlers(control, fieldInfoEvent);
 
       // Get the EventHandlersStore instance which holds event handlers for the control.
       // Use the GetRoutedEventHandlers method on the EventHandlersStore instance 
