@@ -82,8 +82,7 @@ namespace Bentley.Connect.Client.Installer.Extensions
 
             LogMessage(LogLevel.Standard, "Launch Actions \n{0}", launchActions.ToString());
 
-            if (WixBA.SetupModel.PlannedAction == action
-                || Microsoft.Tools.WindowsInstallerXml.Bootstrapper.LaunchAction.Install == action
+            if (Microsoft.Tools.WindowsInstallerXml.Bootstrapper.LaunchAction.Install == action
                 || Microsoft.Tools.WindowsInstallerXml.Bootstrapper.LaunchAction.Modify == action
                 || Microsoft.Tools.WindowsInstallerXml.Bootstrapper.LaunchAction.Repair == action
                 || Microsoft.Tools.WindowsInstallerXml.Bootstrapper.LaunchAction.UpdateReplace == action
