@@ -134,8 +134,9 @@ namespace ODMAManagedArx
                 {
                     if ((oRP.Source != null) && (oRP.Source.UID != "DMS_INTEGRATION"))
                         oRP.IsEnabled = bEnablePanels;
-                    foreach (RibbonItem oBut in oRP.Source.Items)
-                        ChangeButtonState(oBut, oRP, bEnablePanels);
+                    if (oRP.Source != null)
+                        foreach (RibbonItem oBut in oRP.Source.Items)
+                            ChangeButtonState(oBut, oRP, bEnablePanels);
                 }
             }
 

@@ -169,6 +169,7 @@ namespace ODMAManagedArx
             {
                 if (oRP.Source != null && oRP.Source.UID != "DMS_INTEGRATION") oRP.IsEnabled = bEnablePanels;
 
+                if (oRP.Source == null) continue;
                 foreach (RibbonItem oRI in oRP.Source.Items)
                 {
                     ChangeButtonState(oRI, oRP, bEnablePanels);                     
