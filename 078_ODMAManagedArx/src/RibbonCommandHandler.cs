@@ -17,7 +17,9 @@ namespace ODMAManagedArx
             //This function is run when the command is executed (when the button is clicked, etc.)
             RibbonCommandButton btn = parameter as RibbonCommandButton;
             //Command must end with a newline character to be executed.
-            Application.DocumentManager.MdiActiveDocument.SendStringToExecute(command, false, true, true);
+            var doc = Application.DocumentManager.MdiActiveDocument;
+            if (doc != null)
+                doc.SendStringToExecute(command, false, true, true);
             if (btn != null)
             {
                 btn.IsCheckable = false;
