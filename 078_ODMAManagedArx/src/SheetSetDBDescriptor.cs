@@ -229,7 +229,7 @@ namespace ODMAManagedArx
             {
                 m_UnlockScheduledTime = DateTime.Now - TimeSpan.FromSeconds(SheetSetMgr.UnlockTime * 0.75);
             }
-            if (UnlockScheduled)
+            if (UnlockScheduled && m_UnlockThread != null && m_UnlockThread.IsAlive)
             {
                 odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "SSM# Unlock re-scheduled for sheet set:" + LogingName);
                 return;
@@ -237,6 +237,7 @@ namespace ODMAManagedArx
             if (m_UnlockThread == null || m_UnlockThread.ThreadState != ThreadState.Running)
             {
                 m_UnlockThread = new Thread(new ThreadStart(UnlockThread));
+                UnlockScheduled = true;
                 m_UnlockThread.Start();
                 odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "SSM# Unlock scheduled for sheet set:" + LogingName);
             }
