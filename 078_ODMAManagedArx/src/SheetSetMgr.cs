@@ -846,7 +846,12 @@ namespace ODMAManagedArx
             bool bReadOnly,
             string sDescr)
         {
-            IAcSmSheet sheet = findSheetByName(getDatabaseByName(sDatabaseName).GetSheetSet().GetSheetEnumerator(),
+            AcSmDatabase db = getDatabaseByName(sDatabaseName);
+            if (null == db)
+            {
+                return false;
+            }
+            IAcSmSheet sheet = findSheetByName(db.GetSheetSet().GetSheetEnumerator(),
                                                 sSheetName,
                                                 findFileNameInDescription(sDescr));
             return openSheetReferenceAsNewDocument(sheet, bReadOnly);
@@ -858,7 +863,12 @@ namespace ODMAManagedArx
             bool bReadOnly,
             string sDescr)
         {
-            IAcSmSheet sheet = findSheetByViewAndCategory(getDatabaseByName(sDatabaseName).GetSheetSet().GetSheetEnumerator(),
+            AcSmDatabase db = getDatabaseByName(sDatabaseName);
+            if (null == db)
+            {
+                return false;
+            }
+            IAcSmSheet sheet = findSheetByViewAndCategory(db.GetSheetSet().GetSheetEnumerator(),
                                                         sCategoryName,
                                                         sViewName,
                                                         findFileNameInDescription(sDescr));

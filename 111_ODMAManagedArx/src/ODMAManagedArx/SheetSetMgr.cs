@@ -758,6 +758,8 @@ namespace ODMAManagedArx
         public bool OpenSheetBySheetName(string sDatabaseName, string sSheetName, bool bReadOnly, string sDescr)
         {
             AcSmDatabase db = getDatabaseByName(sDatabaseName);
+            if (null == db)
+                return false;
             IAcSmSheet sheet = findSheetByName(db.GetSheetSet().GetSheetEnumerator(), sSheetName, findFileNameInDescription(sDescr));
             return openSheetReferenceAsNewDocument(sheet, bReadOnly);
         }
@@ -765,6 +767,8 @@ namespace ODMAManagedArx
         public bool OpenSheetByCategoryAndView(string sDatabaseName, string sCategoryName, string sViewName, bool bReadOnly, string sDescr)
         {
             AcSmDatabase db = getDatabaseByName(sDatabaseName);
+            if (null == db)
+                return false;
             IAcSmSheet sheet = findSheetByViewAndCategory(db.GetSheetSet().GetSheetEnumerator(), sCategoryName, sViewName, findFileNameInDescription(sDescr));
             return openSheetReferenceAsNewDocument(sheet, bReadOnly);
         }
