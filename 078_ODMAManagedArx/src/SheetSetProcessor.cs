@@ -94,7 +94,7 @@ namespace ODMAManagedArx
                 iFolderID = GetFolderID(info.Name);
                 if (iFolderID == 0 && IsVersionDir(info.Name) == true)
                 {
-                    iFolderID = GetFolderID(Directory.GetParent(sPath).Name);
+                    iFolderID = GetFolderID(info.Parent.Name);
                 }
             }
             catch
