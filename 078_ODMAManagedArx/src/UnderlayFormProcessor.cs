@@ -61,7 +61,7 @@ namespace ODMAManagedArx
         public bool IsFormRecognized(IntPtr iHWND)
         {
             Control formInstance = Control.FromHandle(iHWND);
-            return strUnderlayDialogName == formInstance.Name;
+            return formInstance != null && strUnderlayDialogName == formInstance.Name;
         }
 
         /// <summary>
