@@ -657,7 +657,7 @@ namespace ODMAManagedArx
         [DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentGetAttributeW", CharSet = CharSet.Unicode)]
         public static extern UInt32 documentGetAttribute(IntPtr docID, String mappingName,
             String attributeClass, String attributeName,
-            String attributeBuffer, int attributeBufferLen, int hierarchyOffset);
+            System.Text.StringBuilder attributeBuffer, int attributeBufferLen, int hierarchyOffset);
 
         [DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentSetAttributeW", CharSet = CharSet.Unicode)]
         public static extern UInt32 documentSetAttribute(IntPtr docID, String mappingName,
