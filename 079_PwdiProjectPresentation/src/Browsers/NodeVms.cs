@@ -206,7 +206,7 @@ namespace PwdiProjectPresentation.Browsers
         {
             foreach (var c in locations.ToList())
             {
-                if (!((FolderNodeVm) c).ContainsSelectable)
+                if (!((BrowserNodeVm) c).ContainsSelectable)
                 {
                     locations.Remove(c);
                 }
