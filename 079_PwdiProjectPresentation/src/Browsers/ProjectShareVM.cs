@@ -54,7 +54,12 @@ namespace PwdiProjectPresentation.Browsers
                _obtainRoot.ContinueWith(t =>
                {
                   _content = new ObservableCollection<BaseTreeNodeVm>();
-                  if (t.Result != null)
+                  if (t.IsFaulted)
+                  {
+                     _content.Add(new ProjectShareNodeVM(this, null, new NamedObject() {Name = t.Exception.GetBaseException().Message}));
+                     OnPropertyChanged(() => Root);
+                  }
+                  else if (t.Result != null)
                   {
                      var f = new ProjectShareFolderNodeVM(this, null, t.Result) {IsSelected = true};
                      f.UpdateContent();
