@@ -357,6 +357,7 @@ namespace PwdiProjectPresentation
                     var tempLocalPath = Path.GetTempFileName();
                     System.IO.File.Delete(tempLocalPath);
                     var dmsLocalPath = Dms.Provider.PathFromOdmaId(currentDocument);
+                    var moved = false;
 
                     if (Path.GetFullPath(sourceFileName).ToLower() != Path.GetFullPath(dmsLocalPath).ToLower())
                     {
@@ -368,6 +369,7 @@ namespace PwdiProjectPresentation
                         try
                         {
                             System.IO.File.Move(sourceFileName, tempLocalPath);
+                            moved = true;
                         }
                         catch
                         {
@@ -388,6 +390,7 @@ namespace PwdiProjectPresentation
                         Ump.Provider.WriteError(
                             string.Format(LocalizedStrings.DmsExtensions_ImportFileCreateVersion_Cannot_lock_existing_document_while_import_for__0,
                                           sourceFileName), true);
+                        if (moved) RestoreMovedFile(tempLocalPath, sourceFileName);
                         return null;
                     }
 
@@ -402,6 +405,7 @@ namespace PwdiProjectPresentation
                                     LocalizedStrings.DmsExtensions_ImportFileCreateVersion_Failed_to_create_version_while_import_for__0,
                                     sourceFileName), true);
                             Dms.Provider.Document.UnLock(currentDocument, true);
+                            if (moved) RestoreMovedFile(tempLocalPath, sourceFileName);
                             return null;
                         }
 
@@ -424,6 +428,19 @@ namespace PwdiProjectPresentation
                     if (unlock) Dms.Provider.Document.UnLock(currentDocument, true);
                 }
                 return currentDocument;
+            }
+        }
+
+        private static void RestoreMovedFile(string tempLocalPath, string sourceFileName)
+        {
+            try
+            {
+                if (!System.IO.File.Exists(sourceFileName))
+                    System.IO.File.Move(tempLocalPath, sourceFileName);
+            }
+            catch
+            {
+                Dms.Provider.WriteError("Cannot move the file back from temporary location");
             }
         }
 
