@@ -203,13 +203,13 @@ namespace PwdiProjectPresentation.Editors
                 }
                 if (dlg.ShowDialog() == true)
                 {
-                    Name = Path.GetFileName(dlg.FileName);
                     string id = dlg.FileName.GetNetworkPathFromMappedDrivePath();
                     if (!ProjectExtenstions.CanSetRepositoryId(Item, id))
                     {
                         Ump.Provider.MsgBox(LocalizedStrings.CannotBindBecauseIncluded, LocalizedStrings.Error, MessageBoxButton.OK, MessageBoxImage.Error);
                         return;
                     }
+                    Name = Path.GetFileName(dlg.FileName);
                     Item.Document = new RepositoryObjectRef()
                     {
                         Repository = new Repository()
@@ -474,7 +474,7 @@ namespace PwdiProjectPresentation.Editors
 
             set
             {
-                Item.ItemTags = value.Split(',').ToList();
+                Item.ItemTags = value.Split(',').Select(t => t.Trim()).ToList();
             }
         }
         public bool OkEnabled
