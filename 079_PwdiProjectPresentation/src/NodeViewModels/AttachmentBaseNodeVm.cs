@@ -159,6 +159,7 @@ namespace PwdiProjectPresentation.NodeViewModels
             {
                 foreach (var att in mappedPi.Attachments)
                 {
+                    if (att.ProjectItem == null) continue;
                     res |= UpdateItemCopy(att.ProjectItem, msgSessionID);
                 }
             }
