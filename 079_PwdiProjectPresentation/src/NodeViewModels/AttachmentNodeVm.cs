@@ -44,7 +44,7 @@ namespace PwdiProjectPresentation.NodeViewModels
         }
 
         public bool ShowInExplorerCmdCanExecute(object parameter)
-            => Attachment.ProjectItem.IsPwMapped || Attachment.ProjectItem.IsProjectShareMapped;
+            => Attachment.ProjectItem.IsPwMapped || Attachment.ProjectItem.IsProjectShareMapped || IsLocalMapped;
 
         public void ShowInExplorerCmdExecute(object parameter)
         {
