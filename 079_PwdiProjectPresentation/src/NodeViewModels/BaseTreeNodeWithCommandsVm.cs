@@ -42,6 +42,17 @@ namespace PwdiProjectPresentation.NodeViewModels
         _ph.ProjectDocument.ProjectReloaded += Project_ProjectReloaded;
     }
 
+    private static void Release(BaseTreeNodeWithCommandsVm node)
+    {
+      if (node == null)
+        return;
+      if (node._ph != null)
+        node._ph.ProjectDocument.ProjectReloaded -= node.Project_ProjectReloaded;
+      if (node._children != null)
+        foreach (var ch in node._children)
+          Release(ch as BaseTreeNodeWithCommandsVm);
+    }
+
     protected void UpdateContextMenu_internal()
     {
       if (ObservableCommand.Observer != null)
@@ -80,6 +91,8 @@ namespace PwdiProjectPresentation.NodeViewModels
       {
         if (_children != null) // remove all children
         {
+          foreach (var ch in _children)
+            Release(ch as BaseTreeNodeWithCommandsVm);
           _children.Clear();
           OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
         }
@@ -122,7 +135,10 @@ namespace PwdiProjectPresentation.NodeViewModels
       }
 
       foreach (var objectToDelete in objectsToDelete)
+      {
+        Release(objectToDelete);
         _children.Remove(objectToDelete);
+      }
     }
 
     public virtual void UpdateChildren(Dictionary<Guid, NamedObject> actualObjects)
@@ -212,12 +228,19 @@ namespace PwdiProjectPresentation.NodeViewModels
           {
             pl.NeedUpdate = true;
             if (_children != null) // If children were made, clear them
+            {
+              foreach (var ch in _children)
+                Release(ch as BaseTreeNodeWithCommandsVm);
               _children.Clear();
+            }
             Name = Object.Name;
             OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
             _ph.RaiseCurrentObjectUpdated(Object);
             if (_parent != null)
             {
+              if (parent._children != null)
+                foreach (var ch in parent._children)
+                  Release(ch as BaseTreeNodeWithCommandsVm);
               parent._children = null;
               _parent.OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
             }
