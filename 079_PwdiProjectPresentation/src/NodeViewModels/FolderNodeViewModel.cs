@@ -327,9 +327,12 @@ namespace PwdiProjectPresentation.NodeViewModels
                         Pfolder.Add(newFolder);
 
                         // Add folder to the tree.
-                        var firstItem = _children.FirstOrDefault(i => i is ItemNodeViewModel);
-                        var ind = firstItem != null ? _children.IndexOf(firstItem) : _children.Count; 
-                        _children.Insert(ind, new FolderNodeViewModel(this, newFolder, this._ph));
+                        if (_children != null)
+                        {
+                            var firstItem = _children.FirstOrDefault(i => i is ItemNodeViewModel);
+                            var ind = firstItem != null ? _children.IndexOf(firstItem) : _children.Count; 
+                            _children.Insert(ind, new FolderNodeViewModel(this, newFolder, this._ph));
+                        }
                         pl.NeedUpdate = true;
                         this.OnPropertyChanged(PropertySupport.ExtractPropertyName(() => this.Children));
                     }
