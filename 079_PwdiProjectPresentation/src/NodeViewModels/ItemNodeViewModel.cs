@@ -347,7 +347,7 @@ namespace PwdiProjectPresentation.NodeViewModels
 
     public bool ShowInExplorerCmdCanExecute(object parameter)
     {
-      return Pitem.IsPwMapped || Pitem.IsProjectShareMapped;
+      return Pitem.IsPwMapped || Pitem.IsProjectShareMapped || Pitem.IsLocallyMapped;
     }
 
     public void ShowInExplorerCmdExecute(object parameter)
