@@ -544,7 +544,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             project.Add(wipItem);
         }
 
-        private bool InitialiseStandardsFolder(Project project, String projectDocId, DmsApi.Folder pwFolder, bool copyStandards)
+        private bool InitialiseStandardsFolder(Project project, String projectDocId, DmsApi.Folder pwFolder, bool copyStandards, DmsApi.Folder projectFolder)
         {
             // copy standards
 
@@ -554,7 +554,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 String id;
                 try
                 {
-                    id = PwdiProjectPresentationDms.Dms.Provider.Folder.CopyFolder(pwFolder.OdmaId, pwFolder.OdmaId);
+                    id = PwdiProjectPresentationDms.Dms.Provider.Folder.CopyFolder(pwFolder.OdmaId, projectFolder != null ? projectFolder.OdmaId : pwFolder.OdmaId);
                     if (String.IsNullOrEmpty(id))
                     {
                         Ump.Provider.MsgBox(LocalizedStrings.ProjectBrowserViewModel_NewCmdExecute_Cannot_create_copy_of_standards_folder,
@@ -807,7 +807,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 // work in progress
                 InitialiseWorkInProgress(project, createPrVmDlg.WorkingDocument);
 
-                if (createPrVmDlg.PwFolder != null && !InitialiseStandardsFolder(project, odmaid, createPrVmDlg.PwFolder, createPrVmDlg.CreateCopyOfStandardsFolder))
+                if (createPrVmDlg.PwFolder != null && !InitialiseStandardsFolder(project, odmaid, createPrVmDlg.PwFolder, createPrVmDlg.CreateCopyOfStandardsFolder, createPrVmDlg.ProjectFolder))
                 {
                     return;
                 }
