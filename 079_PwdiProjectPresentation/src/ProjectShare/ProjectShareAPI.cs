@@ -104,7 +104,7 @@ namespace PwdiProjectPresentation.ProjectShare
 
             if (stringData != null)
             {
-                var byteArray = new System.Text.ASCIIEncoding().GetBytes(stringData);
+                var byteArray = new System.Text.UTF8Encoding(false).GetBytes(stringData);
                 request.ContentLength = byteArray.Length;
                 using (var dataStream = request.GetRequestStream())
                 {
