@@ -181,7 +181,10 @@ namespace PwdiProjectPresentation.ProjectStorage
             {
                 if (File == null)
                     return HttpStatusCode.NotFound;
-                return File.UnLock(new FileInfo(ApplicationFilePath).Length);
+                var res = File.UnLock(new FileInfo(ApplicationFilePath).Length);
+                if (res == HttpStatusCode.OK)
+                    _locked = false;
+                return res;
             }
             catch
             { }
@@ -203,11 +206,17 @@ namespace PwdiProjectPresentation.ProjectStorage
                 return res;
             res = File.Lock();
             if (res == HttpStatusCode.OK)
+            {
+                _locked = true;
                 return HttpStatusCode.OK;
+            }
             if (!File.IsLockedByMe)
                 return HttpStatusCode.Forbidden;
             else
+            {
+                _locked = true;
                 return HttpStatusCode.OK;
+            }
         }
 
         public HttpStatusCode Purge()
@@ -235,6 +244,7 @@ namespace PwdiProjectPresentation.ProjectStorage
                 if (res != HttpStatusCode.OK)
                     throw new FailedToUnlockException(res);
 
+                _locked = false;
                 return res;
             }
             catch (ProjectShareStorageException)
