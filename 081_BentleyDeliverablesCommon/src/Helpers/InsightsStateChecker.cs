@@ -33,10 +33,11 @@ namespace Bentley.Deliverables.Common.Helpers
         /// </summary>
         public bool InsightsEnabled(string bcKey, string accessToken)
         {
-            Client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", accessToken);
             string path = $"api/v2.0/{bcKey}/Features/IsConnected";
+            var request = new HttpRequestMessage(HttpMethod.Get, new Uri(path, uriKind: UriKind.Relative));
+            request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessToken);
 
-            HttpResponseMessage res = Task.Run(() => Client.GetAsync(new Uri(path, uriKind: UriKind.Relative))).Result;
+            HttpResponseMessage res = Task.Run(() => Client.SendAsync(request)).Result;
 
             if (res.IsSuccessStatusCode && bool.TryParse(Task.Run(() => res.Content.ReadAsStringAsync()).Result, out bool responseBody))
             {
