@@ -170,9 +170,12 @@ namespace Bentley.Deliverables.Common.Logging
 
         private void AddActiveScopes(ref string message)
         {
-            foreach (TemporaryLoggerScope scope in m_activeScopes)
+            lock (m_activeScopes)
             {
-                message += $"[{scope.ScopeName}] ";
+                foreach (TemporaryLoggerScope scope in m_activeScopes)
+                {
+                    message += $"[{scope.ScopeName}] ";
+                }
             }
         }
 
