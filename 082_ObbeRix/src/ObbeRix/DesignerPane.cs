@@ -549,6 +549,7 @@ namespace ObbeRix {
         protected void OnToolBoxPlaceBlockAndLink(Object barObject) {
             ObteNix.ObteNix graph = m_currentObteNix;
             if (null != graph && null != graph.Selection &&
+                null != graph.Selection.CurrentObject &&
                 typeof(KNGNode) == m_currentObteNix.Selection.CurrentObject.GetType()) {
                 if (barObject.GetType() == typeof(KNNodeType)) {
                     m_currentObteNix.PlaceBlockAndLink((KNNodeType)barObject, false);
@@ -1475,9 +1476,15 @@ namespace ObbeRix {
                     if (null != graphCtl.DesignMap.Document) {
                         graphCtl.DesignMap.Document.CommitChange("");
                     }
-                } catch (Exception) {
+                } catch (Exception ex) {
+                    try {
+                        // the setter saves the map again, which may be what failed
+                        graphCtl.DesignMapChanged = true;
+                    } catch (Exception) {
+                    }
                     graphCtl.StatusMessage = "";
                     graphCtl.Update();
+                    PWUtil.PWWrapper.ShowErrorMessage(ex.Message);
                 }
 
                 if (graphCtl == m_currentObteNix) {
