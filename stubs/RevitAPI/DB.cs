@@ -155,6 +155,7 @@ namespace Autodesk.Revit.DB
         public TransactionStatus Commit() { status = TransactionStatus.Committed; return status; }
         public TransactionStatus RollBack() { status = TransactionStatus.RolledBack; return status; }
         public bool HasStarted() => status == TransactionStatus.Started;
+        public bool HasEnded() => status == TransactionStatus.Committed || status == TransactionStatus.RolledBack;
         public void Dispose() { if (status == TransactionStatus.Started) RollBack(); }
     }
 

@@ -212,7 +212,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                 logErrorText = Regex.Replace(logErrorText, "this CADLinkType", "'" + attachment.Name + "'", RegexOptions.IgnoreCase);
             }
 
-            if (pTrans.HasStarted())
+            if (pTrans.HasStarted() && !pTrans.HasEnded())
             {
                 pTrans.RollBack();
             }

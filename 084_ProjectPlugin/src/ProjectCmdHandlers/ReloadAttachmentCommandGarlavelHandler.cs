@@ -169,7 +169,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
         logErrorText = Regex.Replace(logErrorText, "\"this CADLinkType\"", "'" + attachment.Name + "'", RegexOptions.IgnoreCase);
         logErrorText = Regex.Replace(logErrorText, "this CADLinkType", "'" + attachment.Name + "'", RegexOptions.IgnoreCase);
       }
-      if (pTrans.HasStarted())
+      if (pTrans.HasStarted() && !pTrans.HasEnded())
         pTrans.RollBack();
       if (!string.IsNullOrEmpty(logErrorText))
         Ump.Provider.WriteError(logErrorText, true);

@@ -136,7 +136,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
             }
             catch
             {
-                if (pTrans.HasStarted())
+                if (pTrans.HasStarted() && !pTrans.HasEnded())
                     pTrans.RollBack();
                 Ump.Provider.WriteError(string.Format(LocalizedStrings.CannotReload, attachment.Name), true);
             }
