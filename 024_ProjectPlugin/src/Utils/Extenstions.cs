@@ -161,6 +161,8 @@ namespace ProjectPlugin.Utils
 				Ump.Provider.WriteError(
 					String.Format(LocalizedStrings.Extenstions_GetNameByRule_Can_t_use_template_applied_file_name___0___as_it_exceeds_maximum_size___2____the_original_file_name___1___will_be_used_instead, newFileNameOnly, fileName, 0x7F),
 					true);
+				if (File.Exists(newFileName) && !File.Exists(filepath))
+					File.Move(newFileName, filepath);
 				newFileName = filepath;
 			}
 			return newFileName;

@@ -51,7 +51,7 @@ namespace ProjectPlugin.Utils
 
                             if (fileInfo.Exists)
                             {
-                                if (File.Exists(newFileName)) File.Delete(newFileName);
+                                if (File.Exists(newFileName) && !string.Equals(newFileName, fileInfo.FullName, StringComparison.OrdinalIgnoreCase)) File.Delete(newFileName);
 
                                 try
                                 {
@@ -84,6 +84,7 @@ namespace ProjectPlugin.Utils
             if (name.Length < 127)
             {
                 PwdiProjectPresentation.Messages.Ump.Provider.WriteError(string.Format(LocalizedStrings.Extenstions_GetNameByRule_Can_t_use_template_applied_file_name___0___as_it_exceeds_maximum_size___2____the_original_file_name___1___will_be_used_instead, oldName, name, 127), true);
+                if (File.Exists(result) && !File.Exists(filepath)) File.Move(result, filepath);
                 result = filepath;
             }
             else

@@ -51,7 +51,7 @@ namespace ProjectPlugin.Utils
                             var filename = Path.Combine(fi.Directory.FullName, newFileName + fi.Extension);
                             if (fi.Exists)
                             {
-                                if (File.Exists(filename))
+                                if (File.Exists(filename) && !string.Equals(filename, fi.FullName, StringComparison.OrdinalIgnoreCase))
                                     File.Delete(filename);
                                 fi.MoveTo(filename);
                             }
