@@ -73,10 +73,7 @@ namespace ProjectWise
         [HandleProcessCorruptedStateExceptions]
         protected virtual void Dispose(bool fromUserCode)
         {
-            if (!fromUserCode)
-            {
-                releaseResources();
-            }
+            releaseResources();
             
         }
 
