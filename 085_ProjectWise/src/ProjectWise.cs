@@ -137,7 +137,7 @@ namespace ProjectWise
                             Version pwVer = new Version(version.FileMajorPart, version.FileMinorPart, version.FileBuildPart, version.FilePrivatePart);
                             if (pwVer >= minVersion)
                             {
-                                if (null == maxVersion || pwVer < maxVersion)
+                                if (null == maxVersion || pwVer > maxVersion)
                                 {
                                     maxVersionPath = install;
                                     maxVersion = pwVer;
