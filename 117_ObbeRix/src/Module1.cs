@@ -4293,7 +4293,7 @@ internal partial class Module1
 					}
 					catch (OutOfMemoryException)
 					{
-						IntPtr ptr6 = new IntPtr((int)(*__pexit_list_size * 4u + 8u));
+						IntPtr ptr6 = new IntPtr((int)(*__pexit_list_size * 4u + 16u));
 						IntPtr ptr7 = Marshal.ReAllocHGlobal(new IntPtr((void*)ptr), ptr6);
 						ptr2 = (delegate*<void>*)((nint)ptr7.ToPointer() - (nint)ptr + (nint)ptr2);
 						ptr = (delegate*<void>*)ptr7.ToPointer();
