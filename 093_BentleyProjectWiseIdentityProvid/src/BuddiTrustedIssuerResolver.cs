@@ -180,8 +180,9 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 
             try
             {
-                WebResponse buddiWebResponse = httpWebRequest.GetResponse();
-                return DeserializeResponse(buddiWebResponse.GetResponseStream());
+                using (WebResponse buddiWebResponse = httpWebRequest.GetResponse())
+                using (Stream buddiResponseStream = buddiWebResponse.GetResponseStream())
+                    return DeserializeResponse(buddiResponseStream);
             }
             catch (Exception ex)
             {
