@@ -32,7 +32,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
             {
                 var token =
                     identityConfiguration.SecurityTokenHandlers.ReadToken(
-                        new XmlTextReader(new StringReader(dataToResolve)));
+                        new XmlTextReader(new StringReader(dataToResolve)) { DtdProcessing = DtdProcessing.Prohibit, XmlResolver = null });
                 var samlAttributes = TokenHelper.RetrieveSamlAssertionAttributes(token);
                 issuer = samlAttributes == null ? null : samlAttributes.issuer;
             }
