@@ -83,7 +83,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
 
             // see if we have expected details and config pieces we need
             var issuer = tokenAttributes == null ? null : tokenAttributes.issuer;
-            var token = identityConfiguration.SecurityTokenHandlers.ReadToken(new XmlTextReader(new StringReader(tokenString)));
+            var token = identityConfiguration.SecurityTokenHandlers.ReadToken(new XmlTextReader(new StringReader(tokenString)) { DtdProcessing = DtdProcessing.Prohibit, XmlResolver = null });
 
             // Store Issuer of the token if found.
             bool hasIssuer = !String.IsNullOrWhiteSpace(issuer);
