@@ -56,8 +56,11 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
                 Log.Debug(Logging.Namespace, this,
                     String.Format("Requesting metadata from {0} with a timeout of {1} milliseconds",
                         m_federationMetadataLocation, m_metadataRequestTimeout));
-                WebResponse response = request.GetResponse();
-                MetadataBase metadata = metadataSerializer.ReadMetadata(response.GetResponseStream());
+                MetadataBase metadata;
+                using (WebResponse response = request.GetResponse())
+                {
+                    metadata = metadataSerializer.ReadMetadata(response.GetResponseStream());
+                }
 
                 // metadata for STRS could be provided in two formats:
                 //    - either only one entity descriptor
