@@ -21,7 +21,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
         }
 
         /// <summary>
-        /// Releases the lock.
+        /// Finalizes the instance; the lock is only released by Dispose.
         /// </summary>
         ~Lock()
         {
@@ -34,7 +34,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
         /// <param name="disposing">True if manually disposed.</param>
         protected virtual void Dispose(bool disposing)
         {
-            if (m_object != null)
+            if (disposing && m_object != null)
             {
                 Monitor.Exit(m_object);
                 m_object = null;
