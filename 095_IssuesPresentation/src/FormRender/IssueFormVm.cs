@@ -114,6 +114,7 @@ namespace IssuesPresentation.FormRender {
                         }
                     });
                 });
+                _initEditors.Wait();
                 AuditTrailVm.Init(_issueViewModel, _auditTrailGrid, _propNames, _propTypes);
                 CreateCommands();
                 IssueClassName = value.Issue.Instance.className;
