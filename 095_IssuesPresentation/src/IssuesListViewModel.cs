@@ -77,7 +77,7 @@ namespace IssuesPresentation
         }
 
         public bool ProjectNotLoaded {
-            get { return (null == _project || !FailedToLoad) && !IsLoading; }
+            get { return (null == _project || FailedToLoad) && !IsLoading; }
         }
 
         public bool FailedToLoad { get; set; }
@@ -88,7 +88,7 @@ namespace IssuesPresentation
 
         public void ReloadCmdExecute(object parameter)
         {
-            if (IsLoading)
+            if (IsLoading || null == _project)
                 return;
 
             _project.RequestFormDefinitions(false);
