@@ -59,15 +59,17 @@ namespace IssuesPresentation.Utils
 			if (prop == null)
 				return;
 
-			string userDataCoding = _wnd.Left.ToString(CultureInfo.InvariantCulture)
+			Rect bounds = _wnd.RestoreBounds;
+			bool useActual = _wnd.WindowState == WindowState.Normal || bounds.IsEmpty;
+			string userDataCoding = (useActual ? _wnd.Left : bounds.Left).ToString(CultureInfo.InvariantCulture)
 				+ Delimiter
-				+ _wnd.Top.ToString(CultureInfo.InvariantCulture)
+				+ (useActual ? _wnd.Top : bounds.Top).ToString(CultureInfo.InvariantCulture)
 				+ Delimiter
-				+ _wnd.ActualWidth.ToString(CultureInfo.InvariantCulture)
+				+ (useActual ? _wnd.ActualWidth : bounds.Width).ToString(CultureInfo.InvariantCulture)
 				+ Delimiter
-				+ _wnd.ActualHeight.ToString(CultureInfo.InvariantCulture)
+				+ (useActual ? _wnd.ActualHeight : bounds.Height).ToString(CultureInfo.InvariantCulture)
 				+ Delimiter
-				+ _wnd.WindowState;
+				+ (_wnd.WindowState == WindowState.Minimized ? WindowState.Normal : _wnd.WindowState);
 
 			prop.SetValue(Properties.Settings.Default, userDataCoding);
 			Properties.Settings.Default.Save();
