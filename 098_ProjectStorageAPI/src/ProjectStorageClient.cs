@@ -168,6 +168,7 @@ namespace ProjectStorageAPI
                         };
                     }
                     respStream.CopyTo(stream);
+                    stream.Position = 0;
                     JavaScriptSerializer serializer = new JavaScriptSerializer();
                     Revision rev2 = serializer.Deserialize<Revision>(response.Headers.Get("Revision"));
 
