@@ -178,7 +178,7 @@ namespace Bentley.REST.Yarc.Builders.WsgBuilders
 				}
 
 				writer.WritePropertyName("schemaName");
-				writer.WriteValue(Registry.GetEntitySchemaName(RepoEntityType));
+				writer.WriteValue(Registry.GetEntitySchemaName(currentRelated.RelatedInstanceType));
 
 				writer.WritePropertyName("className");
 				writer.WriteValue(Registry.GetEntityName(currentRelated.RelatedInstanceType));
