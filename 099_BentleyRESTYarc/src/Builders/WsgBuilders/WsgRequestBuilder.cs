@@ -18,6 +18,7 @@ namespace Bentley.REST.Yarc.Builders.WsgBuilders
 
 		private HttpClient m_providedBasicClient;
 		private HttpClient m_providedHandlerClient;
+		private HttpClientHandler m_providedHandler;
 
 		public ITypeRegistry Registry { get; } = TypeRegistry.Instance;
 
@@ -71,21 +72,20 @@ namespace Bentley.REST.Yarc.Builders.WsgBuilders
 			if (m_providedBasicClient == null)
 			{
 				m_providedBasicClient = new HttpClient();
+				m_providedBasicClient.Timeout = TimeSpan.FromMinutes(2);
 			}
-			
-			m_providedBasicClient.Timeout = TimeSpan.FromMinutes(2);
 
 			return ExecuteAsync(m_providedBasicClient);
 		}
 
 		public Task<IExecutionResult<TRepoEntity>> ExecuteAsync(HttpClientHandler clientHandler)
 		{
-			if (m_providedHandlerClient == null)
+			if (m_providedHandlerClient == null || !ReferenceEquals(m_providedHandler, clientHandler))
 			{
+				m_providedHandler = clientHandler;
 				m_providedHandlerClient = new HttpClient(clientHandler);
+				m_providedHandlerClient.Timeout = TimeSpan.FromMinutes(2);
 			}
-			
-			m_providedHandlerClient.Timeout = TimeSpan.FromMinutes(2);
 
 			return ExecuteAsync(m_providedHandlerClient);
 		}
