@@ -29,7 +29,7 @@ namespace Bentley.REST.Yarc.Contracts
                     if (property.PropertyType.IsArray)
                     {
                         writer.WriteStartArray();
-                        foreach (var arrayValue in (object[]) propertyValue)
+                        foreach (var arrayValue in (Array) propertyValue)
                         {
                             writer.WriteValue(arrayValue);
                         }
