@@ -54,7 +54,7 @@ namespace ODMAManagedArx.MgdUtils
                     //adding the child that is the right type
                     visualCollection.Add(child as T);
                 }
-                else if (child != null)
+                if (child != null)
                 {
                     //Dig more levels down looking for requested elements
                     child.GetVisualChildCollection<T>(visualCollection);

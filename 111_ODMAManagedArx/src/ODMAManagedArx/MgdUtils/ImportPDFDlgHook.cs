@@ -57,7 +57,7 @@ namespace ODMAManagedArx.MgdUtils
                 {
                     visualCollection.Add(child as T);
                 }
-                else if (child != null)
+                if (child != null)
                 {
                     GetVisualChildCollection(child, visualCollection);
                 }
