@@ -30,6 +30,7 @@ namespace Bentley.ConnectCoreLibs.Providers
         private readonly Policy<Uri> _syncPolicy;
         private readonly Dictionary<string, Uri> _fallbackDict;
         private const string FALLBACK_CACHE_KEY = "CacheKey";
+        private const string BACKUP_CACHE_KEY = "BackupCacheKey";
 
         public BuddiUrlProvider(HttpClient httpClient, IMemoryCache cache, IDistributedCache distCache, BuddiOptions buddiOptions, ILogger<BuddiUrlProvider> logger)
         {
@@ -210,6 +211,7 @@ namespace Bentley.ConnectCoreLibs.Providers
 
             var context = new Context();
             context.Add(FALLBACK_CACHE_KEY, buddiKey);
+            context.Add(BACKUP_CACHE_KEY, cacheKey);
 
             return await _asyncPolicy.ExecuteAsync(async c =>
             {
@@ -226,8 +228,15 @@ namespace Bentley.ConnectCoreLibs.Providers
 
                 if (_distCache != null)
                 {
-                    await _distCache.SetStringAsync(cacheKey + "_backup", resolvedUrl.ToString(),
-                        new DistributedCacheEntryOptions { AbsoluteExpirationRelativeToNow = TimeSpan.FromDays(3) }).ConfigureAwait(false);
+                    try
+                    {
+                        await _distCache.SetStringAsync(cacheKey + "_backup", resolvedUrl.ToString(),
+                            new DistributedCacheEntryOptions { AbsoluteExpirationRelativeToNow = TimeSpan.FromDays(3) }).ConfigureAwait(false);
+                    }
+                    catch (Exception ex)
+                    {
+                        _logger.LogWarning(ex, $"Could not store backup for BUDDI url {buddiKey}");
+                    }
                 }
 
                 return resolvedUrl;
@@ -246,6 +255,7 @@ namespace Bentley.ConnectCoreLibs.Providers
 
             var context = new Context();
             context.Add(FALLBACK_CACHE_KEY, buddiKey);
+            context.Add(BACKUP_CACHE_KEY, cacheKey);
 
             return _syncPolicy.Execute(c =>
             {
@@ -262,8 +272,15 @@ namespace Bentley.ConnectCoreLibs.Providers
 
                 if (_distCache != null)
                 {
-                    _distCache.SetString(cacheKey + "_backup", resolvedUrl.ToString(),
-                        new DistributedCacheEntryOptions { AbsoluteExpirationRelativeToNow = TimeSpan.FromDays(3) });
+                    try
+                    {
+                        _distCache.SetString(cacheKey + "_backup", resolvedUrl.ToString(),
+                            new DistributedCacheEntryOptions { AbsoluteExpirationRelativeToNow = TimeSpan.FromDays(3) });
+                    }
+                    catch (Exception ex)
+                    {
+                        _logger.LogWarning(ex, $"Could not store backup for BUDDI url {buddiKey}");
+                    }
                 }
 
                 return resolvedUrl;
@@ -346,7 +363,8 @@ namespace Bentley.ConnectCoreLibs.Providers
             // Try to look inside dist cache, if its enabled. When all other buddi machanisms fail.
             if (_distCache != null)
             {
-                url = await _distCache.GetStringAsync(GetCacheKey((string)buddiKey, null) + "_backup").ConfigureAwait(false);
+                context.TryGetValue(BACKUP_CACHE_KEY, out var backupKey);
+                url = await _distCache.GetStringAsync(((string)backupKey ?? GetCacheKey((string)buddiKey, null)) + "_backup").ConfigureAwait(false);
             }
 
             if (!string.IsNullOrEmpty(url))
@@ -371,7 +389,8 @@ namespace Bentley.ConnectCoreLibs.Providers
             // Try to look inside dist cache, if its enabled. When all other buddi machanisms fail.
             if (_distCache != null)
             {
-                url = _distCache.GetString(GetCacheKey((string)buddiKey, null) + "_backup");
+                context.TryGetValue(BACKUP_CACHE_KEY, out var backupKey);
+                url = _distCache.GetString(((string)backupKey ?? GetCacheKey((string)buddiKey, null)) + "_backup");
             }
 
             if (!string.IsNullOrEmpty(url))
