@@ -191,7 +191,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 m_portalEmailToPWEmail = (
                     from u in this.UsersTracked
                     where !string.IsNullOrEmpty( u.Value.PortalEmail ) && !u.Value.PortalEmail.Equals( u.Key )
-                    select new { u.Key, value = u.Value.PortalEmail.ToLower() } ).ToDictionary( u => u.value, u => u.Key );
+                    select new { u.Key, value = u.Value.PortalEmail.ToLower() } ).GroupBy( u => u.value ).ToDictionary( g => g.Key, g => g.First().Key );
             }
         }
 
