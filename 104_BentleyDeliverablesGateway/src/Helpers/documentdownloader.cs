@@ -56,6 +56,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     {
                         try
                         {
+                            tokenSoruce.Token.ThrowIfCancellationRequested();
                             progress?.Invoke(docId, -1);
                             var result = DownloadDocument(docId, directory);
                             progress?.Invoke(docId, 100);
@@ -65,7 +66,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                         {
                             semaphore.Release();
                         }
-                    }, tokenSoruce.Token));
+                    }));
                 }
 
                 return await Task.WhenAll(downloadTasks.ToArray()).ConfigureAwait(false);
