@@ -41,35 +41,35 @@ namespace Bentley.Deliverables.Gateway
                 int totalUploadFilesCount = documentList.Count;
                 // adjust for decimals up and not towards zero (1.4 should be 2 not 1)
                 int pageNum = (int)Math.Ceiling((double)totalUploadFilesCount / PageSize);
-                for (int page = 0; page < pageNum;)
+                for (int offset = 0; offset < totalUploadFilesCount;)
                 {
                     parentToken.ThrowIfCancellationRequested();
                     // each file might have different file size (100mb, 2kb, etc.), so have to limit number of files that are being process at a time so that we won't take too much memory, or take too long to collect data for upload.
 
                     int totalOnGoingFileSizeInMb = 0;
                     int maximumAllowedFileSizeInMB = maxRamUsageForAllThreads / 1048576;
-                    int numberOfFilePerRun = threadCountForFiles == null ? PageSize : threadCountForFiles.Value;
+                    int numberOfFilePerRun = threadCountForFiles == null || threadCountForFiles == 0 ? PageSize : threadCountForFiles.Value;
                     if (threadCountForFiles == null || threadCountForFiles == 0)//we have not configured, go to default
                     {
                         if (maxRamUsageForAllThreads == 0)//we have not configured this either, do not limit the file size
                         {
                             maximumAllowedFileSizeInMB = Int32.MaxValue;
                         }
-                        if (totalUploadFilesCount - page * PageSize < PageSize)
+                        if (totalUploadFilesCount - offset < PageSize)
                         {
-                            numberOfFilePerRun = totalUploadFilesCount - page * PageSize;
+                            numberOfFilePerRun = totalUploadFilesCount - offset;
                         }
                     }
                     //if both are configured, threadCountForFiles would be used first.
                     logScope.Log("shared file storage threaded file would be uploaded at {0} on each page, max file size per page is {1} MB", numberOfFilePerRun, maximumAllowedFileSizeInMB, numberOfFilePerRun);
-                    logScope.Log("calculating file size {" + page * PageSize + "} to {" + (page + 1) * PageSize + "} out of {" + totalUploadFilesCount + "}");
+                    logScope.Log("calculating file size {" + offset + "} to {" + (offset + PageSize) + "} out of {" + totalUploadFilesCount + "}");
                     var documentAndSizeList = new List<Tuple<ProjectWiseFileExport.Result, Int64>>();
 
                     int s = 0;
                     // 1. calculating file size total, and exclude files that are too big
-                    for (; s < numberOfFilePerRun && (page * PageSize + s) < totalUploadFilesCount; ++s)
+                    for (; s < numberOfFilePerRun && (offset + s) < totalUploadFilesCount; ++s)
                     {
-                        ProjectWiseFileExport.Result currentDocument = documentList[page * PageSize + s];
+                        ProjectWiseFileExport.Result currentDocument = documentList[offset + s];
                         var fileAttribute = new FileInfo(currentDocument.Path);
                         try
                         {
@@ -93,8 +93,8 @@ namespace Bentley.Deliverables.Gateway
                             documentAndSizeList.Add(new Tuple<ProjectWiseFileExport.Result, Int64>(currentDocument, 0));
                         }
                     }
-                    logScope.Log("{" + (documentAndSizeList.Count + page * PageSize) + "} files size has been calculated with a total size {" + totalOnGoingFileSizeInMb + " MB}, {" + (totalUploadFilesCount - s - page * PageSize) + "} is left");
-                    page += (s / PageSize + 1);
+                    logScope.Log("{" + (documentAndSizeList.Count + offset) + "} files size has been calculated with a total size {" + totalOnGoingFileSizeInMb + " MB}, {" + (totalUploadFilesCount - s - offset) + "} is left");
+                    offset += s;
 
                     // 2. uploading in batches.
                     var tokenSource = CancellationTokenSource.CreateLinkedTokenSource(localTokenSource.Token);
@@ -159,6 +159,7 @@ namespace Bentley.Deliverables.Gateway
                     {
                         throw userFriendlyException;
                     }
+                    localTokenSource.Token.ThrowIfCancellationRequested();
 
                 } // for loop for pages
                 return packageItemIdToNewFileIds;
