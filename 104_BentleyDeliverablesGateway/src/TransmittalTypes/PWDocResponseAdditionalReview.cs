@@ -150,7 +150,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
             var pendingResponders = CollectPendingResponders(packageItem, recipients);
 
             return packageItem.Responses.SelectMany(r => r.AdditionalReviews.Where(a => !a.IsDeleted && recipients.ContainsKey(a.RecipientId))
-                .Select(a => new PWDocResponseAdditionalReview(a, recipients[r.RecipientId]?.PersonEmail, false,
+                .Select(a => new PWDocResponseAdditionalReview(a, recipients.ContainsKey(r.RecipientId) ? recipients[r.RecipientId]?.PersonEmail : null, false,
                     recipients[a.RecipientId], possibleResponses, !pendingResponders.Contains(r.RecipientId))));
         }
 
