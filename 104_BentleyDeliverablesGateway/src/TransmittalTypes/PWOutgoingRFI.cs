@@ -125,7 +125,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
         public override DateTime? FoundDate => m_package.Questions.FirstOrDefault()?.FoundDate;
 
         private IEnumerable<PWRFIRecipient> m_recipients;
-        private IEnumerable<PWRFIRecipient> Recipients => m_recipients ?? (m_recipients = m_package.Recipients.Select(ConvertRfiRecipient));
+        private IEnumerable<PWRFIRecipient> Recipients => m_recipients ?? (m_recipients = m_package.Recipients?.Select(ConvertRfiRecipient) ?? Enumerable.Empty<PWRFIRecipient>());
 
         public override PWRFIRecipient MainRecipient => Recipients.FirstOrDefault(x => x.NeedsToRespond);
 
