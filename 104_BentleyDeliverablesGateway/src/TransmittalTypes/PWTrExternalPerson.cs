@@ -363,7 +363,10 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 		/// <param name="projectParticipant">ProjectParticipant details from DB</param>
 		public PWTrExternalPerson(ProjectParticipant projectParticipant)
 			: this(
-				projectParticipant.UserInfo, true)
+				projectParticipant.UserInfo?.Email,
+				projectParticipant.UserInfo?.FirstName,
+				projectParticipant.UserInfo?.LastName,
+				true)
 		{
 			this.Role = projectParticipant.Role;
 			this.ProjectLinkName = projectParticipant.Project == null
