@@ -118,6 +118,7 @@ namespace BTSTypes.Objects
         [Newtonsoft.Json.JsonProperty(PropertyName = "PackageUrls", Required = Newtonsoft.Json.Required.AllowNull)]
         public object PackageUrls { get; set; }
 
+        [Newtonsoft.Json.JsonProperty(PropertyName = "ContextStatus")]
         public ContextStatus ContextStatus { get; set; }
 
         [Newtonsoft.Json.JsonProperty(PropertyName = "ConfidentialPackageAccess", Required = Newtonsoft.Json.Required.AllowNull)]
