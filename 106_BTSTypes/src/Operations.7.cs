@@ -15,6 +15,10 @@ namespace BTSTypes
             {
                 entity.Purpose = new ProjectPurpose { Id = Guid.Empty, Project = new Project { Id = Guid.Empty} };
             }
+            foreach (ProjectPurposeResponse entity in entities.Where((ProjectPurposeResponse entity) => entity.Purpose.Project == null))
+            {
+                entity.Purpose.Project = new Project { Id = Guid.Empty};
+            }
             return m_client.Create(new SetPackagePurposeResponsesOrderRequest
             {
                 PackagePurposeResponses = entities
@@ -60,6 +64,10 @@ namespace BTSTypes
             foreach (ProjectSetItemAttributeTemplate entity in entities.Where((ProjectSetItemAttributeTemplate entity) => entity.PackageItemAttributeTemplatesSet == null))
             {
                 entity.PackageItemAttributeTemplatesSet = new ProjectPackageItemAttributeTemplatesSet { Id = Guid.Empty, Project = new Project { Id = Guid.Empty} };
+            }
+            foreach (ProjectSetItemAttributeTemplate entity in entities.Where((ProjectSetItemAttributeTemplate entity) => entity.PackageItemAttributeTemplatesSet.Project == null))
+            {
+                entity.PackageItemAttributeTemplatesSet.Project = new Project { Id = Guid.Empty};
             }
             return m_client.Create(new SetProjectSetItemAttributeTemplatesOrderRequest
             {
