@@ -1,4 +1,5 @@
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.Threading.Tasks;
 
 namespace BTSTypes.Utilities
@@ -25,12 +26,22 @@ namespace BTSTypes.Utilities
             if (cached != null)
                 return cached;
 
-            var response = await m_tasks.GetOrAdd(key, (k) => {
+            var task = m_tasks.GetOrAdd(key, (k) => {
                 return m_produceFunc.Invoke(key);
-            }).ConfigureAwait(false);
+            });
 
-            if (response != null)
-                m_memoryCache.SetCacheValue(key, response);
+            T response;
+            try
+            {
+                response = await task.ConfigureAwait(false);
+
+                if (response != null)
+                    m_memoryCache.SetCacheValue(key, response);
+            }
+            finally
+            {
+                ((ICollection<KeyValuePair<string, Task<T>>>)m_tasks).Remove(new KeyValuePair<string, Task<T>>(key, task));
+            }
 
             return response;
         }
