@@ -29,7 +29,13 @@ namespace ConnectProjectsIntegration.Ui.CommonControls
             {
                 m_backgroundCheckCanceler.Cancel();
 
-                m_backgroundChecker.Wait();
+                try
+                {
+                    m_backgroundChecker.Wait();
+                }
+                catch (AggregateException) when (m_backgroundChecker.IsCanceled)
+                {
+                }
                 m_backgroundCheckCanceler.Dispose();
                 m_backgroundChecker.Dispose();
 

@@ -21,7 +21,13 @@ namespace Bentley.ProjectWise.ConnectIntegration.CommonControls
             if (null != m_backgroundCheckCanceler)
             {
                 m_backgroundCheckCanceler.Cancel();
-                m_backgroundChecker.Wait();
+                try
+                {
+                    m_backgroundChecker.Wait();
+                }
+                catch (AggregateException) when (m_backgroundChecker.IsCanceled)
+                {
+                }
                 m_backgroundCheckCanceler.Dispose();
                 m_backgroundChecker.Dispose();
                 m_backgroundCheckCanceler = null;
