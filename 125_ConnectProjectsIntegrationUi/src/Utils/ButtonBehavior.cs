@@ -58,7 +58,14 @@ namespace ConnectProjectsIntegration.Ui.Utils
 
             if (ComponentDispatcher.IsThreadModal)
             {
-                parentWindow.DialogResult = true;
+                try
+                {
+                    parentWindow.DialogResult = true;
+                }
+                catch (InvalidOperationException)
+                {
+                    // The parent window itself was not shown as a dialog
+                }
             }
 
             parentWindow.Close();

@@ -77,7 +77,14 @@ namespace Bentley.ProjectWise.ConnectIntegration.Utils
             bool isModal = ComponentDispatcher.IsThreadModal;
             if (isModal)
             {
-                parentWindow.DialogResult = true;
+                try
+                {
+                    parentWindow.DialogResult = true;
+                }
+                catch (InvalidOperationException)
+                {
+                    // The parent window itself was not shown as a dialog
+                }
             }
 
             parentWindow.Close();
