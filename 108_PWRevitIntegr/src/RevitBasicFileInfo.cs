@@ -213,6 +213,10 @@ namespace PWRevitIntegr
       {
         // search for the row "Revit Build" in hash table
         string sRevitBuild = (string)m_htbProperties[m_sRevitBuild];
+        if (null == sRevitBuild)
+        {
+          return -1;
+        }
 
         string sFIRSTFourDGTVer;
         {
