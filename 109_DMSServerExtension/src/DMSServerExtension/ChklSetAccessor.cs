@@ -34,7 +34,11 @@ namespace DMSServerExtension
         {
             try
             {
-                Module1.dmsChklSetFree(m_chklSet);
+                if (m_chklSet != null)
+                {
+                    Module1.dmsChklSetFree(m_chklSet);
+                    m_chklSet = null;
+                }
             }
             finally
             {
