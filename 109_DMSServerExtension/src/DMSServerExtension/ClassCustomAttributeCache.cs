@@ -300,8 +300,10 @@ namespace DMSServerExtension
                 if (null == testInstance.GetPropertyValue ("VALUE_ARRAY"))
                     {
                     //No array, just a single column Id...  
-                    m_columnId = testInstance.GetPropertyValue ("VALUE").IntValue;
+                    int newColumnId = testInstance.GetPropertyValue ("VALUE").IntValue;
                     m_isGuidColumn = m_classInfo.IsDefined ("DMS_GUIDTYPE");
+                    Thread.MemoryBarrier ();
+                    m_columnId = newColumnId;
 
                     if (!m_isGuidColumn)
                         {
@@ -359,17 +361,18 @@ namespace DMSServerExtension
             if (bufferId >= 0)
                 return bufferId;
 
-            m_bufferId = 0;
+            bufferId = 0;
 
             IECInstance testInstance = m_classInfo.GetCustomAttributes ("DMS_BUFFERTABLEID");
             if (null != testInstance)
                 {
                 IECPropertyValue propertyValue = testInstance["VALUE"];
                 if (null != propertyValue)
-                    m_bufferId = propertyValue.IntValue;
+                    bufferId = propertyValue.IntValue;
                 }
 
-            return m_bufferId;
+            m_bufferId = bufferId;
+            return bufferId;
             }
 
         public unsafe int GetColumnId (bool* pIsGuid)
@@ -381,7 +384,7 @@ namespace DMSServerExtension
                 return m_columnId;
                 }
 
-            m_columnId = 0;
+            int columnId = 0;
 
             IECInstance testInstance = m_classInfo.GetCustomAttributes ("DMS_BUFFERCOLUMNID");
             if (null != testInstance)
@@ -389,14 +392,16 @@ namespace DMSServerExtension
                 if (null == testInstance.GetPropertyValue ("VALUE_ARRAY"))
                     {
                     //No array, just a single column Id...  
-                    m_columnId = testInstance.GetPropertyValue ("VALUE").IntValue;
+                    columnId = testInstance.GetPropertyValue ("VALUE").IntValue;
                     bool isGuid = m_classInfo.IsDefined ("DMS_GUIDTYPE");
                     m_isGuidColumn = isGuid;
                     if (null != pIsGuid)
                         *pIsGuid = isGuid;
                     }
                 }
-            return m_columnId;
+            Thread.MemoryBarrier ();
+            m_columnId = columnId;
+            return columnId;
             }
         };
     };
