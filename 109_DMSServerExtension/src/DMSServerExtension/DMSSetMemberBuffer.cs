@@ -129,7 +129,7 @@ namespace DMSServerExtension
 
                     case 14:
                         {
-                        return m_guids + m_count;
+                        return m_guids + ulIdx;
                         }
                     default:
                         break;

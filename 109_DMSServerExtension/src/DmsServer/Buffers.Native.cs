@@ -92,7 +92,7 @@ namespace DMSServerExtension
 
         /// <summary>
         /// Reads the set's members from the data source's table "setmembers" (set's folder, set's document, member's
-        /// folder, member's document): the members first, then the set itself; the GUIDs of the set.
+        /// folder, member's document): the members first, then the set itself; the GUIDs of each.
         /// </summary>
         private void InitializeIds()
         {
@@ -115,15 +115,18 @@ namespace DMSServerExtension
             for (int i = 0; i < ids.Count; i++)
                 m_ids[i] = ids[i];
             m_guids = (_GUID*)new_delete.operator_new_array((uint)(sizeof(_GUID) * ids.Count));
-            _DMSBUFFER* set = Module1.aaApi_SelectDocumentDataBuffer(m_setProjectId, m_setDocumentId);
-            try
+            for (int i = 0; i < ids.Count; i++)
             {
-                _GUID* guid = Module1.aaApi_DmsDataBufferGetGuidProperty(set, DmsColumns.DocumentGuid, 0);
-                m_guids[m_count] = null == guid ? default(_GUID) : *guid;
-            }
-            finally
-            {
-                Module1.aaApi_DmsDataBufferFree(set);
+                _DMSBUFFER* document = Module1.aaApi_SelectDocumentDataBuffer(ids[i].proj, ids[i].item);
+                try
+                {
+                    _GUID* guid = Module1.aaApi_DmsDataBufferGetGuidProperty(document, DmsColumns.DocumentGuid, 0);
+                    m_guids[i] = null == guid ? default(_GUID) : *guid;
+                }
+                finally
+                {
+                    Module1.aaApi_DmsDataBufferFree(document);
+                }
             }
         }
     }
