@@ -80,7 +80,7 @@ namespace DMSServerExtension
             return 1;
           }
         }
-        return 0;
+        return string.CompareOrdinal(lecType, recType);
       });
 
       bool doDeletesLast;
@@ -366,6 +366,7 @@ namespace DMSServerExtension
 
       if (null != traversedKeys)
       {
+        traversedKeys.Add(new ECTypedKey(instance));
         foreach (IECInstance target in targets)
         {
           ECTypedKey key = new ECTypedKey(target);
@@ -385,8 +386,6 @@ namespace DMSServerExtension
 
       if (null != traversedKeys)
       {
-        ECTypedKey key = new ECTypedKey(instance);
-        traversedKeys.Add(key);
         foreach (IECInstance source in sources)
         {
           ECTypedKey sourceKey = new ECTypedKey (source);
