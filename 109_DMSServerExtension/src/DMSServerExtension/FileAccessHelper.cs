@@ -328,7 +328,7 @@ namespace DMSServerExtension
             ArrayListDataSupplier preparedInstances = null;
 
             if (((IReadAndRemoveNamedValues<object>)instance.ExtendedData)
-                .TryGetValueAs("PWReferences", out preparedInstances)
+                .TryGetValueAs("PreparedInstances", out preparedInstances)
                 && null != preparedInstances)
             {
                 List<IECInstance> secondaryResults = new List<IECInstance>();

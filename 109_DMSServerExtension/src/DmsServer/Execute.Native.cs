@@ -180,7 +180,7 @@ namespace DMSServerExtension
             ArrayListDataSupplier documents = new ArrayListDataSupplier();
             using (QueryResults results = PersistenceServiceFactory.GetService().ExecuteQuery(m_connection, query, -1))
                 documents.AddRange(results);
-            instance.ExtendedDataValueSetter["PWReferences"] = documents;
+            instance.ExtendedDataValueSetter["PreparedInstances"] = documents;
         }
 
         /// <summary>Deletes the local copy of the instance's file (and its backups) and forgets it.</summary>
