@@ -65,8 +65,7 @@ namespace DMSServerExtension
                 {
                     newCriteria.Add(makeSearchFolderExpression());
                     newCriteria.SetLogicalOperatorBefore(newCriteria.Count - 1, LogicalOperator.And);
-                    lastHandledIndex = startIndex;
-                    ++startIndex;
+                    lastHandledIndex = startIndex - 1;
                 }
                 else
                 {
