@@ -24,6 +24,7 @@ namespace DMSServerExtension
     Stream m_currentStream;
 
     List<StreamSetAccessor> m_streamSets;
+    Queue<KeyValuePair<StreamSetAccessor, KeyValuePair<int, Stream>>> m_pending = new Queue<KeyValuePair<StreamSetAccessor, KeyValuePair<int, Stream>>> ();
 
     public StreamSetThread (IExecutionStatusController delayedExceptionHandler)
     {
@@ -71,6 +72,11 @@ namespace DMSServerExtension
     {
       using (new DmsUtility.@lock (this))
       {
+        if (null != m_currentStreamSet)
+        {
+          m_pending.Enqueue (new KeyValuePair<StreamSetAccessor, KeyValuePair<int, Stream>> (accessor, new KeyValuePair<int, Stream> (index, stream)));
+          return;
+        }
         m_currentStreamSet = accessor;
         m_currentIndex = index;
         m_currentStream = stream;
@@ -111,6 +117,14 @@ namespace DMSServerExtension
             m_currentStream = null;
             index = m_currentIndex;
             m_currentIndex = -1;
+            if (0 != m_pending.Count)
+            {
+              KeyValuePair<StreamSetAccessor, KeyValuePair<int, Stream>> next = m_pending.Dequeue ();
+              m_currentStreamSet = next.Key;
+              m_currentIndex = next.Value.Key;
+              m_currentStream = next.Value.Value;
+              m_waitHandle.Set ();
+            }
           }
           accessor.Process (index, stream);
         }
