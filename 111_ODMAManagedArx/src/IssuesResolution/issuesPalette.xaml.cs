@@ -102,7 +102,7 @@ namespace IssuesResolution
         {
             NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_DEBUG, $"IRS-web: web view core initialized start");
             _webViewReady = true;
-            CurrentProjectId = null;
+            CurrentProjectId = _currentProjectId;
             NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_DEBUG, $"IRS-web: web view core initialized end");
         }
 
