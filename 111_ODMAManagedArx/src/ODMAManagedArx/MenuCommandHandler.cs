@@ -71,8 +71,12 @@ namespace ODMAManagedArx
         }
         public void DocListBox_WindowClosing(object sender, System.ComponentModel.CancelEventArgs e)
         {
-            this._currentListBox.SelectionChanged -= _selectionChangedEventHandler;
+            if (this._currentListBox != null)
+                this._currentListBox.SelectionChanged -= _selectionChangedEventHandler;
             this._currentListBox = null;
+            Window window = sender as Window;
+            if (window != null)
+                window.Closing -= _closingEventHandler;
         }
     }
 }
