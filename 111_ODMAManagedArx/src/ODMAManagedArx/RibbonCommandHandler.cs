@@ -27,7 +27,10 @@ namespace ODMAManagedArx
         {
             RibbonCommandButton oButton = parameter as RibbonCommandButton;
             Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
-            doc.SendStringToExecute(command, false, true, true);
+            if (doc != null)
+            {
+                doc.SendStringToExecute(command, false, true, true);
+            }
          
             if (oButton != null)
             {
