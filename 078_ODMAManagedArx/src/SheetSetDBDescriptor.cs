@@ -234,7 +234,7 @@ namespace ODMAManagedArx
                 odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "SSM# Unlock re-scheduled for sheet set:" + LogingName);
                 return;
             }
-            if (m_UnlockThread == null || m_UnlockThread.ThreadState != ThreadState.Running)
+            if (m_UnlockThread == null || !m_UnlockThread.IsAlive)
             {
                 m_UnlockThread = new Thread(new ThreadStart(UnlockThread));
                 UnlockScheduled = true;

@@ -274,14 +274,15 @@ namespace ODMAManagedArx
             m_UnlockScheduledTime = DateTime.Now;
             if (shortPeriod) m_UnlockScheduledTime = DateTime.Now - TimeSpan.FromSeconds(SheetSetMgr.UnlockTime*0.75);
 
-            if (UnlockScheduled)
+            if (UnlockScheduled && m_UnlockThread != null && m_UnlockThread.IsAlive)
             {
                 NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_DEBUG, "SSM# Unlock re-scheduled for sheet set:" + LogingName);
                 return;
             }
-            else if (m_UnlockThread == null || m_UnlockThread.ThreadState != System.Threading.ThreadState.Running)
+            else if (m_UnlockThread == null || !m_UnlockThread.IsAlive)
             {
                 m_UnlockThread = new System.Threading.Thread(UnlockThread);
+                UnlockScheduled = true;
                 m_UnlockThread.Start();
                 NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_DEBUG, "SSM# Unlock scheduled for sheet set:" + LogingName);
             }
