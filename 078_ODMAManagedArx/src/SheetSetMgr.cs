@@ -931,7 +931,7 @@ namespace ODMAManagedArx
                                               bool bChangeNested)
         {
             IAcSmSubset sheetset = null;
-            if (true == PathInTree.EndsWith("::") && null != this.LastCreatedSheetset)
+            if (true == PathInTree.EndsWith("::"))
             {
                 if (null == this.LastCreatedSheetset)
                 {

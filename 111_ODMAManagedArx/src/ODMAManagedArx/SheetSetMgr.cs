@@ -822,7 +822,7 @@ namespace ODMAManagedArx
         public void SetPathForSheetSubset(string PathInTree, string sNewPath, string sFolderODMAId, bool bChangeNested)
         {
             IAcSmSubset subset = null;
-            if (PathInTree.EndsWith("::") && null != LastCreatedSheetset)
+            if (PathInTree.EndsWith("::"))
             {
                 if (null == LastCreatedSheetset)
                     return;
