@@ -183,7 +183,7 @@ namespace ODMAManagedArx
             }
 
             StringBuilder sDocID = new StringBuilder(255);
-            if (NativeMethods.odmaFindDocumentInFolder(iFolderId, sFilePath, sDocID) == 0)
+            if (NativeMethods.odmaFindDocumentInFolder(iFolderId, Path.GetFileName(sFilePath), sDocID) == 0)
             {
                 return "";
             }
@@ -210,7 +210,7 @@ namespace ODMAManagedArx
             }
 
             StringBuilder sDocID = new StringBuilder(255);
-            if(odmaClient.NativeMethods.odmaFindDocumentInFolder(iFolderId, sFilePath, sDocID) == 0)
+            if(odmaClient.NativeMethods.odmaFindDocumentInFolder(iFolderId, Path.GetFileName(sFilePath), sDocID) == 0)
             {            
                 return false;
             }

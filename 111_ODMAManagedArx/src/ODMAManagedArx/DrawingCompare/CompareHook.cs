@@ -229,7 +229,7 @@ namespace ODMAManagedArx.DrawingCompare
                 if (dirId1 != 0)
                 {
                     var builder = new StringBuilder(255);
-                    var result = odmaClient.NativeMethods.odmaFindDocumentInFolder(dirId1, path1, builder);
+                    var result = odmaClient.NativeMethods.odmaFindDocumentInFolder(dirId1, System.IO.Path.GetFileName(path1), builder);
                     if (result == 0)
                         return;
                     var localPath = new StringBuilder(255);

@@ -81,7 +81,7 @@ namespace ODMAManagedArx.Utils
             StringBuilder sb = new StringBuilder(255);
 
 
-            odmaClient.NativeMethods.odmaFindDocumentInFolder(hFolder, drawingPath, sb);
+            odmaClient.NativeMethods.odmaFindDocumentInFolder(hFolder, Path.GetFileName(drawingPath), sb);
             if (sb.Length > 0)
             {
                 AcApp.DocumentManager.MdiActiveDocument.SendStringToExecute($"DMSFILEOPEN {sb}\n", false, true, true);
