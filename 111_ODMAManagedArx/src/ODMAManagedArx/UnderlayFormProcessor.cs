@@ -39,7 +39,7 @@ namespace ODMAManagedArx
         public bool IsFormRecognized(IntPtr iHWND)
         {
             Control xControl = Control.FromHandle(iHWND);
-            if (strUnderlayDialogName == xControl.Name)
+            if (xControl != null && strUnderlayDialogName == xControl.Name)
                 return true;
             return false;
         }
