@@ -378,7 +378,7 @@ namespace ODMAManagedArx
 			[DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentMustUpdateAttributesOnOpenW")]
 			public static extern uint documentMustUpdateAttributesOnOpen(IntPtr docID, string mappingName);
 			[DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentGetAttributeW")]
-			public static extern uint documentGetAttribute(IntPtr docID, string mappingName, string attributeClass, string attributeName, string attributeBuffer, int attributeBufferLen, int hierarchyOffset);
+			public static extern uint documentGetAttribute(IntPtr docID, string mappingName, string attributeClass, string attributeName, StringBuilder attributeBuffer, int attributeBufferLen, int hierarchyOffset);
 			[DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentSetAttributeW")]
 			public static extern uint documentSetAttribute(IntPtr docID, string mappingName, string attributeClass, string attributeName, string attributeValue, int updateNow);
 			[DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentStopPollingForSet")]
