@@ -130,9 +130,9 @@ namespace PwdiProject
                     var targetDisplayName = child.Attributes["TargetDisplayName"];
                     Map.Add(key, value);
                     if (sourceType != null) SourcePropertyTypes.Add(key, sourceType.Value);
-                    if (targetType != null) TargetPropertyTypes.Add(value, targetType.Value);
+                    if (targetType != null) TargetPropertyTypes[value] = targetType.Value;
                     if (sourceDisplayName != null) SourceDisplayNames.Add(key, sourceDisplayName.Value);
-                    if (targetDisplayName != null) TargetDisplayNames.Add(value, targetDisplayName.Value);
+                    if (targetDisplayName != null) TargetDisplayNames[value] = targetDisplayName.Value;
                 }
             }
         }
