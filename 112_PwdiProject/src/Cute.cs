@@ -64,7 +64,7 @@ namespace PwdiProject
             base.FromXmlElement(element);
 
 
-            Function = element.Attributes["Function"].Value;
+            Function = element.GetAttribute("Function");
             _components = element.GetObjectRefs< Component>("Component");
         }
 
