@@ -453,6 +453,7 @@ namespace PwdiProject
         void Pack(Stream stream)
         {
             stream.Seek(0, SeekOrigin.Begin);
+            stream.SetLength(0);
 
             using (Package package = Package.Open(stream, FileMode.CreateNew))
             {
