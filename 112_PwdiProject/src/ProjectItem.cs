@@ -370,7 +370,11 @@ namespace PwdiProject
             if (!IsPwMapped)
                 return null;
             if (!string.IsNullOrEmpty(Document.ActualVersionRepositoryId))
-                return ParentFolder.Items.FirstOrDefault(it => it.Document != null && it.Document.RepositoryId == Document.ActualVersionRepositoryId).Document.RepositoryPath;
+            {
+                var actualItem = ParentFolder.Items.FirstOrDefault(it => it.Document != null && it.Document.RepositoryId == Document.ActualVersionRepositoryId);
+                if (actualItem != null)
+                    return actualItem.Document.RepositoryPath;
+            }
             var index = Document.RepositoryPath.IndexOf("?version=");
             if (index != -1)
                 return Document.RepositoryPath.Substring(0, index);
