@@ -181,7 +181,7 @@ namespace IssuesProvider
                 return ProviderUtils.SendRequest(
                       string.Format(FORMS_REPOSITORY, issue.Project.ID),
                       "DELETE",
-                      "/Markup/Comment/" + comment.Instance.instanceId
+                      "/DynamicSchema/_Comment/" + comment.Instance.instanceId
                 );
             }
         }
