@@ -79,7 +79,7 @@ namespace IssuesProvider.IrsModel
                 if (null == _definitionXml)
                     _definitionXml =
                         XDocument.Load(JsonReaderWriterFactory.CreateJsonReader(
-                                   Encoding.ASCII.GetBytes(DefinitionString),
+                                   Encoding.UTF8.GetBytes(DefinitionString),
                                    new XmlDictionaryReaderQuotas())).ToXmlDocument();
                 return _definitionXml;
             }
