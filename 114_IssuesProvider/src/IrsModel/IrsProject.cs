@@ -211,7 +211,7 @@ namespace IssuesProvider.IrsModel
         {
             if (null == issClass) return null;
             Workflow response;
-            if (_getWorkflows.Result.TryGetValue(issClass, out response))
+            if (_getWorkflows.Result != null && _getWorkflows.Result.TryGetValue(issClass, out response))
                 return response;
             return null;
         }
