@@ -14,7 +14,7 @@ namespace IssuesProvider.IrsModel
 
         public override int GetHashCode()
         {
-            return DisplayName.GetHashCode() ^ ClassName.GetHashCode();
+            return (ClassName?.GetHashCode() ?? 0) ^ (Classification?.GetHashCode() ?? 0);
         }
 
         public override bool Equals(object obj)
