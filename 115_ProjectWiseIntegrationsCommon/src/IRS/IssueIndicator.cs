@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Web;
 
 namespace ProjectWise.Integrations.Common.IRS
@@ -16,7 +17,7 @@ namespace ProjectWise.Integrations.Common.IRS
             var parts = indicator.Split(new[] { '?' });
             Type = parts[0];
             Params = new Dictionary<string, string>();
-            var keyValPairs = parts[1].Split(new[] {'&'});
+            var keyValPairs = Regex.Split(parts[1], "&(?=[^&;=]*=)");
             foreach(var nvp in keyValPairs)
             {
                 var kv = nvp.Split(new[] { '=' });

@@ -2,6 +2,7 @@ namespace ProjectPlugin.IssuesResolution
 {
     using System.Collections.Generic;
     using System.Linq;
+    using System.Text.RegularExpressions;
     using System.Web;
 
     /// <summary>Base class for issue indicator classes.</summary>
@@ -20,7 +21,7 @@ namespace ProjectPlugin.IssuesResolution
             var parts = indicator.Split('?');
             Type = parts[0];
             Params = new Dictionary<string, string>();
-            foreach (var param in parts[1].Split('&'))
+            foreach (var param in Regex.Split(parts[1], "&(?=[^&;=]*=)"))
             {
                 var kv = param.Split('=');
                 Params.Add(kv[0], HttpUtility.HtmlDecode(kv[1]));
