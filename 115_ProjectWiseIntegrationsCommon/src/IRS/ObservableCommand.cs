@@ -50,6 +50,10 @@ namespace ProjectWise.Integrations.Common.IRS
 
         public virtual void Execute(object parameter)
         {
+            if (parameter == null)
+            {
+                parameter = Paramater;
+            }
             if (Observer != null && !Observer.WillStart(this, parameter))
             {
                 return;
