@@ -355,7 +355,7 @@ namespace DS
             m_loginWasPerformed = true;
 
             if (e.ReadOnly == null)
-                bIsReadOnly = m_pProvider.IsOutToMe(e.OdmaID);
+                bIsReadOnly = !m_pProvider.IsOutToMe(e.OdmaID);
             else
                 bIsReadOnly = (bool)e.ReadOnly;
 
