@@ -1435,7 +1435,8 @@ namespace DS
             Logger.WriteTrace("Ended check out of permission files for Central File " + AppFilePath);
 
             // notify about permission documents being validated
-            WorksharedFileLocked(PermissionDocs[0] as DsDocument, true);
+            if (PermissionDocs.Count > 0)
+                WorksharedFileLocked(PermissionDocs[0] as DsDocument, true);
 
             WritingPermissionDocuments = bOldWritingPermissionDocuments;
 
@@ -1538,7 +1539,8 @@ namespace DS
                 StartPolling(false);
 
                 // notify delayed check-in to allow reset user name
-                WorksharedFileLocked(PermissionDocs[0] as DsDocument, false);
+                if (PermissionDocs.Count > 0)
+                    WorksharedFileLocked(PermissionDocs[0] as DsDocument, false);
 
                 Logger.WriteTrace("Ended freeing of permission files for Central File " + AppFilePath);
             }
@@ -2853,6 +2855,7 @@ namespace DS
             // first checkin may be interrupted, so it's ok to reset this flag
             m_bTerminatePermissionFileCheckInThread = false;
 
+            m_PermissionCheckinWaitHandle.Reset();
             m_oPermissionFileCheckInThread = new Thread(CheckinPermissions);
             m_oPermissionFileCheckInThread.Start();
 
