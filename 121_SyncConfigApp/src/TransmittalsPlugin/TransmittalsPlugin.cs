@@ -570,11 +570,12 @@ namespace TransmittalsPlugin
             }
 
             // collect users
+            int collectedCount = 0;
             foreach (var pwbc in project_map)
             {
                 var projectGuid = pwbc.Item1;
                 var monikerGuid = pwbc.Item2;
-                int collectedCount = CollectUsers(usersPerProject, projectGuid, monikerGuid);
+                collectedCount += CollectUsers(usersPerProject, projectGuid, monikerGuid);
                 if (collectedCount >= maxCount)
                 {
                     return false;
