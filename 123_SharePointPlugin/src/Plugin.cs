@@ -408,7 +408,7 @@ namespace SharePointPlugin
         public Task<ObservableCollection<TreeItem>> GetRootFolderTreeStructure()
         {
             ObservableCollection<TreeItem> treeItems = new ObservableCollection<TreeItem>();
-            Task.Run(() =>
+            return Task.Run(() =>
             {
                 ListItemCollection items;
                 try
@@ -419,7 +419,7 @@ namespace SharePointPlugin
                     string quries = string.Empty;
                     foreach (string field in fields)
                     {
-                        quries += "<Eq><FieldRef Name='" + field + "'/><Value Type='Text'>*</Value></Eq>";
+                        quries += "<IsNotNull><FieldRef Name='" + field + "'/></IsNotNull>";
                         if (field != fields[fields.Length - 1])
                         {
                             quries = "<Or>" + quries;
@@ -458,8 +458,7 @@ namespace SharePointPlugin
                 {
                     s_logger.Error("failed to Get Product Library Mapping data.", ex);
                 }
-            });
-            return Task.FromResult(treeItems);
+            }).ContinueWith(t => treeItems);
         }
         
         /// <summary>
@@ -546,8 +545,8 @@ namespace SharePointPlugin
             try
             {
                 CamlQuery query = new CamlQuery();
-                query.ViewXml = @"<View><Query><Where><Eq><FieldRef Name=" + PluginConfigManager.fieldProductId
-                                + "/><Value Type='Number'>" + SecurityElement.Escape(productId) + "</Value></Eq></Where></Query></View>";
+                query.ViewXml = @"<View><Query><Where><Eq><FieldRef Name='" + PluginConfigManager.fieldProductId
+                                + "'/><Value Type='Number'>" + SecurityElement.Escape(productId) + "</Value></Eq></Where></Query></View>";
 
                 List list = Context.Web.Lists.GetByTitle("Documents");
                 ListItemCollection items = list.GetItems(query);
@@ -806,6 +805,8 @@ namespace SharePointPlugin
                     foreach (var mp4item in treeItems.FindAll(f => f.Type.Equals("mp4") || f.Type.Equals("wmv")))
                     {
                         var vTile = treeItems.Find(i => i.UniqueId == mp4item.ParentUniqueId);
+                        if (vTile == null)
+                            continue;
                         removeitems.Add(vTile.UniqueId);
                         mp4item.ParentUniqueId = vTile.ParentUniqueId;
                     }
