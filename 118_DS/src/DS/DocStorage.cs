@@ -329,7 +329,7 @@ namespace DS
         }
         else// in snapshots we must determine IsReadOnly using IsOutToMe function
         {
-          bIsReadOnly = m_pProvider.IsOutToMe(e.OdmaID);
+          bIsReadOnly = !m_pProvider.IsOutToMe(e.OdmaID);
         }
         
         sLocalLinkPath = m_pProvider.ODMAIDToLocalPath(e.OdmaID);
@@ -1546,8 +1546,9 @@ namespace DS
         case DocType.CADLink:
           exts.AddRange(new string[] { ".dwg".ToLower(), ".dxf".ToLower(), ".dgn".ToLower(), ".sat".ToLower(), ".skp".ToLower() });
           break;
+        case DocType.PDF:
         case DocType.Image:
-          exts.AddRange(new string[] { ".bmp".ToLower(), ".gif".ToLower(), ".jpg".ToLower(), ".jpeg".ToLower(), ".tif".ToLower(), ".png".ToLower()  });
+          exts.AddRange(new string[] { ".bmp".ToLower(), ".gif".ToLower(), ".jpg".ToLower(), ".jpeg".ToLower(), ".tif".ToLower(), ".png".ToLower(), ".pdf".ToLower()  });
           break;
         case DocType.DGNSeed:
           exts.Add(".dgn");

@@ -406,7 +406,7 @@ namespace DS
                 }
                 else
                 {
-                    isReadOnly = m_pProvider.IsOutToMe(e.OdmaID);
+                    isReadOnly = !m_pProvider.IsOutToMe(e.OdmaID);
                 }
 
                 localPath = m_pProvider.ODMAIDToLocalPath(e.OdmaID);
@@ -1894,10 +1894,11 @@ namespace DS
                     alExtensions.AddRange(new string[] { ".dwg", ".dxf", 
                         ".dgn", ".sat", ".skp" });
                     break;
+                case DocType.PDF:
                 case DocType.Image:
                     alExtensions.AddRange(new string[] { ".bmp", ".gif", 
                         ".jpg", ".jpeg", 
-                        ".tif", ".png" });
+                        ".tif", ".png", ".pdf" });
                     break;
                 case DocType.DGNSeed:
                     alExtensions.Add(".dgn");
