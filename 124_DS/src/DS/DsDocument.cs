@@ -1397,7 +1397,8 @@ namespace DS
 			}
 			Logger.WriteTrace("Ended check out of permission files for Central File " + AppFilePath);
 
-			WorksharedFileLocked(this, new WorkSharedFileLockedEventArgs((DsDocument)(PermissionDocs[0]), true));
+			if (PermissionDocs.Count > 0)
+				WorksharedFileLocked(this, new WorkSharedFileLockedEventArgs((DsDocument)(PermissionDocs[0]), true));
 
 			WritingPermissionDocuments = bPrevWritingPermissionDocuments;
 			return eResult;
@@ -1484,7 +1485,8 @@ namespace DS
 				}
 				StartPolling(false);
 
-				WorksharedFileLocked(this, new WorkSharedFileLockedEventArgs((DsDocument)(PermissionDocs[0]), false));
+				if (PermissionDocs.Count > 0)
+					WorksharedFileLocked(this, new WorkSharedFileLockedEventArgs((DsDocument)(PermissionDocs[0]), false));
 
 				Logger.WriteTrace("Ended freeing of permission files for Central File " + AppFilePath);
 			}
@@ -3051,6 +3053,7 @@ namespace DS
 			}
 
 			m_bTerminatePermissionFileCheckInThread = false;
+			m_PermissionCheckinWaitHandle.Reset();
 
 			m_oPermissionFileCheckInThread =
 				new System.Threading.Thread(new System.Threading.ThreadStart(this.CheckinPermissions));
@@ -3346,6 +3349,7 @@ namespace DS
 		private bool m_centralFileCheckinScheduled = false;
 
         // wait handle for permission files checkin
-        private static System.Threading.EventWaitHandle m_PermissionCheckinWaitHandle = new System.Threading.AutoResetEvent(false);
+        [System.NonSerialized]
+        private System.Threading.EventWaitHandle m_PermissionCheckinWaitHandle = new System.Threading.AutoResetEvent(false);
     }
 }
