@@ -103,7 +103,7 @@ namespace ConnectProjectsIntegration.Ui.ProjectPreviewPane
             }
 
             Utils.Logging.LogWarning( Utils.Logging.GetMyNameSpace( typeof( WebBrowserEmulationFix ), "GetInternetExplorerVersion" ), "Failed to determine IE version." );
-            return new Version( -1, -1, -1, -1 );
+            return new Version( 0, 0, 0, 0 );
         }
     }
 }
