@@ -91,6 +91,7 @@ namespace ConnectProjectsIntegration.Ui.ProjectPropertiesPage
 						{
 							RaiseOnConnectionLost(EventArgs.Empty);
 							m_projectPropertiesLoadStatus = DataLoadStatus.NotAttempted;
+							m_projectUrlLoadStatus = loadProjectUrl ? DataLoadStatus.NotAttempted : m_projectUrlLoadStatus;
 						});
 					};
 
@@ -128,6 +129,7 @@ namespace ConnectProjectsIntegration.Ui.ProjectPropertiesPage
 						{
 							RaiseOnError(ErrorEventArgs.Create(UiStrings.CPI_UI_PROPERTIESPAGE_ADVM_ERR_SHOWDETAILS, UiStrings.CPI_UI_PROPERTIESPAGE_ADVM_ERR_SHOWDETAILS_GETINFO, ex));
 							m_projectPropertiesLoadStatus = DataLoadStatus.Failed;
+							m_projectUrlLoadStatus = loadProjectUrl ? DataLoadStatus.NotAttempted : m_projectUrlLoadStatus;
 						});
 						return;
 					}
@@ -251,6 +253,11 @@ namespace ConnectProjectsIntegration.Ui.ProjectPropertiesPage
 					HyperlinkCursor = oldCursor;
 					NavigateCommand.CanExecute = true;
 				}
+			}
+			else
+			{
+				HyperlinkCursor = oldCursor;
+				NavigateCommand.CanExecute = true;
 			}
 		}
 
