@@ -27,7 +27,7 @@ namespace ConnectProjectsIntegration.Ui.WizardProjectAssociationControl
 			ChooseProjectCommand = new SimpleCommand(delegate(object obj)
 			{
 				EventHandlerRaiser.Raise(OnChooseProject, this, EventArgs.Empty);
-			});
+			}, true);
 			ClearSelectionCommand = new SimpleCommand(delegate(object obj)
 			{
 				AssociationChoice.ChosenProject = null;
