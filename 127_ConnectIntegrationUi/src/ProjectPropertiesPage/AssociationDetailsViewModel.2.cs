@@ -113,6 +113,7 @@ namespace ConnectIntegration.Ui.ProjectPropertiesPage
               {
                 this.RaiseOnConnectionLost(EventArgs.Empty);
                 m_projectPropertiesLoadStatus = DataLoadStatus.NotAttempted;
+                m_projectUrlLoadStatus = loadProjectUrl ? DataLoadStatus.NotAttempted : m_projectUrlLoadStatus;
               });
 
             try
@@ -163,6 +164,7 @@ namespace ConnectIntegration.Ui.ProjectPropertiesPage
                       UiStrings.CI_UI_PROPERTIESPAGE_ADVM_ERR_SHOWDETAILS_GETINFO, 
                       ex));
                     m_projectPropertiesLoadStatus = DataLoadStatus.Failed;
+                    m_projectUrlLoadStatus = loadProjectUrl ? DataLoadStatus.NotAttempted : m_projectUrlLoadStatus;
                   });
               return;
             }
@@ -284,6 +286,11 @@ namespace ConnectIntegration.Ui.ProjectPropertiesPage
     /// </summary>
     public void NavigateCommandAction()
     {
+      if (ConnectProjectUrl == null)
+      {
+        return;
+      }
+
       // adjust UI
       this.NavigateCommand.CanExecute = false;
       var previousCursor = HyperlinkCursor;
