@@ -1218,6 +1218,10 @@ namespace PwdiProject
             if (att != null)
                 Type = (MappingType)int.Parse(att.Value);
             Map.Clear();
+            SourcePropertyTypes.Clear();
+            TargetPropertyTypes.Clear();
+            SourceDisplayNames.Clear();
+            TargetDisplayNames.Clear();
             foreach (XmlElement ch in element.SelectNodes("MapItem"))
             {
                 if (ch.Attributes["Key"] != null)
@@ -1246,7 +1250,7 @@ namespace PwdiProject
                     }
                     if (t != null)
                     {
-                        TargetPropertyTypes.Add(rp, t.Value);
+                        TargetPropertyTypes[rp] = t.Value;
                     }
 
                     if (s1 != null)
@@ -1255,7 +1259,7 @@ namespace PwdiProject
                     }
                     if (t1 != null)
                     {
-                        TargetDisplayNames.Add(rp, t1.Value);
+                        TargetDisplayNames[rp] = t1.Value;
                     }
                 }
             }
