@@ -14,7 +14,7 @@ namespace PwdiProject {
 		private const string DummyHttpPrefix = "http://srv";
 		internal static string EncodeURL (this string relativeUrl) {
 			var uri = new Uri (DummyHttpPrefix + relativeUrl);
-			return uri.ToString ().Replace (DummyHttpPrefix, "");
+			return uri.AbsoluteUri.Replace (DummyHttpPrefix, "");
 		}
 		internal static void AddObject (this Package zip, string folderName, IXmlSerializable no, string filename = null) {
 			var xmlDoc = new XmlDocument ();
