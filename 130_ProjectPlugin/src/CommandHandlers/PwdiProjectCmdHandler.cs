@@ -76,7 +76,7 @@ namespace ProjectPlugin.CommandHandlers
 		}
 		private void AddProjectItemMenuItems(List<ContextMenuItem> items, ProjectItem projectItem)
 		{
-			var ext = Path.GetExtension(projectItem.Document.OriginalName);
+			var ext = Path.GetExtension(projectItem.Document.OriginalName ?? String.Empty).ToLower();
 			if (String.IsNullOrEmpty(ext))
 				ext = Path.GetExtension(projectItem.Document.RepositoryPath.ToLower());
 			if (projectItem.ParentFolder.FolderRole == FolderRole.DocumentRepository 
@@ -107,7 +107,7 @@ namespace ProjectPlugin.CommandHandlers
 					items.Add(ContextMenuItem.Separator);
 					items.Add(new ContextMenuItem { Name = LocalizedStrings.PwdiProjectCmdHandler_AddProjectItemMenuItems_Link_Revit, Parameter = projectItem, ItemCommand = new AttachRvtCommand(projectItem) });
 				}
-				if (".ifc.ifcZIP.ifcXML".Contains(ext))
+				if (".ifc.ifczip.ifcxml".Contains(ext))
 				{
 					items.Add(ContextMenuItem.Separator);
 					items.Add(new ContextMenuItem { Name = LocalizedStrings.PwdiProjectCmdHandler_AddProjectItemMenuItems_Link_IFC, Parameter = projectItem, ItemCommand = new AttachIfcCommand(projectItem) });
