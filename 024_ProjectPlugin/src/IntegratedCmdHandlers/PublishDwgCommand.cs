@@ -77,7 +77,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                 for (int i = extension.Length; fileNameMaxLength >= i; --fileNameMaxLength)
                 {
-                    string newFileName = fileName.Substring(0, fileNameMaxLength - i + 1);   //increase size for "-"
+                    string newFileName = fileName.Substring(0, fileNameMaxLength - i);
                     newFileName += extension;
                     newFileName = Path.Combine(dirName, newFileName);
                     if (!File.Exists(newFileName))

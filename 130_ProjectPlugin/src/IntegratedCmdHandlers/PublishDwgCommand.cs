@@ -55,7 +55,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
 			while (maxFileNameLength >= extensionLength)
 			{
-				var newFilenameWithoutExtension = filenameWithoutExtension.Substring(0, (maxFileNameLength - extensionLength) + 1);
+				var newFilenameWithoutExtension = filenameWithoutExtension.Substring(0, maxFileNameLength - extensionLength);
 				var newFileName = newFilenameWithoutExtension + extension;
 				var newFilePath = IO.Path.Combine(directoryPath, newFileName);
 
