@@ -23,6 +23,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
     public class OpenCommandPwdiHandler : PwdiProjectCmdHandlerBase<ProjectItem>
     {
         private bool _readOnly;
+        private readonly bool _requestedReadOnly;
         private readonly bool _createLocalCopy;
         private readonly bool _eventContext;
 
@@ -30,6 +31,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
             : base(readOnly ? CommandId.OpenReadOnlyCommand : CommandId.OpenCommand)
         {
             _readOnly = readOnly;
+            _requestedReadOnly = readOnly;
             _createLocalCopy = createLocalCopy;
             _eventContext = eventContext;
 
@@ -121,6 +123,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
         {
             using (new ScopesLogger())
             {
+                _readOnly = _requestedReadOnly;
                 Application.Instance.ProjectDocument.Reload(true, false);
 
                 itm = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(i => i.Id == itm.Id);
