@@ -32,8 +32,8 @@ namespace ProjectPlugin.ProjectCmdHandlers
             if (attachment.ProjectItem == null)
             {
                 var masterItem = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(it => it.Id == attachment.MasterObject.Id);
-                var docAttachment = masterItem.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
-                if (docAttachment.ProjectItem != null)
+                var docAttachment = masterItem == null ? null : masterItem.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
+                if (docAttachment != null && docAttachment.ProjectItem != null)
                 {
                     attachment = docAttachment;
                 }

@@ -34,8 +34,8 @@ namespace ProjectPlugin.ProjectCmdHandlers
       if (null == attachment.ProjectItem)
       {
         ProjectItem item0 = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(it => it.Id == attachment.MasterObject.Id);
-        Attachment attachment0 = item0.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
-        if (attachment0.ProjectItem != null)
+        Attachment attachment0 = null == item0 ? null : item0.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
+        if (null != attachment0 && attachment0.ProjectItem != null)
           attachment = attachment0;
       }
       if (null == Application.Instance.UIApp.ActiveUIDocument)

@@ -28,8 +28,8 @@ namespace ProjectPlugin.ProjectCmdHandlers
             if (null == attachment.ProjectItem)
             {
                 var pi = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(it => it.Id == attachment.MasterObject.Id);
-                var att = pi.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
-                if (null != att.ProjectItem)
+                var att = null == pi ? null : pi.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
+                if (null != att && null != att.ProjectItem)
                     attachment = att;
             }
             if (null == Application.Instance.UIApp.ActiveUIDocument)
