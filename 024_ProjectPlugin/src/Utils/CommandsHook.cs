@@ -212,6 +212,7 @@ namespace ProjectPlugin.Utils
 
         public void Dispose()
         {
+            DetachHandler();
             _commandOverloads = null;
             foreach (var handler in _commandHandlers.Values)
             {

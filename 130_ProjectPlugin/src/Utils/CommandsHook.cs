@@ -198,6 +198,7 @@ namespace ProjectPlugin.Utils
 
     public void Dispose()
     {
+      DetachHandler();
       _commandOverloads = null;
       foreach (var h in _commandHandlers.Values) h.Dispose();
     }
