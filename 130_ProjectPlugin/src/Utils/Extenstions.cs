@@ -101,6 +101,8 @@ namespace ProjectPlugin.Utils
                                 name,
                                 MaxFileNameSize),
                                 true);
+                        if (File.Exists(newPath) && !File.Exists(filepath))
+                            File.Move(newPath, filepath);
                         newPath = filepath;
                     }
                 }
