@@ -42,6 +42,11 @@ namespace Bentley.Connect.Client.Installer.Extensions.Tests
 
         BurnEngine Run(Display display, params string[] variables)
         {
+            return Run(LaunchAction.Install, display, variables);
+        }
+
+        BurnEngine Run(LaunchAction action, Display display, params string[] variables)
+        {
             var engine = new BurnEngine();
             engine.Variables["PostInstallLaunchApplication"] = m_postInstallApp;
             engine.Variables["PostInstallLaunchApplicationArgs"] = "--first-run";
@@ -50,7 +55,7 @@ namespace Bentley.Connect.Client.Installer.Extensions.Tests
                 var pair = variable.Split('=');
                 engine.Variables[pair[0]] = pair[1];
             }
-            var application = Program.CreateApplication(engine, LaunchAction.Install, display);
+            var application = Program.CreateApplication(engine, action, display);
             Program.RegisterExtension(application, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Bentley.Connect.Client.Installer.Extensions.dll"),
                 "Bentley.Connect.Client.Installer.Extensions.BeDesktopClientInstallerExtension");
             Program.Run(engine);
@@ -67,6 +72,17 @@ namespace Bentley.Connect.Client.Installer.Extensions.Tests
             Assert.Equal(((int)Display.Passive).ToString(), engine.Variables["BeBundleUIlevel"]);
             Assert.True(long.Parse(engine.Variables["BeInstallTime"]) > 0);
             Assert.Equal("--first-run", File.ReadAllText(m_launchLog).Trim());
+        }
+
+        [Fact]
+        public void AfterTheUninstallShutdownThePostInstallApplicationIsNotLaunched()
+        {
+            InstallDotNet(394806);
+
+            var engine = Run(LaunchAction.Uninstall, Display.Passive);
+
+            Assert.False(File.Exists(m_launchLog));
+            Assert.Contains(engine.LogLines, line => line.Contains("This action will be skipped"));
         }
 
         [Theory]
