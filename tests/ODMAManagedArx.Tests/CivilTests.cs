@@ -87,6 +87,15 @@ namespace ODMAManagedArx.Tests
         }
 
         [Fact]
+        public void DataShortcutOpen_ClickedWithNoDrawingOpen_ThrowsNothing()
+        {
+            Start("Civil 3D");
+            AcCoreApp.DocumentManager.MdiActiveDocument = null;
+
+            Assert.True(Host.Run("ID_DSOpen"));
+        }
+
+        [Fact]
         public void CivilFlavour_HandsEachWindowToTheExportHook_AndTheHostsDialogsGoOnAsOnThePlainFlavour()
         {
             Start("Civil 3D");
