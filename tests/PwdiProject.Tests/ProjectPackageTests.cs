@@ -141,6 +141,27 @@ namespace PwdiProject.Tests
         }
 
         [Fact]
+        public void MappingOfTwoAttributesToOneTypedTargetLoadsBack()
+        {
+            var path = Path.Combine(_dir, "Tower" + Project.Ext);
+            var project = new Project(path) { Name = "Tower" };
+            var mapping = new Mapping { Name = "Title block", Source = "Doc", Target = "Env", Type = MappingType.DocumentToEnvironment };
+            mapping.Map.Add("TITLE", "DocTitle");
+            mapping.Map.Add("NAME", "DocTitle");
+            mapping.TargetPropertyTypes.Add("DocTitle", "string");
+            mapping.TargetDisplayNames.Add("DocTitle", "Title");
+            project.Add(mapping);
+            Assert.True(project.Save());
+
+            var loaded = new Project(path);
+            loaded.Load();
+            var map = Assert.Single(loaded.Mappings);
+            Assert.Equal("DocTitle", map.Map["NAME"]);
+            Assert.Equal("string", map.TargetPropertyTypes["DocTitle"]);
+            Assert.Equal("Title", map.TargetDisplayNames["DocTitle"]);
+        }
+
+        [Fact]
         public void MovesTopFolderAfterAnotherOrFirst()
         {
             var project = new Project();
