@@ -279,7 +279,7 @@ namespace ProjectPlugin.IssuesResolution
             }
 
             var item = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(itm =>
-                    itm.ParentFolder.FolderRole == FolderRole.Models && itm.Document.RepositoryId == indicator.ProjectItemRepositoryId);
+                    itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.Models && itm.Document.RepositoryId == indicator.ProjectItemRepositoryId);
             if (item == null) return false;
 
             //Current document
@@ -339,8 +339,8 @@ namespace ProjectPlugin.IssuesResolution
                 return fileName != null && string.Compare(fileName, iFileName, true) == 0 && Application.Instance.UIApp.ActiveUIDocument.Activate3DView(imodelItem.SourceModelView);
             }
 
-            var item = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(itm =>
-                    itm.ParentFolder.FolderRole == FolderRole.Models && itm.Id == imodelItem.SourceModelDocumentId);
+            var item = project.ItemsFlat.FirstOrDefault(itm =>
+                    itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.Models && itm.Id == imodelItem.SourceModelDocumentId);
             if (item == null) return false;
             //Current document
             if (Application.Instance.UIApp.ActiveUIDocument != null)

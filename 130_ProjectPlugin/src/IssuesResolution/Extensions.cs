@@ -231,7 +231,7 @@ namespace ProjectPlugin.IssuesResolution
                         return false;
                 }
             var imodelItem = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(
-                itm => itm.ParentFolder.FolderRole == FolderRole.Models
+                itm => itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.Models
                             && itm.Document.RepositoryId == indicator.ProjectItemRepositoryId);
 
             if (null == imodelItem)
@@ -300,8 +300,8 @@ namespace ProjectPlugin.IssuesResolution
                 }
             }
 
-            var sourceModelItem = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(
-                itm => itm.ParentFolder.FolderRole == FolderRole.Models && itm.Id == imodelItem.SourceModelDocumentId);
+            var sourceModelItem = project.ItemsFlat.FirstOrDefault(
+                itm => itm.ParentFolder != null && itm.ParentFolder.FolderRole == FolderRole.Models && itm.Id == imodelItem.SourceModelDocumentId);
          
             if (null == sourceModelItem)
                 return false;
