@@ -58,5 +58,16 @@ namespace ProjectWise.Integrations.Common.Tests
             Assert.Equal(new List<string> { "1", "2" }, indicator.ElementId);
             Assert.Empty(new IssueIndicatorBase("/file?FileName=a.dgn").ElementId);
         }
+
+        [Fact]
+        public void IndicatorKeepsAFileNameHoldingAnAmpersand()
+        {
+            var indicator = new IssueIndicatorBase("/file?FileName=a.dgn&ElementId=1;2");
+            indicator.FileName = "Pumps & Valves.dgn";
+
+            var back = new IssueIndicatorBase(indicator.ToString());
+            Assert.Equal("Pumps & Valves.dgn", back.FileName);
+            Assert.Equal(new List<string> { "1", "2" }, back.ElementId);
+        }
     }
 }
