@@ -69,6 +69,30 @@ namespace ProjectPlugin.Tests
             Assert.Same(print, hook.GetCommendRibonItem("ID_TEST_PRINT"));
         }
 
+        // The plug-in disposes its hook when it shuts down: the host's application menu, opening later, no longer
+        // has its recent documents hooked.
+        [Fact]
+        public void DisposedHook_LeavesTheApplicationMenuAlone()
+        {
+            var hostOpen = new HostCommand();
+            var recent = new RibbonButton { Tag = new UIFramework.ControlHelperExtension { CommandId = "ID_TEST_RECENT" }, CommandHandler = hostOpen };
+            var hook = new CommandsHook();
+            hook.AddHandler("ID_TEST_RECENT", new RecordingHandler());
+            hook.SetHook();
+            hook.Dispose();
+
+            ComponentManager.ApplicationMenu.MenuContent.RecentDocuments.Add(recent);
+            try
+            {
+                ComponentManager.ApplicationMenu.RaiseOpening();
+                Assert.Same(hostOpen, recent.CommandHandler);
+            }
+            finally
+            {
+                ComponentManager.ApplicationMenu.MenuContent.RecentDocuments.Remove(recent);
+            }
+        }
+
         // While the plug-in publishes, the host's replace-file question is put to the user again with the file
         // named in the host's message (the line after its first line break, up to ".pdf").
         [Fact]
