@@ -152,8 +152,9 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
                 {
                     foreach (XmlNode claimMappingNode in node.ChildNodes)
                     {
-                        IClaimMapping claimMap = ParseClaimMapping(claimMappingNode);
-                        trustedIssuer.AddClaimMapping(claimMap);
+                        IClaimMapping claimMap = ParseClaimMapping(claimMappingNode as XmlElement);
+                        if (claimMap != null)
+                            trustedIssuer.AddClaimMapping(claimMap);
                     }
                     break;
                 }
