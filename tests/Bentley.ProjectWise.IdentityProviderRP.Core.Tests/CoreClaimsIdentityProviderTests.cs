@@ -42,6 +42,21 @@ namespace Bentley.ProjectWise.IdentityProviderRP.Core.Tests
         }
 
         [Fact]
+        public void ACommentAmongTheClaimMappingsIsSkipped()
+        {
+            RelyingPartyConfig.Write(
+                "<add key=\"DisableBuddiResolve\" value=\"true\"/>",
+                "<issuerNameRegistry type=\"Bentley.ProjectWise.IdentityProviderRelyingParty.Core.BentleyIssuerNameRegistry, Bentley.ProjectWise.IdentityProviderRP.Core\">"
+                + "<trustedIssuers><trustedIssuer name=\"https://sts.test/\" thumbprint=\"" + TrustedSts.Certificate.Thumbprint + "\">"
+                + "<ClaimMappings><!-- the user's e-mail --><add key=\"Email\" uri=\"" + ClaimsNs + "/emailaddress\"/></ClaimMappings>"
+                + "</trustedIssuer></trustedIssuers></issuerNameRegistry>");
+            var store = new ClaimList();
+
+            Assert.True(new CoreClaimsIdentityProvider().ValidateSecurityToken(TrustedSts.Issue("user-1", ClaimsNs + "/emailaddress|ann@example.org"), store));
+            Assert.Contains(new KeyValuePair<string, string>("Email", "ann@example.org"), store.Claims);
+        }
+
+        [Fact]
         public void ATokenOfAnUntrustedIssuerIsRefused()
         {
             var store = new ClaimList();
