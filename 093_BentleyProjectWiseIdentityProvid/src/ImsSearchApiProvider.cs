@@ -47,9 +47,12 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
                 return null;
             }
 
-            DataContractJsonSerializer ser = new DataContractJsonSerializer(typeof(SearchApiJsonResponse));
-            SearchApiJsonResponse obj = ser.ReadObject(response) as SearchApiJsonResponse;
-            return obj;
+            using (response)
+            {
+                DataContractJsonSerializer ser = new DataContractJsonSerializer(typeof(SearchApiJsonResponse));
+                SearchApiJsonResponse obj = ser.ReadObject(response) as SearchApiJsonResponse;
+                return obj;
+            }
         }
 
         /// <summary>
@@ -61,7 +64,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
         private static string GetUsersInGroupSearchUrl(string imsSearchApiUrl, string groupFilter)
         {
             StringBuilder imsUrlstringBuilder = new StringBuilder();
-            imsUrlstringBuilder.AppendFormat("{0}api/IMS/User/select?wt=json&indent=true&fq=GroupName:\"{1}\"", imsSearchApiUrl.EndsWith("/") ? imsSearchApiUrl : imsSearchApiUrl + "/", groupFilter);
+            imsUrlstringBuilder.AppendFormat("{0}api/IMS/User/select?wt=json&indent=true&fq=GroupName:\"{1}\"", imsSearchApiUrl.EndsWith("/") ? imsSearchApiUrl : imsSearchApiUrl + "/", Uri.EscapeDataString((groupFilter ?? string.Empty).Replace("\\", "\\\\").Replace("\"", "\\\"")));
             return imsUrlstringBuilder.ToString();
         }
 
