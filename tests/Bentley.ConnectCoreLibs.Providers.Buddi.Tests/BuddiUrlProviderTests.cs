@@ -80,6 +80,23 @@ namespace Bentley.ConnectCoreLibs.Providers.Buddi.Tests
         }
 
         [Fact]
+        public async Task TheBackupOfARegionsAnswerServesThatRegion()
+        {
+            using (var server = new LocalWsgServer())
+            {
+                server.Respond = r => server.Requests.Count == 1 ? Tuple.Create(200, Answer("https://rbac.region5/")) : Tuple.Create(503, "");
+                var distributed = new MemoryDistributedCache(Options.Create(new MemoryDistributedCacheOptions()));
+                var provider = Provider(server, distributed, new Dictionary<string, Uri> { { "RBAC.Url", new Uri("https://rbac.fallback/") } });
+
+                await provider.GetBuddiUrl("RBAC.Url", 5);
+                provider.ClearCache();
+
+                Assert.Equal(new Uri("https://rbac.region5/"), await provider.GetBuddiUrl("RBAC.Url", 5));
+                Assert.Equal(new Uri("https://rbac.region5/"), provider.GetBuddiUrlSync("RBAC.Url", 5));
+            }
+        }
+
+        [Fact]
         public async Task ABadRequestIsNotCoveredByTheFallback()
         {
             using (var server = new LocalWsgServer { Respond = r => Tuple.Create(400, "") })
