@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.Http;
 using System.Runtime.InteropServices;
+using System.Threading;
 using System.Threading.Tasks;
 using Microsoft.Extensions.Caching.Distributed;
 using Microsoft.Extensions.Caching.Memory;
@@ -93,6 +94,31 @@ namespace Bentley.ConnectCoreLibs.Providers.Buddi.Tests
 
                 Assert.Equal(new Uri("https://rbac.region5/"), await provider.GetBuddiUrl("RBAC.Url", 5));
                 Assert.Equal(new Uri("https://rbac.region5/"), provider.GetBuddiUrlSync("RBAC.Url", 5));
+            }
+        }
+
+        // A distributed cache whose server is down: every call fails.
+        private sealed class UnavailableCache : IDistributedCache
+        {
+            public byte[] Get(string key) => throw new InvalidOperationException("down");
+            public Task<byte[]> GetAsync(string key, CancellationToken token = default) => throw new InvalidOperationException("down");
+            public void Set(string key, byte[] value, DistributedCacheEntryOptions options) => throw new InvalidOperationException("down");
+            public Task SetAsync(string key, byte[] value, DistributedCacheEntryOptions options, CancellationToken token = default) => throw new InvalidOperationException("down");
+            public void Refresh(string key) => throw new InvalidOperationException("down");
+            public Task RefreshAsync(string key, CancellationToken token = default) => throw new InvalidOperationException("down");
+            public void Remove(string key) => throw new InvalidOperationException("down");
+            public Task RemoveAsync(string key, CancellationToken token = default) => throw new InvalidOperationException("down");
+        }
+
+        [Fact]
+        public async Task AResolvedUrlIsGivenWhileTheDistributedCacheIsDown()
+        {
+            using (var server = new LocalWsgServer { Respond = r => Tuple.Create(200, Answer("https://rbac.local/")) })
+            {
+                var provider = Provider(server, new UnavailableCache());
+
+                Assert.Equal(new Uri("https://rbac.local/"), await provider.GetRBACUrl());
+                Assert.Equal(new Uri("https://rbac.local/"), provider.GetBuddiUrlSync("RBAC.Url"));
             }
         }
 
