@@ -120,6 +120,21 @@ namespace ProjectStorageAPI.Tests
         }
 
         [Fact]
+        public void APulledProjectIsReadFromItsStart()
+        {
+            using (var server = new StorageServer())
+            {
+                var client = new ProjectStorageClient(new Session());
+                client.Push("p1", new MemoryStream(Encoding.UTF8.GetBytes("model")), PushVerbs.Unlock);
+
+                var file = new MemoryStream();
+                client.Pull("p1").ProjectData.CopyTo(file);
+
+                Assert.Equal("model", Encoding.UTF8.GetString(file.ToArray()));
+            }
+        }
+
+        [Fact]
         public void RefusalsComeBackAsTheirStatus()
         {
             using (var server = new StorageServer())
