@@ -25,6 +25,16 @@ namespace Bentley.REST.Yarc.Tests
         public string CreatedBy { get; set; }
     }
 
+    [WsgSchema("Inventory")]
+    [WsgClassName("Gauge")]
+    public class Gauge : IWsgRepositoryEntity
+    {
+        public string InstanceId { get; set; }
+        public string SchemaName { get; set; }
+        public string ClassName { get; set; }
+        public int[] Readings { get; set; }
+    }
+
     public class WsgRepositoryTests
     {
         private const string Instances = @"{""instances"":[
@@ -95,6 +105,19 @@ namespace Bentley.REST.Yarc.Tests
                 Assert.Equal("DELETE", server.Requests[2].Method);
                 Assert.Equal("/v2.5/Repositories/Repo--1/Inventory/Widget/w2", server.Requests[2].Url);
                 Assert.True(deleted.IsSuccess);
+            }
+        }
+
+        [Fact]
+        public async Task AnArrayOfNumbersIsSentAsAJsonArray()
+        {
+            using (var server = new LocalWsgServer { Respond = r => System.Tuple.Create(201, "{}") })
+            {
+                var repository = new WsgRepository(new WsgRepositoryContext(server.BaseUri, "v2.5", "Repo--1"));
+
+                await repository.Insert(new Gauge { Readings = new[] { 3, 5 } }).ExecuteAsync(new HttpClient());
+
+                Assert.Equal(new[] { 3, 5 }, JObject.Parse(server.Requests.Single().Body)["instance"]["properties"]["Readings"].Values<int>());
             }
         }
 
