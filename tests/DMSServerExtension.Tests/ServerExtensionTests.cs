@@ -99,6 +99,24 @@ namespace DMSServerExtension.Tests
             }
         }
 
+        [Fact]
+        public void AnOdsSavedSearchOfNamesJoinedByOr_FindsTheSavedSearchesOfItsFolderOnly()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                // the user's setting 123: the folder of the saved searches, here Plans (site.dgn, road.dgn); spec.txt is in Specs
+                File.AppendAllText(Path.Combine(ds.Root, ".usersettings"), "123=1\n");
+                ECQuery query = QueryHelper.CreateQuery(ds.Schema, "OdsSavedQuery");
+                query.SelectClause.SelectAllProperties = true;
+                query.WhereClause.Add(new Expression(RelationalOperator.EQ, "Name", "Site"));
+                query.WhereClause.Add(new Expression(RelationalOperator.EQ, "Name", "Spec"));
+                query.WhereClause.SetLogicalOperatorBefore(1, LogicalOperator.Or);
+
+                using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                    Assert.Equal(new[] { "Site" }, results.Select(s => s.GetAsString("Name")));
+            }
+        }
+
         private static string[] CustomFolders(DataSource ds, params string[] ids)
         {
             ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSCustomFolder");
