@@ -135,6 +135,22 @@ namespace DS.Tests
         }
 
         [Fact]
+        public void ACentralFileWithoutPermissionFilesOnTheServer_IsCheckedOutAndFreed()
+        {
+            // a central file of a release before permission files: none of them is in the data source
+            DocStorage.Instance.SetIsRevit2024orHigher(false);
+            bool readOnly = false, cancelled = false;
+            DsDocument central = DocStorage.Instance.CreateDSDocument(DocType.CentralFile);
+            central.WorkDirFilePath = DocStorage.Instance.OpenDocumentReadWriteWithRetry(Plan, ref readOnly, true, ref cancelled, false);
+            central.DocumentODMAID = Plan;
+            central.IsReadOnly = readOnly;
+            Assert.True(central.InitializePermissionDocuments(false));
+
+            Assert.Equal(ErrStatus.OK, central.CheckoutPermissionDocuments());
+            Assert.Equal(ErrStatus.OK, central.FreePermissionDocuments());
+        }
+
+        [Fact]
         public void OpenDialogFiltersKeepTheFileTypesAndDropAllFiles()
         {
             var valid = new System.Collections.Generic.List<string>();
