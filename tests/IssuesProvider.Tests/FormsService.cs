@@ -92,7 +92,8 @@ namespace IssuesProvider.Tests
                 return List(Inst("FormDefinition", "fd-1", new Dictionary<string, object>
                 {
                     { "Name", "Civil issue form" }, { "ClassName", "CivilIssue" }, { "Discipline", "Issue" },
-                    { "Classification", "Civil" }, { "ClassDisplayLabel", "Civil issues" }, { "FormId", "form-1" }, { "Status", "Approved" }
+                    { "Classification", "Civil" }, { "ClassDisplayLabel", "Civil issues" }, { "FormId", "form-1" }, { "Status", "Approved" },
+                    { "Definition", "{\"Form\":{\"Label\":\"Fissure du b\u00e9ton\"}}" }
                 }));
             if (rest == "/Workflow/WorkflowDefinition")
                 return List(Inst("WorkflowDefinition", "wf-1", new Dictionary<string, object>

@@ -82,6 +82,15 @@ namespace IssuesProvider.Tests
         }
 
         [Fact]
+        public void FormDefinitionKeepsItsAccentedLabel()
+        {
+            var project = LoadProject();
+            var form = project.GetFormDefinitionByClass(project.GetIssueClasses().Single()).Single();
+
+            Assert.Equal("Fissure du b\u00e9ton", form.DefinitionXml.SelectSingleNode("/root/Form/Label").InnerText);
+        }
+
+        [Fact]
         public void IssueIsCreatedReadAndDeleted()
         {
             var project = LoadProject();
