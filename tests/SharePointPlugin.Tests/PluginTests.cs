@@ -164,6 +164,24 @@ namespace SharePointPlugin.Tests
         }
 
         [Fact]
+        public void AVideoRightUnderTheRootFolderStaysInTheTree()
+        {
+            using (var site = new Site())
+            {
+                string root = "0a000000-0000-0000-0000-000000000000";
+                site.Answer = (path, body) => path.EndsWith("/lists/GetByTitle('Assets')/GetItems") ? Site.Results(
+                    Item(1, "Module 1", "m1", root, "1"),
+                    Item(0, "Welcome.mp4", "f1", root, "2", "mp4")) : null;
+                var plugin = Start(site);
+
+                var tree = (List<TreeItem>)typeof(Plugin).GetMethod("getFolderData")
+                    .Invoke(plugin, new object[] { null, "Assets", "Course", "/sites/learn/Assets/Course", root });
+
+                Assert.Equal(new[] { "Module 1", "Welcome.mp4" }, tree.Select(t => t.Title));
+            }
+        }
+
+        [Fact]
         public void ItemsAreFoundByUniqueIdInTheLibrariesThatTheMappingNames()
         {
             using (var site = new Site())
