@@ -151,20 +151,7 @@ namespace ProjectPlugin.IssuesResolution
                     indicator.ElementId = selectedIds.Select(elmId => elmId.ToString()).ToList();
                     var bBoxes = selectedIds.Select(elId => doc.Document.GetElement(elId).get_BoundingBox(doc.ActiveView)).Where(b => b != null).ToList();
                     if (bBoxes.Any())
-                    {
-                        cube.Min = new Point3D
-                        {
-                            X = Convert.ToDouble(bBoxes.Min(b => b.Min.X)),
-                            Y = Convert.ToDouble(bBoxes.Min(b => b.Min.Y)),
-                            Z = Convert.ToDouble(bBoxes.Min(b => b.Min.Z))
-                        };
-                        cube.Max = new Point3D
-                        {
-                            X = Convert.ToDouble(bBoxes.Max(b => b.Max.X)),
-                            Y = Convert.ToDouble(bBoxes.Max(b => b.Max.Y)),
-                            Z = Convert.ToDouble(bBoxes.Max(b => b.Max.Z))
-                        };
-                    }
+                        cube = GetEnclosingCube(bBoxes);
                 }
             }
 
@@ -189,6 +176,29 @@ namespace ProjectPlugin.IssuesResolution
             }
 
             return indicator;
+        }
+
+        /// <summary>
+        /// Returns the cube that encloses the given bounding boxes.
+        /// </summary>
+        /// <param name="bBoxes">Bounding boxes of Revit elements, at least one</param>
+        private static Cube GetEnclosingCube(IEnumerable<BoundingBoxXYZ> bBoxes)
+        {
+            return new Cube
+            {
+                Min = new Point3D
+                {
+                    X = Convert.ToDouble(bBoxes.Min(b => b.Min.X)),
+                    Y = Convert.ToDouble(bBoxes.Min(b => b.Min.Y)),
+                    Z = Convert.ToDouble(bBoxes.Min(b => b.Min.Z))
+                },
+                Max = new Point3D
+                {
+                    X = Convert.ToDouble(bBoxes.Max(b => b.Max.X)),
+                    Y = Convert.ToDouble(bBoxes.Max(b => b.Max.Y)),
+                    Z = Convert.ToDouble(bBoxes.Max(b => b.Max.Z))
+                }
+            };
         }
 
         /// <summary>
@@ -399,21 +409,7 @@ namespace ProjectPlugin.IssuesResolution
                                                      .Select(el => el.get_BoundingBox(doc.ActiveView));
                 var bBoxes = selectedEls as BoundingBoxXYZ[] ?? selectedEls.ToArray();
                 if (!bBoxes.Any()) return defaultCube;
-                // ReSharper disable once UseObjectOrCollectionInitializer
-                var cube = new Cube();
-                cube.Min = new Point3D
-                {
-                    X = Convert.ToDouble(bBoxes.Min(b => b.Min.X)),
-                    Y = Convert.ToDouble(bBoxes.Min(b => b.Min.Y)),
-                    Z = Convert.ToDouble(bBoxes.Min(b => b.Min.Z))
-                };
-                cube.Max = new Point3D
-                {
-                    X = Convert.ToDouble(bBoxes.Max(b => b.Max.X)),
-                    Y = Convert.ToDouble(bBoxes.Max(b => b.Max.Y)),
-                    Z = Convert.ToDouble(bBoxes.Max(b => b.Max.Z))
-                };
-                return cube;
+                return GetEnclosingCube(bBoxes);
             }
             catch
             {
