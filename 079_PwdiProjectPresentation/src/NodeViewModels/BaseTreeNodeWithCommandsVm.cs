@@ -48,8 +48,13 @@ namespace PwdiProjectPresentation.NodeViewModels
         return;
       if (node._ph != null)
         node._ph.ProjectDocument.ProjectReloaded -= node.Project_ProjectReloaded;
-      if (node._children != null)
-        foreach (var ch in node._children)
+      node.ReleaseChildren();
+    }
+
+    private void ReleaseChildren()
+    {
+      if (_children != null)
+        foreach (var ch in _children)
           Release(ch as BaseTreeNodeWithCommandsVm);
     }
 
@@ -91,8 +96,7 @@ namespace PwdiProjectPresentation.NodeViewModels
       {
         if (_children != null) // remove all children
         {
-          foreach (var ch in _children)
-            Release(ch as BaseTreeNodeWithCommandsVm);
+          ReleaseChildren();
           _children.Clear();
           OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
         }
@@ -229,8 +233,7 @@ namespace PwdiProjectPresentation.NodeViewModels
             pl.NeedUpdate = true;
             if (_children != null) // If children were made, clear them
             {
-              foreach (var ch in _children)
-                Release(ch as BaseTreeNodeWithCommandsVm);
+              ReleaseChildren();
               _children.Clear();
             }
             Name = Object.Name;
@@ -238,9 +241,7 @@ namespace PwdiProjectPresentation.NodeViewModels
             _ph.RaiseCurrentObjectUpdated(Object);
             if (_parent != null)
             {
-              if (parent._children != null)
-                foreach (var ch in parent._children)
-                  Release(ch as BaseTreeNodeWithCommandsVm);
+              parent.ReleaseChildren();
               parent._children = null;
               _parent.OnPropertyChanged(PropertySupport.ExtractPropertyName(() => Children));
             }
