@@ -87,7 +87,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                             bool notNeeded = false;
                                             mappedPath = Application.Instance.ProjectDocument.GetMappedPath(reference.ProjectItem, true, out notNeeded);
                                         }
-                                        if (null != ext && "" != mappedPath && ".ifc.ifcZIP.ifcXML".ToLower().Contains(ext.ToLower()))
+                                        if (null != ext && "" != mappedPath && ".ifc.ifczip.ifcxml".Contains(ext.ToLower()))
                                         {
                                             PwdiProject.Project currentProject = reference.ProjectItem.ParentFolder.Project;
                                             Autodesk.Revit.DB.Document doc = Application.Instance.UIApp.ActiveUIDocument.Document;

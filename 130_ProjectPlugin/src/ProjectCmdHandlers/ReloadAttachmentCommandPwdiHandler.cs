@@ -76,7 +76,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                 if (element is RevitLinkType)
                 {
                     var link = (RevitLinkType) element;
-                    if (null != extension && (".ifc.ifcZIP.ifcXML").ToLower().Contains(extension.ToLower()))
+                    if (null != extension && ".ifc.ifczip.ifcxml".Contains(extension.ToLower()))
                     {
                         PwdiProjectBrowserCommand.ExecuteInCommandContext(() =>
                         {
