@@ -39,8 +39,6 @@ namespace Bentley.Deliverables.Gateway
                 var packageItemIdToNewFileIds = new List<ExternalFileMapping>();
                 var semaphore = new SemaphoreSlim(1, 1);
                 int totalUploadFilesCount = documentList.Count;
-                // adjust for decimals up and not towards zero (1.4 should be 2 not 1)
-                int pageNum = (int)Math.Ceiling((double)totalUploadFilesCount / PageSize);
                 for (int offset = 0; offset < totalUploadFilesCount;)
                 {
                     parentToken.ThrowIfCancellationRequested();
