@@ -58,9 +58,9 @@ namespace ProjectPlugin.Utils
             ProcessRibbonTabs(UIFramework.RevitRibbonControl.RibbonControl.Tabs);
             ProcessRibbonTabs(UIFramework.ContextualTabs.TabSets);
 
-            var item1 = ComponentManager.ApplicationMenu.OptionsButton;
-            if (item1 != null)
-                HookItem(item1);
+            var optButton = ComponentManager.ApplicationMenu.OptionsButton;
+            if (optButton != null)
+                HookItem(optButton);
         }
 
 

@@ -19,17 +19,17 @@ namespace ProjectPlugin.Utils
             {
                 if (rKey != null)
                 {
-                    string str1 = rKey.GetValue("PathName") as string;
-                    if (str1 != null)
+                    string pathName = rKey.GetValue("PathName") as string;
+                    if (pathName != null)
                     {
-                        string path = Path.Combine(str1, "bin");
-                        string str2 = Path.Combine(path, moduleToSearch);
-                        if (File.Exists(str2))
-                            return str2;
+                        string path = Path.Combine(pathName, "bin");
+                        string sourcePath = Path.Combine(path, moduleToSearch);
+                        if (File.Exists(sourcePath))
+                            return sourcePath;
                     }
                 }
             }
-            return (string)null;
+            return null;
         }
 
         public static IDmsProvider Provider
