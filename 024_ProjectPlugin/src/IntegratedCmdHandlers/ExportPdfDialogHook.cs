@@ -134,7 +134,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             }
             else if (uMsg == (uint)NW.WM.COMMAND)
             {
-                int ctlID = (int)wParam.ToInt32() & 0xFFFF;
+                int ctlID = wParam.ToInt32() & 0xFFFF;
 
                 if (ctlID == (Int32)NW.DlgWndIds.IDOK)
                 {
@@ -230,7 +230,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             foreach (var rule in ruleList)
             {
                 IntPtr buffer = Marshal.StringToHGlobalUni(rule);
-                Int32 retVal = ((IntPtr)NW.SendMessage(hParamListBox, LB_FINDSTRING, new IntPtr(-1), buffer)).ToInt32();
+                Int32 retVal = NW.SendMessage(hParamListBox, LB_FINDSTRING, new IntPtr(-1), buffer).ToInt32();
                 Marshal.FreeHGlobal(buffer);
                 NW.SendMessage(hParamListBox, LB_SETSEL, new IntPtr(1), new IntPtr(retVal));
             }

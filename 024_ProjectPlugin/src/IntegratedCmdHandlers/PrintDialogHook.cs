@@ -204,7 +204,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             if (uMsg == (uint)NW.WM.COMMAND &&
                 PrinterRegistry.IsSupported(NW.GetWindowText(_hPrinter, 260)))
             {
-                int nItem = (int)wParam.ToInt32() & 0xFFFF;
+                int nItem = wParam.ToInt32() & 0xFFFF;
                 if (nItem == Print_Browse)
                 {
                     var lProjectItemsBrowser = new ProjectItemsBrowser
