@@ -147,9 +147,9 @@ namespace PWRevitIntegr
         }
 
         //Class destructor
-        protected virtual void Dispose(bool A_0)
+        protected virtual void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 DestroySelectFamilyHook();
             }
@@ -330,9 +330,9 @@ namespace PWRevitIntegr
         }
 
         //Class destructor
-        protected virtual void Dispose(bool A_0)
+        protected virtual void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 DestroyCentralHook();
             }
@@ -411,9 +411,9 @@ namespace PWRevitIntegr
         }
 
         //Class destructor
-        protected virtual void Dispose(bool A_0)
+        protected virtual void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 DestroyRvtRefHook();
             }
@@ -526,9 +526,9 @@ namespace PWRevitIntegr
         }
 
         //Command class destructor
-        protected override void Dispose(bool A_0)
+        protected override void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 try
                 {
@@ -623,9 +623,9 @@ namespace PWRevitIntegr
         }
 
         //Class destructor
-        protected override void Dispose(bool A_0)
+        protected override void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 try
                 {
@@ -702,9 +702,9 @@ namespace PWRevitIntegr
         }
 
         //Class destructor
-        protected virtual void Dispose(bool A_0)
+        protected virtual void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 //Clean the hook if's set
                 DestroyPrintHook();
