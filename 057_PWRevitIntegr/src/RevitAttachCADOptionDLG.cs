@@ -62,18 +62,18 @@ namespace PWRevitIntegr
 
 		public RevitAttachCADOptionDLG()
 		{
-			bool flag = false;
+			bool bSucceeded = false;
 			try
 			{
 				CultureInfo currentUICulture = Thread.CurrentThread.CurrentUICulture;
 				Thread.CurrentThread.CurrentUICulture = DS.DocStorage.Instance.PWCulture;
 				this.InitializeComponent();
 				Thread.CurrentThread.CurrentUICulture = currentUICulture;
-				flag = true;
+				bSucceeded = true;
 			}
 			finally
 			{
-				if (!flag)
+				if (!bSucceeded)
 				{
 					base.Dispose(true);
 				}
@@ -84,21 +84,21 @@ namespace PWRevitIntegr
 		{
 			if (!string.IsNullOrEmpty(items))
 			{
-				char[] chrArray = new char[] { ';' };
-				string[] strArrays = items.Split(chrArray);
-				int num = 0;
-				if (0 < (int)strArrays.Length)
+				char[] separators = new char[] { ';' };
+				string[] itemNames = items.Split(separators);
+				int index = 0;
+				if (0 < itemNames.Length)
 				{
 					do
 					{
-						string str = strArrays[num];
-						if (!string.IsNullOrEmpty(str))
+						string itemName = itemNames[index];
+						if (!string.IsNullOrEmpty(itemName))
 						{
-							combo.Items.Add(str);
+							combo.Items.Add(itemName);
 						}
-						num++;
+						index++;
 					}
-					while (num < (int)strArrays.Length);
+					while (index < itemNames.Length);
 				}
 				if (-1 != selectedIndex)
 				{

@@ -49,17 +49,17 @@ namespace PWRevitIntegr
 
         public RevitAttachOptionDLG(DsDocument oDocToAttach, bool bDisableManualPositioning)
         {
-            bool flag = false;
+            bool bSucceeded = false;
             try
             {
                 this.Init();
                 this.m_oDoc = oDocToAttach;
                 this.m_bDisableManualPositioning = bDisableManualPositioning;
-                flag = true;
+                bSucceeded = true;
             }
             finally
             {
-                if (!flag)
+                if (!bSucceeded)
                 {
                     base.Dispose(true);
                 }
@@ -68,15 +68,15 @@ namespace PWRevitIntegr
 
         public RevitAttachOptionDLG()
         {
-            bool flag = false;
+            bool bSucceeded = false;
             try
             {
                 this.Init();
-                flag = true;
+                bSucceeded = true;
             }
             finally
             {
-                if (!flag)
+                if (!bSucceeded)
                 {
                     base.Dispose(true);
                 }
@@ -330,9 +330,9 @@ namespace PWRevitIntegr
         }
 
         [HandleProcessCorruptedStateExceptions]
-        protected override void Dispose(bool A_0)
+        protected override void Dispose(bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 try
                 {
