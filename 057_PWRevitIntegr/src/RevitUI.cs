@@ -273,8 +273,7 @@ namespace PWRevitIntegr
                 Type rtype = typeof(Autodesk.Revit.UI.RibbonPanel);
                 System.Reflection.ConstructorInfo constructorInfo = rtype.GetConstructor(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic, null, new[] { typeof(Autodesk.Windows.RibbonPanel), typeof(string) }, null);
                 object[] param = new object[] { panel, sParentID };
-                Autodesk.Revit.UI.RibbonPanel result = (Autodesk.Revit.UI.RibbonPanel)constructorInfo.Invoke(param);
-                return result;
+                return (Autodesk.Revit.UI.RibbonPanel)constructorInfo.Invoke(param);
             }
             catch (Exception ex)
             {
