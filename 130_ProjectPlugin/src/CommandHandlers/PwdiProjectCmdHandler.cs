@@ -22,8 +22,7 @@ namespace ProjectPlugin.CommandHandlers
 		{
 			get
 			{
-				var supportedPrinters = PrinterRegistry.GetSupportedPrinters();
-				return supportedPrinters;
+				return PrinterRegistry.GetSupportedPrinters();
 			}
 		}
 

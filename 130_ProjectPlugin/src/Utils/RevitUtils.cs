@@ -399,8 +399,7 @@ namespace ProjectPlugin.Utils
         public static String GetFilenameForView(this View view)
         {
             String s = view.Document.Title + " " + view.Title;
-            String title = s.Replace(":", " -").Replace('.', '-');
-            return title;                       
+            return s.Replace(":", " -").Replace('.', '-');                       
         }
 
         public static string GetTitleForPublishing(this View view)
