@@ -394,15 +394,11 @@ namespace PWRevitIntegr
                 }
                 if (!this.m_bDisableManualPositioning)
                 {
-                    int j = i;
-                    i++;
-                    this.m_positions.Add(this.rbtManualOrigin, j);
+                    this.m_positions.Add(this.rbtManualOrigin, i++);
                 }
                 if (!this.m_bDisableManualPositioning)
                 {
-                    int k = i;
-                    i++;
-                    this.m_positions.Add(this.rbtManualBasePoint, k);
+                    this.m_positions.Add(this.rbtManualBasePoint, i++);
                 }
                 if (!this.m_bDisableManualPositioning)
                     this.m_positions.Add(this.rbtManualCenter, i);
