@@ -123,7 +123,7 @@ namespace PWRevitIntegr
 
         private void InitializeComponent()
         {
-            System.ComponentModel.ComponentResourceManager componentResourceManager = new System.ComponentModel.ComponentResourceManager(typeof(RevitAttachCADOptionDLG));
+            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(RevitAttachCADOptionDLG));
             this.grpPositioning = new System.Windows.Forms.GroupBox();
             this.rbtManualCenter = new System.Windows.Forms.RadioButton();
             this.rbtManualBasePoint = new System.Windows.Forms.RadioButton();
@@ -152,7 +152,7 @@ namespace PWRevitIntegr
             // 
             // grpPositioning
             // 
-            componentResourceManager.ApplyResources(this.grpPositioning, "grpPositioning");
+            resources.ApplyResources(this.grpPositioning, "grpPositioning");
             this.grpPositioning.Controls.Add(this.rbtManualCenter);
             this.grpPositioning.Controls.Add(this.rbtManualBasePoint);
             this.grpPositioning.Controls.Add(this.rbtManualOrigin);
@@ -164,37 +164,37 @@ namespace PWRevitIntegr
             // 
             // rbtManualCenter
             // 
-            componentResourceManager.ApplyResources(this.rbtManualCenter, "rbtManualCenter");
+            resources.ApplyResources(this.rbtManualCenter, "rbtManualCenter");
             this.rbtManualCenter.Name = "rbtManualCenter";
             this.rbtManualCenter.UseVisualStyleBackColor = true;
             // 
             // rbtManualBasePoint
             // 
-            componentResourceManager.ApplyResources(this.rbtManualBasePoint, "rbtManualBasePoint");
+            resources.ApplyResources(this.rbtManualBasePoint, "rbtManualBasePoint");
             this.rbtManualBasePoint.Name = "rbtManualBasePoint";
             this.rbtManualBasePoint.UseVisualStyleBackColor = true;
             // 
             // rbtManualOrigin
             // 
-            componentResourceManager.ApplyResources(this.rbtManualOrigin, "rbtManualOrigin");
+            resources.ApplyResources(this.rbtManualOrigin, "rbtManualOrigin");
             this.rbtManualOrigin.Name = "rbtManualOrigin";
             this.rbtManualOrigin.UseVisualStyleBackColor = true;
             // 
             // rbtAutoOriginToOrigin
             // 
-            componentResourceManager.ApplyResources(this.rbtAutoOriginToOrigin, "rbtAutoOriginToOrigin");
+            resources.ApplyResources(this.rbtAutoOriginToOrigin, "rbtAutoOriginToOrigin");
             this.rbtAutoOriginToOrigin.Name = "rbtAutoOriginToOrigin";
             this.rbtAutoOriginToOrigin.UseVisualStyleBackColor = true;
             // 
             // rbtAutoBySharedCoordinates
             // 
-            componentResourceManager.ApplyResources(this.rbtAutoBySharedCoordinates, "rbtAutoBySharedCoordinates");
+            resources.ApplyResources(this.rbtAutoBySharedCoordinates, "rbtAutoBySharedCoordinates");
             this.rbtAutoBySharedCoordinates.Name = "rbtAutoBySharedCoordinates";
             this.rbtAutoBySharedCoordinates.UseVisualStyleBackColor = true;
             // 
             // rbtAutoCenterToCenter
             // 
-            componentResourceManager.ApplyResources(this.rbtAutoCenterToCenter, "rbtAutoCenterToCenter");
+            resources.ApplyResources(this.rbtAutoCenterToCenter, "rbtAutoCenterToCenter");
             this.rbtAutoCenterToCenter.Checked = true;
             this.rbtAutoCenterToCenter.Name = "rbtAutoCenterToCenter";
             this.rbtAutoCenterToCenter.TabStop = true;
@@ -202,7 +202,7 @@ namespace PWRevitIntegr
             // 
             // btnCancel
             // 
-            componentResourceManager.ApplyResources(this.btnCancel, "btnCancel");
+            resources.ApplyResources(this.btnCancel, "btnCancel");
             this.btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             this.btnCancel.Name = "btnCancel";
             this.btnCancel.UseVisualStyleBackColor = true;
@@ -210,21 +210,21 @@ namespace PWRevitIntegr
             // 
             // btnOpen
             // 
-            componentResourceManager.ApplyResources(this.btnOpen, "btnOpen");
+            resources.ApplyResources(this.btnOpen, "btnOpen");
             this.btnOpen.Name = "btnOpen";
             this.btnOpen.UseVisualStyleBackColor = true;
             this.btnOpen.Click += new System.EventHandler(this.btnOpen_Click);
             // 
             // txtFileName
             // 
-            componentResourceManager.ApplyResources(this.txtFileName, "txtFileName");
+            resources.ApplyResources(this.txtFileName, "txtFileName");
             this.txtFileName.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             this.txtFileName.Name = "txtFileName";
             this.txtFileName.ReadOnly = true;
             // 
             // lblSelectFile
             // 
-            componentResourceManager.ApplyResources(this.lblSelectFile, "lblSelectFile");
+            resources.ApplyResources(this.lblSelectFile, "lblSelectFile");
             this.lblSelectFile.Name = "lblSelectFile";
             // 
             // cmbColors
@@ -233,21 +233,21 @@ namespace PWRevitIntegr
             this.cmbColors.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList;
             this.cmbColors.FormattingEnabled = true;
             this.cmbColors.Items.AddRange(new object[] {
-            componentResourceManager.GetString("cmbColors.Items"),
-            componentResourceManager.GetString("cmbColors.Items1"),
-            componentResourceManager.GetString("cmbColors.Items2")});
-            componentResourceManager.ApplyResources(this.cmbColors, "cmbColors");
+            resources.GetString("cmbColors.Items"),
+            resources.GetString("cmbColors.Items1"),
+            resources.GetString("cmbColors.Items2")});
+            resources.ApplyResources(this.cmbColors, "cmbColors");
             this.cmbColors.Name = "cmbColors";
             this.cmbColors.SelectedIndexChanged += new System.EventHandler(this.cmbColors_SelectedIndexChanged);
             // 
             // lblColors
             // 
-            componentResourceManager.ApplyResources(this.lblColors, "lblColors");
+            resources.ApplyResources(this.lblColors, "lblColors");
             this.lblColors.Name = "lblColors";
             // 
             // lblLayers
             // 
-            componentResourceManager.ApplyResources(this.lblLayers, "lblLayers");
+            resources.ApplyResources(this.lblLayers, "lblLayers");
             this.lblLayers.Name = "lblLayers";
             // 
             // cmbLayers
@@ -255,16 +255,16 @@ namespace PWRevitIntegr
             this.cmbLayers.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList;
             this.cmbLayers.FormattingEnabled = true;
             this.cmbLayers.Items.AddRange(new object[] {
-            componentResourceManager.GetString("cmbLayers.Items"),
-            componentResourceManager.GetString("cmbLayers.Items1"),
-            componentResourceManager.GetString("cmbLayers.Items2")});
-            componentResourceManager.ApplyResources(this.cmbLayers, "cmbLayers");
+            resources.GetString("cmbLayers.Items"),
+            resources.GetString("cmbLayers.Items1"),
+            resources.GetString("cmbLayers.Items2")});
+            resources.ApplyResources(this.cmbLayers, "cmbLayers");
             this.cmbLayers.Name = "cmbLayers";
             this.cmbLayers.SelectedIndexChanged += new System.EventHandler(this.cmbLayers_SelectedIndexChanged);
             // 
             // lblImportUnits
             // 
-            componentResourceManager.ApplyResources(this.lblImportUnits, "lblImportUnits");
+            resources.ApplyResources(this.lblImportUnits, "lblImportUnits");
             this.lblImportUnits.Name = "lblImportUnits";
             // 
             // cmbImportUnits
@@ -272,47 +272,47 @@ namespace PWRevitIntegr
             this.cmbImportUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList;
             this.cmbImportUnits.FormattingEnabled = true;
             this.cmbImportUnits.Items.AddRange(new object[] {
-            componentResourceManager.GetString("cmbImportUnits.Items"),
-            componentResourceManager.GetString("cmbImportUnits.Items1"),
-            componentResourceManager.GetString("cmbImportUnits.Items2"),
-            componentResourceManager.GetString("cmbImportUnits.Items3"),
-            componentResourceManager.GetString("cmbImportUnits.Items4"),
-            componentResourceManager.GetString("cmbImportUnits.Items5"),
-            componentResourceManager.GetString("cmbImportUnits.Items6"),
-            componentResourceManager.GetString("cmbImportUnits.Items7")});
-            componentResourceManager.ApplyResources(this.cmbImportUnits, "cmbImportUnits");
+            resources.GetString("cmbImportUnits.Items"),
+            resources.GetString("cmbImportUnits.Items1"),
+            resources.GetString("cmbImportUnits.Items2"),
+            resources.GetString("cmbImportUnits.Items3"),
+            resources.GetString("cmbImportUnits.Items4"),
+            resources.GetString("cmbImportUnits.Items5"),
+            resources.GetString("cmbImportUnits.Items6"),
+            resources.GetString("cmbImportUnits.Items7")});
+            resources.ApplyResources(this.cmbImportUnits, "cmbImportUnits");
             this.cmbImportUnits.Name = "cmbImportUnits";
             this.cmbImportUnits.SelectedIndexChanged += new System.EventHandler(this.cmbImportUnits_SelectedIndexChanged);
             // 
             // txtCustomFactor
             // 
-            componentResourceManager.ApplyResources(this.txtCustomFactor, "txtCustomFactor");
+            resources.ApplyResources(this.txtCustomFactor, "txtCustomFactor");
             this.txtCustomFactor.Name = "txtCustomFactor";
             this.txtCustomFactor.TextChanged += new System.EventHandler(this.txtCustomFactor_TextChanged);
             // 
             // chbCurrentViewOnly
             // 
-            componentResourceManager.ApplyResources(this.chbCurrentViewOnly, "chbCurrentViewOnly");
+            resources.ApplyResources(this.chbCurrentViewOnly, "chbCurrentViewOnly");
             this.chbCurrentViewOnly.Name = "chbCurrentViewOnly";
             this.chbCurrentViewOnly.UseVisualStyleBackColor = true;
             this.chbCurrentViewOnly.CheckedChanged += new System.EventHandler(this.chbCurrentViewOnly_CheckedChanged);
             // 
             // lblPlaceAt
             // 
-            componentResourceManager.ApplyResources(this.lblPlaceAt, "lblPlaceAt");
+            resources.ApplyResources(this.lblPlaceAt, "lblPlaceAt");
             this.lblPlaceAt.Name = "lblPlaceAt";
             // 
             // cmbPlaceAt
             // 
             this.cmbPlaceAt.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList;
             this.cmbPlaceAt.FormattingEnabled = true;
-            componentResourceManager.ApplyResources(this.cmbPlaceAt, "cmbPlaceAt");
+            resources.ApplyResources(this.cmbPlaceAt, "cmbPlaceAt");
             this.cmbPlaceAt.Name = "cmbPlaceAt";
             this.cmbPlaceAt.SelectedIndexChanged += new System.EventHandler(this.cmbPlaceAt_SelectedIndexChanged);
             // 
             // chbOrientToView
             // 
-            componentResourceManager.ApplyResources(this.chbOrientToView, "chbOrientToView");
+            resources.ApplyResources(this.chbOrientToView, "chbOrientToView");
             this.chbOrientToView.Checked = true;
             this.chbOrientToView.CheckState = System.Windows.Forms.CheckState.Checked;
             this.chbOrientToView.Name = "chbOrientToView";
@@ -320,7 +320,7 @@ namespace PWRevitIntegr
             // 
             // chbCorrectLines
             // 
-            componentResourceManager.ApplyResources(this.chbCorrectLines, "chbCorrectLines");
+            resources.ApplyResources(this.chbCorrectLines, "chbCorrectLines");
             this.chbCorrectLines.Checked = true;
             this.chbCorrectLines.CheckState = System.Windows.Forms.CheckState.Checked;
             this.chbCorrectLines.Name = "chbCorrectLines";
@@ -329,7 +329,7 @@ namespace PWRevitIntegr
             // RevitAttachCADOptionDLG
             // 
             this.AcceptButton = this.btnOpen;
-            componentResourceManager.ApplyResources(this, "$this");
+            resources.ApplyResources(this, "$this");
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.CancelButton = this.btnCancel;
             this.ControlBox = false;

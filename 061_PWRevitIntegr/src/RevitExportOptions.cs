@@ -51,7 +51,7 @@ namespace PWRevitIntegr
 
         private void InitializeComponent()
         {
-            System.ComponentModel.ComponentResourceManager componentResourceManager = new System.ComponentModel.ComponentResourceManager(typeof(RevitExportOptions));
+            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(RevitExportOptions));
             this.btnCancel = new System.Windows.Forms.Button();
             this.btnOpen = new System.Windows.Forms.Button();
             this.txtFileName = new System.Windows.Forms.TextBox();
@@ -65,14 +65,14 @@ namespace PWRevitIntegr
             // btnCancel
             // 
             this.btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel;
-            componentResourceManager.ApplyResources(this.btnCancel, "btnCancel");
+            resources.ApplyResources(this.btnCancel, "btnCancel");
             this.btnCancel.Name = "btnCancel";
             this.btnCancel.UseVisualStyleBackColor = true;
             this.btnCancel.Click += new System.EventHandler(this.btnCancel_Click);
             // 
             // btnOpen
             // 
-            componentResourceManager.ApplyResources(this.btnOpen, "btnOpen");
+            resources.ApplyResources(this.btnOpen, "btnOpen");
             this.btnOpen.Name = "btnOpen";
             this.btnOpen.UseVisualStyleBackColor = true;
             this.btnOpen.Click += new System.EventHandler(this.btnOpen_Click);
@@ -80,18 +80,18 @@ namespace PWRevitIntegr
             // txtFileName
             // 
             this.txtFileName.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
-            componentResourceManager.ApplyResources(this.txtFileName, "txtFileName");
+            resources.ApplyResources(this.txtFileName, "txtFileName");
             this.txtFileName.Name = "txtFileName";
             this.txtFileName.ReadOnly = true;
             // 
             // lblSelectFile
             // 
-            componentResourceManager.ApplyResources(this.lblSelectFile, "lblSelectFile");
+            resources.ApplyResources(this.lblSelectFile, "lblSelectFile");
             this.lblSelectFile.Name = "lblSelectFile";
             // 
             // chbXrefViewsOnSheets
             // 
-            componentResourceManager.ApplyResources(this.chbXrefViewsOnSheets, "chbXrefViewsOnSheets");
+            resources.ApplyResources(this.chbXrefViewsOnSheets, "chbXrefViewsOnSheets");
             this.chbXrefViewsOnSheets.Name = "chbXrefViewsOnSheets";
             this.chbXrefViewsOnSheets.UseVisualStyleBackColor = true;
             // 
@@ -99,18 +99,18 @@ namespace PWRevitIntegr
             // 
             this.cmbFormats.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList;
             this.cmbFormats.FormattingEnabled = true;
-            componentResourceManager.ApplyResources(this.cmbFormats, "cmbFormats");
+            resources.ApplyResources(this.cmbFormats, "cmbFormats");
             this.cmbFormats.Name = "cmbFormats";
             // 
             // lblFormat
             // 
-            componentResourceManager.ApplyResources(this.lblFormat, "lblFormat");
+            resources.ApplyResources(this.lblFormat, "lblFormat");
             this.lblFormat.Name = "lblFormat";
             // 
             // btnExportToDisk
             // 
             this.btnExportToDisk.Cursor = System.Windows.Forms.Cursors.Default;
-            componentResourceManager.ApplyResources(this.btnExportToDisk, "btnExportToDisk");
+            resources.ApplyResources(this.btnExportToDisk, "btnExportToDisk");
             this.btnExportToDisk.Name = "btnExportToDisk";
             this.btnExportToDisk.UseVisualStyleBackColor = true;
             this.btnExportToDisk.Click += new System.EventHandler(this.btnExportToDisk_Click);
@@ -118,7 +118,7 @@ namespace PWRevitIntegr
             // RevitExportOptions
             // 
             this.AcceptButton = this.btnOpen;
-            componentResourceManager.ApplyResources(this, "$this");
+            resources.ApplyResources(this, "$this");
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.CancelButton = this.btnCancel;
             this.ControlBox = false;
