@@ -46,9 +46,9 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         @"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Print\Printers\" + name + @"\DsSpooler"))
                     {
                         if (null == pRegKey) continue;
-                        var obj = pRegKey.GetValue("driverName");
-                        if (null == obj) continue;
-                        if ("novaPDF Pro Desktop 7 Printer Driver".ToLower() == obj.ToString().ToLower())
+                        var driverName = pRegKey.GetValue("driverName");
+                        if (null == driverName) continue;
+                        if ("novaPDF Pro Desktop 7 Printer Driver".ToLower() == driverName.ToString().ToLower())
                         {
                             res = (string) pRegKey.GetValue("printerName");
                             break;

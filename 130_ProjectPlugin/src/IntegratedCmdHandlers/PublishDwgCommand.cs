@@ -319,16 +319,16 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 						if (_folder.IsPwMapped)
 						{
 							string newId;
-							var obj = DmsExtenstions.PublishFile(_folder, referencePath, out newId, ref publishSettigns, false, version);
+							var dwgFilePath = DmsExtenstions.PublishFile(_folder, referencePath, out newId, ref publishSettigns, false, version);
 							if (publishSettigns.lastFileOperation == FileOperation.Skip)
 								continue;
 							if (publishSettigns.lastFileOperation == FileOperation.Cancel)
 								return;
 
-							if (!string.IsNullOrEmpty(obj))
+							if (!string.IsNullOrEmpty(dwgFilePath))
 							{
-								if (!publishedFiles.ContainsKey(obj))
-									publishedFiles.Add(obj, referencePath);
+								if (!publishedFiles.ContainsKey(dwgFilePath))
+									publishedFiles.Add(dwgFilePath, referencePath);
 							}
 							else
 							{
@@ -338,10 +338,10 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 							}
 							if (false == string.IsNullOrEmpty(newId))
 							{
-								if (false == publishedFilesReplacePaths.ContainsKey(obj))
-									publishedFilesReplacePaths.Add(obj, newId);
+								if (false == publishedFilesReplacePaths.ContainsKey(dwgFilePath))
+									publishedFilesReplacePaths.Add(dwgFilePath, newId);
 							}
-							Dms.Provider.Document.UnLock(obj, true);
+							Dms.Provider.Document.UnLock(dwgFilePath, true);
 						}
 						else
 						{
@@ -407,16 +407,16 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 								if (_folder.IsPwMapped)
 								{
 									string newId;
-									var obj = DmsExtenstions.PublishFile(_folder, linkedFile, out newId, ref publishSettigns, false, version);
+									var dwgFilePath = DmsExtenstions.PublishFile(_folder, linkedFile, out newId, ref publishSettigns, false, version);
 
 									if (publishSettigns.lastFileOperation == FileOperation.Skip)
 										continue;
 									if (publishSettigns.lastFileOperation == FileOperation.Cancel)
 										return;
-									if (!string.IsNullOrEmpty(obj))
+									if (!string.IsNullOrEmpty(dwgFilePath))
 									{
-										if (!publishedReferences.ContainsKey(obj))
-											publishedReferences.Add(obj, linkedFile);
+										if (!publishedReferences.ContainsKey(dwgFilePath))
+											publishedReferences.Add(dwgFilePath, linkedFile);
 									}
 									else
 									{
@@ -428,7 +428,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 									if (false == string.IsNullOrEmpty(newId))
 									{
 										if (false == publishedReferencesReplacePaths.ContainsKey(newId))
-											publishedReferencesReplacePaths.Add(obj, newId);
+											publishedReferencesReplacePaths.Add(dwgFilePath, newId);
 									}
 								}
 								else
