@@ -33,10 +33,10 @@ namespace ProjectPlugin.ProjectCmdHandlers
     {
       if (null == attachment.ProjectItem)
       {
-        ProjectItem item0 = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(it => it.Id == attachment.MasterObject.Id);
-        Attachment attachment0 = null == item0 ? null : item0.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
-        if (null != attachment0 && attachment0.ProjectItem != null)
-          attachment = attachment0;
+        ProjectItem masterItem = Application.Instance.ProjectDocument.Project.ItemsFlat.FirstOrDefault(it => it.Id == attachment.MasterObject.Id);
+        Attachment docAttachment = null == masterItem ? null : masterItem.Attachments.FirstOrDefault(at => at.Id == attachment.Id);
+        if (null != docAttachment && docAttachment.ProjectItem != null)
+          attachment = docAttachment;
       }
       if (null == Application.Instance.UIApp.ActiveUIDocument)
         return;
