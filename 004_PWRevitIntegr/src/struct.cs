@@ -1,4 +1,0 @@
-namespace PWRevitIntegr
-{
-  public delegate void LinkButtonEventHandler();
-}
