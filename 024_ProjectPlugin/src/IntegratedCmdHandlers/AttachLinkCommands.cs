@@ -173,7 +173,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
         protected virtual void ApplyParameters(IntPtr hwnd)
         {
-            Win32.SendMessage(hwnd, 273u, new IntPtr(1L), IntPtr.Zero);
+            Win32.SendMessage(hwnd, Win32.WM_COMMAND, new IntPtr(Win32.IDOK), IntPtr.Zero);
         }
         protected abstract bool RecognizeWindow(IntPtr hwnd);
     }
@@ -188,16 +188,16 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
         public override IntPtr NewWndProc(IntPtr hwnd, uint msg, IntPtr wParam, IntPtr lParam)
         {
-            if (24u == msg)
+            if (Win32.WM_SHOWWINDOW == msg)
             {
                 if (!AttachOptionsDialog.SetAttachOptions(Application.MainWindow, hwnd, FileName))
                 {
-                    Win32.SendMessage(hwnd, 273u, new IntPtr(2L), IntPtr.Zero);
+                    Win32.SendMessage(hwnd, Win32.WM_COMMAND, new IntPtr(Win32.IDCANCEL), IntPtr.Zero);
                 }
                 else
                 {
                     Win32.SetOpenDialogFilePath(hwnd, FileName);
-                    Win32.PostMessage(hwnd, 273u, new IntPtr(1L), IntPtr.Zero);
+                    Win32.PostMessage(hwnd, Win32.WM_COMMAND, new IntPtr(Win32.IDOK), IntPtr.Zero);
                 }
             }
 
