@@ -95,7 +95,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         using (new WinHooks(GetHook(string.Equals(ext, SupportedGbXMLExt))))
                         {
                             var cmd = RevitCommandId.LookupPostableCommandId(string.Equals(ext, SupportedGbXMLExt) ? PostableCommand.ImportGBXML : PostableCommand.ImportCAD);
-                            Win32.SendMessage(Application.MainWindow, 0x0111, new IntPtr(cmd.Id), IntPtr.Zero);
+                            Win32.SendMessage(Application.MainWindow, Win32.WM_COMMAND, new IntPtr(cmd.Id), IntPtr.Zero);
                         }
                     }
                 }

@@ -59,7 +59,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                 using (new WinHooks(fileNameHook))
                 using (new ClassicIntegration.Disable())
                 {
-                    Win32.SendMessage(Application.MainWindow, 0x0111, new IntPtr(LoadFamilyCmd), IntPtr.Zero);
+                    Win32.SendMessage(Application.MainWindow, Win32.WM_COMMAND, new IntPtr(LoadFamilyCmd), IntPtr.Zero);
                 }
             }
         }

@@ -99,7 +99,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                     System.IO.File.Delete(newPath);
 
                 // Click OK to continue publishing process.
-                Win32.SendMessage(hWnd, 0x111, new IntPtr(PdfReportWriter_OK), IntPtr.Zero);
+                Win32.SendMessage(hWnd, Win32.WM_COMMAND, new IntPtr(PdfReportWriter_OK), IntPtr.Zero);
             }
         }
     }

@@ -54,7 +54,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
             public override IntPtr NewWndProc(IntPtr hWnd, uint msg, IntPtr wParam, IntPtr lParam)
             {
                 //WM_TIMER
-                if (0x0113 == msg && TimerId == wParam)
+                if (Win32.WM_TIMER == msg && TimerId == wParam)
                 {
                     IntPtr orig = OrigWndProc(hWnd, msg, wParam, lParam);
 

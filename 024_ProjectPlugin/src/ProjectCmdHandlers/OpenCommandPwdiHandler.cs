@@ -82,7 +82,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                using (new ClassicIntegration.Disable())
                {
                   var cmd = RevitCommandId.LookupPostableCommandId(PostableCommand.Open);
-                  Win32.SendMessage(Application.MainWindow, 0x111, new IntPtr(cmd.Id), IntPtr.Zero);
+                  Win32.SendMessage(Application.MainWindow, Win32.WM_COMMAND, new IntPtr(cmd.Id), IntPtr.Zero);
                }
             }
          }
@@ -280,7 +280,7 @@ namespace ProjectPlugin.ProjectCmdHandlers
                            using (new ClassicIntegration.Disable())
                            {
                               var cmd = RevitCommandId.LookupPostableCommandId(PostableCommand.Open);
-                              Win32.SendMessage(Application.MainWindow, 0x111, new IntPtr(cmd.Id), IntPtr.Zero);
+                              Win32.SendMessage(Application.MainWindow, Win32.WM_COMMAND, new IntPtr(cmd.Id), IntPtr.Zero);
                            }
                         }
                      }
