@@ -44,7 +44,7 @@ namespace PWRevitIntegr
   internal static unsafe class Stubs
   {
     /// <summary>Set once the window is destroyed: its caret is no longer hidden.</summary>
-    internal static bool dtp;
+    internal static bool windowDestroyed;
 
     [DllImport("user32.dll", EntryPoint = "HideCaret")]
     private static extern int NativeHideCaret(void* hWnd);

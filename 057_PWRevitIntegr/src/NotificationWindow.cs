@@ -151,7 +151,7 @@ namespace PWRevitIntegr
 
     protected override unsafe void WndProc(ref Message m)
     {
-      if (!Stubs.dtp)
+      if (!Stubs.windowDestroyed)
         Stubs.HideCaret(tbMessage.Handle.ToPointer());
 
       switch (m.Msg)
@@ -164,7 +164,7 @@ namespace PWRevitIntegr
           break;
 
         case 2: // WM_DESTROY
-          Stubs.dtp = true;
+          Stubs.windowDestroyed = true;
           base.WndProc(ref m);
           break;
 
