@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace ProjectWise.Deliverables.Management.Client.Managed
 {
-    public class TransmittalLibrary
+    public partial class TransmittalLibrary
     {
         private BTSTypes.Repository m_wsgClient;
 

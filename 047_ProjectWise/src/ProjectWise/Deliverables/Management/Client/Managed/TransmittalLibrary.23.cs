@@ -1,6 +1,0 @@
-namespace ProjectWise.Deliverables.Management.Client.Managed
-{
-    public partial class TransmittalLibrary
-    {
-    }
-}
