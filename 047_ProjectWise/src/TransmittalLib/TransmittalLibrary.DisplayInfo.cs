@@ -272,7 +272,7 @@ namespace TransmittalLib
 
             info.RequiredAcknowledgeCount = package.AcknowledgementsExpected;
             info.RespondersCount = package.ResponsesExpected;
-            // #66209: refresh packages list - wrong additional state
+            // refresh packages list - wrong additional state
             // May not be valid for old API versions techically; however there is no 'public' way to get other responders list, so should be fine
             info.IsAdditional = package.CurrentUserResponseStatus.AdditionalResponder && 
                                 (package.CurrentUserResponseStatus.IsAdditionalActionRequired 

@@ -52,7 +52,7 @@ namespace TransmittalLib
             var sc = new ProjectWise.Query.SearchContext(where, projection);
             sc.auxParameters.Add(ProjectWise.Query.AuxParameter.Make(ProjectWise.Query.AuxParameter.PurposeFindDocGuids, tr.Documents.Select(x => x.PwItemId)));
 
-            //  CQ #889638:     "Transmittal_Draft XML document isn't completely synced with ProjectWise document state"
+            //  "Transmittal_Draft XML document isn't completely synced with ProjectWise document state"
             object[][] rows = ds.Query.FindItems(sc, null);
             var dict = rows.ToDictionary(x => (System.Guid)x[0], x => (int)x[1]);
 
