@@ -9,8 +9,8 @@ namespace PWAssemblyHosting
         public object Instance { get;  }
         public ObjectProxy(string assemblyName, string type, string dir) 
         {
-            string assemblyDir = typeof(PWAppDomainManager).Assembly.Location;
-            var path = Path.GetDirectoryName(assemblyDir);
+            string assemblyPath = typeof(PWAppDomainManager).Assembly.Location;
+            var path = Path.GetDirectoryName(assemblyPath);
 
             var pluginsDir = dir == null ? path : Path.Combine(path, dir); 
 
@@ -24,16 +24,16 @@ namespace PWAssemblyHosting
         public void InvokeMethod(string method, object[] parameters)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(method);
-            htest.Invoke(Instance, parameters);
+            var methodInfo = type.GetMethod(method);
+            methodInfo.Invoke(Instance, parameters);
         }
 
         public T InvokeMethod<T>(string method, object[] parameters)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(method);
-            var invokedMethod = htest.Invoke(Instance, parameters);
-            return (T)Convert.ChangeType(invokedMethod, typeof(T));
+            var methodInfo = type.GetMethod(method);
+            var returnValue = methodInfo.Invoke(Instance, parameters);
+            return (T)Convert.ChangeType(returnValue, typeof(T));
         }
 
         public T GetFieldValue<T>(string field)
@@ -66,29 +66,29 @@ namespace PWAssemblyHosting
         public void Subscribe(Action eventHandler, string methodName)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(methodName);
-            htest.Invoke(Instance, new object[] { eventHandler });
+            var methodInfo = type.GetMethod(methodName);
+            methodInfo.Invoke(Instance, new object[] { eventHandler });
         }
 
         public void Subscribe<T>(Action<T> eventHandler, string methodName)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(methodName);
-            htest.Invoke(Instance, new object[] { eventHandler });
+            var methodInfo = type.GetMethod(methodName);
+            methodInfo.Invoke(Instance, new object[] { eventHandler });
         }
 
         public void Subscribe<T,U>(Action<T,U> eventHandler, string methodName)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(methodName);
-            htest.Invoke(Instance, new object[] { eventHandler });
+            var methodInfo = type.GetMethod(methodName);
+            methodInfo.Invoke(Instance, new object[] { eventHandler });
         }
 
         public void Subscribe<T, U, V>(Action<T, U, V> eventHandler, string methodName)
         {
             var type = Instance.GetType();
-            var htest = type.GetMethod(methodName);
-            htest.Invoke(Instance, new object[] { eventHandler });
+            var methodInfo = type.GetMethod(methodName);
+            methodInfo.Invoke(Instance, new object[] { eventHandler });
         }
     }
 }
