@@ -23,15 +23,13 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer
         public List<QueuedRevisionRecord> Dequeue(IScopedConnection connection, uint maxCount, ulong? subscriber = default(ulong?))
         {
             List<PushQueueDaoJoinedEntry> daoEntries = PushQueueDao.DequeueJoined(connection, maxCount, subscriber);
-            List<QueuedRevisionRecord> list = daoEntries.Select(DaoConvert.PushQueueDaoEntryToDto).ToList();
-            return list;
+            return daoEntries.Select(DaoConvert.PushQueueDaoEntryToDto).ToList();
         }
 
         public List<QueuedRevisionRecord> PeekForSubscriber(IScopedConnection connection, ulong subscriber, uint maxCount)
         {
             List<PushQueueDaoJoinedEntry> daoEntries = PushQueueDao.PeekJoined(connection, maxCount, subscriber);
-            List<QueuedRevisionRecord> list = daoEntries.Select(DaoConvert.PushQueueDaoEntryToDto).ToList();
-            return list;
+            return daoEntries.Select(DaoConvert.PushQueueDaoEntryToDto).ToList();
         }
 
         public void DeleteQueueEntries(IScopedConnection connection, IEnumerable<QueuedRevisionRecord> entries)

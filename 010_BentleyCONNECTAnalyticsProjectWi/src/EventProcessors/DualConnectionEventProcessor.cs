@@ -76,8 +76,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors {
                         CreatePhaseOneProcessorFn =this.CreatePhaseOneProcessorFn
                 }
             };
-            var bridgeOnRoot = new HookedTableCollection(tableSet);
-            return bridgeOnRoot;
+            return new HookedTableCollection(tableSet);
         }
     }
 }

@@ -12,8 +12,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection
     {
         public static string GetDbName(this IScopedConnection connection)
         {
-            string dbname = connection.DbConnection != null ? string.Format("{0}/{1}", connection.DbConnection.DataSource, connection.DbConnection.Database) : "null";
-            return dbname;
+            return connection.DbConnection != null ? string.Format("{0}/{1}", connection.DbConnection.DataSource, connection.DbConnection.Database) : "null";
         }
 
         public static TRet InvokeLoggingErrors<TRet, TObj>(this TObj obj, IScopedConnection connection, MethodBase method, Func<TRet> function) where TObj : class

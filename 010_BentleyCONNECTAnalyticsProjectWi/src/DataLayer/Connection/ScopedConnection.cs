@@ -22,8 +22,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection
         {
             var tran = DbConnection.BeginTransaction();
             var sconn = new ScopedConnection(DatabaseType, DbConnection, tran);
-            var result = new ScopedTransaction(sconn);
-            return result;
+            return new ScopedTransaction(sconn);
         }
     }
 }

@@ -39,8 +39,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao
 
 		public static UtcDateTime GetUtcTime(this DbDataReader reader, int ordinal)
 		{
-			UtcDateTime result = new UtcDateTime(new DateTime(reader.GetDateTime(ordinal).Ticks, DateTimeKind.Utc));
-			return result;
+			return new UtcDateTime(new DateTime(reader.GetDateTime(ordinal).Ticks, DateTimeKind.Utc));
 		}
 	}
     

@@ -47,8 +47,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Phas
             {
                 return new List<RevisionCapture>();
             }
-            List<RevisionCapture> records = RevisionCaptureDao.Select(connection, TableEntry.TableInfo, TableEntry.ObjectType, batchSize, uniqueContext, dbTimeZone);
-            return records;
+            return RevisionCaptureDao.Select(connection, TableEntry.TableInfo, TableEntry.ObjectType, batchSize, uniqueContext, dbTimeZone);
         }
 
         public virtual void DeleteCaptureRow(IScopedConnection connection, RevisionCapture revisionCapture)

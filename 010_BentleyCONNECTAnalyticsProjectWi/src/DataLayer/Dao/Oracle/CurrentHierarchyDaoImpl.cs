@@ -68,8 +68,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                         var objectGuidRead = new Guid ((byte[]) reader.GetValue (1));
                         var distrRecordId = (ulong) reader.GetDecimal (2);
                         var hierarchyTypeRead = (ulong) reader.GetDecimal (3);
-                        var read = new CurrentHierarchyEntry ((HierarchyType) (int) hierarchyTypeRead, parentGuidRead, objectGuidRead, distrRecordId);
-                        return read;
+                        return new CurrentHierarchyEntry ((HierarchyType) (int) hierarchyTypeRead, parentGuidRead, objectGuidRead, distrRecordId);
                     } else {
                         return null;
                     }

@@ -1252,8 +1252,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 var sourceRevision = (UInt64) reader.GetDecimal (RevOrd);
                 var eventTimestamp = reader.GetUtcTime (TstOrd);
 
-                var result = new EventAssignmentDaoEntry (eventId, distRecordId, subscrId, isPublished, eventOrigin, sourceRecord, sourceRevision, eventTimestamp);
-                return result;
+                return new EventAssignmentDaoEntry (eventId, distRecordId, subscrId, isPublished, eventOrigin, sourceRecord, sourceRevision, eventTimestamp);
                 }
             }
         }

@@ -102,8 +102,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 cmd.Parameters.Add(idParam);
 
                 cmd.ExecuteNonQuery();
-                ulong idVal = (ulong)(decimal)idParam.Value;
-                return idVal;
+                return (ulong)(decimal)idParam.Value;
             });
         }
 

@@ -124,8 +124,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 cmd.Parameters.Add(param);
 
                 cmd.ExecuteNonQuery();
-                bool wasDone = string.Equals(param.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
-                return wasDone;
+                return string.Equals(param.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
             });
         }
 
@@ -241,8 +240,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                 m_schemaWisdom.FixParameterBinding(cmd);
 
                 cmd.ExecuteNonQuery();
-                bool wasDone = string.Equals(param.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
-                return wasDone;
+                return string.Equals(param.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
             });
         }
 

@@ -65,8 +65,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
                                                                        return null;
                                                                    }
 
-                                                                   var entry = ReadProjectSpaceRecordEntry(reader);
-                                                                   return entry;
+                                                                   return ReadProjectSpaceRecordEntry(reader);
                                                                }
                                                            });
 

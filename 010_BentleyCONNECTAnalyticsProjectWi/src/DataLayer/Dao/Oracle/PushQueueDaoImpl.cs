@@ -238,8 +238,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.Oracle
            var eventId = (ulong) reader.GetDecimal(EventOrd);
            var subscrid = (ulong) reader.GetDecimal(SubscridOrd);
 
-           var result = new PushQueueDaoEntry(entryId, eventId, subscrid);
-           return result;
+           return new PushQueueDaoEntry(entryId, eventId, subscrid);
        }
 
        protected int SubscridOrd { get; private set; }

@@ -78,8 +78,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                         var distObjGuid = reader.GetGuid(1);
                         var distRecordId = (ulong)reader.GetDecimal(2);
                         var distType = (ulong)reader.GetDecimal(3);
-                        var entry = new CurrentHierarchyEntry((HierarchyType)distType, parentGuid, distObjGuid, distRecordId);
-                        return entry;
+                        return new CurrentHierarchyEntry((HierarchyType)distType, parentGuid, distObjGuid, distRecordId);
                     }
                     return null;
                 }

@@ -191,8 +191,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                 Guid guid = reader.GetGuid(GuidOrd);
                 ulong typeid = (ulong)reader.GetDecimal(TypeIdOrd);
 
-                var entry = new DistributionRecordDaoEntry(id, guid, rev, ord, typeid, body);
-                return entry;
+                return new DistributionRecordDaoEntry(id, guid, rev, ord, typeid, body);
             }
         }
 

@@ -72,8 +72,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                         using (var reader = cmd.ExecuteReader())
                         {
                             reader.Read();
-                            var result = (ulong)reader.GetDecimal(0);
-                            return result;
+                            return (ulong)reader.GetDecimal(0);
                         }
                     });
         }
@@ -116,8 +115,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                         {
                             if (reader.Read())
                             {
-                                var result = (ulong)reader.GetDecimal(0);
-                                return result;
+                                return (ulong)reader.GetDecimal(0);
                             }
                             return null;
                         }
@@ -1249,8 +1247,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
 
                     cmd.ExecuteNonQuery();
 
-                    var done = string.Equals(p.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
-                    return done;
+                    return string.Equals(p.Value as string, "Y", StringComparison.InvariantCultureIgnoreCase);
                 });
         }
 

@@ -90,8 +90,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
 
                 cmd.ExecuteNonQuery();
 
-                UInt64 newId = (UInt64) (Decimal) paramLastId.Value;
-                return newId;
+                return (UInt64) (Decimal) paramLastId.Value;
             });
         }
 

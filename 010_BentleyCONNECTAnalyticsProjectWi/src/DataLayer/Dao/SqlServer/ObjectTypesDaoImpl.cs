@@ -90,8 +90,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
 
                 cmd.ExecuteNonQuery();
 
-                UInt64 returnValue = (UInt64)(Decimal)result.Value;
-                return returnValue;
+                return (UInt64)(Decimal)result.Value;
             });
         }
         

@@ -31,8 +31,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
 
             var spaceguid = reader.GetGuid(0);
             var date = RecordProcessingTypeExtensions.GetUtcTime(reader, 1);
-            var data = new ProjectSpaceRecordEntry(spaceguid, date);
-            return data;
+            return new ProjectSpaceRecordEntry(spaceguid, date);
         }
 
         public ProjectSpaceRecordEntry EnsureProjectSpaceRecord(IScopedConnection connection, Guid spaceId)
@@ -59,8 +58,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                     using (var reader = cmd.ExecuteReader())
                     {
                         if (!reader.Read()) return null;
-                        var data2 = this.ReadProjectSpaceRecordEntry(reader);
-                        return data2;
+                        return this.ReadProjectSpaceRecordEntry(reader);
                     }
                 });
 

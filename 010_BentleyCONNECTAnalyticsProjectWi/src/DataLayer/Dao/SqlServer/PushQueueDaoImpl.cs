@@ -24,8 +24,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                 var entryId = (UInt64)reader.GetDecimal(this.EntryIdOrd);
                 var eventId = (UInt64)reader.GetDecimal(this.EventOrd);
                 var subscriber = (UInt64)reader.GetDecimal(this.SubscridOrd);
-                var entry = new PushQueueDaoEntry(entryId, eventId, subscriber);
-                return entry;
+                return new PushQueueDaoEntry(entryId, eventId, subscriber);
             }
 
             protected int SubscridOrd { get; private set; }

@@ -94,8 +94,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                                               pSubscrGuid.Direction = ParameterDirection.Input;
                                               pSubscrGuid.Value = subscriber;
                                               cmd.Parameters.Add(pSubscrGuid);
-                                              var entries = ExecuteSelect(cmd);
-                                              return entries;
+                                              return ExecuteSelect(cmd);
 
                                           }
                         );
@@ -114,8 +113,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                                               cmd.CommandText =
                                                   String.Format("select {0} from rev_subscriber",
                                                                 MakeOutColumnList());
-                                              var entries = ExecuteSelect(cmd);
-                                              return entries;
+                                              return ExecuteSelect(cmd);
 
                                           }
                         );
@@ -134,8 +132,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                                               cmd.CommandText =
                                                   String.Format("select {0} from rev_subscriber where [o_ispublished]='Y'",
                                                                 MakeOutColumnList());
-                                              var entries = ExecuteSelect(cmd);
-                                              return entries;
+                                              return ExecuteSelect(cmd);
 
                                           }
                         );
@@ -195,8 +192,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                                     output {0}
                                     where [o_isenabled] = N'Y' and [o_isready] <> N'Y';", MakeOutColumnList("inserted"));
                                               cmd.CommandText = sql;
-                                              var entries0 = ExecuteSelect(cmd);
-                                              return entries0;
+                                              return ExecuteSelect(cmd);
 
                                           }
                         );

@@ -113,8 +113,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
                 return null;
             }
 
-            string retval = SchemaWisdom.GetObjectVerificationScript (ObjectType, Name, parameterName, checkType);
-            return retval;
+            return SchemaWisdom.GetObjectVerificationScript (ObjectType, Name, parameterName, checkType);
         }
     }
 }

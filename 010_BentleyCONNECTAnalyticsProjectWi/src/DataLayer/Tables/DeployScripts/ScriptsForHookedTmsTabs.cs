@@ -25,8 +25,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Dep
         {
             if (forBaseTableValidation)
             {
-                var intersection = m_getTables.Where(t => t.TableInfo.IsBaseOriginal).ToList();
-                return intersection;
+                return m_getTables.Where(t => t.TableInfo.IsBaseOriginal).ToList();
             }
             return m_getTables;
         }

@@ -123,8 +123,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables.Sch
                                                string p2 = ToAggregated(cols[i].IdType,
                                                                         $"max (case when r4.rn = r4.lr then {inner} end)");
 
-                                               string res = $"{p1} i{i}b, {p2} i{i}e";
-                                               return res;
+                                               return $"{p1} i{i}b, {p2} i{i}e";
                                            }).ToList();
             result.Add($"join (select {String.Join(",", aggSels)}");
 

@@ -19,16 +19,14 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.
         public static Guid GetProjSpaceRefObjectGuid(Guid projectGuid, Guid uniqueContext) {
             var ids = new object[] { projectGuid, DmsSubscriptionDao.ProjectSpaceDataGuid, DmsSubscriptionDao.ProjectSpaceDataPropId };
             var projSpaceObjType = HookedTableCollection.Dms["dms_projprop"].ObjectType;
-            var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, projSpaceObjType, ids.Cast<object>().ToArray());
-            return guid;
+            return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, projSpaceObjType, ids.Cast<object>().ToArray());
         }
 
         public static Guid? GetForeignKeyGuid(DistributionRecordEntry revRecord, string table, IEnumerable<string> columns, Guid uniqueContext) {
             var ids = columns.Select(c => Convert.ToInt32(revRecord.Record.Content.Data[c])).ToList();
             if (ids.Count == 0 || ids.Any(id => id == 0)) return null;
             var objType = HookedTableCollection.Dms[table].ObjectType;
-            var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, objType, ids.Cast<object>().ToArray());
-            return guid;
+            return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, objType, ids.Cast<object>().ToArray());
         }
 
         private Guid? GetForeignKeyGuid(DistributionRecordEntry revRecord, string table, string column, Guid uniqueContext) {

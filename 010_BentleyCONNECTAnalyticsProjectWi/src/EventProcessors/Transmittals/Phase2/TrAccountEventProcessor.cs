@@ -27,8 +27,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
             Regex expr = new Regex (@"(?:^eb://0+/4/)(.*)(?:$)");
             var match = expr.Match (personUri);
             if (!match.Success) throw new Exception ("Wrong person uri");
-            int personId = Int32.Parse (match.Groups[1].Value);
-            return personId;
+            return Int32.Parse (match.Groups[1].Value);
         }
         
         private Guid GetPersonGuid (DistributionRecordEntry revRecord, Guid uniqueContext)
@@ -37,8 +36,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
 
             // compute the account guid from the uri
             string personTableName = HookedTableCollection.Tms["persons"].ObjectType;
-            Guid assignedPersonGuid = UniqueIdentifier.FromNamespaceAndIds (uniqueContext, personTableName, personId);
-            return assignedPersonGuid;
+            return UniqueIdentifier.FromNamespaceAndIds (uniqueContext, personTableName, personId);
         }
 
         public override void ProcessTriggerCapture (IScopedConnection connection, DistributionTask task, Guid uniqueContext, ObjectTypeCache objectTypeCache)

@@ -26,16 +26,14 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
         {
             int personId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
             string prefix = HookedTableCollection.Tms["persons"].ObjectType;
-            Guid result = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, prefix, personId);
-            return result;
+            return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, prefix, personId);
         }
 
         protected Guid GetOrganisationGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
         {
             int personId = Convert.ToInt32(revRecord.Record.Content.Data["organisation_id"]);
             string prefix = HookedTableCollection.Tms["organisations"].ObjectType;
-            Guid result = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, prefix, personId);
-            return result;
+            return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, prefix, personId);
         }
 
         public override void ProcessTriggerCapture(IScopedConnection connection, DistributionTask task, Guid uniqueContext, ObjectTypeCache objectTypeCache)

@@ -28,15 +28,13 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
       {
          var projectRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
          var projectObjectType = HookedTableCollection.Tms["drs_projects"].ObjectType;
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, projectObjectType, projectRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, projectObjectType, projectRowId);
       }
 
       protected Guid GetEbProjectGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
       {
          var projectRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
       }
 
       protected Guid GetEbProjectGuidFromUri(DistributionRecordEntry revRecord, Guid uniqueContext)
@@ -48,8 +46,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
             throw new Exception("Wrong eb project uri");
 
          var projectRowId = int.Parse(ebProjectGuidGroups.Groups[1].Value);
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["projects"].ObjectType, projectRowId);
       }
 
       protected Guid GetPwProjectGuid(DistributionRecordEntry revRecord, Guid uniqueContext)
@@ -61,52 +58,45 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
          if (!pwProjectGuidGroups.Success)
             throw new Exception("Invalid project guid identifier");
 
-         var pwProjectGuid = new Guid(string.Join("", pwProjectGuidGroups.Groups.Cast<Group>().Where((g, i2) => i2 != 0).Select(g => g.ToString())));
-         return pwProjectGuid;
+         return new Guid(string.Join("", pwProjectGuidGroups.Groups.Cast<Group>().Where((g, i2) => i2 != 0).Select(g => g.ToString())));
       }
 
       protected internal static Guid GetProjectAdGuid(Guid pwProjGuid, Guid uniqueContext)
       {
-         var projectAdGuid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectAd%"].ObjectType, pwProjGuid);
-         return projectAdGuid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectAd%"].ObjectType, pwProjGuid);
       }
       
       protected internal static Guid GetProjectOwnerGuid(Guid pwProjGuid, Guid uniqueContext)
       {
-         var projectOwnerGuid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectOwner%"].ObjectType, pwProjGuid);
-         return projectOwnerGuid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, HookedTableCollection.Tms["%BentleyTransmittals.ProjectOwner%"].ObjectType, pwProjGuid);
       }
 
       protected Guid GetPackageGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
       {
          var packageRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
          var packageObjectType = HookedTableCollection.Tms["drs_packages"].ObjectType;
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, packageObjectType, packageRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, packageObjectType, packageRowId);
       }
 
       protected Guid GetResponseTypeGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
       {
          var responseTypeRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
          var responseTypeObjectType = HookedTableCollection.Tms["drs_response_types"].ObjectType;
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseTypeObjectType, responseTypeRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseTypeObjectType, responseTypeRowId);
       }
 
       protected Guid GetResponseGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
       {
          var responseRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
          var responseObjectType = HookedTableCollection.Tms["drs_responses"].ObjectType;
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseObjectType, responseRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, responseObjectType, responseRowId);
       }
 
       protected Guid GetAccountGuid(DistributionRecordEntry revRecord, Guid uniqueContext, string columnName)
       {
          var accountRowId = Convert.ToInt32(revRecord.Record.Content.Data[columnName]);
          var accountObjectType = HookedTableCollection.Tms["drs_accounts"].ObjectType;
-         var guid = UniqueIdentifier.FromNamespaceAndIds(uniqueContext, accountObjectType, accountRowId);
-         return guid;
+         return UniqueIdentifier.FromNamespaceAndIds(uniqueContext, accountObjectType, accountRowId);
       }
    }
 }
