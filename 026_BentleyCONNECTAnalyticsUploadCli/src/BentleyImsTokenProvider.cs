@@ -50,8 +50,7 @@ namespace Bentley.CONNECT.Analytics.UploadClient
                 RequestType = "http://schemas.microsoft.com/idfx/requesttype/issue",
                 KeyType = "http://schemas.microsoft.com/idfx/keytype/symmetric"
             };
-            string json = JsonConvert.SerializeObject(body);
-            return json;
+            return JsonConvert.SerializeObject(body);
         }
 
         private ITokenHeader ParseGetServiceSecurityTokenResponse(string response)
@@ -62,8 +61,7 @@ namespace Bentley.CONNECT.Analytics.UploadClient
             string tokenXml = SerializeTokenToXml(token);
             string encodedToken = Convert.ToBase64String(Encoding.UTF8.GetBytes(tokenXml), Base64FormattingOptions.None);
             string headerValue = string.Format("Bearer {0}", encodedToken);
-            TokenHeader header = new TokenHeader(Guid.NewGuid().ToString(), "Authorization", headerValue, tokenXml);
-            return header;
+            return new TokenHeader(Guid.NewGuid().ToString(), "Authorization", headerValue, tokenXml);
         }
 
         /// <summary>

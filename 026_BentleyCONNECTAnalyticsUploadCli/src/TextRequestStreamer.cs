@@ -17,8 +17,7 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         {
             using (StreamReader reader = new StreamReader(stream))
             {
-                string response = reader.ReadToEnd();
-                return response;
+                return reader.ReadToEnd();
             }
         }
     }
