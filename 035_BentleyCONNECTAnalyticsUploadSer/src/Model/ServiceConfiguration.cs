@@ -29,8 +29,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.Model
         public IList<ConfiguredUploadService> Read()
         {
             var configFile = ServiceConfigManager.OpenFile();
-            var list = ServiceConfigManager.LoadCloudServices(configFile, ServiceConfigManager.LoadFlags.None);
-            return list;
+            return ServiceConfigManager.LoadCloudServices(configFile, ServiceConfigManager.LoadFlags.None);
         }
 
         public void Write(IList<ConfiguredUploadService> configuration)

@@ -315,8 +315,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
 
 		public bool CheckOracleClient()
 		{
-			var checkStatus = DatabaseConfiguration.CheckOracleClient();
-			return checkStatus;
+			return DatabaseConfiguration.CheckOracleClient();
 		}
 
 		public void OnInstrumentProjectWiseDb()

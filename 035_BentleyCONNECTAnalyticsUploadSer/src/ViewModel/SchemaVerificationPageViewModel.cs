@@ -426,8 +426,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.ViewModel
             }
 
             var img = new PngBitmapDecoder(stream, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default);
-            var frame = img.Frames[0];
-            return frame;
+            return img.Frames[0];
         }
 
         /// <summary>

@@ -12,8 +12,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.View.Controls
         {
             var mins = System.Convert.ToInt32(value);
             var date = new DateTime(2000, 1, 1, mins/60%24, mins%60, 0);
-            var res = date.ToString("t", culture);
-            return res;
+            return date.ToString("t", culture);
         }
 
         [SuppressMessage("Microsoft.Design", "CA1062:Validate arguments of public methods")]
@@ -33,8 +32,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.View.Controls
                 return null;
             }
 
-            var mins = date.Hour * 60 + date.Minute;
-            return mins;
+            return date.Hour * 60 + date.Minute;
         }
     }
 

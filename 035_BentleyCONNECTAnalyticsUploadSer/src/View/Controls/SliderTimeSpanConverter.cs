@@ -12,8 +12,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.View.Controls
         {
             var mins = System.Convert.ToDouble(value);
             var span = TimeSpan.FromMinutes(mins);
-            var res = span.ToString("c", culture);
-            return res;
+            return span.ToString("c", culture);
         }
 
         [SuppressMessage("Microsoft.Design", "CA1062:Validate arguments of public methods")]
@@ -29,8 +28,7 @@ namespace Bentley.CONNECT.Analytics.UploadServiceConfig.View.Controls
             {
                 return null;
             }
-            var mins = Math.Round(span.TotalMinutes*60)/60;
-            return mins;
+            return Math.Round(span.TotalMinutes*60)/60;
         }
     }
 }
