@@ -58,8 +58,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
             string headerValue = String.Format("{0} {1}", type, token);
 
-            TokenHeader result = new TokenHeader(Guid.NewGuid().ToString(), "Authorization", headerValue, "");
-            return result;
+            return new TokenHeader(Guid.NewGuid().ToString(), "Authorization", headerValue, "");
             }
 
         /// <summary>

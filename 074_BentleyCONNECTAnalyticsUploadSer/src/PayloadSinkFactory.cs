@@ -28,8 +28,7 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
         public IPayloadSink CreateSink(int productId)
             {
-            var result = new PayloadSink(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
-            return result;
+            return new PayloadSink(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
             }
         }
     }

@@ -28,14 +28,12 @@ namespace Bentley.CONNECT.Analytics.UploadService
 
         public IPayloadSink CreateSink(int productId)
             {
-            var result = new PayloadSink(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
-            return result;
+            return new PayloadSink(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
             }
 
         public IProjectServiceStatusProvider CreateProvider(int productId)
             {
-            var result = new ProjectServiceStatusProvider(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
-            return result;
+            return new ProjectServiceStatusProvider(m_service.Uri, m_service.Authentication, m_securityTokenProviderFactory, productId);
             }
 
 
