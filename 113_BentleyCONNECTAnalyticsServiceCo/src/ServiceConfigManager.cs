@@ -90,8 +90,7 @@ namespace Bentley.CONNECT.Analytics.ServiceConfigLib
             // we want to force use of our own file, not whatever file name MS runtime thinks is right
             var map = new ExeConfigurationFileMap() {ExeConfigFilename = fileName};
             
-            var config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None);
-            return config;
+            return ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None);
         }
 
         /// <summary>

@@ -298,8 +298,7 @@ namespace Bentley.CONNECT.Analytics.ServiceConfigLib.Sections
 
         protected override Object GetElementKey(ConfigurationElement element)
             {
-            var elem = (ScheduledRunsElement)element;
-            return elem;
+            return (ScheduledRunsElement)element;
             }
 
         protected override string ElementName
@@ -493,8 +492,7 @@ namespace Bentley.CONNECT.Analytics.ServiceConfigLib.Sections
 
         protected override Object GetElementKey(ConfigurationElement element)
             {
-            var elem = (ScheduledTaskElement)element;
-            return elem;
+            return (ScheduledTaskElement)element;
             }
 
         protected override string ElementName
