@@ -80,7 +80,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao.SqlSer
                     p.ParameterName = "@p2";
                     p.DbType = DbType.Int32;
                     p.Direction = ParameterDirection.Input;
-                    p.Value = (int)128;
+                    p.Value = 128;
                     cmd.Parameters.Add(p);
 
                     p = cmd.CreateParameter();
