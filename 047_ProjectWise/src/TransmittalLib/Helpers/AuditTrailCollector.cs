@@ -353,13 +353,13 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateDownloadAnswerAttachmentDetails(DownloadRFIAnswerFile answerFile, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			list.Add(CreateDownloadContentDetails(answerFile, context, Resources.History_DownloadRFIAnswerFile));
+			List<string> detailLines = new List<string>();
+			detailLines.Add(CreateDownloadContentDetails(answerFile, context, Resources.History_DownloadRFIAnswerFile));
 			if (answerFile.AnswerIteration > 0)
 			{
-				list.Add(string.Format(Resources.History_AnswerIteration, answerFile.AnswerIteration));
+				detailLines.Add(string.Format(Resources.History_AnswerIteration, answerFile.AnswerIteration));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateDownloadContentDetails(DownloadContent downloadContent, AuditTrailDetailsContext context, string format)
@@ -369,49 +369,49 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateUnlockResponseDetails(UnlockResponse unlockResponse, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			string arg = context.ItemNames.ContainsKey(unlockResponse.PackageItemId) ? context.ItemNames[unlockResponse.PackageItemId] : unlockResponse.PackageItemId.ToString();
+			List<string> detailLines = new List<string>();
+			string item = context.ItemNames.ContainsKey(unlockResponse.PackageItemId) ? context.ItemNames[unlockResponse.PackageItemId] : unlockResponse.PackageItemId.ToString();
 			ExternalRecipientInfo recipientInfo = ExternalRecipientInfo.GetObject(unlockResponse.RecipientInfo);
-			list.Add(string.Format(Resources.History_Unlocked, arg, recipientInfo.FullName));
-			return string.Join(Environment.NewLine, list.ToArray());
+			detailLines.Add(string.Format(Resources.History_Unlocked, item, recipientInfo.FullName));
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateResponseDetails(string userName, Response response, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			string arg;
+			List<string> detailLines = new List<string>();
+			string format;
 			if (response.PendingResponseCount == 0)
 			{
-				arg = (response.IsAdvisory ? Resources.History_FinalAdvisoryResponse : Resources.History_FinalResponse);
+				format = (response.IsAdvisory ? Resources.History_FinalAdvisoryResponse : Resources.History_FinalResponse);
 			}
 			else
 			{
-				arg = (response.IsAdvisory ? Resources.History_AdvisoryResponse : Resources.History_Response);
+				format = (response.IsAdvisory ? Resources.History_AdvisoryResponse : Resources.History_Response);
 			}
-			list.Add(string.Format(arg, userName));
+			detailLines.Add(string.Format(format, userName));
 			if (response.PendingResponseCount.HasValue && response.PendingResponseCount > 0)
 			{
-				list.Add(string.Format(Resources.History_ResponsesPending, response.PendingResponseCount));
+				detailLines.Add(string.Format(Resources.History_ResponsesPending, response.PendingResponseCount));
 			}
-			Dictionary<ResponseType, List<string>> dictionary = new Dictionary<ResponseType, List<string>>();
+			Dictionary<ResponseType, List<string>> responseTypeNames = new Dictionary<ResponseType, List<string>>();
 			foreach (ItemResponse itemResponse in response.ItemResponses)
 			{
-				if (!dictionary.ContainsKey(itemResponse.ResponseType.Type))
+				if (!responseTypeNames.ContainsKey(itemResponse.ResponseType.Type))
 				{
-					dictionary.Add(itemResponse.ResponseType.Type, new List<string>());
+					responseTypeNames.Add(itemResponse.ResponseType.Type, new List<string>());
 				}
-				string item = (context.ItemNames.ContainsKey(itemResponse.PackageItemId) ? context.ItemNames[itemResponse.PackageItemId] : itemResponse.PackageItemId.ToString());
-				dictionary[itemResponse.ResponseType.Type].Add(item);
+				string itemName = (context.ItemNames.ContainsKey(itemResponse.PackageItemId) ? context.ItemNames[itemResponse.PackageItemId] : itemResponse.PackageItemId.ToString());
+				responseTypeNames[itemResponse.ResponseType.Type].Add(itemName);
 			}
-			foreach (KeyValuePair<ResponseType, List<string>> item2 in dictionary)
+			foreach (KeyValuePair<ResponseType, List<string>> nameItem in responseTypeNames)
 			{
-				string responseTypeLabel = GetResponseTypeLabel(item2.Key);
+				string responseTypeLabel = GetResponseTypeLabel(nameItem.Key);
 				if (responseTypeLabel != null)
 				{
-					list.Add(string.Format("{0}: {1}", responseTypeLabel, string.Join(", ", item2.Value.ToArray())));
+					detailLines.Add(string.Format("{0}: {1}", responseTypeLabel, string.Join(", ", nameItem.Value.ToArray())));
 				}
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string GetResponseTypeLabel(ResponseType responseType, bool allowPending = false)
@@ -441,93 +441,93 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateSavedResponseDetails(string userName, Response response, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			string arg = Resources.History_SavedResponse;
-			list.Add(string.Format(arg, userName));
+			List<string> detailLines = new List<string>();
+			string format = Resources.History_SavedResponse;
+			detailLines.Add(string.Format(format, userName));
 			foreach (ItemResponse itemResponse in response.ItemResponses)
 			{
-				string arg2 = (context.ItemNames.ContainsKey(itemResponse.PackageItemId) ? context.ItemNames[itemResponse.PackageItemId] : itemResponse.PackageItemId.ToString());
+				string itemName = (context.ItemNames.ContainsKey(itemResponse.PackageItemId) ? context.ItemNames[itemResponse.PackageItemId] : itemResponse.PackageItemId.ToString());
 				string responseTypeLabel = GetResponseTypeLabel(itemResponse.ResponseType.Type, allowPending: true);
-				List<string> list2 = new List<string>();
-				list2.Add(responseTypeLabel);
+				List<string> details = new List<string>();
+				details.Add(responseTypeLabel);
 				if (!string.IsNullOrWhiteSpace(itemResponse.Comment))
 				{
-					list2.Add(itemResponse.Comment);
+					details.Add(itemResponse.Comment);
 				}
 				if (itemResponse.Attachments.Any())
 				{
-					IEnumerable<string> values = from a in itemResponse.Attachments
+					IEnumerable<string> attachmentNames = from a in itemResponse.Attachments
 						select a.Name;
-					list2.Add(string.Format(Resources.History_ResponseAttachments, string.Join(", ", values)));
+					details.Add(string.Format(Resources.History_ResponseAttachments, string.Join(", ", attachmentNames)));
 				}
-				list.Add(string.Format("{0}: {1}", arg2, string.Join("; ", list2.ToArray())));
+				detailLines.Add(string.Format("{0}: {1}", itemName, string.Join("; ", details.ToArray())));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateAnswerDetails(AuditOperationType operationType, Answer answer, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			bool flag = answer.AnswerType == PackageQuestionAnswerType.PreLimitary;
-			bool flag2 = operationType == AuditOperationType.SavedRfiAnswer;
-			string arg = null;
-			if (flag2)
+			List<string> detailLines = new List<string>();
+			bool isPreliminary = answer.AnswerType == PackageQuestionAnswerType.PreLimitary;
+			bool isSaved = operationType == AuditOperationType.SavedRfiAnswer;
+			string response = null;
+			if (isSaved)
 			{
-				arg = (flag ? Resources.History_PreliminaryAnswerSaved : Resources.History_AnswerSaved);
+				response = (isPreliminary ? Resources.History_PreliminaryAnswerSaved : Resources.History_AnswerSaved);
 			}
 			else
 			{
-				arg = (flag ? Resources.History_PreliminaryAnswer : Resources.History_Answer);
+				response = (isPreliminary ? Resources.History_PreliminaryAnswer : Resources.History_Answer);
 			}
-			list.Add(arg);
+			detailLines.Add(response);
 			if (!string.IsNullOrWhiteSpace(answer.AnswerText))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_Answer, answer.AnswerText));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Answer, answer.AnswerText));
 			}
 			if (answer.Iteration > 0)
 			{
-				list.Add(string.Format(Resources.History_AnswerIteration, answer.Iteration));
+				detailLines.Add(string.Format(Resources.History_AnswerIteration, answer.Iteration));
 			}
 			if (answer.Attachments != null && answer.Attachments.Any())
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_Attachments, string.Join(", ", (from a in answer.Attachments
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Attachments, string.Join(", ", (from a in answer.Attachments
 					select a.Name).ToArray())));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateAnswerReactionDetails(AnswerReaction answerReaction, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			bool flag = answerReaction.ReactionType == PackageQuestionAnswerReactionType.Accepted;
-			bool flag2 = answerReaction.AnswerType == PackageQuestionAnswerType.PreLimitary;
-			string arg = null;
-			if (flag)
+			List<string> detailLines = new List<string>();
+			bool isAccepted = answerReaction.ReactionType == PackageQuestionAnswerReactionType.Accepted;
+			bool isPreliminary = answerReaction.AnswerType == PackageQuestionAnswerType.PreLimitary;
+			string response = null;
+			if (isAccepted)
 			{
-				arg = (flag2 ? Resources.History_PreliminaryAccepted : Resources.History_AnswerAccepted);
+				response = (isPreliminary ? Resources.History_PreliminaryAccepted : Resources.History_AnswerAccepted);
 			}
 			else
 			{
-				arg = (flag2 ? Resources.History_PreliminaryRejected : Resources.History_AnswerRejected);
+				response = (isPreliminary ? Resources.History_PreliminaryRejected : Resources.History_AnswerRejected);
 			}
-			list.Add(arg);
+			detailLines.Add(response);
 			if (!string.IsNullOrWhiteSpace(answerReaction.ReactionText))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_Message, answerReaction.ReactionText));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Message, answerReaction.ReactionText));
 			}
 			if (answerReaction.Iteration > 0)
 			{
-				list.Add(string.Format(Resources.History_AnswerIteration, answerReaction.Iteration));
+				detailLines.Add(string.Format(Resources.History_AnswerIteration, answerReaction.Iteration));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateForwardRFIDetails(ForwardRFI forwardRFI, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			OutgoingPackageRFIDraft newPackage = forwardRFI.NewPackage;
-			list.Add(Resources.History_ForwardedDraft);
-			list.Add(string.Format("{0}: {1}", Resources.Prop_Subject, newPackage.Name));
+			detailLines.Add(Resources.History_ForwardedDraft);
+			detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Subject, newPackage.Name));
 			if (forwardRFI.Recipients != null)
 			{
 				IEnumerable<OutgoingPackageRecipient> recipients = from r in forwardRFI.Recipients
@@ -535,7 +535,7 @@ namespace TransmittalLib.Helpers
 					select r;
 				if (recipients.Any())
 				{
-					list.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(recipients)));
+					detailLines.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(recipients)));
 				}
 			}
 			if (forwardRFI.Questions != null && 1 == forwardRFI.Questions.Count)
@@ -543,37 +543,37 @@ namespace TransmittalLib.Helpers
 				context.LastSavedRFIQuestion = forwardRFI.Questions.First();
 				if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.Text))
 				{
-					list.Add(string.Format("{0}: {1}", Resources.Prop_Question, context.LastSavedRFIQuestion.Text));
+					detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Question, context.LastSavedRFIQuestion.Text));
 				}
 				if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.FoundBy) && context.LastSavedRFIQuestion.FoundDate.HasValue)
 				{
-					list.Add(string.Format(Resources.History_IdentifiedBy_On, context.LastSavedRFIQuestion.FoundBy, context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true)));
+					detailLines.Add(string.Format(Resources.History_IdentifiedBy_On, context.LastSavedRFIQuestion.FoundBy, context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true)));
 				}
 				string priorityLabel = GetPriorityLabel(context.LastSavedRFIQuestion.Priority);
 				if (priorityLabel != null)
 				{
-					list.Add(string.Format("{0}: {1}", Resources.Prop_Priority, priorityLabel));
+					detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Priority, priorityLabel));
 				}
 			}
 			if (!string.IsNullOrWhiteSpace(newPackage.ClassificationLabel))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_Classification, newPackage.ClassificationLabel));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Classification, newPackage.ClassificationLabel));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateAdditionalReviewerDetails(RemovePackageReviewers removeAdditionalReviewer)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			RemoveAdditionalReviewer removeAdditionalReviewer2 = removeAdditionalReviewer as RemoveAdditionalReviewer;
 			IEnumerable<string> values = from r in removeAdditionalReviewer.Reviewers
 				select r.Email;
-			list.Add(string.Format((removeAdditionalReviewer2 != null) ? Resources.History_AdditionalReviewersRemoved : Resources.History_AdditionalRespondersRemoved, string.Join(", ", values.ToArray())));
+			detailLines.Add(string.Format((removeAdditionalReviewer2 != null) ? Resources.History_AdditionalReviewersRemoved : Resources.History_AdditionalRespondersRemoved, string.Join(", ", values.ToArray())));
 			if (removeAdditionalReviewer2 != null)
 			{
 				if (removeAdditionalReviewer2.PackageItems != null)
 				{
-					list.Add(string.Format(Resources.History_AdditionalReviewItems, string.Join(", ", (from i in removeAdditionalReviewer2.PackageItems
+					detailLines.Add(string.Format(Resources.History_AdditionalReviewItems, string.Join(", ", (from i in removeAdditionalReviewer2.PackageItems
 						select i.Name).ToArray())));
 				}
 			}
@@ -582,24 +582,24 @@ namespace TransmittalLib.Helpers
 				int iteration = (removeAdditionalReviewer as RemoveAnswerAdvisors).Answer.Iteration;
 				if (iteration > 0)
 				{
-					list.Add(string.Format(Resources.History_AnswerIteration, iteration));
+					detailLines.Add(string.Format(Resources.History_AnswerIteration, iteration));
 				}
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateAdditionalReviewerDetails(AuditTrailDetailsContext context, AddPackageReviewers addAdditionalReviewers)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			AddAdditionalReviewers addAdditionalReviewers2 = addAdditionalReviewers as AddAdditionalReviewers;
 			IEnumerable<string> values = from r in addAdditionalReviewers.Reviewers
 				select r.Email;
-			list.Add(string.Format((addAdditionalReviewers2 != null) ? Resources.History_AdditionalReviewersAdded : Resources.History_AdditionalRespondersAdded, string.Join(", ", values.ToArray())));
+			detailLines.Add(string.Format((addAdditionalReviewers2 != null) ? Resources.History_AdditionalReviewersAdded : Resources.History_AdditionalRespondersAdded, string.Join(", ", values.ToArray())));
 			if (addAdditionalReviewers2 != null)
 			{
 				if (addAdditionalReviewers2.PackageItems != null)
 				{
-					list.Add(string.Format(Resources.History_AdditionalReviewItems, string.Join(", ", (from i in addAdditionalReviewers2.PackageItems
+					detailLines.Add(string.Format(Resources.History_AdditionalReviewItems, string.Join(", ", (from i in addAdditionalReviewers2.PackageItems
 						select i.Name).ToArray())));
 				}
 			}
@@ -608,49 +608,49 @@ namespace TransmittalLib.Helpers
 				int iteration = (addAdditionalReviewers as AddAnswerAdvisor).Answer.Iteration;
 				if (iteration > 0)
 				{
-					list.Add(string.Format(Resources.History_AnswerIteration, iteration));
+					detailLines.Add(string.Format(Resources.History_AnswerIteration, iteration));
 				}
 			}
 			if (!string.IsNullOrWhiteSpace(addAdditionalReviewers.Message))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_Message, addAdditionalReviewers.Message));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Message, addAdditionalReviewers.Message));
 			}
-			list.Add(string.Format("{0}: {1}", Resources.Prop_ResponseDueDate, addAdditionalReviewers.DueDate.ToAuditDetailsString(context, isShortDate: true)));
-			return string.Join(Environment.NewLine, list.ToArray());
+			detailLines.Add(string.Format("{0}: {1}", Resources.Prop_ResponseDueDate, addAdditionalReviewers.DueDate.ToAuditDetailsString(context, isShortDate: true)));
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateRecallPackageDetails(RecallPackage recallPackage)
 		{
-			List<string> list = new List<string>();
-			list.Add(string.Format(Resources.History_RecalledPackage, ExternalRecipientInfo.GetObject(recallPackage.RecalledByInfo).GetFullName()));
+			List<string> detailLines = new List<string>();
+			detailLines.Add(string.Format(Resources.History_RecalledPackage, ExternalRecipientInfo.GetObject(recallPackage.RecalledByInfo).GetFullName()));
 			if (!string.IsNullOrEmpty(recallPackage.RecallReason))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_RecallReason, recallPackage.RecallReason));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_RecallReason, recallPackage.RecallReason));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateRejectPackageDetails(RejectPackage rejectPackage)
 		{
-			List<string> list = new List<string>();
-			list.Add(string.Format(Resources.History_RejectedPackage, rejectPackage.RejectedBy.GetFullName()));
+			List<string> detailLines = new List<string>();
+			detailLines.Add(string.Format(Resources.History_RejectedPackage, rejectPackage.RejectedBy.GetFullName()));
 			if (!string.IsNullOrEmpty(rejectPackage.RejectReason))
 			{
-				list.Add(string.Format("{0}: {1}", Resources.Prop_RejectReason, rejectPackage.RejectReason));
+				detailLines.Add(string.Format("{0}: {1}", Resources.Prop_RejectReason, rejectPackage.RejectReason));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string CreateReceiveTransmittalDetails(ReceiveRfi package)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			ExternalRecipientInfo issuedBy = ExternalRecipientInfo.GetObject(package.Package.IssuedByInfo);
-			list.Add(string.Format(Resources.History_ReceivedRfi, package.Package.Name, issuedBy.FullName, issuedBy.Company));
+			detailLines.Add(string.Format(Resources.History_ReceivedRfi, package.Package.Name, issuedBy.FullName, issuedBy.Company));
 			if (package.Recipients != null && package.Recipients.Count > 0)
 			{
-				list.Add(string.Format(Resources.History_PackageRecipients, GetRecipientNames(package.Recipients)));
+				detailLines.Add(string.Format(Resources.History_PackageRecipients, GetRecipientNames(package.Recipients)));
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static object GetRecipientNames(IEnumerable<ReceiveRfi.Recipient> collection)
@@ -661,19 +661,19 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateReceiveTransmittalDetails(ReceiveTransmittal package, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			ExternalRecipientInfo issuedBy = ExternalRecipientInfo.GetObject(package.Package.IssuedByInfo);
-			list.Add(string.Format(Resources.History_ReceivedTransmittal, package.Package.Name, issuedBy.FullName, issuedBy.Company));
-			list.Add(string.Format("{0}: {1}", Resources.Prop_Purpose, package.Package.PurposeName));
+			detailLines.Add(string.Format(Resources.History_ReceivedTransmittal, package.Package.Name, issuedBy.FullName, issuedBy.Company));
+			detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Purpose, package.Package.PurposeName));
 			if (package.Recipients != null && package.Recipients.Count > 0)
 			{
-				list.Add(string.Format(Resources.History_PackageRecipients, GetRecipientNames(package.Recipients)));
+				detailLines.Add(string.Format(Resources.History_PackageRecipients, GetRecipientNames(package.Recipients)));
 			}
 			foreach (ReceiveTransmittal.CreatedItem item in package.Items)
 			{
 				context.ItemNames[item.Id] = item.Name;
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static object GetRecipientNames(ICollection<ReceiveTransmittal.Recipient> collection)
@@ -689,23 +689,23 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateSubmitFileDetails(SubmitFile submitFile)
 		{
-			string arg = null;
+			string name = null;
 			switch (submitFile.FileType)
 			{
 			case PackageFileType.CoverLetter:
-				arg = Resources.FileType_CoverLetter;
+				name = Resources.FileType_CoverLetter;
 				break;
 			case PackageFileType.PackageDocuments:
-				arg = Resources.FileType_PackageDocumentsFile;
+				name = Resources.FileType_PackageDocumentsFile;
 				break;
 			case PackageFileType.PackageResponses:
-				arg = Resources.FileType_PackageResponsesFile;
+				name = Resources.FileType_PackageResponsesFile;
 				break;
 			default:
-				arg = submitFile.FileType.ToString();
+				name = submitFile.FileType.ToString();
 				break;
 			}
-			return $"{arg} ({submitFile.Name})";
+			return $"{name} ({submitFile.Name})";
 		}
 
 		private static string CreatePackageIssueStatusDetails(PackageIssue packageIssue)
@@ -743,132 +743,132 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateSaveDraftDetails(SaveDraft saveDraft, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			string value = null;
-			string value2 = null;
+			List<string> detailLines = new List<string>();
+			string oldPurposeTemplateName = null;
+			string oldCoverLetterName = null;
 			if (null == context.LastSavedState)
 			{
-				list.Add(Resources.History_NewDraft);
+				detailLines.Add(Resources.History_NewDraft);
 				if (null != saveDraft.Package)
 				{
-					list.Add(string.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
+					detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
 					if (!string.IsNullOrEmpty(saveDraft.Package.PackagePurposeTemplateName))
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_Purpose, saveDraft.Package.PackagePurposeTemplateName));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Purpose, saveDraft.Package.PackagePurposeTemplateName));
 					}
 					if (!string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
 					}
 					if (!string.IsNullOrWhiteSpace(saveDraft.Package.Comment))
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_Comments, saveDraft.Package.Comment));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Comments, saveDraft.Package.Comment));
 					}
 					if (saveDraft.Package.DxmRowId.HasValue)
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty));
-						list.Add(string.Format("{0}: {1}", Resources.Prop_DxmRow, saveDraft.Package.DxmRowName ?? string.Empty));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_DxmRow, saveDraft.Package.DxmRowName ?? string.Empty));
 					}
 				}
 				if (saveDraft.RecipientsCreated != null && saveDraft.RecipientsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
+					detailLines.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
 				}
-				CreateFilesAddedLines(context, list, saveDraft);
-				CreateItemsAddedLines(context, list, saveDraft);
-				CreateFoldersAddedLine(context, list, saveDraft.FoldersCreated);
+				CreateFilesAddedLines(context, detailLines, saveDraft);
+				CreateItemsAddedLines(context, detailLines, saveDraft);
+				CreateFoldersAddedLine(context, detailLines, saveDraft.FoldersCreated);
 			}
 			else
 			{
 				if (null != context.LastSavedState.Package)
 				{
-					value = context.LastSavedState.Package.PackagePurposeTemplateName;
-					value2 = context.LastSavedState.Package.CoverLetterTemplateFileName;
+					oldPurposeTemplateName = context.LastSavedState.Package.PackagePurposeTemplateName;
+					oldCoverLetterName = context.LastSavedState.Package.CoverLetterTemplateFileName;
 				}
 				if (null != saveDraft.Package)
 				{
-					CheckPropertyChange(list, Resources.Prop_Subject, saveDraft.Package.Name, context.LastSavedState.Package.Name);
-					CheckPropertyChange(list, Resources.Prop_Code, saveDraft.Package.Code, context.LastSavedState.Package.Code);
-					CheckPropertyChange(list, Resources.Prop_Comments, saveDraft.Package.Comment, context.LastSavedState.Package.Comment);
-					CheckPropertyChange(list, Resources.Prop_Classification, saveDraft.Package.ClassificationLabel, context.LastSavedState.Package.ClassificationLabel);
+					CheckPropertyChange(detailLines, Resources.Prop_Subject, saveDraft.Package.Name, context.LastSavedState.Package.Name);
+					CheckPropertyChange(detailLines, Resources.Prop_Code, saveDraft.Package.Code, context.LastSavedState.Package.Code);
+					CheckPropertyChange(detailLines, Resources.Prop_Comments, saveDraft.Package.Comment, context.LastSavedState.Package.Comment);
+					CheckPropertyChange(detailLines, Resources.Prop_Classification, saveDraft.Package.ClassificationLabel, context.LastSavedState.Package.ClassificationLabel);
 					if (context.LastSavedState.Package.DxmRowId != saveDraft.Package.DxmRowId)
 					{
 						if (context.LastSavedState.Package.DxMatrixId != saveDraft.Package.DxMatrixId)
 						{
-							list.Add(string.Format(Resources.History_PropertyChange, Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty, context.LastSavedState.Package.DxMatrixFileName ?? string.Empty));
+							detailLines.Add(string.Format(Resources.History_PropertyChange, Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty, context.LastSavedState.Package.DxMatrixFileName ?? string.Empty));
 						}
 						else
 						{
-							list.Add(string.Format("{0}: {1}", Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty));
+							detailLines.Add(string.Format("{0}: {1}", Resources.Prop_DxmFileName, saveDraft.Package.DxMatrixFileName ?? string.Empty));
 						}
-						list.Add(string.Format(Resources.History_PropertyChange, Resources.Prop_DxmRow, saveDraft.Package.DxmRowName ?? string.Empty, context.LastSavedState.Package.DxmRowName ?? string.Empty));
+						detailLines.Add(string.Format(Resources.History_PropertyChange, Resources.Prop_DxmRow, saveDraft.Package.DxmRowName ?? string.Empty, context.LastSavedState.Package.DxmRowName ?? string.Empty));
 					}
 					if (saveDraft.Package.PackagePurposeTemplateGuid.HasValue)
 					{
-						value = saveDraft.Package.PackagePurposeTemplateName;
-						CheckPropertyChange(list, Resources.Prop_Purpose, saveDraft.Package.PackagePurposeTemplateName, context.LastSavedState.Package.PackagePurposeTemplateName);
+						oldPurposeTemplateName = saveDraft.Package.PackagePurposeTemplateName;
+						CheckPropertyChange(detailLines, Resources.Prop_Purpose, saveDraft.Package.PackagePurposeTemplateName, context.LastSavedState.Package.PackagePurposeTemplateName);
 					}
 					if (!string.IsNullOrEmpty(saveDraft.Package.CoverLetterTemplateFileName))
 					{
-						value2 = saveDraft.Package.CoverLetterTemplateFileName;
-						CheckPropertyChange(list, Resources.Prop_CoverLetter, saveDraft.Package.CoverLetterTemplateFileName, context.LastSavedState.Package.CoverLetterTemplateFileName);
+						oldCoverLetterName = saveDraft.Package.CoverLetterTemplateFileName;
+						CheckPropertyChange(detailLines, Resources.Prop_CoverLetter, saveDraft.Package.CoverLetterTemplateFileName, context.LastSavedState.Package.CoverLetterTemplateFileName);
 					}
-					CheckIssueDateChange(context, list, saveDraft.Package, context.LastSavedState.Package);
-					CheckAcknowledgeDueChange(context, list, saveDraft.Package, context.LastSavedState.Package);
-					CheckResponseDueChange(context, list, saveDraft.Package, context.LastSavedState.Package);
+					CheckIssueDateChange(context, detailLines, saveDraft.Package, context.LastSavedState.Package);
+					CheckAcknowledgeDueChange(context, detailLines, saveDraft.Package, context.LastSavedState.Package);
+					CheckResponseDueChange(context, detailLines, saveDraft.Package, context.LastSavedState.Package);
 				}
 				if (saveDraft.RecipientsCreated != null && saveDraft.RecipientsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
+					detailLines.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
 				}
 				if (saveDraft.RecipientsUpdated != null && saveDraft.RecipientsUpdated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsUpdated, GetRecipientNames(saveDraft.RecipientsUpdated.Select((OutgoingPackageRecipient r) => r.Id), context)));
+					detailLines.Add(string.Format(Resources.History_RecipientsUpdated, GetRecipientNames(saveDraft.RecipientsUpdated.Select((OutgoingPackageRecipient r) => r.Id), context)));
 				}
 				if (saveDraft.RecipientsDeleted != null && saveDraft.RecipientsDeleted.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsRemoved, GetRecipientNames(saveDraft.RecipientsDeleted, context)));
+					detailLines.Add(string.Format(Resources.History_RecipientsRemoved, GetRecipientNames(saveDraft.RecipientsDeleted, context)));
 				}
-				CreateFilesAddedLines(context, list, saveDraft);
-				HashSet<Guid> itemsJustAdded = CreateItemsAddedLines(context, list, saveDraft);
-				CreateItemsModifiedLines(context, list, saveDraft, itemsJustAdded);
+				CreateFilesAddedLines(context, detailLines, saveDraft);
+				HashSet<Guid> itemsJustAdded = CreateItemsAddedLines(context, detailLines, saveDraft);
+				CreateItemsModifiedLines(context, detailLines, saveDraft, itemsJustAdded);
 				if (saveDraft.ItemsDeleted != null && saveDraft.ItemsDeleted.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_ItemsDeleted, string.Format(Resources.History_0_Files, saveDraft.ItemsDeleted.Count)));
+					detailLines.Add(string.Format(Resources.History_ItemsDeleted, string.Format(Resources.History_0_Files, saveDraft.ItemsDeleted.Count)));
 				}
 				if (saveDraft.ItemsMoved != null && saveDraft.ItemsMoved.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_ItemsMoved, string.Format(Resources.History_0_Files, saveDraft.ItemsMoved.Count)));
+					detailLines.Add(string.Format(Resources.History_ItemsMoved, string.Format(Resources.History_0_Files, saveDraft.ItemsMoved.Count)));
 				}
-				CreateFoldersAddedLine(context, list, saveDraft.FoldersCreated);
+				CreateFoldersAddedLine(context, detailLines, saveDraft.FoldersCreated);
 				if (saveDraft.FoldersDeleted != null && saveDraft.FoldersDeleted.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_FoldersDeleted, GetFolderPaths(context, saveDraft.FoldersDeleted)));
+					detailLines.Add(string.Format(Resources.History_FoldersDeleted, GetFolderPaths(context, saveDraft.FoldersDeleted)));
 				}
 				if (saveDraft.FoldersRenamed != null && saveDraft.FoldersRenamed.Count > 0)
 				{
-					Dictionary<Guid, string> dictionary = new Dictionary<Guid, string>();
+					Dictionary<Guid, string> oldNames = new Dictionary<Guid, string>();
 					foreach (SaveDraft.RenamedFolder item in saveDraft.FoldersRenamed)
 					{
-						dictionary[item.Id] = CreateFolderPath(context, item.Id);
+						oldNames[item.Id] = CreateFolderPath(context, item.Id);
 					}
 					foreach (SaveDraft.RenamedFolder item2 in saveDraft.FoldersRenamed)
 					{
 						context.FolderNames[item2.Id] = item2.Name;
-						CheckPropertyChange(list, Resources.History_FolderRenamed, CreateFolderPath(context, item2.Id), dictionary[item2.Id]);
+						CheckPropertyChange(detailLines, Resources.History_FolderRenamed, CreateFolderPath(context, item2.Id), oldNames[item2.Id]);
 					}
 				}
 			}
 			if (null != saveDraft.Package)
 			{
 				context.LastSavedState = saveDraft;
-				if (value != null)
+				if (oldPurposeTemplateName != null)
 				{
-					context.LastSavedState.Package.PackagePurposeTemplateName = value;
+					context.LastSavedState.Package.PackagePurposeTemplateName = oldPurposeTemplateName;
 				}
-				if (value2 != null)
+				if (oldCoverLetterName != null)
 				{
-					context.LastSavedState.Package.CoverLetterTemplateFileName = value2;
+					context.LastSavedState.Package.CoverLetterTemplateFileName = oldCoverLetterName;
 				}
 			}
 			if (saveDraft.RecipientsCreated != null)
@@ -878,7 +878,7 @@ namespace TransmittalLib.Helpers
 					context.RecipientNames[item3.Id] = item3.Email;
 				}
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static HashSet<Guid> CreateItemsAddedLines(AuditTrailDetailsContext context, List<string> detailLines, SaveDraft saveDraft)
@@ -887,35 +887,35 @@ namespace TransmittalLib.Helpers
 			{
 				return null;
 			}
-			int num = 0;
-			HashSet<Guid> hashSet = new HashSet<Guid>();
+			int index = 0;
+			HashSet<Guid> justAdded = new HashSet<Guid>();
 			foreach (SaveDraft.CreatedItem item in saveDraft.ItemsCreated)
 			{
 				Guid id = item.Id;
-				List<SaveDraft.Attribute> list = (saveDraft.Attributes ?? new SaveDraft.Attribute[0]).Where((SaveDraft.Attribute a) => a.ItemId == id).ToList();
-				hashSet.Add(id);
-				string text = item.Name;
-				if (string.IsNullOrEmpty(text))
+				List<SaveDraft.Attribute> attributes = (saveDraft.Attributes ?? new SaveDraft.Attribute[0]).Where((SaveDraft.Attribute a) => a.ItemId == id).ToList();
+				justAdded.Add(id);
+				string itemName = item.Name;
+				if (string.IsNullOrEmpty(itemName))
 				{
-					text = ((!context.FileNames.ContainsKey(item.FileId)) ? id.ToString() : context.FileNames[item.FileId]);
+					itemName = ((!context.FileNames.ContainsKey(item.FileId)) ? id.ToString() : context.FileNames[item.FileId]);
 				}
-				context.ItemNames[id] = text;
-				context.ItemAttributes[id] = list.ToDictionary((SaveDraft.Attribute a) => a.Id, (SaveDraft.Attribute a) => PrepareAttributeValue(context, a.Val));
-				foreach (SaveDraft.Attribute item2 in list)
+				context.ItemNames[id] = itemName;
+				context.ItemAttributes[id] = attributes.ToDictionary((SaveDraft.Attribute a) => a.Id, (SaveDraft.Attribute a) => PrepareAttributeValue(context, a.Val));
+				foreach (SaveDraft.Attribute attr in attributes)
 				{
-					context.ItemIdByAttributeId[item2.Id] = id;
+					context.ItemIdByAttributeId[attr.Id] = id;
 				}
-				string value = string.Join("; ", context.ItemAttributes[id].Values.ToArray());
-				if (++num <= 5)
+				string newValues = string.Join("; ", context.ItemAttributes[id].Values.ToArray());
+				if (++index <= 5)
 				{
-					detailLines.Add(string.Format(Resources.History_ItemCreated, context.ItemNames[item.Id], value));
+					detailLines.Add(string.Format(Resources.History_ItemCreated, context.ItemNames[item.Id], newValues));
 				}
-				else if (num == 6)
+				else if (index == 6)
 				{
 					detailLines.Add("...");
 				}
 			}
-			return hashSet;
+			return justAdded;
 		}
 
 		private static void CreateFilesAddedLines(AuditTrailDetailsContext context, List<string> detailLines, SaveDraft saveDraft)
@@ -939,7 +939,7 @@ namespace TransmittalLib.Helpers
 			{
 				return;
 			}
-			List<Guid> list = new List<Guid>();
+			List<Guid> affectedItemIds = new List<Guid>();
 			if (saveDraft.Attributes != null)
 			{
 				foreach (SaveDraft.Attribute attribute in saveDraft.Attributes)
@@ -947,54 +947,54 @@ namespace TransmittalLib.Helpers
 					if (Guid.Empty != attribute.ItemId)
 					{
 						context.ItemIdByAttributeId[attribute.Id] = attribute.ItemId;
-						list.Add(attribute.ItemId);
+						affectedItemIds.Add(attribute.ItemId);
 					}
 					else if (context.ItemIdByAttributeId.ContainsKey(attribute.Id))
 					{
-						list.Add(context.ItemIdByAttributeId[attribute.Id]);
+						affectedItemIds.Add(context.ItemIdByAttributeId[attribute.Id]);
 					}
 				}
 			}
 			if (saveDraft.AttributesDeleted != null)
 			{
-				list.AddRange(from id in saveDraft.AttributesDeleted
+				affectedItemIds.AddRange(from id in saveDraft.AttributesDeleted
 					where context.ItemIdByAttributeId.ContainsKey(id)
 					select context.ItemIdByAttributeId[id]);
 			}
-			List<Guid> list2 = list.Distinct().ToList();
-			Dictionary<Guid, string> dictionary = new Dictionary<Guid, string>();
-			foreach (Guid item in list2)
+			List<Guid> changedItems = affectedItemIds.Distinct().ToList();
+			Dictionary<Guid, string> oldValues = new Dictionary<Guid, string>();
+			foreach (Guid item in changedItems)
 			{
-				dictionary[item] = string.Join("; ", context.ItemAttributes[item].Values.ToArray());
+				oldValues[item] = string.Join("; ", context.ItemAttributes[item].Values.ToArray());
 			}
 			foreach (SaveDraft.Attribute attribute2 in saveDraft.Attributes ?? new SaveDraft.Attribute[0])
 			{
 				if (context.ItemIdByAttributeId.ContainsKey(attribute2.Id))
 				{
-					Guid key = context.ItemIdByAttributeId[attribute2.Id];
-					string value = PrepareAttributeValue(context, attribute2.Val);
-					context.ItemAttributes[key][attribute2.Id] = value;
+					Guid itemId = context.ItemIdByAttributeId[attribute2.Id];
+					string val = PrepareAttributeValue(context, attribute2.Val);
+					context.ItemAttributes[itemId][attribute2.Id] = val;
 				}
 			}
 			foreach (Guid id in saveDraft.AttributesDeleted ?? new Guid[0])
 			{
 				if (context.ItemIdByAttributeId.ContainsKey(id))
 				{
-					Guid key2 = context.ItemIdByAttributeId[id];
-					context.ItemAttributes[key2][id] = "";
+					Guid itemId = context.ItemIdByAttributeId[id];
+					context.ItemAttributes[itemId][id] = "";
 				}
 			}
-			int num = 0;
-			foreach (Guid item2 in list2)
+			int index = 0;
+			foreach (Guid itemId in changedItems)
 			{
-				if (itemsJustAdded != null && itemsJustAdded.Contains(item2))
+				if (itemsJustAdded != null && itemsJustAdded.Contains(itemId))
 				{
 					continue;
 				}
-				string propertyName = string.Format(Resources.Item_Changed, context.ItemNames[item2]);
-				string text = string.Join("; ", context.ItemAttributes[item2].Values.ToArray());
-				CheckPropertyChange(detailLines, propertyName, text, dictionary[item2]);
-				if (num++ >= 5)
+				string propertyName = string.Format(Resources.Item_Changed, context.ItemNames[itemId]);
+				string newValue = string.Join("; ", context.ItemAttributes[itemId].Values.ToArray());
+				CheckPropertyChange(detailLines, propertyName, newValue, oldValues[itemId]);
+				if (index++ >= 5)
 				{
 					detailLines.Add("...");
 					break;
@@ -1018,7 +1018,7 @@ namespace TransmittalLib.Helpers
 			{
 				return;
 			}
-			List<string> list = new List<string>();
+			List<string> folderPaths = new List<string>();
 			foreach (SaveDraft.CreatedFolder item in foldersAdded)
 			{
 				if (!string.IsNullOrEmpty(item.Name))
@@ -1028,12 +1028,12 @@ namespace TransmittalLib.Helpers
 					{
 						context.FolderParents[item.Id] = item.ParentId.Value;
 					}
-					list.Add(CreateFolderPath(context, item.Id));
+					folderPaths.Add(CreateFolderPath(context, item.Id));
 				}
 			}
-			if (list.Any())
+			if (folderPaths.Any())
 			{
-				detailLines.Add(string.Format(Resources.History_FoldersCreated, string.Join(", ", list.ToArray())));
+				detailLines.Add(string.Format(Resources.History_FoldersCreated, string.Join(", ", folderPaths.ToArray())));
 			}
 		}
 
@@ -1055,84 +1055,84 @@ namespace TransmittalLib.Helpers
 
 		private static string CreateSaveDraftDetails(SaveRFIDraft saveDraft, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
+			List<string> detailLines = new List<string>();
 			if (null == context.LastSavedRFIState)
 			{
-				list.Add(Resources.History_NewDraft);
+				detailLines.Add(Resources.History_NewDraft);
 				if (saveDraft.RecipientsCreated != null && saveDraft.RecipientsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
+					detailLines.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
 				}
 				if (saveDraft.AttachementsCreated != null && saveDraft.AttachementsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_AttachmentsCreated, string.Join(", ", saveDraft.AttachementsCreated.Select((SaveRFIDraft.Attachement a) => a.Name))));
+					detailLines.Add(string.Format(Resources.History_AttachmentsCreated, string.Join(", ", saveDraft.AttachementsCreated.Select((SaveRFIDraft.Attachement a) => a.Name))));
 				}
 				if (null != saveDraft.Package && !string.IsNullOrWhiteSpace(saveDraft.Package.Name))
 				{
-					list.Add(string.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
+					detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Subject, saveDraft.Package.Name));
 				}
 				if (saveDraft.QuestionsCreated != null && 1 == saveDraft.QuestionsCreated.Count)
 				{
 					context.LastSavedRFIQuestion = saveDraft.QuestionsCreated.First();
 					if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.Text))
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_Question, context.LastSavedRFIQuestion.Text));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Question, context.LastSavedRFIQuestion.Text));
 					}
 					if (!string.IsNullOrWhiteSpace(context.LastSavedRFIQuestion.FoundBy) && context.LastSavedRFIQuestion.FoundDate.HasValue)
 					{
-						list.Add(string.Format(Resources.History_IdentifiedBy_On, context.LastSavedRFIQuestion.FoundBy, context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true)));
+						detailLines.Add(string.Format(Resources.History_IdentifiedBy_On, context.LastSavedRFIQuestion.FoundBy, context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true)));
 					}
 					string priorityLabel = GetPriorityLabel(context.LastSavedRFIQuestion.Priority);
 					if (priorityLabel != null)
 					{
-						list.Add(string.Format("{0}: {1}", Resources.Prop_Priority, priorityLabel));
+						detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Priority, priorityLabel));
 					}
 				}
 				if (null != saveDraft.Package && !string.IsNullOrWhiteSpace(saveDraft.Package.ClassificationLabel))
 				{
-					list.Add(string.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
+					detailLines.Add(string.Format("{0}: {1}", Resources.Prop_Classification, saveDraft.Package.ClassificationLabel));
 				}
 			}
 			else
 			{
 				if (null != saveDraft.Package)
 				{
-					CheckPropertyChange(list, Resources.Prop_Subject, saveDraft.Package.Name, context.LastSavedRFIState.Package.Name);
-					CheckPropertyChange(list, Resources.Prop_Code, saveDraft.Package.Code, context.LastSavedRFIState.Package.Code);
-					CheckPropertyChange(list, Resources.Prop_Comments, saveDraft.Package.Comment, context.LastSavedRFIState.Package.Comment);
-					CheckPropertyChange(list, Resources.Prop_Classification, saveDraft.Package.ClassificationLabel, context.LastSavedRFIState.Package.ClassificationLabel);
-					CheckAcknowledgeDueChange(context, list, saveDraft.Package, context.LastSavedRFIState.Package);
-					CheckResponseDueChange(context, list, saveDraft.Package, context.LastSavedRFIState.Package);
+					CheckPropertyChange(detailLines, Resources.Prop_Subject, saveDraft.Package.Name, context.LastSavedRFIState.Package.Name);
+					CheckPropertyChange(detailLines, Resources.Prop_Code, saveDraft.Package.Code, context.LastSavedRFIState.Package.Code);
+					CheckPropertyChange(detailLines, Resources.Prop_Comments, saveDraft.Package.Comment, context.LastSavedRFIState.Package.Comment);
+					CheckPropertyChange(detailLines, Resources.Prop_Classification, saveDraft.Package.ClassificationLabel, context.LastSavedRFIState.Package.ClassificationLabel);
+					CheckAcknowledgeDueChange(context, detailLines, saveDraft.Package, context.LastSavedRFIState.Package);
+					CheckResponseDueChange(context, detailLines, saveDraft.Package, context.LastSavedRFIState.Package);
 				}
 				if (saveDraft.RecipientsCreated != null && saveDraft.RecipientsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
+					detailLines.Add(string.Format(Resources.History_RecipientsAdded, GetRecipientNames(saveDraft.RecipientsCreated)));
 				}
 				if (saveDraft.RecipientsUpdated != null && saveDraft.RecipientsUpdated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsUpdated, GetRecipientNames(saveDraft.RecipientsUpdated.Select((OutgoingPackageRecipient r) => r.Id), context)));
+					detailLines.Add(string.Format(Resources.History_RecipientsUpdated, GetRecipientNames(saveDraft.RecipientsUpdated.Select((OutgoingPackageRecipient r) => r.Id), context)));
 				}
 				if (saveDraft.RecipientsDeleted != null && saveDraft.RecipientsDeleted.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_RecipientsRemoved, GetRecipientNames(saveDraft.RecipientsDeleted, context)));
+					detailLines.Add(string.Format(Resources.History_RecipientsRemoved, GetRecipientNames(saveDraft.RecipientsDeleted, context)));
 				}
 				if (saveDraft.AttachementsCreated != null && saveDraft.AttachementsCreated.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_AttachmentsCreated, string.Join(", ", saveDraft.AttachementsCreated.Select((SaveRFIDraft.Attachement a) => a.Name))));
+					detailLines.Add(string.Format(Resources.History_AttachmentsCreated, string.Join(", ", saveDraft.AttachementsCreated.Select((SaveRFIDraft.Attachement a) => a.Name))));
 				}
 				if (saveDraft.AttachementsDeleted != null && saveDraft.AttachementsDeleted.Count > 0)
 				{
-					list.Add(string.Format(Resources.History_AttachmentsDeleted, string.Format(Resources.History_0_Files, saveDraft.AttachementsDeleted.Count)));
+					detailLines.Add(string.Format(Resources.History_AttachmentsDeleted, string.Format(Resources.History_0_Files, saveDraft.AttachementsDeleted.Count)));
 				}
 				if (saveDraft.QuestionsUpdated != null && saveDraft.QuestionsUpdated.Count == 1 && null != context.LastSavedRFIQuestion)
 				{
 					SaveRFIDraft.Question question = saveDraft.QuestionsUpdated.First();
-					CheckPropertyChange(list, Resources.Prop_Question, question.Text, context.LastSavedRFIQuestion.Text);
-					CheckPropertyChange(list, Resources.Prop_Issue_Found_By, question.FoundBy, context.LastSavedRFIQuestion.FoundBy);
+					CheckPropertyChange(detailLines, Resources.Prop_Question, question.Text, context.LastSavedRFIQuestion.Text);
+					CheckPropertyChange(detailLines, Resources.Prop_Issue_Found_By, question.FoundBy, context.LastSavedRFIQuestion.FoundBy);
 					string foundDateString = ((!context.LastSavedRFIQuestion.FoundDate.HasValue) ? "" : context.LastSavedRFIQuestion.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true));
 					string foundDateString2 = ((!question.FoundDate.HasValue) ? "" : question.FoundDate.Value.ToAuditDetailsString(context, isShortDate: true));
-					CheckPropertyChange(list, Resources.Prop_Date_Found, foundDateString2, foundDateString);
-					CheckPropertyChange(list, Resources.Prop_Priority, GetPriorityLabel(question.Priority), GetPriorityLabel(context.LastSavedRFIQuestion.Priority));
+					CheckPropertyChange(detailLines, Resources.Prop_Date_Found, foundDateString2, foundDateString);
+					CheckPropertyChange(detailLines, Resources.Prop_Priority, GetPriorityLabel(question.Priority), GetPriorityLabel(context.LastSavedRFIQuestion.Priority));
 					context.LastSavedRFIQuestion = question;
 				}
 			}
@@ -1147,7 +1147,7 @@ namespace TransmittalLib.Helpers
 					context.RecipientNames[item.Id] = item.Email;
 				}
 			}
-			return string.Join(Environment.NewLine, list.ToArray());
+			return string.Join(Environment.NewLine, detailLines.ToArray());
 		}
 
 		private static string GetPriorityLabel(PackageQuestionPriority packageQuestionPriority)
@@ -1213,12 +1213,12 @@ namespace TransmittalLib.Helpers
 			{
 				return "?";
 			}
-			bool flag = dueDateType.Value == ActiveDueDateType.Absolute;
-			if ((flag && !dueDate.HasValue) || (!flag && !daysAfterIssue.HasValue))
+			bool isAbsoluteType = dueDateType.Value == ActiveDueDateType.Absolute;
+			if ((isAbsoluteType && !dueDate.HasValue) || (!isAbsoluteType && !daysAfterIssue.HasValue))
 			{
 				return "?";
 			}
-			if (flag)
+			if (isAbsoluteType)
 			{
 				return dueDate.Value.ToAuditDetailsString(context, isShortDate: false);
 			}
@@ -1235,24 +1235,24 @@ namespace TransmittalLib.Helpers
 
 		private static object GetRecipientNames(IEnumerable<Guid> recipientIds, AuditTrailDetailsContext context)
 		{
-			List<string> list = new List<string>();
-			int num = 0;
+			List<string> recipientNames = new List<string>();
+			int unknownCount = 0;
 			foreach (Guid recipientId in recipientIds)
 			{
 				if (context.RecipientNames.ContainsKey(recipientId))
 				{
-					list.Add(context.RecipientNames[recipientId]);
+					recipientNames.Add(context.RecipientNames[recipientId]);
 				}
 				else
 				{
-					num++;
+					unknownCount++;
 				}
 			}
-			if (num > 0)
+			if (unknownCount > 0)
 			{
-				list.Add(string.Format(Resources.History_UnknownRecipients, num));
+				recipientNames.Add(string.Format(Resources.History_UnknownRecipients, unknownCount));
 			}
-			return string.Join(", ", list.ToArray());
+			return string.Join(", ", recipientNames.ToArray());
 		}
 
 		private static string GetRecipientNames(IEnumerable<OutgoingPackageRecipient> collection)
