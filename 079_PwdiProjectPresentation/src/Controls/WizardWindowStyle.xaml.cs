@@ -7,6 +7,7 @@ using System.Windows.Interop;
 using System.Reflection;
 using System.Windows.Media;
 using System.Windows.Controls;
+using ProjectWise.Integrations.Common.Utils;
 
 namespace PwdiProjectPresentation.Controls
 {
@@ -181,7 +182,7 @@ namespace PwdiProjectPresentation.Controls
         private void DragSize(IntPtr handle, ResizeAction resizeAct)
         {
             NativeMethods.SendMessage(handle, WM_SYSCOMMAND, (IntPtr)(SC_SIZE + (int)resizeAct), (IntPtr)0);
-            NativeMethods.SendMessage(handle, 514 /*WM_LBUTTONUP*/, IntPtr.Zero, IntPtr.Zero);
+            NativeMethods.SendMessage(handle, Win32.WM_LBUTTONUP, IntPtr.Zero, IntPtr.Zero);
         }
     }
 

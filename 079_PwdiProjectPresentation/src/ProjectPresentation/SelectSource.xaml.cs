@@ -51,7 +51,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             if (model != null && !model.ProjectCanBeHostedOnShare)
                 return SourceType.ProjectWise;
 
-            if (Properties.Settings.Default.DefaultProjectSource != 0)
+            if (Properties.Settings.Default.DefaultProjectSource != (int)SourceType.NotSet)
             {
                 return (SourceType)Properties.Settings.Default.DefaultProjectSource;
             }
