@@ -21,11 +21,11 @@ namespace RalneVio.Storage.Blobs.Wrapper
             }
         }
 
-        public static string TryDownloadTo(string url, string folder, string modifiedTimestamp, string Name, string name = null)
+        public static string TryDownloadTo(string url, string folder, string modifiedTimestamp, string fileName, string name = null)
         {
             using (var client = new WebClient())
             {
-                var path = Path.Combine(folder, string.IsNullOrEmpty(name) ? Name : name);
+                var path = Path.Combine(folder, string.IsNullOrEmpty(name) ? fileName : name);
 
                 bool download = true;
 
