@@ -166,8 +166,7 @@ namespace PwdiProjectPresentation.ProjectShare
                     var mgr = new PWAssemblyHosting.PWAppDomainManager();
                     var domain = mgr.Load(domainName, configName);
                     var proxy = mgr.CreateProxy(domain, assemblyName, className);
-                    var ret = mgr.Invoke<string>(domain, proxy, "TryDownloadTo", Url, folder, PsFile.ModifiedTimeStamp, Name, name);
-                    return ret;
+                    return mgr.Invoke<string>(domain, proxy, "TryDownloadTo", Url, folder, PsFile.ModifiedTimeStamp, Name, name);
                 });
                 task.Wait();
 
