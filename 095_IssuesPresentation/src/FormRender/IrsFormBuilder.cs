@@ -212,8 +212,7 @@ namespace IssuesPresentation.FormRender
             foreach (var statusList in statusControls)
                 if (null != statusList)
                     statusList["ListItems"] = "[" + list + "]";
-            string redefinedDef = ser.Serialize(dict);
-            return redefinedDef;
+            return ser.Serialize(dict);
         }
 
         List<Dictionary<string, object>> FindStatusLists(Dictionary<string, object> dict)
