@@ -172,10 +172,10 @@ namespace PwdiProjectPresentation.ProjectShare
             var instance = response.Instances.FirstOrDefault();
             if (instance == null)
                 return false;
-            var instanceProperties = instance.properties["Locked"];
-            if (instanceProperties == null)
+            var locked = instance.properties["Locked"];
+            if (locked == null)
                 return false;
-            return (bool)instanceProperties;
+            return (bool)locked;
         }
 
         public static string LockedBy(string connectProjectId, string fileId)
@@ -188,10 +188,10 @@ namespace PwdiProjectPresentation.ProjectShare
             var instance = response.Instances.FirstOrDefault();
             if (instance == null)
                 return "";
-            var instanceProperties = instance.properties["Locked"];
-            if (instanceProperties == null)
+            var locked = instance.properties["Locked"];
+            if (locked == null)
                 return "";
-            if (!(bool)instanceProperties)
+            if (!(bool)locked)
                 return "";
             return instance.properties["ModifiedBy"] as string;
         }
