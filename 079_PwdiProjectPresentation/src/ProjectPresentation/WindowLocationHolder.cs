@@ -47,12 +47,12 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 ? new Rect(_wnd.Left, _wnd.Top, _wnd.ActualWidth, _wnd.ActualHeight)
                 : _wnd.RestoreBounds;
             var state = _wnd.WindowState == WindowState.Minimized ? WindowState.Normal : _wnd.WindowState;
-            var sb = bounds.Left.ToString(CultureInfo.InvariantCulture)
+            var value = bounds.Left.ToString(CultureInfo.InvariantCulture)
                 + Delimiter + bounds.Top.ToString(CultureInfo.InvariantCulture)
                 + Delimiter + bounds.Width.ToString(CultureInfo.InvariantCulture)
                 + Delimiter + bounds.Height.ToString(CultureInfo.InvariantCulture)
                 + Delimiter + state;
-            prop.SetValue(Properties.Settings.Default, sb);
+            prop.SetValue(Properties.Settings.Default, value);
 
             Properties.Settings.Default.Save();
         }
@@ -64,23 +64,23 @@ namespace PwdiProjectPresentation.ProjectPresentation
             {
                 return;
             }
-            string str = prop.GetValue(Properties.Settings.Default) as string;
-            if (str == null)
+            string value = prop.GetValue(Properties.Settings.Default) as string;
+            if (value == null)
             {
                 return;
             }
-            var params1 = str.Split(Delimiter);
-            if (params1.Length < 5)
+            var parts = value.Split(Delimiter);
+            if (parts.Length < 5)
             {
                 return;
             }
             try
             {
-                _wnd.Left = Double.Parse(params1[0], CultureInfo.InvariantCulture);
-                _wnd.Top = Double.Parse(params1[1], CultureInfo.InvariantCulture);
-                _wnd.Width = Double.Parse(params1[2], CultureInfo.InvariantCulture);
-                _wnd.Height = Double.Parse(params1[3], CultureInfo.InvariantCulture);
-                _wnd.WindowState = (WindowState)Enum.Parse(typeof(WindowState), params1[4]);
+                _wnd.Left = Double.Parse(parts[0], CultureInfo.InvariantCulture);
+                _wnd.Top = Double.Parse(parts[1], CultureInfo.InvariantCulture);
+                _wnd.Width = Double.Parse(parts[2], CultureInfo.InvariantCulture);
+                _wnd.Height = Double.Parse(parts[3], CultureInfo.InvariantCulture);
+                _wnd.WindowState = (WindowState)Enum.Parse(typeof(WindowState), parts[4]);
                 if (_resetSizeToContent)
                 {
                     _wnd.SizeToContent = SizeToContent.Manual;
