@@ -454,7 +454,7 @@ namespace PwdiProjectPresentation.NodeViewModels
                     var fileName = Path.Combine(Path.Combine(location, "dms"), projName + ".fileinfo.xml");
 
                     Func<string, bool> checkPathLength = (path) => { 
-                        var isTooLong = path.Length >= 260;
+                        var isTooLong = path.Length >= Win32.MaxPath;
                         if (isTooLong)
                             Messages.Ump.Provider.MsgBox(string.Format(LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise_Cannot_Synchronise_FileName_Or_PathName_TooLong, path),
                                 LocalizedStrings.FolderNodeViewModel_SynchroniseCmdExecute_Synchonise, MessageBoxButton.OK, MessageBoxImage.Error);
