@@ -211,7 +211,7 @@ namespace ODMAManagedArx
 
             if (!IsLocked)
             {
-                //task , #4003286: Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
+                //Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
                 lock (this)
                 {
                     bool doNotLock = DoNotLockDocumentOnWriteAccess;
@@ -331,7 +331,7 @@ namespace ODMAManagedArx
         public bool UpdateLocalCopy()
         {
             if (IsLocked) return true;
-            //task , #4003286: Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
+            //Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
             lock (this)
             {
                 NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_DEBUG, "SSM# Updating sheet set:" + LogingName);
@@ -357,7 +357,7 @@ namespace ODMAManagedArx
                     System.Threading.Thread.Sleep(NowPeriod);
                     if (IsLocked) continue;
 
-                    //task , #4003286: Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
+                    //Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
                     lock (this)
                     {
                         if (IsLocked) continue;
@@ -385,7 +385,7 @@ namespace ODMAManagedArx
             {
                 if (m_isLockedByApplication)
                     return true;
-                //task , #4003286: Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
+                //Using lock instead of syncronize,synchronize works only with Mutex, monitors or semaphores.
                 lock (this)
                 {
                     bool doNotLock = DoNotLockDocumentOnWriteAccess;

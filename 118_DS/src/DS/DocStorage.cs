@@ -2209,7 +2209,7 @@ namespace DS
         if (string.IsNullOrEmpty(sWorkDirFilePath))
           return ErrStatus.Fail;
 
-        // workaround Bug:58511 - sometimes links are checked out despite we can open them in RO mode
+        // workaround: sometimes links are checked out despite we can open them in RO mode
         bool bIsReadOnly = bReadOnly;
         if (!
             m_pProvider.OpenLinkAsNewDocument(oMasterDoc.WorkDirFilePath,
