@@ -149,7 +149,7 @@ namespace Bentley.DSProjectEditor
                 {
                     var ds = filesMissed.First();
                     string destination;
-                    if (Dms.Provider.Document.UpdateLocalCopy(ds.Project.ODMAID, (UpdateDocumentFlags)1, out destination))
+                    if (Dms.Provider.Document.UpdateLocalCopy(ds.Project.ODMAID, UpdateDocumentFlags.DoNotFetchReferences, out destination))
                     {
                         ds.Project.ReloadProject(true);
                         filesMissed = ExchangeDatashorts.Select(dsvm => dsvm.DataShortcut).Where(xds => !File.Exists(xds.XmlFilename));

@@ -41,7 +41,7 @@ namespace ODMAManagedArx
         internal IAcSmSubset LastCreatedSheetset;
         private const string prefixOdmaId = "::ODMA\\PWise\\";
         private const string prefixMoniker = "pw:\\\\";
-        private const PropertyFlags DmsPropertyFlags = (PropertyFlags)8;
+        private const PropertyFlags DmsPropertyFlags = PropertyFlags.kPropertyViewable;
         #region public methods
         public static  SheetSetMgr Instance 
         {
