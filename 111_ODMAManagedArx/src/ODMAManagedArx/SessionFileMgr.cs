@@ -21,7 +21,7 @@ namespace ODMAManagedArx
                 StringBuilder strDocID = new StringBuilder(255);
                 StringBuilder strDocPath = new StringBuilder(255);
 
-                if ((int)NativeMethods.documentGetIDAndPath(descr.dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == 0)
+                if (NativeMethods.documentGetIDAndPath(descr.dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == ErrorCodes.ODMACL_Success)
                 {
                     Guid guidDocID = sfm.GetDocumentId("ODMA", strDocID.ToString());
                     if (guidDocID != Guid.Empty)
@@ -220,7 +220,7 @@ namespace ODMAManagedArx
                         StringBuilder strDocID = new StringBuilder(255);
                         StringBuilder strDocPath = new StringBuilder(255);
 
-                        if ((int)NativeMethods.documentGetIDAndPath(dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == 0)
+                        if (NativeMethods.documentGetIDAndPath(dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == ErrorCodes.ODMACL_Success)
                         {
                             NativeMethods.DocumentUpdateLocalCopy(strDocID.ToString(), strDocPath, true);
                         }
@@ -252,7 +252,7 @@ namespace ODMAManagedArx
                     NativeMethods.documentSetInfo(dbDocumentID, DocumentInfoProperty, "ODM_PW_USE_COMMENTS=OFF");
                     bool doNotLock = DoNotLockDocumentOnWriteAccess;
                     DoNotLockDocumentOnWriteAccess = true;
-                    if ((int)NativeMethods.documentUnlock(dbDocumentID, OdmaClientDocumentCloseType.Checkin, LockModeWrite) == 0)
+                    if (NativeMethods.documentUnlock(dbDocumentID, OdmaClientDocumentCloseType.Checkin, LockModeWrite) == ErrorCodes.ODMACL_Success)
                     {
                         m_locked = false;
 
@@ -338,7 +338,7 @@ namespace ODMAManagedArx
                 StringBuilder strDocID = new StringBuilder(255);
                 StringBuilder strDocPath = new StringBuilder(255);
 
-                if ((int)NativeMethods.documentGetIDAndPath(dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == 0 && (int)NativeMethods.DocumentUpdateLocalCopy(strDocID.ToString(), strDocPath, true) == 0)
+                if (NativeMethods.documentGetIDAndPath(dbDocumentID, strDocID, strDocID.Capacity, strDocPath, strDocPath.Capacity) == ErrorCodes.ODMACL_Success && NativeMethods.DocumentUpdateLocalCopy(strDocID.ToString(), strDocPath, true) == ErrorCodes.ODMACL_Success)
                 {
                     m_LastUpdateTime = DateTime.Now;
                     return true;
