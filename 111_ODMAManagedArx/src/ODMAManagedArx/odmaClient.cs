@@ -52,8 +52,7 @@ namespace ODMAManagedArx
         public static IntPtr IntPtrAdd(IntPtr ptr, int offset)
         {
             long longPtr = ptr.ToInt64();
-            IntPtr updatedPtr = new IntPtr(longPtr + offset);
-            return updatedPtr;
+            return new IntPtr(longPtr + offset);
         }
 
         /// <summary>
@@ -482,8 +481,7 @@ namespace ODMAManagedArx
 		/// </summary>
 		public static string GetWinCultureCode()
         {
-            string locale = Marshal.PtrToStringUni(NativeMethods.unsafe_GetWinCultureCode());
-            return locale;
+            return Marshal.PtrToStringUni(NativeMethods.unsafe_GetWinCultureCode());
         }
 
         /// <summary>
@@ -491,8 +489,7 @@ namespace ODMAManagedArx
         /// </summary>
         public static string GetLocale()
         {
-            string locale = Marshal.PtrToStringUni(NativeMethods.unsafe_GetLocale());
-            return locale;
+            return Marshal.PtrToStringUni(NativeMethods.unsafe_GetLocale());
         }
 
         /// <summary>
@@ -500,8 +497,7 @@ namespace ODMAManagedArx
         /// </summary>
         public static string GetAppDataFolder()
         {
-            string appDataFolder = Marshal.PtrToStringUni(NativeMethods.unsafe_GetAppDataFolder());
-            return appDataFolder;
+            return Marshal.PtrToStringUni(NativeMethods.unsafe_GetAppDataFolder());
         }
 
         /// <summary>
