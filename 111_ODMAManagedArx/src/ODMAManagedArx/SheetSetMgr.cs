@@ -978,10 +978,10 @@ namespace ODMAManagedArx
             int iGuidStart = odmaId.IndexOf('-') - 8;
             if (iGuidStart <= 0 || iGuidEnd <= 0) 
                 return false;
-            string str = odmaId.Substring(iGuidStart, iGuidEnd - iGuidStart);
+            string guidText = odmaId.Substring(iGuidStart, iGuidEnd - iGuidStart);
             try
             {
-                Guid g = new Guid(str);
+                Guid g = new Guid(guidText);
                 return true;
             }
             catch

@@ -78,26 +78,26 @@ namespace ODMAManagedArx.DrawingCompare
             }
             protected override void Ended(object parameter)
             {
-                string str = Clipboard.GetText();
-                if (string.IsNullOrEmpty(str))
+                string clipboardText = Clipboard.GetText();
+                if (string.IsNullOrEmpty(clipboardText))
                     return;
 
                 var compareInfo = new CompareInfoHolder();
                 var firstFileUpdated = false;
                 var changedStr = "";
 
-                var splittedByNewLine = str.Split(new string[] { "\r\n" }, StringSplitOptions.None);
-                foreach (var str1 in splittedByNewLine)
+                var splittedByNewLine = clipboardText.Split(new string[] { "\r\n" }, StringSplitOptions.None);
+                foreach (var line in splittedByNewLine)
                 {
-                    int colon = str1.IndexOf(':');
+                    int colon = line.IndexOf(':');
                     if (colon == -1)
                     {
-                        changedStr += str1;
+                        changedStr += line;
                         changedStr += "\r\n";
                         continue;
                     }
-                    var name = str1.Substring(0, colon).TrimEnd(':');
-                    var value = str1.Substring(colon).TrimStart(':');
+                    var name = line.Substring(0, colon).TrimEnd(':');
+                    var value = line.Substring(colon).TrimStart(':');
                     if (value.Equals(compareInfo.FileName1, StringComparison.OrdinalIgnoreCase) && !firstFileUpdated)
                     {
                         firstFileUpdated = true;
@@ -105,7 +105,7 @@ namespace ODMAManagedArx.DrawingCompare
                             changedStr = AddNewLine(changedStr, name, value + string.Format(" ({0})", compareInfo.Version1));
                         else
                         {
-                            changedStr += str1;
+                            changedStr += line;
                             changedStr += "\r\n";
                         }
                         continue;
@@ -120,12 +120,12 @@ namespace ODMAManagedArx.DrawingCompare
                         changedStr = AddNewLine(changedStr, name, visual);
                     else
                     {
-                        changedStr += str1;
+                        changedStr += line;
                         changedStr += "\r\n";
                     }
 
                 }
-                if (!changedStr.Equals(str))
+                if (!changedStr.Equals(clipboardText))
                     Clipboard.SetText(changedStr);
             }
         }
