@@ -165,8 +165,7 @@ namespace Bentley.DSProjectEditor.GraphModel
                     return IsBroken ? @"Images\dwg_broken.png" : @"Images\dwg.png";
                 else if (IsDataShortcut)
                 {
-                    var uri = imgConv.Convert(this.RelationViewItem.DsInfo.Type, typeof(string), null, null) as string;
-                    return uri;
+                    return imgConv.Convert(this.RelationViewItem.DsInfo.Type, typeof(string), null, null) as string;
                 }
                 else if (IsProject)
                     return @"Images\project.png";
