@@ -262,8 +262,7 @@ namespace CivilDataShortcut
         {
             var idx = source.LastIndexOf(find);
             if (idx == -1) return string.Empty;
-            var temp = source.Remove(idx, find.Length).Insert(idx, replace);
-            return temp;
+            return source.Remove(idx, find.Length).Insert(idx, replace);
         }
         public string ParentAlignmentName
         {

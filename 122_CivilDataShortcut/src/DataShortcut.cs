@@ -267,8 +267,7 @@ namespace CivilDataShortcut
                 {
                     return null;
                 }
-                var result = ParentAlignmentShortcutName.Substring(0, ind - 1);
-                return result;
+                return ParentAlignmentShortcutName.Substring(0, ind - 1);
             }
             set
             {
