@@ -311,11 +311,11 @@ namespace SessionFileMgr
             Guid[] guids = new Guid[1];
             guids[0] = documentGuid;
 
-            bool flag = NativeMethods.GetDocumentIdsByGUIDs(1, guids, items);
+            bool found = NativeMethods.GetDocumentIdsByGUIDs(1, guids, items);
 
             projectId = items[0].lProjectId;
             documentId = items[0].lDocumentId;
-            return flag;
+            return found;
         }
 
         public static string GetDocumentLocalFileName(Guid documentGuid)
