@@ -66,16 +66,16 @@ namespace ODMAManagedArx
         public void Dispose()
         {
             m_SSM.Unregister(m_cookie);
-            SheetSetDBDescriptor obj;
+            SheetSetDBDescriptor descr;
             foreach (string key in new ArrayList(m_ManagedDatabases.Keys))
             {
-                obj = m_ManagedDatabases[key] as SheetSetDBDescriptor;
-                UnRegisterDatabase(obj);
+                descr = m_ManagedDatabases[key] as SheetSetDBDescriptor;
+                UnRegisterDatabase(descr);
 
-                if (obj.ReadOnly)
+                if (descr.ReadOnly)
                 {
                     // clear readonly for managed database if it was set
-                    File.SetAttributes(obj.Database.GetFileName(), File.GetAttributes(obj.Database.GetFileName()) & ~FileAttributes.ReadOnly);
+                    File.SetAttributes(descr.Database.GetFileName(), File.GetAttributes(descr.Database.GetFileName()) & ~FileAttributes.ReadOnly);
                 }
             }
             m_SSM.CloseAll();
@@ -123,8 +123,8 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
-                ReRegisterHooks(obj);
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                ReRegisterHooks(descr);
             }
         }
 
@@ -136,17 +136,17 @@ namespace ODMAManagedArx
             }
             if (db.GetFileName().ToLower() == m_DSTPostedToOpen.ToLower())
             {
-                SheetSetDBDescriptor obj = new SheetSetDBDescriptor(db, this.m_DSTPostedToOpenReadOnly, db.GetFileName().ToLower());
+                SheetSetDBDescriptor newDescr = new SheetSetDBDescriptor(db, this.m_DSTPostedToOpenReadOnly, db.GetFileName().ToLower());
                 IntPtr id = GetNextSheetSetID();
                 odmaClient.currentDocumentSetID(id, m_DSTPostedToOpen);
-                obj.dbDocumentID = id;
-                obj.ReadOnly = this.m_DSTPostedToOpenReadOnly;
+                newDescr.dbDocumentID = id;
+                newDescr.ReadOnly = this.m_DSTPostedToOpenReadOnly;
                 StringBuilder sb = new StringBuilder(255);
                 sb.Append("ODM_PW_MONIKER");
-                odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
-                obj.PWMoniker = sb.ToString();
+                odmaClient.documentGetInfo(newDescr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
+                newDescr.PWMoniker = sb.ToString();
 
-                RegisterDatabase(obj);
+                RegisterDatabase(newDescr);
                 AddWorkingDirAsResourcesLocation(db);
                 CorrectDocumentPaths(db);
                 SheetSetProcessor.FetchRootObjects(db);
@@ -154,10 +154,10 @@ namespace ODMAManagedArx
                 {
                     updateTBsInDatabase(db, TBUpdateType.UpdateDrawing);
                 }
-                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database opened:" + obj.PWMoniker);
+                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database opened:" + newDescr.PWMoniker);
                 if (EnableOnDemandCheckout == true)
                 {
-                    obj.ScheduleUnlock(false);
+                    newDescr.ScheduleUnlock(false);
                 }
             }
         }
@@ -169,19 +169,19 @@ namespace ODMAManagedArx
             }
             if (db.GetFileName().ToLower() == m_DSTPostedToCreate.ToLower())
             {
-                SheetSetDBDescriptor obj = new SheetSetDBDescriptor(db, false, db.GetFileName().ToLower());
-                obj.dbDocumentID = m_DSTPostedToCreateID;
+                SheetSetDBDescriptor newDescr = new SheetSetDBDescriptor(db, false, db.GetFileName().ToLower());
+                newDescr.dbDocumentID = m_DSTPostedToCreateID;
                 StringBuilder sb = new StringBuilder(255);
                 sb.Append("ODM_PW_MONIKER");
-                odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
-                obj.PWMoniker = sb.ToString();
-                RegisterDatabase(obj);
+                odmaClient.documentGetInfo(newDescr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
+                newDescr.PWMoniker = sb.ToString();
+                RegisterDatabase(newDescr);
                 AddWorkingDirAsResourcesLocation(db);
-                this.sDbNeedsToUpdatePathsID = obj.ID;
-                odmaClient.documentSave(obj.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, 1, 1);
+                this.sDbNeedsToUpdatePathsID = newDescr.ID;
+                odmaClient.documentSave(newDescr.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, 1, 1);
                 StringBuilder synch = new StringBuilder(255);
                 synch.Append("DOC_FOLDER_ODMAID");
-                odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, synch, 255);
+                odmaClient.documentGetInfo(newDescr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, synch, 255);
                 try
                 {
                     db.LockDb(db);
@@ -192,8 +192,8 @@ namespace ODMAManagedArx
                     db.UnlockDb(db, true);
                 }
                 this.m_DSTPostedToCreateID = IntPtr.Zero;
-                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database created:" + obj.PWMoniker);
-                obj.ScheduleUnlock(false);
+                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database created:" + newDescr.PWMoniker);
+                newDescr.ScheduleUnlock(false);
             }
         }
         internal void CloseDatabase(AcSmDatabase db, bool bDelete)
@@ -201,43 +201,43 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
-                UnRegisterDatabase(obj);
-                if (obj.ReadOnly)
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                UnRegisterDatabase(descr);
+                if (descr.ReadOnly)
                 {
                     File.SetAttributes(db.GetFileName(), File.GetAttributes(db.GetFileName()) & ~FileAttributes.ReadOnly);
                 }
 
                 m_SSM.Close(db);
-                obj.Database = null;
-                obj.CloseUsedDocuments();
+                descr.Database = null;
+                descr.CloseUsedDocuments();
                 m_ManagedDatabases.Remove(id);
                 if (true == bDelete)
                 {
-                    odmaClient.documentDelete(obj.dbDocumentID);
+                    odmaClient.documentDelete(descr.dbDocumentID);
                 }
                 else
                 {
-                    odmaClient.documentClose(obj.dbDocumentID);
+                    odmaClient.documentClose(descr.dbDocumentID);
                 }
                 DmsOnOffCommandHandler.RaiseCanExecuteChanged();
-                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database closed:" + obj.PWMoniker);
+                odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "DST database closed:" + descr.PWMoniker);
             }
         }
         public void CloseAllDatabases(bool closeDmsDocument)
         {
-            foreach (SheetSetDBDescriptor obj in m_ManagedDatabases.Values)
+            foreach (SheetSetDBDescriptor descr in m_ManagedDatabases.Values)
             {
-                UnRegisterDatabase(obj);
-                if (obj.ReadOnly)
+                UnRegisterDatabase(descr);
+                if (descr.ReadOnly)
                 {
-                    File.SetAttributes(obj.Database.GetFileName(), File.GetAttributes(obj.Database.GetFileName()) & ~FileAttributes.ReadOnly);
+                    File.SetAttributes(descr.Database.GetFileName(), File.GetAttributes(descr.Database.GetFileName()) & ~FileAttributes.ReadOnly);
                 }
-                m_SSM.Close(obj.Database);
+                m_SSM.Close(descr.Database);
                 if (true == closeDmsDocument)
                 {
-                    odmaClient.documentClose(obj.dbDocumentID);
-                    obj.CloseUsedDocuments();
+                    odmaClient.documentClose(descr.dbDocumentID);
+                    descr.CloseUsedDocuments();
                 }
             }
             m_ManagedDatabases.Clear();
@@ -251,30 +251,30 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
-                if (this.m_DSTPostedToCreateID == obj.dbDocumentID)
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                if (this.m_DSTPostedToCreateID == descr.dbDocumentID)
                 {
                     return;
                 }
                 if (DateTime.UtcNow.Subtract(ErrorTime).TotalSeconds > 1)
                 {
-                    lock (obj)
+                    lock (descr)
                     {
-                        if (obj.IsLocked == true)
+                        if (descr.IsLocked == true)
                         {
-                            bool tempDoNotLockStatus = obj.DoNotLockDocumentOnWriteAccess;
-                            obj.DoNotLockDocumentOnWriteAccess = true;
-                            if (odmaClient.documentSave(obj.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave) == odmaClient.ErrorCodes.ODMACL_SelectFailed)
+                            bool tempDoNotLockStatus = descr.DoNotLockDocumentOnWriteAccess;
+                            descr.DoNotLockDocumentOnWriteAccess = true;
+                            if (odmaClient.documentSave(descr.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave) == odmaClient.ErrorCodes.ODMACL_SelectFailed)
                             {
                                 ErrorTime = DateTime.UtcNow;
                             }
-                            obj.DoNotLockDocumentOnWriteAccess = tempDoNotLockStatus;
+                            descr.DoNotLockDocumentOnWriteAccess = tempDoNotLockStatus;
                         }
                     }
                 }
 
-                ReRegisterHooks(obj);
-                if (sDbNeedsToUpdatePathsID == obj.ID)
+                ReRegisterHooks(descr);
+                if (sDbNeedsToUpdatePathsID == descr.ID)
                 {
                     sDbNeedsToUpdatePathsID = "";
                     CorrectDocumentPaths(db);
@@ -339,9 +339,9 @@ namespace ODMAManagedArx
                 return "";
             }
             UInt64 sheetID = UInt64.Parse(SheetPropObj.GetValue() as string);
-            SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+            SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
             StringBuilder path = new StringBuilder(255);
-            uint uiResult = odmaClient.documentReferenceGetODMAID(obj.dbDocumentID, sheetID, sheet.GetLayout().GetFileName(), path, path.Capacity);
+            uint uiResult = odmaClient.documentReferenceGetODMAID(descr.dbDocumentID, sheetID, sheet.GetLayout().GetFileName(), path, path.Capacity);
             if (0 != uiResult)
             {
                 return "";
@@ -372,11 +372,11 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
                 string sODMAId = null;
                 string sFileName = sheet.GetLayout().GetFileName();
 
-                if (this.m_DSTPostedToCreateID == obj.dbDocumentID)
+                if (this.m_DSTPostedToCreateID == descr.dbDocumentID)
                 {
                     odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_WARNING, "New sheet:" + sFileName + " is added while shee set creation");
                 }
@@ -384,7 +384,7 @@ namespace ODMAManagedArx
                 sODMAId = getODMAIDfromDefferedToAttach(sFileName); //check deffered attach list
                 if (sODMAId == null)
                 {
-                    sODMAId = getODMAIDforReferencedFile(obj.Database.GetSheetSet().GetSheetEnumerator(), sheet.GetLayout().GetFileName());  //check current file is refer
+                    sODMAId = getODMAIDforReferencedFile(descr.Database.GetSheetSet().GetSheetEnumerator(), sheet.GetLayout().GetFileName());  //check current file is refer
                 }
 
                 UInt64 sheetID = GetNewSheetID(db);
@@ -418,7 +418,7 @@ namespace ODMAManagedArx
                         }
                         else
                         {
-                            odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_FILEPATH, sParentFolder, 255);
+                            odmaClient.documentGetInfo(descr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_FILEPATH, sParentFolder, 255);
                         }
                         odmaClient.odmaDocumentSetInfo(path.ToString(), (Int32)odmaClient.DocumentInfo.DOCUMENT_NAME, sheet.GetLayout().GetName());
                         odmaClient.odmaDocumentSetInfo(path.ToString(), (Int32)odmaClient.DocumentInfo.DOCUMENT_FILEPATH, sParentFolder.ToString());
@@ -427,7 +427,7 @@ namespace ODMAManagedArx
                         StringBuilder newSheetDocumentPath = new StringBuilder(255);
 
                         odmaClient.odmaDocumentSaveAs(path.ToString(), newSheetDocumentPath, true, odmaClient.DocumentSaveAsType.UseExistingDocumentAllowOverwrite);
-                        odmaClient.documentReferenceAttach(obj.dbDocumentID, newSheetDocumentPath.ToString(), sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
+                        odmaClient.documentReferenceAttach(descr.dbDocumentID, newSheetDocumentPath.ToString(), sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
                         //set custom properties
                         StringBuilder DmsLoc = new StringBuilder(255);
                         DmsLoc.Append("ODM_PW_MONIKER");
@@ -443,7 +443,7 @@ namespace ODMAManagedArx
                         {   //sheet has been opened
                             openSheetReferenceAsNewDocument(sheet, false);
                         }
-                        odmaClient.documentSave(obj.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave, 1);
+                        odmaClient.documentSave(descr.dbDocumentID, (uint)odmaClient.SaveFlags.SF_NoSave, (uint)odmaClient.SaveFlags.SF_NoSave, 1);
                         odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "New sheet:" + sFileName + " is added as " + newSheetDocumentPath.ToString());
                         odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Is referenced as " + sheetID.ToString() + "refelm");
                     }
@@ -453,13 +453,13 @@ namespace ODMAManagedArx
                     odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_TRACE, "SheetSetMgr.AddSheet,attach the reference to the referenced file");
                     if (sODMAId != "MULTIPLE_ODMA_ID")
                     {
-                        odmaClient.documentReferenceAttach(obj.dbDocumentID, sODMAId, (UInt64)sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
+                        odmaClient.documentReferenceAttach(descr.dbDocumentID, sODMAId, (UInt64)sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
                     }
                     else
                     {
-                        odmaClient.documentReferenceAttachSelected(obj.dbDocumentID, (UInt64)sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, Path.GetFileName(sFileName), 0, 0);
+                        odmaClient.documentReferenceAttachSelected(descr.dbDocumentID, (UInt64)sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, Path.GetFileName(sFileName), 0, 0);
                         StringBuilder path = new StringBuilder(255);
-                        odmaClient.documentReferenceGetODMAID(obj.dbDocumentID, sheetID, sFileName, path, 255);
+                        odmaClient.documentReferenceGetODMAID(descr.dbDocumentID, sheetID, sFileName, path, 255);
                         sODMAId = path.ToString();
                     }
                     StringBuilder DmsLoc = new StringBuilder(255);
@@ -480,7 +480,7 @@ namespace ODMAManagedArx
                 }
                 StringBuilder modukeName = new StringBuilder(255);
                 //support resync of new sheets:
-                odmaClient.documentReferenceOpen(obj.dbDocumentID, sheet.GetLayout().GetFileName(), modukeName, modukeName.Capacity,
+                odmaClient.documentReferenceOpen(descr.dbDocumentID, sheet.GetLayout().GetFileName(), modukeName, modukeName.Capacity,
                 sheetID, IntPtr.Zero, 0,
                 odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, (false), (true), (false), (false));
             }
@@ -495,7 +495,7 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
                 var SheetPropObj = sheet.GetCustomPropertyBag().GetProperty("SheetID");
                 if (null == SheetPropObj || null == SheetPropObj.GetValue())
                 {
@@ -503,11 +503,11 @@ namespace ODMAManagedArx
                 }
 
                 UInt64 sheetID = UInt64.Parse(SheetPropObj.GetValue() as string);
-                if (this.m_DSTPostedToCreateID == obj.dbDocumentID)
+                if (this.m_DSTPostedToCreateID == descr.dbDocumentID)
                 {
                     odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_WARNING, "New sheet:" + sheetID.ToString() + " is deleted while sheet set creation");
                 }
-                odmaClient.documentReferenceDetach(obj.dbDocumentID, "", sheetID);
+                odmaClient.documentReferenceDetach(descr.dbDocumentID, "", sheetID);
 
             }
         }
@@ -818,14 +818,14 @@ namespace ODMAManagedArx
                 {
                     return false;
                 }
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
                 var SheetPropObj = sheet.GetCustomPropertyBag().GetProperty("SheetID");
                 if (null != SheetPropObj && null != SheetPropObj.GetValue())
                 {
 
                     UInt64 sheetID = UInt64.Parse(SheetPropObj.GetValue().ToString());
 
-                    uint iOpenRet = odmaClient.OpenReferenceAsNewDocument(obj.dbDocumentID, sheetID, sheet.GetLayout().GetFileName(), ref bReadOnly);
+                    uint iOpenRet = odmaClient.OpenReferenceAsNewDocument(descr.dbDocumentID, sheetID, sheet.GetLayout().GetFileName(), ref bReadOnly);
                     if (0 == iOpenRet)
                     {
                         return true;
@@ -1076,10 +1076,10 @@ namespace ODMAManagedArx
             string id1 = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id1))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id1] as SheetSetDBDescriptor;
-                if(false == obj.usedDocumentIDs.Contains(id))
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id1] as SheetSetDBDescriptor;
+                if(false == descr.usedDocumentIDs.Contains(id))
                 {
-                    obj.usedDocumentIDs.Add( id );
+                    descr.usedDocumentIDs.Add( id );
                 }
             }
         }
@@ -1284,8 +1284,8 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
-                return obj.dbDocumentID;
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                return descr.dbDocumentID;
             }
             return IntPtr.Zero;
         }
@@ -1295,14 +1295,14 @@ namespace ODMAManagedArx
             string id = db.GetObjectId().GetHandle();
             if (true == m_ManagedDatabases.Contains(id))
             {
-                SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+                SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
                 if (true == bSet)
                 {
-                    odmaClient.documentSetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, "DOC_METHOD_SET_RO_FOR_NA_REF=ON");
+                    odmaClient.documentSetInfo(descr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, "DOC_METHOD_SET_RO_FOR_NA_REF=ON");
                 }
                 else
                 {
-                    odmaClient.documentSetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, "DOC_METHOD_SET_RO_FOR_NA_REF=OFF");
+                    odmaClient.documentSetInfo(descr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, "DOC_METHOD_SET_RO_FOR_NA_REF=OFF");
                 }
             }
         }
@@ -1354,12 +1354,12 @@ namespace ODMAManagedArx
             {
                 return "";
             }
-            IAcSmCalloutBlocks obj = db.GetSheetSet().GetCalloutBlocks();
-            if (null == obj)
+            IAcSmCalloutBlocks callout_blocks = db.GetSheetSet().GetCalloutBlocks();
+            if (null == callout_blocks)
             {
                 return "";
             }
-            IAcSmEnumAcDbBlockRecordReference f = obj.GetEnumerator();
+            IAcSmEnumAcDbBlockRecordReference f = callout_blocks.GetEnumerator();
             IAcSmAcDbBlockRecordReference ff = null;
             while ((ff = f.Next()) != null)
             {
@@ -1423,10 +1423,10 @@ namespace ODMAManagedArx
             {
                 return "";
             }
-            SheetSetDBDescriptor obj = m_ManagedDatabases[id] as SheetSetDBDescriptor;
+            SheetSetDBDescriptor descr = m_ManagedDatabases[id] as SheetSetDBDescriptor;
             StringBuilder sDmsFolder = new StringBuilder(255);
             sDmsFolder.Append("ODM_PW_MONIKER");
-            if ((uint)(odmaClient.ErrorCodes.ODMACL_OK) == odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sDmsFolder, 255) && sDmsFolder.Length > 0)
+            if ((uint)(odmaClient.ErrorCodes.ODMACL_OK) == odmaClient.documentGetInfo(descr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sDmsFolder, 255) && sDmsFolder.Length > 0)
             {
                 return sDmsFolder + " (" + db.GetDbVersion() + ")";
             }
@@ -1472,7 +1472,7 @@ namespace ODMAManagedArx
             {
                 return;
             }
-            SheetSetDBDescriptor obj = m_ManagedDatabases[sDbID] as SheetSetDBDescriptor;
+            SheetSetDBDescriptor descr = m_ManagedDatabases[sDbID] as SheetSetDBDescriptor;
             var SheetPropObj = sheet.GetCustomPropertyBag().GetProperty("SheetID");
             if (null == SheetPropObj || null == SheetPropObj.GetValue())
             {
@@ -1487,14 +1487,14 @@ namespace ODMAManagedArx
             {
                 try
                 {
-                    obj.Database.LockDb(obj.Database);
+                    descr.Database.LockDb(descr.Database);
                     SetProperty(sheet, DmsPropertyFlags, "Dms Location", "");
                 }
                 finally
                 {
-                    obj.Database.UnlockDb(obj.Database, true);
+                    descr.Database.UnlockDb(descr.Database, true);
                 }
-                DeleteSheet(obj.Database, sheet);
+                DeleteSheet(descr.Database, sheet);
                 return;
             }
             StringBuilder DmsLoc = new StringBuilder(255);
@@ -1503,22 +1503,22 @@ namespace ODMAManagedArx
             {
                 return;
             }
-            DeleteSheet(obj.Database, sheet);
-            odmaClient.documentReferenceAttach(obj.dbDocumentID, sLayoutODMAID, sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
+            DeleteSheet(descr.Database, sheet);
+            odmaClient.documentReferenceAttach(descr.dbDocumentID, sLayoutODMAID, sheetID, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, 0, 0);
             try
             {
-                obj.Database.LockDb(obj.Database);
+                descr.Database.LockDb(descr.Database);
                 SetProperty(sheet, DmsPropertyFlags, "Dms Location", DmsLoc.ToString());
                 SetProperty(sheet, DmsPropertyFlags, "SheetID", sheetID.ToString());
             }
             finally
             {
-                obj.Database.UnlockDb(obj.Database, true);
+                descr.Database.UnlockDb(descr.Database, true);
             }
             odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Existing sheet:" + sNewLayoutPath + "(" + sLayoutODMAID + ")");
             odmaClient.writeLogMessage(odmaClient.LOGGER_SEVERITY.LOG_DEBUG, "Is referenced as " + sheetID.ToString() + "refelm");
             StringBuilder modukeName = new StringBuilder(255);
-            odmaClient.documentReferenceOpen(obj.dbDocumentID, sNewLayoutPath, modukeName, modukeName.Capacity,
+            odmaClient.documentReferenceOpen(descr.dbDocumentID, sNewLayoutPath, modukeName, modukeName.Capacity,
                 sheetID, IntPtr.Zero, 0, odmaClient.OdmaReferenceType.REFERENCETYPE_Sheet, (false), (false), (false), (false));
         }
 
@@ -1752,16 +1752,16 @@ namespace ODMAManagedArx
                     if ((uint)(odmaClient.ErrorCodes.ODMACL_OK) == odmaClient.documentOpen(sheetSetODMA_Path, path, 255, 16,
                         ref type, odmaClient.DocumentType.DOCUMENTTYPE_Default))
                     {
-                        SheetSetDBDescriptor obj = new SheetSetDBDescriptor(db, false, db.GetFileName().ToLower());
+                        SheetSetDBDescriptor newDescr = new SheetSetDBDescriptor(db, false, db.GetFileName().ToLower());
                         IntPtr id = GetNextSheetSetID();
                         odmaClient.currentDocumentSetID(id, path.ToString());
-                        obj.dbDocumentID = id;
+                        newDescr.dbDocumentID = id;
                         StringBuilder sb = new StringBuilder(255);
                         sb.Append("ODM_PW_MONIKER");
-                        odmaClient.documentGetInfo(obj.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
-                        obj.PWMoniker = sb.ToString();
+                        odmaClient.documentGetInfo(newDescr.dbDocumentID, (Int32)odmaClient.DocumentInfo.DOCUMENT_MONIKER, sb, 255);
+                        newDescr.PWMoniker = sb.ToString();
 
-                        RegisterDatabase(obj);
+                        RegisterDatabase(newDescr);
                         CorrectDocumentPaths(db);
                         updateTBsInDatabase(db, TBUpdateType.UpdateDrawing);
                     }
