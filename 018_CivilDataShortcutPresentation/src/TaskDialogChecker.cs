@@ -61,7 +61,7 @@ namespace CivilDataShortcut.Presentation
         Type xamlReader = typeof(XamlReader);
         MethodInfo load = xamlReader.GetMethod("LoadBaml", BindingFlags.Static | BindingFlags.NonPublic);
         ParserContext parserContext = new ParserContext();
-        object[] args = new object[] { stream, parserContext, (object)null, (object)false };
+        object[] args = new object[] { stream, parserContext, null, false };
         object result = load.Invoke(null, args);
         return (T)result;
       }
