@@ -42,7 +42,7 @@ namespace ODMAManagedArx
                 oldCmd = ((OveloadCommandBase)oldCmd).OriginalCommand;
             cmd.OriginalCommand = oldCmd;
 
-            FieldInfo memberField = ((object)obj).GetType().BaseType.GetField("m"+memberName ,BindingFlags.NonPublic | BindingFlags.Instance);
+            FieldInfo memberField = obj.GetType().BaseType.GetField("m"+memberName ,BindingFlags.NonPublic | BindingFlags.Instance);
             memberField.SetValue(obj, cmd);
 
         }
