@@ -235,10 +235,10 @@ namespace SessionFileMgr
             }
 
             if (bConv)
-                NativeMethods.Free((IntPtr)pszwMonikers);
+                NativeMethods.Free(pszwMonikers);
 
             if (bRes)
-                NativeMethods.Free((IntPtr)pIMonikers);
+                NativeMethods.Free(pIMonikers);
 
             return path;
         }
