@@ -954,7 +954,7 @@ namespace ODMAManagedArx
             {
                 StringBuilder sNewDWTPath = new StringBuilder(255);
                 odmaClient.DocumentOpenMode openMode = odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOnly;
-                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(val.GetValue().ToString(), sNewDWTPath, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
+                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(val.GetValue().ToString(), sNewDWTPath, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
                 {
                     AddCurrentDocumentToDatabase(sheetset.GetDatabase(), sNewDWTPath.ToString());
                     try
@@ -1575,7 +1575,7 @@ namespace ODMAManagedArx
                 {
                     StringBuilder opened_path = new StringBuilder(255);
                     odmaClient.DocumentOpenMode openMode= odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOrWrite; 
-                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(sSheetSetDmsPath, opened_path, 255, 16, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
+                    if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.documentOpen(sSheetSetDmsPath, opened_path, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default))
                     {
                         SheetSetDBDescriptor newDescr = new SheetSetDBDescriptor(newDB, false, newDB.GetFileName().ToLower());
                         IntPtr id = GetNextSheetSetID();

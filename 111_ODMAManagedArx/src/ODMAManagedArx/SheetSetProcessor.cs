@@ -164,7 +164,7 @@ namespace ODMAManagedArx
             StringBuilder sReturnPath = new StringBuilder(255);
             DocumentOpenMode dMode = DocumentOpenMode.DOCUMENTOPEN_ReadOnly;
             NativeMethods.PushCurrentDocument();
-            if (NativeMethods.documentOpen(sDocID.ToString(), sReturnPath, 255, 16, ref dMode, DocumentType.DOCUMENTTYPE_Default) == 0)
+            if (NativeMethods.documentOpen(sDocID.ToString(), sReturnPath, 255, ODM_SILENT, ref dMode, DocumentType.DOCUMENTTYPE_Default) == 0)
             {
                 SheetSetMgr.Instance.AddCurrentDocumentToDatabase(db, sReturnPath.ToString());
                 NativeMethods.PopCurrentDocument();
