@@ -61,7 +61,7 @@ public class XrefUpdater : ODMAManagedArx.IXrefPathUpdater
                     continue;
                 var localPath = new System.Text.StringBuilder(255);
                 var openMode = readOnly ? ODMAManagedArx.odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOnly : ODMAManagedArx.odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReferenceCopy;
-                if (ODMAManagedArx.odmaClient.NativeMethods.documentOpen(odmaId.ToString(), localPath, 255, ODMAManagedArx.odmaClient.ODM_SILENT, ref openMode, ODMAManagedArx.odmaClient.DocumentType.DOCUMENTTYPE_Reference) == 0)
+                if (ODMAManagedArx.odmaClient.NativeMethods.documentOpen(odmaId.ToString(), localPath, 255, ODMAManagedArx.odmaClient.ODM_SILENT, ref openMode, ODMAManagedArx.odmaClient.DocumentType.DOCUMENTTYPE_Reference) == ODMAManagedArx.odmaClient.ErrorCodes.ODMACL_Success)
                     record.PathName = localPath.ToString();
             }
             tr.Commit();

@@ -57,7 +57,7 @@ public class TbUpdater : ODMAManagedArx.IDWGTitleblockUpdater
                             continue;
                         }
                         var value = new System.Text.StringBuilder(255);
-                        if (ODMAManagedArx.odmaClient.NativeMethods.odmaDocumentGetInfo(odmaid, property, value, 255) == 0)
+                        if (ODMAManagedArx.odmaClient.NativeMethods.odmaDocumentGetInfo(odmaid, property, value, 255) == ODMAManagedArx.odmaClient.ErrorCodes.ODMACL_Success)
                         {
                             attribute.TextString = value.ToString();
                             updated = true;

@@ -164,7 +164,7 @@ namespace ODMAManagedArx
             StringBuilder sReturnPath = new StringBuilder(255);
             DocumentOpenMode dMode = DocumentOpenMode.DOCUMENTOPEN_ReadOnly;
             NativeMethods.PushCurrentDocument();
-            if (NativeMethods.documentOpen(sDocID.ToString(), sReturnPath, 255, ODM_SILENT, ref dMode, DocumentType.DOCUMENTTYPE_Default) == 0)
+            if (NativeMethods.documentOpen(sDocID.ToString(), sReturnPath, 255, ODM_SILENT, ref dMode, DocumentType.DOCUMENTTYPE_Default) == ErrorCodes.ODMACL_Success)
             {
                 SheetSetMgr.Instance.AddCurrentDocumentToDatabase(db, sReturnPath.ToString());
                 NativeMethods.PopCurrentDocument();
@@ -190,7 +190,7 @@ namespace ODMAManagedArx
 
             StringBuilder sMoniker = new StringBuilder(255);
             sMoniker.Append("ODM_PW_MONIKER");
-            if (odmaClient.NativeMethods.odmaDocumentGetInfo(sDocID.ToString(), 5, sMoniker, 255) == 0)
+            if (odmaClient.NativeMethods.odmaDocumentGetInfo(sDocID.ToString(), 5, sMoniker, 255) == odmaClient.ErrorCodes.ODMACL_Success)
             {
                 return sMoniker.ToString();
             }
@@ -216,7 +216,7 @@ namespace ODMAManagedArx
             }
 
             StringBuilder sLocalPath = new StringBuilder(255);
-            if(odmaClient.NativeMethods.DocumentUpdateLocalCopy(sDocID.ToString(), sLocalPath, true)!=0)
+            if(odmaClient.NativeMethods.DocumentUpdateLocalCopy(sDocID.ToString(), sLocalPath, true)!=odmaClient.ErrorCodes.ODMACL_Success)
             {
                 return false;
             }
@@ -349,7 +349,7 @@ namespace ODMAManagedArx
             //force update sheet on DMS. Should yield updated metadata values.
 
             StringBuilder sLocalPath = new StringBuilder(255);
-            if (NativeMethods.DocumentUpdateLocalCopy(sSheetOdmaId, sLocalPath, true) != 0)
+            if (NativeMethods.DocumentUpdateLocalCopy(sSheetOdmaId, sLocalPath, true) != ErrorCodes.ODMACL_Success)
             {
                 NativeMethods.writeLogMessage(LOGGER_SEVERITY.LOG_ERROR, "Failed to update the sheet:" + sSheetOdmaId);
             }

@@ -234,14 +234,14 @@ namespace ODMAManagedArx.DrawingCompare
                         return;
                     var localPath = new StringBuilder(255);
                     var openMode = odmaClient.DocumentOpenMode.DOCUMENTOPEN_Default;
-                    if (odmaClient.NativeMethods.documentOpen(builder.ToString(), localPath, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default) == 0)
+                    if (odmaClient.NativeMethods.documentOpen(builder.ToString(), localPath, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default) == odmaClient.ErrorCodes.ODMACL_Success)
                     {
                         Hooks.CompareResultFilePath = localPath.ToString();
                     }
                     else
                     {
                         openMode = odmaClient.DocumentOpenMode.DOCUMENTOPEN_ReadOnly;
-                        if (odmaClient.NativeMethods.documentOpen(builder.ToString(), localPath, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default) == 0)
+                        if (odmaClient.NativeMethods.documentOpen(builder.ToString(), localPath, 255, odmaClient.ODM_SILENT, ref openMode, odmaClient.DocumentType.DOCUMENTTYPE_Default) == odmaClient.ErrorCodes.ODMACL_Success)
                         {
                             Hooks.CompareResultFilePath = localPath.ToString();
                             System.IO.File.SetAttributes(path1, System.IO.File.GetAttributes(path1) | System.IO.FileAttributes.ReadOnly);
