@@ -190,7 +190,7 @@ namespace ODMAManagedArx
 
             StringBuilder sMoniker = new StringBuilder(255);
             sMoniker.Append("ODM_PW_MONIKER");
-            if (odmaClient.NativeMethods.odmaDocumentGetInfo(sDocID.ToString(), 5, sMoniker, 255) == odmaClient.ErrorCodes.ODMACL_Success)
+            if (odmaClient.NativeMethods.odmaDocumentGetInfo(sDocID.ToString(), odmaClient.ODM_DMS_DEFINED, sMoniker, 255) == odmaClient.ErrorCodes.ODMACL_Success)
             {
                 return sMoniker.ToString();
             }

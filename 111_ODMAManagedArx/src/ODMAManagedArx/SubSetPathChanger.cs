@@ -34,7 +34,7 @@ namespace ODMAManagedArx
             {
                 StringBuilder sMoniker = new StringBuilder(255);
                 sMoniker.Append("ODM_PW_FULLPATH");
-                if (odmaClient.NativeMethods.odmaFolderGetInfo(pOdmaIdProperty.GetValue() as string, 5, sMoniker, 255) == odmaClient.ErrorCodes.ODMACL_Success)
+                if (odmaClient.NativeMethods.odmaFolderGetInfo(pOdmaIdProperty.GetValue() as string, odmaClient.ODM_DMS_DEFINED, sMoniker, 255) == odmaClient.ErrorCodes.ODMACL_Success)
                 {
                     if (!Directory.Exists(sMoniker.ToString()))
                     {

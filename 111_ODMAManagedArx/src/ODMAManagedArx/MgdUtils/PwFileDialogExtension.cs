@@ -72,7 +72,7 @@ namespace ODMAManagedArx.MgdUtils
             {
                 StringBuilder moniker = new StringBuilder(255);
                 moniker.Append("ODM_PW_MONIKER");
-                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaFolderGetInfo(pwNodeId.ToString(), 5, moniker, 255))
+                if (odmaClient.ErrorCodes.ODMACL_Success == odmaClient.NativeMethods.odmaFolderGetInfo(pwNodeId.ToString(), odmaClient.ODM_DMS_DEFINED, moniker, 255))
                 {
                     return moniker.ToString();
                 }
