@@ -208,7 +208,7 @@ namespace Bentley.DSProjectEditor
 
             foreach (var refItem in ds.ReferencesToProject)
             {
-                if (refItem.ModelId==2147483646L) continue;
+                if (refItem.ModelId==CivilDmsProvider.Project_ModelID) continue;
                 if (ds.Project.Items.FirstOrDefault(dsi => dsi.ModelId==refItem.ModelId)==null)
                 {
                     var sourceMoniker=refItem.MasterOdmaid.GetMoniker();

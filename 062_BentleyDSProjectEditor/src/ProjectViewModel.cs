@@ -354,7 +354,7 @@ namespace Bentley.DSProjectEditor
           _masterMissingRefs = new List<ReferenceInformation>();
           Dictionary<int, DataShortcut> model2dataShortcut = ModelToDatashortcut;
 
-          foreach (ReferenceInformation reference in this.ReferencesToProject.Where(r => r.ModelId != 0x7ffffffe))
+          foreach (ReferenceInformation reference in this.ReferencesToProject.Where(r => r.ModelId != CivilDmsProvider.Project_ModelID))
           {
             if (!m2d.ContainsKey(reference.MasterOdmaid))
             {
@@ -406,7 +406,7 @@ namespace Bentley.DSProjectEditor
       {
         if (_associatedDocumentOdmaids == null)
         {
-          _associatedDocumentOdmaids = (from r in ReferencesToProject where r.ModelId == 0x7ffffffe
+          _associatedDocumentOdmaids = (from r in ReferencesToProject where r.ModelId == CivilDmsProvider.Project_ModelID
                                        select r.MasterOdmaid).Distinct().ToList();
         }
 
