@@ -29,7 +29,7 @@ internal unsafe partial class Module1
     _atexit_m((delegate*<void>)(&cql));
   }
 
-  internal static unsafe AcDbObjectId* cqq(AcDbObjectId* t)
+  internal static unsafe AcDbObjectId* SetNullObjectId(AcDbObjectId* t)
   {
     *(long*)t = 0L;
     return t;
@@ -85,18 +85,18 @@ internal unsafe partial class Module1
     return fdv(_String, _SubStr);
   }
 
-  internal static unsafe void ctl(TaskDialogCancelerHook* t, HWND__* hWnd)
+  internal static unsafe void CancelTaskDialog(TaskDialogCancelerHook* t, HWND__* hWnd)
   {
     PostMessageW(hWnd, 273u, (ulong)2ul, 0L);
   }
 
-  internal static unsafe void ctn(WpfWindowHook* t, HWND__* hWnd)
+  internal static unsafe void ProcessWindowHandle(WpfWindowHook* t, HWND__* hWnd)
   {
     var windowHandle = new System.IntPtr((void*)hWnd);
     CivilDataShortcut.Presentation.WpfWindowHookListener.ProcessWindow(windowHandle);
   }
 
-  internal static unsafe void ctq(TaskDialogSelectiveCancelerHook* t, HWND__* hWnd)
+  internal static unsafe void CancelTaskDialogIfNeeded(TaskDialogSelectiveCancelerHook* t, HWND__* hWnd)
   {
     char* text;
     ulong charCount;
@@ -127,7 +127,7 @@ internal unsafe partial class Module1
   }
 
   [SecuritySafeCritical]
-  internal static unsafe CivilDataShortcut.DataShortcutProject ctw(cr* t)
+  internal static unsafe CivilDataShortcut.DataShortcutProject GetDataShortcutProject(cr* t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)t));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
@@ -136,7 +136,7 @@ internal unsafe partial class Module1
 
   [SecurityCritical]
   [DebuggerStepThrough]
-  internal static unsafe cr* ctx(cr* v, CivilDataShortcut.DataShortcutProject t)
+  internal static unsafe cr* SetDataShortcutProject(cr* v, CivilDataShortcut.DataShortcutProject t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)v));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
@@ -145,7 +145,7 @@ internal unsafe partial class Module1
   }
 
   [SecuritySafeCritical]
-  internal static unsafe CivilDataShortcut.DataShortcut cty(ct* t)
+  internal static unsafe CivilDataShortcut.DataShortcut GetDataShortcut(ct* t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)t));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
@@ -154,7 +154,7 @@ internal unsafe partial class Module1
 
   [SecurityCritical]
   [DebuggerStepThrough]
-  internal static unsafe ct* ctz(ct* v, CivilDataShortcut.DataShortcut t)
+  internal static unsafe ct* SetDataShortcut(ct* v, CivilDataShortcut.DataShortcut t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)v));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
@@ -266,7 +266,7 @@ internal unsafe partial class Module1
 
   [SecurityCritical]
   [DebuggerStepThrough]
-  internal static unsafe void cwf(cm* t)
+  internal static unsafe void FreeGCHandle(cm* t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)t));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
@@ -340,7 +340,7 @@ internal unsafe partial class Module1
     return (byte)((crz(_Left, _Right) == 0 ? 1 : 0) != 0 ? 1 : 0) != (byte)0;
   }
 
-  internal static unsafe uint cxu(DwgRWFiler* t, int index)
+  internal static unsafe uint GetUInt32Value(DwgRWFiler* t, int index)
   {
     var value = cyx(t, "UInt32", index);
     if (null != value)
@@ -350,12 +350,12 @@ internal unsafe partial class Module1
     return uint.MaxValue;
   }
 
-  internal static unsafe Acad.ErrorStatus cxw(AcDbBlockTableIterator* t, AcDbBlockTableRecord** pRecord, AcDb.OpenMode openMode, [MarshalAs(UnmanagedType.U1)] bool openErasedRec)
+  internal static unsafe Acad.ErrorStatus OpenBlockTableRecord(AcDbBlockTableIterator* t, AcDbBlockTableRecord** pRecord, AcDb.OpenMode openMode, [MarshalAs(UnmanagedType.U1)] bool openErasedRec)
   {
     return cxv((AcDbSymbolTableIterator*)t, pRecord, openMode, openErasedRec);
   }
 
-  internal static unsafe Acad.ErrorStatus cxx(AcDbDatabase* t, AcDbBlockTable** pTable, AcDb.OpenMode mode)
+  internal static unsafe Acad.ErrorStatus OpenBlockTable(AcDbDatabase* t, AcDbBlockTable** pTable, AcDb.OpenMode mode)
   {
     return efr(t, pTable, mode);
   }
@@ -372,9 +372,9 @@ internal unsafe partial class Module1
     return (byte)((*(long*)t != (long)(*(ulong*)_Right) ? 1 : 0) != 0 ? 1 : 0) != (byte)0;
   }
 
-  internal static unsafe AcDbHandle* cyb(AcDbHandle* t, ulong A_0)
+  internal static unsafe AcDbHandle* CreateHandle(AcDbHandle* t, ulong value)
   {
-    *(long*)t = (long)A_0;
+    *(long*)t = (long)value;
     return t;
   }
 
@@ -384,14 +384,14 @@ internal unsafe partial class Module1
   }
 
   [SecuritySafeCritical]
-  internal static unsafe System.Collections.Generic.List<DwgField> cyw(cm* t)
+  internal static unsafe System.Collections.Generic.List<DwgField> GetFieldListFromHandle(cm* t)
   {
     var handlePtr = new System.IntPtr((long)(*(ulong*)t));
     System.Runtime.InteropServices.GCHandle handle = (System.Runtime.InteropServices.GCHandle)handlePtr;
     return (System.Collections.Generic.List<DwgField>)handle.Target;
   }
 
-  internal static unsafe string cyy(DwgRWFiler* t, int index)
+  internal static unsafe string GetStringValue(DwgRWFiler* t, int index)
   {
     var value = cyx(t, "String", index);
     if (value != null)
@@ -401,7 +401,7 @@ internal unsafe partial class Module1
     return string.Empty;
   }
 
-  internal static unsafe uint czb(AcDbHandle* t)
+  internal static unsafe uint HandleToUInt32(AcDbHandle* t)
   {
     return (uint)(*(int*)t);
   }
@@ -506,7 +506,7 @@ internal unsafe partial class Module1
   {
   }
 
-  internal static unsafe void dan(CivilPluginServices* t)
+  internal static unsafe void LoadCivilPluginServices(CivilPluginServices* t)
   {
     if (ODMAManagedArx.PWRibbon.Instance.CreatePanel(CivilDataShortcut.LocalizedStrings.DSProject))
     {
