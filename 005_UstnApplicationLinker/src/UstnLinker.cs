@@ -416,11 +416,11 @@ namespace UstnApplicationLinker
             }
             int j = 0;
             LinkObjectID[] linkObjects = new LinkObjectID[in_objects.Length];
-            foreach (KNLegacyObject obj in in_objects)
+            foreach (KNLegacyObject legacyObject in in_objects)
             {
                 LinkObjectID lObj = new LinkObjectID();
-                lObj.FilePath = obj.Document.GetLocalPath();
-                lObj.Reference = obj.Reference;
+                lObj.FilePath = legacyObject.Document.GetLocalPath();
+                lObj.Reference = legacyObject.Reference;
                 linkObjects[j] = lObj;
                 ++j;
             }
@@ -502,12 +502,12 @@ namespace UstnApplicationLinker
                 return naming.GetNextNumber(ref number);
             }
 
-            foreach (KNLegacyObject obj in legacyObjects)
+            foreach (KNLegacyObject legacyObject in legacyObjects)
             {
                 string modelName = null;
                 string elemId = null;
                 string name = null;
-                SplitReferenceIntoParts(obj.Reference, out modelName, out elemId, out name);
+                SplitReferenceIntoParts(legacyObject.Reference, out modelName, out elemId, out name);
                 if (!string.IsNullOrEmpty(name))
                 {
                     int objNum = naming.GetNumber(name);
@@ -536,11 +536,11 @@ namespace UstnApplicationLinker
                 return false;
             }
 
-            foreach (KNLegacyObject obj in legacyObjects)
+            foreach (KNLegacyObject legacyObject in legacyObjects)
             {
-                if (IsReferencedTheSameElement(appParams.Reference, obj.Reference))
+                if (IsReferencedTheSameElement(appParams.Reference, legacyObject.Reference))
                 {
-                    base.AddNodes(obj.GetLinkedNodes(), out_affectedNodes);
+                    base.AddNodes(legacyObject.GetLinkedNodes(), out_affectedNodes);
                 }
             }
 
@@ -602,7 +602,7 @@ namespace UstnApplicationLinker
 
         public void OnSelectObjectTimer(object data)
         {
-            if ((int)System.Threading.Interlocked.Exchange(ref usingTimerProc, 1) == 0)
+            if (System.Threading.Interlocked.Exchange(ref usingTimerProc, 1) == 0)
             {
                 try
                 {
