@@ -237,7 +237,7 @@ namespace KNAction
             // 
             // cmdNext
             // 
-            cmdNext.Anchor = (AnchorStyles)(AnchorStyles.Bottom | AnchorStyles.Right);
+            cmdNext.Anchor = AnchorStyles.Bottom | AnchorStyles.Right;
             cmdNext.FlatStyle = FlatStyle.System;
             cmdNext.Location = new Point(418, 466);
             cmdNext.Name = "cmdNext";
@@ -247,7 +247,7 @@ namespace KNAction
             // 
             // cmdBack
             // 
-            cmdBack.Anchor = (AnchorStyles)(AnchorStyles.Bottom | AnchorStyles.Right);
+            cmdBack.Anchor = AnchorStyles.Bottom | AnchorStyles.Right;
             cmdBack.FlatStyle = FlatStyle.System;
             cmdBack.Location = new Point(336, 466);
             cmdBack.Name = "cmdBack";
@@ -278,7 +278,7 @@ namespace KNAction
             // 
             // tabActions
             // 
-            tabActions.Anchor = (AnchorStyles)(AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right);
+            tabActions.Anchor = AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right;
             tabActions.AutoHideSystemBox = true;
             tabActions.CanReorderTabs = false;
             tabActions.CloseButtonVisible = false;
@@ -305,7 +305,7 @@ namespace KNAction
             // 
             // DralaToControl1
             // 
-            DralaToControl1.Anchor = (AnchorStyles)(AnchorStyles.Top | AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right);
+            DralaToControl1.Anchor = AnchorStyles.Top | AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right;
             DralaToControl1.BackColor = SystemColors.Control;
             DralaToControl1.BorderSpace = 0;
             DralaToControl1.ControlSpace = 0;
@@ -388,14 +388,12 @@ namespace KNAction
 
         public KNLegacyObjectType GetLegacyObjectType()
         {
-            KNLegacyObjectType legacy = m_legacyObjectType;
-            return legacy;
+            return m_legacyObjectType;
         }
 
         public short GetNext()
         {
-            var next = checked((short)m_next);
-            return next;
+            return checked((short)m_next);
         }
 
         public void SetActionAnswer(ActionAnswer actionAns)
