@@ -80,12 +80,12 @@ Partial Public Class WordLinker
 
         Dim doc As Microsoft.Office.Interop.Word.Document = wordApp.ActiveDocument
         Dim selRange As Microsoft.Office.Interop.Word.Range = wordApp.ActiveWindow.Selection.Range
-        For Each obj As KNLegacyObject In legacyObjects
-            Dim bookmarkName As String = GetBookmark(obj.Reference)
+        For Each legacyObject As KNLegacyObject In legacyObjects
+            Dim bookmarkName As String = GetBookmark(legacyObject.Reference)
             If Not doc.Bookmarks.Exists(bookmarkName) Then Continue For
             Dim bmRange As Microsoft.Office.Interop.Word.Range = doc.Bookmarks.Item(bookmarkName).Range
             If selRange.Start < bmRange.End AndAlso bmRange.Start < selRange.End Then
-                For Each node As Object In obj.GetLinkedNodes
+                For Each node As Object In legacyObject.GetLinkedNodes
                     If Not out_affectedNodes.Contains(node) Then out_affectedNodes.Add(node)
                 Next
             End If
