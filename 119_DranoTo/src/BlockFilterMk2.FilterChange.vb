@@ -295,8 +295,8 @@ Partial Public Class BlockFilterMk2
 
             Dim arr2 As ArrayList = New ArrayList()
 
-            For Each str As String In arr
-                tmpArray(str) = Nothing
+            For Each nodeID As String In arr
+                tmpArray(nodeID) = Nothing
             Next
 
             For Each strArr As String In tmpArray.Keys
@@ -310,10 +310,10 @@ Partial Public Class BlockFilterMk2
                 End If
             Next
 
-            For Each str As String In m_highlightedNodes.Keys
-                Dim selitem As SelectionItem = CType(m_highlightedNodes(str), SelectionItem)
-                If selitem.selected AndAlso Not tmpArray.ContainsKey(str) Then
-                    arr2.Add(str)
+            For Each nodeID As String In m_highlightedNodes.Keys
+                Dim selitem As SelectionItem = CType(m_highlightedNodes(nodeID), SelectionItem)
+                If selitem.selected AndAlso Not tmpArray.ContainsKey(nodeID) Then
+                    arr2.Add(nodeID)
                 End If
             Next
 
@@ -500,9 +500,9 @@ Partial Public Class BlockFilterMk2
     Private Sub BlockFilter_Blocks_ShowHighlightedButton_Click(sender As Object, e As EventArgs) Handles BlockFilter_Blocks_ShowHighlightedButton.Click, BlockFilter_Circle_ShowHighlightedButton.Click
         Dim invertList As New ArrayList()
 
-        For Each str As String In AllNodeIDs
-            If Not m_highlightedNodes.ContainsKey(str) Then
-                invertList.Add(str)
+        For Each nodeID As String In AllNodeIDs
+            If Not m_highlightedNodes.ContainsKey(nodeID) Then
+                invertList.Add(nodeID)
             End If
         Next
 
@@ -516,9 +516,9 @@ Partial Public Class BlockFilterMk2
     Private Sub BlockFilter_Blocks_InvertVisibleButton_Click(sender As Object, e As EventArgs) Handles BlockFilter_Blocks_InvertVisibleButton.Click
         Dim invertList As New ArrayList()
 
-        For Each str As String In AllNodeIDs
-            If Not m_hiddenNodes.ContainsKey(str) Then
-                invertList.Add(str)
+        For Each nodeID As String In AllNodeIDs
+            If Not m_hiddenNodes.ContainsKey(nodeID) Then
+                invertList.Add(nodeID)
             End If
         Next
 
@@ -612,8 +612,8 @@ Partial Public Class BlockFilterMk2
                             If Not m_lastAppliedRelation.Count <> m_circleReload_relations.Count Then
                                 'gleich viele Beziehungen
                                 For i As Integer = 0 To m_lastAppliedRelation.Count - 1
-                                    Dim str As String = CType(m_lastAppliedRelation.GetKey(i), String)
-                                    If Not m_circleReload_relations.ContainsKey(str) OrElse m_circleReload_relations(str) <> m_lastAppliedRelation.GetByIndex(i) Then
+                                    Dim relationKey As String = CType(m_lastAppliedRelation.GetKey(i), String)
+                                    If Not m_circleReload_relations.ContainsKey(relationKey) OrElse m_circleReload_relations(relationKey) <> m_lastAppliedRelation.GetByIndex(i) Then
                                         'etwas anderes
                                         Return True
                                     End If

@@ -679,9 +679,9 @@ Public Class KNDesignMapNode
     ''' CheckedOut is never set here.
     ''' </summary>
     Public Function IsParameterReadOnly(ByVal in_para As KNParameter, ByRef out_reason As ReadOnlyReason) As Boolean
-        Dim o As Boolean
+        Dim isReadOnly As Boolean
 
-        o = False
+        isReadOnly = False
 
         ' Outside test mode, a node owned by another map makes every parameter read-only. In test
         ' mode ownership is ignored.
@@ -693,31 +693,31 @@ Public Class KNDesignMapNode
 
                     ' now check if the parameter is transfered form other node
                     If Me.IsParameterFromOtherNode(in_para) Then
-                        o = True
+                        isReadOnly = True
                         out_reason = ReadOnlyReason.Transferred
                     End If
                 Else
-                    o = True
+                    isReadOnly = True
                     out_reason = ReadOnlyReason.Imported
                 End If
             Else
-                o = True
+                isReadOnly = True
                 out_reason = ReadOnlyReason.NotOwner
             End If
 
         Else
             ' In the test mode, if a para is not and can not be owned by this Node in test mode then is is true.
             If (in_para.Direction Is Nothing = False AndAlso (UCase(in_para.Direction) = "IN")) Then
-                o = True
+                isReadOnly = True
                 out_reason = ReadOnlyReason.Imported
             ElseIf Me.IsParameterFromOtherNode(in_para) Then
-                o = True
+                isReadOnly = True
                 out_reason = ReadOnlyReason.Transferred
             End If
 
         End If
 
-        Return o
+        Return isReadOnly
 
     End Function
 

@@ -428,22 +428,22 @@
                         ' whose FromToLinks holds B->X and whose ToFromLinks holds X->A.
                         For Each kvp As Generic.KeyValuePair(Of String, Generic.List(Of KNLink)) In ngR
                             Dim key As String = kvp.Key
-                            Dim value1 As Generic.List(Of KNLink) = kvp.Value
-                            Dim value2 As Generic.List(Of KNLink) = Nothing
-                            If ngL.TryGetValue(key, value2) Then
+                            Dim fromToLinks As Generic.List(Of KNLink) = kvp.Value
+                            Dim toFromLinks As Generic.List(Of KNLink) = Nothing
+                            If ngL.TryGetValue(key, toFromLinks) Then
                                 ' Removed so the second loop does not make another summary link
                                 ' for the same outside node.
                                 ngL.Remove(key)
                             End If
-                            CreateGroupLink(sNL, key, value1, value2)
+                            CreateGroupLink(sNL, key, fromToLinks, toFromLinks)
                             m_designMap.Links.Add(sNL, False, False)
                         Next
                         ' What is left are outside nodes that only point into the group. Their
                         ' summary links have empty FromToLinks.
                         For Each kvp As Generic.KeyValuePair(Of String, Generic.List(Of KNLink)) In ngL
                             Dim key As String = kvp.Key
-                            Dim value1 As Generic.List(Of KNLink) = kvp.Value
-                            CreateGroupLink(sNL, key, Nothing, value1)
+                            Dim toFromLinks As Generic.List(Of KNLink) = kvp.Value
+                            CreateGroupLink(sNL, key, Nothing, toFromLinks)
                             m_designMap.Links.Add(sNL, False, False)
                         Next
 

@@ -68,16 +68,16 @@ Imports System.IO
     ''' </summary>
     Public Shared Function CompareRevision(ByVal in_rev As String, ByVal in_rev2 As String) As Integer
         Dim vals As String()
-        Dim i1 As Integer = 0
-        Dim i2 As Integer = 0, i3 As Integer = 0, i4 As Integer = 0
+        Dim major1 As Integer = 0
+        Dim minor1 As Integer = 0, major2 As Integer = 0, minor2 As Integer = 0
         Try
             ' IndexOf > 0 needs a dot after at least one character. "3" and ".5" both stay
             ' 0.0. If the major part parses but the minor does not, the major is kept and the
             ' minor stays 0.
             If in_rev.IndexOf(".") > 0 Then
                 vals = in_rev.Split(CChar("."))
-                i1 = Integer.Parse(vals(0))
-                i2 = Integer.Parse(vals(1))
+                major1 = Integer.Parse(vals(0))
+                minor1 = Integer.Parse(vals(1))
             End If
         Catch ex As Exception
 
@@ -85,20 +85,20 @@ Imports System.IO
         Try
             If in_rev2.IndexOf(".") > 0 Then
                 vals = in_rev2.Split(CChar("."))
-                i3 = Integer.Parse(vals(0))
-                i4 = Integer.Parse(vals(1))
+                major2 = Integer.Parse(vals(0))
+                minor2 = Integer.Parse(vals(1))
             End If
         Catch ex As Exception
 
         End Try
-        If i1 > i3 Then
+        If major1 > major2 Then
             Return 1
-        ElseIf i1 < i3 Then
+        ElseIf major1 < major2 Then
             Return -1
         Else
-            If i2 > i4 Then
+            If minor1 > minor2 Then
                 Return 1
-            ElseIf i2 < i4 Then
+            ElseIf minor1 < minor2 Then
                 Return -1
             Else
                 Return 0

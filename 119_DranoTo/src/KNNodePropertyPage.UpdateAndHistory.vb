@@ -176,15 +176,15 @@ Partial Public Class KNNodePropertyPage
             m_revisions = m_clonedNode.GetHistory()
         End If
 
-        Dim str As String
+        Dim previousText As String
         ' The code treats the history as oldest first. With 3 entries, item 1 is the predecessor
         ' of the newest. A single entry is compared against an empty string.
         If m_revisions.Count > 1 Then
-            str = CType(m_revisions.Item(m_revisions.Count - 2), KNNode).FormatNode()
+            previousText = CType(m_revisions.Item(m_revisions.Count - 2), KNNode).FormatNode()
         Else
-            str = ""
+            previousText = ""
         End If
-        m_clonedNode.ShowActionAnswers(str, m_clonedNode.FormatNode)
+        m_clonedNode.ShowActionAnswers(previousText, m_clonedNode.FormatNode)
     End Sub
 
     Private Sub cboRevisions_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboRevisions.SelectedIndexChanged
@@ -264,15 +264,15 @@ Partial Public Class KNNodePropertyPage
             this_index += 1
         Next
 
-        Dim str As String
+        Dim previousText As String
         ' The first entry has no predecessor and is compared against an empty string.
         If this_index > 0 Then
-            str = CType(m_revisions.Item(this_index - 1), KNNode).FormatNode()
+            previousText = CType(m_revisions.Item(this_index - 1), KNNode).FormatNode()
         Else
-            str = ""
+            previousText = ""
         End If
         If Not this_node Is Nothing Then
-            this_node.ShowActionAnswers(str, this_node.FormatNode())
+            this_node.ShowActionAnswers(previousText, this_node.FormatNode())
         End If
 
     End Sub

@@ -33,20 +33,20 @@ Friend Class frmConditionalColor
     ''' </summary>
     Public Property Range() As String
         Get
-            Dim num As String
+            Dim number As String
             If IsNumeric(txtNumber.Text) = True Then
-                num = CDbl(txtNumber.Text).ToString("0.###")
+                number = CDbl(txtNumber.Text).ToString("0.###")
             Else
-                num = txtNumber.Text
+                number = txtNumber.Text
             End If
 
 
             If radioLessEqualThan.Checked = True Then
-                Return "<=" & num
+                Return "<=" & number
             ElseIf radioEqualTo.Checked = True Then
-                Return "=" & num
+                Return "=" & number
             Else
-                Return "<" & num
+                Return "<" & number
             End If
 
         End Get

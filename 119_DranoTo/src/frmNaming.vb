@@ -77,19 +77,19 @@ Friend Class frmNaming
     End Sub
 
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
-        Dim str As String
+        Dim prefix As String
         Dim firstChar As String
 
         ' get prefix
-        str = txtRequirementPrefix.Text.Trim()
-        If str = "" Then
+        prefix = txtRequirementPrefix.Text.Trim()
+        If prefix = "" Then
             KNMsgBox("FieldEmpty")
             txtRequirementPrefix.Focus()
             Exit Sub
         End If
 
-		' str is non-empty here, so Substring cannot fail.
-		firstChar = str.Substring(0, 1)
+		' prefix is non-empty here, so Substring cannot fail.
+		firstChar = prefix.Substring(0, 1)
 		If Not IsChar(firstChar) Then
 			KNMsgBox("PrefixMustBeChar")
 			txtRequirementPrefix.Focus()
@@ -98,7 +98,7 @@ Friend Class frmNaming
 
         ' Only the prefix changes; separator and number range come from the current scheme, so
         ' "REQ" with "[MKT][.][0^99]" gives "[REQ][.][0^99]".
-        RequirementScheme = "[" & str & "][" & m_naming.Seperator & "][" & m_naming.StartNumber & "^" & m_naming.StopNumber & "]"
+        RequirementScheme = "[" & prefix & "][" & m_naming.Seperator & "][" & m_naming.StartNumber & "^" & m_naming.StopNumber & "]"
 		Me.Hide()
     End Sub
 
