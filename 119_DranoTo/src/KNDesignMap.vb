@@ -2190,7 +2190,7 @@ Partial Public Class KNDesignMap
             Dim theNodes As ArrayList
             theNodes = in_allCircle(in_current)
 
-            ' #67.then go thru each design map nodes in this track if it is circular part
+            ' then go thru each design map nodes in this track if it is circular part
             If theNodes.Count > 1 Then
                 For Each theDMNode As KNDesignMapNode In theNodes
                     ' Nodes that belong to a contained circle are shown only under that circle's
