@@ -587,7 +587,7 @@ Imports System.IO
             g_repository.HasNewerVersion(Me, ln, ls)
         End If
         If (m_localVersion IsNot Nothing) Then
-            Return CStr(m_localVersion).Trim
+            Return m_localVersion.Trim
         Else
             Return ""
         End If
@@ -600,7 +600,7 @@ Imports System.IO
             g_repository.HasNewerVersion(Me, ln, ls)
         End If
         If (Not m_serverVersion Is Nothing) Then
-            Return CStr(m_serverVersion).Trim
+            Return m_serverVersion.Trim
         Else
             Return ""
         End If
