@@ -220,7 +220,7 @@ Public Class DralaToControl
                             strToSectionValue = iniDataSplit.getsectionstring(m_ToText, AryFromText.Item(i).ToString())
                             If Trim(strToSectionValue.Replace(vbCrLf, "")) <> "" Then
                                 '２つ対応
-                                aclass1.diff(vbCrLf & strFromSectionValue, vbCrLf & strToSectionValue)
+                                m_keyValueDiff.diff(vbCrLf & strFromSectionValue, vbCrLf & strToSectionValue)
                                 Call OutputIniHandle(AryFromText.Item(i).ToString().Remove(0, 2))
                             Else
                                 sb_FromTextbox.Append(ConverWord("" + AryFromText.Item(i).ToString().Remove(0, 2)))
@@ -273,13 +273,13 @@ Public Class DralaToControl
     End Sub
 
     ''' <summary>
-    ''' Lays out one key-value section from aclass1's result arrays, where row 0 is the key, row 1
+    ''' Lays out one key-value section from m_keyValueDiff's result arrays, where row 0 is the key, row 1
     ''' the value and row 2 a status of "S", "D" or "I".
     ''' </summary>
     Private Sub OutputIniHandle(ByVal i_strSectionName As String)
         Dim lngLeftText As Long
         Dim intDiffPos As Integer
-        Dim objClass1 As CKeyValueDiff
+        Dim keyValueDiff As CKeyValueDiff
         Dim lngFromRecCount As Long
         Dim lngToRecCount As Long
         Dim lngOriFromTextLength As Long
@@ -288,21 +288,21 @@ Public Class DralaToControl
             lngOriFromTextLength = Len(FromTextBox.Text)
             sb_FromTextbox.Append(ConverWord(i_strSectionName))
             sb_ToTextbox.Append(ConverWord(i_strSectionName))
-            objClass1 = aclass1
-            lngFromRecCount = UBound(objClass1.AryFromText, 2)
-            lngToRecCount = UBound(objClass1.AryToText, 2)
+            keyValueDiff = m_keyValueDiff
+            lngFromRecCount = UBound(keyValueDiff.AryFromText, 2)
+            lngToRecCount = UBound(keyValueDiff.AryToText, 2)
             intDiffPos = -1
 
             If lngFromRecCount >= lngToRecCount Then
                 For lngLeftText = 0 To lngFromRecCount
-                    If objClass1.AryFromText(2, lngLeftText) <> "S" And objClass1.AryFromText(2, lngLeftText) <> "D" Then
+                    If keyValueDiff.AryFromText(2, lngLeftText) <> "S" And keyValueDiff.AryFromText(2, lngLeftText) <> "D" Then
                         Exit For
                     End If
                     intDiffPos += 1
                 Next lngLeftText
             Else
                 For lngLeftText = 0 To lngToRecCount
-                    If objClass1.AryToText(2, lngLeftText) <> "S" And objClass1.AryToText(2, lngLeftText) <> "D" Then
+                    If keyValueDiff.AryToText(2, lngLeftText) <> "S" And keyValueDiff.AryToText(2, lngLeftText) <> "D" Then
                         Exit For
                     End If
                     intDiffPos += 1
@@ -313,23 +313,23 @@ Public Class DralaToControl
                 ' Rows 0 to intDiffPos are read from both arrays at the same index and printed
                 ' side by side.
                 For lngLeftText = 0 To intDiffPos
-                    Select Case (objClass1.AryFromText(2, lngLeftText))
+                    Select Case (keyValueDiff.AryFromText(2, lngLeftText))
                         Case "S"
                             With sb_FromTextbox
-                                If objClass1.AryFromText(1, lngLeftText) <> "" Then
-                                    If Trim(objClass1.AryFromText(0, lngLeftText)) <> "" Then
-                                        .Append(ConverWord("" & objClass1.AryFromText(0, lngLeftText) & "=" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                                If keyValueDiff.AryFromText(1, lngLeftText) <> "" Then
+                                    If Trim(keyValueDiff.AryFromText(0, lngLeftText)) <> "" Then
+                                        .Append(ConverWord("" & keyValueDiff.AryFromText(0, lngLeftText) & "=" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                                     Else
-                                        .Append(ConverWord("" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                                        .Append(ConverWord("" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                                     End If
                                 End If
                             End With
                             With sb_ToTextbox
-                                If objClass1.AryToText(1, lngLeftText) <> "" Then
-                                    If Trim(objClass1.AryFromText(0, lngLeftText)) <> "" Then
-                                        .Append(ConverWord("" & objClass1.AryFromText(0, lngLeftText) & "=" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                                If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                                    If Trim(keyValueDiff.AryFromText(0, lngLeftText)) <> "" Then
+                                        .Append(ConverWord("" & keyValueDiff.AryFromText(0, lngLeftText) & "=" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                                     Else
-                                        .Append(ConverWord("" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                                        .Append(ConverWord("" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                                     End If
                                 End If
                             End With
@@ -338,21 +338,21 @@ Public Class DralaToControl
                         Case "D"
                             With sb_FromTextbox
 
-                                If objClass1.AryFromText(0, lngLeftText) <> "" Then
-                                    .Append(ConverWord("" & objClass1.AryFromText(0, lngLeftText) & "="))
-                                    If objClass1.AryFromText(1, lngLeftText) <> "" Then
-                                        .Append(SetStrike("" & objClass1.AryFromText(1, lngLeftText)))
+                                If keyValueDiff.AryFromText(0, lngLeftText) <> "" Then
+                                    .Append(ConverWord("" & keyValueDiff.AryFromText(0, lngLeftText) & "="))
+                                    If keyValueDiff.AryFromText(1, lngLeftText) <> "" Then
+                                        .Append(SetStrike("" & keyValueDiff.AryFromText(1, lngLeftText)))
 
                                         .Append(ConverWord(" "))
                                     End If
-                                    If objClass1.AryToText(1, lngLeftText) <> "" Then
-                                        .Append(SetBGColor("" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                                    If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                                        .Append(SetBGColor("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
 
 
                                     End If
                                 Else
-                                    If objClass1.AryToText(1, lngLeftText) <> "" Then
-                                        .Append(SetBGColor("" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                                    If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                                        .Append(SetBGColor("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                                     End If
                                 End If
 
@@ -360,15 +360,15 @@ Public Class DralaToControl
 
                             With sb_ToTextbox
 
-                                If objClass1.AryToText(0, lngLeftText) <> "" Then
-                                    If objClass1.AryToText(1, lngLeftText) <> "" Then
-                                        .Append(ConverWord("" & objClass1.AryToText(0, lngLeftText) & "=" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                                If keyValueDiff.AryToText(0, lngLeftText) <> "" Then
+                                    If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                                        .Append(ConverWord("" & keyValueDiff.AryToText(0, lngLeftText) & "=" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                                     Else
-                                        .Append(ConverWord("" & objClass1.AryToText(0, lngLeftText) & vbCrLf))
+                                        .Append(ConverWord("" & keyValueDiff.AryToText(0, lngLeftText) & vbCrLf))
                                     End If
                                 Else
-                                    If objClass1.AryToText(1, lngLeftText) <> "" Then
-                                        .Append(ConverWord("" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                                    If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                                        .Append(ConverWord("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                                     End If
                                 End If
 
@@ -383,11 +383,11 @@ Public Class DralaToControl
             ' are shown on the right and highlighted on the left.
             If lngFromRecCount > intDiffPos Then
                 For lngLeftText = intDiffPos + 1 To lngFromRecCount
-                    If objClass1.AryFromText(2, lngLeftText) = "I" And objClass1.AryFromText(1, lngLeftText) <> "" Then
-                        If Trim(objClass1.AryFromText(0, lngLeftText)) <> "" Then
-                            sb_FromTextbox.Append(SetStrike("" & objClass1.AryFromText(0, lngLeftText) & "=" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                    If keyValueDiff.AryFromText(2, lngLeftText) = "I" And keyValueDiff.AryFromText(1, lngLeftText) <> "" Then
+                        If Trim(keyValueDiff.AryFromText(0, lngLeftText)) <> "" Then
+                            sb_FromTextbox.Append(SetStrike("" & keyValueDiff.AryFromText(0, lngLeftText) & "=" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                         Else
-                            sb_FromTextbox.Append(SetStrike("" & objClass1.AryFromText(1, lngLeftText) & vbCrLf))
+                            sb_FromTextbox.Append(SetStrike("" & keyValueDiff.AryFromText(1, lngLeftText) & vbCrLf))
                         End If
                     End If
                 Next lngLeftText
@@ -395,12 +395,12 @@ Public Class DralaToControl
 
             If lngToRecCount > intDiffPos Then
                 For lngLeftText = intDiffPos + 1 To lngToRecCount
-                    If objClass1.AryToText(2, lngLeftText) = "I" And objClass1.AryToText(1, lngLeftText) <> "" Then
-                        If Trim(objClass1.AryToText(0, lngLeftText)) <> "" Then
-                            sb_ToTextbox.Append(ConverWord("" & objClass1.AryToText(0, lngLeftText) & "=" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
-                            sb_FromTextbox.Append(SetBGColor("" & objClass1.AryToText(0, lngLeftText) & "=" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                    If keyValueDiff.AryToText(2, lngLeftText) = "I" And keyValueDiff.AryToText(1, lngLeftText) <> "" Then
+                        If Trim(keyValueDiff.AryToText(0, lngLeftText)) <> "" Then
+                            sb_ToTextbox.Append(ConverWord("" & keyValueDiff.AryToText(0, lngLeftText) & "=" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
+                            sb_FromTextbox.Append(SetBGColor("" & keyValueDiff.AryToText(0, lngLeftText) & "=" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                         Else
-                            sb_FromTextbox.Append(SetBGColor("" & objClass1.AryToText(1, lngLeftText) & vbCrLf))
+                            sb_FromTextbox.Append(SetBGColor("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                         End If
                     End If
                 Next lngLeftText
@@ -410,7 +410,7 @@ Public Class DralaToControl
             sb_FromTextbox.Append("{\par}")
 
             ' オブジェクトの解放
-            objClass1 = Nothing
+            keyValueDiff = Nothing
 
         Catch
             Throw
@@ -433,7 +433,7 @@ Public Class DralaToControl
         Dim lngLeftText As Long
         Dim strDiffInfo As String
 
-        Dim objClass1Text As New CTextProcessor
+        Dim textProcessor As New CTextProcessor
 
         Try
             If i_strSectionName <> "" Then
@@ -488,7 +488,7 @@ Public Class DralaToControl
 
             ' The processor keeps state between calls: the first call's result is discarded and
             ' only the second call's return is used, so From must be processed before To.
-            objClass1Text.ProcessText(strpttempFromText)
+            textProcessor.ProcessText(strpttempFromText)
 
             For lngLeftText = 0 To UBound(strptToText)
                 If Trim(strptToText(lngLeftText)) <> "" Then
@@ -496,7 +496,7 @@ Public Class DralaToControl
                 End If
             Next
 
-            strDiffInfo = objClass1Text.ProcessText(strpttempToText)
+            strDiffInfo = textProcessor.ProcessText(strpttempToText)
             Call TextOutput(strDiffInfo, straryFromText, straryToText)
 
         Catch
@@ -871,7 +871,7 @@ Public Class DralaToControl
     ''' </summary>
     Private AryFromText As MatchCollection
     Private AryToText As MatchCollection
-    Private aclass1 As New CKeyValueDiff
+    Private m_keyValueDiff As New CKeyValueDiff
     Private iniDataSplit As New CIniDataSplit
 
     'File type Variable
