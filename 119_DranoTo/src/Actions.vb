@@ -270,8 +270,7 @@ Public Class Actions
     End Function
 
     Public Function GetActionsForNode(ByVal in_nodeTypeName As String, ByVal in_eventTypeName As String) As ArrayList
-        Dim nodeActionList As ArrayList = GetKeywordActions(in_nodeTypeName, in_eventTypeName)
-        Return nodeActionList
+        Return GetKeywordActions(in_nodeTypeName, in_eventTypeName)
     End Function
     Public Function GetKeywordActions(ByVal in_keywordId As String, ByVal in_eventType As String) As ArrayList
         Try
@@ -300,8 +299,7 @@ Public Class Actions
                 m_keywordActions.Item(savedIndex) = nodeActions
             End If
 
-            Dim actionList As ArrayList = CreateActionFromLinkAction(nodeActions, in_eventType)
-            Return actionList
+            Return CreateActionFromLinkAction(nodeActions, in_eventType)
         Catch ex As Exception
 
         End Try
@@ -370,8 +368,7 @@ Public Class Actions
 
 
     Public Function GetSetupData(ByVal in_legacyObjectType As KNLegacyObjectType) As String
-        Dim setup_data As String = g_client().GetActionData(in_legacyObjectType.ID)
-        Return setup_data
+        Return g_client().GetActionData(in_legacyObjectType.ID)
 
     End Function
 

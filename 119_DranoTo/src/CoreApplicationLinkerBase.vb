@@ -343,8 +343,7 @@ Public MustInherit Class CoreApplicationLinkerBase
     ''' repository.
     ''' </summary>
     Public Overridable Function ToRepositoryDoc(ByVal in_object As KNLegacyObject, ByVal rep As Repository) As RepositoryDoc Implements ApplicationLinker.ToRepositoryDoc
-        Dim DMDoc As RepositoryDoc = rep.RepositoryDocFromKNDocument(in_object.Document)
-        Return DMDoc
+        Return rep.RepositoryDocFromKNDocument(in_object.Document)
     End Function
 
     ''' <summary>

@@ -64,8 +64,7 @@ Partial Public Class KNCondition
     '------------------------------------------------------------------------------
     Public ReadOnly Property Condition() As String
         Get
-            Dim result As String = m_condition
-            Return result
+            Return m_condition
         End Get
     End Property
 

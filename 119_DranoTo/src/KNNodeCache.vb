@@ -137,8 +137,7 @@ Public Class KNNodeCache
         ' Dropping the entry makes GetNode build a fresh node, so the commit itself raises no
         ' NodeUpdated.
         m_nodes(in_nodeID) = Nothing
-        Dim knd As KNNode = GetNode(in_nodeID, True)
-        Return knd
+        Return GetNode(in_nodeID, True)
     End Function
     Public Sub SetNodeWatch(ByVal in_nodeCollection As KNDesignMapNodes)
         m_monitoredNode = in_nodeCollection

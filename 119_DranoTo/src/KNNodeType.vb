@@ -883,8 +883,7 @@ Public Class KNNodeTypes
     End Function
 
     Public Function UpdateNodeTypeAttributes(ByVal in_nodeTypeAttributes As KNNodeTypeAttributes) As KNNodeTypeAttributes
-        Dim ats As KNNodeTypeAttributes = Startup.g_client.UpdateNodeTypeAttributes(in_nodeTypeAttributes)
-        Return ats
+        Return Startup.g_client.UpdateNodeTypeAttributes(in_nodeTypeAttributes)
     End Function
     Public Function RemoveNodeTypeAttributes(ByVal in_nodeTypeAttributes As KNNodeTypeAttributes) As Object
         On Error Resume Next
