@@ -291,33 +291,33 @@ Partial Public Class BlockFilterMk2
         ' selected IDs. For example, selected {A,B} plus a click on a subtree with {B,C} sends
         ' {C,A}.
         If ctrl Then
-            Dim tmpArray As SortedList = New SortedList()
+            Dim clickedSet As SortedList = New SortedList()
 
-            Dim arr2 As ArrayList = New ArrayList()
+            Dim toggledIDs As ArrayList = New ArrayList()
 
             For Each nodeID As String In arr
-                tmpArray(nodeID) = Nothing
+                clickedSet(nodeID) = Nothing
             Next
 
-            For Each strArr As String In tmpArray.Keys
-                If m_highlightedNodes.ContainsKey(strArr) Then
-                    Dim selitem As SelectionItem = CType(m_highlightedNodes(strArr), SelectionItem)
+            For Each nodeID As String In clickedSet.Keys
+                If m_highlightedNodes.ContainsKey(nodeID) Then
+                    Dim selitem As SelectionItem = CType(m_highlightedNodes(nodeID), SelectionItem)
                     If Not selitem.selected Then
-                        arr2.Add(strArr)
+                        toggledIDs.Add(nodeID)
                     End If
                 Else
-                    arr2.Add(strArr)
+                    toggledIDs.Add(nodeID)
                 End If
             Next
 
             For Each nodeID As String In m_highlightedNodes.Keys
                 Dim selitem As SelectionItem = CType(m_highlightedNodes(nodeID), SelectionItem)
-                If selitem.selected AndAlso Not tmpArray.ContainsKey(nodeID) Then
-                    arr2.Add(nodeID)
+                If selitem.selected AndAlso Not clickedSet.ContainsKey(nodeID) Then
+                    toggledIDs.Add(nodeID)
                 End If
             Next
 
-            RaiseEvent SelectBlocks(arr2, True, False)
+            RaiseEvent SelectBlocks(toggledIDs, True, False)
         Else
             RaiseEvent SelectBlocks(arr, True, selectOnlyDeep)
         End If
