@@ -242,7 +242,7 @@ Partial Public Class BlockFilterMk2
         Dim TVA_Info As New TreeViewEventArgs(hit.Node, TreeViewAction.ByMouse)
 
         If hit.Location = TreeViewHitTestLocations.Label Then
-            Dim ctrl As Short = GetKeyState(17) 'VK_CONTROL
+            Dim ctrl As Short = GetKeyState(Keys.ControlKey) 'VK_CONTROL
             BlockFilter_Blocks_TreeView_AfterSelect(TVA_Info)
         ElseIf hit.Location = TreeViewHitTestLocations.StateImage Then
             BlockFilter_Blocks_TreeView_AfterCheck(TVA_Info)
@@ -256,8 +256,8 @@ Partial Public Class BlockFilterMk2
     ''' earlier node gives an empty range.
     ''' </summary>
     Private Sub BlockFilter_Blocks_TreeView_AfterSelect(e As TreeViewEventArgs)
-        Dim ctrl As Boolean = GetKeyState(17) < 0 'VK_CONTROL
-        Dim shift As Boolean = GetKeyState(16) < 0 'VK_SHIFT
+        Dim ctrl As Boolean = GetKeyState(Keys.ControlKey) < 0 'VK_CONTROL
+        Dim shift As Boolean = GetKeyState(Keys.ShiftKey) < 0 'VK_SHIFT
 
         Dim tmpLastSelected As TreeNode = m_currentBlock
         m_currentBlock = e.Node
