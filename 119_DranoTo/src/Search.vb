@@ -741,7 +741,7 @@ Public Class Search
         Dim toolTipOfStatuses As String = Me.txtStatusList.Text
         ' For example, "Open, Closed" becomes two tooltip lines, the second starting with the
         ' space that followed the comma.
-        toolTipOfStatuses = toolTipOfStatuses.Replace(",", Chr(13) + Chr(10))
+        toolTipOfStatuses = toolTipOfStatuses.Replace(",", vbCrLf)
         Me.toolTipStatuses.SetToolTip(Me.txtStatusList, toolTipOfStatuses)
 
         ' save off the multi status select mode for future calls here

@@ -113,7 +113,7 @@ Partial Friend Class frmConfirmParameter
         ' cannot turn one CRLF into two breaks. Example: "a\r\nb\rc\nd" becomes
         ' "a\r\nb\r\nc\r\nd".
         t_strNewText = in_newText.Replace(vbCrLf, vbLf)
-        t_strNewText = t_strNewText.Replace(Chr(13), vbLf)
+        t_strNewText = t_strNewText.Replace(vbCr, vbLf)
         t_strNewText = t_strNewText.Replace(vbLf, vbCrLf)
         m_newText = t_strNewText
         SetEditTableStyle()

@@ -74,8 +74,8 @@ Partial Public Class frmUpdateDefaultParams
 
                 ' Both texts add entries in the same node order, so the diff pairs each node's
                 ' current and updated form.
-                strFrom &= dmn.KNNode.FormatNode & Chr(13) & Chr(10)
-                strTo &= n.FormatNode & Chr(13) & Chr(10)
+                strFrom &= dmn.KNNode.FormatNode & vbCrLf
+                strTo &= n.FormatNode & vbCrLf
             End If
         Next
 
