@@ -43,7 +43,7 @@ Public Class ExcelLinker
     ''' These characters become underscores so that the name can serve as an Excel defined name. The
     ''' list includes the space, the double quote, CR and LF.
     ''' </summary>
-    Private Const IllegalChars As String = " ,.!@#$%^&*()<>\|{}[];:~`'+-/""" & Chr(13) & Chr(10)
+    Private Const IllegalChars As String = " ,.!@#$%^&*()<>\|{}[];:~`'+-/""" & vbCrLf
     Private IID_IDispach As Guid
 
     '************************************************************************************
