@@ -105,7 +105,7 @@ namespace Bentley.Deliverables.Gateway
 
         private void AddMissingAttributes(ILogContext logScope, string pwUri, Guid projectId, Guid linkedProjectId, Guid pwProjectId)
         {
-            // #766977 Avoid to use a different PW Project if in DC / GP there's already a link
+            // Avoid to use a different PW Project if in DC / GP there's already a link
             if (IsTestMode() || (Guid.Empty != linkedProjectId && pwProjectId != linkedProjectId))
             {
                 return;
