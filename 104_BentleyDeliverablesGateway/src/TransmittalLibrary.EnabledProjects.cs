@@ -44,7 +44,7 @@ namespace Bentley.Deliverables.Gateway
                 var results = ds.SQL.Select($@"select o_projguid
                                                             from dms_projprop
                                                             where o_stringval in ({bcProjectsJoined}) and o_classguid = '{BC_PROJECT_CLASS_GUID}' and o_propid = 4");
-                ret.AddRange(results.Select((row) => Guid.Parse((string)row.Values[0].Data)));
+                ret.AddRange(results.Select((row) => Guid.Parse(row.Values[0].Data)));
             }
 
             return ret;

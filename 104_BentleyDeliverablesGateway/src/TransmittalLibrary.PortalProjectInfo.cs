@@ -86,7 +86,7 @@ namespace Bentley.Deliverables.Gateway
                 throw new Exception(Resources.TransmittalLibrary_GetBCProjectId_Multiple_records_were_found);
             }
 
-            return rows.Length == 0 ? null : (string)rows[0].Values[0].Data;
+            return rows.Length == 0 ? null : rows[0].Values[0].Data;
         }
 
         private ICollection<string> GetBCProjectsIds(Datasource ds, ICollection<Guid> pwProjectIds)
@@ -107,7 +107,7 @@ namespace Bentley.Deliverables.Gateway
                                                             from dms_projprop
                                                             where o_projguid in ({1}) and o_classguid = '{0}' and o_propid = 4",
                             BC_PROJECT_CLASS_GUID, sqlIds), (IEnumerable<ProjectWise.SQL.Binding>)null);
-                bcIds.AddRange(rows.Select(row => (string)row.Values[0].Data));
+                bcIds.AddRange(rows.Select(row => row.Values[0].Data));
             }
             
             return bcIds;

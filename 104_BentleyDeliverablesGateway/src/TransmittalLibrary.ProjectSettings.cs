@@ -89,7 +89,7 @@ namespace Bentley.Deliverables.Gateway
     public Bentley.Deliverables.Gateway.TransmittalTypes.PWTrProjectStatus CheckTransmittalProject(ILogContext logScope, int projectId)
     {
       var projectWise = this.GetActiveProjectWiseDatasource();
-      var projectGuid = (Guid)projectWise.Projects.MakeFromLocalId(projectId).PersistentId;
+      var projectGuid = projectWise.Projects.MakeFromLocalId(projectId).PersistentId;
       var repositoryId = GetBCProjectId(projectWise, new ProjectId(projectGuid));
       return this.CheckTransmittalProject(LogContextHelper.CreatePWProjectScope(logScope, "CheckTransmittalProject", projectId), repositoryId, projectGuid);
     }

@@ -298,9 +298,9 @@ namespace Bentley.Deliverables.Gateway
 
             if (pwInfo.Length > 1)
                 throw new Exception(Properties.Resources.TransmittalLibrary_GetBCProjectId_Multiple_records_were_found);
-            if (pwInfo.Length == 0 || string.IsNullOrEmpty((string)pwInfo[0].Values[0].Data))
+            if (pwInfo.Length == 0 || string.IsNullOrEmpty(pwInfo[0].Values[0].Data))
                 return null;
-            return DateTime.ParseExact(((string)pwInfo[0].Values[0].Data).ToString(), "yyyy.MM.dd HH:mm:ss",
+            return DateTime.ParseExact(pwInfo[0].Values[0].Data.ToString(), "yyyy.MM.dd HH:mm:ss",
                                                     System.Globalization.CultureInfo.InvariantCulture);
         }
 
@@ -346,7 +346,7 @@ where B.o_envno > 0", guidsString, revision - 10000000);
                     nestedId = new List<DocInfo>();
                     resultsMap.Add(tableId, nestedId);
                 }
-                Guid pwGuid = Guid.Parse((string)curProp.Values[1].Data);
+                Guid pwGuid = Guid.Parse(curProp.Values[1].Data);
                 int indStatus = docsStatus.BinarySearch(new PwDocsResponseStatus { PwDocId = pwGuid, Revision = revision }, s_docStatusComp);
                 if (indStatus >= 0)
                     nestedId.Add(new DocInfo(int.Parse(curProp.Values[2].Data), int.Parse(curProp.Values[3].Data), docsStatus[indStatus].RespName));
@@ -393,7 +393,7 @@ where B.o_envno > 0", guidsString, revision - 10000000);
             return from r in ds.SQL.Select(string.Format(@"select A.o_tabno, A.o_tabname, B.o_precision from dms_tabs A inner join dms_cols B
    on A.o_tabno = B.o_tabno
  where A.o_tabno in ({0}) and B.o_colname  = '{1}' and B.o_sqltype in (10, 13);", ids, columnName.Replace("'", "''")))
-                   select new TableInfo(int.Parse(r.Values[0].Data), (string)r.Values[1].Data, int.Parse(r.Values[2].Data));
+                   select new TableInfo(int.Parse(r.Values[0].Data), r.Values[1].Data, int.Parse(r.Values[2].Data));
         }
     }
 }

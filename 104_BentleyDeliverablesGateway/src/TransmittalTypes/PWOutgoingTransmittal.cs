@@ -94,7 +94,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 			{
 				Name = x.Name,
 				Id = folderGuidToId[x.Id],
-				ParentId = (x.ParentFolder != null) ? (int)folderGuidToId[x.ParentFolder.Id] : (-1),
+				ParentId = (x.ParentFolder != null) ? folderGuidToId[x.ParentFolder.Id] : (-1),
 				Uri = x.Id.ToString()
 			}).ToArray();
 		}

@@ -345,8 +345,8 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                                                         where o_origguid in ({inPart})", null)
                            .Select(row => new ProjectWiseDocumentVersionInfo
                            {
-                               DocumentGuid = Guid.Parse((string)row.Values[0].Data),
-                               OriginalGuid = Guid.Parse((string)row.Values[1].Data),
+                               DocumentGuid = Guid.Parse(row.Values[0].Data),
+                               OriginalGuid = Guid.Parse(row.Values[1].Data),
                                VersionSequence = Convert.ToInt32(row.Values[2].Data),
                            });
             return resultSet;
