@@ -55,22 +55,22 @@ namespace Bentley.Deliverables.Gateway.Helpers
             ret.CurrentUserEmail = currentUser;
             var schema = new List<PWRFIAttributeTemplate>();
            
-            var rfiPriorityAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-32, AttributeDataType.Integer), Resources.Label_RFI_Priority, PWViewColumnDataType.String)
+            var rfiPriorityAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Priority, AttributeDataType.Integer), Resources.Label_RFI_Priority, PWViewColumnDataType.String)
             {
                 ValueList = PWRFI.CreatePriorityAttributeValueList(),
                 DefaultValue = "2",
                 Role = PWRFIAttributeRole.Priority
             };
             var foundByUser = ret.InternalParticipants.Users.FirstOrDefault(u => string.Equals(u.Email, currentUser, StringComparison.InvariantCultureIgnoreCase));
-            var rfiFoundByAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-24, AttributeDataType.Integer), Resources.Label_RFI_Found_By, PWViewColumnDataType.String)
+            var rfiFoundByAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundBy, AttributeDataType.Integer), Resources.Label_RFI_Found_By, PWViewColumnDataType.String)
             {
                 DefaultValue = foundByUser != null ? $"{foundByUser.Name} {foundByUser.Surname}".Trim() : currentUser
             };
-            var rfiDateAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-16, AttributeDataType.Integer), Resources.Label_RFI_Date_Found, PWViewColumnDataType.DateTime)
+            var rfiDateAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundDate, AttributeDataType.Integer), Resources.Label_RFI_Date_Found, PWViewColumnDataType.DateTime)
             {
                 DefaultValue = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
             };
-            var rfiClassificationAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId(-40, AttributeDataType.Integer), Resources.Label_RFI_Classification, PWViewColumnDataType.String)
+            var rfiClassificationAttribute = new PWRFIAttributeTemplate(PWRFI.CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Classification, AttributeDataType.Integer), Resources.Label_RFI_Classification, PWViewColumnDataType.String)
             {
                 ValueList = PWRFI.CreateClassificationAttributeValueList(classifications),
                 IsRequired = isClassificationRequired

@@ -657,7 +657,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 if (question is not null)
                 {
                     var a = new PWRFIAttribute(
-                        CreateRfiAttributeId(-40, AttributeDataType.String, 0),
+                        CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Classification, AttributeDataType.String, 0),
                         Properties.Resources.Label_RFI_Classification,
                         m_package.ClassificationLabel)
                     {
@@ -672,7 +672,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     }
 
                     attributes.Add(new PWRFIAttribute(
-                        CreateRfiAttributeId(-32, AttributeDataType.String, 0),
+                        CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Priority, AttributeDataType.String, 0),
                         Properties.Resources.Label_RFI_Priority, ToLabel(question.Priority))
                     {
                         Role = PWRFIAttributeRole.Priority,
@@ -680,11 +680,11 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                     });
 
                     attributes.Add(new PWRFIAttribute(
-                        CreateRfiAttributeId(-24, AttributeDataType.String, 0),
+                        CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundBy, AttributeDataType.String, 0),
                         Properties.Resources.Label_RFI_Found_By, question.FoundBy));
 
                     attributes.Add(new PWRFIAttribute(
-                        CreateRfiAttributeId(-16, AttributeDataType.String, 0),
+                        CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundDate, AttributeDataType.String, 0),
                         Properties.Resources.Label_RFI_Date_Found, question.FoundDate?.ToLocalTime().ToString()));
                 }
 

@@ -188,13 +188,13 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                 if (question != null)
                 {
                     var classificationAttribute =
-                        new PWRFIAttribute(CreateRfiAttributeId(-40, AttributeDataType.String), Resources.Label_RFI_Classification, m_package.ClassificationLabel)
+                        new PWRFIAttribute(CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Classification, AttributeDataType.String), Resources.Label_RFI_Classification, m_package.ClassificationLabel)
                         {
                             ValueList = CreateClassificationAttributeValueList(m_availableClassifications, m_package.ClassificationLabel),
                             IsRequired = m_isClassificationRequired
                         };
                     
-                    var priorityAttribute = new PWRFIAttribute(CreateRfiAttributeId(-32, AttributeDataType.String), Resources.Label_RFI_Priority, ((int)question.Priority).ToString())
+                    var priorityAttribute = new PWRFIAttribute(CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.Priority, AttributeDataType.String), Resources.Label_RFI_Priority, ((int)question.Priority).ToString())
                         {
                             ValueList = CreatePriorityAttributeValueList(),
                             Role = PWRFIAttributeRole.Priority
@@ -207,8 +207,8 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
                             }
 
                             atts.Add(priorityAttribute);
-                    atts.Add(new PWRFIAttribute(CreateRfiAttributeId(-24, AttributeDataType.String), Resources.Label_RFI_Found_By, question.FoundBy));
-                    atts.Add(new PWRFIAttribute(CreateRfiAttributeId(-16, AttributeDataType.String), Resources.Label_RFI_Date_Found, question.FoundDate?.ToLocalTime().ToString()));
+                    atts.Add(new PWRFIAttribute(CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundBy, AttributeDataType.String), Resources.Label_RFI_Found_By, question.FoundBy));
+                    atts.Add(new PWRFIAttribute(CreateRfiAttributeId((int)PWOutgoingRFIStandardProperties.FoundDate, AttributeDataType.String), Resources.Label_RFI_Date_Found, question.FoundDate?.ToLocalTime().ToString()));
                 }
 
                 var tasks = new List<Task>();
