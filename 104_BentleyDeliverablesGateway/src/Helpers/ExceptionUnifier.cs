@@ -97,7 +97,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 return null;
             }
             uint? pwdmError = GetPwdmApiErrorCode(wsgError);
-            if (pwdmError == null || pwdmError.Value != 1002003001)
+            if (pwdmError == null || pwdmError.Value != Bentley.Bts.Exceptions.ErrorIdConstants.InvalidAdditionalReviewers)
             {
                 return null;
             }
@@ -115,13 +115,13 @@ namespace Bentley.Deliverables.Gateway.Helpers
         /// <returns></returns>
         public static string GetErrorMessage(uint errorCode, object data)
         {
-            if (errorCode == 1002003001)
+            if (errorCode == Bentley.Bts.Exceptions.ErrorIdConstants.InvalidAdditionalReviewers)
             {
                 var failedUsers = data as IEnumerable<UserInfo>;
                 if (failedUsers == null)
                     return Gateway.Properties.Resources.Shared_Error_MessageText;
 
-                IEnumerable<string> failedUsersAsText = failedUsers.Select(x => ((UserInfo)x).GetDisplayName());
+                IEnumerable<string> failedUsersAsText = failedUsers.Select(x => x.GetDisplayName());
                 return string.Format(Gateway.Properties.Resources.Error_Could_Not_Add_Reviewers, string.Join(@", ", failedUsersAsText));
             }
 

@@ -78,7 +78,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     catch (PwException pex)
                     {
                         logger.LogWarning(pex, "ProjectWise error id - {ErrorId}", pex.ErrorId);
-                        if ((int)pex.ErrorId == 58040)
+                        if (pex.ErrorId == ErrorCode.DMS_ERR_ACCESS_DENIED)
                         {
                             throw new ForDisplayException(Resources.ErrorFailedToExportFiles_NoAccess, pex.Message, pex);
                         }
