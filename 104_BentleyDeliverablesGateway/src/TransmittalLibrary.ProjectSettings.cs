@@ -225,8 +225,7 @@ namespace Bentley.Deliverables.Gateway
     {
       var bcKey = Guid.Parse(this.GetExistingBcProjectId(projectId, out var projectGuid));
       this.m_logger.LogTrace("Client.Operations.GetPWProjectAttributes({ConnectProjectId})", bcKey);
-      var respons = this.m_wsgClient.Operations.GetPWProjectAttributes(bcKey);
-      return respons;
+      return this.m_wsgClient.Operations.GetPWProjectAttributes(bcKey);
     }
 
     /// <summary>
@@ -245,8 +244,7 @@ namespace Bentley.Deliverables.Gateway
           throw new FormatException(Properties.Resources.Failed_To_Parse_Guid);
         }
 
-        var respons = this.m_wsgClient.Operations.GetPWProjectAttributes(bcKeyGuid);
-        return respons;
+        return this.m_wsgClient.Operations.GetPWProjectAttributes(bcKeyGuid);
       }
     }
 
@@ -258,8 +256,7 @@ namespace Bentley.Deliverables.Gateway
     public ICollection<PWAttribute> GetPWProjectAttributes(Guid bcKey)
     {
       this.m_logger.LogTrace("Client.Operations.GetPWProjectAttributes({ConnectProjectId})", bcKey);
-      var respons = this.m_wsgClient.Operations.GetPWProjectAttributes(bcKey);
-      return respons;
+      return this.m_wsgClient.Operations.GetPWProjectAttributes(bcKey);
     }
 
     public void SyncPWAttributes(int projectId, string currentPath, string currentName, string currentUri)

@@ -57,8 +57,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
         {   // gets a random number between 50 and 500
             Random rand = new Random();
             var randomNumber = rand.Next(min, max);
-            var ebObjects = Enumerable.Range(1, randomNumber).Select(i => CreateEbObject(eBObjectType, i)).ToList();
-            return ebObjects;
+            return Enumerable.Range(1, randomNumber).Select(i => CreateEbObject(eBObjectType, i)).ToList();
         }
 
         private EbObjectModel CreateEbObject(EbObjectClassType eBObjectType, int i)

@@ -97,8 +97,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                     try
                     {
                         logScope.Log($"Selecting document {docId.PersistentId} properties");
-                        var pwDocProperties = ds.Documents.Select(docId);
-                        return pwDocProperties;
+                        return ds.Documents.Select(docId);
                     }
                     catch (Exception ex)
                     {

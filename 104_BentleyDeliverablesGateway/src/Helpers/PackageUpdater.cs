@@ -566,8 +566,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             var createdPackage = DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
             createdPackage.Attributes = CreateUpdateIgnoredDocuments(createdPackage.Folders, referencedFolders, newFolders, newDocuments, packageId, createdPackage.Attributes, viewColumns);
 
-            var updateDraft = new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);
-            return updateDraft;
+            return new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);
         }
 
         public PWTransmittal Create(string repositoryId, Guid projectId, PWTransmittal newTr, string currentUser, bool forward, bool consolidate, bool newVersion)

@@ -105,8 +105,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
             using (var sr = new StreamReader( result.Value.Content ) )
             {
-                var fileContent = sr.ReadToEnd();
-                return fileContent;
+                return sr.ReadToEnd();
             }
         }
 
