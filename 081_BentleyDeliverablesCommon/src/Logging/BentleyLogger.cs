@@ -181,8 +181,7 @@ namespace Bentley.Deliverables.Common.Logging
 
         public IDisposable BeginScope<TState>(TState state)
         {
-            var scope = new TemporaryLoggerScope(m_activeScopes, state?.ToString() ?? string.Empty);
-            return scope;
+            return new TemporaryLoggerScope(m_activeScopes, state?.ToString() ?? string.Empty);
         }
 
         private readonly string m_categoryName;
