@@ -137,9 +137,7 @@ namespace Bentley.Deliverables.Gateway
 
         private string GetRecipientInfo(string name, string surname, string email, string companyName)
         {
-            var recipientInfo = string.Format("{0}{1}", !string.IsNullOrEmpty(name) && !string.IsNullOrEmpty(surname) ? string.Format("{0} {1}", name, surname) : email, companyName != null ? ", " + companyName : "");
-
-            return recipientInfo;
+            return string.Format("{0}{1}", !string.IsNullOrEmpty(name) && !string.IsNullOrEmpty(surname) ? string.Format("{0} {1}", name, surname) : email, companyName != null ? ", " + companyName : "");
         }
 
         private RFIResponseStates ConvertLastResponseStatusToRFIResponseStates(LastAnswerStatus status)

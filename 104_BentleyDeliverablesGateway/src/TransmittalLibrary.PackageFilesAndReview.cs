@@ -181,9 +181,7 @@ namespace Bentley.Deliverables.Gateway
         public ICollection<BTSTypes.Operations.TaskInformation> CheckIssuingStatus(ILogContext logScope, PackageId transmittalUri)
         {
             logScope.Log("Client.Operations.CheckIssuingStatus ({0})", transmittalUri);
-            var tasks = m_wsgClient.Operations.CheckIssuingStatus(transmittalUri.BentleyConnectKey, transmittalUri.Id);
-
-            return tasks;
+            return m_wsgClient.Operations.CheckIssuingStatus(transmittalUri.BentleyConnectKey, transmittalUri.Id);
         }
 
         public void SendDraftForReview(ILogContext logScope, PackageId transmittalUri, Guid participantIdGuid, string comment)

@@ -102,9 +102,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 return null;
             }
 
-            var users = additionalData.ToObject(typeof(IEnumerable<UserInfo>));
-
-            return users;
+            return additionalData.ToObject(typeof(IEnumerable<UserInfo>));
         }
 
         /// <summary>

@@ -172,9 +172,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             }
 
             logScope.Log("Client.Uploads.CommitUpload ({0}, {1})", repositoryId, uploadId);
-            var documentGuid = server.Uploads.CommitUpload(repositoryId, uploadId);
-
-            return documentGuid;
+            return server.Uploads.CommitUpload(repositoryId, uploadId);
         }
 
         private static BlobClientOptions ExponentialRetryOptions()

@@ -651,9 +651,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
             var createdPackage = DraftTransmittal.GetDraftPackage(m_logScope, m_wsgClientMinimalTree, packageId);
             createdPackage.Attributes = CreateUpdateIgnoredDocuments(createdPackage.Folders, referencedFolders, newFolders, newDocuments, packageId, createdPackage.Attributes, viewColumns);
 
-            PWOutgoingTransmittal createdDraft = new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);
-
-            return createdDraft;
+            return new PWOutgoingTransmittal(repositoryId, createdPackage, currentUser);
         }
 
         private OutgoingPackage PackageFrom(PWTransmittal pwTransmittal)
