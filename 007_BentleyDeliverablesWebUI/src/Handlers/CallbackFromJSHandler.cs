@@ -499,7 +499,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 {
                     using (var session = ActivateSession())
                     {
-                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, 39);
+                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, (int)ProjectWise.Document.Buffer.Property.ItemFlags);
                     }
                 }
 
@@ -525,7 +525,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 {
                     using (var session = ActivateSession())
                     {
-                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, 9);
+                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, (int)ProjectWise.Document.Buffer.Property.ItemType);
                     }
                 }
 
@@ -551,7 +551,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 {
                     using (var session = ActivateSession())
                     {
-                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, 2);
+                        documents = ProjectWiseDocumentsProperties.GetDocumentsIntegerProperty(documentGuids, (int)ProjectWise.Document.Buffer.Property.VersionNumber);
                     }
                 }
 
@@ -575,7 +575,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 {
                     using (var session = ActivateSession())
                     {
-                        documents = ProjectWiseDocumentsProperties.GetDocumentsStringProperty(documentGuids, 21);
+                        documents = ProjectWiseDocumentsProperties.GetDocumentsStringProperty(documentGuids, (int)ProjectWise.Document.Buffer.Property.FileName);
                     }
                 }
 
@@ -599,7 +599,7 @@ namespace Bentley.Deliverables.WebUI.Handlers
                 {
                     using (var session = ActivateSession())
                     {
-                        documents = ProjectWiseDocumentsProperties.GetDocumentsStringProperty(documentGuids, 20);
+                        documents = ProjectWiseDocumentsProperties.GetDocumentsStringProperty(documentGuids, (int)ProjectWise.Document.Buffer.Property.Name);
                     }
                 }
 
