@@ -558,8 +558,8 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
                     if (pwAttribute.FileSystemAssociation != AttributeFileAssociation.None)
                     {
-                        var type2 = GetFileSystemAttribute(pwAttribute.FileSystemAssociation);
-                        requests.Add(m_wsgClient.ProjectSetItemAttributeTemplateAttributes.CreateRequest(m_repositoryId, typeof(FileSystemAttributeType).Name, AttributeDataType.Integer, ((int)type2).ToString(), request.TemporaryId, projectPackageItemAttributeTemplatesSet.Id, WsgProjGuid));
+                        var fileSystemAttributeType = GetFileSystemAttribute(pwAttribute.FileSystemAssociation);
+                        requests.Add(m_wsgClient.ProjectSetItemAttributeTemplateAttributes.CreateRequest(m_repositoryId, typeof(FileSystemAttributeType).Name, AttributeDataType.Integer, ((int)fileSystemAttributeType).ToString(), request.TemporaryId, projectPackageItemAttributeTemplatesSet.Id, WsgProjGuid));
                     }
                 }
             }

@@ -105,9 +105,9 @@ namespace Bentley.Deliverables.Gateway.RefHealing
             if (documentIds.Length != exportInfoList.Count)
                 throw new Exception(Resources.ProjectWiseFileExport_GetGiveOutOperationInfo_One_or_more_documents_are_unavailable_for_packing);
 
-            int xx = 0;
+            int documentIndex = 0;
             foreach (var info in exportInfoList)
-                info.Document = documentIds[xx++];
+                info.Document = documentIds[documentIndex++];
 
             return exportInfoList.ToDictionary(k => k.Document, v => v);
         }
@@ -219,21 +219,21 @@ namespace Bentley.Deliverables.Gateway.RefHealing
 
             string[] docFolders = docInfo.SubFolder.Split(new[] { System.IO.Path.DirectorySeparatorChar }, StringSplitOptions.RemoveEmptyEntries);
             string[] refDocFolders = refDocInfo.SubFolder.Split(new[] { System.IO.Path.DirectorySeparatorChar }, StringSplitOptions.RemoveEmptyEntries);
-            int xx = 0, yy = 0;
-            for (; xx < docFolders.Length && yy < refDocFolders.Length; xx++, yy++)
+            int docFolderIndex = 0, refDocFolderIndex = 0;
+            for (; docFolderIndex < docFolders.Length && refDocFolderIndex < refDocFolders.Length; docFolderIndex++, refDocFolderIndex++)
             {
-                if (string.Compare(docFolders[xx], refDocFolders[yy], StringComparison.OrdinalIgnoreCase) != 0)
+                if (string.Compare(docFolders[docFolderIndex], refDocFolders[refDocFolderIndex], StringComparison.OrdinalIgnoreCase) != 0)
                     break;
             }
 
             string relativeFolderPath = "";
-            for (; xx < docFolders.Length; xx++)
+            for (; docFolderIndex < docFolders.Length; docFolderIndex++)
             {
                 relativeFolderPath = System.IO.Path.Combine(relativeFolderPath, "..");
             }
-            for (; yy < refDocFolders.Length; yy++)
+            for (; refDocFolderIndex < refDocFolders.Length; refDocFolderIndex++)
             {
-                relativeFolderPath = System.IO.Path.Combine(relativeFolderPath, refDocFolders[yy]);
+                relativeFolderPath = System.IO.Path.Combine(relativeFolderPath, refDocFolders[refDocFolderIndex]);
             }
 
             path = System.IO.Path.Combine(relativeFolderPath, refDocInfo.FileName);
