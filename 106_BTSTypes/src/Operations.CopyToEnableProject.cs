@@ -26,14 +26,12 @@ namespace BTSTypes
 
         public void CopyProjectCoverLetterTemplates(Repository repository, string bcKey1, Guid sourceProjectId, string bcKey2, Guid targetProjectId, bool resetDefault, string authenticationToken = null)
         {
-            Client dest = m_client;
             string sourceId = sourceProjectId.ToString();
-            Project sourceProject = dest.Get<Project>(sourceId, p => new { CoverLetterTemplates = from clt in p.CoverLetterTemplates
+            Project sourceProject = m_client.Get<Project>(sourceId, p => new { CoverLetterTemplates = from clt in p.CoverLetterTemplates
 
                                                                                                  select new { clt, clt.File } }, bcKey1, authenticationToken);
-            Client dest1 = m_client;
             string targetId = targetProjectId.ToString();
-            Project targetProject = dest1.Get<Project>(targetId, p => new { CoverLetterTemplates = from clt in p.CoverLetterTemplates
+            Project targetProject = m_client.Get<Project>(targetId, p => new { CoverLetterTemplates = from clt in p.CoverLetterTemplates
 
                                                                                                   select new { clt, clt.File } }, bcKey2, authenticationToken);
 
