@@ -63,12 +63,12 @@ namespace Bentley.Deliverables.Gateway.Helpers
 
         public static Guid GetPWDocId(string externalId, IEnumerable<BTSTypes.Operation.GetDraft.FileBindingInfo> bindings)
         {
-            IEnumerable<FileBinding> bindings2 = null;
+            IEnumerable<FileBinding> fileBindings = null;
             if (bindings != null)
             {
-                bindings2 = bindings.Select(b => new FileBinding() { BindingType = b.BindingType, BindingUrl = b.BindingUrl, Id = b.Id, Revision = b.Revision });
+                fileBindings = bindings.Select(b => new FileBinding() { BindingType = b.BindingType, BindingUrl = b.BindingUrl, Id = b.Id, Revision = b.Revision });
             }
-            return GetPWDocId(externalId, bindings2);
+            return GetPWDocId(externalId, fileBindings);
         }
 
         public static Guid GetPWDocId(IEnumerable<FileBinding> bindings)
