@@ -64,26 +64,26 @@ namespace Bentley.ProjectWise.ConnectIntegration
             }
         }
 
-        private PropertyChangedEventHandler PropertyChanged_dummy; public virtual event PropertyChangedEventHandler PropertyChanged
+        private PropertyChangedEventHandler m_propertyChanged; public virtual event PropertyChangedEventHandler PropertyChanged
         {
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
             add
             {
-                PropertyChanged_dummy = (System.ComponentModel.PropertyChangedEventHandler)System.Delegate.Combine(PropertyChanged_dummy, value);
+                m_propertyChanged = (System.ComponentModel.PropertyChangedEventHandler)System.Delegate.Combine(m_propertyChanged, value);
             }
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
             remove
             {
-                PropertyChanged_dummy = (System.ComponentModel.PropertyChangedEventHandler)System.Delegate.Remove(PropertyChanged_dummy, value);
+                m_propertyChanged = (System.ComponentModel.PropertyChangedEventHandler)System.Delegate.Remove(m_propertyChanged, value);
             }
         }
 
-        protected virtual void raise_PropertyChanged(object value0, System.ComponentModel.PropertyChangedEventArgs value1)
+        protected virtual void raise_PropertyChanged(object sender, System.ComponentModel.PropertyChangedEventArgs e)
         {
-            System.ComponentModel.PropertyChangedEventHandler handler = PropertyChanged_dummy;
+            System.ComponentModel.PropertyChangedEventHandler handler = m_propertyChanged;
             if (handler != null)
             {
-                handler(value0, value1);
+                handler(sender, e);
             }
         }
 
