@@ -16,11 +16,11 @@ namespace ConnectProjectsIntegration.Main
 	{
 		public virtual event PropertyChangedEventHandler PropertyChanged;
 		[SpecialName]
-		protected virtual void raise_PropertyChanged(object value0, PropertyChangedEventArgs value1)
+		protected virtual void raise_PropertyChanged(object sender, PropertyChangedEventArgs e)
 		{
-			PropertyChangedEventHandler h = PropertyChanged;
+			PropertyChangedEventHandler handler = PropertyChanged;
 			
-			if (h != null) h(value0, value1);
+			if (handler != null) handler(sender, e);
 		}
 		
 		private Guid m_pwProjectGuid = default(Guid);
