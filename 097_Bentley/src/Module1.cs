@@ -9,42 +9,42 @@ internal unsafe class Module1
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "CreateLogger2", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern Bentley.ProjectWise.Logging.ILogger* CreateLogger2(char* A_0);
+  internal static extern Bentley.ProjectWise.Logging.ILogger* CreateLogger2(char* nameSpace);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "GetLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern Bentley.ProjectWise.Logging.ILogger* GetLogger(char* A_0);
+  internal static extern Bentley.ProjectWise.Logging.ILogger* GetLogger(char* nameSpace);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "DestroyUncachedLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int ReleaseLogger(Bentley.ProjectWise.Logging.ILogger* A_0);
+  internal static extern int DestroyUncachedLogger(Bentley.ProjectWise.Logging.ILogger* logger);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ReleaseLogger", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int ReferenceLogger(Bentley.ProjectWise.Logging.ILogger* A_0);
+  internal static extern int ReleaseLogger(Bentley.ProjectWise.Logging.ILogger* logger);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ActivateCustomProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int ProviderRefCount(Bentley.ProjectWise.Logging.ILogProvider* A_0);
+  internal static extern int ActivateCustomProvider(Bentley.ProjectWise.Logging.ILogProvider* provider);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "ActivateProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int ConfigureProvider(Bentley.ProjectWise.Logging.LoggingProviderType A_0, uint A_1);
+  internal static extern int ActivateProvider(Bentley.ProjectWise.Logging.LoggingProviderType type, uint flags);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "LoggerExists", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int LoggerExists(char* A_0);
+  internal static extern int LoggerExists(char* nameSpace);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "DeactivateProvider", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int GetLastStatus();
+  internal static extern int DeactivateProvider();
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "IsInitialized", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
@@ -65,12 +65,12 @@ internal unsafe class Module1
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "SetLoggerSeverity", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern int SetLoggerSeverity(char* A_0, Bentley.ProjectWise.Logging.SEVERITY A_1);
+  internal static extern int SetLoggerSeverity(char* nameSpace, Bentley.ProjectWise.Logging.SEVERITY severity);
 
   [DllImport("Bentley.Utilities.Internal.Logging.Impl", EntryPoint = "SetMaxMessageSize", CallingConvention = CallingConvention.StdCall, SetLastError = true)]
   [MethodImpl(MethodImplOptions.Unmanaged)]
   [SuppressUnmanagedCodeSecurity]
-  internal static extern uint ConvertWin32Error(uint A_0);
+  internal static extern uint SetMaxMessageSize(uint size);
 
   internal static int InitializeProxy(Bentley.ProjectWise.Logging.Managed.LogProviderProxy* t)
   {
@@ -86,12 +86,12 @@ internal unsafe class Module1
   {
     if (IntPtr.Zero != (IntPtr) (void*) nameSpace)
     {
-      int num;
-      IntPtr zero = new IntPtr(0);
-      num = GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).CreateLogger(new string(nameSpace), ref zero);
-      if (0 != num)
-        return num;
-      *ppContext = (Bentley.ProjectWise.Logging.ILogProviderContext*) zero.ToPointer();
+      int status;
+      IntPtr context = new IntPtr(0);
+      status = GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).CreateLogger(new string(nameSpace), ref context);
+      if (0 != status)
+        return status;
+      *ppContext = (Bentley.ProjectWise.Logging.ILogProviderContext*) context.ToPointer();
       return 0;
     }
     return 22;
@@ -99,16 +99,16 @@ internal unsafe class Module1
 
   internal static int DestroyProxyLogger(Bentley.ProjectWise.Logging.Managed.LogProviderProxy* t, Bentley.ProjectWise.Logging.ILogProviderContext* pContext)
   {
-    IntPtr num = new IntPtr((void*) pContext);
-    return GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).DestroyLogger(num);
+    IntPtr context = new IntPtr((void*) pContext);
+    return GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).DestroyLogger(context);
   }
 
   internal static void LogProxyMessage(Bentley.ProjectWise.Logging.Managed.LogProviderProxy* t, Bentley.ProjectWise.Logging.ILogProviderContext* pContext, Bentley.ProjectWise.Logging.SEVERITY severity, char* msg)
   {
     if (IntPtr.Zero == (IntPtr) (void*) msg)
       return;
-    IntPtr num = new IntPtr((void*) pContext);
-    GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).LogMessage(num, (Bentley.ProjectWise.Logging.Managed.SEVERITY) severity, new string(msg));
+    IntPtr context = new IntPtr((void*) pContext);
+    GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).LogMessage(context, (Bentley.ProjectWise.Logging.Managed.SEVERITY) severity, new string(msg));
   }
 
   internal static int SetProxyOption(Bentley.ProjectWise.Logging.Managed.LogProviderProxy* t, char* attribName, char* attribValue)
@@ -128,15 +128,15 @@ internal unsafe class Module1
   [return: MarshalAs(UnmanagedType.U1)]
   internal static bool IsProxySeverityEnabled(Bentley.ProjectWise.Logging.Managed.LogProviderProxy* t, Bentley.ProjectWise.Logging.ILogProviderContext* pContext, Bentley.ProjectWise.Logging.SEVERITY severity)
   {
-    IntPtr num = new IntPtr((void*) pContext);
-    return GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).IsSeverityEnabled(num, (Bentley.ProjectWise.Logging.Managed.SEVERITY) severity);
+    IntPtr context = new IntPtr((void*) pContext);
+    return GetProxyProvider((ProxyHandle*) ((byte*) t + 4)).IsSeverityEnabled(context, (Bentley.ProjectWise.Logging.Managed.SEVERITY) severity);
   }
 
   [SecuritySafeCritical]
   internal static Bentley.ProjectWise.Logging.Managed.LogProviderBase GetProxyProvider(ProxyHandle* t)
   {
-    IntPtr num = new IntPtr(*(int*) (void*) t);
-    GCHandle gcHandle = (GCHandle) num;
+    IntPtr handle = new IntPtr(*(int*) (void*) t);
+    GCHandle gcHandle = (GCHandle) handle;
     return (Bentley.ProjectWise.Logging.Managed.LogProviderBase) gcHandle.Target;
   }
 
@@ -144,8 +144,8 @@ internal unsafe class Module1
   [SecurityCritical]
   internal static void FreeProxyHandle(ProxyHandle* t)
   {
-    IntPtr num = new IntPtr(*(int*) (void*) t);
-    GCHandle gcHandle = (GCHandle) num;
+    IntPtr handle = new IntPtr(*(int*) (void*) t);
+    GCHandle gcHandle = (GCHandle) handle;
     gcHandle.Free();
     *(int*) t = 0;
   }

@@ -11,7 +11,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns></returns>
         public static unsafe int ActivateProvider(LogProviderBase provider)
         {
-            return NativeLogging.ProviderRefCount((ILogProvider*)provider.Handle.ToPointer());
+            return NativeLogging.ActivateCustomProvider((ILogProvider*)provider.Handle.ToPointer());
         }
 
         /// <summary>
@@ -22,7 +22,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns></returns>
         public static int ActivateProvider(LoggingProviderType type, uint flags)
         {
-            return NativeLogging.ConfigureProvider((Legacy::LoggingProviderType)type, flags);
+            return NativeLogging.ActivateProvider((Legacy::LoggingProviderType)type, flags);
         }
 
         /// <summary>
@@ -32,7 +32,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns></returns>
         public static int ActivateProvider(LoggingProviderType type)
         {
-            return NativeLogging.ConfigureProvider((Legacy::LoggingProviderType)type, 0);
+            return NativeLogging.ActivateProvider((Legacy::LoggingProviderType)type, 0);
         }
 
         /// <summary>
@@ -41,7 +41,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns></returns>
         public static int DeactivateProvider()
         {
-            return NativeLogging.GetLastStatus();
+            return NativeLogging.DeactivateProvider();
         }
 
         /// <summary>
@@ -65,7 +65,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns></returns>
         public static uint SetMaxMessageSize(uint size)
         {
-            return NativeLogging.ConvertWin32Error(size);
+            return NativeLogging.SetMaxMessageSize(size);
         }
 
         /// <summary>

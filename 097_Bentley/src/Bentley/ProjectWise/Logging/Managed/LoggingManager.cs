@@ -19,7 +19,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns>a return code</returns>
         public static unsafe int DestroyUncachedLogger(ILogger logger)
         {
-            return NativeLogging.ReleaseLogger((Legacy::ILogger*)logger.Handle.ToPointer());
+            return NativeLogging.DestroyUncachedLogger((Legacy::ILogger*)logger.Handle.ToPointer());
         }
 
         /// <summary>
@@ -29,7 +29,7 @@ namespace Bentley.ProjectWise.Logging.Managed
         /// <returns>0 = sucess, 1 = logger not found, -1 = invalid arg</returns>
         public static unsafe int ReleaseLogger(ILogger logger)
         {
-            return NativeLogging.ReferenceLogger((Legacy::ILogger*)logger.Handle.ToPointer());
+            return NativeLogging.ReleaseLogger((Legacy::ILogger*)logger.Handle.ToPointer());
         }
     }
 }
