@@ -15,19 +15,19 @@ namespace b
         [SecuritySafeCritical]
         internal void AddHandler(EventHandler handler)
         {
-            bool semaphore = false;
+            bool lockTaken = false;
             RuntimeHelpers.PrepareConstrainedRegions();
             try
             {
                 RuntimeHelpers.PrepareConstrainedRegions();
-                Monitor.Enter(@lock, ref semaphore);
+                Monitor.Enter(@lock, ref lockTaken);
                 RuntimeHelpers.PrepareDelegate(handler);
 
                 Push(handler);
             }
             finally
             {
-                if (semaphore)
+                if (lockTaken)
                 {
                     Monitor.Exit(@lock);
                 }
@@ -52,12 +52,12 @@ namespace b
         [SecurityCritical]
         private void SingletonDomainUnload(object source, EventArgs arguments)
         {
-            bool semaphore = false;
+            bool lockTaken = false;
             RuntimeHelpers.PrepareConstrainedRegions();
             try
             {
                 RuntimeHelpers.PrepareConstrainedRegions();
-                Monitor.Enter(@lock, ref semaphore);
+                Monitor.Enter(@lock, ref lockTaken);
                 IEnumerator iterator = GetEnumerator();
                 try
                 {
@@ -77,7 +77,7 @@ namespace b
             }
             finally
             {
-                if (semaphore)
+                if (lockTaken)
                 {
                     Monitor.Exit(@lock);
                 }
