@@ -188,18 +188,18 @@ namespace b {
     [System.Security.SecuritySafeCritical]
     internal void AddHandler (System.EventHandler handler)
     {
-      bool flag = false;
+      bool lockTaken = false;
       System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
       try
       {
         System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
-        System.Threading.Monitor.Enter (@lock, ref flag);
+        System.Threading.Monitor.Enter (@lock, ref lockTaken);
         System.Runtime.CompilerServices.RuntimeHelpers.PrepareDelegate (handler);
         Push (handler);
       }
       finally
       {
-        if (flag)
+        if (lockTaken)
         {
           System.Threading.Monitor.Exit (@lock);
         }
@@ -227,11 +227,11 @@ namespace b {
     ]
     private void SingletonDomainUnload (object source, System.EventArgs arguments)
     {
-      bool flag = false;
+      bool lockTaken = false;
       System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
       try {
         System.Runtime.CompilerServices.RuntimeHelpers.PrepareConstrainedRegions();
-        System.Threading.Monitor.Enter (@lock, ref flag);
+        System.Threading.Monitor.Enter (@lock, ref lockTaken);
         System.Collections.IEnumerator enumerator = base.GetEnumerator();
         try
         {
@@ -252,7 +252,7 @@ namespace b {
       }
       finally
       {
-        if (flag)
+        if (lockTaken)
         {
           System.Threading.Monitor.Exit (@lock);
         }
