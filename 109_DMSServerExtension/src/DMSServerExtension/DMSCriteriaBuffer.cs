@@ -19,7 +19,7 @@ namespace DMSServerExtension
         public DmsCriteriaBuffer ( ulong dmsH )
             {
             m_dmsH = dmsH;
-            m_hBuffer = (_DMSBUFFER *)null;
+            m_hBuffer = null;
 
             m_disposed = false;
             m_owned = true;

@@ -158,7 +158,7 @@ namespace DMSServerExtension
         
         public virtual _DMSBUFFER* GetBuffer()
             {
-            return ( _DMSBUFFER *)null;
+            return null;
             }
 
         public virtual uint GetCount()

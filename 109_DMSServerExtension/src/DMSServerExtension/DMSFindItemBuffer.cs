@@ -26,12 +26,12 @@ namespace DMSServerExtension
 
         public DmsFindItemBuffer ( ulong dmsH, WrappedFindItemsData* findItemsData)
             {            
-            m_findItemsData = (WrappedFindItemsData *)null;
-            m_hResults = (_FINDDOC_RESULTS *)null;
-            m_resultColumns = (_ItemPropertyReference *)null;
+            m_findItemsData = null;
+            m_hResults = null;
+            m_resultColumns = null;
             m_resultColumnCount = 0u;
 
-            if (! ((WrappedFindItemsData *)null == findItemsData))
+            if (! (null == findItemsData))
                 {                         
                     m_findItemsData = findItemsData;
                     Interlocked.Increment( ref *(int*)findItemsData );
@@ -43,20 +43,20 @@ namespace DMSServerExtension
 
             m_dmsH = dmsH;
             m_disposed = false;
-            m_propToColumn = (ValueType[])null;
+            m_propToColumn = null;
             m_propCount = 0u;
             }
 
         public virtual _DMSBUFFER* GetBuffer()
             {
-            return ( _DMSBUFFER*)null;
+            return null;
             }
 
 
         public virtual uint GetCount()
             {
             _FINDDOC_RESULTS *findResults = m_hResults;
-            if ( !( findResults == ( _FINDDOC_RESULTS *)null ) )
+            if ( !( findResults == null ) )
                 {
                 return findResults->ulCount;
                 }
@@ -82,10 +82,10 @@ namespace DMSServerExtension
             {
             if ( !m_initialized )
                 {
-                if ( !( m_hResults == ( _FINDDOC_RESULTS *)null ) )
+                if ( !( m_hResults == null ) )
                     {
                     _ItemPropertyReference *properties = m_resultColumns;
-                    if ( !( properties == ( _ItemPropertyReference *)null ) )
+                    if ( !( properties == null ) )
                         {
                         uint i = 0u;
                         if ( 0u < m_resultColumnCount )
@@ -93,10 +93,10 @@ namespace DMSServerExtension
                             byte *propsPtr = ( byte *)properties + 8;
                             do
                                 {
-                                uint property_1 = (uint)*(int*)propsPtr;
-                                if ( m_propCount <= property_1 )
+                                uint propertyId = (uint)*(int*)propsPtr;
+                                if ( m_propCount <= propertyId )
                                     {
-                                    m_propCount = property_1 + 1u;
+                                    m_propCount = propertyId + 1u;
                                     }
                                 ++i;
                                 propsPtr += 16;
@@ -110,7 +110,7 @@ namespace DMSServerExtension
                             {
                             do
                                 {
-                                m_propToColumn[property] = ((System.ValueType)( -1 ));
+                                m_propToColumn[property] = -1;
                                 ++property;
                                 }
                             while ( property < m_propToColumn.Length );
@@ -121,7 +121,7 @@ namespace DMSServerExtension
                             byte *propsPtr = ( byte *)m_resultColumns + 8;
                             do
                                 {
-                                m_propToColumn[*(int*)propsPtr] = ((System.ValueType)( System.Convert.ToInt32( column )));
+                                m_propToColumn[*(int*)propsPtr] = System.Convert.ToInt32( column );
                                 ++column;
                                 propsPtr += 16;
                                 }
@@ -141,20 +141,20 @@ namespace DMSServerExtension
             if ( false==m_disposed )
                 {
                 WrappedFindItemsData* findItemsData = m_findItemsData;
-                if ( !( findItemsData == ( WrappedFindItemsData *)null ) )
+                if ( !( findItemsData == null ) )
                     {
-                    WrappedFindItemsData* p = ( WrappedFindItemsData *)findItemsData;
+                    WrappedFindItemsData* p = findItemsData;
                     int result = 
                     Interlocked.Decrement( ref *(int *)p );
-                    if ( 0 == result && !( p == ( WrappedFindItemsData *)null) )                         
+                    if ( 0 == result && !( p == null) )                         
                         {
                             WrappedFindItemsData.Destroy(p);
                             new_delete.operator_delete(p);
                         }
-                    m_findItemsData = ( WrappedFindItemsData *)null;
+                    m_findItemsData = null;
                     }
-                m_hResults = ( _FINDDOC_RESULTS *)null;
-                m_resultColumns = ( _ItemPropertyReference *)null;
+                m_hResults = null;
+                m_resultColumns = null;
                 GC.SuppressFinalize( this );
                 m_disposed = true;
                 }

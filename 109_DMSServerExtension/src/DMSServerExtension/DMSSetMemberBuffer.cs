@@ -23,16 +23,16 @@ namespace DMSServerExtension
             {
             if ( false==m_disposed)
                 {
-                if ( !( m_ids == ( dms_docid_stc *)null ) )
+                if ( !( m_ids == null ) )
                     {
                         new_delete.operator_delete_array(m_ids);
                     }
-                if ( !( m_guids == ( _GUID *)null ) )
+                if ( !( m_guids == null ) )
                     {
                         new_delete.operator_delete_array(m_guids);
                     }
-                m_ids = ( dms_docid_stc *)null;
-                m_guids = ( _GUID *)null;
+                m_ids = null;
+                m_guids = null;
                 m_disposed = true;
                 }
 
