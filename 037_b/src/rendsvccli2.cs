@@ -72,13 +72,13 @@ abstract public class aaApi {
     unsafe public static string GetLastErrorMessage()
     {
         var ptr = Module1.aaApi_GetLastErrorMessage();
-        return (ptr == null) ? (string) null : new string(ptr) ;
+        return (ptr == null) ? null : new string(ptr) ;
     }
 
     unsafe public static string GetLastErrorDetail()
     {
         var ptr = Module1.aaApi_GetLastErrorDetail();
-        return (ptr == null) ? (string) null : new string(ptr);
+        return (ptr == null) ? null : new string(ptr);
     }
 
     unsafe public static string GetCurrentUserName()
@@ -86,7 +86,7 @@ abstract public class aaApi {
         if ( 1 != Module1.aaApi_SelectUser( Module1.aaApi_GetCurrentUserId() ) )
             return null;
         var ptr = Module1.aaApi_GetUserStringProperty( 2, 0);
-        return (ptr == null) ? (string) null : new string(ptr);
+        return (ptr == null) ? null : new string(ptr);
     }
 }
 
