@@ -76,8 +76,7 @@ namespace Bentley.ProjectWise.ConnectIntegration.PortalPreview
 
             public Uri GetPortalUrl()
             {
-                Uri connectPortalUrl = this.m_portalPreviewCore.GetPortalUrl(this.m_selectedItem);
-                return connectPortalUrl;
+                return this.m_portalPreviewCore.GetPortalUrl(this.m_selectedItem);
             }
         }
     }

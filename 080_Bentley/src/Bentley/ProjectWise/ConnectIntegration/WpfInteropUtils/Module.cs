@@ -130,9 +130,8 @@ namespace Bentley.ProjectWise.ConnectIntegration.WpfInteropUtils
                 case 0x4203:
                     {
                         int iFalseOrTrue = (HwndSourceExtensions.HandleAncestorKeyboardMnemonic(this.m_hwndSource, (tagMSG*)lParam.ToPointer())) ? 1 : 0;
-                        IntPtr inv = new IntPtr(iFalseOrTrue);
                         handled = true;
-                        return inv;
+                        return new IntPtr(iFalseOrTrue);
                     }
                 default:
                     break;
