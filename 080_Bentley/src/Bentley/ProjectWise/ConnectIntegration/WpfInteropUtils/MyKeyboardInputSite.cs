@@ -22,17 +22,17 @@ namespace Bentley.ProjectWise.ConnectIntegration.WpfInteropUtils
 
         public virtual unsafe bool OnNoMoreTabStops(TraversalRequest request)
         {
-            int iModifier = 
+            int forward = 
             (
                 (request.FocusNavigationDirection == FocusNavigationDirection.Next)
                 ||
                 (request.FocusNavigationDirection == FocusNavigationDirection.Down)
             ) ? 1 : 0;
 
-            int iTabOutModifier = (iModifier != 0) ? 0 : 1;
+            int previous = (forward != 0) ? 0 : 1;
 
             // WM_NEXTDLGCTL moves keyboard focus to the next or previous control of the parent.
-            Module1.PostMessageW(m_parentHwnd, 0x28, (uint)iTabOutModifier, 0);
+            Module1.PostMessageW(m_parentHwnd, 0x28, (uint)previous, 0);
 
             return true;
         }
