@@ -202,8 +202,7 @@ namespace ProjectWise
         {
             get
             {
-                IntPtr handle = new IntPtr(_Handle);
-                return handle;
+                return new IntPtr(_Handle);
             }
 
             internal set

@@ -18,8 +18,7 @@ namespace ProjectWise.SqlQuery
         {
             using (ActiveDatasourceSwitch auto = new ActiveDatasourceSwitch(ds.Handle))
             {
-                string result = new string(Module1.aaApi_SqlSelectDataBufGetValue(Handle, (int)rowIdx, (int)columnIdx));
-                return result;
+                return new string(Module1.aaApi_SqlSelectDataBufGetValue(Handle, (int)rowIdx, (int)columnIdx));
             }
         }
 
