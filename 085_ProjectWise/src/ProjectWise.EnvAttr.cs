@@ -768,10 +768,10 @@ namespace ProjectWise
 		
 		private unsafe void Assign(Moniker tempMoniker)
 		{
-			void* ptr;
-			ptr = tempMoniker._Handle;
+			void* handle;
+			handle = tempMoniker._Handle;
 			tempMoniker._Handle = (void*)0;
-			_Handle = ptr;
+			_Handle = handle;
 		}
 
 		private static uint CreateFlags
