@@ -120,31 +120,31 @@ namespace DmxImportExport
 
 			// "OK" translation
 			LoadString(handle, OK_CAPTION, buf, buf.Capacity);
-			string s3 = buf.ToString();
+			string okCaption = buf.ToString();
 
 			// "Cancel" translation
 			LoadString(handle, CANCEL_CAPTION, buf, buf.Capacity);
-			string s4 = buf.ToString();		
+			string cancelCaption = buf.ToString();		
 
 			// "Abort" translation
 			LoadString(handle, ABORT_CAPTION, buf, buf.Capacity);
-			string s5 = buf.ToString();
+			string abortCaption = buf.ToString();
 
 			// "Retry" translation
 			LoadString(handle, RETRY_CAPTION, buf, buf.Capacity);
-			string s6 = buf.ToString();
+			string retryCaption = buf.ToString();
 
 			// "Ignore" translation
 			LoadString(handle, IGNORE_CAPTION, buf, buf.Capacity);
-			string s7 = buf.ToString();
+			string ignoreCaption = buf.ToString();
 
 			// "Yes" translation
 			LoadString(handle, YES_CAPTION, buf, buf.Capacity);
-			string s8 = buf.ToString();
+			string yesCaption = buf.ToString();
 
 			// "No" translation
 			LoadString(handle, NO_CAPTION, buf, buf.Capacity);
-			string s9 = buf.ToString();
+			string noCaption = buf.ToString();
 
 			// setup the form
 			CancelButton = null;
@@ -156,11 +156,11 @@ namespace DmxImportExport
 					//setup the buttons and form
 					m_leftButton.Hide();
 					
-					m_midButton.Text = s3;
+					m_midButton.Text = okCaption;
 					m_midButton.DialogResult = DialogResult.OK;
 					m_midButton.Show();
 
-					m_rightButton.Text = s4;
+					m_rightButton.Text = cancelCaption;
 					m_rightButton.DialogResult = DialogResult.Cancel;
 					m_rightButton.Show();
 					
@@ -174,7 +174,7 @@ namespace DmxImportExport
 					m_leftButton.Hide();
 					m_midButton.Hide();
 
-					m_rightButton.Text = s3;
+					m_rightButton.Text = okCaption;
 					m_rightButton.DialogResult = DialogResult.OK;
 					m_rightButton.Show();
 					
@@ -184,15 +184,15 @@ namespace DmxImportExport
 					break;
 
 				case System.Windows.Forms.MessageBoxButtons.AbortRetryIgnore:
-					m_leftButton.Text = s5;
+					m_leftButton.Text = abortCaption;
 					m_leftButton.DialogResult = DialogResult.Abort;
 					m_leftButton.Show();
 
-					m_midButton.Text = s6;
+					m_midButton.Text = retryCaption;
 					m_midButton.DialogResult = DialogResult.Retry;
 					m_midButton.Show();
 
-					m_rightButton.Text = s7;
+					m_rightButton.Text = ignoreCaption;
 					m_rightButton.DialogResult = DialogResult.Ignore;
 					m_rightButton.Show();
 
@@ -203,11 +203,11 @@ namespace DmxImportExport
 				case System.Windows.Forms.MessageBoxButtons.RetryCancel:
 					//setup the buttons
 					m_leftButton.Hide();
-					m_midButton.Text = s6;
+					m_midButton.Text = retryCaption;
 					m_midButton.DialogResult = DialogResult.Retry;
 					m_midButton.Show();
 					
-					m_rightButton.Text = s4;
+					m_rightButton.Text = cancelCaption;
 					m_rightButton.DialogResult = DialogResult.Cancel;
 					m_rightButton.Show();
 					
@@ -219,11 +219,11 @@ namespace DmxImportExport
 				case System.Windows.Forms.MessageBoxButtons.YesNo:
 					//setup the buttons
 					m_leftButton.Hide();
-					m_midButton.Text = s8;
+					m_midButton.Text = yesCaption;
 					m_midButton.DialogResult = DialogResult.Yes;
 					m_midButton.Show();
 					
-					m_rightButton.Text = s9;
+					m_rightButton.Text = noCaption;
 					m_rightButton.DialogResult = DialogResult.No;
 					m_rightButton.Show();
 					
@@ -233,15 +233,15 @@ namespace DmxImportExport
 
 				case System.Windows.Forms.MessageBoxButtons.YesNoCancel:
 					//setup the buttons
-					m_leftButton.Text = s8;
+					m_leftButton.Text = yesCaption;
 					m_leftButton.DialogResult = DialogResult.Yes;
 					m_leftButton.Show();
 					
-					m_midButton.Text = s9;
+					m_midButton.Text = noCaption;
 					m_midButton.DialogResult = DialogResult.No;
 					m_midButton.Show();
 					
-					m_rightButton.Text = s4;
+					m_rightButton.Text = cancelCaption;
 					m_rightButton.DialogResult = DialogResult.Cancel;
 					m_rightButton.Show();
 					
