@@ -125,12 +125,12 @@ namespace DmWpfControls
                 return null;
             }
         }
-        private void RecursiveCheck(ItemCollection trvItems, bool flag)
+        private void RecursiveCheck(ItemCollection trvItems, bool isChecked)
         {
             foreach (CheckBoxTreeItem item in trvItems)
             {
-                item.m_isChecked = flag;
-                RecursiveCheck(item.Items, flag);
+                item.m_isChecked = isChecked;
+                RecursiveCheck(item.Items, isChecked);
             }
         }
 
