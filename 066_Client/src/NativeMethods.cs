@@ -14,6 +14,6 @@ internal class NativeMethods
     [SuppressUnmanagedCodeSecurity()]
     public static extern Int32
     aaApi_SetCurrentSession2(
-        UInt64 p0
+        UInt64 session
     );
 };
