@@ -202,18 +202,16 @@ namespace DMSServerExtension
             }
             else
             {
-                int iParent2 = ODSApi.aaApi_GetNumericSetting(SavedQueryParentSetting);
-                this.m_seachFolder = iParent2;
-                if (0 >= iParent2)
+                int searchFolder = ODSApi.aaApi_GetNumericSetting(SavedQueryParentSetting);
+                this.m_seachFolder = searchFolder;
+                if (0 >= searchFolder)
                 {
                     throw new Exception( "ods search folder not found");
                 }
-                result = iParent2;
+                result = searchFolder;
             }
 
-            int updatedQueryParent = result;
-            Expression searchFolderExpression = new Expression(RelationalOperator.EQ, "ProjectID", updatedQueryParent.ToString());
-            return searchFolderExpression;
+            return new Expression(RelationalOperator.EQ, "ProjectID", result.ToString());
         }
     }
 }
