@@ -267,9 +267,9 @@ namespace ConnectProjectsIntegration.Main.WpfInteropUtils
 					{
 						FocusNavigationDirection direction = ((0 != ((ushort)Module1.GetKeyState(VK_SHIFT) >> 15)) ? (FocusNavigationDirection.Last) : (FocusNavigationDirection.First));
 						TraversalRequest request = new System.Windows.Input.TraversalRequest(direction);
-						IKeyboardInputSink s = m_hwndSource;
-						s.TabInto(request);
-						s.TabInto(request);
+						IKeyboardInputSink sink = m_hwndSource;
+						sink.TabInto(request);
+						sink.TabInto(request);
 					}
 					break;
 				case WM_MY_KEYBOARDFOCUS:
