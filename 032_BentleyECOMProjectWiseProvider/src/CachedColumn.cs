@@ -17,7 +17,7 @@ namespace Bentley.ECOM.ProjectWiseProvider
             ECAlign align = ECAlign.Left;
             Mappings = row["MappedPropertyArray"] as ECArrayValue;
             
-            switch ((int) row["Alignment"].IntValue)
+            switch (row["Alignment"].IntValue)
                 {
                 case 0: 
                     align = ECAlign.Left; 
