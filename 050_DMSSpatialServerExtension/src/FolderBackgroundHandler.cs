@@ -25,7 +25,7 @@ namespace DMSSpatialServerExtension
                 {
                 return null;
                 }
-            int id = (int)resultSet.GetNumericProperty (1, (uint)index);
+            int id = resultSet.GetNumericProperty (1, (uint)index);
 
             IECInstance instance = this.m_relatedClass.RelatedClass.CreateInstance();
             if (!FillMapDefinitionInstance(m_requestData.Connection, m_requestData.Schema, this.m_dmsSession.Handle, this.m_requestData.Modifiers, instance, id))
