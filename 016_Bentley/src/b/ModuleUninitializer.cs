@@ -22,8 +22,8 @@ namespace b
       {
         RuntimeHelpers.PrepareConstrainedRegions();
         Monitor.Enter(ModuleUninitializer.@lock, ref lockTaken);
-        RuntimeHelpers.PrepareDelegate((Delegate) handler);
-        this.Push((object) handler);
+        RuntimeHelpers.PrepareDelegate(handler);
+        this.Push(handler);
       }
       finally
       {
