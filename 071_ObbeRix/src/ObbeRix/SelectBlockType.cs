@@ -157,9 +157,9 @@ namespace ObbeRix
 					}
 
 					if (DefaultBlock != null)
-						comboBoxTypes.SelectedItem = (string)DefaultBlock;
+						comboBoxTypes.SelectedItem = DefaultBlock;
 					else
-						comboBoxTypes.SelectedItem = (string)types[0];
+						comboBoxTypes.SelectedItem = types[0];
 
 					return;
 				}
