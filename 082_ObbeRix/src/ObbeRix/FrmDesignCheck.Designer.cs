@@ -431,7 +431,7 @@ namespace ObbeRix
 					foreach (DranoTo.KNLegacyObject legacyObject in openedObjects.Values)
 					{
 						DranoTo.ApplicationLinker linker = m_masterPane.GetKNSystem().GetApplicationLinkers().GetApplicationLinker(legacyObject.LegacyObjectType);
-						if (null != (object)linker)
+						if (null != linker)
 						{
 							if (m_masterPane.GetKNSystem().Repository.IsDocCheckedOutToMe(legacyObject.Document))
 							{
@@ -455,7 +455,7 @@ namespace ObbeRix
 				try
 				{
 					long latestRevisionNumber = kdmnode.KNNode.LatestRevision;
-					if( (long)kdmnode.Revision < latestRevisionNumber)
+					if( kdmnode.Revision < latestRevisionNumber)
 					{
 						return "X";
 					}
@@ -487,7 +487,7 @@ namespace ObbeRix
 					try
 					{
 						FileStream fs = System.IO.File.Create(myFileDialog.FileName);
-						if (null != (object)fs)
+						if (null != fs)
 						{
 							strmWriter = new System.IO.StreamWriter(fs);
 							strNewValue = "";
@@ -589,7 +589,7 @@ namespace ObbeRix
 						case DranoTo.KNDesignMapLoadStatus.DXP_OLDER_FILE_CHECKED_OUT:
 							{
 								DranoTo.KNDesignMap openToClose = GetMasterPane().OpenExistingDesignMap(nameCell.m_testItem.m_doc, false);
-								if (null != (object)openToClose)
+								if (null != openToClose)
 								{
 									RunCheckForSingleRow(e.RowIndex);
 								}
@@ -605,7 +605,7 @@ namespace ObbeRix
 									GetMasterPane().OpenExistingDesignMap(nameCell.m_testItem.m_doc, false);
 								}
 								DranoTo.KNDesignMap pane = GetMasterPane().OpenExistingDesignMap(nameCell.m_testItem.m_doc, false);
-								if(null != (object)pane)
+								if(null != pane)
 								{
 									pane.Commit();
 									RunCheckForSingleRow(e.RowIndex);
@@ -615,7 +615,7 @@ namespace ObbeRix
 						case DranoTo.KNDesignMapLoadStatus.MissingFile://export dxp
 							{
 								DranoTo.KNDesignMap fromFile = new DranoTo.KNDialogue().CreateDesignMap(GetProject(), nameCell.m_testItem.m_designMap.Name);
-								if(null != (object)fromFile)
+								if(null != fromFile)
 								{
 									if (GetMasterPane().GetKNSystem().GetClient().MergeDesignMap(fromFile, nameCell.m_testItem.m_designMap))
 									{
@@ -624,7 +624,7 @@ namespace ObbeRix
 											nameCell.m_testItem.m_doc = fromFile.Document;
 											nameCell.m_testItem.m_status = DranoTo.KNDesignMapLoadStatus.SUCCESS_BOTH_CHK_IN;
 											nameCell.m_testItem.m_designMap = null;
-											if (null != (object)GetMasterPane().OpenExistingDesignMap(nameCell.m_testItem.m_doc, false))
+											if (null != GetMasterPane().OpenExistingDesignMap(nameCell.m_testItem.m_doc, false))
 											{
 												RunCheckForSingleRow(e.RowIndex);
 											}
@@ -659,10 +659,10 @@ namespace ObbeRix
 		{
 			this.m_project = project;
 			string projectDisplayName;
-			if(null != (object)project)
+			if(null != project)
 			{
 				projectDisplayName = PWUtil.PWWrapper.GetProjectPWURL(project.ID);
-				if (null == (object)projectDisplayName)
+				if (null == projectDisplayName)
 				{
 					projectDisplayName = m_project.DisplayName;
 				}
@@ -881,7 +881,7 @@ namespace ObbeRix
 				GridCollumnWithButtons nameCell = new GridCollumnWithButtons(new DesignMapTestItem(DranoTo.KNDesignMapLoadStatus.SUCCESS_BOTH_CHK_IN, doc, null));
 				row = this.dataGridView.Rows.Add(1);
 				this.dataGridView.Rows[row].Cells[0] = nameCell;
-				this.dataGridView.Rows[row].Cells[0].Tag = (object)doc;
+				this.dataGridView.Rows[row].Cells[0].Tag = doc;
 				this.dataGridView.Rows[row].Cells[0].Value = doc.DisplayName;
 				this.dataGridView.Rows[row].Cells[4].Value = "";
 				this.dataGridView.Rows[row].Cells[5].Value = "";
