@@ -59,7 +59,7 @@ Public Class KNGNode
                     ' WordWrapExt joins lines with vbCrLf, so splitting on LF leaves a trailing CR
                     ' on each piece. Only the first piece is used, so only it is trimmed.
                     Dim works() As String = st.Split(Chr(10))
-                    works(0) = works(0).TrimEnd(Chr(13)) 'fix stop BUG 10240
+                    works(0) = works(0).TrimEnd(Chr(13)) 'fix stop
 
                     ' When the short text wraps onto more than one line, the title is its first
                     ' line followed by "...".
@@ -124,7 +124,7 @@ Public Class KNGNode
                     Dim cnt As Integer = 0
                     Dim i As Integer
                     If Not parameters Is Nothing Then
-                        For i = 0 To parameters.Count - 1 'fix crash BUG 10491
+                        For i = 0 To parameters.Count - 1 'fix crash
                             Dim para As DranoTo.KNParameter = DirectCast(parameters(i), DranoTo.KNParameter)
                             cnt = cnt + 1
                             ' After 15 numbered parameters a row of dots is added and the index
@@ -133,7 +133,7 @@ Public Class KNGNode
                             ' With exactly 16, all are listed and no dots appear.
                             If cnt > 15 AndAlso i <> parameters.Count - 1 Then
                                 contValue = contValue & vbCrLf & "......"
-                                i = parameters.Count - 1 'fix crash BUG 10491
+                                i = parameters.Count - 1 'fix crash
                             End If
                             st = Format(i + 1, "") & ": " & para.FormatParameter()
                             If (contValue.Length > 0) Then
@@ -449,7 +449,7 @@ Public Class KNGNode
                 node.ImageIndex = ImageIndex
                 If Not node.Group Is Nothing Then node.Group.Draw()
                 ' This node was already drawn at the top.
-                If Not node Is Me Then 'fix BUG 8627
+                If Not node Is Me Then
                     node.RefreshKNnode()
                     node.Draw()
                 End If
@@ -486,7 +486,7 @@ Public Class KNGNode
             Dim contValue As String = ""
 
             t = WordWrapExt(m_KNNode.ShortText, width, mWidth, lines)
-            Dim st As String = t.TrimEnd(Chr(13)) 'fix BUG 8213, 2021/3/11
+            Dim st As String = t.TrimEnd(Chr(13))
 
             Dim works() As String
             Dim i As Integer
@@ -1035,14 +1035,14 @@ Public Class KNGNode
         End If
         If Not m_designMapNode Is Nothing AndAlso Not m_designMapNode.KNNode Is Nothing Then
             If in_appLinker.GetClassName = "ApplicationLinker.WordLinker" Then
-                If Not m_designMapNode.KNNode.NodeType.ParseText Then 'fix explixit issue BUG 9650
+                If Not m_designMapNode.KNNode.NodeType.ParseText Then
                     If PublicShare.KNMsgBox("LinkToBlock_NoParseText", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                         Return False
                     End If
                 End If
             End If
             If in_appLinker.GetClassName = "ApplicationLinker.ExcelLinker" Then
-                If Not m_designMapNode.KNNode.NodeType.CanInputParameter Then 'fix explixit issue BUG 9650
+                If Not m_designMapNode.KNNode.NodeType.CanInputParameter Then
                     If PublicShare.KNMsgBox("LinkToBlock_NoParameters", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                         Return False
                     End If
@@ -1368,7 +1368,7 @@ Public Class KNGNode
         For Each l In m_designMapNode.InLinks
             ' Any parameter-transferring in-link that affects along its direction, or out-link
             ' that does not, blocks the transfer.
-            If l.LinkType.TransferParameter AndAlso l.LinkType.AffectAsDirection Then 'Fix BUG 9146
+            If l.LinkType.TransferParameter AndAlso l.LinkType.AffectAsDirection Then
                 Return False
             End If
         Next
