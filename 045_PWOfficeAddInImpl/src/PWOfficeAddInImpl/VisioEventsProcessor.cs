@@ -673,7 +673,6 @@ namespace PWOfficeAddInImpl
                                 }
                             }
                         }
-                        // hotfix of issue VIW-1542 by TFS n9548
                         for (int index = 0; index < m_documentsToReportSavedAs.Count; index++)
                         {
                             string fileName = m_documentsToReportSavedAs[index].fileName;
@@ -826,7 +825,7 @@ namespace PWOfficeAddInImpl
                 }
                 catch (System.Runtime.InteropServices.COMException e)
                 {
-                    // ci55954 error #3 if user press cancel the file will can not be found, 
+                    // if user press cancel the file will can not be found, 
                     // an exception will be fired, keep catch here
                     ScopesLogger.WriteWarnException(e, "VisioEventsProcessor.Open, ComException on integrator.OpenDocument");
                     return;
