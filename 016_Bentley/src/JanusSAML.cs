@@ -33,8 +33,7 @@ namespace Bentley
         {
             var task = Task.Run(() => FetchAsync());
             task.Wait();
-            UserInfoResponse result = task.Result;
-            return result;
+            return task.Result;
         }
         private async System.Threading.Tasks.Task<UserInfoResponse> FetchAsync()
         {
@@ -69,8 +68,7 @@ namespace Bentley
         {
             var task = Task.Run(() => FetchAsync());
             task.Wait();
-            string result = task.Result;
-            return result;
+            return task.Result;
         }
         private async System.Threading.Tasks.Task<string> FetchAsync()
         {
@@ -110,8 +108,7 @@ namespace Bentley
         {
             var task = Task.Run(() => FetchAsync());
             task.Wait();
-            TokenIntrospectionResponse result = task.Result;
-            return result;
+            return task.Result;
         }
         private async System.Threading.Tasks.Task<TokenIntrospectionResponse> FetchAsync()
         {
@@ -170,8 +167,7 @@ namespace Bentley
                         {
                             continue;
                         }
-                        DiscoveryDocumentResponse res = cached.m_response;
-                        return res;
+                        return cached.m_response;
                     }
 
                     Global.Discoveries.RemoveAt(i);
