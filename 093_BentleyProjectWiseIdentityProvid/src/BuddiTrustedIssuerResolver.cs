@@ -199,8 +199,7 @@ namespace Bentley.ProjectWise.IdentityProviderRelyingParty.Core
                 return null;
             }
             var buddiResponseSerializer = new DataContractJsonSerializer(typeof(BuddiApiResponse));
-            var buddiResponse = buddiResponseSerializer.ReadObject(response) as BuddiApiResponse;
-            return buddiResponse;
+            return buddiResponseSerializer.ReadObject(response) as BuddiApiResponse;
         }
 
         private Uri TryGetBuddiUri()
