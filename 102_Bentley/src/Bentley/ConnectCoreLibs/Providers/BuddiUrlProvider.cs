@@ -340,8 +340,7 @@ namespace Bentley.ConnectCoreLibs.Providers
         {
             var baseXUri = new Uri(_buddiOptions.Uri);
             var relativeUri = string.Format("WebService/GetUrl?url={0}&region={1}", buddiKey, buddiRegion ?? _buddiOptions.Region);
-            var xUri = new Uri(baseXUri, relativeUri).AbsoluteUri;
-            return xUri;
+            return new Uri(baseXUri, relativeUri).AbsoluteUri;
         }
 
         private static string GetCacheKey(string buddiKey, int? buddiRegion)
