@@ -10,8 +10,7 @@ Module PublicVars
             g_resourceManager = New WelriLia.VTolerantResourceManager("KNAddinShared.ProjectResources", "KNAddinShared.ProjectResources", System.Reflection.Assembly.GetExecutingAssembly())
             g_resourceManager.SetCulture(DranoTo.KNSystem.CultureCode)
         End If
-        Dim result As String = g_resourceManager.GetString(in_name)
-        Return result
+        Return g_resourceManager.GetString(in_name)
     End Function
     Public Users As DranoTo.KNUsers
     Public gNodeCache As DranoTo.KNNodeCache
