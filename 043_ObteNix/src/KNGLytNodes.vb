@@ -94,7 +94,7 @@ Public Class KNGLytNodes
                 tmpNode.LytInfo.LytMap = Nothing
             End If
         Next i
-        GetAllNodesLocation(rootMatrix)
+        SetAllNodesLocation(rootMatrix)
         LayOut2 = rootMatrix
     End Function
     ''' <summary>
@@ -137,7 +137,7 @@ Public Class KNGLytNodes
         Next i
         ' Level and Pos are written only after all parts are merged, because MatrixVMerge
         ' shifts each later part to positions after the earlier ones.
-        GetAllNodesLocation(rootMatrix)
+        SetAllNodesLocation(rootMatrix)
         LayOut = rootMatrix
     End Function
 
@@ -156,7 +156,7 @@ Public Class KNGLytNodes
     ''' Copies each cell's coordinates into the node's layout info: the first index becomes
     ''' Level and the second becomes Pos, both 1-based. Index 0 and empty cells are skipped.
     ''' </summary>
-    Private Sub GetAllNodesLocation(ByVal in_Map(,) As KNGNode)
+    Private Sub SetAllNodesLocation(ByVal in_Map(,) As KNGNode)
         Dim i As Long
         Dim j As Long
         For i = 1 To UBound(in_Map, 1)
@@ -1332,7 +1332,7 @@ Public Class KNGLytNodes
                 tmpNode.LytInfo.LytMap = Nothing
             End If
         Next i
-        GetAllNodesLocation(rootMatrix)
+        SetAllNodesLocation(rootMatrix)
         Return rootMatrix
     End Function
 
