@@ -52,7 +52,7 @@ Public Class KNGSelection
                 Return Nothing
             End If
 
-            If CType(TypeOf m_pairGroup Is KNGComponent, Boolean) = False Then
+            If (TypeOf m_pairGroup Is KNGComponent) = False Then
                 Return Nothing
             End If
             Dim node As KNGNode
@@ -413,8 +413,8 @@ Public Class KNGSelection
             For Each item In m_ObteNix.AddFlow1.SelectedItems
                 If TypeOf item Is KNGNode Then
                     Dim theNode As DranoTo.KNNode = CType(item, KNGNode).KNNode
-                    If Not CType(theNode Is Nothing, Boolean) AndAlso _
-                        CType(theNode.LegacyObject Is Nothing, Boolean) = False Then
+                    If Not (theNode Is Nothing) AndAlso _
+                        (theNode.LegacyObject Is Nothing) = False Then
                         Return True
                     End If
                 End If
@@ -458,7 +458,7 @@ Public Class KNGSelection
     ''' </summary>
     Public ReadOnly Property CanAddLink() As Boolean
         Get
-            If Not CType(m_items.Count = 2, Boolean) Then
+            If Not (m_items.Count = 2) Then
                 Return False
             End If
             If TypeOf m_items(0) Is KNGNode And TypeOf m_items(1) Is KNGNode Then
@@ -495,10 +495,10 @@ Public Class KNGSelection
             If Not (m_items.Count = 2) Then
                 Return False
             End If
-            If Not CType(TypeOf m_items(0) Is KNGNode, Boolean) Then
+            If Not (TypeOf m_items(0) Is KNGNode) Then
                 Return False
             End If
-            If Not CType(TypeOf m_items(1) Is KNGNode, Boolean) Then
+            If Not (TypeOf m_items(1) Is KNGNode) Then
                 Return False
             End If
             ' These checks are needed because a group also passes the KNGNode tests above.
@@ -564,17 +564,17 @@ Public Class KNGSelection
         GetSelectItems(designMap, in_forCPM, in_menuCopyOperation)
         Try
             Dim copyImage As System.Drawing.Imaging.Metafile = m_ObteNix.ExportMetafileForClipBoard()
-            If CType(copyImage Is Nothing, Boolean) = False Then
+            If (copyImage Is Nothing) = False Then
 
                 Dim bitmapImage As New Bitmap(copyImage)
-                If CType(bitmapImage Is Nothing, Boolean) = False Then
+                If (bitmapImage Is Nothing) = False Then
                     obj.SetImage(bitmapImage)
                 End If
             End If
         Catch ex As System.Exception
 
         End Try
-        If CType(m_ObteNix.DesignMap.IsDMViewer, Boolean) Then
+        If m_ObteNix.DesignMap.IsDMViewer Then
             designMap.ID = PublicShare.ID_DM_VIEWER
         Else
             Dim curKNProject As KNProject = m_ObteNix.DesignMap.Project
@@ -786,15 +786,15 @@ Public Class KNGSelection
       Dim graphLink As KNGLink, kngNode2 As KNGNode
       For Each kngID As String In in_NodeIDs
         For Each graphNode In m_ObteNix.AddFlow1.Nodes
-          If CType(graphNode.Hidden, Boolean) = False Then
+          If graphNode.Hidden = False Then
             If graphNode.ID Is Nothing Then Continue For
             If kngID = graphNode.ID Then
-              If CType(graphNode.IsInView, Boolean) = False Then
+              If graphNode.IsInView = False Then
                 graphNode.BringIntoView()
               End If
               Me.Highlight(graphNode, False)
               For Each graphLink In graphNode.OutLinks
-                If CType(graphLink.Hidden, Boolean) = False Then
+                If graphLink.Hidden = False Then
                   kngNode2 = graphLink.Dst
                   ' The link's target is matched by DesignMapNode.ID, while the nodes above are
                   ' matched by graph ID.
@@ -933,13 +933,13 @@ Public Class KNGSelection
             If 0 < hash.Count Then
                 Dim graphNode As KNGNode
                 For Each graphNode In m_ObteNix.AddFlow1.Nodes
-                    If CType(graphNode.ID Is Nothing, Boolean) = False Then
+                    If (graphNode.ID Is Nothing) = False Then
                         Dim theStartID As String = Nothing
                         ' With exactly two IDs, only the first graph node found for each ID is
                         ' selected. With any other count, every graph node carrying a matching ID
                         ' is selected.
-                        If CType(hash.ContainsKey(graphNode.ID) And Not list.Contains(graphNode.ID), Boolean) Then
-                            If CType(2 = hash.Count, Boolean) Then
+                        If hash.ContainsKey(graphNode.ID) And Not list.Contains(graphNode.ID) Then
+                            If 2 = hash.Count Then
                                 'if the number of nodes selected is 2
                                 'then circle will be marked
                                 'eg. a->b->a
@@ -963,7 +963,7 @@ Public Class KNGSelection
                                 ' A link is selected only when both of its ends are in hash. When
                                 ' a start ID is known, only the link between that start and this
                                 ' node is taken, in either direction.
-                                If CType(hash.Contains(aLink.Org.ID) And hash.Contains(aLink.Dst.ID), Boolean) Then
+                                If hash.Contains(aLink.Org.ID) And hash.Contains(aLink.Dst.ID) Then
                                     If theStartID Is Nothing Then
                                         aLink.Selected = True
 
@@ -1052,7 +1052,7 @@ Public Class KNGSelection
 
                 node.Selected = True
 
-                If Not CType(node.IsInView, Boolean) Then
+                If Not node.IsInView Then
                     node.BringIntoView()
                     bringintoview = True
 
@@ -1064,7 +1064,7 @@ Public Class KNGSelection
 
                     Dim link As KNGLink
                     For Each link In node.Links
-                        If Not CType(link.IsInView, Boolean) Then
+                        If Not link.IsInView Then
                             node.BringIntoView()
                             bringintoview = True
                             Exit For
@@ -1130,7 +1130,7 @@ Public Class KNGSelection
         Dim anItem As Lassalle.Flow.Item
         Dim fire As Boolean = True
         For Each anItem In m_ObteNix.AddFlow1.SelectedItems
-            If CType(m_itemsHashTb.Contains(anItem), Boolean) = False Then
+            If m_itemsHashTb.Contains(anItem) = False Then
                 fire = False
                 Exit For
             End If
@@ -1144,7 +1144,7 @@ Public Class KNGSelection
             Next
         End If
 
-        Return (CType(fire = False, Boolean))
+        Return (fire = False)
 
     End Function
     ''' <summary>
@@ -1200,7 +1200,7 @@ Public Class KNGSelection
         Dim node As KNGNode
         Dim containHiddenNode = False
         For Each node In m_ObteNix.AddFlow1.Nodes
-            If CType(node.Hidden, Boolean) = True Then
+            If node.Hidden = True Then
                 containHiddenNode = True
             Else
                 node.Selected = True
@@ -1246,13 +1246,13 @@ found:
         If anItem Is Nothing Then
             theRoot = Nothing
         ElseIf anItem.Group Is Nothing Then
-            If CType(anItem.Hidden, Boolean) = False Then
+            If anItem.Hidden = False Then
                 theRoot = anItem
             Else
                 theRoot = Nothing
             End If
         Else
-            If CType(anItem.Group.Hidden, Boolean) = False Then
+            If anItem.Group.Hidden = False Then
                 theRoot = anItem.Group
             Else
                 theRoot = Nothing
@@ -1266,8 +1266,8 @@ found:
             '  problem.
             For Each graphNode In m_ObteNix.AddFlow1.Nodes
                 If inView = False Then
-                    If CType(graphNode.Hidden, Boolean) = False Then
-                        If CType(graphNode.IsInView, Boolean) = True Then
+                    If graphNode.Hidden = False Then
+                        If graphNode.IsInView = True Then
                             inView = True
                             Exit Sub
                         End If
@@ -1276,7 +1276,7 @@ found:
             Next
             If inView = False Then
                 For i = 0 To m_ObteNix.AddFlow1.Nodes.Count - 1
-                    If CType(m_ObteNix.AddFlow1.Nodes(i).Hidden, Boolean) = False Then
+                    If m_ObteNix.AddFlow1.Nodes(i).Hidden = False Then
                         CType(m_ObteNix.AddFlow1.Nodes(i), Lassalle.Flow.Item).BringIntoView()
                         Exit Sub
                     End If
@@ -1284,7 +1284,7 @@ found:
             End If
             Exit Sub
         End If
-        If Not CType(theRoot.IsInView, Boolean) Then
+        If Not theRoot.IsInView Then
             theRoot.BringIntoView()
         End If
     End Sub
@@ -1304,10 +1304,10 @@ found:
 
         For Each graphNode In m_ObteNix.AddFlow1.Nodes
             If HighlightItemsOnly Then
-                If CType(graphNode.DrawColor = System.Drawing.Color.Red, Boolean) Then
-                    If CType(graphNode.Hidden, Boolean) = False Then
+                If graphNode.DrawColor = System.Drawing.Color.Red Then
+                    If graphNode.Hidden = False Then
 
-                        If CType(graphNode.IsInView, Boolean) Then
+                        If graphNode.IsInView Then
                             Exit Sub
                         End If
 
@@ -1351,13 +1351,13 @@ found:
         If anItem Is Nothing Then
             theRoot = Nothing
         ElseIf anItem.Group Is Nothing Then
-            If CType(anItem.Hidden, Boolean) = False Then
+            If anItem.Hidden = False Then
                 theRoot = anItem
             Else
                 theRoot = Nothing
             End If
         Else
-            If CType(anItem.Group.Hidden, Boolean) = False Then
+            If anItem.Group.Hidden = False Then
                 theRoot = anItem.Group
             Else
                 theRoot = Nothing
@@ -1377,14 +1377,14 @@ found:
 
             For i = 0 To m_ObteNix.AddFlow1.Nodes.Count - 1
                 If HighlightItemsOnly Then
-                    If CType(m_ObteNix.AddFlow1.Nodes(i).DrawColor = System.Drawing.Color.Red, Boolean) Then
-                        If CType(m_ObteNix.AddFlow1.Nodes(i).Hidden = False, Boolean) Then
+                    If m_ObteNix.AddFlow1.Nodes(i).DrawColor = System.Drawing.Color.Red Then
+                        If m_ObteNix.AddFlow1.Nodes(i).Hidden = False Then
                             CType(m_ObteNix.AddFlow1.Nodes(i), Lassalle.Flow.Item).BringIntoView()
                             Exit Sub
                         End If
                     End If
                 Else
-                    If CType(m_ObteNix.AddFlow1.Nodes(i).Hidden = False, Boolean) Then
+                    If m_ObteNix.AddFlow1.Nodes(i).Hidden = False Then
                         CType(m_ObteNix.AddFlow1.Nodes(i), Lassalle.Flow.Item).BringIntoView()
                         Exit Sub
                     End If
@@ -1447,7 +1447,7 @@ found:
                     m_CanCopy = False
                     m_CanCut = False
                     ' A link without a KNLink cannot be deleted.
-                    m_CanDelete = (Not link.OnlyForView And CType(link.KNLink Is Nothing, Boolean) = False)
+                    m_CanDelete = (Not link.OnlyForView And (link.KNLink Is Nothing) = False)
                     m_OutOfDate = False
                     Exit Select
                 End If
@@ -1501,7 +1501,7 @@ al:
                         End If
                     ElseIf TypeOf m_items(index) Is KNGLink Then
                         Dim link As KNGLink = CType(m_items(index), KNGLink)
-                        If link.OnlyForView Or (CType(link.KNLink Is Nothing, Boolean) = True) Then
+                        If link.OnlyForView Or ((link.KNLink Is Nothing) = True) Then
                             m_CanDelete = False
                         End If
                     End If
@@ -1544,12 +1544,12 @@ al:
         Dim isALink = False
         For Each anItem In m_ObteNix.AddFlow1.SelectedItems()
             If TypeOf anItem Is KNGNode Then
-                If CType(anItem.IsInView, Boolean) Then
+                If anItem.IsInView Then
                     Exit Sub
                 End If
             Else
                 isALink = True
-                If CType(anItem.IsInView, Boolean) Then
+                If anItem.IsInView Then
                     linkInView = True
                 End If
             End If
@@ -1579,7 +1579,7 @@ al:
         For Each ID In in_IDs
             For Each node In m_ObteNix.AddFlow1.Nodes
                 If node.ID = ID Then
-                    If CType(node.IsInView, Boolean) = True Then
+                    If node.IsInView = True Then
                         Return
                     End If
                     node.BringIntoView()
@@ -1672,7 +1672,7 @@ al:
                     anItem.DrawColor = group.DisplayProperty.BorderColor
                     anItem.TextColor = group.DisplayProperty.TextColor
                     ' In compact mode, group borders are gray instead of their border color.
-                    If CType(m_ObteNix.CompactMode, Boolean) Then
+                    If m_ObteNix.CompactMode Then
                         anItem.DrawColor = Color.Gray
                     End If
                 ElseIf TypeOf anItem Is KNGOpNode Then
@@ -1751,7 +1751,7 @@ al:
 
     End Sub
     Private Sub Highlight(ByVal in_Node As KNGNode)
-        If CType(in_Node.Hidden, Boolean) = False Then
+        If in_Node.Hidden = False Then
             in_Node.HighLight(Color.FromArgb(255, 255, 0, 0), True)
         End If
     End Sub
@@ -1771,9 +1771,9 @@ al:
                         link.HighLight(Color.Salmon, True)
                         CType(in_Node.GetLinkedNode(link), KNGNode).HighLight(Color.Salmon, True)
 
-                    ElseIf CType(in_Expand, Boolean) Then
-                        If CType(link.ArrowOrg.Style = Lassalle.Flow.ArrowStyle.ARROW_WITH_DOT, Boolean) AndAlso _
-                            CType(link.ArrowDst.Style = Lassalle.Flow.ArrowStyle.ARROW_WITH_DOT, Boolean) Then
+                    ElseIf in_Expand Then
+                        If (link.ArrowOrg.Style = Lassalle.Flow.ArrowStyle.ARROW_WITH_DOT) AndAlso _
+                            (link.ArrowDst.Style = Lassalle.Flow.ArrowStyle.ARROW_WITH_DOT) Then
                             link.HighLight(Color.FromArgb(255, 0, 128, 128), True)
                             If link.Org Is in_Node Then
                                 link.Dst.HighLight(Color.FromArgb(255, 0, 128, 128), True, _
@@ -1830,7 +1830,7 @@ al:
         Next
     End Sub
     Public Sub Highlight(ByVal in_Link As KNGLink)
-        If CType(in_Link.Hidden, Boolean) = False Then
+        If in_Link.Hidden = False Then
             in_Link.HighLight(Color.FromArgb(255, 255, 0, 0), True)
         End If
     End Sub
@@ -1838,9 +1838,9 @@ al:
     ''' With in_Expand, the origin node turns blue and the destination turns green.
     ''' </summary>
     Private Sub Highlight(ByVal in_Link As KNGLink, ByVal in_Expand As Boolean)
-        If CType(in_Link.Hidden, Boolean) = False Then
+        If in_Link.Hidden = False Then
             in_Link.HighLight(Color.FromArgb(255, 255, 0, 0), True)
-            If CType(in_Expand, Boolean) Then
+            If in_Expand Then
                 in_Link.Org.HighLight(Color.FromArgb(255, 0, 0, 255), True, _
                                                 Color.FromArgb(255, 0, 0, 255))
                 in_Link.Dst.HighLight(Color.FromArgb(255, 0, 255, 0), True, _
