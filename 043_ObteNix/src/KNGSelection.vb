@@ -967,13 +967,13 @@ Public Class KNGSelection
                                     If theStartID Is Nothing Then
                                         aLink.Selected = True
 
-                                    ElseIf CType(True = _
+                                    ElseIf True = _
                                                  (aLink.Org.ID = theStartID AndAlso _
-                                                  aLink.Dst.ID = graphNode.ID), Boolean) Then
+                                                  aLink.Dst.ID = graphNode.ID) Then
                                         aLink.Selected = True
-                                    ElseIf CType(True = _
+                                    ElseIf True = _
                                                  (aLink.Dst.ID = theStartID AndAlso _
-                                                  aLink.Org.ID = graphNode.ID), Boolean) Then
+                                                  aLink.Org.ID = graphNode.ID) Then
                                         aLink.Selected = True
                                     End If
                                 End If

@@ -159,7 +159,7 @@ Partial Public Class ObteNix
                 Return False
             End If
 
-            newItem = CType(Me.m_KNGItems.AddNewGNode(node.KNNode.NodeType), KNGNode)
+            newItem = Me.m_KNGItems.AddNewGNode(node.KNNode.NodeType)
             If newItem Is Nothing Then
                 Me.GraphEndUpdate()
 
@@ -174,7 +174,7 @@ Partial Public Class ObteNix
 
             'Add link to the new item
 
-            link = CType(Me.m_KNGItems.AddNewGLink(node, newItem, "Decompose"), KNGLink)
+            link = Me.m_KNGItems.AddNewGLink(node, newItem, "Decompose")
             ' If the Decompose link cannot be created, the node is drawn anyway and False is
             ' returned. The node remains in the component.
             If link Is Nothing Then

@@ -217,13 +217,13 @@ Partial Public Class ObteNix
                         Dim nCom As KNGComponent = CType(newNode, KNGComponent)
                         newGroup.ID = nCom.ID
                         newMap.NodeGroups.Add(newGroup)
-                        For Each n As DranoTo.KNDesignMapNode In CType(nCom, KNGComponent).Component.GetDesignMap.Nodes
+                        For Each n As DranoTo.KNDesignMapNode In nCom.Component.GetDesignMap.Nodes
                             ' Add returns the index, so the group refers to the node as stored in
                             ' newMap.
                             Dim nIndex As Integer = newMap.Nodes.Add(n)
                             newGroup.AddNode(newMap.Nodes(nIndex))
                         Next
-                        For Each l As DranoTo.KNLink In CType(nCom, KNGComponent).Component.GetDesignMap.Links
+                        For Each l As DranoTo.KNLink In nCom.Component.GetDesignMap.Links
                             newMap.Links.Add(l, False, False)
                             newGroup.AddLink(l)
                         Next

@@ -54,7 +54,7 @@ Partial Public Class ObteNix
 
     Public Property OwnerDraw() As Boolean
         Get
-            Return CBool(Me.AddFlow1.OwnerDraw)
+            Return Me.AddFlow1.OwnerDraw
         End Get
         Set(ByVal value As Boolean)
             Me.AddFlow1.OwnerDraw = value
@@ -85,7 +85,7 @@ Partial Public Class ObteNix
             ' Area in zoomed pixels. For example, 5000 x 10000 at zoom 1.5 on both axes gives
             ' 112,500,000, which is above the limit. At zoom 1.0 on both axes it gives 50,000,000,
             ' which is not. The comparison is strict, so exactly 95,000,000 is not over.
-            Dim a As Single = CSng(size.Height * size.Width * Me.AddFlow1.Zoom.X * Me.AddFlow1.Zoom.Y)
+            Dim a As Single = size.Height * size.Width * Me.AddFlow1.Zoom.X * Me.AddFlow1.Zoom.Y
             If a > 95000000 Then
                 Return True
             Else
