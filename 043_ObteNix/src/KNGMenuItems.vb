@@ -149,7 +149,6 @@ Public Class KNGMenuItems
 
 
         Me.CreateBasicMenuItem(EnumMenu.seperater, EnumMenuItemObject.Seperator, , True)
-        ' ''DE12575
         Me.CreateBasicMenuItem(EnumMenu.SplitNode, EnumMenuItemObject.PrimitiveNode, 4, ReadOnlyGraph)
         Me.CreateBasicMenuItem(EnumMenu.importParameter, EnumMenuItemObject.PrimitiveNode, 4, ReadOnlyGraph)
 
@@ -406,12 +405,12 @@ Public Class KNGMenuItems
     ''' </summary>
     Private Function CheckPopupMenuItem(ByVal in_MenuItem As KNGMenuItem, ByVal in_Node As KNGNode) As Boolean
 
-        'FLN_TestMode NodeSet status - TCS00038143 07112007
+        'FLN_TestMode NodeSet status
         If Not in_Node.UptoDate And Not (in_MenuItem.Key = EnumMenu.AssociatedDesignMap) Then
             Return False
         End If
         Select Case in_MenuItem.Key
-            Case CInt(EnumMenu.HideBlocks)  'TCS00063639
+            Case CInt(EnumMenu.HideBlocks)
                 If in_Node.OnlyForView Then
                     Return False
                 Else
@@ -434,7 +433,7 @@ Public Class KNGMenuItems
                     Return False
                 End If
             Case CInt(EnumMenu.changeNodeType)
-                'Avoid change node type in testmode. TCS00071292
+                'Avoid change node type in testmode.
                 If in_Node.OnlyForView Then
                     Return False
                 ElseIf Not in_Node.BeenOwned Then
@@ -499,10 +498,9 @@ Public Class KNGMenuItems
                 If Not in_Node.VisibleGroup Is Nothing Then
                     Return False
                 End If
-                'For DE12754
                 If in_Node.ObteNix.ManualEdit Then Return False
             Case EnumMenu.SetAsGroupRoot
-                'TCS00071142 -- Place set root menu in a submenu.
+                'Place set root menu in a submenu.
                 If in_Node.VisibleGroup Is Nothing Then
                     Return False
                 ElseIf Not in_Node.Group.Root Is Nothing Then
@@ -532,7 +530,6 @@ Public Class KNGMenuItems
             Case EnumMenu.Sync
                 If in_Node.DesignMapNode.LegacyObject Is Nothing Then Return False
                 If in_Node.DesignMapNode.LegacyObject.LegacyObjectType Is Nothing Then Return False
-                'PRB0042099
                 If (in_Node.DesignMapNode.IsOutOfSync) Then
                     Return True
                 ElseIf (m_ObteNix.IsTesting) Then
@@ -542,7 +539,6 @@ Public Class KNGMenuItems
                 End If
 
             Case EnumMenu.AssociatedDesignMap
-                'FCR0044
                 If in_Node.IsGroup Then
                     If in_Node.DesignMapNode Is Nothing OrElse _
                         in_Node.DesignMapNode.KNNode Is Nothing OrElse _
@@ -557,24 +553,21 @@ Public Class KNGMenuItems
             Case EnumMenu.showSelectionInNewWindow
                 Return True
             Case EnumMenu.addNodeLink
-                'Disable add links from menu in test mode. TCS00071292
+                'Disable add links from menu in test mode.
                 If in_Node.OnlyForView Then Return False
 
                 Me.CreateLinkNodeTypeList(in_MenuItem)
                 Return True
 
             Case EnumMenu.deleteFromComponent
-                'TCS00063639
                 If in_Node.OnlyForView Then Return False
 
-                'TCS00040059
                 If in_Node.Group Is Nothing Then Return False
                 If TypeOf in_Node.VisibleGroup Is KNGCommonPractices Then Return False
                 If Not TypeOf in_Node.VisibleGroup Is KNGGroup Then Return False
 
             Case EnumMenu.SplitNode
-                'DE12575
-                'TCS00071367  - Disable split noed in test mode.
+                'Disable split noed in test mode.
                 If in_Node.OnlyForView Then Return False
                 ' Splitting is offered only for primitive nodes that do not parse text and belong
                 ' to no group.
@@ -590,14 +583,13 @@ Public Class KNGMenuItems
                 End If
 
             Case EnumMenu.ShowProperty
-                'Disable show property in test mode -- TCS00071292
+                'Disable show property in test mode
                 If in_Node.OnlyForView Then Return False
                 If m_ObteNix.IsTesting Then Return False
                 Return False
 
             Case EnumMenu.AddToContainer
-                'FCR0066
-                'TCS00071292 -- Disable these functions no test mode.
+                'Disable these functions no test mode.
                 If in_Node.OnlyForView Then
                     Return False
                 End If
@@ -608,7 +600,6 @@ Public Class KNGMenuItems
                     Return False
                 End If
 
-                'FCR0065
 
                 If in_Node.DesignMapNode Is Nothing Then
                     Return False
@@ -623,7 +614,7 @@ Public Class KNGMenuItems
                 If in_Node.DesignMapNode.Revision < 1 Then
                     Return False
                 End If
-                Return True    'FCR0065
+                Return True
 
             ' openAssociatedDesignMap reaches the final True with no further check.
             Case EnumMenu.openAssociatedDesignMap
@@ -654,7 +645,6 @@ Public Class KNGMenuItems
                     m_ObteNix.ImportParameterFromText(node)
 
                 Case EnumMenu.setRoot
-                    'FCR0016
                     m_ObteNix.SetRoot(node)
                 Case EnumMenu.SetAsGroupRoot
                     m_ObteNix.SetGroupRoot(node)
@@ -664,7 +654,6 @@ Public Class KNGMenuItems
                 Case EnumMenu.openSource
                     m_ObteNix.OpenSource(node.DesignMapNode)
                 Case EnumMenu.SplitNode
-                    'DE12575
                     m_ObteNix.SplitNode(node)
                 Case EnumMenu.AddToContainer
                     m_ObteNix.AddToContainer(node)
@@ -771,7 +760,6 @@ Public Class KNGMenuItems
         End If
         'FLN_BROWSER_NETWORK
         If m_ObteNix.DesignMap.IsBrowserMap Then
-            'fln00039_1 TCS00089914
             If in_Gnode.KNNode.OwnerID <> m_ObteNix.DesignMap.Project.GetSystemMapID Then
                 AppendPopupMenuItem(EnumMenu.openOwner, in_ParentsItem, AddressOf Me.MenuItems_AssociateDM_Click)
             End If
@@ -790,7 +778,6 @@ Public Class KNGMenuItems
             ' if it has been uptodate, then we can have the following choices
             AppendPopupMenuItem(EnumMenu.openAssociatedDesignMap, in_ParentsItem, AddressOf Me.MenuItems_AssociateDM_Click)
             If Not m_ObteNix.IsTesting Then
-                'PRB0041010
                 If in_Gnode.CanTransferOwerShip AndAlso Not m_ObteNix.IsReadOnly Then
                     AppendPopupMenuItem(EnumMenu.transferOwnerShip, in_ParentsItem, AddressOf Me.MenuItems_AssociateDM_Click)
                 End If
@@ -851,7 +838,6 @@ Public Class KNGMenuItems
     End Sub
     Private Sub MenuItemsPrimitiveNode_ChangeNodeType_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim item As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
-        'DE10782
         If TypeOf m_ObteNix.Selection.CurrentObject Is KNGNode Then
             Dim node As KNGNode = CType(m_ObteNix.Selection.CurrentObject, KNGNode)
             m_ObteNix.ChangeNodeType(node, item.Text)
@@ -1049,11 +1035,11 @@ Public Class KNGMenuItems
                 Return in_Selection.CanDecomposeToComponent
             Case EnumMenu.AssignToComponent
                 Return in_Selection.CanAssignToComponent
-            Case EnumMenu.AssignToGroup 'FCR0125
+            Case EnumMenu.AssignToGroup
                 Return in_Selection.CanAssignToGroup
             Case EnumMenu.NewGroup
                 Return in_Selection.CanCreateNewGroup
-            Case EnumMenu.showSelectionInNewWindow  'FCR0066
+            Case EnumMenu.showSelectionInNewWindow
                 ' Browser maps never offer the linked-document search.
                 If m_ObteNix.DesignMap.IsBrowserMap Then
                     Return False
@@ -1073,7 +1059,6 @@ Public Class KNGMenuItems
         Dim item As KNGMenuItem = CType(sender, KNGMenuItem)
         Select Case item.Key
             Case EnumMenu.linkSelectedBlock
-                'FCR0066
                 m_ObteNix.LinkBlocks()
             Case EnumMenu.delete
                 m_ObteNix.Selection.Remove()
@@ -1104,7 +1089,7 @@ Public Class KNGMenuItems
 
     Private Function CheckPopupMenuItem(ByVal in_MenuItem As KNGMenuItem, ByVal in_Group As KNGGroup) As Boolean
 
-        'FLN_TestMode NodeSet status - TCS00038143 07112007
+        'FLN_TestMode NodeSet status
         If Not in_Group.UptoDate And Not (in_MenuItem.Key = EnumMenu.AssociatedDesignMap) Then
             Return False
         End If
@@ -1114,7 +1099,7 @@ Public Class KNGMenuItems
                 If TypeOf in_Group Is KNGCommonPractices Then
                     Return False
                 End If
-            Case CInt(EnumMenu.HideBlocks)  'TCS00063639
+            Case CInt(EnumMenu.HideBlocks)
                 If in_Group.OnlyForView Then
                     Return False
                 Else
@@ -1146,7 +1131,6 @@ Public Class KNGMenuItems
                 Return Me.CreateAssociatedDesignMapMenu(in_MenuItem, in_Group)
             Case EnumMenu.addNodeToComponent
 
-                'TCS00071292
                 If in_Group.OnlyForView Then Return False
 
                 ' Adding a node needs a group that accepts children and is not common practices.
@@ -1165,7 +1149,7 @@ Public Class KNGMenuItems
             Case EnumMenu.collapse
                 Return in_Group.CanCollapse
             Case EnumMenu.ungroup
-                'Disable ungroup in test mode. TCS00071292
+                'Disable ungroup in test mode.
                 If in_Group.OnlyForView Then
                     Return False
                 End If
@@ -1197,7 +1181,6 @@ Public Class KNGMenuItems
                 Case EnumMenu.HideBlocks
                     m_ObteNix.EnforceHiddenSelectedBlocks()
                 Case EnumMenu.setRoot
-                    'FCR0016
                     m_ObteNix.SetRoot(Group)
 
                 Case EnumMenu.expand
@@ -1238,10 +1221,8 @@ Public Class KNGMenuItems
             Case EnumMenu.group
                 Return CreateGroupSubMenu(in_MenuItem)
             Case EnumMenu.startTestMode
-                'TCS00067710
                 Return (m_ObteNix.GraphMode = 0) AndAlso m_ObteNix.AllowTest
             Case EnumMenu.statistics
-                'TCS00071488 TCS00076224
                 Return True
             Case EnumMenu.returnToDesignView
                 ' End test mode is shown only in TestMode.
@@ -1260,10 +1241,8 @@ Public Class KNGMenuItems
         Dim item As KNGMenuItem = CType(sender, KNGMenuItem)
         Select Case item.Key
             Case EnumMenu.startTestMode
-                'TCS00067646
                 m_ObteNix.StartTestView()
             Case EnumMenu.statistics
-                'TCS00071488 TCS00076224
                 m_ObteNix.ShowStatistics()
             Case EnumMenu.returnToDesignView
                 m_ObteNix.EndTestView()
@@ -1319,7 +1298,6 @@ Public Class KNGMenuItems
                 Dim obj As KNGGroup = CType(n, KNGGroup)
                 If Not obj.IsGrouped Then
                     Me.m_UngroupedList.Add(obj)
-                    ' TCS00078843
                     AppendPopupMenuItem(obj.Text, in_ParentsItem, AddressOf Me.MenuItemsBlank_Group_Click)
                 End If
             End If
