@@ -753,7 +753,7 @@ namespace PWOfficeAddInImpl
                     return String.Empty;
 
                 ProjectWiseMRUList.MRUItem item = m_projectWiseMRUList.GetAt(idx);
-                if ((ProjectWiseMRUList.MRUItem)null == item)
+                if (null == item)
                     return String.Empty;
 
                 return item.m_name;

@@ -289,7 +289,7 @@ namespace PWOfficeAddInImpl
                    string saveAsPath = "";
                     string strDocId = "";
                     try {
-                        strDocId = m_integrator.NewDocument((uint)ODM_SILENT, "", item.Attachment.FileName);
+                        strDocId = m_integrator.NewDocument(ODM_SILENT, "", item.Attachment.FileName);
                     } catch (System.Exception) {
                         strDocId = m_integrator.NewDocument(0, "", item.Attachment.FileName);
                     }

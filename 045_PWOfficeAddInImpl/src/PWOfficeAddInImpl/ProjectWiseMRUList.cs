@@ -81,7 +81,7 @@ namespace PWOfficeAddInImpl
                 if(null == obj)
                     return false;
                 MRUItem item = (MRUItem)obj;
-                if((MRUItem)null == item)
+                if(null == item)
                     return(false);
                 else
                     return(m_path.ToLower() == item.m_path.ToLower());
