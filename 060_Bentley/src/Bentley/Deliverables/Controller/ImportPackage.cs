@@ -142,7 +142,7 @@ namespace Bentley.Deliverables.Controller
                 List<IImportFileInfo> importDocuments = new List<IImportFileInfo>();
                 foreach(MergedImportInfo info in docs)
                 {
-                    IImportFileInfo importInfo = ((IImportFileInfo)info);
+                    IImportFileInfo importInfo = info;
                     if ((ImportAction.Skip != info.action) && !info.isSatellite)
                     {
                         importDocuments.Add(importInfo);
