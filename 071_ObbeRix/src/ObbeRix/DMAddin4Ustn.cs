@@ -99,7 +99,7 @@ namespace ObbeRix
 				System.Reflection.Assembly assembly = Assembly.GetExecutingAssembly();
 				s_resmgr = new VTolerantResourceManager("ObbeRix.DMAddin4Ustn", 
 																								"DMAddin4Ustn.LocalizedStrings", 
-																								(System.Reflection.Assembly)assembly);
+																								assembly);
 				s_resmgr.SetCulture(KNSystem.CultureCode);
 			}
 
@@ -159,7 +159,7 @@ namespace ObbeRix
 			if (SetupAddinDoc(true))
 			{
 				WindowWrapper wnd = new WindowWrapper(new MicroStationWin32().Handle);
-				m_AddInDoc.EIMViewer("", true, (System.Windows.Forms.IWin32Window)wnd);
+				m_AddInDoc.EIMViewer("", true, wnd);
 			}
 		}
 
