@@ -1079,7 +1079,7 @@ namespace ObbeRix {
                 TabPage selectedTabPage = tabControlLeftSide.SelectedTab;
                 tabControlLeftSide.SelectedTab = tabPageToClose;
                 CancellableEventArgs args = new CancellableEventArgs();
-                OnTabItemClose(tabControlLeftSide, (System.EventArgs)args);
+                OnTabItemClose(tabControlLeftSide, args);
                 if (false == args.Cancel) {
                     tabControlLeftSide.TabPages.Remove(tabPageToClose);
                 }
@@ -1109,7 +1109,7 @@ namespace ObbeRix {
                     tabControlLeftSide.SelectedTab = tabPage;
 
                     args.Cancel = false;
-                    OnTabItemClose(tabControlLeftSide, (System.EventArgs)args);
+                    OnTabItemClose(tabControlLeftSide, args);
                     if (args.Cancel) {
                         if (args.ApplyToAll) {
                             break;
