@@ -226,7 +226,7 @@ Partial Friend Class frmDesignView
             ObteNix1.Visible = True
             setNodeDisplayList()
 
-            ObteNix1.Selection.SetSelection(CStr(m_currentNode.ID))
+            ObteNix1.Selection.SetSelection(m_currentNode.ID)
 
         End If
     End Sub
