@@ -42,9 +42,9 @@ namespace b
     [SecuritySafeCritical]
     private ModuleUninitializer()
     {
-      EventHandler eventHandler1 = new EventHandler(this.SingletonDomainUnload);
-      AppDomain.CurrentDomain.DomainUnload += eventHandler1;
-      AppDomain.CurrentDomain.ProcessExit += eventHandler1;
+      EventHandler unloadHandler = new EventHandler(this.SingletonDomainUnload);
+      AppDomain.CurrentDomain.DomainUnload += unloadHandler;
+      AppDomain.CurrentDomain.ProcessExit += unloadHandler;
     }
 
     [SecurityCritical]
