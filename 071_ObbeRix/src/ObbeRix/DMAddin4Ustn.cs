@@ -584,10 +584,10 @@ public partial class UstnProvider: IAppCommunication
 
 		//	Build ResultParams array!!
 		outParams.Params = new Parameter[paramsList.Count];
-		int i2 = 0;
+		int paramIndex = 0;
 		
 		foreach (Parameter itemParam in paramsList.Values)
-			outParams.Params.SetValue(itemParam, i2++);
+			outParams.Params.SetValue(itemParam, paramIndex++);
 
 		return outParams;
 	}
