@@ -199,7 +199,7 @@ namespace PWOfficeAddInImpl
         public virtual void PWButtonClicked(Office.IRibbonControl control)
         {
             using (new ScopesLogger()) {
-                bool b = false;
+                bool cancelDefault = false;
 
                 switch (control.Id) {
                     case "PWIntegrationSwitch":
@@ -207,7 +207,7 @@ namespace PWOfficeAddInImpl
                         break;
                     case "PWDocumentProperties":
                         try {
-                            OnDocumentProperties(control, ref b);
+                            OnDocumentProperties(control, ref cancelDefault);
                         }
                         catch (System.Runtime.InteropServices.COMException e) {
                             if (e.ErrorCode != UNSPECIFIED_ERROR)
@@ -216,7 +216,7 @@ namespace PWOfficeAddInImpl
                         break;
                     case "InsertPictureFromPW":
                     case "InsertObjectFromPW":
-                        OnPWInsertDocument(control, ref b);
+                        OnPWInsertDocument(control, ref cancelDefault);
                         break;
                 }
             }
