@@ -1364,9 +1364,9 @@ using System.Threading;
 
                 if (null != m_application)
                 {
-                    object o = m_parent.GetAddinProgId();
+                    object addinProgId = m_parent.GetAddinProgId();
                     COMAddIns addins = m_application.COMAddIns;
-                    COMAddIn addin = addins.Item(ref o);
+                    COMAddIn addin = addins.Item(ref addinProgId);
                     Marshal.ReleaseComObject(addin.Object);
                     Marshal.ReleaseComObject(addin);
                     Marshal.ReleaseComObject(addins);

@@ -202,9 +202,9 @@ namespace PWOfficeAddInImpl
 
                 if (null != m_application)
                 {
-                    object optParam = m_parent.GetAddinProgId();
+                    object addinProgId = m_parent.GetAddinProgId();
                     COMAddIns pComAddIns = m_application.COMAddIns;
-                    COMAddIn pAddIn = pComAddIns.Item(ref optParam);
+                    COMAddIn pAddIn = pComAddIns.Item(ref addinProgId);
 
                     Marshal.ReleaseComObject(pAddIn.Object);
                     Marshal.ReleaseComObject(pAddIn);

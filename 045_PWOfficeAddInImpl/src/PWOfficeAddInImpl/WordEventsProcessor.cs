@@ -225,13 +225,13 @@ namespace PWOfficeAddInImpl
 
 			    if (null != m_application)
 			    {
-				    object ProgId = m_parent.GetAddinProgId(); //This name should equal the Connect::m_strAddInInitProgId string value
-				    COMAddIns COMAddInSs = m_application.COMAddIns;
-				    COMAddIn COMAddInIns = COMAddInSs.Item(ref ProgId);
+				    object addinProgId = m_parent.GetAddinProgId(); //This name should equal the Connect::m_strAddInInitProgId string value
+				    COMAddIns addIns = m_application.COMAddIns;
+				    COMAddIn addin = addIns.Item(ref addinProgId);
 
-				    Marshal.ReleaseComObject(COMAddInIns.Object);
-				    Marshal.ReleaseComObject(COMAddInIns);
-				    Marshal.ReleaseComObject(COMAddInSs);
+				    Marshal.ReleaseComObject(addin.Object);
+				    Marshal.ReleaseComObject(addin);
+				    Marshal.ReleaseComObject(addIns);
 
 				    Marshal.ReleaseComObject(m_application);
 				    m_application = null;
