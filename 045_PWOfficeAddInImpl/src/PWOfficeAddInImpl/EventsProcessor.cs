@@ -266,7 +266,7 @@ namespace PWOfficeAddInImpl
                     MessageBox.Show(m_resManager.GetLocalizedString("Integration is disabled by administrator message"), m_resManager.GetLocalizedString("PW MessageBox Title"),
                     MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     m_integrator.OpenDocument(odmaId, out fName, ref readOnly);
-                    m_integrator.CloseDocument(fName, 1);
+                    m_integrator.CloseDocument(fName, (int)CloseFlags.HIDE_FRAME_WINDOW);
                     return;
                 }
 
@@ -275,7 +275,7 @@ namespace PWOfficeAddInImpl
                     MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                     if (DialogResult.No == result) {
                         m_integrator.OpenDocument(odmaId, out fName, ref readOnly);
-                        m_integrator.CloseDocument(fName, 1);
+                        m_integrator.CloseDocument(fName, (int)CloseFlags.HIDE_FRAME_WINDOW);
                         return;
                     }
                     EnableIntegration();

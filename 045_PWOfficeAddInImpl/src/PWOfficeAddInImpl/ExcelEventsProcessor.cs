@@ -663,7 +663,7 @@ using System.Threading;
             {
                 m_integrator.DocumentSavedAs(documentPath);
                 if (!string.IsNullOrEmpty(origDocumentPath) && m_integrator.IsProjectWiseDocument(origDocumentPath))
-                    m_integrator.CloseDocument(origDocumentPath, 1); // 1 - hide frame window
+                    m_integrator.CloseDocument(origDocumentPath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                 UpdateRibbonCtls();
                 foreach (PWOfficeAddIn.CustomEventsProcessorInt processor in CustomProcessors)
                     processor.OnDocumentSavedAs();
@@ -675,7 +675,7 @@ using System.Threading;
         {
             using (ScopesLogger log = new ScopesLogger().ParamTrace("documentPath", documentPath))
             {
-                m_integrator.CloseDocument(documentPath, 1);
+                m_integrator.CloseDocument(documentPath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                 UpdateRibbonCtls();
                 CommandHandling_SetDefault();
 
@@ -795,7 +795,7 @@ using System.Threading;
                                     m_resManager.GetLocalizedString("PW MessageBox Title"),
                                     MessageBoxButtons.OK,
                                     MessageBoxIcon.Warning);
-                                m_integrator.CloseDocument(filePath, 1);
+                                m_integrator.CloseDocument(filePath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                                 return;
                             }
                         }
@@ -827,7 +827,7 @@ using System.Threading;
                     else
                         System.Windows.Forms.MessageBox.Show(e.Message, e.Source, MessageBoxButtons.OK, MessageBoxIcon.Warning);
 
-                    m_integrator.CloseDocument(filePath, 1);
+                    m_integrator.CloseDocument(filePath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                     return;
                 }
                 finally

@@ -543,7 +543,7 @@ namespace PWOfficeAddInImpl
             {
                 m_integrator.DocumentSavedAs(documentPath);
                 if (!string.IsNullOrEmpty(origDocumentPath) && m_integrator.IsProjectWiseDocument(origDocumentPath))
-                   m_integrator.CloseDocument(origDocumentPath, 1);
+                   m_integrator.CloseDocument(origDocumentPath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                 UpdateRibbonCtls();
                 sl.ContextInfo("Document saved as: " + documentPath);
             }
@@ -553,7 +553,7 @@ namespace PWOfficeAddInImpl
         {
             using (ScopesLogger sl = new ScopesLogger().ParamTrace("documentPath", documentPath))
             {
-                m_integrator.CloseDocument(documentPath, 1);
+                m_integrator.CloseDocument(documentPath, (int)CloseFlags.HIDE_FRAME_WINDOW);
                 UpdateRibbonCtls();
                 CommandHandling_SetDefault();
                 sl.ContextInfo("Document closed: " + documentPath);
