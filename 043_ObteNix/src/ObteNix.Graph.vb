@@ -72,15 +72,11 @@ Partial Public Class ObteNix
     End Function
 
     Public Function AddGNode(ByVal in_DesignmapNode As DranoTo.KNDesignMapNode) As KNGNode
-        Dim l_GNode As KNGNode
-        l_GNode = m_KNGItems.BuildGNode(in_DesignmapNode)
-        Return l_GNode
+        Return m_KNGItems.BuildGNode(in_DesignmapNode)
 
     End Function
     Public Function AddGLink(ByVal in_link As DranoTo.KNLink, ByVal in_group As KNGGroup) As KNGLink
-        Dim l_GLink As KNGLink
-        l_GLink = m_KNGItems.BuildGLink(in_link, in_group)
-        Return l_GLink
+        Return m_KNGItems.BuildGLink(in_link, in_group)
     End Function
 
     Public Sub PasteSpecial()

@@ -34,9 +34,7 @@ Friend Module PublicShare
 
 
     Public Function GetLocalizedString(ByVal in_name As String) As String
-        Dim strR As String
-        strR = LocalizedResourceManager.GetLocalizedString(in_name)
-        Return strR
+        Return LocalizedResourceManager.GetLocalizedString(in_name)
     End Function
 
     ''' <summary>
