@@ -137,9 +137,7 @@ Public Class KNAddinDocument
 
     Public ReadOnly Property Editor() As String
         Get
-            Dim str As String
-            str = m_currentEditor
-            Return str
+            Return m_currentEditor
         End Get
     End Property
 
