@@ -26,7 +26,6 @@ namespace PWUtil
 		public static string 
         GetProjectGuidID(string in_docGuid)
         {
-            string prjGuid;
             int projectID = -1;
             int documentID = -1;
 
@@ -35,8 +34,7 @@ namespace PWUtil
                 return (null);
             }
 
-            prjGuid = Convert.ToString(projectID);
-            return prjGuid;
+            return Convert.ToString(projectID);
         }
 
         public static unsafe string 
