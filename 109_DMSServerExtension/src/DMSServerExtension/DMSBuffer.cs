@@ -34,7 +34,7 @@ namespace DMSServerExtension
 
         private void DisposeManaged()
         {
-            cik();
+            FreeBuffer();
         }
 
         public virtual _DMSBUFFER* GetBuffer()
@@ -54,7 +54,7 @@ namespace DMSServerExtension
             }
             else
             {
-                cik();
+                FreeBuffer();
             }
         }
 

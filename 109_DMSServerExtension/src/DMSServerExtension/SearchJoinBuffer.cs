@@ -26,7 +26,7 @@ namespace DMSServerExtension
             {
                 if (propIdToIndexPtr != null)
                 {
-                    propIdToIndex = Module1.awo(propIdToIndexPtr);
+                    propIdToIndex = Module1.InitPropertyMap(propIdToIndexPtr);
                 }
                 else
                 {
@@ -55,7 +55,7 @@ namespace DMSServerExtension
             fk* propIdToIndex = this.m_propIdToIndex;
             if (propIdToIndex != null)
             {
-                Module1.axi((fw*)propIdToIndex);
+                Module1.FreePropertyMapEntries((fw*)propIdToIndex);
                 Module1.delete((void*)propIdToIndex);
             }
             this.m_propIdToIndex = null;
@@ -66,7 +66,7 @@ namespace DMSServerExtension
             fk* propIdToIndex = this.m_propIdToIndex;
             if (propIdToIndex != null)
             {
-                Module1.axi((fw*)propIdToIndex);
+                Module1.FreePropertyMapEntries((fw*)propIdToIndex);
                 Module1.delete((void*)propIdToIndex);
             }
             this.m_propIdToIndex = null;

@@ -18,7 +18,7 @@ namespace DMSServerExtension
         public virtual _GUID* GetGuidProperty(int lPropId, uint ulIdx) => Module1.aaApi_DmsDataBufferGetGuidProperty(GetBuffer(), lPropId, (int)ulIdx);
 
         /// <summary>Frees the buffer where this object owns it.</summary>
-        private void cik()
+        private void FreeBuffer()
         {
             if (!m_disposed && m_owned && null != m_hBuffer)
                 Module1.aaApi_DmsDataBufferFree(m_hBuffer);

@@ -182,7 +182,7 @@ internal static unsafe partial class Module1
     internal static void delete(void* block) => new_delete.operator_delete(block);
 
     /// <summary>Makes an empty map in the header given.</summary>
-    internal static fk* awo(fk* map)
+    internal static fk* InitPropertyMap(fk* map)
     {
         lock (s_maps)
         {
@@ -194,7 +194,7 @@ internal static unsafe partial class Module1
     }
 
     /// <summary>Frees the entries of a map.</summary>
-    internal static void axi(fw* map)
+    internal static void FreePropertyMapEntries(fw* map)
     {
         lock (s_maps)
             s_maps.Remove(map->id);
