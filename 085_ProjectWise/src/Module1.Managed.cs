@@ -13,7 +13,7 @@ internal class Module1 : NativeMethods
     }
 
     /// <summary>A column of a table as a criteria value ("table.column").</summary>
-    internal static string yp(string table, string column)
+    internal static string QualifiedColumn(string table, string column)
     {
         return table + "." + column;
     }
@@ -30,7 +30,7 @@ internal class Module1 : NativeMethods
     }
 
     /// <summary>A native GUID as a managed Guid.</summary>
-    internal static unsafe Guid vs(Guid* guid)
+    internal static unsafe Guid GuidAt(Guid* guid)
     {
         return UnsafeHelpers.ToGuid(guid);
     }

@@ -1354,7 +1354,7 @@ internal partial class Module1
 
 	internal unsafe static ref Guid GuidReference(_GUID* ng)
 	{
-		return ref vs(ng);
+		return ref GuidAt(ng);
 	}
 
 	internal unsafe static NativeSizedStruct* AssignWideString(NativeSizedStruct* _this, char* _Ptr)

@@ -943,7 +943,7 @@ namespace ProjectWise
 				{
 					throw new PwException();
 				}
-				return new ProjectId(Module1.vs(vPtr));
+				return new ProjectId(Module1.GuidAt(vPtr));
 			}
 		}
 
@@ -958,7 +958,7 @@ namespace ProjectWise
 				{
 					throw new PwException();
 				}
-				return new DocumentId(Module1.vs(vPtr));
+				return new DocumentId(Module1.GuidAt(vPtr));
 			}
 		}
 

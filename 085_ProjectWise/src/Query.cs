@@ -236,7 +236,7 @@ namespace ProjectWise
                 PropType lFieldType, string table, string column)
             {
                 Add(lOrGroup, groupType, valueType, Buffer.Type.Document, (int)prop, lRelationId,
-                        lFieldType, Module1.yp(table, column));
+                        lFieldType, Module1.QualifiedColumn(table, column));
             }
 
             public void Add(Int32 lOrGroup, CriteriaGroupType groupType, CriteriaValueType valueType,
@@ -252,7 +252,7 @@ namespace ProjectWise
                 PropType lFieldType, string table, string column)
             {
                 Add(lOrGroup, groupType, valueType, Buffer.Type.Project, (int)prop, lRelationId,
-                        lFieldType, Module1.yp(table, column));
+                        lFieldType, Module1.QualifiedColumn(table, column));
             }
 
             public void Add(Int32 lOrGroup, CriteriaGroupType groupType, CriteriaValueType valueType,
