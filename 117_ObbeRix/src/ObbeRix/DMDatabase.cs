@@ -56,7 +56,7 @@ namespace ObbeRix
         public bool EnableConversion
         {
             [return: MarshalAs(UnmanagedType.U1)]
-            get{ return Module1.abw; }
+            get{ return Module1.enableConversion; }
         }
     }
 
@@ -70,7 +70,7 @@ namespace ObbeRix
 
         internal unsafe static void* SqlSelectDataBufferWithThrow(char* lpcstrcSql, _AABINDREQ_stc* pColumnBind)
         {
-            return Module1.dso(lpcstrcSql, pColumnBind);
+            return Module1.aaApi_SqlSelectDataBuffer(lpcstrcSql, pColumnBind);
         }
 
         public unsafe DMDatabase()

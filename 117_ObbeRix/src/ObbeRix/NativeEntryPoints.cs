@@ -20,11 +20,11 @@ internal static unsafe class Module1
     internal static extern int aaApi_GetLastErrorId();
 
     /// <summary>aaApi_SqlSelectDataBuffer: a select into a data buffer.</summary>
-    [DllImport("dmscli", EntryPoint = "aaApi_SqlSelectDataBuffer", CharSet = CharSet.Unicode)]
-    internal static extern void* dso(char* sql, _AABINDREQ_stc* columnBind);
+    [DllImport("dmscli", CharSet = CharSet.Unicode)]
+    internal static extern void* aaApi_SqlSelectDataBuffer(char* sql, _AABINDREQ_stc* columnBind);
 
     /// <summary>Schema conversion switch of the native module; off unless the native side turns it on.</summary>
-    internal static bool abw;
+    internal static bool enableConversion;
 
     /// <summary>The native check of the server generation is lost, and nothing in the tree calls it: no SS1 server.</summary>
     internal static bool isSS1Server()
