@@ -891,10 +891,10 @@ namespace ObbeRix
 		}
 		private void  InitializeInstanceFields()
 		{
-			if (!Module1.si)
+			if (!Module1.msgBoxTitleTaken)
 			{
 				MsgBoxTitle = DranoTo.KNSystem.ProductLongTitle;
-				Module1.si = true;
+				Module1.msgBoxTitleTaken = true;
 			}
 		}
 	}

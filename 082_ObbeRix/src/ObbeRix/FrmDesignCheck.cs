@@ -144,7 +144,7 @@ internal static unsafe partial class Module1
     internal static extern System.IntPtr aaApi_GetProductIcon(int iconType);
 
     /// <summary>Whether the consistency check has taken the product's title for its messages.</summary>
-    internal static bool si;
+    internal static bool msgBoxTitleTaken;
 }
 
 namespace PWUtil
