@@ -2,6 +2,10 @@ Imports System.IO
 Imports DranoTo
 Imports Xunit
 
+' KNClientTests point the process's DMS_DATASOURCE at a folder of their own, and Mono's test host crashed now and
+' then when the classes loaded their assemblies side by side: one test at a time
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class KNConditionTests
 
     Private Shared Function Params(ByVal width As String) As KNParameters
