@@ -226,6 +226,7 @@ Public Class KNCustomizedDisplaySetting
             ' Filters are read only in Customized mode, which mirrors Save.
             If Me.ShowParameters = EnumParametersDisplay.Customized Then
                 If in_XMLReader.Name = "NodeTypeParameterFilters" Then
+                    Dim _emptyFilters As Boolean = in_XMLReader.IsEmptyElement
                     in_XMLReader.ReadStartElement("NodeTypeParameterFilters")
                     ' The loop ends at the first element that is not a NodeTypeParameterFilter.
                     While in_XMLReader.Name = "NodeTypeParameterFilter"
@@ -256,7 +257,7 @@ Public Class KNCustomizedDisplaySetting
                         Me.NodeTypeParameterFilters.Add(_NodeTypeParameterFilter)
                         in_XMLReader.ReadEndElement()
                     End While
-                    in_XMLReader.ReadEndElement()
+                    If Not _emptyFilters Then in_XMLReader.ReadEndElement()
                 End If
             End If
             ' Consumes </kndisplay>. When the reader is not on kndisplay, nothing is read and the
