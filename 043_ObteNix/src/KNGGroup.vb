@@ -385,7 +385,7 @@ Last:
 
                 ' Location is set before the layout, because the layout takes Location as its
                 ' origin.
-                Me.Location = m_expandedLocation
+                Me.Location = ExpandedLocation
                 m_needLayOut = True   'Always do layout
                 m_LayOut(m_orientation)
                 ' The size is applied only after the layout has run.
@@ -410,11 +410,11 @@ Last:
             m_ObteNix.SyncGraphWithDesignmap()
         Else
             If Not IsGrouped Then Call Grouped()
-            m_displayStatus = KNGNode.EnumDisPlayStatus.CollapsedGroup
-            MyBase.Size = CollapseSize
             If IsExpanded Then
                 m_expandedLocation = Location
             End If
+            m_displayStatus = KNGNode.EnumDisPlayStatus.CollapsedGroup
+            MyBase.Size = CollapseSize
             Me.Location = CollapseLocation
             UpdateListPositionAndSize()
             SetChildrenAndLinksStatus()
@@ -1031,6 +1031,7 @@ Last:
                         End If
                         g.DrawImage(img1, x, 2, img1.Width, img1.Height)
                         ' Returning here leaves out the revision text.
+                        g.Dispose()
                         Return bmp
                     End If
                 End If
@@ -1048,7 +1049,9 @@ Last:
             If OnlyForView Then
                 c = System.Drawing.Color.DarkGray
             End If
-            g.DrawString(m_text, RevisionFont, New SolidBrush(c), 0, h - textSize.Height)
+            Using revisionBrush As New SolidBrush(c)
+                g.DrawString(m_text, RevisionFont, revisionBrush, 0, h - textSize.Height)
+            End Using
         End If
 
         g.Dispose()
