@@ -165,7 +165,7 @@ Public Class KNGItems
             Me.AddOutLineLink(KNDMLink)
         End While
 
-
+        Return True
     End Function
     Private Function AddOutLineLink(ByVal in_Link As DranoTo.KNLink) As KNGLink
         Dim GNode As KNGNode
@@ -191,15 +191,15 @@ Public Class KNGItems
             Return Nothing
         End If
 
+        fromGpId = ""
+        toGpId = ""
         For Each knGp As DranoTo.KNDesignMapNodeGroup In Me.m_Graph.DesignMap.NodeGroups
-            ' Both IDs are reset for each group, so both are still set after the loop only when a
-            ' single group holds both ends.
-            fromGpId = ""
-            toGpId = ""
-            If knGp.HasNode(fromKnNode) Then
+            ' Each end keeps the ID of the first group found to hold it, and the search stops
+            ' once both ends have a group.
+            If Len(fromGpId) = 0 AndAlso knGp.HasNode(fromKnNode) Then
                 fromGpId = knGp.ID
             End If
-            If knGp.HasNode(toKnNode) Then
+            If Len(toGpId) = 0 AndAlso knGp.HasNode(toKnNode) Then
                 toGpId = knGp.ID
             End If
 
@@ -208,7 +208,7 @@ Public Class KNGItems
             End If
         Next
 
-        If Len(fromGpId) > 0 AndAlso Len(toGpId) > 0 Then
+        If Len(fromGpId) > 0 AndAlso Len(toGpId) > 0 AndAlso fromGpId <> toGpId Then
             GNode = Me.GetGNode(fromGpId)
             GTNode = Me.GetGNode(toGpId)
 
@@ -530,6 +530,7 @@ Public Class KNGItems
             End If
 
         End While
+        Return True
     End Function
 
 
@@ -715,7 +716,7 @@ Public Class KNGItems
         If in_Node.Brothers.Count > 1 And TypeOf GGroup Is KNGComponent Then
             Gb = in_Node.Brothers(0)
             Dim e As IEnumerator
-            e = in_Node.Links.GetEnumerator
+            e = New ArrayList(in_Node.Links).GetEnumerator
             While e.MoveNext
                 Dim tmpLink As KNGLink = e.Current
                 If tmpLink.Group Is GGroup Then
@@ -765,7 +766,7 @@ Public Class KNGItems
         If in_Node.Brothers.Count > 1 Then
             ObjGnode = in_Node.Brothers(0)
             Dim e As IEnumerator
-            e = in_Node.Links.GetEnumerator
+            e = New ArrayList(in_Node.Links).GetEnumerator
             Dim newKnGLink As KNGLink
             While e.MoveNext
                 Dim tmpLink As KNGLink = e.Current
@@ -1126,6 +1127,7 @@ Public Class KNGItems
             ' If the component refuses to drop the old link, the graphic is restored and neither
             ' the node group nor the design map is touched.
             If Not KC.Component.RemoveLink(oldkNlink) Then
+                in_Link.Group.beingEdit = False
                 in_Link.Reverse()
                 in_Link.MapLink()
                 Return False
@@ -1427,9 +1429,7 @@ Public Class KNGItems
         Next
         childnode.Clear()
         childnode = Nothing
-        Me.RemovePrimitiveNode(in_CP, False, in_SelectDelOnly)
-
-        Return Nothing
+        Return Me.RemovePrimitiveNode(in_CP, False, in_SelectDelOnly)
     End Function
 
     Public Function RemoveComponent(ByVal in_Comp As KNGComponent, ByVal in_SelectDelOnly As Boolean) As Boolean
@@ -1458,8 +1458,7 @@ Public Class KNGItems
         Next
 
 
-        Me.RemovePrimitiveNode(in_Comp, False, in_SelectDelOnly)
-        Return Nothing
+        Return Me.RemovePrimitiveNode(in_Comp, False, in_SelectDelOnly)
     End Function
 
     ''' <summary>
