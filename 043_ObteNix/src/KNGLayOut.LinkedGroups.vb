@@ -60,7 +60,8 @@ Public Class LinkedGroup
                 If Not l_LinkedGroup.IsALeaf Then
                     'check if some common roots
                     Dim l_Array As ArrayList = DirectCast(l_LinkedGroup.OutSideNodes.Clone, ArrayList)
-                    For l_Index = 0 To l_Array.Count - 1
+                    l_Index = 0
+                    Do While l_Index < l_Array.Count
                         l_Node = DirectCast(l_Array(l_Index), KNGNode)
                         If Not Members.Contains(l_Node) Then
                             'if not added outsides nodes are child of another sibling
@@ -100,7 +101,8 @@ Public Class LinkedGroup
                                 Next Sibling
                             End If
                         End If
-                    Next l_Index
+                        l_Index += 1
+                    Loop
                 End If
 
                 'Create Set
