@@ -111,6 +111,7 @@ Public Class KNGLayOut
             CoutNodesLinksLocation(m_Lyt)
             DrawView(m_Lyt)
         End If
+        LayOut = True
     End Function
 
     Public WriteOnly Property Root As KNGNode
@@ -348,9 +349,13 @@ Public Class KNGLayOut
 
                     ' Rotation moves the node's top-left corner to another corner of its box.
                     ' change_Ract and change_Root choose whether the node's height is subtracted
-                    ' on X and its width on Y, so the point is a top-left again. At 180° both are
-                    ' subtracted.
-                    cur_node.Location = New PointF(cur_Point(0).X - cur_node.Size.Height * change_Ract - bias_H, cur_Point(0).Y - cur_node.Size.Width * change_Root - bias_W)
+                    ' on X and its width on Y, so the point is a top-left again. At 180° the width
+                    ' is subtracted on X and the height on Y.
+                    If Orientation = DranoTo.KNDesignMapView.enumOrientation.Down Then
+                        cur_node.Location = New PointF(cur_Point(0).X - cur_node.Size.Width - bias_H, cur_Point(0).Y - cur_node.Size.Height - bias_W)
+                    Else
+                        cur_node.Location = New PointF(cur_Point(0).X - cur_node.Size.Height * change_Ract - bias_H, cur_Point(0).Y - cur_node.Size.Width * change_Root - bias_W)
+                    End If
                 Next
 
                 If Orientation = DranoTo.KNDesignMapView.enumOrientation.Right Or Orientation = DranoTo.KNDesignMapView.enumOrientation.Left Then
@@ -966,8 +971,8 @@ Public Class KNGLayOut
         Dim tripline As Long
 
         linepoint = GetOutPoint(org, dst)
-        tripline = GetAvaiableRowLine(linepoint(1).Y, linepoint(1).X, linepoint(2).X)
-        tripline = GetAvaiableColLine(linepoint(2).X, linepoint(1).Y, linepoint(2).Y)
+        tripline = GetAvaiableColLine(linepoint(1).X, linepoint(1).Y, linepoint(2).Y)
+        tripline = GetAvaiableRowLine(linepoint(2).Y, linepoint(1).X, linepoint(2).X)
 
     End Sub
 
@@ -1074,8 +1079,10 @@ Public Class KNGLayOut
 
         End If
 
-        ' Rows are measured from the group's origin without its title, so lane points get the same
-        ' title offset that DrawView gives nodes.
+        ' Rows are measured from the group's origin without its margins and title, so lane points
+        ' get the same margin and title offsets that DrawView gives nodes.
+        tempOutPoint.X += m_Config.Margin.X
+        tempOutPoint.Y += m_Config.Margin.Y
         If Me.Group IsNot Nothing Then tempOutPoint.Y += m_Config.TitleHeight
 
         OutPointIn = tempOutPoint
