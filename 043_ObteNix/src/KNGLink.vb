@@ -641,7 +641,9 @@ Imports DranoTo
                 If NoDirection Then
                     Me.ArrowDst.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
                     Me.ArrowOrg.Style = Lassalle.Flow.ArrowStyle.DoubleTriangle
-                    Me.Text = m_KNLink.LinkType.Name
+                    If Not m_KNLink.LinkType Is Nothing Then
+                        Me.Text = m_KNLink.LinkType.Name
+                    End If
                 ElseIf m_KNLink.IsGroupLink Then
                     Dim kng As KNGroupLink = DirectCast(m_KNLink.Tag, KNGroupLink)
                     gInCount = kng.FromToLinks.Count
