@@ -869,7 +869,7 @@ Public Class KNGMenuItems
                     Return False
                 ElseIf in_Link.KNLink Is Nothing Then
                     Return False
-                ElseIf in_Link.KNLink.CustomStatuses.Count = 0 And in_Link.KNLink.LinkType IsNot Nothing And in_Link.KNLink.LinkType.CustomStatuses.Count = 0 Then
+                ElseIf in_Link.KNLink.CustomStatuses.Count = 0 AndAlso in_Link.KNLink.LinkType IsNot Nothing AndAlso in_Link.KNLink.LinkType.CustomStatuses.Count = 0 Then
                     Return False
                 Else
                     Return True
