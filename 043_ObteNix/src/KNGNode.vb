@@ -172,9 +172,9 @@ Public Class KNGNode
                             'Merge title to get only one final result from MeasureString() method. Using different strings sometimes produces different-length results.
                             Const TRIM_CHARS As String = " " & vbCrLf
                             Dim contValue2 As String = contValue
-                            contValue2.TrimEnd(TRIM_CHARS)
+                            contValue2 = contValue2.TrimEnd(TRIM_CHARS.ToCharArray)
                             Dim titleValue2 As String = titleValue
-                            titleValue2.TrimEnd(TRIM_CHARS)
+                            titleValue2 = titleValue2.TrimEnd(TRIM_CHARS.ToCharArray)
                             Dim mWidth1 As Integer = g.MeasureString(contValue2, Me.Font).Width
                             Dim mWidth2 As Integer = g.MeasureString(titleValue2, Me.Font).Width
                             mWidth2 = CInt(IIf(mWidth1 > mWidth2, mWidth1, mWidth2))
@@ -195,7 +195,7 @@ Public Class KNGNode
                     Tooltip = titleValue
                 End If
             Catch ex As Exception
-                MsgBox("")
+                MsgBox(ex.Message)
             End Try
         End If
     End Sub
@@ -585,9 +585,6 @@ Public Class KNGNode
         ' is black with width 8.
         If ZoomRate > 0 Then
             Size = New SizeF(m_config.Normal.Size.Width / ZoomRate, m_config.Normal.Size.Height / ZoomRate)
-            Dim v As Long = 256 - 256 / ZoomRate
-            DrawColor = Color.FromArgb(255, v, v, v)
-            DrawWidth = 9 - ZoomRate
         End If
 
         SetToolTips()
@@ -632,6 +629,11 @@ Public Class KNGNode
         Shadow = Nothing
 
         SetDrawingStyle(ldisplay, m_ObteNix.IsFreeStyle)
+        If ZoomRate > 0 Then
+            Dim v As Long = 256 - 256 / ZoomRate
+            DrawColor = Color.FromArgb(255, v, v, v)
+            DrawWidth = 9 - ZoomRate
+        End If
 
         Refresh()
     End Function
@@ -706,6 +708,7 @@ Public Class KNGNode
                 End If
             Next
             back = New Bitmap(In_Image.Size.Width + xOffset, In_Image.Size.Height)
+            If Not g Is Nothing Then g.Dispose()
             g = Graphics.FromImage(back)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
             g.DrawImage(In_Image, 0, 0, In_Image.Width, In_Image.Height)
@@ -719,6 +722,7 @@ Public Class KNGNode
             Next
         Else
             back = CType(In_Image.Clone, Bitmap)
+            If Not g Is Nothing Then g.Dispose()
             g = Graphics.FromImage(back)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         End If
@@ -732,7 +736,7 @@ Public Class KNGNode
                 Return back
             End If
         End If
-        Return CType(In_Image, Bitmap)
+        Return back
     End Function
 
     ''' <summary>
@@ -876,7 +880,9 @@ Public Class KNGNode
             txtAvoidance = New Size(X.Width + 1, X.Height + 1)
             Dim revCol As Color = Color.Black
             If OnlyForView Then revCol = Color.DarkGray
-            g.DrawString(r, RevisionFont, New SolidBrush(revCol), w - txtAvoidance.Width, h - txtAvoidance.Height - border)
+            Dim revBrush As New SolidBrush(revCol)
+            g.DrawString(r, RevisionFont, revBrush, w - txtAvoidance.Width, h - txtAvoidance.Height - border)
+            revBrush.Dispose()
         End If
 
         If Len(m_designMapNode.KNNode.LinkedDocRevision) > 0 Then
@@ -886,7 +892,9 @@ Public Class KNGNode
             txtAvoidance = New Size(X.Width + 1, X.Height + 1)
             Dim revCol As Color = Color.Black
             If OnlyForView Then revCol = Color.DarkGray
-            g.DrawString(r, RevisionFont, New SolidBrush(revCol), 0, h - txtAvoidance.Height - border)
+            Dim revBrush As New SolidBrush(revCol)
+            g.DrawString(r, RevisionFont, revBrush, 0, h - txtAvoidance.Height - border)
+            revBrush.Dispose()
         End If
         If m_designMapNode.AutoUpdate And Not bmpAutoRefresh Is Nothing Then
             ' The auto-refresh icon sits left of whichever revision string was measured last.
@@ -936,12 +944,13 @@ Public Class KNGNode
     ''' Only primitive node types open the modal update dialog, and its result is returned.
     ''' </summary>
     Friend Overridable Function Update(ByVal in_CanApprove As Boolean, ByVal in_CanTest As Boolean) As frmUpdateBlock.enumUpdateResult
-        Dim frmUpdate As New frmUpdateBlock
-        If m_KNNode.NodeType.IsPrimitive Then
-            frmUpdate.SetNode(Me, in_CanApprove, in_CanTest)
-            frmUpdate.ShowDialog()
-            Return frmUpdate.Result
-        End If
+        Using frmUpdate As New frmUpdateBlock
+            If m_KNNode.NodeType.IsPrimitive Then
+                frmUpdate.SetNode(Me, in_CanApprove, in_CanTest)
+                frmUpdate.ShowDialog()
+                Return frmUpdate.Result
+            End If
+        End Using
     End Function
 
     ''' <summary>
@@ -962,13 +971,18 @@ Public Class KNGNode
                 If needsFavoredPunctuation Then
                     sb.Append(vbCr)
                 End If
-                If Not owners.ContainsKey(affectedNode.OwnerID) Then
+                If Not owners.ContainsKey(affectedNode.OwnerID) OrElse Not containerFolders.ContainsKey(affectedNode.ID) Then
                     client = PublicShare.g_system.GetClient
                     If client IsNot Nothing Then
-                        Dim owner As DranoTo.KNDesignMap = client.GetDesignMapByID(affectedNode.OwnerID)
-                        ' Owners are cached by OwnerID, including failed lookups, so each owner is
-                        ' fetched once.
-                        owners.Add(affectedNode.OwnerID, owner)
+                        Dim owner As DranoTo.KNDesignMap
+                        If owners.ContainsKey(affectedNode.OwnerID) Then
+                            owner = DirectCast(owners(affectedNode.OwnerID), DranoTo.KNDesignMap)
+                        Else
+                            owner = client.GetDesignMapByID(affectedNode.OwnerID)
+                            ' Owners are cached by OwnerID, including failed lookups, so each owner is
+                            ' fetched once.
+                            owners.Add(affectedNode.OwnerID, owner)
+                        End If
                         If owner IsNot Nothing AndAlso owner.IsContainer AndAlso Not containerFolders.ContainsKey(affectedNode.ID) Then
                             Dim containerNodes As DranoTo.KNContainerTreeNode() = client.GetContainerFoldersForNode(affectedNode.ID)
                             If containerNodes IsNot Nothing Then
@@ -1100,29 +1114,31 @@ Public Class KNGNode
             End If
         End If
 
-        For Each Param As DranoTo.KNParameter In params
-            ' Copies are sent to the linker, so the block's own parameters stay unchanged.
-            Dim newPara As New DranoTo.KNParameter
-            If UnitsOfDocAreImutable Then
-                newPara.Direction = String.Empty
-                ' The EUNIT= match ignores case.
-                If Not String.IsNullOrEmpty(Param.Reference) AndAlso Param.Reference.ToUpper.IndexOf("EUNIT=") >= 0 Then
-                    newPara.Reference = String.Empty
+        If Not params Is Nothing Then
+            For Each Param As DranoTo.KNParameter In params
+                ' Copies are sent to the linker, so the block's own parameters stay unchanged.
+                Dim newPara As New DranoTo.KNParameter
+                If UnitsOfDocAreImutable Then
+                    newPara.Direction = String.Empty
+                    ' The EUNIT= match ignores case.
+                    If Not String.IsNullOrEmpty(Param.Reference) AndAlso Param.Reference.ToUpper.IndexOf("EUNIT=") >= 0 Then
+                        newPara.Reference = String.Empty
+                    Else
+                        newPara.Reference = Param.Reference
+                    End If
                 Else
+                    newPara.Direction = Param.Direction
                     newPara.Reference = Param.Reference
                 End If
-            Else
-                newPara.Direction = Param.Direction
-                newPara.Reference = Param.Reference
-            End If
-            newPara.Name = Param.Name
-            newPara.ID = Param.ID
-            newPara.Unit = Param.Unit
-            newPara.Value = Param.Value
-            newPara.DefaultIDRef = Param.DefaultIDRef
+                newPara.Name = Param.Name
+                newPara.ID = Param.ID
+                newPara.Unit = Param.Unit
+                newPara.Value = Param.Value
+                newPara.DefaultIDRef = Param.DefaultIDRef
 
-            oParams.Add(newPara)
-        Next
+                oParams.Add(newPara)
+            Next
+        End If
         in_appLinker.SetParameters(oParams)
 
         ' now display the text and the RTF in the legacy document node
