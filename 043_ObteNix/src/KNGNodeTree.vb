@@ -72,8 +72,6 @@ Public Class KNGNodeTree
 
         If in_containerNode Is Nothing Then Return Nothing
 
-        On Error Resume Next
-
         Dim method_searchTreeNode As TreeNode
         Dim method_newNode As TreeNode
 
@@ -126,7 +124,7 @@ done:
         Dim method_node As DranoTo.KNContainerTreeNode
 
         For Each method_node In in_arr
-            If method_node.ID = in_containerID Then
+            If Not method_node Is Nothing AndAlso method_node.ID = in_containerID Then
                 Return method_node
             End If
         Next
