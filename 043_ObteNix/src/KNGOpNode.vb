@@ -68,6 +68,7 @@ Imports System.Drawing
             End If
         End If
 
+        Return True
     End Function
     Public Overloads Overrides Sub Dispose()
 
