@@ -225,8 +225,8 @@ Public Class KNGTreeView
 
         Dim node As DranoTo.KNContainerTreeNode = New DranoTo.KNContainerTreeNode
         With node
-            If TypeOf TreeView1.SelectedNode.Tag Is DranoTo.KNContainerTreeNode Then
-                .ParentID = CType(TreeView1.SelectedNode.Tag, DranoTo.KNContainerTreeNode).ID
+            If TypeOf pointedNode.Tag Is DranoTo.KNContainerTreeNode Then
+                .ParentID = CType(pointedNode.Tag, DranoTo.KNContainerTreeNode).ID
             Else
                 ' A folder made directly under a tree root takes the tree's RootID as its parent.
                 .ParentID = tree.RootID
@@ -237,7 +237,7 @@ Public Class KNGTreeView
         node = tree.AddTreeNode(node)
         ' The view changes only when the tree accepts the node.
         If node Is Nothing = False Then
-            Dim n As TreeNode = TreeView1.SelectedNode.Nodes.Add(newName)
+            Dim n As TreeNode = pointedNode.Nodes.Add(newName)
             n.Tag = node
             n.EnsureVisible()
             TreeView1.SelectedNode = n
@@ -339,10 +339,10 @@ Public Class KNGTreeView
         If pointedNode Is Nothing = False Then
             Dim tree = GetTree(pointedNode)
             If tree Is Nothing = False Then
-                If TypeOf TreeView1.SelectedNode.Tag Is DranoTo.KNContainerTreeNode Then
+                If TypeOf pointedNode.Tag Is DranoTo.KNContainerTreeNode Then
                     Me.ContextMenuStrip1.Items.Add(PublicShare.GetLocalizedString("menuItemShowThisGroupOnly")) '--tw
-                ElseIf TypeOf TreeView1.SelectedNode.Tag Is DranoTo.KNDesignMapNodeTree Then
-                ElseIf TypeOf TreeView1.SelectedNode.Tag Is DranoTo.KNDesignMapNode Then
+                ElseIf TypeOf pointedNode.Tag Is DranoTo.KNDesignMapNodeTree Then
+                ElseIf TypeOf pointedNode.Tag Is DranoTo.KNDesignMapNode Then
                 End If
             End If
         End If
