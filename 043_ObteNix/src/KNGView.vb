@@ -493,7 +493,7 @@ Public Class KNGView
         If IsNothing(Group) Then
             Return Nothing
         Else
-            Group.Root = GetGNode(in_groupInfo.Root)
+            Group.Root = GetGNode(in_groupInfo.Root, in_groupInfo.GroupID)
 
             Group.CollapseLocation = in_groupInfo.CollapsedLocation
             Group.ExpandedLocation = in_groupInfo.ExpandedLocation
