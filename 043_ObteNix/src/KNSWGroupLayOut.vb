@@ -92,10 +92,10 @@ Public Class KNSWGroupLayOut
             ' even. With 5 low nodes and 3 link sets, 5/2 = 2.5 gives 2 and LeftCount = 5 - 2*2 =
             ' 1, so the sets take 3, 2 and 0 low nodes.
             ValidCount00 = ace00.Count / (aryLinks.Count - 1)
+            LeftCount = ace00.Count - ValidCount00 * (aryLinks.Count - 1)
         Else
             ValidCount00 = ace00.Count
         End If
-        LeftCount = ace00.Count - ValidCount00 * (aryLinks.Count - 1)
 
         For Each ace As ArrayList In aryLinks
             Dim ln As KNGLink = ace(0)
@@ -167,9 +167,10 @@ Public Class KNSWGroupLayOut
                         g.LytInfo.Pos += cnt1
                     Next
                 Else
-                    ln.Dst.Group.LytInfo.Pos = -cnt1 + 1
+                    ln.Dst.Group.LytInfo.Pos = g1.LytInfo.Pos - cnt1
                 End If
             End If
+            bg.Add(ln.Dst.Group)
 
         Next
         Dim cg As Integer = 0
