@@ -118,7 +118,12 @@ Partial Public Class ObteNix
                     RaiseEvent ClickNode(knn.DesignMapNode)
                 End If
             Catch ex As Exception
-
+                If m_GraphMode = EnumGraphMode.WaitForApplicationLinkerMode Then
+                    GraphMode = EnumGraphMode.DesignMode
+                    AddFlow1.BackColor = m_DefBackColor
+                End If
+                ClearMessage()
+                Me.Cursor = Cursors.Default
             End Try
         End If
     End Sub
@@ -126,7 +131,7 @@ Partial Public Class ObteNix
     ''' This moves focus to the inner diagram rather than to this UserControl.
     ''' </summary>
     Public Overloads Function Focus() As Boolean
-        AddFlow1.Focus()
+        Return AddFlow1.Focus()
     End Function
     ''' <summary>
     ''' This handles both KeyDown and CommandKeyDown. m_ControlOn is cleared only by the KeyUp
@@ -666,7 +671,9 @@ Partial Public Class ObteNix
             Dim graphicsObj As Graphics = Graphics.FromImage(graphImage)
             AddFlow1.DrawContour(graphicsObj, aflBirdView.Zoom)
             graphicsObj.Dispose()
+            Dim oldImage As Image = aflBirdView.BackgroundImage
             aflBirdView.BackgroundImage = graphImage
+            If Not oldImage Is Nothing Then oldImage.Dispose()
             aflBirdView.BackgroundImageLayout = ImageLayout.None
             aflBirdView.AutoScroll = False
             aflBirdView.Refresh()
