@@ -180,7 +180,7 @@ Partial Public Class ObteNix
             vbarWidth = SystemInformation.VerticalScrollBarWidth
         End If
         If AddFlow1.HorizontalScroll.Visible Then
-            hbarHeight = SystemInformation.VerticalScrollBarWidth
+            hbarHeight = SystemInformation.HorizontalScrollBarHeight
         End If
 
 
@@ -220,7 +220,7 @@ Partial Public Class ObteNix
     Private Sub MoveBirdViewWindow(ByVal newPos As Point)
         m_bvLocation = New Point(newPos.X, newPos.Y)
         grpBirdView.Location = m_bvLocation
-        m_lastPosition = newPos
+        m_lastPosition = Cursor.Position
     End Sub
 
     ' Perform non-operand functions like select all
@@ -451,9 +451,9 @@ Partial Public Class ObteNix
 
     Private Sub SetListPositionAndSize()
         Dim pmouse As Point = Control.MousePosition
-        ' This is an exact type test. A parent whose type derives from Form fails it, and the tip
-        ' is not positioned.
-        If Not (Me.Parent Is Nothing Or Not (GetType(System.Windows.Forms.Form).Equals(Me.Parent.GetType))) Then
+        ' The parent must be a Form or a type derived from it. Otherwise the tip is not
+        ' positioned.
+        If TypeOf Me.Parent Is System.Windows.Forms.Form Then
             Dim pForm As Form = CType(Me.Parent, Form)
             On Error Resume Next
             If Not (trvTip Is Nothing) Then
@@ -549,7 +549,7 @@ Partial Public Class ObteNix
 
         If Not (trvTip Is Nothing) Then
             If Not Value Then
-                trvTip.SendToBack()
+                trvTip.BringToFront()
             Else
                 trvTip.SendToBack()
             End If
