@@ -38,8 +38,8 @@ Partial Public Class ObteNix
                 Me.StatusLabel.Text = m_statusMessage
                 ' Update forces an immediate repaint, so the message shows even while the UI
                 ' thread stays busy with the work that follows.
-                Me.StatusLabel.Update()
                 Me.StatusLabel.Visible = True
+                Me.StatusLabel.Update()
             End If
         End Set
     End Property
