@@ -219,7 +219,8 @@ Partial Public Class ObteNix
                 End If
                 For Each currentLink In currentNode.Links
                     If currentLink.OnlyForView = True And
-                        in_DesignMap.Links().Item(currentLink.Org.ID, currentLink.Dst.ID) Is Nothing Then
+                        in_DesignMap.Links().Item(currentLink.Org.ID, currentLink.Dst.ID) Is Nothing AndAlso
+                        willremovedLinks.Contains(currentLink) = False Then
                         willremovedLinks.Add(currentLink)
                     End If
                 Next
@@ -365,9 +366,10 @@ Partial Public Class ObteNix
     End Sub
 
     Friend Sub ShowStatistics()
-        Dim aForm As New frmStatistic()
-        aForm.ViewStatistic = Statistic
-        aForm.ShowDialog()
+        Using aForm As New frmStatistic()
+            aForm.ViewStatistic = Statistic
+            aForm.ShowDialog()
+        End Using
     End Sub
 
 
@@ -488,9 +490,9 @@ Partial Public Class ObteNix
         Dim graphsize As SizeF
         graphsize = GetGraphSize(False, False)
         For Each item In AddFlow1.Nodes
-            ' Each node is mirrored left to right by its corner point, because no width is passed.
-            ' For example, with a graph width of 800, X 100 becomes 700.
-            item.Location = GetLRFPosition(graphsize, item.Location)
+            ' Each node is mirrored left to right with its width passed, so the whole box is mirrored.
+            ' For example, with a graph width of 800, X 100 and width 80 becomes 620.
+            item.Location = GetLRFPosition(graphsize, item.Location, item.Size.Width)
             ' Only out-links are walked, so each link's bend points are mirrored once.
             For Each currentLink In item.OutLinks
                 For index = 1 To currentLink.Points.Count - 2
