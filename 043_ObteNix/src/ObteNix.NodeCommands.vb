@@ -147,6 +147,7 @@ Partial Public Class ObteNix
             newblock.BeginEdit()
         End If
         DesignMapChanged = True
+        Return True
     End Function
     Friend Function TransferOwnerShip(ByVal in_Gnode As KNGNode) As Boolean
         ' A cancelled map choice returns False and changes nothing.
@@ -619,6 +620,7 @@ Partial Public Class ObteNix
                     DuplicateToComponent(n, group)
                 End If
                 If m_KNGItems.MoveIntoGroup(n, group) Then
+                    AssignToGroup = True
                     group.LayOut()
                     m_Selection.SetSelection(n)
                 End If
