@@ -79,6 +79,7 @@ Partial Public Class ObteNix
                 ' As soon as a node has more than one brother, the whole call is handed to
                 ' DuplicateToComponent and the remaining nodes are not moved.
                 If node.Brothers.Count > 1 Then
+                    Me.GraphEndUpdate()
                     Return Me.DuplicateToComponent
                 End If
                 If TypeOf lix_group Is KNGComponent Then
@@ -101,6 +102,7 @@ Partial Public Class ObteNix
                     If Not Me.m_ManualEdit Then Me.Refresh(False)
                 End If
             Next
+            AssignToComponent = True
         End If
 
         Me.GraphEndUpdate()
