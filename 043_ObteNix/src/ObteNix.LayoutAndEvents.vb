@@ -23,6 +23,7 @@ Partial Public Class ObteNix
         ' belongs to a component that is not SafeToEdit, nothing is deleted and False is
         ' returned.
         For i = 0 To DeleteSet.Count - 1
+            msg = Nothing
             If TypeOf (DeleteSet(i)) Is KNGCommonPractices Then
                 msg = DirectCast(DeleteSet(i), KNGCommonPractices).ConfrimDeleteMsg
             ElseIf TypeOf (DeleteSet(i)) Is KNGGroup And Not TypeOf (DeleteSet(i)) Is ViewOnlyGroup Then
@@ -87,7 +88,9 @@ Partial Public Class ObteNix
         Dim ConfirmDelete As New frmConfirmDelete()
         ConfirmDelete.DeleteMsg = DeleteMsg
         ConfirmDelete.ShowDialog()
-        If Not ConfirmDelete.Confirmed Then Return False
+        Dim confirmed As Boolean = ConfirmDelete.Confirmed
+        ConfirmDelete.Dispose()
+        If Not confirmed Then Return False
 
 
         Me.AddFlow1.SelectedItems.Clear()
@@ -347,9 +350,11 @@ Partial Public Class ObteNix
             End If
             SetBirdView()
             Me.Cursor = Cursors.Default
+            RefreshView = True
 
         Catch ex As Exception
         Finally
+            Me.Cursor = Cursors.Default
 
             ' EndUpdate is in Finally so AddFlow always leaves update mode, even though any
             ' exception above is swallowed.
@@ -618,6 +623,7 @@ Partial Public Class ObteNix
         g_DpiX = CInt(g.DpiX)
         g_DpiY = CInt(g.DpiY)
         g.Dispose()
+        bm.Dispose()
 
         ' The settings are replaced here even if InitializeDranoToSystem already created them.
         Me.m_Settings = New KNSettings
