@@ -93,7 +93,7 @@ Partial Public Class ObteNix
     'UserControl overrides dispose to clean up the component list.
     Protected Overrides Overloads Sub Dispose(disposing As Boolean)
         If disposing Then
-            If Not m_s_panCursor Is Nothing Then
+            If Not m_s_panCursor Is Nothing AndAlso Not m_s_panCursor Is Cursors.Hand Then
                 m_s_panCursor.Dispose()
             End If
             ' Test documents are destroyed only when the control was put in test mode.
