@@ -165,7 +165,7 @@ Partial Public Class ObteNix
         End If
         Dim targetNode As KNGNode = Nothing
         Dim ptClient As Point = AddFlow1.PointToClient(New Point(e.X, e.Y))
-        Dim realPoint As New Point(AddFlow1.ScrollPosition.X + ptClient.X, AddFlow1.ScrollPosition.Y + ptClient.Y)
+        Dim realPoint As New Point(CInt((AddFlow1.ScrollPosition.X + ptClient.X) / AddFlow1.Zoom.X), CInt((AddFlow1.ScrollPosition.Y + ptClient.Y) / AddFlow1.Zoom.Y))
         Dim hitItem As Lassalle.Flow.Item = AddFlow1.GetItemAt(realPoint)
         If TypeOf hitItem Is KNGNode Then
             targetNode = CType(hitItem, KNGNode)
@@ -459,8 +459,12 @@ Partial Public Class ObteNix
         Dim baseColor As Color = Me.BackColor
         Dim fillColor As Color = Color.FromArgb(150, baseColor.R, baseColor.G, baseColor.B)
         Dim outlineColor As Color = Color.Black
-        gf.FillRectangle(New SolidBrush(fillColor), rect)
-        gf.DrawRectangle(New Pen(outlineColor), rect.Left, rect.Top, rect.Width, rect.Height)
+        Using fillBrush As New SolidBrush(fillColor)
+            gf.FillRectangle(fillBrush, rect)
+        End Using
+        Using outlinePen As New Pen(outlineColor)
+            gf.DrawRectangle(outlinePen, rect.Left, rect.Top, rect.Width, rect.Height)
+        End Using
     End Sub
 
     ''' <summary>
