@@ -138,8 +138,9 @@ Friend Module PublicShare
 
         bmp = New Bitmap(in_Size.Width, in_Size.Height)
         gp = Drawing.Graphics.FromImage(bmp)
-        ' The image is stretched to the full requested size.
-        gp.DrawImage(in_Image, 0, 0, in_Size.Width, in_Size.Height)
+        ' The image is scaled to fit the requested size, keeping its aspect ratio.
+        gp.DrawImage(in_Image, 0, 0, x, y)
+        gp.Dispose()
         bmp.MakeTransparent(clrTrans)
         Return bmp
     End Function
