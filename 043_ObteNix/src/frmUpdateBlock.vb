@@ -322,6 +322,7 @@ Public Class frmUpdateBlock
                         gc.beingEdit = False
                     Catch ex As Exception
                         If Not gc Is Nothing Then gc.beingEdit = bEdit
+                        PublicShare.KNMsgBox(60004)
                     End Try
                 End If
             End If
@@ -355,15 +356,17 @@ Public Class frmUpdateBlock
     Private Sub cmdHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
         Dim strSubject As String = PublicShare.GetLocalizedString("emailSubject")
         ' %0A%0D are escaped line breaks for the mailto body.
-        Dim strBody As String = PublicShare.GetLocalizedString("emailProjectName") + "   " + m_designmap.Project.URL + "%0A%0D" + _
-                                PublicShare.GetLocalizedString("emailDesignMapName") + "   " + m_designmap.Name + "%0A%0D" + _
-                                PublicShare.GetLocalizedString("emailBlockName") + "   " + m_node.ShortText + "(" + m_node.DisplayText + ")"
+        Dim strBody As String = PublicShare.GetLocalizedString("emailProjectName") + "   " + System.Uri.EscapeDataString(If(m_designmap.Project.URL, "")) + "%0A%0D" + _
+                                PublicShare.GetLocalizedString("emailDesignMapName") + "   " + System.Uri.EscapeDataString(If(m_designmap.Name, "")) + "%0A%0D" + _
+                                PublicShare.GetLocalizedString("emailBlockName") + "   " + System.Uri.EscapeDataString(m_node.ShortText) + "(" + System.Uri.EscapeDataString(m_node.DisplayText) + ")"
         ' The inquiry goes to the creator of the previous revision. Without one, the click does
         ' nothing and the dialog stays open.
         If Not m_prev Is Nothing Then
             Dim u As DranoTo.KNUser = PublicShare.GetUserbyId(m_prev.CreateUserID)
             If Not u Is Nothing Then
-                OpenEmail(u.Email, strSubject, strBody)
+                If Not OpenEmail(u.Email, strSubject, strBody) Then
+                    Return
+                End If
             Else
                 PublicShare.KNMsgBox(20708)
             End If
