@@ -194,7 +194,7 @@ Public Class ExcelLinker
                                         Dim r As Excel.Range = doc.Application.Intersect(markerRange.RefersToRange, doc.Names.Item(i).RefersToRange)
                                         ' Check if cell range matches the block marker
                                         If Not r Is Nothing Then
-                                            If doc.Names.Item(i).RefersToR1C1 = CObj(r).RefersToR1C1 Then
+                                            If doc.Names.Item(i).RefersToRange.Address = r.Address Then
                                                 rangeList.Add(doc.Names.Item(i))
                                             End If
                                         End If
@@ -687,6 +687,7 @@ Public Class ExcelLinker
             doc.Close()
             doc = OpenDocumentPW(m_document, False)
             If doc Is Nothing Then
+                app.DisplayAlerts = qw
                 Return Nothing
             End If
             app = doc.Application
@@ -824,6 +825,7 @@ Public Class ExcelLinker
         ' the counting loop skipped, or the rows written will not match the space that was
         ' checked.
         smallCount = 1
+        Dim outValues As New ArrayList
 
         For Each p As KNParameter In m_parameters
             ' The value and unit come from the parameter returned by GetReferredParameter. The
@@ -856,6 +858,7 @@ Public Class ExcelLinker
                 app.ActiveCell(smallCount).Next.Interior.Color = System.Drawing.Color.Lime.ToArgb
                 app.ActiveCell(smallCount).Next.Next.Interior.Color = System.Drawing.Color.Lime.ToArgb
 
+                outValues.Add(tempPara.Value)
                 smallCount += 1
             Else
                 VB.MsgBox(String.Format(GetLocalizedString("AlreadyLinked"), p.Name, r), MsgBoxStyle.OkOnly, DranoTo.KNSystem.ProductLongTitle)
@@ -875,21 +878,23 @@ Public Class ExcelLinker
         End If
         ' Stop-style custom validation makes Excel reject manual entries for which the formula
         ' does not hold. It then shows msgControlledCell.
-        With Range.Validation
-            .Add(Excel.XlDVType.xlValidateCustom, _
-                                Excel.XlDVAlertStyle.xlValidAlertStop, _
-                                Excel.XlFormatConditionOperator.xlEqual, _
-                                app.ActiveCell((smallCount) + 1).Next.Address + "=" + tempPara.Value, _
-                                "")
+        For row As Integer = 1 To outValues.Count
+            With app.Range(c(row), c(row).Next.Next).Validation
+                .Add(Excel.XlDVType.xlValidateCustom, _
+                                    Excel.XlDVAlertStyle.xlValidAlertStop, _
+                                    Excel.XlFormatConditionOperator.xlEqual, _
+                                    c(row).Next.Address + "=" + CStr(outValues(row - 1)), _
+                                    "")
 
-            ' Wrapped so that a failure here does not stop ErrorMessage from being set.
-            Try
-                .ErrorTitle = KNSystem.ProductLongTitle
-            Catch ex As System.Exception
-            End Try
-            .ErrorMessage = GetLocalizedString("msgControlledCell")
+                ' Wrapped so that a failure here does not stop ErrorMessage from being set.
+                Try
+                    .ErrorTitle = KNSystem.ProductLongTitle
+                Catch ex As System.Exception
+                End Try
+                .ErrorMessage = GetLocalizedString("msgControlledCell")
 
-        End With
+            End With
+        Next
 
         ExportParametersToCell = affectedRangeName
 
@@ -937,7 +942,7 @@ Public Class ExcelLinker
         Dim c As Excel.Range
 
         If app.Selection Is Nothing OrElse 0 = app.Selection.cells.count Then
-            VB.MsgBox(String.Format(GetLocalizedString("NoRightSelection"), c.Text), MsgBoxStyle.OkOnly, DranoTo.KNSystem.ProductLongTitle)
+            VB.MsgBox(String.Format(GetLocalizedString("NoRightSelection"), ""), MsgBoxStyle.OkOnly, DranoTo.KNSystem.ProductLongTitle)
             Return ""
         End If
 
@@ -986,6 +991,8 @@ Public Class ExcelLinker
             Return ""
         End If
 
+        Dim kn As New DranoTo.RequirementNaming
+        kn.Scheme = m_document.NamingScheme
         Dim previousName As String = ""
 
         'Make sure rows are sorted
@@ -1047,7 +1054,7 @@ Public Class ExcelLinker
             ' method of outputting parameters
             cellName = cellName & "_" & cell.Row & "_" & cell.Column
 
-            If RangeNameExists(doc, cellName) Then
+            If RangeNameExists(doc, kn.Prefix & "_" & cellName) Then
                 VB.MsgBox(String.Format(GetLocalizedString("ParameterUsed"), cellName), MsgBoxStyle.OkOnly, DranoTo.KNSystem.ProductLongTitle)
                 Return ""
             End If
@@ -1077,8 +1084,6 @@ Public Class ExcelLinker
         Next
 
         ' Import parameters
-        Dim kn As New DranoTo.RequirementNaming
-        kn.Scheme = m_document.NamingScheme
         For Each r As Excel.Range In rangeList
 
             Dim r_range As Excel.Range = r
@@ -1120,7 +1125,7 @@ Public Class ExcelLinker
 
         ' Set block markers
 
-        firstRange.Interior.Color = System.Drawing.Color.Cyan.ToArgb
+        firstRange.Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Cyan)
 
         ' Cyan fill marks the input block. The block gets the next free numbered name.
         affectedRangeName = GetAffectRangeName(doc, kn.Prefix)
@@ -1477,6 +1482,7 @@ Abort:
 
         Dim rg As Object = in_doc.Names.Item(in_p.Reference).RefersToRange
         Dim refPara As KNParameter
+        Dim shownValue As String = in_p.Value
 
         rg.Cells(1, 1) = in_p.Name
 
@@ -1485,6 +1491,7 @@ Abort:
             refPara = in_p.GetReferredParameter(New KNParameters)
             If Not refPara Is Nothing Then
                 rg.Cells(1, 2) = refPara.Value
+                shownValue = refPara.Value
             End If
         Else
             rg.Cells(1, 2) = in_p.Value
@@ -1497,7 +1504,7 @@ Abort:
             .Modify([Type]:=Excel.XlDVType.xlValidateCustom, _
                     AlertStyle:=Excel.XlDVAlertStyle.xlValidAlertStop, _
                     [Operator]:=Excel.XlFormatConditionOperator.xlEqual, _
-                    Formula1:=rg.Cells(1, 2).Address + "=" + in_p.Value, _
+                    Formula1:=rg.Cells(1, 2).Address + "=" + shownValue, _
                     Formula2:="")
         End With
     End Sub

@@ -149,6 +149,7 @@ namespace Microsoft.Office.Interop.Excel
     public interface Range : IEnumerable
     {
         object this[object rowIndex, object columnIndex = null] { get; set; }
+        string Address { get; }
         Application Application { get; }
         object Cells { get; }
         int Column { get; }
