@@ -241,6 +241,9 @@ Partial Public Class WordLinker
             doc = CType(GetObject(in_docPath), Microsoft.Office.Interop.Word.Document)
             If Not doc Is Nothing Then
                 If Not doc.Application.Visible And ignoreHiddenApp Then
+                    Dim hiddenApp As Microsoft.Office.Interop.Word._Application = doc.Application
+                    doc.Close(False)
+                    If hiddenApp.Documents.Count = 0 Then hiddenApp.Quit()
                     Return Nothing
                 Else
                     doc.Application.Visible = True
@@ -653,7 +656,7 @@ Partial Public Class WordLinker
                 ' do nothing
             ElseIf inChar = vbCr Or inChar = vbLf Then
                 ' Only add a space for CRLF if we are not at the end
-                If index < length - 1 Then
+                If index < length Then
                     formattedString = formattedString & " "     ' Add a space as well 
                 End If
 
@@ -709,7 +712,11 @@ Partial Public Class WordLinker
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, KNSystem.ProductLongTitle)
+            If workObj Is Nothing AndAlso Not foundBm Is Nothing Then
+                RemoveComments(foundBm.Range, "[" & newObj.Reference & "]")
+                foundBm.Delete()
+            End If
         End Try
 
         Return workObj
@@ -819,7 +826,7 @@ Partial Public Class WordLinker
             listLevel = 0
         End If
 
-        lines = New String(paras.Count - 1) {}
+        lines = in_rtf.Lines
 
         Do While (paraIndex <= paras.Count - 1) And Not (wordPara Is Nothing)
             Dim labelText As String
@@ -844,9 +851,8 @@ Partial Public Class WordLinker
                         If String.IsNullOrEmpty(labelText) Then
                             lines(paraIndex) = wordPara.Range.ListFormat.ListString & vbTab & in_rtf.Lines(paraIndex)
                         Else
-                            ' Replace changes every occurrence of the old label in the line, not
-                            ' only the leading one.
-                            lines(paraIndex) = in_rtf.Lines(paraIndex).Replace(labelText, wordPara.Range.ListFormat.ListString)
+                            ' Only the leading label is changed; the rest of the line is kept.
+                            lines(paraIndex) = wordPara.Range.ListFormat.ListString & in_rtf.Lines(paraIndex).Substring(tabPos)
                         End If
                         changed = True
                     Else
@@ -979,7 +985,7 @@ Partial Public Class WordLinker
             If in_toReplace.Length = 1 AndAlso vbNullChar = in_toReplace.Chars(0) Then
                 in_range.InsertBefore(in_replaceWith)
             Else
-                in_range.Find.Execute(FindText:=in_toReplace, ReplaceWith:=in_replaceWith)
+                in_range.Find.Execute(FindText:=in_toReplace, ReplaceWith:=in_replaceWith, Replace:=Microsoft.Office.Interop.Word.WdReplace.wdReplaceOne)
             End If
         Else
             If in_toReplace.Length Mod 255 = 0 Then
@@ -1000,11 +1006,11 @@ Partial Public Class WordLinker
                     ' The last chunk takes everything that remains. For example, with 601
                     ' characters in 3 windows of 200, the last chunk is 201 characters.
                     replaceString = in_toReplace.Substring(replaceIndex * stringWindow)
-                    in_range.Find.Execute(FindText:=replaceString, ReplaceWith:="")
+                    in_range.Find.Execute(FindText:=replaceString, ReplaceWith:="", Replace:=Microsoft.Office.Interop.Word.WdReplace.wdReplaceOne)
                     Exit For
                 End If
 
-                in_range.Find.Execute(FindText:=replaceString, ReplaceWith:="")
+                in_range.Find.Execute(FindText:=replaceString, ReplaceWith:="", Replace:=Microsoft.Office.Interop.Word.WdReplace.wdReplaceOne)
             Next
 
             in_range.InsertAfter(in_replaceWith)

@@ -35,6 +35,7 @@ namespace Microsoft.Office.Interop.Word
     public enum WdListType { wdListNoNumbering = 0, wdListListNumOnly = 1, wdListSimpleNumbering = 3, wdListOutlineNumbering = 4, wdListMixedNumbering = 5 }
     public enum WdSelectionType { wdSelectionIP = 1, wdSelectionNormal = 2, wdSelectionColumn = 5, wdSelectionRow = 6 }
     public enum WdUnits { wdCharacter = 1 }
+    public enum WdReplace { wdReplaceNone = 0, wdReplaceOne = 1, wdReplaceAll = 2 }
 
     public delegate void ApplicationEvents4_DocumentBeforeSaveEventHandler(Document Doc, ref bool SaveAsUI, ref bool Cancel);
     public delegate void ApplicationEvents4_DocumentBeforeCloseEventHandler(Document Doc, ref bool Cancel);
