@@ -75,6 +75,7 @@ Public MustInherit Class ConnectBase
             ' text.
             containerBtnToolTip = ""
         End If
+        DocumentButtonsSetting()
     End Sub
 
     Public Sub analysisBarButton_Click()
@@ -106,6 +107,7 @@ Public MustInherit Class ConnectBase
 
     Protected Sub InitKNSystem()
         m_defaultBlockIndex = 0
+        m_currBlockIndex = m_defaultBlockIndex
         ' Invalidating the drop-down makes Office query count, item texts and selection again for
         ' the newly bound document.
         m_ribbon.InvalidateControl("ObbeRix_block_type")
