@@ -11,6 +11,7 @@ Public Class FrmRemovingBrokenLinks
 
         ' Modal, so setup waits until the links are removed.
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 
     ''' <summary>
