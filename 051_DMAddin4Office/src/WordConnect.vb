@@ -75,6 +75,10 @@ Public Class WordConnect
     End Function
 
     Protected Overrides Function ExistActiveDocument() As Boolean
+        If hostApplication.Documents.Count = 0 Then
+            m_currentDoc = Nothing
+            Return False
+        End If
         m_currentDoc = hostApplication.ActiveDocument
         Return hostApplication.Documents.Count > 0 And Not (hostApplication.ActiveDocument Is Nothing)
     End Function
