@@ -79,7 +79,10 @@ Friend Class CTextProcessor
 
         ' Only process the current version if the original version was missing
         If moPreviousText Is Nothing Then
-            moDifferenceScript.AddText(CurrentText, True)
+            Dim iLine As Int16
+            For iLine = 1 To moCurrentText.TextLines.Count
+                moDifferenceScript.AddLine(csInsert & moCurrentText.TextLines.Item(iLine).LineText & vbNewLine)
+            Next
             DifferenceScript = moDifferenceScript.GetFullText
             Exit Sub
         End If
@@ -255,7 +258,7 @@ Friend Class CTextProcessor
             PreviousText = sPreviousText
         End If
 
-        If moDifferenceScript Is Nothing Then moDifferenceScript = New CText
+        moDifferenceScript = New CText
         moDifferenceScript.AddText(sDifferenceScript, True)
         DifferenceScript = sDifferenceScript
 
