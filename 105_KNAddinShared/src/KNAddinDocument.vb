@@ -48,12 +48,11 @@ Public Class KNAddinDocument
     End Property
 
     ''' <summary>
-    ''' Each read builds a new KNSystem and stores it in m_systemSetting, replacing the instance
-    ''' that the other members of this class use.
+    ''' Returns the KNSystem held in m_systemSetting, the instance that the other members of
+    ''' this class use.
     ''' </summary>
     Private ReadOnly Property SystemSetting As DranoTo.KNSystem
         Get
-            m_systemSetting = New DranoTo.KNSystem()
             Return m_systemSetting
         End Get
     End Property
@@ -151,7 +150,7 @@ Public Class KNAddinDocument
 
     Public ReadOnly Property CurrentContainerPath As String
         Get
-            If m_currentFolderTreeNode Is Nothing Or m_currentFolderTreeNode Is Nothing Then
+            If m_currentFolderTreeNode Is Nothing Or m_currentContainer Is Nothing Then
                 Return ""
             End If
 
@@ -346,7 +345,7 @@ LoadTypes:
     Public Function CommitChange() As Boolean
         Dim ret As Boolean = False
 
-        If HasLogIn() Then
+        If HasLogIn() AndAlso m_currentKNDoc IsNot Nothing Then
 
             RefreshKNNodes()
 
@@ -641,6 +640,7 @@ LoadTypes:
             Else
                 designForm.ShowDialog()
             End If
+            Return True
 
         End If
 
@@ -737,6 +737,7 @@ LoadTypes:
                 End If
             Next
         Catch ex As Exception
+            KNMsgBox2(ex.Message)
         End Try
 
     End Sub
@@ -821,7 +822,7 @@ LoadTypes:
             PublicVars.gNodeCache = SystemSetting.GetNodeCache()
         End If
 
-        Return m_currentUser IsNot Nothing OrElse m_currentUser.ID = DranoTo.KNSystem.UnassignedDBID
+        Return m_currentUser IsNot Nothing AndAlso m_currentUser.ID <> DranoTo.KNSystem.UnassignedDBID
     End Function
 
     Friend Function KNMsgBox(ByRef msgID As String, _
@@ -908,8 +909,8 @@ LoadTypes:
         End If
 
         ' The linker's parameters are saved and restored in Finally, and each break starts from
-        ' empty parameters. If any break throws, the method returns before marking links broken or
-        ' committing.
+        ' empty parameters. If any break throws, the exception is passed on before marking links
+        ' broken or committing.
         If Not in_removeFromDBOnly Then
             Dim param As DranoTo.KNParameters = GetLinker().GetParameters
             Try
@@ -920,7 +921,7 @@ LoadTypes:
                     Windows.Forms.Application.DoEvents()
                 Next
             Catch ex As Exception
-                Return
+                Throw
             Finally
                 m_linker.SetParameters(param)
             End Try
