@@ -58,10 +58,13 @@ Public Class KNCustomizedDisplaySettings
         ' Stops external DTDs and entities from being fetched while reading.
         tr.XmlResolver = Nothing
 
-        result.Load(tr)
-        ' The file name wins over any name stored in the XML.
-        result.Name = in_name
-        tr.Close()
+        Try
+            result.Load(tr)
+            ' The file name wins over any name stored in the XML.
+            result.Name = in_name
+        Finally
+            tr.Close()
+        End Try
 
         Return result
 
