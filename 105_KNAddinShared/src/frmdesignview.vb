@@ -135,7 +135,7 @@ Partial Friend Class frmDesignView
                 knCache.CommitNode(m_currentNode.ID())
 
 
-                lstRequirement.SelectedItems(0).Remove()
+                If lstRequirement.SelectedItems.Count > 0 Then lstRequirement.SelectedItems(0).Remove()
                 lstRequirement.Items.Add(Name).Selected = True
                 lstRequirement.Refresh()
             End If
@@ -151,6 +151,7 @@ Partial Friend Class frmDesignView
         m_nodesSet = False
         Try
             For Each rmnode In m_nodes
+                If rmnode Is Nothing Then Continue For
                 name = FormatString(rmnode.ShortText)
                 If name = lstRequirement.SelectedItems(0).SubItems.Item(0).Text Then
                     m_currentNode = rmnode
@@ -238,11 +239,11 @@ Partial Friend Class frmDesignView
     End Sub
 
     Private Sub frmDesignView_Shown(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles MyBase.Shown
-        ' Resets the block filter to an empty map when the form is first shown.
+        ' Resets the block filter when the form is first shown, keeping the map already on display.
         blockFilter1.SetDisplayMode(BlockFilterTabControl.DisplayMode.ReportCenter)
         blockFilter1.SetKDMFilterInfo(1, Nothing)
         blockFilter1.AppList = Nothing
-        blockFilter1.Initialize(Nothing, m_sys)
+        blockFilter1.Initialize(ObteNix1.DesignMap, m_sys)
 
     End Sub
     Private Sub frmDesignView_Load(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles MyBase.Load
