@@ -82,12 +82,14 @@ Public Class ApplicationLinkers
         legObjType = g_client.AddLegacyObjectType(legObjType)
         If Not legObjType Is Nothing Then
             AddApplicationLinker(legObjType)
+            Return True
         End If
 
     End Function
 
     Public Function Add(ByVal linker As ApplicationLinker) As Boolean
         List.Add(linker)
+        Return True
     End Function
 
     Public Sub New()
