@@ -399,6 +399,7 @@ Partial Public Class BlockFilterMk2
             ' does not fail on a missing key.
             DSKey = Registry.CurrentUser.CreateSubKey("Software\Bentley\ProjectWise Dependency Service")
             DepthValue = DSKey.GetValue("BlockFilterDepth")
+            DSKey.Close()
 
             ' GetValue returns Nothing when the value was never stored; the control then keeps its
             ' designer default.
@@ -420,6 +421,7 @@ Partial Public Class BlockFilterMk2
         DSKey = Registry.CurrentUser.CreateSubKey("Software\Bentley\ProjectWise Dependency Service")
         ' An Integer value is stored as a DWORD.
         DSKey.SetValue("BlockFilterDepth", newValue)
+        DSKey.Close()
     End Sub
 
     ''' <summary>
@@ -530,8 +532,13 @@ Partial Public Class BlockFilterMk2
                 AddRelationsIcon(nodeTypes, _KDM)
             End If
 
-            ' This relies on AddRelationsIcon having created the ImageList, which happens only
-            ' when at least one node type was found.
+            ' AddRelationsIcon creates the ImageList only when at least one node type was found,
+            ' so it is created here otherwise.
+            If Relations_TreeView.ImageList Is Nothing Then
+                Relations_TreeView.ImageList = New ImageList
+                Relations_TreeView.ImageList.ImageSize = New System.Drawing.Size(16, 16)
+                Relations_TreeView.ImageList.ColorDepth = ColorDepth.Depth32Bit
+            End If
             Relations_TreeView.ImageList.Images.Add(_REFTO, LocalizedResourceManager.GetObject("arrow_left_green"))
             Relations_TreeView.ImageList.Images.Add(_REFBY, LocalizedResourceManager.GetObject("arrow_right_green"))
             Relations_TreeView.Nodes.Add(_MODEL, GetLocalizedString("RelationModels"), _MODEL).SelectedImageKey = _MODEL
