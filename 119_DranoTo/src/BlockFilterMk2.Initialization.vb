@@ -365,7 +365,7 @@ Partial Public Class BlockFilterMk2
         End If
         criteria = criteria.Replace(".", "[.]")
         criteria = criteria.Replace("?", ".")
-        criteria = criteria.Replace("*", ".?")
+        criteria = criteria.Replace("*", ".*")
         Dim simpleSearch As New Regex(criteria, RegexOptions.IgnoreCase)
         Return simpleSearch.IsMatch(textToScan)
 
