@@ -47,7 +47,7 @@ Partial Public Class BlockFilterMk2
 
 #Region "Class members"
 
-    Private Declare Function GetKeyState Lib "user32" (ByVal vKey As Long) As Short
+    Private Declare Function GetKeyState Lib "user32" (ByVal vKey As Integer) As Short
 
     Private m_kdmFilerInfoKDMs As System.Collections.ArrayList
     Private m_kdmFilterDocId As String
