@@ -127,6 +127,7 @@ Public MustInherit Class CoreApplicationLinkerBase
         Dim g As Graphics = Graphics.FromImage(m_bitmap)
         g.DrawImage(in_objIcon, in_stateIcon.Width, 0, in_objIcon.Width, in_objIcon.Height)
         g.DrawImage(in_stateIcon, 0, 0, in_stateIcon.Width, in_stateIcon.Height)
+        g.Dispose()
         Return m_bitmap
     End Function
 
