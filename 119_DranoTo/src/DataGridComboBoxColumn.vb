@@ -57,7 +57,9 @@ Imports System.Drawing
             ColumnComboBox.Location = New Point(bounds.X, bounds.Y)
             ColumnComboBox.Font = Me.TextBox.Font
             ColumnComboBox.Size = New Size(bounds.Width - 1, bounds.Height - 1)
+            RemoveHandler ColumnComboBox.TextChanged, AddressOf Me.ComboStartEditing
             ColumnComboBox.Text = Me.TextBox.Text
+            AddHandler ColumnComboBox.TextChanged, AddressOf Me.ComboStartEditing
             ' The text box is hidden so that only the combo box shows. Its text is still kept in
             ' sync by ComboStartEditing.
             Me.TextBox.Visible = False
