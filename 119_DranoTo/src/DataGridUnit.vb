@@ -107,13 +107,11 @@ Public Class DataGridUnit
         RaiseEvent CheckEnableStatus(Me, Args)
 
         ' A disabled cell returns before any state changes, so InEdit stays False.
-        If Not Args.Enable Then
+        If Not Args.Enable OrElse [readOnly] Then
             Return ' Do not even enter in EDIT mode 
         End If
 
         Dim CellBounds As Rectangle = bounds
-
-        OldVal = Combo.Text
 
         If cellIsVisible Then
             ' Example: a 100 x 20 cell at (0, 0) becomes 96 x 19 at (2, 1).
@@ -135,6 +133,8 @@ Public Class DataGridUnit
             Combo.Text() = GetText(GetColumnValueAtRow(source, rowNum))
         Catch ex As Exception
         End Try
+
+        OldVal = Combo.Text
 
         ' Use the text in the instantText parameter, if not null.
         ' If instantText is null, set the value through the grid.
@@ -178,12 +178,13 @@ Public Class DataGridUnit
         ByVal g As Graphics, _
         ByVal Value As Object) As Integer
         Dim LinesInString As Integer = 0
-        Dim instring As Integer = 0
+        Dim instring As Integer = -1
         Dim s As String = GetText(Value)
-        While Not instring = -1
-            instring = s.IndexOf("r\n", instring + 1)
+        Do
+            instring = s.IndexOf(vbLf, instring + 1)
             LinesInString += 1
-        End While
+        Loop While Not instring = -1
+        Return (DataGridTableStyle.DataGrid.Font.Height * LinesInString) + yMargin
     End Function
     Protected Overloads Overrides Function GetPreferredSize( _
      ByVal g As Graphics, _
@@ -340,6 +341,8 @@ Public Class DataGridUnit
         Dim ForeBrush As Brush = New SolidBrush(DataGridTableStyle.ForeColor)
 
         PaintText(g, Bounds, Text, BackBrush, ForeBrush, AlignToRight)
+        BackBrush.Dispose()
+        ForeBrush.Dispose()
 
     End Sub 'PaintText 
 
@@ -367,8 +370,8 @@ Public Class DataGridUnit
         End Select
         sf.FormatFlags = sf.FormatFlags Or StringFormatFlags.NoWrap
         g.FillRectangle(BackBrush, TextBounds)
-        TextBounds.Offset(0, yMargin)
-        TextBounds.Height -= yMargin
+        r.Offset(0, yMargin)
+        r.Height -= yMargin
         g.DrawString( _
          Text, _
          DataGridTableStyle.DataGrid.Font, _
