@@ -210,9 +210,9 @@ Public Class KNDocumentSearchCriteria
 
             End If
         Next
-        ' Closes the last open group, so a grouping element is always the outermost one inside
-        ' <expr>.
-        If List.Count > 0 Then
+        ' Closes the last open group, so with two or more terms a grouping element is always the
+        ' outermost one inside <expr>.
+        If List.Count > 1 Then
             result = "<" & op & ">" & result & "</" & op & ">"
         End If
         Return "<expr>" & result & "</expr>"
@@ -297,14 +297,14 @@ Public Class KNSearchExpression
     End Function
 
     ''' <summary>
-    ''' OperatorString becomes the element name and Value goes in as given. Without an attribute
+    ''' OperatorString becomes the element name and Value goes in XML-escaped. Without an attribute
     ''' type the term is empty.
     ''' </summary>
     ReadOnly Property XML() As String
         Get
             If m_AttributeType Is Nothing Then Return ""
             Return "<term>" & _
-            " <phrase>" & Value & "</phrase><" & OperatorString & " attributeid=" & _
+            " <phrase>" & System.Security.SecurityElement.Escape(Value) & "</phrase><" & OperatorString & " attributeid=" & _
             m_AttributeType.id & "/></term>"
         End Get
     End Property
