@@ -246,6 +246,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             m_minorOperand = Value
+            m_satSet = False
         End Set
     End Property
 
@@ -255,6 +256,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             m_oprand1 = Value
+            m_satSet = False
         End Set
     End Property
 
@@ -264,6 +266,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             m_oprand2 = Value
+            m_satSet = False
         End Set
     End Property
 
@@ -311,7 +314,7 @@ Public Class KNConditionSection
 
     Friend Property ExistingSection() As Boolean
         Get
-            Return mIsNew
+            Return Not mIsNew
         End Get
         Set(ByVal Value As Boolean)
             ' Setting True marks the section as committed, so a later CancelEdit keeps it in the
@@ -665,6 +668,7 @@ Public Class KNConditionSections
     ''' </summary>
     Protected Overrides Sub OnInsertComplete(ByVal index As Integer, ByVal value As Object)
         AddHandler CType(value, KNConditionSection).RemoveMe, New KNConditionSection.RemoveMeEventHandler(AddressOf RemoveChild)
+        RemoveHandler CType(value, KNConditionSection).AfterChange, New KNConditionSection.AfterChangeEventHandler(AddressOf SectionChanged)
         AddHandler CType(value, KNConditionSection).AfterChange, New KNConditionSection.AfterChangeEventHandler(AddressOf SectionChanged)
         RaiseEvent ListChanged(Me, New ListChangedEventArgs(ListChangedType.ItemAdded, index))
         RaiseEvent AfterChange(Me.Item(index))
@@ -672,7 +676,7 @@ Public Class KNConditionSections
 
     Protected Overrides Sub OnRemoveComplete(ByVal index As Integer, ByVal value As Object)
         RaiseEvent ListChanged(Me, New ListChangedEventArgs(ListChangedType.ItemDeleted, index))
-        RaiseEvent AfterChange(Me.Item(index))
+        RaiseEvent AfterChange(CType(value, KNConditionSection))
     End Sub
 
     Protected Overrides Sub OnSetComplete(ByVal index As Integer, ByVal oldValue As Object, ByVal newValue As Object)
