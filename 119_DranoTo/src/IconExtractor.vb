@@ -3,6 +3,8 @@ Friend Class IconExtractor
     Private Const SHGFI_LARGEICON = &H0
     Private Const SHGFI_SMALLICON = &H1
 
+    Private Declare Function DestroyIcon Lib "user32" (ByVal hIcon As IntPtr) As Boolean
+
     Public Function Extract(ByVal File As String, ByVal Size As IconSize) As System.Drawing.Icon
         Dim FileInfo As SHFILEINFO
         Dim SizeFileInfo As Integer
@@ -24,8 +26,10 @@ Friend Class IconExtractor
 
         ' If FromHandle throws, the error is swallowed and Nothing is returned.
         Try
-            myIcon = System.Drawing.Icon.FromHandle(FileInfo.hIcon)
+            myIcon = CType(System.Drawing.Icon.FromHandle(FileInfo.hIcon).Clone(), System.Drawing.Icon)
         Catch ex As System.Exception
+        Finally
+            If FileInfo.hIcon <> IntPtr.Zero Then DestroyIcon(FileInfo.hIcon)
         End Try
 
         Return myIcon
