@@ -90,6 +90,8 @@ Public Class KNBlockTypeConfiguration
                         If (xrc.IsEmptyElement) Then
                             'move to next block in file
                             xrc.Skip()
+                            DefaultBlockParams.Add(defaultBlock)
+                            Continue Do
                         End If
 
                         ' Block node parameters
