@@ -1886,7 +1886,7 @@ Public Class KNClient
                     MakeLegacyObjectArray( _
                         dmDB.SelectComplLegacyObjectsForDocument(in_documentID, in_ref))
             ' Zero or several matches for the document and reference both give Nothing.
-            If 1 <> LO.Length Then
+            If LO Is Nothing OrElse 1 <> LO.Length Then
                 ' not found or multiple occurances 
                 Return Nothing
             End If
@@ -1907,7 +1907,7 @@ Public Class KNClient
             Dim LO() As KNLegacyObject = _
                     MakeLegacyObjectArray( _
                         dmDB.SelectComplLegacyObject(KNIDToPWID(in_legacyObjId)))
-            If 1 <> LO.Length Then
+            If LO Is Nothing OrElse 1 <> LO.Length Then
                 ' not found or multiple occurances 
                 Return Nothing
             End If
@@ -1955,6 +1955,7 @@ Public Class KNClient
     Private Function MakeLegacyObjectArray(ByVal in_objs() As LegacyObjectComplItem) As KNLegacyObject()
         ' Nothing input or any conversion error gives Nothing, not an empty array.
         Try
+            If in_objs Is Nothing Then Return Nothing
             Dim outKNLegObjArray(UBound(in_objs)) As KNLegacyObject
             For i As Integer = 0 To UBound(in_objs)
                 outKNLegObjArray(i) = New KNLegacyObject
@@ -1977,7 +1978,7 @@ Public Class KNClient
             Next
             Return outKNLegObjArray
         Catch ex As Exception
-
+            KNMsgBox("ServerError", Err.Description)
         End Try
         Return Nothing
     End Function
@@ -2333,8 +2334,11 @@ Public Class KNClient
             Next
 
             ' Now check for latest revision
-            Dim latestDMDB() As Object = MakeKnNodeStubArray( _
-                    dmDB.SelectLatestNodesForSet(nodeNumericIds))
+            Dim latestRows() As CompleteNodeRevisionItem = dmDB.SelectLatestNodesForSet(nodeNumericIds)
+            If latestRows Is Nothing Then
+                Return emptyNewerNodes
+            End If
+            Dim latestDMDB() As Object = MakeKnNodeStubArray(latestRows)
             If latestDMDB Is Nothing Then
                 Return emptyNewerNodes
             End If
@@ -3231,6 +3235,7 @@ Public Class KNClient
     '''the id ties to the legacyObjectTypeID and the values correspond to each line of data
     ''' to be stored</remarks>
     Public Function SetActionData(ByRef in_legacyObjectTypeID As String, ByRef in_setupData As String) As Boolean
+        If dmDB Is Nothing Then Return False
         Dim dataParam() As String = in_setupData.Split(CChar("|"))
         Dim setupItems() As LegacyObjectSetupItem = _
                     UnpackActionData(in_setupData, in_legacyObjectTypeID)
