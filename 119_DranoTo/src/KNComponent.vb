@@ -65,6 +65,8 @@ Public Class KNComponent
         'not give a design map, so just get it
         m_designMap = Nothing
         m_associatedDM = in_associatedDM
+        ' m_node is always replaced with the given node, even when no map was loaded.
+        m_node = in_node
 
         Dim l_componentID As String
         Dim l_node As KNNode = in_node.KNNode
@@ -79,8 +81,6 @@ Public Class KNComponent
             If l_componentID <> "KNDB0" Then
                 m_designMap = g_client.GetComponent(l_componentID)
                 FillinDesignMap()
-                ' m_node is only replaced when a component id was found; otherwise the old node
-                ' stays while the map is Nothing.
                 m_node = in_node
             End If
         End If
