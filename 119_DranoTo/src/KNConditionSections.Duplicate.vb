@@ -524,6 +524,7 @@ Public Class KNConditionSections
         ' RemoveMe is wired here so that CancelEdit on a new section removes it from this
         ' list.
         AddHandler DirectCast(value, KNConditionSection).RemoveMe, AddressOf Me.RemoveChild
+        RemoveHandler DirectCast(value, KNConditionSection).AfterChange, AddressOf Me.SectionChanged
         AddHandler DirectCast(value, KNConditionSection).AfterChange, AddressOf Me.SectionChanged
 
         RaiseEvent ListChanged(Me, _
@@ -536,7 +537,7 @@ Public Class KNConditionSections
         RaiseEvent ListChanged(Me, _
              New ListChangedEventArgs(ListChangedType.ItemDeleted, index))
 
-        RaiseEvent AfterChange(Me.Item(index))
+        RaiseEvent AfterChange(DirectCast(value, KNConditionSection))
     End Sub
 
     Protected Overrides Sub OnSetComplete(ByVal index As Integer, _
