@@ -78,12 +78,19 @@ Partial Public Class KNCondition
             ' Every "$ID" is replaced with the parameter's name for display only; the stored
             ' condition keeps the IDs.
             For Each formulaPara In m_parameters
-                result = Replace(result, "$" & LTrim(formulaPara.ID), formulaPara.Name)
+                result = ReplaceParameterID(result, LTrim(formulaPara.ID), formulaPara.Name)
             Next
 
             Return result
         End Get
     End Property
+
+    '------------------------------------------------------------------------------
+    ' replace "$" plus the ID only where no further digit follows, so "$1" leaves "$12" alone
+    Private Shared Function ReplaceParameterID(ByVal in_text As String, ByVal in_id As String, ByVal in_replacement As String) As String
+        If in_text Is Nothing Then Return Nothing
+        Return System.Text.RegularExpressions.Regex.Replace(in_text, "\$" & System.Text.RegularExpressions.Regex.Escape(in_id) & "(?!\d)", (in_replacement & "").Replace("$", "$$"))
+    End Function
 
     '------------------------------------------------------------------------------
     Public Property ConditionSections() As KNConditionSections
@@ -294,11 +301,11 @@ Partial Public Class KNCondition
 
             If parenthesesLevel = 0 Then
                 For len2 = 0 To in_operators.Length - 1
-                    ' Matches only when an operator's first occurrence in the whole string
-                    ' falls at this depth-zero position. Operators are tried in array order,
+                    ' Matches when an operator starts at this depth-zero position.
+                    ' Operators are tried in array order,
                     ' so earlier entries win at the same position. Returns -1 if nothing
                     ' matches.
-                    If in_expression.ToLower.IndexOf(in_operators(len2)) = len1 Then
+                    If in_expression.ToLower.IndexOf(in_operators(len2), len1) = len1 Then
                         out_op = in_operators(len2)
                         result = len1
                         GoTo R01
@@ -344,7 +351,7 @@ R01:
                 out_firstOperand = result(0)
 
                 For Each para In m_parameters
-                    out_firstOperand = out_firstOperand.Replace("$" & para.ID, para.FormatParameter()).Trim
+                    out_firstOperand = ReplaceParameterID(out_firstOperand, para.ID, para.FormatParameter()).Trim
                 Next
             Else
                 out_firstOperand = ConvertFromUSCultureString(result(0)).Trim
@@ -356,7 +363,7 @@ R01:
                 out_secondOperand = result(2)
 
                 For Each para In m_parameters
-                    out_secondOperand = out_secondOperand.Replace("$" & para.ID, para.FormatParameter()).Trim
+                    out_secondOperand = ReplaceParameterID(out_secondOperand, para.ID, para.FormatParameter()).Trim
                 Next
             Else
                 out_secondOperand = ConvertFromUSCultureString(result(2)).Trim
@@ -509,6 +516,7 @@ R01:
         ' Clears the variables left in the shared engine by earlier evaluations.
         m_script.Reset()
         Dim res As Object
+        Dim aliasCode As String = ""
 
         Dim para As KNParameter
 
@@ -533,8 +541,8 @@ R01:
 
                 If Not refPara Is Nothing Then
                     ' A referencing parameter is aliased to the variable of the parameter it
-                    ' refers to; without one it is 0.
-                    m_script.AddCode("V" & para.ID & "=" & "V" & refPara.ID)
+                    ' refers to, once all variables are defined; without one it is 0.
+                    aliasCode = aliasCode & "V" & para.ID & "=" & "V" & refPara.ID & vbCrLf
                 Else
                     m_script.AddCode("V" & para.ID & "=0")
                 End If
@@ -545,6 +553,7 @@ R01:
             in_oprand = in_oprand.Replace("$" & para.ID, "V" & para.ID)
 
         Next
+        If aliasCode <> "" Then m_script.AddCode(aliasCode)
         ' A failing Eval leaves res Nothing, and Nothing is returned.
         On Error Resume Next
         res = m_script.Eval(in_oprand)
@@ -668,6 +677,7 @@ R1:
                     'if the operand is an equation field then they are pass by reference, disregard the actual value
                     Dim tmp As KNParameter
                     tmp = para.GetReferredParameter(Nothing)
+                    If tmp Is Nothing Then tmp = para
 
                     resultString = resultString.Replace(para.FormatParameter, tmp.Value)
                     resultString = resultString.Replace("$" & para.ID, tmp.Value)
@@ -749,8 +759,7 @@ R1:
     End Sub
 
     Public Sub New(ByVal in_condition As String, ByVal in_parameters As KNParameters)
-        m_condition = in_condition
-        m_parameters = in_parameters
+        SetupCondition(in_condition, in_parameters)
     End Sub
 
 End Class
