@@ -142,7 +142,7 @@ Public Class KNConditionSection
     ''' </summary>
     Friend Property ExistingSection() As Boolean
         Get
-            Return mIsNew
+            Return Not mIsNew
         End Get
         Set(ByVal Value As Boolean)
             mIsNew = Not Value
@@ -522,6 +522,7 @@ Public Class KNConditionSections
         Dim S As KNConditionSection = CType(value, KNConditionSection)
         ' The RemoveMe handler lets a cancelled new row take itself out of the list.
         AddHandler S.RemoveMe, AddressOf RemoveChild
+        RemoveHandler S.AfterChange, AddressOf SectionChanged
         AddHandler S.AfterChange, AddressOf SectionChanged
 
         RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(ComponentModel.ListChangedType.ItemAdded, index))
@@ -535,7 +536,7 @@ Public Class KNConditionSections
 
         RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(ComponentModel.ListChangedType.ItemDeleted, index))
 
-        RaiseEvent AfterChange(Me(index))
+        RaiseEvent AfterChange(CType(value, KNConditionSection))
     End Sub
     ''' <summary>
     ''' Overrides collection change method
