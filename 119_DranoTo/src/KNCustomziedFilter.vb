@@ -45,11 +45,11 @@ Imports System.Xml
                 .SetDirection(CInt(l_xmlReader.ReadString()))
                 l_xmlReader.ReadEndElement()
 
-                l_xmlReader.ReadStartElement("linkTypes")
-
                 If l_xmlReader.IsEmptyElement() Then
                     l_xmlReader.Skip()
                 Else
+                    l_xmlReader.ReadStartElement("linkTypes")
+
                     While l_xmlReader.Name = "linkType"
                         l_xmlReader.ReadStartElement("linkType")
                         ' The text is the link type's Name, as Save writes it, so Save and this
@@ -61,11 +61,11 @@ Imports System.Xml
                     l_xmlReader.ReadEndElement()
                 End If
 
-                l_xmlReader.ReadStartElement("nodeTypes")
-
                 If l_xmlReader.IsEmptyElement() Then
                     l_xmlReader.Skip()
                 Else
+                    l_xmlReader.ReadStartElement("nodeTypes")
+
                     While l_xmlReader.Name = "nodeType"
                         l_xmlReader.ReadStartElement("nodeType")
                         ' The text is the node type's DisplayName, as Save writes it, so Save and
