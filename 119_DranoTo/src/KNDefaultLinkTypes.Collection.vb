@@ -146,14 +146,15 @@ Public Class KNDefaultLinkTypes
     End Function
 
     ''' <summary>
-    ''' The new collection starts with whatever its constructor's Reload fetches. Each Add then
-    ''' also calls g_client.AddDefaultLinkTypes for that item.
+    ''' The new collection's constructor still runs Reload, but that content is then cleared and
+    ''' replaced locally by this list's entries, with no g_client.AddDefaultLinkTypes call.
     ''' </summary>
     Public Function Clone() As KNDefaultLinkTypes
         Clone = New KNDefaultLinkTypes
+        Clone.Clear()
         Dim l_para As KNDefaultLinkType
         For Each l_para In Me
-            Clone.Add(l_para)
+            Clone.List.Add(l_para)
         Next
     End Function
 
