@@ -144,13 +144,14 @@ Public Class KNDefaultLinkTypes
 
     End Function
     ''' <summary>
-    ''' The new collection starts with its own server reload. Each Add then also sends the item to
-    ''' the server, so cloning writes to the server.
+    ''' The new collection starts with its own server reload, which is then replaced by the items
+    ''' here. Cloning does not write to the server.
     ''' </summary>
     Public Function Clone() As KNDefaultLinkTypes
         Dim newParas As New KNDefaultLinkTypes
+        newParas.List.Clear()
         For Each para As KNDefaultLinkType In Me
-            newParas.Add(para)
+            newParas.List.Add(para)
         Next
         Return newParas
     End Function
