@@ -897,7 +897,7 @@ Partial Public Class KNDesignMap
             For Each theOldNode In themap
 
                 ' Unless original legacy objects are reused, component nodes are copied as group
-                ' nodes, each with its own fresh parameter set.
+                ' nodes.
                 If useOriginalLegacy = False And theOldNode.KNNode.NodeType.IsComponent Then
 
                     ' Create clone of node and this child clone design map.
@@ -908,7 +908,7 @@ Partial Public Class KNDesignMap
                     theNode = CloneNode(theOldNode.KNNode, _
                                         paraIDMap, _
                                         legacyMap, _
-                                        newParameters1, _
+                                        newParameters, _
                                         True, _
                                         useOriginalLegacy)
                     theNewNode = Nodes.Item(theNode.ID)
@@ -1155,7 +1155,7 @@ Partial Public Class KNDesignMap
                             cloneNodeParameter.ReferenceID = refParaIDMap.MappedID
                         Else
                             'src parameter's reference parameter is not in the dm
-                            srcNodeParameter.Value = ""
+                            cloneNodeParameter.Value = ""
                         End If
                     End If
 
@@ -2265,17 +2265,17 @@ Partial Public Class KNDesignMap
         Dim theElementsToRemove As New ArrayList
         Dim i, j, count As Int32
         If inout_array.Count > 1 Then
-            'sort it by provided compare descending
-            inout_array.Sort(New CompareArraySize())
+            'sort indices ascending, which is size descending since the circles are sorted that way
+            inout_array.Sort()
             For i = 0 To inout_array.Count - 2 'last one can't contain others
-                For j = i To inout_array.Count - 1
-                    If ArrayContaining(in_allCircles(i), in_allCircles(j)) Then
-                        theElementsToRemove.Add(j)
+                For j = i + 1 To inout_array.Count - 1
+                    If ArrayContaining(in_allCircles(inout_array(i)), in_allCircles(inout_array(j))) Then
+                        theElementsToRemove.Add(inout_array(j))
                     End If
                 Next
             Next
             For Each count In theElementsToRemove
-                inout_array.RemoveAt(inout_array.IndexOf(count))
+                inout_array.Remove(count)
             Next
         End If
     End Sub
@@ -2908,10 +2908,10 @@ Partial Public Class KNDesignMap
                 m_links.Clear()
                 m_nodeGroups.DesignMap = Nothing
                 m_nodeGroups.Clear()
-                m_components.Clear()
                 For Each theComp As KNComponent In m_components
                     theComp.AssociatedDesignMap = Nothing
                 Next
+                m_components.Clear()
 
             End If
 
