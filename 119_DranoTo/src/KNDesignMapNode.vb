@@ -142,15 +142,17 @@ Public Class KNDesignMapNode
                 InsertTime = Now
             End If
             m_designMap = Value
-            ' Detaching clears the cached link lists but keeps them allocated, so InLinks/OutLinks
-            ' will not rebuild them from a later map.
+            ' Detaching clears and drops the cached link lists, so InLinks/OutLinks rebuild them
+            ' from a later map.
             If m_designMap Is Nothing Then
                 If Not m_inLinks Is Nothing Then
                     m_inLinks.Clear()
+                    m_inLinks = Nothing
                 End If
 
                 If Not m_outLinks Is Nothing Then
                     m_outLinks.Clear()
+                    m_outLinks = Nothing
                 End If
 
             End If
@@ -519,6 +521,7 @@ Public Class KNDesignMapNode
                 End If
             End If
             newParaForm.Close()
+            newParaForm.Dispose()
 
 
         Else
@@ -1165,6 +1168,7 @@ Public Class KNDesignMapNode
             checkOutDialog.ShowDialog()
             canCheckout = Not checkOutDialog.Canceled
         End If
+        checkOutDialog.Dispose()
 
         Return canCheckout
 
