@@ -127,7 +127,9 @@
 				Call AddNode(in_designMapNode)
 
 				Call m_links.ReplaceID(in_oldID, in_designMapNode.ID)
+				Return True
             End If
+            Return False
         End Function
 
 		Public Sub New(ByVal in_dm As KNDesignMap)
