@@ -91,12 +91,12 @@ Public Class KNDesignMapNodeTree
     Public Function RemoveTreeNode(ByVal in_containerTreeNode As KNContainerTreeNode) As Boolean Implements KNContainer.RemoveTreeNode
         Dim existNode As KNContainerTreeNode
 
-        existNode = Me.HasID(in_containerTreeNode.ParentID, in_containerTreeNode.ID, in_containerTreeNode.Name)
+        existNode = Me.HasID(in_containerTreeNode.ParentID, in_containerTreeNode.DesignNodeID, in_containerTreeNode.Name)
         If Not existNode Is Nothing Then
             m_nodes.Remove(existNode)
+            Return True
         End If
-        ' Returns False whether or not a node was removed, so the result cannot tell the caller
-        ' anything.
+        ' Returns True only when a node was removed.
         Return False
     End Function
 
@@ -119,11 +119,19 @@ Public Class KNDesignMapNodeTree
         For Each theNode In m_nodes
             If theNode.ID = in_node.ID Then
                 theNode.ParentID = in_node.ParentID
-                ' The ID is always rebuilt as ParentID & "." & DesignNodeID, even for a node with
-                ' an empty ParentID.
-                theNode.ID = in_node.ParentID & "." & in_node.DesignNodeID
+                ' The ID is rebuilt with the same scheme AddTreeNode uses.
+                If in_node.ParentID = "" Then
+                    If in_node.DesignNodeID <> "" Then
+                        theNode.ID = in_node.DesignNodeID
+                    Else
+                        theNode.ID = in_node.Name
+                    End If
+                Else
+                    theNode.ID = in_node.ParentID & "." & in_node.DesignNodeID
+                End If
                 theNode.DesignNodeID = in_node.DesignNodeID
                 theNode.Name = in_node.Name
+                Exit For
             End If
         Next
         Return theNode
@@ -138,15 +146,16 @@ Public Class KNDesignMapNodeTree
                 m_name = in_xmlReader.GetAttribute("name")
                 m_canModify = CBool(in_xmlReader.GetAttribute("canModify"))
 
+                Dim isEmpty As Boolean = in_xmlReader.IsEmptyElement
                 in_xmlReader.ReadStartElement()
                 ' Each node's Load must move the reader past its own element, or this loop never
                 ' ends.
-                Do While Not in_xmlReader.EOF And in_xmlReader.Name = "designMapTreeNode"
+                Do While Not isEmpty And Not in_xmlReader.EOF And in_xmlReader.Name = "designMapTreeNode"
                     Dim node As New KNContainerTreeNode
                     node.Load(in_xmlReader)
                     m_nodes.Add(node)
                 Loop
-                in_xmlReader.ReadEndElement()
+                If Not isEmpty Then in_xmlReader.ReadEndElement()
 
                 Return True
             Else
@@ -203,7 +212,11 @@ Public Class KNDesignMapNodeTree
                         ' A root node with no DesignNodeID gets its Name as ID, so the "others"
                         ' folder's ID is "others". That is why children use it as ParentID.
                         treeNode.ParentID = "others"
-                        treeNode.Name = in_dm.Nodes(dmNodeGroup.ID).KNNode.ShortText
+                        If in_dm.Nodes(dmNodeGroup.ID).KNNode IsNot Nothing Then
+                            treeNode.Name = in_dm.Nodes(dmNodeGroup.ID).KNNode.ShortText
+                        Else
+                            treeNode.Name = dmNodeGroup.ID
+                        End If
                         treeNode.DesignNodeID = dmNodeGroup.ID
                         treeNode.Visible = True
                         Me.AddTreeNode(treeNode)
