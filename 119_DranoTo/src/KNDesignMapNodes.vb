@@ -450,7 +450,7 @@ Public Class KNDesignMapNodes
 			Else
 				reader.ReadStartElement("nodes")
 				Try
-					' Any exception in the loop is swallowed. Nodes read before it stay in the
+					' Any exception in the loop is passed on to the caller. Nodes read before it stay in the
 					' list.
 					While Not reader.EOF And reader.Name = "node"
 						reader.ReadStartElement("node")
@@ -534,6 +534,7 @@ Public Class KNDesignMapNodes
                         reader.ReadEndElement()
                     End While
                 Catch ex As Exception
+                    Throw
                 End Try
 
                 reader.ReadEndElement()
