@@ -573,7 +573,7 @@ Imports System.IO
         Dim localPath As String
         localPath = Me.GetLocalPath()
         ' "C:\docs\a.dsm" gives "C:\docs". A path without a backslash returns Nothing.
-        If (localPath <> "" And localPath.LastIndexOf("\") >= 0) Then
+        If (localPath <> "" AndAlso localPath.LastIndexOf("\") >= 0) Then
             GetLocalPathWithoutName = localPath.Substring(0, localPath.LastIndexOf("\"))
         End If
     End Function
@@ -773,7 +773,7 @@ Imports System.IO
             ' never asks the repository.
             knd.m_localDirectory = out_path
         Catch ex As Exception
-
+            Return Nothing
         End Try
 
         Me.m_testDocument = knd
