@@ -868,7 +868,7 @@ Public Class KNGroupControl
             End If
         End If
         For Each objTrvChildNode As TreeNode In in_root.Nodes
-            Dim foundLower As TreeNode = FindTreeNode(in_nodeID, objTrvChildNode)
+            Dim foundLower As TreeNode = FindTreeNodeByDesignMapNodeID(in_nodeID, objTrvChildNode)
 
             If foundLower IsNot Nothing Then
                 Return foundLower
