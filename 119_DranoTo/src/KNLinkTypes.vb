@@ -55,9 +55,10 @@ Public Class KNLinkTypes
     Public Function Update(ByVal in_linkType As KNLinkType) As KNLinkType
         Dim ct As KNLinkType
         ct = g_client.UpdateLinkType(in_linkType)
-        ' The entry with the returned name is replaced and added at the end, so list order changes
+        ' The entry with the same ID is replaced and added at the end, so list order changes
         ' after every update.
-        RemoveLinkTypeFromList(ct.Name)
+        Dim oldLinkType As KNLinkType = GetLinkTypeByID(in_linkType.ID)
+        If oldLinkType IsNot Nothing Then Me.List.Remove(oldLinkType)
         Me.List.Add(ct)
         Return ct
     End Function
