@@ -1036,19 +1036,20 @@ Public Class KNNode
 
     ''' <summary>
     ''' m_statusId is assigned first, so SetStatusEvent reads the OnSet actions of the new status
-    ''' and gets the new ID as both from and to. The version is written without pushing to the
-    ''' linked document.
+    ''' and gets the previous ID as from and the new ID as to. The version is written without
+    ''' pushing to the linked document.
     ''' </summary>
     Friend Sub SetStatus(ByVal in_status As KNStatus, ByVal in_refDesignMap As KNDesignMap)
         If in_status.ID <> Me.m_statusId Then
+            Dim oldStatusId As String = Me.m_statusId
             Me.m_statusId = in_status.ID
-            Me.SetStatusEvent(in_refDesignMap, Me.m_statusId, in_status.ID)
+            Me.SetStatusEvent(in_refDesignMap, oldStatusId, in_status.ID)
             Me.CreateNewVersion(False, New ArrayList())
         End If
     End Sub
     ''' <summary>
-    ''' Writes the node as a new server revision. Returns True on every path shown, including when
-    ''' the server returns Nothing; local fields then keep their values.
+    ''' Writes the node as a new server revision. Returns False when the server returns Nothing;
+    ''' local fields then keep their values.
     ''' </summary>
     Public Function CreateNewVersion(ByVal in_syncWithSource As Boolean, ByVal out_affectedDocuemnts As ArrayList) As Boolean
         ' An empty short text is filled from the parameters: the single name, or the localized
@@ -1090,7 +1091,7 @@ Public Class KNNode
             g_nodeCache.NotifyNodeUpdate(Me.ID)
         End If
         g_status.Status = ""
-        Return True
+        Return Not ns Is Nothing
     End Function
 
     ''' <summary>
@@ -1193,6 +1194,9 @@ Public Class KNNode
     Public Function GetRevision(ByVal in_revision As Integer) As KNNode
         Dim history As New ArrayList()
         history = Me.GetHistory()
+        If history Is Nothing Then
+            Return Nothing
+        End If
         For Each currNode As KNNode In history
             If currNode.CurrentRevision = in_revision Then
                 Return currNode
@@ -1380,10 +1384,10 @@ Public Class KNNode
             Me.RemoveParameter(replacedPara)
             Me.m_parameters.Add(in_newPara)
             ' References are matched as "$", the ID and a space, so "$P1 > 3" becomes "$P9 > 3". A
-            ' reference at the very end of the condition, with no space after it, is left
-            ' unchanged.
-            Dim temp As String = Replace(Me.Condition, "$" & in_paraID & " ", "$" & in_newPara.ID & " ")
-            Me.Condition = temp
+            ' reference at the very end of the condition, with no space after it, is matched as
+            ' well.
+            Dim temp As String = Replace(Me.Condition & " ", "$" & in_paraID & " ", "$" & in_newPara.ID & " ")
+            Me.Condition = temp.Substring(0, temp.Length - 1)
         End If
     End Sub
 
@@ -1744,10 +1748,10 @@ Public Class KNNode
                                 Exit For
                             End If
                             If defParam.autonumber Then
-                                ' The expected value uses Me.ID unchanged. A numeric result is
-                                ' normalised through Double.Parse before comparing, so "007" is
-                                ' compared as "7".
-                                Dim NodeID As String = Me.ID
+                                ' The expected value uses Me.ID with every "B" removed, as in
+                                ' SyncSingleParam. A numeric result is normalised through
+                                ' Double.Parse before comparing, so "007" is compared as "7".
+                                Dim NodeID As String = Replace(Me.ID, "B", "")
                                 Dim val As String = defParam.attributeValue
                                 If (val.Contains("#")) Then
                                     val = val.Replace("#", NodeID)
