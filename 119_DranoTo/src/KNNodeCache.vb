@@ -107,7 +107,7 @@ Public Class KNNodeCache
         Else
             stubs = g_client.GetLatestNodes(in_ids)
         End If
-        ' A failure while converting stubs is swallowed, and the nodes built so far are returned.
+        ' A failure while converting stubs is passed on to the caller, so no partial list is returned.
         ' Errors from the server calls above are not caught here.
         Try
             If stubs IsNot Nothing Then
@@ -120,6 +120,7 @@ Public Class KNNodeCache
                 Next i
             End If
         Catch ex As Exception
+            Throw
         End Try
         Return rv
     End Function
