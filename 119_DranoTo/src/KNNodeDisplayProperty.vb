@@ -193,6 +193,7 @@ Public Class KNNodeDisplayProperty
             Return m_font
         End Get
         Set(ByVal Value As Font)
+            Dim oldFont As Font = m_font
             ' If font was delivered with s copy/paste call, the font size retrieved in pixel must be corrected
             If Value.Unit = GraphicsUnit.Point Then
                 ' A point font becomes a new pixel font 1.25 times larger, so 10 pt gives 12.5 px.
@@ -200,6 +201,9 @@ Public Class KNNodeDisplayProperty
                 m_font = New Font(Value.FontFamily, Value.Size * 1.25, Value.Style, GraphicsUnit.Pixel, Value.GdiCharSet, Value.GdiVerticalFont)
             Else
                 m_font = Value
+            End If
+            If oldFont IsNot Nothing AndAlso oldFont IsNot m_font Then
+                oldFont.Dispose()
             End If
         End Set
     End Property
@@ -395,8 +399,8 @@ Public Class KNNodeDisplayProperty
 
     End Sub
     ''' <summary>
-    ''' Font goes through its setter, so a pixel font is the same object in the clone, and disposing
-    ''' either instance disposes it for both. Background is set on the field, which skips the
+    ''' Font is copied and goes through its setter, so the clone owns its own font object.
+    ''' Background is set on the field, which skips the
     ''' setter's update of m_node. Offset and the shadow are not copied.
     ''' </summary>
     Public Function Clone(ByVal in_node As KNDesignMapNode) As KNNodeDisplayProperty
@@ -407,7 +411,7 @@ Public Class KNNodeDisplayProperty
         rv.GradientColor = Me.m_gradientColor
         rv.ShowGradient = Me.m_showGradient
         rv.GradientMode = Me.m_gradientMode
-        rv.Font = Me.m_font
+        rv.Font = CType(Me.m_font.Clone(), Font)
         rv.BorderWidth = Me.m_width
         rv.BorderDashStyle = Me.m_dashStyle
         rv.m_showRevision = Me.m_showRevision
