@@ -96,8 +96,6 @@ Partial Public Class KNNodePropertyPage
                 ' m_readOnly is cleared only when switching to a different node. A caller that
                 ' needs read-only must set ReadOnlyMode again after assigning the node.
                 If Not m_designMapNode Is value Then
-                    'avoid going off dirty if node is being reselected but is readonly
-                    m_readOnly = False
                     'Ask the user if they want to save current edits only if only a single node is selected
                     'and is not the same as the one currently selected
                     If Not m_designMapNode Is Nothing AndAlso m_dirty And m_readOnly = False Then
@@ -105,6 +103,8 @@ Partial Public Class KNNodePropertyPage
                             UpdateNode()
                         End If
                     End If
+                    'avoid going off dirty if node is being reselected but is readonly
+                    m_readOnly = False
                 End If
                 m_designMapNode = value
                 m_revisions = Nothing
