@@ -69,7 +69,7 @@ Partial Public Class KNNodePropertyPage
                 ' DesignMapNode is reassigned so the page reloads. False tells the caller nothing
                 ' was saved.
                 If newNode.LatestRevision > m_designMapNode.Revision Then
-                    KNMsgBox("NodeOutOfDateCannotUpdate", dup_name)
+                    KNMsgBox("NodeOutOfDateCannotUpdate", m_designMapNode.KNNode.ShortText)
                     m_dirty = False
                     m_clonedNode = Nothing
                     Me.DesignMapNode = m_designMapNode
@@ -400,11 +400,11 @@ Partial Public Class KNNodePropertyPage
             ' The other node is whichever end of the link is not this node.
             If m_clonedNode.ID = linklog.ToNodeID Then
                 otherNode = nodeCache.GetNode(linklog.FromNodeID, False, False)
-                reason = actionText & String.Format(GetLocalizedString("strLinkType"), lstLinkHistory.SelectedValue)
+                reason = actionText & String.Format(GetLocalizedString("strLinkType"), lstLinkHistory.SelectedItem)
                 reason &= String.Format(GetLocalizedString("strFromNode"), linklog.FromNodeID, otherNode.ShortText)
             Else
                 otherNode = nodeCache.GetNode(linklog.ToNodeID, False, False)
-                reason = actionText & String.Format(GetLocalizedString("strLinkType"), lstLinkHistory.SelectedValue)
+                reason = actionText & String.Format(GetLocalizedString("strLinkType"), lstLinkHistory.SelectedItem)
                 reason &= String.Format(GetLocalizedString("strToNode"), linklog.ToNodeID, otherNode.ShortText)
             End If
             answers = linklog.GetEventAnswerCollection
@@ -682,11 +682,24 @@ Partial Public Class KNNodePropertyPage
 
         ' One outer pair of parentheses is removed: "(a+b)" becomes "a+b". A string without a
         ' leading "(" is left as it is.
-        If str_exp.IndexOf("(") = 0 And str_exp.LastIndexOf(")") = str_exp.Length - 1 Then
+        If str_exp.IndexOf("(") = 0 And str_exp.LastIndexOf(")") = str_exp.Length - 1 AndAlso OuterParensEnclose(str_exp) Then
             str_exp = str_exp.Substring(1, str_exp.Length - 2)
         End If
         Me.txtExpression.Text = str_exp
     End Sub
+
+    Private Function OuterParensEnclose(ByVal s As String) As Boolean
+        Dim depth As Integer = 0
+        For i As Integer = 0 To s.Length - 1
+            If s.Chars(i) = "("c Then
+                depth += 1
+            ElseIf s.Chars(i) = ")"c Then
+                depth -= 1
+                If depth = 0 AndAlso i < s.Length - 1 Then Return False
+            End If
+        Next
+        Return True
+    End Function
 
     Private Sub lblRationale_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles m_rationaleLabel.Click
         ShowRationale()
@@ -709,6 +722,8 @@ Partial Public Class KNNodePropertyPage
         ' Discard does not undo them.
         Me.m_designMapNode.DisplayProperty = CType(propDisplay.SelectedObject, KNNodeDisplayProperty)
     End Sub
+
+    Private m_threadExceptionHandler As System.Threading.ThreadExceptionEventHandler
 
     Private Sub KNNodePropertyPage_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Assigning Nothing first puts the page in its empty state before any node arrives.
@@ -738,8 +753,16 @@ Partial Public Class KNNodePropertyPage
         Me.tabDisplay.Text = GetLocalizedString("AppearanceTabItem")
 
         'Handler for application exception
-        AddHandler Application.ThreadException, AddressOf New CustomExceptionHandler().OnThreadException
+        m_threadExceptionHandler = AddressOf New CustomExceptionHandler().OnThreadException
+        AddHandler Application.ThreadException, m_threadExceptionHandler
 
+    End Sub
+
+    Private Sub KNNodePropertyPage_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        If Not m_threadExceptionHandler Is Nothing Then
+            RemoveHandler Application.ThreadException, m_threadExceptionHandler
+            m_threadExceptionHandler = Nothing
+        End If
     End Sub
 
     Private Sub btnBreakDocument_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles m_breakLinkButton.Click
