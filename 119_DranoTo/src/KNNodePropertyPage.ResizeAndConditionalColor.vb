@@ -378,8 +378,10 @@ End Class
                 If IsNumeric(key.Substring(1)) OrElse IsNumeric(key.Substring(2)) Then
                     If key.IndexOf("<=") >= 0 Then
                         valueInSortFormat(numberOfButton) = Single.Parse(key.Substring(2))
+                        valueInStringFormat(numberOfButton) = key.Substring(2).Replace("""", "")
                     Else
                         valueInSortFormat(numberOfButton) = Single.Parse(key.Substring(1))
+                        valueInStringFormat(numberOfButton) = key.Substring(1).Replace("""", "")
                     End If
 
                     ' Numeric keys skip the text path, so doSort stays True.
@@ -587,8 +589,10 @@ nextKey:
                 If IsNumeric(key.Substring(1)) OrElse IsNumeric(key.Substring(2)) Then
                     If key.IndexOf("<=") >= 0 Then
                         valueInSortFormat(iColorCount) = Single.Parse(key.Substring(2))
+                        valueInStringFormat(iColorCount) = key.Substring(2)
                     Else
                         valueInSortFormat(iColorCount) = Single.Parse(key.Substring(1))
+                        valueInStringFormat(iColorCount) = key.Substring(1)
                     End If
 
                     GoTo nextKey
