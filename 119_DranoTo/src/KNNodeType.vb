@@ -182,6 +182,8 @@ Imports System.IO
                     Dim dir As String = KNSystem.GetEvsatorPath()
                     If Me.m_pictureName <> "" And Directory.Exists(dir) Then
 
+                        If Not (m_picture Is Nothing) Then m_picture.Dispose()
+                        m_picture = Nothing
                         ' Lookup order for the icon: "<name>.png", then "g.<name>.png", then the
                         ' shared "constraint.png". If none exists, the icon is Nothing.
                         If File.Exists(dir & "\icons\NodeType\" & Value & ".png") Then
@@ -195,6 +197,8 @@ Imports System.IO
                             m_picture = Nothing
                         End If
 
+                        If Not (m_blockPicture Is Nothing) Then m_blockPicture.Dispose()
+                        m_blockPicture = Nothing
                         ' Lookup order for the block picture: "b.<name>.png", then
                         ' "block.<name>.png", then "b.constraint.png".
                         If File.Exists(dir & "\icons\NodeType\b." & Value & ".png") Then
@@ -461,7 +465,7 @@ Imports System.IO
 
 	'manage the type-status relationship
 	Public Sub AddAllowedStatus(ByVal in_statusId As String)
-		m_allowedStatus.Add(in_statusId)
+		m_allowedStatus.Add(Startup.g_statuses.GetStatus(in_statusId))
 	End Sub
 
 
@@ -842,6 +846,7 @@ Public Class KNNodeTypes
         Else
             If ntype Is Nothing OrElse ntype.DisplayName = Startup.GetLocalizedString("strUndefined") Then
                 List.Add(in_nodeType)
+                ntype = in_nodeType
             End If
         End If
         Return ntype
@@ -861,6 +866,7 @@ Public Class KNNodeTypes
 
     Public Function Update(ByVal in_nodeType As KNNodeType) As Boolean
         If Startup.g_client.UpdateNodeType(in_nodeType) Then
+            Update = True
             Dim objType As KNNodeType = Me.Item(in_nodeType.ID)
             If Not objType Is Nothing Then
                 List.Remove(objType)
