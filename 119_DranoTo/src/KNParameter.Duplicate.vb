@@ -163,6 +163,7 @@ Imports System.ComponentModel
                     Catch ex As Exception
                         ' ignore this error the Value will
                         ' be set as is.
+                        .value = Value
                     End Try
                 Else
                     ' check the Value if it is a multiline Value
@@ -273,6 +274,8 @@ Imports System.ComponentModel
         ' list.
         Dim thisParam As KNParameter = GetReferredParameter(New KNParameters)
         Dim otherParam As KNParameter = in_parameter.GetReferredParameter(New KNParameters)
+        If thisParam Is Nothing Then thisParam = Me
+        If otherParam Is Nothing Then otherParam = in_parameter
 
         ' Assumes that all custom unit names are unique.
         If thisParam.Unit <> "" And otherParam.Unit <> "" And _
