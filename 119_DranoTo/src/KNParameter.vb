@@ -286,6 +286,8 @@ Private m_ID As String
         ' with four decimals. Example: 1000 mm against 1 m compares 1 with 1 and gives 0.
         Dim left_para As KNParameter = Me.GetReferredParameter(New KNParameters)
         Dim right_para As KNParameter = in_parameter.GetReferredParameter(New KNParameters)
+        If left_para Is Nothing Then left_para = Me
+        If right_para Is Nothing Then right_para = in_parameter
         If left_para.Unit <> "" And right_para.Unit <> "" And left_para.Unit <> right_para.Unit Then
             Return CDbl(g_units.Convert(left_para.Value, left_para.Unit, right_para.Unit, "#.####")).CompareTo(CDbl(right_para.Value))
         End If
@@ -442,6 +444,7 @@ Private m_ID As String
     ''' never committed asks its owner to drop it, and only once.
     ''' </summary>
     Friend Sub CancelEdit() Implements IEditableObject.CancelEdit
+        If Not mEditing Then Return
         mEditing = False
         Me.Name = mOldName
         Me.Value = mOldValue
