@@ -204,10 +204,10 @@
         If existingPara Is Nothing Then Return
 
         ' Add the parameter in the specified ID with the new parameter's attributes.
-        Add(in_newPara)
+        Dim newIndex As Integer = Add(in_newPara)
         ' The existing parameter keeps its ID and now points to the new one, so parameters
         ' referring to it resolve on to the new one.
-        existingPara.ReferenceID = in_newPara.ID
+        existingPara.ReferenceID = Me.Item(newIndex).ID
         existingPara.Unit = ""
     End Sub
 
@@ -408,6 +408,8 @@
     End Sub
 
     Protected Overrides Sub OnRemoveComplete(ByVal index As Integer, ByVal value As Object)
+        RemoveHandler DirectCast(value, KNParameter).RemoveMe, AddressOf RemoveChild
+        RemoveHandler DirectCast(value, KNParameter).AfterChange, AddressOf AfterParameterChange
         RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(ComponentModel.ListChangedType.ItemDeleted, index))
     End Sub
 
