@@ -217,8 +217,8 @@ Public Class KNParameters
         If Not para Is Nothing Then
             ' Update resolves ReferenceID by looking it up in this list, so the referenced
             ' parameter must be added before para points at it.
-            Me.Add(in_newPara)
-            para.ReferenceID = in_newPara.ID
+            Dim index As Integer = Me.Add(in_newPara)
+            para.ReferenceID = Me(index).ID
             para.Unit = ""
 
         End If
@@ -453,6 +453,10 @@ Public Class KNParameters
     End Sub
 
     Protected Overrides Sub OnRemoveComplete(ByVal index As Integer, ByVal value As Object)
+        Dim para As DranoTo.KNParameter = CType(value, DranoTo.KNParameter)
+        RemoveHandler para.RemoveMe, AddressOf RemoveChild
+        RemoveHandler para.AfterChange, AddressOf AfterParameterChange
+
         RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(System.ComponentModel.ListChangedType.ItemDeleted, index))
     End Sub
 
@@ -691,8 +695,9 @@ Public Class KNDocumentSearchCriteria
             End Select
         Next
 
-        ' Closes the last open group; an empty list skips this and yields "<expr></expr>".
-        If List.Count > 0 Then
+        ' Closes the last open group; an empty list skips this and yields "<expr></expr>", and a
+        ' single expression is left without a group.
+        If List.Count > 1 Then
             strCriteriaXML = "<" & strExpTemp & ">" & strCriteriaXML & "</" & strExpTemp & ">"
         End If
 
