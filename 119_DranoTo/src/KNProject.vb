@@ -223,7 +223,7 @@ Public Class KNProject
 
         If g_client.IsConnected Then
             Try
-                l_newDoc.Name = GetUniqueName(in_path, in_name)
+                l_newDoc.Name = GetUniqueName(in_name)
                 l_newDoc.DisplayName = in_name
                 l_newDoc.CreateTime = 0
                 l_newDoc.Path = "designview"
@@ -671,7 +671,11 @@ Public Class KNProject
                 Next
                 If lLoopAgain = True Then
                     l_start = l_start + 1
-                    GetUniqueName = l_rootName & "_" & CStr(l_start) & "." & l_ext
+                    If l_ext = "" Then
+                        GetUniqueName = l_rootName & "_" & CStr(l_start)
+                    Else
+                        GetUniqueName = l_rootName & "_" & CStr(l_start) & "." & l_ext
+                    End If
                 End If
             End While
 
@@ -813,6 +817,7 @@ Public Class KNProject
         frmCheckin.ShowDialog()
         ' Cancelling counts as success, because no document failed.
         If (frmCheckin.Canceled) Then
+            frmCheckin.Dispose()
             Return (True)
         End If
 
@@ -820,7 +825,11 @@ Public Class KNProject
             For Each l_doc In lDocs
                 ' Every document gets the same comment and revision chosen in the dialog.
                 ' out_failedDocs must not be Nothing.
-                l_result = l_doc.CheckIn(frmCheckin.Comment, frmCheckin.Revision, New ArrayList)
+                Try
+                    l_result = l_doc.CheckIn(frmCheckin.Comment, frmCheckin.Revision, New ArrayList)
+                Catch eCheckIn As Exception
+                    l_result = -1
+                End Try
                 If l_result <> 0 Then
                     out_failedDocs.Add(l_doc)
                     lResult = False
@@ -837,7 +846,9 @@ Public Class KNProject
                 g_status.Status = GetLocalizedString("strCheckingInDoc")
             Next
         Catch e As Exception
+            lResult = False
         End Try
+        frmCheckin.Dispose()
         g_status.Status = ""
 
         Return (lResult)
