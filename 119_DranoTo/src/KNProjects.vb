@@ -202,6 +202,7 @@ Public Class KNProjects
                 End Try
             End If
         Next
+        Return True
     End Function
     Private Function IsBelowLocalRoot(ByVal in_path As String) As Boolean
         ' The trailing separator stops "C:\kn" from matching "C:\knother". Trimming the candidate
