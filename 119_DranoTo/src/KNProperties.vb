@@ -22,9 +22,9 @@ Public Class KNProperties
         Else
             p = Split(m_property, "|")
             For i = LBound(p) To UBound(p)
-                ' Any entry longer than the name that starts with it matches, so "COL" also
-                ' matches "COLOR=red". The last match wins.
-                If p(i).Length > in_propertyName.Length AndAlso UCase(p(i).Substring(0, in_propertyName.Length)) = in_propertyName Then
+                ' An entry matches when it starts with the name followed by "=", so "COL" does
+                ' not match "COLOR=red". The last match wins.
+                If p(i).Length > in_propertyName.Length AndAlso UCase(p(i).Substring(0, in_propertyName.Length + 1)) = in_propertyName & "=" Then
                     idx = i
                 End If
             Next i
@@ -54,7 +54,7 @@ Public Class KNProperties
         Else
             p = Split(m_property, "|")
             For i = LBound(p) To UBound(p)
-                If p(i).Length > in_propertyName.Length AndAlso UCase(p(i).Substring(0, in_propertyName.Length)) = UCase(in_propertyName) Then
+                If p(i).Length > in_propertyName.Length AndAlso UCase(p(i).Substring(0, in_propertyName.Length + 1)) = UCase(in_propertyName) & "=" Then
                     idx = i
                 End If
             Next i
