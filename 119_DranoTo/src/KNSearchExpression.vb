@@ -59,7 +59,7 @@ Public Class KNSearchExpression
             ' The operator string becomes the element name. For example, operator "equals" and
             ' attribute ID 5 give "<equals attributeid=5/>".
             Return "<term> " &
-                    "<phrase>" & Value & "</phrase>" &
+                    "<phrase>" & System.Security.SecurityElement.Escape(Value) & "</phrase>" &
                     "<" & OperatorString & " attributeid=" & m_AttributeType.ID & "/>" &
                     "</term>"
         End Get
@@ -87,11 +87,13 @@ Public Class KNSearchExpression
         End If
     End Sub
     Friend Sub CancelEdit() Implements IEditableObject.CancelEdit
+        If (mEditing) Then
+            Me.Linker = mOldLinker
+            Me.Value = mOldValue
+            Me.OperatorString = mOldOp
+            m_AttributeType = mOldType
+        End If
         mEditing = False
-        Me.Linker = mOldLinker
-        Me.Value = mOldValue
-        Me.OperatorString = mOldOp
-        m_AttributeType = mOldType
         ' A new row that is cancelled asks its listener to remove it. The flag is cleared first,
         ' so this happens at most once.
         If (mIsNew) Then
