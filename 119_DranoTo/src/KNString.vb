@@ -201,7 +201,7 @@ Public Class KNString
             While Not IsNumeric(sTxt.Substring(0, iPosi + 1)) And iPosi >= 0
                 iPosi = iPosi - 1
             End While
-            sValue = sTxt.Substring(0, iPosi)
+            sValue = sTxt.Substring(0, iPosi + 1)
         End If
         Return sValue
     End Function
@@ -603,7 +603,7 @@ Friend Class KNStringWord
             sLnn -= 1
         End While
         If sLnn < 0 Then Return False
-        Dim clLast As String = word.Substring(sLnn)
+        Dim clLast As String = word.Substring(sLnn + 1)
         Dim re As String = isUnit(clLast)
         If re <> "" Then
             Return True
