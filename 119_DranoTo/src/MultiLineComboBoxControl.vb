@@ -79,6 +79,7 @@ Partial Public Class MultiLineComboBoxControl
         If DialogResult.OK = res Then
             Me.Text = inputDialog.Value
         End If
+        inputDialog.Dispose()
     End Sub
 
     ''' <summary>
