@@ -13,11 +13,12 @@ Public Class NoKeyUpCombo
         ' The key code sits in the low 16 bits of WParam.
         Dim keyCode As Integer = msg.WParam.ToInt32() And &HFFFF
 
-        MyBase.PreProcessMessage(msg)
+        Dim handled As Boolean = MyBase.PreProcessMessage(msg)
         ' Reporting Tab as handled keeps focus in the combo instead of moving on.
         If keyCode = Keys.Tab Then
             Return True
         End If
+        Return handled
     End Function
 
 End Class
