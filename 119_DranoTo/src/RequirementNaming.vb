@@ -112,6 +112,6 @@ Public Class RequirementNaming
     GetNumber = CInt(sNumber)
     Exit Function
 ErrorHandler:
-    GetNumber = Asc(sNumber)
+    If sNumber.Length > 0 Then GetNumber = Asc(sNumber) Else GetNumber = 0
   End Function
 End Class
