@@ -645,6 +645,9 @@ Public Class Search
         Me.txtStatusList.Text = m_statusMnuItemAllText
 
         ' clear the status list - rebuild it
+        If m_mnuStatuses IsNot Nothing Then
+            m_mnuStatuses.Dispose()
+        End If
         m_mnuStatuses = New ContextMenuStrip
         m_statusFilter.Clear()
         m_statusFilterContainsNone = False
