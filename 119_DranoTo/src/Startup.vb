@@ -316,6 +316,15 @@ Module Startup
         KNInputBox = InputBox(GetLocalizedString(msgID), KNSystem.ProductLongTitle, defValue)
     End Function
 
+    Private Function FindLinkByKey(ByVal in_col As ArrayList, ByVal in_key As String) As KNLink
+        For Each existing As KNLink In in_col
+            If existing.Stub.fromNodeID & "." & existing.Stub.toNodeID = in_key Then
+                Return existing
+            End If
+        Next
+        Return Nothing
+    End Function
+
     Public Function MakeLinksCollection(ByVal in_links() As NorteVo.DesignMapLink) As ArrayList
         Dim col As ArrayList
 
@@ -328,14 +337,14 @@ Module Startup
             ' UBound throws, and the outer Catch returns an empty list.
             For i = 0 To UBound(in_links)
                 Try
-                    link = col.Item(in_links(i).fromNodeID & "." & in_links(i).toNodeID)
+                    link = FindLinkByKey(col, in_links(i).fromNodeID & "." & in_links(i).toNodeID)
                 Catch ex As Exception
 
                 End Try
 
                 If link Is Nothing Then
                     Try
-                        link = col.Item(in_links(i).toNodeID & "." & in_links(i).fromNodeID)
+                        link = FindLinkByKey(col, in_links(i).toNodeID & "." & in_links(i).fromNodeID)
                     Catch ex As Exception
 
                     End Try
