@@ -37,7 +37,9 @@ Public Class KNBar
 			Return m_toolBox.SelectedBar Is Me
 		End Get
 		Set(ByVal Value As Boolean)
-			m_toolBox.SelectedBar = Me
+			If Value Then
+				m_toolBox.SelectedBar = Me
+			End If
 		End Set
 	End Property
 
