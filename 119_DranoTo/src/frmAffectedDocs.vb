@@ -71,10 +71,10 @@ Friend Class frmAffectedDocs
 
         For Each doc In m_docs
             If doc.CanModify Then
-                lstCheckedoutDocuments.Items.Add(doc.Name)
+                lstCheckedoutDocuments.Items.Add(doc.DisplayName)
 
-                If GetIndexOf(doc.Name) <> -1 Then
-                    lstAffectedDocuments.Items.RemoveAt(GetIndexOf(doc.Name))
+                If GetIndexOf(doc.DisplayName) <> -1 Then
+                    lstAffectedDocuments.Items.RemoveAt(GetIndexOf(doc.DisplayName))
                 End If
 
                 removes.Add(doc)
