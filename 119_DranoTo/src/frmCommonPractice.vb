@@ -112,7 +112,7 @@ Friend Class frmCommonPractice
             ' The match is case-insensitive and limited to siblings under the current folder, so
             ' "Alpha" and "alpha" collide there but not across folders. Folders and modules share
             ' this check.
-            If (cpmNode.ParentID = m_currentCPMFolder.ID And in_name.ToLower = cpmNode.Name.ToLower) Then
+            If (Not m_currentCPMFolder Is Nothing) AndAlso (cpmNode.ParentID = m_currentCPMFolder.ID And in_name.ToLower = cpmNode.Name.ToLower) Then
                 bExist = True
                 Exit For
             End If
@@ -193,7 +193,7 @@ Friend Class frmCommonPractice
                 ' still counts as success.
                 If Not cpmNode.CPMNode Is Nothing Then
                     newItem = lstCPM.Items.Add(cpmNode.Name)
-                    newItem.Tag = cpmNode
+                    newItem.Tag = cpmNode.CPMNode
                     m_cpm = cpmNode
                 End If
                 ret = True
@@ -364,9 +364,9 @@ Friend Class frmCommonPractice
     End Sub
 
     ''' <summary>
-    ''' Depth-first search from in_root, or from the first top-level node when in_root is Nothing;
-    ''' other top-level nodes are not visited then. It returns Nothing when no node matches or when
-    ''' any exception occurs, including on an empty tree.
+    ''' Depth-first search from in_root, or from every top-level node when in_root is Nothing.
+    ''' It returns Nothing when no node matches, including on an empty tree, or when any
+    ''' exception occurs.
     ''' </summary>
     Private Function FindCPMTreeNode(ByVal in_cpmNodeID As String, _
                              ByVal in_root As System.Windows.Forms.TreeNode) As System.Windows.Forms.TreeNode
@@ -374,7 +374,14 @@ Friend Class frmCommonPractice
 
         Try
             If in_root Is Nothing Then
-                in_root = trvCPM.Nodes.Item(0)
+                For Each tmpNode In trvCPM.Nodes
+                    tmpNode = FindCPMTreeNode(in_cpmNodeID, tmpNode)
+                    If Not tmpNode Is Nothing Then
+                        FindCPMTreeNode = tmpNode
+                        Exit Function
+                    End If
+                Next
+                Exit Function
             End If
 
             If CType(in_root.Tag, KNCPMTreeNode).ID = in_cpmNodeID Then
