@@ -718,7 +718,7 @@ Partial Friend Class frmConfirmParameter
                     SelectMatchParameter("")
                 Else
                     SelectMatchParameter(m_ParametersMatchs.GetMatchID(t_knword.Parameter.ID))
-                    If Not m_ParametersMatchs.GetMatchID(t_knword.Parameter.ID) Is Nothing Then
+                    If m_ParametersMatchs.GetMatchID(t_knword.Parameter.ID) <> "" Then
                         cmdDisassociate.Enabled = True
                     End If
                 End If
