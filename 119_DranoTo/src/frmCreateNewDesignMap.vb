@@ -98,11 +98,11 @@ Friend Class frmCreateNewDesignMap
 			txtDesignMapName.Focus()
 			Exit Sub
 		End If
-		' This comparison is case-sensitive, so "Plan.DMX" becomes "Plan.DMX.dmx"; a name of
-		' exactly four characters always gets the extension.
+		' This comparison ignores case and the extension is written in lower case, so "Plan.DMX"
+		' becomes "Plan.dmx"; a name of exactly four characters always gets the extension.
 		If txtDesignMapName.Text.Length > 4 Then
-			If txtDesignMapName.Text.Substring(txtDesignMapName.Text.Length - 4) = ".dmx" Then
-				designMapName = Trim(txtDesignMapName.Text)
+			If txtDesignMapName.Text.Substring(txtDesignMapName.Text.Length - 4).ToUpper() = ".DMX" Then
+				designMapName = Trim(txtDesignMapName.Text.Substring(0, txtDesignMapName.Text.Length - 4)) + ".dmx"
 			Else
 				designMapName = Trim(txtDesignMapName.Text) + ".dmx"
 			End If
