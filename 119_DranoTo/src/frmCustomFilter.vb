@@ -13,7 +13,7 @@ Friend Class frmCustomFilter
         Label2.Text = GetLocalizedString("TypeLabel")
         ' Keep this order, because the selected index is stored as the filter direction.
         cboType.Items.AddRange(New Object() {GetLocalizedString("strObjectsIAffect"), GetLocalizedString("strObjectsAffectMe")})
-        Label4.Text = GetLocalizedString("strBlock ")
+        Label4.Text = GetLocalizedString("strBlock")
         TabPage1.Text = GetLocalizedString("strLinks")
         TabPage2.Text = GetLocalizedString("strBlocks")
         btnUp.Text = GetLocalizedString("strUp")
