@@ -88,6 +88,7 @@ Public Class frmDocumentAttributesSearch
         lvwContents.HeaderStyle = ColumnHeaderStyle.Clickable
 
         Dim l_doc As KNDocument
+        lvwContents.Items.Clear()
         For Each l_doc In l_KNObjColl
             With lvwContents.Items.Add(l_doc.DisplayName)
                 .SubItems.Add(l_doc.OriginalPath)
@@ -134,9 +135,9 @@ Public Class frmDocumentAttributesSearch
 
         For l_i = 0 To lvwContents.SelectedItems.Count - 1
             l_name = lvwContents.SelectedItems(l_i).SubItems(0).Text
-            ' The document is found by its display name in the current project. If no match is
-            ' found, the loop stops and the remaining selections are not opened.
-            Dim l_doc As KNDocument = m_currentProject.GetDocByDisplayName(l_name)
+            ' The document is taken from the row's Tag. If no document is found, the loop stops
+            ' and the remaining selections are not opened.
+            Dim l_doc As KNDocument = lvwContents.SelectedItems(l_i).Tag
             If l_doc Is Nothing Then
                 KNMsgBox("NothingSelected")
                 Me.Cursor = Cursors.Arrow
@@ -247,7 +248,7 @@ Public Class frmDocumentAttributesSearch
         'Build Operator column
         l_ColumnStyle = New DataGridComboBoxColumn
         l_ColumnStyle.MappingName = "Operator"
-        l_ColumnStyle.HeaderText = "strOperator"
+        l_ColumnStyle.HeaderText = GetLocalizedString("strOperator")
         l_ColumnStyle.Width = 90
         l_listItems = l_ColumnStyle.ColumnComboBox.Items
         l_listItems.Clear()
