@@ -43,9 +43,9 @@ Friend Class frmSelectDocuments
         m_selectedDocs.Clear()
         Dim i As Integer
         Dim currentDoc As KNDocument
-        For i = 0 To lstDocs.CheckedItems.Count - 1
-            ' Checked items are display names, so each is mapped back to its document by name.
-            currentDoc = GetDoc(CStr(lstDocs.CheckedItems.Item(i)))
+        For i = 0 To lstDocs.CheckedIndices.Count - 1
+            ' Items were added in the same order as the documents, so each checked index maps to its document by position.
+            currentDoc = CType(m_docs(lstDocs.CheckedIndices.Item(i)), KNDocument)
             If currentDoc IsNot Nothing Then
                 m_selectedDocs.Add(currentDoc)
             End If
