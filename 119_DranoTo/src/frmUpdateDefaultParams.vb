@@ -5,6 +5,7 @@ Partial Public Class frmUpdateDefaultParams
 
     Public Sub New()
         DialogResult = Windows.Forms.DialogResult.Cancel
+        m_result = enumUpdateResult.Reject
         'This call is required by the Windows Form Designer.
         InitializeComponent()
 
@@ -105,6 +106,7 @@ Partial Public Class frmUpdateDefaultParams
             Next
 
             DialogResult = Windows.Forms.DialogResult.OK
+            m_result = enumUpdateResult.Accept
 
             outOfDateNodes = Nothing
             Me.Close()
