@@ -208,8 +208,8 @@ End Class
         Dim newLink As KNLink
         newLink = Nothing
         If in_link Is Nothing Then Return newLink
+        Dim oldLinkType As KNLinkType = Nothing
         Try
-            Dim oldLinkType As KNLinkType
             If in_link.LinkType Is Nothing Then
                 Remove(in_link, False)
             ElseIf in_linkType IsNot Nothing Then
@@ -232,6 +232,10 @@ End Class
                 Add(in_link, False)
             End If
         Catch ex As Exception
+            If Item(in_link.FromNodeID, in_link.ToNodeID) Is Nothing Then
+                in_link.LinkType = oldLinkType
+                Add(in_link, False)
+            End If
         End Try
         Return newLink
     End Function
@@ -317,7 +321,7 @@ End Class
                 End If
             End With
         End If
-        If m_designMap.IsDashBoard Then
+        If m_designMap.IsDashBoard And linkAdded IsNot Nothing Then
             m_designMap.Project.AddLink(in_link)
         End If
         ' The status dialog is shown only for an added link whose type has custom attributes.
@@ -468,10 +472,15 @@ End Class
                             Else
                                 ' A referenced parameter is copied by its resolved value and unit,
                                 ' with reference and direction cleared, so the copy no longer
-                                ' depends on the source.
+                                ' depends on the source. One whose reference resolves to nothing
+                                ' is copied without a value.
                                 asstPara = in_fromKNNode.Parameters(masterPara.ID).GetReferredParameter(Nothing)
-                                newPara.Value = asstPara.Value
-                                newPara.Unit = asstPara.Unit
+                                If Not asstPara Is Nothing Then
+                                    newPara.Value = asstPara.Value
+                                    newPara.Unit = asstPara.Unit
+                                Else
+                                    newPara.ReferenceID = ""
+                                End If
                                 newPara.Reference = ""
                                 newPara.Direction = ""
                                 If in_toKNNode.NodeType.IsCAD Then
@@ -648,13 +657,16 @@ End Class
     End Function
 
     Friend Function ReplaceID(ByVal in_oldID As String, ByVal in_newID As String) As Boolean
-        For Each link As KNLink In Me
+        Dim links As ArrayList = ToArray()
+        m_items.Clear()
+        For Each link As KNLink In links
             If link.FromNodeID = in_oldID Then
                 link.FromNodeID = in_newID
             End If
             If link.ToNodeID = in_oldID Then
                 link.ToNodeID = in_newID
             End If
+            AddImpl(link)
         Next
     End Function
 
