@@ -66,9 +66,6 @@ Public Class KNGTreeView
     ''''' <returns></returns>
     Private Function AddContainerNodeToTree(ByRef in_containerNode As DranoTo.KNContainerTreeNode, ByRef in_containerTree As ArrayList, ByRef containerRoot As TreeNode) As TreeNode
         If in_containerNode Is Nothing Then Return Nothing
-        ' A failing statement is skipped, so this can return Nothing for a folder that was not
-        ' placed.
-        On Error Resume Next
         Dim retNode As TreeNode
         Dim srcTreeNode As TreeNode
         ' The folder may already be in the view because it was built earlier as some other
@@ -114,7 +111,7 @@ Public Class KNGTreeView
     ''' </summary>
     Private Function FindContainerNode(in_containerID As String, in_arr As ArrayList) As DranoTo.KNContainerTreeNode
         For Each item As DranoTo.KNContainerTreeNode In in_arr
-            If item.ID = in_containerID Then Return item
+            If item IsNot Nothing AndAlso item.ID = in_containerID Then Return item
         Next
         Return Nothing
     End Function
