@@ -816,7 +816,7 @@ Public Class KNGLytNodes
         DiffX = Math.Abs(in_Node.LytInfo.Diff.X)
         DiffY = Math.Abs(in_Node.LytInfo.Diff.Y)
         If DiffX > 0 Or DiffY > 0 Then
-            ReDim newMatrix(UBound(CMatrix, 1) + DiffX, UBound(CMatrix, 2) + DiffY)
+            ReDim newMatrix(UBound(in_Node.LytInfo.LytMap, 1) + DiffX, UBound(in_Node.LytInfo.LytMap, 2) + DiffY)
             CopyMatrixInto(newMatrix, in_Node.LytInfo.LytMap, CInt(IIf(in_Node.LytInfo.Diff.X <= 0, 0, DiffX)), CInt(IIf(in_Node.LytInfo.Diff.Y <= 0, 0, DiffY)))
             in_Node.LytInfo.LytMap = newMatrix
         End If
