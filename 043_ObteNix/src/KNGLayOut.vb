@@ -415,7 +415,7 @@ Public Class KNGLayOut
                     cur_node = m_LytNodes.Item(i)
                     If cur_node.IsGroup Then
                         Dim cur_Group As KNGGroup = cur_node
-                        Dim new_poin As PointF = New PointF(node_Location(i).X - cur_Group.CollapseSize.Height * change_Ract - bias_H, node_Location(i).Y - cur_Group.CollapseSize.Width * change_Root - bias_W)
+                        Dim new_poin As PointF = New PointF(node_Location(i).X - IIf(AnglRote = 180, cur_Group.CollapseSize.Width, cur_Group.CollapseSize.Height) * change_Ract - bias_H, node_Location(i).Y - IIf(AnglRote = 180, cur_Group.CollapseSize.Height, cur_Group.CollapseSize.Width) * change_Root - bias_W)
                         cur_Group.CollapseLocation = new_poin
                         If cur_Group.ExpandedLocation.X = 0 And cur_Group.ExpandedLocation.Y = 0 Then
                             cur_Group.ExpandedLocation = new_poin
@@ -428,7 +428,7 @@ Public Class KNGLayOut
                             End If
                         End If
                     Else
-                        Dim new_poin As PointF = New PointF(node_Location(i).X - cur_node.Size.Height * change_Ract - bias_H, node_Location(i).Y - cur_node.Size.Width * change_Root - bias_W)
+                        Dim new_poin As PointF = New PointF(node_Location(i).X - IIf(AnglRote = 180, cur_node.Size.Width, cur_node.Size.Height) * change_Ract - bias_H, node_Location(i).Y - IIf(AnglRote = 180, cur_node.Size.Height, cur_node.Size.Width) * change_Root - bias_W)
                         cur_node.Location = new_poin
                     End If
                 Next
