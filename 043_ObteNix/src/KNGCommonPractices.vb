@@ -28,6 +28,7 @@ Public Class KNGCommonPractices
 
         Me.DrawColor = _displayProperty.BorderColor
         SetDisPlayStatus()
+        Return True
     End Function
 
     '//The picture of the group was changed!

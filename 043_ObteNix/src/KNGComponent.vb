@@ -195,6 +195,7 @@ Public Class KNGComponent
         End If
         ' Applied last so the state styling wins over the base drawing.
         SetDisPlayStatus()
+        Return True
     End Function
 
     '//The picture of the group was changed!

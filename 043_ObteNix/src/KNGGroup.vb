@@ -728,7 +728,7 @@ Last:
         Return Contains(in_Node.ID)
     End Function
     ''' <summary>
-    ''' Returns False when the group is not on a surface, and the default False otherwise.
+    ''' Returns False when the group is not on a surface.
     ''' </summary>
     Friend Overrides Function Draw() As Boolean
         If AddFlow Is Nothing Then Return False
@@ -767,6 +767,7 @@ Last:
             ImagePosition = ImagePosition.CenterMiddle
             SetText(3, Size.Width - 18)
         End If
+        Return True
     End Function
     ''' <summary>
     ''' Sets look and interaction per state: a collapsed group moves only in manual edit, an

@@ -636,6 +636,7 @@ Public Class KNGNode
         End If
 
         Refresh()
+        Return True
     End Function
 
     Public Sub SetDrawingStyle(ByVal manualLayout As Boolean)
