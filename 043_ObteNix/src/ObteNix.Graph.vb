@@ -343,9 +343,9 @@ Partial Public Class ObteNix
     End Sub
     Public Function Refresh(Optional ByVal in_updateFilter As Boolean = False) As Boolean
         If m_closure Is Nothing Then
-            RefreshView(Nothing, False)
+            Return RefreshView(Nothing, False)
         Else
-            RefreshView(m_closure, in_updateFilter)
+            Return RefreshView(m_closure, in_updateFilter)
         End If
     End Function
 
