@@ -493,6 +493,7 @@ Partial Public Class ObteNix
         in_node.DrawAll()
         in_node.Selected = True
         Me.m_Selection.SetSelection()
+        Return True
 
     End Function
 
