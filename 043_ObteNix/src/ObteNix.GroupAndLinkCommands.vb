@@ -621,6 +621,7 @@ Partial Public Class ObteNix
             Me.DesignMapChanged = True
             Me.Refresh(False)
         End If
+        dlgSelectLinkCustStatus.Dispose()
 
     End Sub
 
