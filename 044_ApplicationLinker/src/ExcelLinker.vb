@@ -854,9 +854,9 @@ Public Class ExcelLinker
                 app.ActiveCell(smallCount).Next.Next = tempPara.Unit
 
                 ' Lime fill marks output cells.
-                app.ActiveCell(smallCount).Interior.Color = System.Drawing.Color.Lime.ToArgb
-                app.ActiveCell(smallCount).Next.Interior.Color = System.Drawing.Color.Lime.ToArgb
-                app.ActiveCell(smallCount).Next.Next.Interior.Color = System.Drawing.Color.Lime.ToArgb
+                app.ActiveCell(smallCount).Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Lime)
+                app.ActiveCell(smallCount).Next.Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Lime)
+                app.ActiveCell(smallCount).Next.Next.Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Lime)
 
                 outValues.Add(tempPara.Value)
                 smallCount += 1
