@@ -696,7 +696,7 @@ LoadTypes:
         Try
             Dim node As DranoTo.KNNode
             For Each node In m_nodes
-                If node.LegacyObject.Reference = in_reference Then
+                If node IsNot Nothing AndAlso node.LegacyObject.Reference = in_reference Then
                     Return node
                 End If
             Next
