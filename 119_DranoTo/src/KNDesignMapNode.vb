@@ -1351,6 +1351,9 @@ Public Class KNDesignMapNode
         End If
 
         newList = KNNode.GetHistory()
+        If newList Is Nothing Then
+            Return Nothing
+        End If
         For Each aNode In newList
             If aNode.CurrentRevision = m_revision Then
                 deletedNode = aNode

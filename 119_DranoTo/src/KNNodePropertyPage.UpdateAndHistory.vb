@@ -179,7 +179,7 @@ Partial Public Class KNNodePropertyPage
         Dim previousText As String
         ' The code treats the history as oldest first. With 3 entries, item 1 is the predecessor
         ' of the newest. A single entry is compared against an empty string.
-        If m_revisions.Count > 1 Then
+        If m_revisions IsNot Nothing AndAlso m_revisions.Count > 1 Then
             previousText = CType(m_revisions.Item(m_revisions.Count - 2), KNNode).FormatNode()
         Else
             previousText = ""
