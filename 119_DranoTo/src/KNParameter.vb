@@ -148,8 +148,7 @@ Private m_ID As String
 	Friend Property Stub() As DranoTo.NorteVo.Parameter
 		Get
 			' Numbers are parsed in the current culture and written in en-US. Example: "1,5" under
-			' a comma-decimal culture is sent as "1.5". If parsing fails, the stub's value is left
-			' unassigned.
+			' a comma-decimal culture is sent as "1.5". If parsing fails, the value is sent as it is.
 			Dim para As New DranoTo.NorteVo.Parameter
 			With para
 				.ID = ID
@@ -162,7 +161,8 @@ Private m_ID As String
 						d = Double.Parse(Value)
 						.value = d.ToString(myCIintl)
 					Catch ex As Exception
-						'Invalid format in the value field, do nothing
+						'Invalid format in the value field, keep it as it is
+						.value = Value
 					End Try
 				Else
 					.value = StripControlCharAllowNewLine(Value)
