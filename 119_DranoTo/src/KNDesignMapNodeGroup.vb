@@ -209,8 +209,7 @@
 					Dim designMapNode As KNDesignMapNode
 
 					reader.ReadStartElement("nodes")
-					' An exception ends the node list early without error. Nodes read so far stay
-					' in the group.
+					' An exception ends the node list early and is passed on to the caller.
 					Try
 						While Not reader.EOF And reader.Name = "node"
 							reader.ReadStartElement("node")
@@ -246,6 +245,7 @@
 							End If
 						End While
 					Catch ex As Exception
+						Throw
 					End Try
 
 					reader.ReadEndElement()
@@ -292,7 +292,7 @@
 
 					reader.ReadStartElement("links")
 					' A link is kept only if m_designMap.Links has one for this from/to pair. An
-					' exception ends the list silently.
+					' exception ends the list and is passed on to the caller.
 					Try
 						While Not reader.EOF And reader.Name = "link"
 							reader.ReadStartElement("link")
@@ -310,6 +310,7 @@
 							End If
 						End While
 					Catch ex As Exception
+						Throw
 					End Try
 
 					reader.ReadEndElement()
