@@ -57,6 +57,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal value As String)
             m_minorOperand = value
+            m_satSet = False
         End Set
     End Property
     Public m_oprand1 As String
@@ -69,6 +70,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal value As String)
             m_oprand1 = value
+            m_satSet = False
         End Set
     End Property
     Public m_oprand2 As String
@@ -81,6 +83,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal value As String)
             m_oprand2 = value
+            m_satSet = False
         End Set
     End Property
 
