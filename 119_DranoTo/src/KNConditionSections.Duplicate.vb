@@ -64,6 +64,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             Me.m_minorOperand = Value
+            Me.m_satSet = False
         End Set
     End Property
 
@@ -73,6 +74,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             Me.m_oprand1 = Value
+            Me.m_satSet = False
         End Set
     End Property
 
@@ -82,6 +84,7 @@ Public Class KNConditionSection
         End Get
         Set(ByVal Value As String)
             Me.m_oprand2 = Value
+            Me.m_satSet = False
         End Set
     End Property
 
@@ -104,8 +107,8 @@ Public Class KNConditionSection
 
     ''' <summary>
     ''' Once a complete comparison has been evaluated, the result is cached in m_satisfied and
-    ''' returned on every later call. A section missing either operand or the operator counts as
-    ''' satisfied and is not cached.
+    ''' returned until an operand or the operator changes. A section missing either operand or
+    ''' the operator counts as satisfied and is not cached.
     ''' </summary>
     Public Function IsSatisfied() As Boolean
         Dim condition As KNCondition
