@@ -680,11 +680,11 @@ R1:
                     If tmp Is Nothing Then tmp = para
 
                     resultString = resultString.Replace(para.FormatParameter, tmp.Value)
-                    resultString = resultString.Replace("$" & para.ID, tmp.Value)
+                    resultString = ReplaceParameterID(resultString, para.ID, tmp.Value)
                     out_hasUnit = out_hasUnit Or (tmp.Unit <> "")
                 Else
                     resultString = resultString.Replace(para.FormatParameter, para.Value)
-                    resultString = resultString.Replace("$" & para.ID, para.Value)
+                    resultString = ReplaceParameterID(resultString, para.ID, para.Value)
                     out_hasUnit = out_hasUnit Or (para.Unit <> "")
                 End If
             End If
