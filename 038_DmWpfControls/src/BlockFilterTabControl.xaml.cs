@@ -348,6 +348,7 @@ namespace DmWpfControls
         {
             RegistryKey depthKey = Registry.CurrentUser.CreateSubKey(@"SOFTWARE\Bentley\ProjectWise\ProjectWise Dependency Service");
             object propVal = depthKey.GetValue("BlockFilterDepth");
+            depthKey.Close();
             if (propVal != null)
             {
                 DepthFilter_NumericUpDown.Text = propVal.ToString();
@@ -391,6 +392,7 @@ namespace DmWpfControls
         {
             RegistryKey depthKey = Registry.CurrentUser.CreateSubKey(@"SOFTWARE\Bentley\ProjectWise\ProjectWise Dependency Service");
             depthKey.SetValue("BlockFilterDepth", m_depthCount);
+            depthKey.Close();
         }
 
         private void AppFilter_HideButton_Click(object sender, RoutedEventArgs e)
