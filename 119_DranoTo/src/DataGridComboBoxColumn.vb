@@ -48,7 +48,7 @@ Imports System.Drawing
         'Raise event handler
         RaiseEvent CheckEnableStatus(Me, e)
         enable = e.Enable
-        If enable = True Then
+        If enable = True AndAlso Not readOnly1 Then
             MyBase.Edit(source, rowNum, bounds, readOnly1, instantText, cellIsVisible)
             ' Saved so that LeaveComboBox commits to the row that was being edited.
             _rowNum = rowNum
