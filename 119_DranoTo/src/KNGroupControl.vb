@@ -831,7 +831,7 @@ Public Class KNGroupControl
     ''' </summary>
     Private Function FindContainerNode(ByVal in_containerID As String, ByVal in_arr As ArrayList) As KNContainerTreeNode
         For Each objKNnode As KNContainerTreeNode In in_arr
-            If objKNnode.ID = in_containerID Then
+            If objKNnode IsNot Nothing AndAlso objKNnode.ID = in_containerID Then
                 Return objKNnode
             End If
         Next
