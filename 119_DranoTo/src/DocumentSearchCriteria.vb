@@ -338,11 +338,13 @@ Public Class KNSearchExpression
     Friend Sub CancelEdit() Implements System.ComponentModel.IEditableObject.CancelEdit
         'just revert back to the original values
         'we cached in BeginEdit
+        If mEditing Then
+            Me.Linker = mOldLinker
+            Me.Value = mOldValue
+            Me.OperatorString = mOldOp
+            m_AttributeType = mOldType
+        End If
         mEditing = False
-        Me.Linker = mOldLinker
-        Me.Value = mOldValue
-        Me.OperatorString = mOldOp
-        m_AttributeType = mOldType
 
         ' A row the grid added and then cancelled asks its owner to remove it. The flag is cleared
         ' first, so this is raised at most once.
