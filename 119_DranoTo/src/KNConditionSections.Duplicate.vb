@@ -170,11 +170,13 @@ Public Class KNConditionSection
     End Sub
 
     Friend Sub CancelEdit() Implements IEditableObject.CancelEdit
+        If mEditing Then
+            Me.MajorOperator = mOldMajor
+            Me.MinorOperator = mOldMinor
+            Me.Operand1 = mOldOp1
+            Me.Operand2 = mOldOp2
+        End If
         Me.mEditing = False
-        Me.MajorOperator = mOldMajor
-        Me.MinorOperator = mOldMinor
-        Me.Operand1 = mOldOp1
-        Me.Operand2 = mOldOp2
         ' A row that was never committed is removed by the owning collection through RemoveMe.
         ' This is how an abandoned new grid row disappears. mIsNew is cleared first so it is
         ' removed only once.
