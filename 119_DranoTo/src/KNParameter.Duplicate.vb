@@ -416,10 +416,12 @@ Imports System.ComponentModel
         mOldUnit = Unit
     End Sub
     Friend Sub CancelEdit() Implements IEditableObject.CancelEdit
+        If mEditing Then
+            Name = mOldName
+            Value = mOldValue
+            Unit = mOldUnit
+        End If
         mEditing = False
-        Name = mOldName
-        Value = mOldValue
-        Unit = mOldUnit
         ' is new parameter ?
         If mIsNew Then
             ' The flag is cleared before RemoveMe is raised, so a second cancel does not raise it
