@@ -176,11 +176,13 @@ Public Class KNConditionSection
     ''' Cancelled editing
     ''' </summary>
     Friend Sub CancelEdit() Implements IEditableObject.CancelEdit
+        If mEditing Then
+            MajorOperator = mOldMajor
+            MinorOperator = mOldMinor
+            Operand1 = mOldOp1
+            Operand2 = mOldOp2
+        End If
         mEditing = False
-        MajorOperator = mOldMajor
-        MinorOperator = mOldMinor
-        Operand1 = mOldOp1
-        Operand2 = mOldOp2
         ' The flag is cleared before raising, so a second cancel on the same object does not ask
         ' for removal again.
         If mIsNew = True Then
