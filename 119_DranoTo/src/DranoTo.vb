@@ -342,11 +342,13 @@ Public Class KNConditionSection
     ''' so a second cancel does not raise RemoveMe again.
     ''' </summary>
     Friend Sub CancelEdit() Implements System.ComponentModel.IEditableObject.CancelEdit
+        If mEditing Then
+            MajorOperator = mOldMajor
+            MinorOperator = mOldMinor
+            Operand1 = mOldOp1
+            Operand2 = mOldOp2
+        End If
         mEditing = False
-        MajorOperator = mOldMajor
-        MinorOperator = mOldMinor
-        Operand1 = mOldOp1
-        Operand2 = mOldOp2
         If mIsNew Then
             mIsNew = False
             RaiseEvent RemoveMe(Me)
