@@ -87,7 +87,7 @@ Partial Public Class KNCondition
 
     '------------------------------------------------------------------------------
     ' replace "$" plus the ID only where no further digit follows, so "$1" leaves "$12" alone
-    Private Shared Function ReplaceParameterID(ByVal in_text As String, ByVal in_id As String, ByVal in_replacement As String) As String
+    Friend Shared Function ReplaceParameterID(ByVal in_text As String, ByVal in_id As String, ByVal in_replacement As String) As String
         If in_text Is Nothing Then Return Nothing
         Return System.Text.RegularExpressions.Regex.Replace(in_text, "\$" & System.Text.RegularExpressions.Regex.Escape(in_id) & "(?!\d)", (in_replacement & "").Replace("$", "$$"))
     End Function

@@ -676,7 +676,7 @@ Partial Public Class KNNodePropertyPage
         For Each param In m_clonedNode.Parameters
             ' Parameter references are written as "$" plus the ID. Each one is replaced by its
             ' display form.
-            str_exp = str_exp.Replace("$" & param.ID, param.FormatParameter())
+            str_exp = KNCondition.ReplaceParameterID(str_exp, param.ID, param.FormatParameter())
             cboParameters.Items.Add(param.FormatParameter())
         Next param
 
