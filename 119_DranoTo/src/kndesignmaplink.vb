@@ -694,8 +694,7 @@ End Class
             Else
                 reader.ReadStartElement("links")
                 Try
-                    ' An error stops reading the rest of the links but keeps those already added,
-                    ' and the closing element is still consumed.
+                    ' An error stops reading the rest of the links and is passed on to the caller.
                     Do While Not reader.EOF() And "link" = reader.Name
                         link = New KNLink
                         reader.ReadStartElement("link")
@@ -759,6 +758,7 @@ End Class
                         If link.ToNodeID <> link.FromNodeID Then AddImpl(link)
                     Loop
                 Catch ex As Exception
+                    Throw
                 End Try
                 reader.ReadEndElement()
             End If
