@@ -304,7 +304,7 @@ namespace DmxImportExport
                             else
                             {
                                 int index = addedBlock.Parameters.Add(parm);
-                                parmIDs[parmID] = addedBlock.Parameters.get_Item(index).ID;
+                                parmIDs[parmID] = addedBlock.Parameters[index].ID;
                             }
 						}//end if
 						this.ReadStartElement();	

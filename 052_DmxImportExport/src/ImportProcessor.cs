@@ -947,7 +947,7 @@ namespace DmxImportExport
                 if (!parmIDs.ContainsKey(param.ID))
                     continue;
 
-                KNParameter parm = allMapParms.get_Item(parmIDs[param.ID]);
+                KNParameter parm = allMapParms[parmIDs[param.ID]];
                 if (parm == null)
                     continue;
 

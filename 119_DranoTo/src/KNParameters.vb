@@ -20,7 +20,7 @@ Public Class KNParameters
         End Set
     End Property
 
-    Public Overloads ReadOnly Property Item(ByVal index As Integer) As DranoTo.KNParameter
+    Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As DranoTo.KNParameter
         Get
             ' An index out of range returns Nothing instead of throwing.
             Try
@@ -35,7 +35,7 @@ Public Class KNParameters
         End Get
     End Property
 
-    Public Overloads ReadOnly Property Item(ByVal in_ID As String) As DranoTo.KNParameter
+    Default Public Overloads ReadOnly Property Item(ByVal in_ID As String) As DranoTo.KNParameter
         Get
             For Each para As DranoTo.KNParameter In Me
                 If para.ID = in_ID Then
