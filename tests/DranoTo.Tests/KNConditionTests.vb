@@ -38,4 +38,10 @@ Partial Public Class KNConditionTests
         Assert.Equal(text, cond.Condition)
     End Sub
 
+    <Fact>
+    Public Sub AParameterThatRefersToALaterOneTakesItsValue()
+        Dim cond As New KNCondition("$1 > 5", ParamList("1", "Width", "KN_PARA_ID:2", "2", "Height", "8"))
+        Assert.True(cond.IsSatisfied())
+    End Sub
+
 End Class
