@@ -3,6 +3,10 @@ Imports System.IO
 Imports DranoTo
 Imports Xunit
 
+' The canvas's tests share the process's DMS_DATASOURCE and Windows Forms, and Mono's test host crashed now and
+' then when the classes ran side by side: one test at a time
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The design-map canvas over a connected DM client. Needs a display (xvfb-run), the native DMS
 ''' client stand-in (LD_LIBRARY_PATH=build/native) and MONO_IOMAP=all.
