@@ -14,21 +14,25 @@ Public Class KNDesignMapNodeTree
         ' creates a duplicate.
         existNode = HasID(in_containerTreeNode.ParentID, in_containerTreeNode.DesignNodeID, in_containerTreeNode.Name)
         If existNode Is Nothing Then
-            ' Root IDs are the DesignNodeID, or the Name when that is empty. Child IDs join parent
-            ' and design node, e.g. parent "others" and node "N1" give "others.N1".
-            If in_containerTreeNode.ParentID = "" Then
-                If in_containerTreeNode.DesignNodeID <> "" Then
-                    in_containerTreeNode.ID = in_containerTreeNode.DesignNodeID
-                Else
-                    in_containerTreeNode.ID = in_containerTreeNode.Name
-                End If
-            Else
-                in_containerTreeNode.ID = in_containerTreeNode.ParentID & "." & in_containerTreeNode.DesignNodeID
-            End If
+            in_containerTreeNode.ID = TreeNodeID(in_containerTreeNode)
             m_nodes.Add(in_containerTreeNode)
             AddTreeNode = in_containerTreeNode
         Else
             AddTreeNode = existNode
+        End If
+    End Function
+
+    ' Root IDs are the DesignNodeID, or the Name when that is empty. Child IDs join parent
+    ' and design node, e.g. parent "others" and node "N1" give "others.N1".
+    Private Shared Function TreeNodeID(ByVal in_containerTreeNode As KNContainerTreeNode) As String
+        If in_containerTreeNode.ParentID = "" Then
+            If in_containerTreeNode.DesignNodeID <> "" Then
+                Return in_containerTreeNode.DesignNodeID
+            Else
+                Return in_containerTreeNode.Name
+            End If
+        Else
+            Return in_containerTreeNode.ParentID & "." & in_containerTreeNode.DesignNodeID
         End If
     End Function
 
@@ -119,16 +123,7 @@ Public Class KNDesignMapNodeTree
         For Each theNode In m_nodes
             If theNode.ID = in_node.ID Then
                 theNode.ParentID = in_node.ParentID
-                ' The ID is rebuilt with the same scheme AddTreeNode uses.
-                If in_node.ParentID = "" Then
-                    If in_node.DesignNodeID <> "" Then
-                        theNode.ID = in_node.DesignNodeID
-                    Else
-                        theNode.ID = in_node.Name
-                    End If
-                Else
-                    theNode.ID = in_node.ParentID & "." & in_node.DesignNodeID
-                End If
+                theNode.ID = TreeNodeID(in_node)
                 theNode.DesignNodeID = in_node.DesignNodeID
                 theNode.Name = in_node.Name
                 Exit For
