@@ -351,11 +351,7 @@ Public Class KNGLayOut
                     ' change_Ract and change_Root choose whether the node's height is subtracted
                     ' on X and its width on Y, so the point is a top-left again. At 180° the width
                     ' is subtracted on X and the height on Y.
-                    If Orientation = DranoTo.KNDesignMapView.enumOrientation.Down Then
-                        cur_node.Location = New PointF(cur_Point(0).X - cur_node.Size.Width - bias_H, cur_Point(0).Y - cur_node.Size.Height - bias_W)
-                    Else
-                        cur_node.Location = New PointF(cur_Point(0).X - cur_node.Size.Height * change_Ract - bias_H, cur_Point(0).Y - cur_node.Size.Width * change_Root - bias_W)
-                    End If
+                    cur_node.Location = New PointF(cur_Point(0).X - IIf(AnglRote = 180, cur_node.Size.Width, cur_node.Size.Height) * change_Ract - bias_H, cur_Point(0).Y - IIf(AnglRote = 180, cur_node.Size.Height, cur_node.Size.Width) * change_Root - bias_W)
                 Next
 
                 If Orientation = DranoTo.KNDesignMapView.enumOrientation.Right Or Orientation = DranoTo.KNDesignMapView.enumOrientation.Left Then
