@@ -8,26 +8,16 @@ Imports Xunit
 
 Public Class KNConditionTests
 
-    Private Shared Function Params(ByVal width As String) As KNParameters
-        Dim list As New KNParameters()
-        Dim p As New KNParameter()
-        p.ID = "1"
-        p.Name = "Width"
-        p.Value = width
-        list.Add(p)
-        Return list
-    End Function
-
     <Fact>
     Public Sub ConditionIsEvaluatedWithTheParameterValues()
-        Assert.True(New KNCondition("$1 > 3 And $1 < 10", Params("5")).IsSatisfied())
-        Assert.False(New KNCondition("$1 > 3 And $1 < 10", Params("12")).IsSatisfied())
+        Assert.True(New KNCondition("$1 > 3 And $1 < 10", ParamList("1", "Width", "5")).IsSatisfied())
+        Assert.False(New KNCondition("$1 > 3 And $1 < 10", ParamList("1", "Width", "12")).IsSatisfied())
     End Sub
 
     <Fact>
     Public Sub TextValuesCompareAsText()
-        Assert.True(New KNCondition("$1 = ""open""", Params("open")).IsSatisfied())
-        Assert.False(New KNCondition("$1 = ""open""", Params("closed")).IsSatisfied())
+        Assert.True(New KNCondition("$1 = ""open""", ParamList("1", "Width", "open")).IsSatisfied())
+        Assert.False(New KNCondition("$1 = ""open""", ParamList("1", "Width", "closed")).IsSatisfied())
     End Sub
 
 End Class

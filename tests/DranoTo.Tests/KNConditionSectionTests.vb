@@ -5,15 +5,8 @@ Public Class KNConditionSectionTests
 
     <Fact>
     Public Sub ASectionIsEvaluatedAgainAfterItsOperandChanges()
-        Dim list As New KNParameters()
-        Dim p As New KNParameter()
-        p.ID = "1"
-        p.Name = "Width"
-        p.Value = "5"
-        list.Add(p)
-
         Dim section As New KNConditionSection()
-        section.Parameters = list
+        section.Parameters = KNConditionTests.ParamList("1", "Width", "5")
         section.Operand1 = "$1"
         section.MinorOperator = ">"
         section.Operand2 = "3"

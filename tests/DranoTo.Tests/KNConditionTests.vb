@@ -4,7 +4,7 @@ Imports Xunit
 ' A condition read into its sections, as the property page shows and stores them back.
 Partial Public Class KNConditionTests
 
-    Private Shared Function ParamList(ByVal ParamArray idNameValue() As String) As KNParameters
+    Friend Shared Function ParamList(ByVal ParamArray idNameValue() As String) As KNParameters
         Dim list As New KNParameters()
         For i As Integer = 0 To idNameValue.Length - 1 Step 3
             Dim p As New KNParameter()
