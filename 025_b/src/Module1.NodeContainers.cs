@@ -1029,7 +1029,7 @@ internal unsafe partial class Module1
 
     internal static unsafe std.BufferIterator* GetBufferEnd(std.BufferHandle* h, std.BufferIterator* __ret)
     {
-        ComputeBufferEnd(h);
+        *(long*)__ret = (long)ComputeBufferEnd(h);
         return __ret;
     }
 
