@@ -620,7 +620,7 @@ namespace ODMAManagedArx
             String referencePath);
 
         [DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentReferenceCloseW", CharSet = CharSet.Unicode)]
-        public static extern UInt32 documentReferenceClose(UInt32 docID,
+        public static extern UInt32 documentReferenceClose(IntPtr docID,
             String referencePath);
 
         [DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentReferenceCloseAll")]
