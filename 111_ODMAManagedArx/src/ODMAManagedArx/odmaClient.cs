@@ -355,7 +355,7 @@ namespace ODMAManagedArx
 			[DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentReferenceIsOpenedW")]
 			public static extern uint documentReferenceIsOpened(IntPtr docID, string referencePath);
 			[DllImport("idodmacl.dll", CharSet = CharSet.Unicode, EntryPoint = "odmaClient_documentReferenceCloseW")]
-			public static extern uint documentReferenceClose(UInt32 docID, string referencePath);
+			public static extern uint documentReferenceClose(IntPtr docID, string referencePath);
 			[DllImport("idodmacl.dll", EntryPoint = "odmaClient_documentReferenceCloseAll")]
 			public static extern uint documentReferenceCloseAll(IntPtr docID);
 
