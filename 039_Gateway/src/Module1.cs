@@ -288,9 +288,9 @@ internal unsafe partial class Module1
 		}
 		else if (person.LinkInviteId.HasValue)
 		{
-			return ProjectInviteStatus.PROJECT_INVITE_STATUS_NOT_INVITED;
+			return ProjectInviteStatus.PROJECT_INVITE_STATUS_UNDELIVERED;
 		}
-		return ProjectInviteStatus.PROJECT_INVITE_STATUS_UNDELIVERED;
+		return ProjectInviteStatus.PROJECT_INVITE_STATUS_NOT_INVITED;
 	}
 	#endregion
 
