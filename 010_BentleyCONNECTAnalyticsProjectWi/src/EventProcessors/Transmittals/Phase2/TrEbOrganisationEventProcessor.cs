@@ -47,7 +47,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Tran
                 }
             }
             
-            if (task.EventOrigin == RevisionRecordOrigin.Reconciliation)
+            if (task.EventOrigin == RevisionRecordOrigin.Reconciliation || task.EventOrigin == RevisionRecordOrigin.Deleted)
             {
                 CurrentHierarchyDao.RemoveFromCurrentHierarchy (connection, task.Object.ObjectId);
             }
