@@ -43,8 +43,9 @@ namespace IssuesPresentation.FormRender
             _allProjectUsers = Users.Instances.Where(i => i.IsProjectMember).AsJson();
             var projectMember = Users.Instances.Where(i => i.IsProjectMember).Select(i => i.ProjectMember).FirstOrDefault(pm => !pm.IsRole && pm.Name == currentUser);
             string[] names = (null != projectMember ? projectMember.Name : currentUser).Split(' ');
-            _currentUserJson = String.Format("{{Id: '{0}', GivenName : '{1}', SurName : '{2}', UserEmail : '{3}', UserName : '{4}'}}",
-                projectMember != null ? projectMember.UserId : "", names[0], names.Length > 1 ? names[1] : "", projectMember != null ? projectMember.Email : "", currentUser);
+            JavaScriptSerializer ser = new JavaScriptSerializer();
+            _currentUserJson = String.Format("{{Id: {0}, GivenName : {1}, SurName : {2}, UserEmail : {3}, UserName : {4}}}",
+                ser.Serialize(projectMember != null ? projectMember.UserId : ""), ser.Serialize(names[0]), ser.Serialize(names.Length > 1 ? names[1] : ""), ser.Serialize(projectMember != null ? projectMember.Email : ""), ser.Serialize(currentUser));
         }
 
         public string GetImagePath(string imageId)
