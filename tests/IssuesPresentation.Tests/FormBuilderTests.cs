@@ -24,7 +24,7 @@ namespace IssuesPresentation.Tests
         public List<string> Log { get; } = new List<string>();
         public IntPtr MainWindow => IntPtr.Zero;
         public string CurrentUserName => "ann";
-        public string CurrentUserDisplay => "Ann Lee";
+        public string CurrentUserDisplay => "Ann O'Lee";
         public event EventHandler<SignInStatusChangedEventArgs> SignInStatusChanged { add { } remove { } }
         public string GetToken(string party) => "token";
         public void LogMessage(string message, LogSeverity severity = LogSeverity.Info, bool userVisible = false, Exception ex = null) { lock (Log) Log.Add(severity + ": " + message); }
@@ -89,7 +89,7 @@ namespace IssuesPresentation.Tests
                 else if (path == Repository + "/Workflow/WorkflowDefinition")
                     body = Encoding.UTF8.GetBytes(List(Inst("WorkflowDefinition", "wf-1", new Dictionary<string, object> { { "Classification", "Civil" }, { "StartStates", new[] { "Open" } } })));
                 else if (path == Repository + "/Connect/ProjectMember")
-                    body = Encoding.UTF8.GetBytes(List(Inst("ProjectMember", "m-1", new Dictionary<string, object> { { "Name", "Ann Lee" }, { "Email", "ann@example.com" }, { "UserId", "u-1" }, { "IsRole", false } })));
+                    body = Encoding.UTF8.GetBytes(List(Inst("ProjectMember", "m-1", new Dictionary<string, object> { { "Name", "Ann O'Lee" }, { "Email", "ann@example.com" }, { "UserId", "u-1" }, { "IsRole", false } })));
                 else if (path == Repository + "/DynamicSchema/CivilIssue")
                 {
                     var issue = Inst("CivilIssue", "100", new Dictionary<string, object> { { "_Subject", "Leak in shaft" }, { "_ContainerId", "Tower.rvt" }, { "Status", "Open" } });
@@ -133,7 +133,11 @@ namespace IssuesPresentation.Tests
                     Assert.Contains("@ListGroup|lg-1", html);
                     Assert.Contains("var group0={\"items\":[\"North\",\"South\"]};", html);
                     Assert.Contains("\"lg-1\": group0", html);
-                    Assert.Contains("Ann Lee", html);
+                    // the page's current user is the project member of the user's name, the quote in it a quote of the value
+                    string currentUser = html.Split('\n').Single(l => l.Trim().StartsWith("var currentUser = ")).Trim();
+                    var user = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(currentUser.Substring(18).TrimEnd(';'));
+                    Assert.Equal(new object[] { "u-1", "Ann", "O'Lee", "ann@example.com", "Ann O'Lee" },
+                        new[] { "Id", "GivenName", "SurName", "UserEmail", "UserName" }.Select(k => user[k]));
                     Assert.DoesNotContain("{Instance}", html);
                     Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(Path.Combine(renderer, "img-1")));
                     Assert.True(File.Exists(Path.Combine(renderer, "render.js")));
