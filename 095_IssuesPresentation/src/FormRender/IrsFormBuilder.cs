@@ -117,7 +117,7 @@ namespace IssuesPresentation.FormRender
             res = res.Replace("{ProjectUsers}", _allProjectUsers);
             res = res.Replace("{currentUser}", _currentUserJson);
 
-            res = res.Replace("{readyImageArray}", "[" + String.Join(", ", _readyTasks.Keys.ToArray()) + "]");
+            res = res.Replace("{readyImageArray}", new JavaScriptSerializer().Serialize(_readyTasks.Keys.ToArray()));
             res = res.Replace("{cmdResultInProgressToken}", "'...'");
 
             Task.WaitAll(_listTasks.Values.ToArray());
