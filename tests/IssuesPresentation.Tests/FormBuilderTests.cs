@@ -107,6 +107,13 @@ namespace IssuesPresentation.Tests
 
     public class FormBuilderTests
     {
+        // the value that the page's script gives a variable of its own
+        static string PageValue(string html, string variable)
+        {
+            string line = html.Split('\n').Select(l => l.Trim()).Single(l => l.StartsWith("var " + variable + " = "));
+            return line.Substring(("var " + variable + " = ").Length).TrimEnd(';');
+        }
+
         [Fact]
         public void BuildsTheIssueFormPageWithTheRendererImagesAndListsOfTheProject()
         {
@@ -134,11 +141,11 @@ namespace IssuesPresentation.Tests
                     Assert.Contains("var group0={\"items\":[\"North\",\"South\"]};", html);
                     Assert.Contains("\"lg-1\": group0", html);
                     // the page's current user is the project member of the user's name, the quote in it a quote of the value
-                    string currentUser = html.Split('\n').Single(l => l.Trim().StartsWith("var currentUser = ")).Trim();
-                    var user = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(currentUser.Substring(18).TrimEnd(';'));
+                    var user = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(PageValue(html, "currentUser"));
                     Assert.Equal(new object[] { "u-1", "Ann", "O'Lee", "ann@example.com", "Ann O'Lee" },
                         new[] { "Id", "GivenName", "SurName", "UserEmail", "UserName" }.Select(k => user[k]));
                     Assert.DoesNotContain("{Instance}", html);
+                    Assert.Equal(new[] { "img-1" }, new JavaScriptSerializer().Deserialize<string[]>(PageValue(html, "readyImages")));
                     Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(Path.Combine(renderer, "img-1")));
                     Assert.True(File.Exists(Path.Combine(renderer, "render.js")));
                     Assert.True(File.Exists(Path.Combine(renderer, "jquery-3.3.1.min.js")));
