@@ -138,7 +138,7 @@ namespace Bentley.DSProjectEditor
 
         public bool IsDmsEnabled()
         {
-            return Dms.Provider.IsDmsOff;
+            return !Dms.Provider.IsDmsOff;
         }
 
         public bool IsLoggedIn()
