@@ -69,6 +69,7 @@ namespace Bentley.DSProjectEditor.Tests
         {
             var app = new App { MainWindow = new System.Windows.Window() };
             Assert.IsType<CivilDmsProvider>(WDManager.Dms);
+            Assert.True(WDManager.Dms.IsDmsEnabled());
             var vm = new ProjectEditorViewModel();
             object ui = Dms.Provider.UI;
             ui.GetType().GetProperty("Selection").SetValue(ui, new List<string> { @"::ODMA\DMS\D7!Cds" });
