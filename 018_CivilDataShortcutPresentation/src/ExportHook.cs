@@ -371,7 +371,7 @@ namespace CivilDataShortcut.Presentation
 
                 try
                 {
-                  File.Delete(pw_path);
+                  File.Delete(copiedPath);
                   continue;
                 }
                 catch (Exception x)
@@ -382,11 +382,11 @@ namespace CivilDataShortcut.Presentation
               }
 
               string object_id = null;
-              string dmsPathWithMoniker = WDManager.Dms.GetDmsLocationByFolderPath(pw_path, out object_id);
+              string dmsPathWithMoniker = WDManager.Dms.GetDmsLocationByFolderPath(copiedPath, out object_id);
 
               if (!string.IsNullOrEmpty(dmsPathWithMoniker))
               {
-                WDManager.Dms.ImportDocument(dmsPathWithMoniker, pw_path, false, false, true);
+                WDManager.Dms.ImportDocument(dmsPathWithMoniker, copiedPath, false, false, true);
               }
             }
           }
