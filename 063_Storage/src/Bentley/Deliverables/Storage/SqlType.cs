@@ -30,23 +30,23 @@ namespace Bentley.Deliverables.Storage
         {
             get
             {
-                // 15 -> N_VARCHAR, 16 -> N_TEXT
+                // 15 -> DATE, 16 -> TIME, 17 -> TIMESTAMP, 8 -> DATETIME
                 if (15 != m_dbType && 16 != m_dbType &&
                     17 != m_dbType && 8 != m_dbType)
                 {
-                    // not a string
+                    // not a date
                     
                     if (3 != m_type && 4 != m_type &&
                         6 != m_type && 7 != m_type &&
                         24 != m_type && 25 != m_type && 27 != m_type)
                     {
-                        return DataType.DateTime;
+                        return DataType.String;
                     }
                     
                     return DataType.Number;
                 }
 
-                return DataType.String;               
+                return DataType.DateTime;               
             }
         }
 
