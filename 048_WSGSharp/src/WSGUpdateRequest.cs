@@ -14,8 +14,8 @@ namespace WSGSharp
             m_outTreeBuilder = outTreeBuilder;
         }
 
-        public WSGUpdateRequest(T input, ITreeBuilder inTreeBuilder, System.Uri requestUri, ITreeBuilder outTreeBuilder)
-            : base(HttpMethod.Post, requestUri)
+        public WSGUpdateRequest(T input, ITreeBuilder inTreeBuilder, System.Uri requestUri, ITreeBuilder outTreeBuilder, Parser parser)
+            : base(HttpMethod.Post, requestUri, parser.SerializeObject(input, inTreeBuilder.ObjNode, Parser.SerializationReason.Update, false))
         {
             m_outTreeBuilder = outTreeBuilder;
         }
