@@ -662,6 +662,11 @@ namespace PWRevitIntegr
         public AttachIFCReference()
             : base(35853, "ID_IFC_LINK")
         {
+            //The IFC files replace the markup extensions of the base command
+            m_alExt = new ArrayList(0);
+            m_alExt.Add(Constants.IFCExtension.ToLower());
+            m_alExt.Add(Constants.IFCZipExtension.ToLower());
+            m_alExt.Add(Constants.IFCXMLExtension.ToLower());
         }
 
         public override DS.DocType LinkType
