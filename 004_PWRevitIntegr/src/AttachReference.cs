@@ -300,7 +300,14 @@ namespace PWRevitIntegr
     public class AttachIFCReference : AttachDWFReference
     {
         // 35853 Could be WM_ command also
-        public AttachIFCReference() : base(35853, "ID_IFC_LINK") { }
+        public AttachIFCReference() : base(35853, "ID_IFC_LINK")
+        {
+            // The IFC files replace the markup extensions of the base command
+            ExtensionList = new ArrayList();
+            ExtensionList.Add(Constants.IFCExtension.ToLower());
+            ExtensionList.Add(Constants.IFCZipExtension.ToLower());
+            ExtensionList.Add(Constants.IFCXMLExtension.ToLower());
+        }
 
         // Returns type of the active link file utilized in the command.
         public override DocumentStorage.DocType LinkType
