@@ -295,11 +295,6 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                 return;
                             }
 
-                            if (System.IO.File.Exists(newPath))
-                            {
-                                System.IO.File.Delete(newPath);
-                            }
-
                             if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion,
                                     ref currentOperation))
                             {
@@ -308,6 +303,11 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                             if (!createVersion.HasValue)
                             {
                                 return;
+                            }
+
+                            if (System.IO.File.Exists(newPath))
+                            {
+                                System.IO.File.Delete(newPath);
                             }
 
                             Application.Instance.UIApp.ActiveUIDocument.Document.SaveAs(newPath);
@@ -355,6 +355,15 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         var newPath = Path.Combine(localDir, fam.Name) + ".rfa";
                         var attr = RevitUtils.GetAttributes(fam.Family.Parameters, false, true);
                         newPath = _projectFolder.GetFilePathByRule(newPath, attr);
+                        if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion,
+                                ref currentOperation))
+                        {
+                            break;
+                        }
+                        if (!createVersion.HasValue)
+                        {
+                            continue;
+                        }
                         try
                         {
                             if (File.Exists(newPath))
@@ -389,16 +398,6 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                         if (PwdiProjectBrowserCommand.ExecuteInCommandContext(editFunc))
                         {
-                            if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion,
-                                    ref currentOperation))
-                            {
-                                break;
-                            }
-                            if (!createVersion.HasValue)
-                            {
-                                continue;
-                            }
-
                             needUpdateProjectFolder = true;
                             this.PublishFamily(newPath, attr, ref currentOperation, createVersion);
                         }
