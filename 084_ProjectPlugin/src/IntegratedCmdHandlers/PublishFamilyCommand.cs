@@ -283,14 +283,13 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                                     MessageBoxImage.Hand);
                                 return;
                             }
-                            if (File.Exists(newPath))
-                                File.Delete(newPath);
-
                             bool? createVersion;
                             if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion, ref dialogParams))
                                 return;
                             if (!createVersion.HasValue)
                                 return;
+                            if (File.Exists(newPath))
+                                File.Delete(newPath);
                             
                             Application.Instance.UIApp.ActiveUIDocument.Document.SaveAs(newPath);
                             using (new UnlockActiveDocument())
@@ -333,6 +332,17 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         var newPath = Path.Combine(localPath, fam.Name + ".rfa");
                         var attributes = fam.Family.Parameters.GetAttributes();
                         newPath = Extenstions.GetNameByRule(_projectFolder, newPath, attributes);
+                        bool? createVersion;
+                        if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion, ref dialogParams))
+                        {
+                            // dlg was closed without any value
+                            break;
+                        }
+                        if (!createVersion.HasValue)
+                        {
+                            // skip the rest for this family
+                            continue;
+                        }
                         try
                         {
                             if (File.Exists(newPath))
@@ -364,17 +374,6 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         });
                         if (isSucc)
                         {
-                            bool? createVersion;
-                            if (!_projectFolder.GetOverWriteOptions(newPath, out createVersion, ref dialogParams))
-                            {
-                                // dlg was closed without any value
-                                break;
-                            }
-                            if (!createVersion.HasValue)
-                            {
-                                // skip the rest for this family
-                                continue;
-                            }
                             isPublish = true;
                             PublishFamily(newPath, attributes, ref dialogParams, createVersion);
                         }
