@@ -400,6 +400,7 @@ Public Class DralaToControl
                             sb_ToTextbox.Append(ConverWord("" & keyValueDiff.AryToText(0, lngLeftText) & "=" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                             sb_FromTextbox.Append(SetBGColor("" & keyValueDiff.AryToText(0, lngLeftText) & "=" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                         Else
+                            sb_ToTextbox.Append(ConverWord("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                             sb_FromTextbox.Append(SetBGColor("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
                         End If
                     End If
