@@ -828,6 +828,7 @@ namespace DmWpfControls
 
         public void SetDisplayMode(DisplayMode mode)
         {
+            m_displayMode = mode;
             switch (mode)
             {
                 case DisplayMode.DependencyView:
