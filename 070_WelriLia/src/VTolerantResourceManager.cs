@@ -89,6 +89,7 @@ namespace WelriLia
         {
             string s;
             s = GetString(name);
+            if (s == null) return null;
 
             string strNew = "";
             int startIndex = 0;
