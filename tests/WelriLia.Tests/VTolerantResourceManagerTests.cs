@@ -51,5 +51,11 @@ namespace WelriLia.Tests
         {
             Assert.Equal("Welcome to Betrachter, %Nobody%!", WithCulture("de", rm => rm.GetParsedString("Welcome")));
         }
+
+        [Fact]
+        public void AnUnknownNameParsesToNothing()
+        {
+            Assert.Null(WithCulture("de", rm => rm.GetParsedString("Missing")));
+        }
     }
 }
