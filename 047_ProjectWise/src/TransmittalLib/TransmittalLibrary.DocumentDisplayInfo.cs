@@ -33,8 +33,8 @@ namespace TransmittalLib
             CancellationTokenSource cts = new CancellationTokenSource();
             cts.CancelAfter(TimeSpan.FromMinutes(2));
 
-            var task = this.GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(documentId.ToString(),
-                BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, revision, Guid.Empty != altDocId ? altDocId.ToString() : null, cts.Token);
+            var task = System.Threading.Tasks.Task.Run(() => this.GetOrganizationWideRelatedItemsInfoAsyncWithTimeout(documentId.ToString(),
+                BRIRIBEX.Model.Enum.FileSourceType.ProjectWiseExternal, revision, Guid.Empty != altDocId ? altDocId.ToString() : null, cts.Token), cts.Token);
 
             try
             {
