@@ -569,7 +569,7 @@ namespace DmWpfControls
             {
                 AppFilter_ComboBox.Items.Clear();
                 AppFilter_ComboBox.IsEnabled = false;
-                if (value.Count == 0)
+                if (value == null || value.Count == 0)
                 {
                     return;
                 }
