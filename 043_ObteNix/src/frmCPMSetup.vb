@@ -57,8 +57,8 @@ Public Class frmCPMSetup
             onode = odesignmapnode.KNNode
             For Each oparameter In onode.Parameters
                 ' Parameters taken from other nodes are skipped because their values come from the
-                ' source parameter. idslist is cleared for each node, so duplicates are dropped
-                ' only within one node, and a shared ID on two nodes is listed twice.
+                ' source parameter. idslist spans the whole map, so a shared ID on two nodes is
+                ' listed once, as OK clears it on every node.
                 If Not odesignmapnode.IsParameterFromOtherNode(oparameter) _
                         And Not idslist.Contains(oparameter.ID) Then
                     idslist.Add(oparameter.ID)
@@ -73,7 +73,6 @@ Public Class frmCPMSetup
                     End If
                 End If
             Next
-            idslist.Clear()
             ' Set up links 
             If Not odesignmapnode.LegacyObject Is Nothing Then
                 ' Links start as kept. The list text pairs the node text with the linked document
