@@ -34,4 +34,32 @@ Partial Public Class ObteNixTests
         Assert.Equal("50", copied.Parameters.OfType(Of KNParameter)().Single(Function(p) p.Name = "Flow").Value)
     End Sub
 
+    ' Two blocks with the same parameter, one with a value: the CPM setup lists it once, under Keep, and OK keeps it
+    <Fact>
+    Public Sub TheCPMSetupListsAParameterOfTwoBlocksOnceAndOKKeepsItsValue()
+        Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
+        File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
+        Environment.SetEnvironmentVariable("DMS_USER", "anna")
+        Dim sys As New KNSystem()
+        sys.Repository = New PWUtil.PWRepository(sys)
+        sys.CurrentUser = sys.Repository.GetCurrentUser()
+        sys.InitializeClient()
+        Dim client As KNClient = sys.GetClient()
+        Dim pumpType As KNNodeType = client.AddNodeType(New DranoTo.NorteVo.NodeType With {.name = "Pump", .allowedStatus = ""})
+        Dim map As KNDesignMap = client.AddDesignMap(sys.Repository.GetProjectByID("1").ID, "Pumps", Guid.NewGuid().ToString())
+        ' the parameter stored for the first block, taken by the second without a value
+        Dim pump As KNNode = map.Nodes(map.Nodes.Add(pumpType, False)).KNNode
+        Dim flowID As String = pump.Parameters(pump.Parameters.Add(New KNParameter() With {.ID = "KNDB0", .Name = "Flow", .Value = "50"})).ID
+        map.Nodes(map.Nodes.Add(pumpType, False)).KNNode.Parameters.Add(New KNParameter() With {.ID = flowID, .Name = "Flow", .Value = ""})
+        Using setup As New Global.ObteNix.frmCPMSetup()
+            setup.Designmap = map
+            setup.Show()
+            Assert.Equal(1, CType(setup.Controls.Find("lstKeepValue", True)(0), System.Windows.Forms.ListBox).Items.Count)
+            Assert.Empty(CType(setup.Controls.Find("lstPromptValue", True)(0), System.Windows.Forms.ListBox).Items)
+            CType(setup.Controls.Find("cmdOK", True)(0), System.Windows.Forms.Button).PerformClick()
+            Assert.Equal(MsgBoxResult.Ok, setup.Result)
+        End Using
+        Assert.Equal("50", pump.Parameters(flowID).Value)
+    End Sub
+
 End Class
