@@ -129,7 +129,7 @@ Public Class ObteNixTests
             Dim flow As Lassalle.Flow.AddFlow = CType(graph.Controls.Find("AddFlow1", True)(0), Lassalle.Flow.AddFlow)
             ' laid out horizontally (Up), the new block goes right of its origin, on its row
             pump.Selected = True
-            graph.PlaceBlockAndLink(nodeType, False)
+            Assert.True(graph.PlaceBlockAndLink(nodeType, False))
             Dim valve As Global.ObteNix.KNGNode = flow.Nodes(1)
             Assert.True(valve.Location.X > pump.Location.X + pump.Size.Width)
             Assert.Equal(pump.Location.Y, valve.Location.Y)
