@@ -1,4 +1,3 @@
-Imports System.IO
 Imports DranoTo
 Imports Xunit
 
@@ -8,13 +7,8 @@ Partial Public Class ObteNixTests
 
     <Fact>
     Public Sub ACopiedComponentBlockKeepsItsParameters()
-        Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
-        File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
-        Environment.SetEnvironmentVariable("DMS_USER", "anna")
         Dim sys As New KNSystem()
-        sys.Repository = New PWUtil.PWRepository(sys)
-        sys.CurrentUser = sys.Repository.GetCurrentUser()
-        sys.InitializeClient()
+        ConnectToPlant(sys)
         Dim project As KNProject = sys.Repository.GetProjectByID("1")
         Dim client As KNClient = sys.GetClient()
         Dim component As KNNodeType = client.AddNodeType(New DranoTo.NorteVo.NodeType With {.name = "Pump", .allowedStatus = "", .feature = 395})
@@ -37,13 +31,8 @@ Partial Public Class ObteNixTests
     ' Two blocks with the same parameter, one with a value: the CPM setup lists it once, under Keep, and OK keeps it
     <Fact>
     Public Sub TheCPMSetupListsAParameterOfTwoBlocksOnceAndOKKeepsItsValue()
-        Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
-        File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
-        Environment.SetEnvironmentVariable("DMS_USER", "anna")
         Dim sys As New KNSystem()
-        sys.Repository = New PWUtil.PWRepository(sys)
-        sys.CurrentUser = sys.Repository.GetCurrentUser()
-        sys.InitializeClient()
+        ConnectToPlant(sys)
         Dim client As KNClient = sys.GetClient()
         Dim pumpType As KNNodeType = client.AddNodeType(New DranoTo.NorteVo.NodeType With {.name = "Pump", .allowedStatus = ""})
         Dim map As KNDesignMap = client.AddDesignMap(sys.Repository.GetProjectByID("1").ID, "Pumps", Guid.NewGuid().ToString())

@@ -71,15 +71,22 @@ Public Class ObteNixTests
     End Sub
 
     ''' <summary>
-    ''' Shows a new design map of project Plant in the graph, on the system, as user anna; returns its block type.
+    ''' Connects the system to the data source, which holds project Plant (ID 1), as user anna.
     ''' </summary>
-    Private Function ShowNewDesignMap(ByVal graph As Global.ObteNix.ObteNix, ByVal sys As KNSystem) As KNNodeType
+    Private Sub ConnectToPlant(ByVal sys As KNSystem)
         Directory.CreateDirectory(Path.Combine(m_dataSource, "Plant"))
         File.WriteAllText(Path.Combine(m_dataSource, "Plant", ".project"), "id=1" & vbLf & "name=Plant" & vbLf)
         Environment.SetEnvironmentVariable("DMS_USER", "anna")
         sys.Repository = New PWUtil.PWRepository(sys)
         sys.CurrentUser = sys.Repository.GetCurrentUser()
         sys.InitializeClient()
+    End Sub
+
+    ''' <summary>
+    ''' Shows a new design map of project Plant in the graph, on the system, as user anna; returns its block type.
+    ''' </summary>
+    Private Function ShowNewDesignMap(ByVal graph As Global.ObteNix.ObteNix, ByVal sys As KNSystem) As KNNodeType
+        ConnectToPlant(sys)
         Dim project As KNProject = sys.Repository.GetProjectByID("1")
         Dim requirement As New DranoTo.NorteVo.NodeType With {.name = "Requirement", .allowedStatus = ""}
         Dim nodeType As KNNodeType = sys.GetClient().AddNodeType(requirement)
