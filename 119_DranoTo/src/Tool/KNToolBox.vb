@@ -544,9 +544,9 @@ Partial Public Class KNToolBox
 
         aNode = Nothing
         For Each aNode In in_arr
-            If aNode.ID = in_containerID Then Exit For
+            If aNode.ID = in_containerID Then Return aNode
         Next
-        Return aNode
+        Return Nothing
     End Function
 
     Private Function FindTreeNode(ByVal in_containerNodeID As String, ByVal in_root As TreeNode) As TreeNode
