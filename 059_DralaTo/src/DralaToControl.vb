@@ -349,6 +349,8 @@ Public Class DralaToControl
                                         .Append(SetBGColor("" & keyValueDiff.AryToText(1, lngLeftText) & vbCrLf))
 
 
+                                    Else
+                                        .Append(ConverWord(vbCrLf))
                                     End If
                                 Else
                                     If keyValueDiff.AryToText(1, lngLeftText) <> "" Then
