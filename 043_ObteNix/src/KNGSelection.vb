@@ -861,7 +861,7 @@ Public Class KNGSelection
         If TypeOf in_Item Is KNGNode Then
             Dim graphNode As KNGNode = CType(in_Item, KNGNode)
       If forMenu Then
-        If m_items.Count = 0 OrElse (Me.IsOnlyDupNodeSelected And CType(m_items(0), KNGNode).ID = graphNode.ID) Then
+        If m_items.Count = 0 OrElse (Me.IsOnlyDupNodeSelected AndAlso CType(m_items(0), KNGNode).ID = graphNode.ID) Then
           m_items.Clear()
           m_ObteNix.AddFlow1.SelectedItems.Clear()
           in_Item.Selected = True
