@@ -646,8 +646,8 @@ Partial Public Class ObteNix
     Private Sub trvTip_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles trvTip.AfterSelect
         On Error Resume Next
         Timer1.Stop()
-        If TypeOf e.Node.Tag Is KNGLink Then
-            m_Selection.SetSelection(e.Node.Tag, True)
+        If TypeOf e.Node.Tag Is KNLink Then
+            m_Selection.SetSelection(m_KNGItems.GetGLink(CType(e.Node.Tag, KNLink)), True)
         End If
         Timer1.Start()
     End Sub
