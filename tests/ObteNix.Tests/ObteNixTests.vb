@@ -197,4 +197,27 @@ Public Class ObteNixTests
         End Using
     End Sub
 
+    ' A block and its link: the selection on the map, a row of the link's tip, the block's context menu.
+    <Fact>
+    Public Sub TheLinkTipsRowSelectsItsLinkAndTheBlocksMenuKeepsTheLinkSelected()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, New KNSystem())
+            Dim pump As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim link As Global.ObteNix.KNGLink = CType(pump.OutLinks(0), Global.ObteNix.KNGLink)
+            graph.Selection.SelectNone()
+            Dim hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            ' the tip that hovering the link shows; its row picked
+            GetType(Global.ObteNix.ObteNix).GetMethod("SetListGLink", hidden).Invoke(graph, {link})
+            Dim tip As System.Windows.Forms.TreeView = CType(graph.Controls.Find("trvTip", True)(0), System.Windows.Forms.TreeView)
+            tip.SelectedNode = tip.Nodes(0)
+            Assert.Same(link, graph.Selection.CurrentObject)
+            ' the context menu on the block, selected beside the link
+            pump.Selected = True
+            GetType(Global.ObteNix.KNGSelection).GetMethod("SetSelection", hidden, Nothing, {GetType(Lassalle.Flow.Item), GetType(Boolean), GetType(Boolean)}, Nothing).Invoke(graph.Selection, {pump, False, True})
+            Assert.Equal(2, graph.Selection.Items.Count)
+        End Using
+    End Sub
+
 End Class
