@@ -169,7 +169,7 @@ namespace Bentley.Deliverables.Gateway.TransmittalTypes
 		public override DateTime CreatedDate => m_package.CreatedDate;
 		public override PWTrExternalPerson LastModifiedBy => PWTrExternalPerson.Create(m_package.LastModifiedBy, true);
 		public override DateTime LastModifiedDate => m_package.LastModifiedDate;
-		public override PWScheduleEntry IssueDueDate => ScheduleFrom(ActiveDueDateType.DaysCountAfterIssue, m_package.IssueDueDate, m_package.IssueDueReminderDaysCount, null);
+		public override PWScheduleEntry IssueDueDate => ScheduleFrom(ActiveDueDateType.ConcreteDate, m_package.IssueDueDate, m_package.IssueDueReminderDaysCount, null);
 		public override IEnumerable<PWDocResponse> Responses
 		{
 			get
