@@ -437,8 +437,8 @@ namespace TransmittalLib.Helpers
                 package.ResponseDueActiveType, package.ResponseDueDate, package.ResponseDueDaysAfterIssue, package.ResponseDueReminderDaysCount, coverLetterTemplateId: package.CoverLetterTemplate?.Id,
                 dxMatrixRowId: (oldTr.DxmRowId != newTr.DxmRowId || newTr.IsDxMatrixChanged) ? package.DxMatrixRow.Id : (Guid?)null);
 
-            var rootFolder = oldTr.Folders.Single(x => x.ParentId == -1);
-            FolderIdToGuid = BuildMap(newTr.Folders, new Guid(rootFolder.Uri));
+            var rootFolder = oldTr.Folders?.Single(x => x.ParentId == -1);
+            FolderIdToGuid = BuildMap(newTr.Folders, rootFolder == null ? Guid.Empty : new Guid(rootFolder.Uri));
             var tree = BuildTree(newTr.Folders, x => x.ParentId, x => x.ParentId != -1);
 
             var viewColumns = newTr.ViewData == null ? new TransmittalPWAttribute[0] : newTr.ViewData.columns;
