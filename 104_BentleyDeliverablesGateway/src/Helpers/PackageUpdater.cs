@@ -546,10 +546,10 @@ namespace Bentley.Deliverables.Gateway.Helpers
                 );
 
             var draftRequest = acc;
-            var root = oldFolders.Single(x => x.ParentId == -1);
+            var root = oldFolders?.Single(x => x.ParentId == -1);
             var newFolders = newTr.GetFolders();
             var newDocuments = newTr.GetDocuments();
-            m_folderIdToGuid = BuildMap(newFolders, new Guid(root.Uri));
+            m_folderIdToGuid = BuildMap(newFolders, root == null ? Guid.Empty : new Guid(root.Uri));
 
             var referencedFolders = this.BuildTree(newFolders, x => x.ParentId, x => x.ParentId != -1);
             var viewColumns = newTr.ViewData == null ? System.Array.Empty<TransmittalPWAttribute>() : newTr.ViewData.Columns;
