@@ -186,7 +186,7 @@ namespace Bentley.Deliverables.Gateway.Helpers
                                       SaveDraftRequest saveDraftRequest,
                                       IEnumerable<TransmittalPWAttribute> viewColumns)
         {
-            var oldDocs = oldDocuments as PWTrDocument[] ?? oldDocuments.ToArray();
+            var oldDocs = oldDocuments as PWTrDocument[] ?? oldDocuments?.ToArray();
 
             DeleteDocuments(oldDocs, newDocuments, saveDraftRequest);
 
