@@ -77,6 +77,30 @@ namespace Bentley.Deliverables.Gateway.Tests
         }
 
         [Fact]
+        public void ADraftWithoutFoldersIsSavedUnderItsNewSubject()
+        {
+            DeliverablesServices.Start();
+            var library = TransmittalLibrary.GetInstance();
+            var log = new LogScope("tests").Start("transmittal");
+            var purpose = new TransmittalPurpose { Id = Guid.NewGuid() };
+            PWDraftTransmittal Draft(string subject)
+            {
+                var draft = new PWDraftTransmittal(DeliverablesServices.ProjectKey, subject, purpose,
+                    new PWScheduleEntry(null, null, 0), new PWScheduleEntry(null, null, 5), new PWScheduleEntry(null, null, 10), 0);
+                draft.SetRecipients(new PWTrRecipient[0]);
+                return draft;
+            }
+            var old = Draft("Valve list");
+            old.SetId(library.AddTransmittalDraft(log, 3, old).Id);
+            var renamed = Draft("Valve list, revised");
+            renamed.SetId(old.Id);
+
+            library.SaveTransmittalDraft(log, 3, old, renamed);
+
+            Assert.Contains(DeliverablesServices.Stored.Values, p => (string)p.Properties["Name"] == "Valve list, revised");
+        }
+
+        [Fact]
         public void AnOutgoingPackagesDocumentsAndReferencesKeepTheirKinds()
         {
             var root = new BTSTypes.OutgoingPackageFolder { Id = Guid.NewGuid(), Name = "Pump station drawings", Type = PackageFolderType.Root };
