@@ -223,7 +223,7 @@ namespace PwdiProjectPresentation.ProjectShare
             return response.StatusCode;
         }
 
-        public static HttpStatusCode UnLock(string connectProjectId, string fileId, long? fileSize = 0)
+        public static HttpStatusCode UnLock(string connectProjectId, string fileId, long? fileSize = null)
         {
             var file = new PsFile(fileId) { Locked = false };
             if (fileSize != null)
