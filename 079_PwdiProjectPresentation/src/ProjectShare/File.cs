@@ -192,7 +192,7 @@ namespace PwdiProjectPresentation.ProjectShare
         /// Unlock the file 
         /// </summary>
         /// <returns></returns>
-        public HttpStatusCode UnLock(long? fileSize = 0)
+        public HttpStatusCode UnLock(long? fileSize = null)
         {
             return ProjectShareAPI.UnLock(_projectId, IdString, fileSize);
         }
