@@ -53,6 +53,8 @@ namespace PwdiProjectPresentation.Tests
                 }
                 else if (request.HttpMethod == "GET" && path.EndsWith("/ProjectShare/Folder"))
                     answer = "{\"instances\":[{\"instanceId\":\"6f1c7f8e-2f55-4a53-9d0c-5a9b3c0e1a11\",\"schemaName\":\"ProjectShare\",\"className\":\"Folder\",\"properties\":{\"Name\":\"Docs\"}}]}";
+                else if (request.HttpMethod == "POST" && path.Contains("/ProjectShare/File/"))
+                    answer = "{\"changedInstance\":{\"change\":\"Modified\",\"instanceAfterChange\":{\"instanceId\":\"f1\",\"schemaName\":\"ProjectShare\",\"className\":\"File\",\"properties\":{\"Locked\":false}}}}";
                 else { status = 404; answer = "{}"; }
                 byte[] bytes = Encoding.UTF8.GetBytes(answer);
                 context.Response.StatusCode = status;
@@ -93,6 +95,30 @@ namespace PwdiProjectPresentation.Tests
                     Assert.Contains(rootId, create);
                     Assert.Contains(service.Requests, r => r.StartsWith("GET /ps/") && r.Contains("FolderHasContent-backward-Folder.$id+eq+'" + rootId + "'"));
                     Assert.Equal(service.Url + "/portal/" + projectId + "/" + rootId, ProjectShareAPI.GetPortalFolderUrl(projectId, rootId));
+                }
+                finally
+                {
+                    ConnectClientAPI.SignOut();
+                    System.Environment.SetEnvironmentVariable("CONNECT_BUDDI_URL", null);
+                }
+            }
+        }
+
+        [Fact]
+        public void UnlockingWithoutASizeLeavesTheFilesSizeAsItIs()
+        {
+            using (var host = new HostFixture())
+            using (var service = new ShareService())
+            {
+                System.Environment.SetEnvironmentVariable("CONNECT_BUDDI_URL", service.Url);
+                ConnectClientAPI.SignIn("7a4e0f3c-0000-0000-0000-000000000001", "alice", "Alice A");
+                try
+                {
+                    ProjectShareAPI.Initialise(null);
+                    Assert.Equal(HttpStatusCode.OK, ProjectShareAPI.UnLock("0c9d8e7f-1111-2222-3333-444455556666", "f1"));
+                    string unlock = service.Requests.Find(r => r.StartsWith("POST"));
+                    Assert.Contains("\"Locked\":false", unlock);
+                    Assert.DoesNotContain("Size", unlock);
                 }
                 finally
                 {
