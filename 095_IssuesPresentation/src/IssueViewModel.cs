@@ -304,8 +304,8 @@ namespace IssuesPresentation
     {
       get
       {
-        if (_issue.Instance.properties.ContainsKey("Closed") && _issue.Instance.properties["Closed"] is bool)
-          return (bool)_issue.Instance.properties["Closed"];
+        if (_issue.Instance.properties.ContainsKey("Closed") && _issue.Instance.properties["Closed"] != null)
+          return _issue.Instance.properties["Closed"].ToString() == "True";
         return null;
       }
       set
