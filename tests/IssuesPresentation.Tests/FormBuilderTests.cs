@@ -5,6 +5,7 @@ using System.IO.Compression;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.Serialization;
 using System.Text;
 using System.Threading;
 using System.Web.Script.Serialization;
@@ -156,6 +157,19 @@ namespace IssuesPresentation.Tests
                     System.Environment.SetEnvironmentVariable("IRS_BUDDI_URL", null);
                 }
             }
+        }
+
+        [Fact]
+        public void AnIssueClosedOrReopenedReadsSo()
+        {
+            // the list's constructor needs WPF's dispatcher, which Mono lacks; the issue reads only its image provider
+            var list = (IssuesListViewModel)FormatterServices.GetUninitializedObject(typeof(IssuesListViewModel));
+            var issue = new IssueViewModel(new Issue(new Instance { className = "CivilIssue", properties = new Dictionary<string, object>() }, null), list);
+            issue.Closed = true;
+            Assert.Equal(true, issue.Closed);
+            Assert.False(issue.AttachmentsCmdCanExecute(null));
+            issue.Closed = false;
+            Assert.Equal(false, issue.Closed);
         }
     }
 }
