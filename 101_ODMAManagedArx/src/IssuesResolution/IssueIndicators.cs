@@ -2,6 +2,7 @@ using IssuesProvider.IrsModel;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Web;
 
 namespace IssuesResolution
@@ -21,9 +22,9 @@ namespace IssuesResolution
             var propParts = indicator.Split('?');
             Type = propParts[0];
             Params = new Dictionary<string, string>();
-            foreach (var paramPart in propParts[1].Split('&'))
+            foreach (var paramPart in Regex.Split(propParts[1], "&(?=[^&;=]*=)"))
             {
-                var paramKeyValue = paramPart.Split('=');
+                var paramKeyValue = paramPart.Split(new[] { '=' }, 2);
                 Params.Add(paramKeyValue[0], HttpUtility.HtmlDecode(paramKeyValue[1]));
             }
         }

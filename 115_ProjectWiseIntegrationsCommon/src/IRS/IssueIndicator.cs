@@ -20,7 +20,7 @@ namespace ProjectWise.Integrations.Common.IRS
             var keyValPairs = Regex.Split(parts[1], "&(?=[^&;=]*=)");
             foreach(var nvp in keyValPairs)
             {
-                var kv = nvp.Split(new[] { '=' });
+                var kv = nvp.Split(new[] { '=' }, 2);
                 Params.Add(kv[0], HttpUtility.HtmlDecode(kv[1]));
             }
         }

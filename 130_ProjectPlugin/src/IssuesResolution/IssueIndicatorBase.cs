@@ -23,7 +23,7 @@ namespace ProjectPlugin.IssuesResolution
             Params = new Dictionary<string, string>();
             foreach (var param in Regex.Split(parts[1], "&(?=[^&;=]*=)"))
             {
-                var kv = param.Split('=');
+                var kv = param.Split(new[] { '=' }, 2);
                 Params.Add(kv[0], HttpUtility.HtmlDecode(kv[1]));
             }
         }
