@@ -89,7 +89,7 @@ namespace AttributeExchangeOffice
                     case PropertyType.NumberDouble:
                         if (String.IsNullOrEmpty(property.VTDouble.InnerText))
                             return null;
-                        return Convert.ToDouble(property.VTDouble.InnerText);
+                        return Convert.ToDouble(property.VTDouble.InnerText, System.Globalization.CultureInfo.InvariantCulture);
                     case PropertyType.DateTime:
                         if (String.IsNullOrEmpty(property.VTFileTime.InnerText))
                             return null;
@@ -326,7 +326,7 @@ namespace AttributeExchangeOffice
                 case PropertyType.NumberDouble:
                     if (attribValue is double)
                     {
-                        property.VTDouble = new VTDouble(attribValue.ToString());
+                        property.VTDouble = new VTDouble(Convert.ToString(attribValue, System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else
                         throw new ArgumentException("Invalid double format");

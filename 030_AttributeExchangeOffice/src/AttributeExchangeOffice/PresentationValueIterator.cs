@@ -99,7 +99,7 @@ namespace AttributeExchangeOffice
                     case PropertyType.NumberDouble:
                         if (String.IsNullOrEmpty(property.VTDouble.InnerText))
                             return null;
-                        return Convert.ToDouble(property.VTDouble.InnerText);
+                        return Convert.ToDouble(property.VTDouble.InnerText, System.Globalization.CultureInfo.InvariantCulture);
                     case PropertyType.DateTime:
                         if (String.IsNullOrEmpty(property.VTFileTime.InnerText))
                             return null;
@@ -317,7 +317,7 @@ namespace AttributeExchangeOffice
                 case PropertyType.NumberDouble:
                     if (attribValue is Double)
                     {
-                        property.VTDouble = new DocumentFormat.OpenXml.VariantTypes.VTDouble(attribValue.ToString());
+                        property.VTDouble = new DocumentFormat.OpenXml.VariantTypes.VTDouble(Convert.ToString(attribValue, System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else
                         throw new ArgumentException("Invalid double format");

@@ -93,7 +93,7 @@ namespace AttributeExchangeOffice
 
                     case PropertyType.NumberDouble:
                         if (string.IsNullOrEmpty(property.VTDouble.InnerText)) return null;
-                        return Convert.ToDouble(property.VTDouble.InnerText);
+                        return Convert.ToDouble(property.VTDouble.InnerText, System.Globalization.CultureInfo.InvariantCulture);
 
                     case PropertyType.DateTime:
                         if (string.IsNullOrEmpty(property.VTFileTime.InnerText)) return null;
@@ -292,7 +292,7 @@ namespace AttributeExchangeOffice
                 case PropertyType.NumberDouble:
                     if (attribValue is double)
                     {
-                        property.VTDouble = new VTDouble(attribValue.ToString());
+                        property.VTDouble = new VTDouble(Convert.ToString(attribValue, System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else
                         throw new ArgumentException("Invalid double format");
