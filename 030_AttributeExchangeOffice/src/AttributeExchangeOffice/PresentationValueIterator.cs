@@ -37,6 +37,14 @@ namespace AttributeExchangeOffice
         {
             m_attributeValues.AddRange(Utils.GetBuiltInPropertyValues(m_document));
 
+            if (null == m_document.ExtendedFilePropertiesPart)
+            {
+                // a document opened for reading without the part has none of the three below
+                if (FileAccess.Read == m_document.FileOpenAccess)
+                    return;
+                m_document.AddExtendedFilePropertiesPart().Properties = new DocumentFormat.OpenXml.ExtendedProperties.Properties();
+            }
+
             if (null == m_document.ExtendedFilePropertiesPart.Properties.Manager)
             {
                 m_document.ExtendedFilePropertiesPart.Properties.Manager =
