@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -123,6 +124,34 @@ namespace AttributeExchangeOffice.Tests
             Assert.Equal(Type("Int"), types["PW_Number"]);
             Assert.Equal(Type("Date"), types["Created"]);
             Call(doc, "Close");
+            File.Delete(path);
+        }
+
+        [Theory]
+        [InlineData(Docx)]
+        [InlineData(Xlsx)]
+        [InlineData(Pptx)]
+        public void ADecimalNumberWrittenUnderACommaCultureReadsTheSameEverywhere(string mime)
+        {
+            var path = NewFile(mime);
+            var culture = CultureInfo.CurrentCulture;
+            object doc = new AttrExchOfficeDocument();
+            try
+            {
+                CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+                Call(doc, "Open", path, mime, 1);
+                Call(doc, "AddAttribute", "CustProperties", "PW_Scale", Type("Double"));
+                SetValue(doc, "CustProperties", "PW_Scale", 0.5);
+                Call(doc, "Close");
+                Call(doc, "Open", path, mime, 0);
+                Assert.Equal(0.5, Values(doc)["CustProperties/PW_Scale"]);
+                Call(doc, "Close");
+                CultureInfo.CurrentCulture = CultureInfo.InvariantCulture;
+                Call(doc, "Open", path, mime, 0);
+                Assert.Equal(0.5, Values(doc)["CustProperties/PW_Scale"]);
+                Call(doc, "Close");
+            }
+            finally { CultureInfo.CurrentCulture = culture; }
             File.Delete(path);
         }
 
