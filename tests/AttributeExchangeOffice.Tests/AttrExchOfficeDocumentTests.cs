@@ -155,6 +155,29 @@ namespace AttributeExchangeOffice.Tests
             File.Delete(path);
         }
 
+        [Theory]
+        [InlineData(Docx)]
+        [InlineData(Xlsx)]
+        [InlineData(Pptx)]
+        public void ADocumentWithoutExtendedPropertiesIsReadAndWritten(string mime)
+        {
+            var path = NewFile(mime);
+            using (var package = mime == Docx ? (OpenXmlPackage)WordprocessingDocument.Open(path, true)
+                : mime == Xlsx ? SpreadsheetDocument.Open(path, true) : PresentationDocument.Open(path, true))
+                package.DeletePart(package.GetPartsOfType<ExtendedFilePropertiesPart>().Single());
+            object doc = new AttrExchOfficeDocument();
+            Call(doc, "Open", path, mime, 0);
+            Assert.False(Values(doc).ContainsKey("BuiltinProperties/Company"));
+            Call(doc, "Close");
+            Call(doc, "Open", path, mime, 1);
+            SetValue(doc, "BuiltinProperties", "Company", "Acme");
+            Call(doc, "Close");
+            Call(doc, "Open", path, mime, 0);
+            Assert.Equal("Acme", Values(doc)["BuiltinProperties/Company"]);
+            Call(doc, "Close");
+            File.Delete(path);
+        }
+
         [Fact]
         public void WrongValuesAndAccessAreRefused()
         {
