@@ -2354,7 +2354,7 @@ namespace DS
                             return PermResult.DenyOpen;
                         }
 
-                        if (oCF.WritingPermissionDocuments == false)
+                        if (oCF.WritingPermissionDocuments == false && !oCF.CheckingPermissionDocuments)
                         {
 
                             /* Last permission file access time is used to avoid multiple switchs

@@ -226,6 +226,12 @@ namespace DS
         private bool m_bWritingPermissionDocuments = false;
 
         /// <summary>
+        /// while the check-in thread opens the permission documents to see if they are locked (kept apart from
+        /// WritingPermissionDocuments, which another thread may save and restore meanwhile)
+        /// </summary>
+        internal bool CheckingPermissionDocuments { get; set; }
+
+        /// <summary>
         /// true if document is disposed
         /// </summary>
         public bool Disposed
@@ -1644,19 +1650,18 @@ namespace DS
                 Logger.WriteError("Invalid document type passed to ArePermissionDocumentsLocked");
 
             // avoid handling of permission files - otherwise deadlock is possible
-            bool bOldWritingPermissionDocuments = WritingPermissionDocuments;
-            WritingPermissionDocuments = true;
+            CheckingPermissionDocuments = true;
 
             foreach (DsDocument pdoc in PermissionDocs)
             {
                 if (pdoc.IsLockedByApplication())
                 {
-                    WritingPermissionDocuments = bOldWritingPermissionDocuments;
+                    CheckingPermissionDocuments = false;
                     return true;
                 }
             }
 
-            WritingPermissionDocuments = bOldWritingPermissionDocuments;
+            CheckingPermissionDocuments = false;
 
             return false;
         }

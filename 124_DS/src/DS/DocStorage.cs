@@ -2429,7 +2429,7 @@ namespace DS
                         }
 
                         //Permission documents aren't updating but checkout is required.
-                        if (!oDoc.WritingPermissionDocuments)
+                        if (!oDoc.WritingPermissionDocuments && !oDoc.CheckingPermissionDocuments)
                         {
                             oDoc.LastPermissionFileAccessTime = DateTime.Now.Ticks;
                             // Check if there already exists a thread for checking in and that another writing access is just to be granted.

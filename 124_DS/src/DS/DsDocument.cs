@@ -162,6 +162,12 @@ namespace DS
 		}
 
 		/// <summary>
+		/// while the check-in thread opens the permission documents to see if they are locked (kept apart from
+		/// WritingPermissionDocuments, which another thread may save and restore meanwhile)
+		/// </summary>
+		internal bool CheckingPermissionDocuments { get; set; }
+
+		/// <summary>
 		/// Allows filtering some events
 		/// </summary>
 		public bool Disposed
@@ -1579,8 +1585,7 @@ namespace DS
 				Logger.WriteError("Invalid document type passed to ArePermissionDocumentsLocked");
 			}
 
-			bool bPrevWritingPermissionDocuments = WritingPermissionDocuments;
-			WritingPermissionDocuments = true;
+			CheckingPermissionDocuments = true;
 
 			foreach (DsDocument permdoc in PermissionDocs)
 			{
@@ -1588,11 +1593,11 @@ namespace DS
 				// This test could not properly on application start when temporary files are being opened
 				if (permdoc.IsLockedByApplication())
 				{
-					WritingPermissionDocuments = bPrevWritingPermissionDocuments;
+					CheckingPermissionDocuments = false;
 					return true;
 				}
 			}
-			WritingPermissionDocuments = bPrevWritingPermissionDocuments;
+			CheckingPermissionDocuments = false;
 
 			return false;
 		}
