@@ -289,7 +289,7 @@ namespace PwdiProjectPresentation.ProjectShare
             return ProjectShareAPI.Lock(_projectId, IdString);
         }
 
-        public HttpStatusCode UnLock(long? fileSize = 0)
+        public HttpStatusCode UnLock(long? fileSize = null)
         {
             return ProjectShareAPI.UnLock(_projectId, IdString, fileSize);
         }

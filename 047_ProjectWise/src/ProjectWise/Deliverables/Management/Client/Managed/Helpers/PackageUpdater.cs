@@ -173,7 +173,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
 
         private void UpdateDocFolders(PWTrFolder[] oldFolders, PWTrFolder[] newFolders, Dictionary<int, List<PWTrFolder>> referencedFolders, PWTrFolder oldRoot, IEnumerable<PWTrDocument> oldDocs, PWTrDocument[] newDocs, Operations.SaveDraftRequest saveDraftRequest, IEnumerable<TransmittalPWAttribute> viewColumns)
         {
-            var oldDocuments = oldDocs as PWTrDocument[] ?? oldDocs.ToArray();
+            var oldDocuments = oldDocs as PWTrDocument[] ?? oldDocs?.ToArray();
             DeleteDocuments(oldDocuments, newDocs, saveDraftRequest);
             if (newFolders != null)
             {
@@ -496,10 +496,10 @@ namespace ProjectWise.Deliverables.Management.Client.Managed.Helpers
                     isConfidential: package.IsConfidential);
             }
 
-            var oldRoot = oldFolders.Single(folder1 => folder1.ParentId == -1);
+            var oldRoot = oldFolders?.Single(folder1 => folder1.ParentId == -1);
             var newFolders = newTr.GetFolders();
             var newDocs = newTr.GetDocuments();
-            m_folderIdToGuid = BuildMap(newFolders, new Guid(oldRoot.Uri));
+            m_folderIdToGuid = BuildMap(newFolders, oldRoot == null ? Guid.Empty : new Guid(oldRoot.Uri));
             var referencedFolders = BuildTree(newFolders, x => x.ParentId, x => x.ParentId != -1);
             var viewColumns = newTr.ViewData == null ? new TransmittalPWAttribute[0] : newTr.ViewData.Columns;
             UpdateDocFolders(oldFolders, newFolders, referencedFolders, oldRoot, oldDocs, newDocs, saveDraftRequest, viewColumns);
