@@ -51,8 +51,11 @@ namespace AttributeExchangeOffice
             m_attributeValues.AddRange(Utils.GetBuiltInPropertyValues(m_document));
 
             // A document opened for reading without the part has none of the three below
-            if (m_document.ExtendedFilePropertiesPart == null && m_document.FileOpenAccess == FileAccess.Read) return;
-            if (m_document.ExtendedFilePropertiesPart == null) m_document.AddExtendedFilePropertiesPart().Properties = new DocumentFormat.OpenXml.ExtendedProperties.Properties();
+            if (m_document.ExtendedFilePropertiesPart == null)
+            {
+                if (m_document.FileOpenAccess == FileAccess.Read) return;
+                m_document.AddExtendedFilePropertiesPart().Properties = new DocumentFormat.OpenXml.ExtendedProperties.Properties();
+            }
             if (m_document.ExtendedFilePropertiesPart.Properties.Manager == null) m_document.ExtendedFilePropertiesPart.Properties.Manager = new Manager();
             if (m_document.ExtendedFilePropertiesPart.Properties.HyperlinkBase == null) m_document.ExtendedFilePropertiesPart.Properties.HyperlinkBase = new HyperlinkBase();
             if (m_document.ExtendedFilePropertiesPart.Properties.Company == null) m_document.ExtendedFilePropertiesPart.Properties.Company = new Company();
