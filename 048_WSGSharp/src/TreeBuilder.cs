@@ -9,6 +9,7 @@ namespace WSGSharp
     {
         private readonly Func<MemberInfo, string> m_getPrefix;
         private readonly bool m_isMinimal;
+        private readonly HashSet<Type> m_typesInBuild = new HashSet<Type>();
         public TreeBuilder(Func<MemberInfo, string> getPrefix, bool minimal)
         {
             this.ObjNode = new ObjNode(null, null);
@@ -88,6 +89,10 @@ namespace WSGSharp
                 type = elementType;
             }
 
+            // a type whose members are being built above this node (a property of its own type, a cycle) is not built again
+            if (!m_typesInBuild.Add(type))
+                return;
+
             var members = new List<MemberInfo>();
             members.AddRange(type.GetProperties().Where(x => x.CanWrite));
             members.AddRange(type.GetFields().Where(x => !x.IsLiteral));
@@ -102,6 +107,8 @@ namespace WSGSharp
                     this.BuildSyntaxTree(childType, child);
                 }
             }
+
+            m_typesInBuild.Remove(type);
         }
 
         private ObjNode BuildSyntaxTree(System.Linq.Expressions.Expression propertyAccessExpression, ObjNode objNode)
