@@ -16,6 +16,19 @@ namespace WSGSharp.Tests
         public int Count { get; set; }
     }
 
+    public class Place
+    {
+        public string Name { get; set; }
+        public Place Within { get; set; }
+    }
+
+    public class Part
+    {
+        public string Id { get; set; }
+        public string Name { get; set; }
+        public Place Place { get; set; }
+    }
+
     public class ClientTests
     {
         private const string Token = "Token dGVzdA==";
@@ -68,6 +81,24 @@ namespace WSGSharp.Tests
                 Assert.Equal("w9", created.Id);
                 Assert.Equal("DELETE", server.Requests[1].Method);
                 Assert.Equal("/v2.4/Repositories/Shop--other/Shop/Widget/w9", server.Requests[1].Url);
+            }
+        }
+
+        [Fact]
+        public void APropertyOfItsOwnTypeIsSentAndReadWhole()
+        {
+            using (var server = new LocalWsgServer())
+            {
+                server.Respond = r => Tuple.Create(201,
+                    @"{""changedInstance"":{""change"":""Created"",""instanceAfterChange"":{""instanceId"":""p2"",""schemaName"":""Shop"",""className"":""Part"",""properties"":{""Name"":""Pump"",""Place"":{""Name"":""Station"",""Within"":{""Name"":""Site""}}}}}}");
+                var client = NewClient(server);
+                client.RegisterType(typeof(Part), "Part");
+
+                var created = client.Create(new Part { Name = "Pump" }, null, Token);
+
+                Assert.Equal("Pump", (string)JObject.Parse(server.Requests.Single().Body)["instance"]["properties"]["Name"]);
+                Assert.Equal("p2", created.Id);
+                Assert.Equal("Site", created.Place.Within.Name);
             }
         }
 
