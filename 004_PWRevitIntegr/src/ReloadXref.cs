@@ -37,18 +37,24 @@ namespace PWRevitIntegr
                 RevitPlugin.Instance.CommandInProgress = false;
                 return Result.Succeeded;
             }
-            if (ds.IsRemote && DocumentStorage.DocType.Family != ds.DocType)
+            try
             {
-                // Local reference update is not mandatory since references are
-                // updates without modifying central file.
-                RevitPlugin.Instance.OnReferenceChanged(ds, false, new List<string>(), null);
+                if (ds.IsRemote && DocumentStorage.DocType.Family != ds.DocType)
+                {
+                    // Local reference update is not mandatory since references are
+                    // updates without modifying central file.
+                    RevitPlugin.Instance.OnReferenceChanged(ds, false, new List<string>(), null);
+                }
+                else if (DocumentStorage.DocType.LocalFile == ds.DocType)
+                {
+                    RevitPlugin.Instance.OnReferenceChanged(ds.CentralFile, false, new List<string>(), ds);
+                }
             }
-            else if (DocumentStorage.DocType.LocalFile == ds.DocType)
+            finally
             {
-                RevitPlugin.Instance.OnReferenceChanged(ds.CentralFile, false, new List<string>(), ds);
+                DocumentStorage.Logger.WriteTrace("CMD ENDED: ReloadXref");
+                RevitPlugin.Instance.CommandInProgress = false;
             }
-            DocumentStorage.Logger.WriteTrace("CMD ENDED: ReloadXref");
-            RevitPlugin.Instance.CommandInProgress = false;
             return Result.Succeeded;
         }
 

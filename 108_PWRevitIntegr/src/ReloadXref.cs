@@ -48,22 +48,27 @@ namespace PWRevitIntegr
         return Autodesk.Revit.UI.Result.Succeeded;
       }
 
-      if ((dsDoc.IsRemote) && (DS.DocType.RVTLink != dsDoc.DocType))
+      try
       {
-        RevitPlugin.Instance.OnReferenceChanged(dsDoc, false, new System.Collections.Generic.List<string>(), null);
-      }
-      else
-      {
-        if (DS.DocType.LocalCopy == dsDoc.DocType)
+        if ((dsDoc.IsRemote) && (DS.DocType.RVTLink != dsDoc.DocType))
         {
-          RevitPlugin.Instance.OnReferenceChanged(dsDoc.CentralFile, false, new System.Collections.Generic.List<string>(), dsDoc);
+          RevitPlugin.Instance.OnReferenceChanged(dsDoc, false, new System.Collections.Generic.List<string>(), null);
+        }
+        else
+        {
+          if (DS.DocType.LocalCopy == dsDoc.DocType)
+          {
+            RevitPlugin.Instance.OnReferenceChanged(dsDoc.CentralFile, false, new System.Collections.Generic.List<string>(), dsDoc);
+          }
         }
       }
+      finally
+      {
+        DS.Logger.WriteTrace("CMD ENDED: ReloadXref");
 
-      DS.Logger.WriteTrace("CMD ENDED: ReloadXref");
-
-      // mark command execution is finished
-      RevitPlugin.Instance.CommandInProgress = false;
+        // mark command execution is finished
+        RevitPlugin.Instance.CommandInProgress = false;
+      }
 
       return Autodesk.Revit.UI.Result.Succeeded;
     }
