@@ -380,9 +380,7 @@ Partial Public Class BlockFilterMk2
                     'ebenfalls ohne parent
                     switchNode = True
                 Else
-                    If nodeX.Index > nodeY.Index Then
-                        switchNode = True
-                    End If
+                    'y ist Kind von x: x bleibt vorn
                 End If
             End If
         End If
