@@ -402,7 +402,7 @@ Imports System.IO
                 ' Turning a group action on also sets TYPE_GROUP, so a primitive becomes a group.
                 m_feature = m_feature Or TYPE_EXPAND Or TYPE_GROUP
             Else
-                m_feature = m_feature And 0 Or TYPE_GROUP
+                m_feature = m_feature And Not TYPE_EXPAND Or TYPE_GROUP
             End If
         End Set
     End Property
@@ -414,7 +414,7 @@ Imports System.IO
             If Value Then
                 m_feature = m_feature Or TYPE_UNGROUP Or TYPE_GROUP
             Else
-                m_feature = m_feature And TYPE_EXPAND Or TYPE_GROUP
+                m_feature = m_feature And Not TYPE_UNGROUP Or TYPE_GROUP
             End If
         End Set
     End Property
@@ -426,7 +426,7 @@ Imports System.IO
             If Value Then
                 m_feature = m_feature Or TYPE_RELEASE Or TYPE_GROUP
             Else
-                m_feature = m_feature And TYPE_UNGROUP + TYPE_EXPAND Or TYPE_GROUP
+                m_feature = m_feature And Not TYPE_RELEASE Or TYPE_GROUP
             End If
 
         End Set
@@ -440,7 +440,7 @@ Imports System.IO
             If Value Then
                 m_feature = m_feature Or TYPE_EDIT Or TYPE_GROUP
             Else
-                m_feature = m_feature And TYPE_RELEASE + TYPE_UNGROUP + TYPE_EXPAND Or TYPE_GROUP
+                m_feature = m_feature And Not TYPE_EDIT Or TYPE_GROUP
             End If
         End Set
     End Property
