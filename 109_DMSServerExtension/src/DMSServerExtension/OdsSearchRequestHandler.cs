@@ -132,13 +132,13 @@ namespace DMSServerExtension
                         }
 
                         Expression searchFolderExpression;
-                        if (expression.LeftSide.GetType() == typeof(string))
+                        if (expression.RightSide.GetType() == typeof(string))
                         {
                             searchFolderExpression = new Expression(expression.Operator, propertyName, (string)expression.RightSide);
                         }
                         else
                         {
-                            searchFolderExpression = new Expression(propertyName, currIds);
+                            searchFolderExpression = new Expression(propertyName, (string[])expression.RightSide);
                         }
 
                         newCriteria.Add(searchFolderExpression);
