@@ -117,6 +117,21 @@ namespace DMSServerExtension.Tests
             }
         }
 
+        [Fact]
+        public void AnOdsSavedSearchOfAListOfNames_FindsTheSavedSearchesOfThoseNames()
+        {
+            using (DataSource ds = new DataSource())
+            {
+                File.AppendAllText(Path.Combine(ds.Root, ".usersettings"), "123=1\n");
+                ECQuery query = QueryHelper.CreateQuery(ds.Schema, "OdsSavedQuery");
+                query.SelectClause.SelectAllProperties = true;
+                query.WhereClause.Add(new Expression("Name", new[] { "Site", "Spec" }));
+
+                using (QueryResults results = ds.Service.ExecuteQuery(ds.Connection, query, -1))
+                    Assert.Equal(new[] { "Site" }, results.Select(s => s.GetAsString("Name")));
+            }
+        }
+
         private static string[] CustomFolders(DataSource ds, params string[] ids)
         {
             ECQuery query = QueryHelper.CreateQuery(ds.Schema, "DMSCustomFolder");
