@@ -160,7 +160,7 @@ namespace BTSTypes
         {
             return 
                 from y in CreateProjectParticipantsCore(repositoryId, projectParticiapants, sendNotifications, authenticationToken)
-                select new Tuple<ProjectParticipantToCreate, ProjectParticipant>(y.Item1, y.Item2.ProjectParticipant);
+                select new Tuple<ProjectParticipantToCreate, ProjectParticipant>(y.Item1, y.Item2.Error == null ? y.Item2.ProjectParticipant : throw y.Item2.Error);
         }
 
         public IEnumerable<Tuple<ProjectParticipantToCreate, CreateProjectParticipantsOut>> CreateProjectParticipantsCore(string repositoryId, IEnumerable<ProjectParticipantToCreate> projectParticiapants, bool sendNotifications, string authenticationToken = null)
