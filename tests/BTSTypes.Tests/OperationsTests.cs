@@ -47,5 +47,23 @@ namespace BTSTypes.Tests
                 Assert.Equal("log-7", error.GetLogId());
             }
         }
+
+        [Fact]
+        public void AParticipantThatTheServerRejectsIsThrownAsItsError()
+        {
+            using (var server = new LocalWsgServer
+            {
+                Respond = r => Tuple.Create(201, @"{""changedInstance"":{""change"":""Created"",""instanceAfterChange"":{""instanceId"":""op1"",""schemaName"":""BtsSchema"",""className"":""CreateProjParticipants"",""properties"":{},
+                  ""relationshipInstances"":[{""className"":""CreateProjParticipants_Resp"",""direction"":""forward"",""relatedInstance"":
+                    {""instanceId"":""r1"",""schemaName"":""BtsSchema"",""className"":""CreateProjParticipantsResp"",""properties"":{""Responses"":[
+                      {""Request"":{""Id"":0},""Error"":""No account for ann@example.test""}]}}}]}}}")
+            })
+            {
+                var participants = RepositoryTests.NewRepository(server).Operations.CreateProjectParticipants(RepositoryTests.ProjectId.ToString(),
+                    new[] { new Operations.ProjectParticipantToCreate { Email = "ann@example.test" } }, false, RepositoryTests.Token);
+
+                Assert.Equal("No account for ann@example.test", Assert.Throws<Error>(() => participants.ToList()).Message);
+            }
+        }
     }
 }
