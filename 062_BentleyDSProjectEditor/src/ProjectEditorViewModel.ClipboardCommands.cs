@@ -269,6 +269,10 @@ namespace Bentley.DSProjectEditor
                             if (ok && alreadyOpen == false)
                             {
                                 ok = Dms.Provider.Document.Lock(masterDocument);
+                                if (ok == false)
+                                {
+                                    Dms.Provider.Document.Close(masterDocument, CloseDocumentMode.Default);
+                                }
                             }
 
                             if (ok)
@@ -290,6 +294,7 @@ namespace Bentley.DSProjectEditor
                                     });
                                 foreach (var dmsDocument in openedReferences.Values)
                                 {
+                                    dmsDocument.Unlock(true);
                                     dmsDocument.Close();
                                 }
                                 return;
