@@ -264,6 +264,7 @@ Partial Public Class ObteNix
                 ' AddGroupTree runs in both outline and normal mode.
                 m_designMap.AddGroupTree()
             Catch ex1 As Exception
+                m_working = False
             End Try
         End If
     End Sub
