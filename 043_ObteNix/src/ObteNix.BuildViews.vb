@@ -166,7 +166,7 @@ Partial Public Class ObteNix
                     Next
                 End If
             End If
-            Call Refresh(False)
+            BuildExPandCollapseView = Refresh(False)
         Catch ex As Exception
 
         End Try
