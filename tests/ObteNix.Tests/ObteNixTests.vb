@@ -107,6 +107,16 @@ Public Class ObteNixTests
         End Using
     End Sub
 
+    ' A click on a block's expand/collapse button rebuilds the graph and tells whether the rebuild went through.
+    <Fact>
+    Public Sub TheExpandCollapseRebuildOfAMapWithABlockReportsSuccess()
+        Using graph As New Global.ObteNix.ObteNix()
+            graph.PlaceBlock(ShowNewDesignMap(graph, New KNSystem()), False, New PointF(10, 10))
+            Dim rebuild As Reflection.MethodInfo = GetType(Global.ObteNix.ObteNix).GetMethod("BuildExPandCollapseView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Assert.True(CBool(rebuild.Invoke(graph, Nothing)))
+        End Using
+    End Sub
+
     ' The four arrow buttons of the designer pane (082) set these orientations on its graph. The pane itself holds
     ' WPF tabs and cannot be made under Mono.
     <Fact>
