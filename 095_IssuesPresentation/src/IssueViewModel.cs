@@ -558,10 +558,6 @@ namespace IssuesPresentation
       if (null == _workflowDefinition)
         return false;
 
-      // set Issue properties acording to
-      foreach (var pa in stTrans.PropAssigns)
-        _issue.Instance.properties[pa.Key] = pa.Value;
-
       if (stTrans.Note > TransitionNotesEnum.None)
       {
         var commDlgVM = new CommentDlgVM
@@ -580,6 +576,10 @@ namespace IssuesPresentation
 
         _issue.AddWorkflowComment(commDlgVM.CommentText, stTrans);
       }
+
+      // set Issue properties acording to
+      foreach (var pa in stTrans.PropAssigns)
+        _issue.Instance.properties[pa.Key] = pa.Value;
 
       _issue.SetState(stTrans.End[0]);
       bool updateOk = _issue.UpdateServerCopy();
