@@ -499,7 +499,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
             project.Add(wipDesign);
         }
         
-        private bool InitialiseStandardsFolder(PwdiProject.Project project, string projectDocId, DmsApi.Folder pwFolder, bool copyStandards)
+        private bool InitialiseStandardsFolder(PwdiProject.Project project, string projectDocId, DmsApi.Folder pwFolder, bool copyStandards, DmsApi.Folder projectFolder)
         {
             DmsApi.Folder standards;
             if (copyStandards)
@@ -507,7 +507,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 string copiedFolder;
                 try
                 {
-                    copiedFolder = PwdiProjectPresentationDms.Dms.Provider.Folder.CopyFolder(pwFolder.OdmaId, pwFolder.OdmaId);
+                    copiedFolder = PwdiProjectPresentationDms.Dms.Provider.Folder.CopyFolder(pwFolder.OdmaId, projectFolder != null ? projectFolder.OdmaId : pwFolder.OdmaId);
                     if (string.IsNullOrEmpty(copiedFolder))
                     {
                         Ump.Provider.MsgBox(LocalizedStrings.ProjectBrowserViewModel_NewCmdExecute_Cannot_create_copy_of_standards_folder,
@@ -734,7 +734,7 @@ namespace PwdiProjectPresentation.ProjectPresentation
                 project.Description = vm.Description;
 
                 InitialiseWorkInProgress(project, vm.WorkingDocument);
-                if (vm.PwFolder != null && !InitialiseStandardsFolder(project, docId, vm.PwFolder, vm.CreateCopyOfStandardsFolder))
+                if (vm.PwFolder != null && !InitialiseStandardsFolder(project, docId, vm.PwFolder, vm.CreateCopyOfStandardsFolder, vm.ProjectFolder))
                     return;
 
                 project.CreateProjectAttributeSources();
