@@ -72,7 +72,11 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
                             .ContinueWith(x =>
                             {
                                 semaphore.Release(); // Release the semaphore in a continuation
-                                x.GetAwaiter().GetResult();
+                                var fileId = x.GetAwaiter().GetResult();
+                                lock (packageItemIdToNewFileIds)
+                                {
+                                    packageItemIdToNewFileIds.Add(new ExternalFileMapping { PackageItemId = document.Item1.PackageItemId, FileId = fileId });
+                                }
                             }, localToken);
 
                         tasks.Add(task);
