@@ -17,6 +17,8 @@ namespace PWRevitIntegr
         {
             this.hook = null;
 		}
+
+        public SaveToCentral() : this(32869, "ID_FILE_SAVE_TO_MASTER") { }
         /// <summary>
         /// Dispose in public
         /// </summary>
