@@ -146,7 +146,7 @@ namespace ProjectWise.Deliverables.Management.Client.Managed
 
             var clientKey = PWPackageClientKey.Create(package1.Id, package1.ClientKey);
 
-            return new Tuple<PWTransmittalType, PWTrDocument, PWTrFolder, PWTrUser, PWTrProject, PWTrAssociations, PWTransmittalToken, Tuple<PWTransmittalTempFilePath, PWPackageClientKey, string>>(transmittalObj, documentList[0], folderList.FirstOrDefault(), transmittalObj.RequestedBy, transmittalObj.Project, null, token, new Tuple<PWTransmittalTempFilePath, PWPackageClientKey, string>(path, clientKey, bentleyConnectKey));
+            return new Tuple<PWTransmittalType, PWTrDocument, PWTrFolder, PWTrUser, PWTrProject, PWTrAssociations, PWTransmittalToken, Tuple<PWTransmittalTempFilePath, PWPackageClientKey, string>>(transmittalObj, documentList.FirstOrDefault(), folderList.FirstOrDefault(), transmittalObj.RequestedBy, transmittalObj.Project, null, token, new Tuple<PWTransmittalTempFilePath, PWPackageClientKey, string>(path, clientKey, bentleyConnectKey));
         }
     }
 }
