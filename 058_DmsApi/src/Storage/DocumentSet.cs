@@ -100,7 +100,7 @@ namespace DmsApi.Storage
 
         IPollingSet pollingSet;
         DocumentChangedEventHandler m_handler;
-        private event DocumentChangedEventHandler DocumentChanged;
+        public event DocumentChangedEventHandler DocumentChanged;
         /// <summary>
         /// Starts polling for existing references
         /// </summary>
