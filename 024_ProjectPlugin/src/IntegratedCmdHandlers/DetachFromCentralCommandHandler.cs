@@ -175,13 +175,16 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                   using (File.Create(folder)) { }
                   createdName = DmsExtenstions.PublishFile(projectFolder, folder, out viewParams, ref fod, false, null);
                   File.Delete(folder);
+                  if (fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.Skip)
+                  {
+                    doc.Close(false);
+                    return;
+                  }
                   var revitModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(folder);
                   doc.SaveAs(revitModelPath, new SaveAsOptions { OverwriteExistingFile = true });
                   attributes.AttributesToDmsDocument(createdName, projectFolder, null);
                   doc.Close(false);
                   Utils.Dms.Provider.Document.UnLock(createdName, true);
-                  if (fod.lastFileOperation == FileOperation.Cancel || fod.lastFileOperation == FileOperation.Skip)
-                    return;
                   if (!string.IsNullOrEmpty(createdName))
                     bResult = true;
                 }
