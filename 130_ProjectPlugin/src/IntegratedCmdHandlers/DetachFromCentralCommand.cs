@@ -190,14 +190,18 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                         publishedFile = selectedFolder.PublishFile(file, out _, ref fop, false);
                         System.IO.File.Delete(file);
+                        if (FileOperation.Abort == fop.lastFileOperation ||
+                            FileOperation.Cancel == fop.lastFileOperation)
+                        {
+                          doc.Close(false);
+                          return;
+                        }
                         var modelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(file);
                         doc.SaveAs(modelPath, new SaveAsOptions { OverwriteExistingFile = true });
                         att.AttributesToDmsDocument(publishedFile, selectedFolder);
                         doc.Close();
 
                         Dms.Provider.Document.UnLock(publishedFile);
-                        if (FileOperation.Abort == fop.lastFileOperation ||
-                            FileOperation.Cancel == fop.lastFileOperation) return;
                         if (!string.IsNullOrEmpty(publishedFile)) overwrite = true;
                       }
                       else
