@@ -565,7 +565,8 @@ namespace ProjectPlugin.IntegratedCmdHandlers
                         var viewsFilter = new ElementClassFilter(typeof(Autodesk.Revit.DB.View));
                         var vcol = new FilteredElementCollector(doc);
                         vcol = vcol.WherePasses(viewsFilter);
-                        var fileParts = Path.GetFileNameWithoutExtension(file).Split('-');
+                        var exportName = Path.GetFileNameWithoutExtension(file);
+                        var fileParts = exportName.Split(new[] { '-' }, 2);
                         if (fileParts.Length < 2) continue;
 
                         var sheetNumber = fileParts[0];
@@ -573,7 +574,7 @@ namespace ProjectPlugin.IntegratedCmdHandlers
 
                         foreach ( Autodesk.Revit.DB.View v in vcol)
                         {
-                            if (v.CanBePrinted && v.Name == sheetName)
+                            if (v.CanBePrinted && exportName.EndsWith("-" + v.Name, StringComparison.Ordinal))
                             {
                                 attrs = RevitUtils.GetAttributes(v.Parameters, false, true);
                                 break;
