@@ -53,7 +53,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.
             ObjectTypeCache objectTypeCache)
         {
             #region If a new class is added, inserted or updated, update hierarchy and assign new subscriptions
-            if (task.EventOrigin != RevisionRecordOrigin.Deletion)
+            if (task.EventOrigin != RevisionRecordOrigin.Delete)
             {
                 CurrentHierarchyDao.RecordInCurrentHierarchy(
                     connection,
