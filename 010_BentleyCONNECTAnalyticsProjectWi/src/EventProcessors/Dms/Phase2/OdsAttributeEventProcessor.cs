@@ -53,7 +53,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.
             ObjectTypeCache objectTypeCache)
         {
             #region If not delete
-            if (task.EventOrigin != RevisionRecordOrigin.Deletion)
+            if (task.EventOrigin != RevisionRecordOrigin.Delete)
             {
                 #region Record in OdsAttrDependants hierarchy
 
