@@ -116,7 +116,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.
             #endregion
 
             #region If Deletion, remove from hierarchies 
-            if (task.EventOrigin == RevisionRecordOrigin.Deletion)
+            if (task.EventOrigin == RevisionRecordOrigin.Delete)
             {
                 CurrentHierarchyDao.RemoveFromCurrentHierarchy(
                   connection,
