@@ -61,7 +61,7 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.
             #region If a new project property is inserted updated or deleted update the hierarchy of the project properties and project ids. 
             //          Depending on the event origin modify the assignments of this event based on what occured.
             #region If an insert or update was done, update the project property hierarchy with the new ObjectID or inset the new entry.
-            if (task.EventOrigin != RevisionRecordOrigin.Deletion)
+            if (task.EventOrigin != RevisionRecordOrigin.Delete)
             {
                 CurrentHierarchyDao.RecordInCurrentHierarchy(
                     connection,
