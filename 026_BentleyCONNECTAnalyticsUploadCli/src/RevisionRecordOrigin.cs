@@ -23,7 +23,6 @@ namespace Bentley.CONNECT.Analytics.UploadClient
         CrossRegionRelay,
         CrossRegionRelayReplicated,
         Deleted,
-        Deletion,
         Distribution,
         GetReferenced,
         Inheritance,
