@@ -1,7 +1,14 @@
 using System;
 using System.Reflection;
 using System.Xml;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Connection;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dao;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Dto;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.DataLayer.Tables;
+using Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.EventProcessors.Dms.Phase2;
 using Bentley.CONNECT.Analytics.UploadPluginCommon;
+using Mono.Data.Sqlite;
 using Xunit;
 
 namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Tests
@@ -95,6 +102,48 @@ namespace Bentley.CONNECT.Analytics.ProjectWiseUploadPlugin.Tests
             var pushed = Assert.IsType<UploadClient.SubscriptionRecords>(Assert.Single(sink.Pushed));
             Assert.Equal(rootObject.ToString("D"), pushed.RootObjectGuid);
             Assert.Equal(subscription.ToString(), pushed.SubscriptionId);
+        }
+
+        private class SqliteScopedConnection : IScopedConnection
+        {
+            public System.Data.Common.DbConnection DbConnection { get; set; }
+            public System.Data.Common.DbTransaction Transaction { get { return null; } }
+            public IScopedTransaction BeginTransaction() { throw new NotSupportedException(); }
+        }
+
+        [Fact]
+        public void DeletedOdsClassIsRemovedFromTheCurrentHierarchy()
+        {
+            using (var database = new SqliteConnection("Data Source=:memory:"))
+            {
+                database.Open();
+                var classGuid = Guid.NewGuid();
+                using (var cmd = database.CreateCommand())
+                {
+                    cmd.CommandText = "create table rev_curr_hierarchy (o_objguid, o_parentguid, o_distrrecid, o_hierarchytype);" +
+                                      "insert into rev_curr_hierarchy values (@objguid, @parentguid, 7, 1); select 'D';";
+                    cmd.Parameters.Add(new SqliteParameter("@objguid", System.Data.DbType.Guid) { Value = classGuid });
+                    cmd.Parameters.Add(new SqliteParameter("@parentguid", System.Data.DbType.Guid) { Value = Guid.Empty });
+                    UploadClient.RevisionRecordOrigin origin;
+                    using (var reader = cmd.ExecuteReader())
+                    {
+                        reader.Read();
+                        origin = reader.GetEventOrigin(0);
+                    }
+                    var task = new DistributionTask(
+                        new DistributionQueueDaoEntry(1, DistributionQueueTaskType.TriggerCaptureProcessing, 7, origin, 2, UploadClient.UtcDateTime.Now, 1, null, 0),
+                        new DistributionRecordEntry(7, classGuid, 1, null, null));
+                    var entry = new HookedTableEntry(new HookedTable("ODS_CLASS", new[] { "CLASSID" }, false), "ProjectWise.OdsClass",
+                        (tabInfo, api) => new OdsClassEventProcessor(tabInfo, api));
+
+                    entry.CreatePhaseTwoProcessor(new DefaultDmsDataLayer(DatabaseType.SqlServer))
+                        .ProcessTriggerCapture(new SqliteScopedConnection { DbConnection = database }, task, Guid.NewGuid(), null);
+
+                    cmd.Parameters.Clear();
+                    cmd.CommandText = "select count(*) from rev_curr_hierarchy";
+                    Assert.Equal(0L, cmd.ExecuteScalar());
+                }
+            }
         }
     }
 }
