@@ -1418,6 +1418,7 @@ found:
                 m_CanCut = False
                 m_CanDelete = False
                 m_OutOfDate = False
+                m_HaveGroup = False
             Case 1
                 ' A component is excluded here and handled by the node branch below.
                 If TypeOf m_items(0) Is KNGGroup AndAlso Not TypeOf m_items(0) Is KNGComponent Then
@@ -1449,6 +1450,7 @@ found:
                     ' A link without a KNLink cannot be deleted.
                     m_CanDelete = (Not link.OnlyForView And (link.KNLink Is Nothing) = False)
                     m_OutOfDate = False
+                    m_HaveGroup = False
                     Exit Select
                 End If
             Case Else
