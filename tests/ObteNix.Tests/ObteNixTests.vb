@@ -230,4 +230,30 @@ Public Class ObteNixTests
         End Using
     End Sub
 
+    ' A group selected, then nothing or a link alone: no group is selected any more.
+    <Fact>
+    Public Sub AfterAGroupNeitherNoSelectionNorALinkHasAGroup()
+        Using graph As New Global.ObteNix.ObteNix()
+            Dim sys As New KNSystem()
+            Dim nodeType As KNNodeType = ShowNewDesignMap(graph, sys)
+            sys.GetNodeTypes().Add(sys.GetClient().AddNodeType(New DranoTo.NorteVo.NodeType With {.name = "BlockGroup", .allowedStatus = "", .feature = 128}), True)
+            Dim pump As Global.ObteNix.KNGNode = graph.PlaceBlock(nodeType, False, New PointF(10, 10))
+            pump.Selected = True
+            graph.PlaceBlockAndLink(nodeType, False)
+            Dim link As Global.ObteNix.KNGLink = CType(pump.OutLinks(0), Global.ObteNix.KNGLink)
+            graph.Selection.SelectNone()
+            Dim group As Global.ObteNix.KNGGroup = CType(GetType(Global.ObteNix.ObteNix).GetMethod("CreateNewGroup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {GetType(String)}, Nothing).Invoke(graph, {"Pumps"}), Global.ObteNix.KNGGroup)
+            group.Selected = True
+            graph.Selection.SetSelection(group)
+            Assert.True(graph.Selection.HaveGroup)
+            graph.Selection.SelectNone()
+            Assert.False(graph.Selection.HaveGroup)
+            group.Selected = True
+            graph.Selection.SetSelection(group)
+            graph.Selection.SetSelection(link)
+            Assert.Same(link, graph.Selection.CurrentObject)
+            Assert.False(graph.Selection.HaveGroup)
+        End Using
+    End Sub
+
 End Class
