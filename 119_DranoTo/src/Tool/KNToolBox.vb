@@ -111,6 +111,7 @@ Partial Public Class KNToolBox
     Public Sub SetMenu(ByVal in_canPlaceLink As Boolean, ByVal in_canPlaceInComponent As Boolean, Optional ByVal in_canPlaceComponent As Boolean = True)
         m_canPlaceLink = in_canPlaceLink
         m_canPlaceInComponent = in_canPlaceInComponent
+        m_canPlaceComponent = in_canPlaceComponent
 
         ' The link entry follows in_canPlaceLink alone. The link-in-component entry is hidden, but
         ' its Enabled still tracks both flags.
@@ -194,7 +195,7 @@ Partial Public Class KNToolBox
         Me.lstStatus.BackColor = Color.FromArgb(255, 223, 237, 254)
         Me.trvContainer.BackColor = Color.FromArgb(255, 223, 237, 254)
 
-        ' CanPlaceComponent stays False until Load has run.
+        ' CanPlaceComponent stays False until Load or SetMenu has run; Load sets it True.
         m_canPlaceComponent = True
     End Sub
 
