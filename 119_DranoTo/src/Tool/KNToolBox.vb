@@ -1073,6 +1073,7 @@ Partial Public Class KNToolBox
                         For Each contentNode As KNContainerTreeNode In contents
                             If contentNode.DesignNodeID = folderFrom.DesignNodeID Or contentNode.Name = folderFrom.Name Then
                                 KNMsgBox("CannotMove")
+                                Call ShowFolderContent()
                                 Exit Sub
                                 'Folder already exists: stop process
                             End If
@@ -1088,10 +1089,10 @@ Partial Public Class KNToolBox
                         Else
                             containerFrom.RemoveTreeNode(folderFrom)
                         End If
-                        Call ShowFolderContent()
                     End If
                 End If
             End If
+            Call ShowFolderContent()
         End If
     End Sub
 
@@ -1109,8 +1110,8 @@ Partial Public Class KNToolBox
         ' Removal asks first; answering No leaves everything unchanged.
         If KNMsgBox("RemoveContainerNode", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             selectedContainer.RemoveTreeNode(selectedFolder)
-            Call ShowFolderContent()
         End If
+        Call ShowFolderContent()
     End Sub
 
 #End Region
